@@ -1,0 +1,11 @@
+Imports ProtoBuf
+''' <summary>
+''' Field numbers are the wire contract; renumbering breaks existing peers.
+''' </summary>
+<ProtoContract>
+<Serializable()>
+Friend Class Name_Names_FENREVELValues
+    <ProtoMember(1)> Friend Property Name As String
+    <ProtoMember(2)> Friend Property Names As String()
+    <ProtoMember(3)> Friend Property FENREVELValues() As FENREVEL_Value()
+End Class

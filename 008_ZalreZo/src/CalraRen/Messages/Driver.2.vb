@@ -1,0 +1,5 @@
+Namespace CalraRen.Messages
+Partial Public Class Driver
+
+End Class
+End Namespace
