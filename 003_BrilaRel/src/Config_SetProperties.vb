@@ -6,7 +6,7 @@ Friend Class Config_SetProperties
     End Sub
     <ProtoMember(1)> Friend Property Name As String
     <ProtoMember(2)> Friend Property ItemNames As String()
-    <ProtoMember(3)> Friend Property FENREVELValues() As FENREVEL_Value()
+    <ProtoMember(3)> Friend Property OASValues() As OAS_Value()
     ''' <summary>
     ''' False is the default and is not written, so an absent field reads as False.
     ''' </summary>

@@ -1,8 +1,8 @@
 Imports ProtoBuf
 
-<Serializable, ProtoContract()> Friend Class FENREVEL_Tag_Value
+<Serializable, ProtoContract()> Friend Class OAS_Tag_Value
     <ProtoMember(1)> Friend Property TagName As String
-    <ProtoMember(2)> Friend Property FENREVELValue As FENREVEL_Value
+    <ProtoMember(2)> Friend Property OASValue As OAS_Value
     <ProtoMember(3)> Friend Property Timestamp As Date
     <ProtoMember(4)> Friend Property Quality As Boolean
     <ProtoMember(5)> Friend Property OPCQuality As Integer

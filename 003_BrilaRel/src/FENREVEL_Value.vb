@@ -3,7 +3,7 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports ProtoBuf
 Imports System.Runtime.Serialization.Formatters.Binary
-<Serializable, ProtoContract()> Friend Class FENREVEL_Value
+<Serializable, ProtoContract()> Friend Class OAS_Value
 
     <ProtoMember(1)> Friend Property Value_IsNull As Boolean
     <ProtoMember(2)> Friend Property DataTypeAsInt As Short

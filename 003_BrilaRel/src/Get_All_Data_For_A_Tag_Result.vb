@@ -10,7 +10,7 @@ Friend Class Get_All_Data_For_A_Tag_Result
     ''' <summary>
     ''' protobuf-net does not write empty arrays, so receivers may get Nothing here.
     ''' </summary>
-    <ProtoMember(3)> Friend Property FENREVELProperties() As FENREVEL_Property()
+    <ProtoMember(3)> Friend Property OASProperties() As OAS_Property()
     <ProtoMember(4)> Friend Property AlarmGroups As String()
     <ProtoMember(5)> Friend Property DriverNames As String()
     <ProtoMember(6)> Friend Property DriverTypes As String()

@@ -4,8 +4,8 @@ Imports ProtoBuf
 ''' </summary>
 <ProtoContract>
 <Serializable()>
-Friend Class Name_Names_FENREVELValues
+Friend Class Name_Names_OASValues
     <ProtoMember(1)> Friend Property Name As String
     <ProtoMember(2)> Friend Property Names As String()
-    <ProtoMember(3)> Friend Property FENREVELValues() As FENREVEL_Value()
+    <ProtoMember(3)> Friend Property OASValues() As OAS_Value()
 End Class

@@ -188,7 +188,7 @@ Friend Class OASTCPClient
     Private Shared Function ResolveConfiguredClientCert() As X509Certificate2
         Dim thumb As String = (If(ClientCertThumbprint, "")).Trim().Replace(" ", "").ToUpperInvariant()
         If thumb = "" Then Return Nothing
-        For Each loc In {StoreLocation.CurrentUser, StoreLocation.LocalMachine}
+        For Each loc As StoreLocation In {StoreLocation.CurrentUser, StoreLocation.LocalMachine}
             Try
                 Dim store As New X509Store(StoreName.My, loc)
                 store.Open(OpenFlags.ReadOnly)
@@ -288,7 +288,7 @@ Friend Class OASTCPClient
                         Dim thedata As Server_Send = ProtoBuf.Serializer.Deserialize(Of Server_Send)(New MemoryStream(servData))
                         Dim oldVersion As Short = m_FENREVELVersion
 
-                        m_FENREVELVersion = thedata.FENREVELVersion
+                        m_FENREVELVersion = thedata.OASVersion
 
                         Dim serverHandshake As Integer = thedata.Handshake
 
@@ -390,7 +390,7 @@ Friend Class OASTCPClient
                         Dim thedata As Server_Send = ProtoBuf.Serializer.Deserialize(Of Server_Send)(New MemoryStream(servData))
                         Dim oldVersion As Short = m_FENREVELVersion
 
-                        m_FENREVELVersion = thedata.FENREVELVersion
+                        m_FENREVELVersion = thedata.OASVersion
 
                         Dim serverHandshake As Integer = thedata.Handshake
 
@@ -487,7 +487,7 @@ Friend Class OASTCPClient
                                     Next
 
                                     Dim thedata As Server_Send = ProtoBuf.Serializer.Deserialize(Of Server_Send)(New MemoryStream(servData))
-                                    m_FENREVELVersion = thedata.FENREVELVersion
+                                    m_FENREVELVersion = thedata.OASVersion
 
                                     Dim serverHandshake As Integer = thedata.Handshake
 
@@ -522,8 +522,8 @@ Friend Class OASTCPClient
                         Dim BaseInstanceid As String = TheReceivedData(0)
                         m_BaseInstanceID = TheReceivedData(1)
                         'Now create the A B value based on kist data and received Data.
-                        Dim ABStr As String = BrilaRel.OASTCP.ABFunctions.ComputeABAsString(A, B)
-                        Dim bytesABStr() As Byte = BrilaRel.OASTCP.ABFunctions.ComputeAB(BaseInstanceid, ABStr)
+                        Dim ABStr As String = BrilaRel.ABFunctions.ComputeABAsString(A, B)
+                        Dim bytesABStr() As Byte = BrilaRel.ABFunctions.ComputeAB(BaseInstanceid, ABStr)
 
                         ' Reinitialize Stream data so I can send the final O;A;B;V
                         ReDim bytes(client.ReceiveBufferSize - 1)
@@ -575,7 +575,7 @@ Friend Class OASTCPClient
                                     Next
 
                                     Dim thedata As Server_Send = ProtoBuf.Serializer.Deserialize(Of Server_Send)(New MemoryStream(servData))
-                                    m_FENREVELVersion = thedata.FENREVELVersion
+                                    m_FENREVELVersion = thedata.OASVersion
 
                                     Dim serverHandshake As Integer = thedata.Handshake
 

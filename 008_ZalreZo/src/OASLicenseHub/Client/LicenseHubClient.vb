@@ -22,29 +22,6 @@ Public Class TcpMessageEnvelope
 End Class
 
 ''' <summary>
-''' Protobuf message for client send (handshake initiation)
-''' </summary>
-<ProtoContract>
-Public Class Client_Send
-    <ProtoMember(1)> Public Property Version As Integer
-    <ProtoMember(2)> Public Property ClientHandshake As Integer
-    <ProtoMember(3)> Public Property Handshake As Integer
-    <ProtoMember(4)> Public Property Length As Integer
-End Class
-
-''' <summary>
-''' Protobuf message for server response
-''' </summary>
-<ProtoContract>
-Public Class Server_Send
-    <ProtoMember(1)> Public Property Version As Integer
-    <ProtoMember(2)> Public Property OASVersion As Short
-    <ProtoMember(3)> Public Property Handshake As Integer
-    <ProtoMember(4)> Public Property Offset As Short
-    <ProtoMember(5)> Public Property Length As Integer
-End Class
-
-''' <summary>
 ''' TCP client for OAS License Hub service with anonymous authentication
 ''' Communicates using protobuf binary serialization with JSON payload inside
 ''' </summary>
@@ -350,7 +327,7 @@ Public Class LicenseHubClient
     Private Function SendData(client As TcpClient, stream As Stream, sdata As Byte()) As Byte()
         Dim tmpHandshake As Integer = _tempRnd.Next(1073736821)
         If tmpHandshake = 0 Then tmpHandshake = 1
-        Dim SparkplugBClientSend As New Client_Send With {.Version = 1, .ClientHandshake = tmpHandshake, .Handshake = 0, .Length = sdata.Length}
+        Dim SparkplugBClientSend As New BrilaRel.Client_Send With {.Version = 1, .ClientHandshake = tmpHandshake, .Handshake = 0, .Length = sdata.Length}
         Dim tmpSendBytes() As Byte
         Using tmpStream = New MemoryStream
             ProtoBuf.Serializer.Serialize(tmpStream, SparkplugBClientSend)
@@ -372,7 +349,7 @@ Public Class LicenseHubClient
         Dim completeDataList As List(Of Byte) = New List(Of Byte)
         Dim totalReadLen As Integer = 0
         Dim totalDataLen As Double = 0
-        Dim tmpServerSend As Server_Send
+        Dim tmpServerSend As BrilaRel.Server_Send
         Dim bytesRead As Integer
         client.ReceiveBufferSize = 1024
 
@@ -402,7 +379,7 @@ Public Class LicenseHubClient
                     Next
 
                     Using tmpStream = New MemoryStream(tmpServerSendBytes)
-                        tmpServerSend = ProtoBuf.Serializer.Deserialize(Of Server_Send)(tmpStream)
+                        tmpServerSend = ProtoBuf.Serializer.Deserialize(Of BrilaRel.Server_Send)(tmpStream)
                     End Using
                     totalDataLen = tmpServerSend.Length
 
