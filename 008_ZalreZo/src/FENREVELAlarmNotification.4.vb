@@ -3,12 +3,12 @@ Option Explicit On
 
 Imports Newtonsoft.Json.Linq
 
-Partial Module FENREVELAlarmNotification
+Partial Class FENREVELAlarmNotification
 
     ''' <summary>
     ''' Maps generic webhook Format enum to a stable text label for CSV export
     ''' </summary>
-    Private Function WebhookFormatToName(v As Integer) As String
+    Private Shared Function WebhookFormatToName(v As Integer) As String
         ' Every value other than 1, 2 or 3 exports as "Slack", and "Slack" imports back as 0, so
         ' an unknown format such as 7 round-trips to 0.
         Select Case v
@@ -22,7 +22,7 @@ Partial Module FENREVELAlarmNotification
     ''' <summary>
     ''' Maps a label or numeric text from CSV back to generic Format enum value
     ''' </summary>
-    Private Function WebhookFormatFromName(s As String) As Integer
+    Private Shared Function WebhookFormatFromName(s As String) As Integer
         ' The caller passes "" for an absent column, never Nothing; any unrecognised text,
         ' including "Slack" and "", maps to 0.
         Dim lower As String = s.Trim().ToLowerInvariant()
@@ -38,7 +38,7 @@ Partial Module FENREVELAlarmNotification
     ''' Splits one CSV/Excel row into fields, honoring double-quoted cells so embedded commas (e.g. in URLs) do not break alignment.
     ''' Does not support multi-line quoted fields.
     ''' </summary>
-    Private Function SplitCsvEndpointFields(line As String) As String()
+    Private Shared Function SplitCsvEndpointFields(line As String) As String()
         Dim parts As New List(Of String)()
         Dim cur As New Text.StringBuilder()
         Dim inQuotes As Boolean = False
@@ -78,7 +78,7 @@ Partial Module FENREVELAlarmNotification
     ''' <summary>
     ''' Returns CSV header string for alarm notification endpoints
     ''' </summary>
-    Friend Function CSVAlarmNotificationEndpointsHeaderString() As String
+    Friend Shared Function CSVAlarmNotificationEndpointsHeaderString() As String
         ' Import finds columns by these exact names after Trim, so renaming one here breaks
         ' reading files this export produces.
         Return "Notification Group Name" & CSVDelimiter &
@@ -92,7 +92,7 @@ Partial Module FENREVELAlarmNotification
     ''' <summary>
     ''' CSV Export of webhook endpoints for all configured notification groups (security controlled)
     ''' </summary>
-    Friend Function SecureGetCSVAlarmNotificationEndpointsStrings(SecUserName As String, SecPasswordEncrypted As String, CallDirectly As Boolean) As String()
+    Friend Shared Function SecureGetCSVAlarmNotificationEndpointsStrings(SecUserName As String, SecPasswordEncrypted As String, CallDirectly As Boolean) As String()
         Dim ErrorMessage As String
         ' Two elements: status ("Error") and message.
         Dim ReturnStrings(1) As String
@@ -122,7 +122,7 @@ Partial Module FENREVELAlarmNotification
     ''' <summary>
     ''' CSV Export of webhook endpoints for all notification groups (direct / queued to runtime thread)
     ''' </summary>
-    Private Function localGetCSVAlarmNotificationEndpointsStrings(CallDirectly As Boolean) As String()
+    Private Shared Function localGetCSVAlarmNotificationEndpointsStrings(CallDirectly As Boolean) As String()
         Dim ReturnStrings(1) As String
         Try
             ' Runs inline when CallDirectly or m_Stopped is set; otherwise the work is queued by
@@ -156,7 +156,7 @@ Partial Module FENREVELAlarmNotification
     ''' <summary>
     ''' CSV Export of webhook endpoints for all notification groups (process)
     ''' </summary>
-    Friend Function localGetCSVAlarmNotificationEndpointsStringsProcess() As String()
+    Friend Shared Function localGetCSVAlarmNotificationEndpointsStringsProcess() As String()
         Dim ReturnStrings(1) As String
         Try
             Dim StringList As New List(Of String)
@@ -224,7 +224,7 @@ Partial Module FENREVELAlarmNotification
     ''' <summary>
     ''' CSV Import of webhook endpoints per notification group (security controlled)
     ''' </summary>
-    Friend Function SecureCSVImportAlarmNotificationEndpoints(SecUserName As String, SecPasswordEncrypted As String, EndpointStrings() As String, CallDirectly As Boolean) As String()
+    Friend Shared Function SecureCSVImportAlarmNotificationEndpoints(SecUserName As String, SecPasswordEncrypted As String, EndpointStrings() As String, CallDirectly As Boolean) As String()
         Dim ErrorMessage As String
         Dim ReturnStrings(1) As String
         Try
@@ -247,7 +247,7 @@ Partial Module FENREVELAlarmNotification
     ''' <summary>
     ''' CSV Import of webhook endpoints per notification group (direct / queued to runtime thread)
     ''' </summary>
-    Private Function localCSVImportAlarmNotificationEndpoints(EndpointStrings() As String, CallDirectly As Boolean) As String()
+    Private Shared Function localCSVImportAlarmNotificationEndpoints(EndpointStrings() As String, CallDirectly As Boolean) As String()
         Dim ReturnStrings(1) As String
         Try
             If CallDirectly Or m_Stopped Then
@@ -274,7 +274,7 @@ Partial Module FENREVELAlarmNotification
     ''' <summary>
     ''' CSV Import of webhook endpoints per notification group (process)
     ''' </summary>
-    Friend Function localCSVImportAlarmNotificationEndpointsProcess(EndpointStrings() As String) As String()
+    Friend Shared Function localCSVImportAlarmNotificationEndpointsProcess(EndpointStrings() As String) As String()
         Dim ReturnStrings(1) As String
         Try
             If EndpointStrings Is Nothing OrElse EndpointStrings.Length < 1 Then
@@ -365,4 +365,4 @@ Partial Module FENREVELAlarmNotification
         End Try
     End Function
 
-End Module
+End Class

@@ -1,8 +1,8 @@
 Imports System.Threading
-Partial Module FENREVELTags
+Partial Class FENREVELTags
 
 #Region "Remove Tags"
-    Friend Function SecureRemoveTag(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal TagName As String, ByVal ReferenceGroup As String, ByVal CallDirectly As Boolean, ByVal localMasterOverride As Boolean) As String()
+    Friend Shared Function SecureRemoveTag(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal TagName As String, ByVal ReferenceGroup As String, ByVal CallDirectly As Boolean, ByVal localMasterOverride As Boolean) As String()
         ' An error result always has two elements: "Error" and a message.
         Dim result(1) As String
         Try
@@ -29,7 +29,7 @@ Partial Module FENREVELTags
         End Try
     End Function
 
-    Friend Function SecureRemoveTags(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal TagNames() As String, ByVal ReferenceGroups() As String, ByVal CallDirectly As Boolean, ByVal localMasterOverride As Boolean) As String()
+    Friend Shared Function SecureRemoveTags(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal TagNames() As String, ByVal ReferenceGroups() As String, ByVal CallDirectly As Boolean, ByVal localMasterOverride As Boolean) As String()
         Dim result(1) As String
         Try
             Dim ErrMessage As String = ""
@@ -53,7 +53,7 @@ Partial Module FENREVELTags
     ''' This removes the tag only from m_Tags. The group and the caches are not touched, and the tag
     ''' set change is signalled only if the tag was found.
     ''' </summary>
-    Friend Sub Tags_RemoveTag(ByVal FullTagPath As String)
+    Friend Shared Sub Tags_RemoveTag(ByVal FullTagPath As String)
         'Remove a tag from the Collection, this code is done after removing from another source and did not/should not call the tag group
         SyncLock (m_Tags)
             If m_Tags.ContainsKey(FullTagPath) Then
@@ -66,7 +66,7 @@ Partial Module FENREVELTags
         End SyncLock
     End Sub
 
-    Friend Sub Tags_RemoveTags(ByVal ReferenceGroup As String, ByVal GetAllTagsInThisGroupSubGroups As Boolean)
+    Friend Shared Sub Tags_RemoveTags(ByVal ReferenceGroup As String, ByVal GetAllTagsInThisGroupSubGroups As Boolean)
         'Used to remove tags associated with a group when the group is deleted or cleared
         Dim CheckAllGroups As Boolean = False
         ' A blank group means every group. Without sub-groups, only top-level names with no dot
@@ -107,7 +107,7 @@ Partial Module FENREVELTags
         End SyncLock
     End Sub
 
-    Private Function localRemoveTag(ByVal TagName As String, ByVal ReferenceGroup As String, ByVal CallDirectly As Boolean) As String()
+    Private Shared Function localRemoveTag(ByVal TagName As String, ByVal ReferenceGroup As String, ByVal CallDirectly As Boolean) As String()
         'Removing a Tag
         Dim blankResultarray(1) As String
         Try
@@ -146,7 +146,7 @@ Partial Module FENREVELTags
         End Try
     End Function
 
-    Private Function localRemoveTagProcess(ByVal TagName As String, ByVal ReferenceGroup As String) As String()
+    Private Shared Function localRemoveTagProcess(ByVal TagName As String, ByVal ReferenceGroup As String) As String()
         'Removing a Tag
         Dim blankResultarray(1) As String
         Try
@@ -428,7 +428,7 @@ Partial Module FENREVELTags
         End Try
     End Function
 
-    Private Function localRemoveTags(ByVal TagNames() As String, ByVal ReferenceGroups() As String, ByVal CallDirectly As Boolean) As String()
+    Private Shared Function localRemoveTags(ByVal TagNames() As String, ByVal ReferenceGroups() As String, ByVal CallDirectly As Boolean) As String()
         'Removing Tags
         Dim blankResultarray(1) As String
         Try
@@ -466,4 +466,4 @@ Partial Module FENREVELTags
     End Function
 #End Region
 
-End Module
+End Class

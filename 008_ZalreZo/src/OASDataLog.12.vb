@@ -10,14 +10,14 @@ Imports Newtonsoft.Json.Linq
 Imports System.Collections.Generic
 Imports Newtonsoft.Json
 
-Partial Module OASDataLog
+Partial Class OASDataLog
 
     ''' <summary>
     ''' This is the header row for the group settings export, with columns joined by CSVDelimiter.
     ''' Each data row must keep the same column order, because adding or moving a name here shifts
     ''' every later column.
     ''' </summary>
-    Friend Function CSVDBHeaderString() As String
+    Friend Shared Function CSVDBHeaderString() As String
 
         Return "Logging Group Name" & CSVDelimiter &
                 "Logging Type" & CSVDelimiter &
@@ -158,7 +158,7 @@ Partial Module OASDataLog
                 "Last Column"
     End Function
 
-    Friend Function SecureGetCSVDBStringsWithFields(SecUserName As String, SecPasswordEncrypted As String, CallDirectly As Boolean, UseProtobuf As Boolean) As Object
+    Friend Shared Function SecureGetCSVDBStringsWithFields(SecUserName As String, SecPasswordEncrypted As String, CallDirectly As Boolean, UseProtobuf As Boolean) As Object
         ' On failure this two-element array holds "Error" and then the message. On success, the
         ' result from the local export is returned instead.
         Dim OASXReturn(1) As String
@@ -205,7 +205,7 @@ Partial Module OASDataLog
 
     End Function
 
-    Private Function localGetCSVDBStringsWithFields(CallDirectly As Boolean, UseProtobuf As Boolean, IncludePassword As Boolean) As Object
+    Private Shared Function localGetCSVDBStringsWithFields(CallDirectly As Boolean, UseProtobuf As Boolean, IncludePassword As Boolean) As Object
 
         ' When CallDirectly is set or the runtime is stopped, the export is built on the calling
         ' thread. Otherwise the request waits for a response posted under its GUID.
@@ -237,7 +237,7 @@ Partial Module OASDataLog
 
     End Function
 
-    Private Function localGetCSVDBStringsWithFieldsProcess(UseProtobuf As Boolean, IncludePassword As Boolean) As Object
+    Private Shared Function localGetCSVDBStringsWithFieldsProcess(UseProtobuf As Boolean, IncludePassword As Boolean) As Object
         ' The plain result is laid out as "Success", then the group settings strings, then a name
         ' and its list for each group. With two groups that gives six elements.
         Dim returnArray As New List(Of Object)
@@ -390,7 +390,7 @@ Partial Module OASDataLog
         Return returnArray.ToArray
     End Function
 
-    Friend Function SecureGetCSVDBStrings(SecUserName As String, SecPasswordEncrypted As String, CallDirectly As Boolean) As String()
+    Friend Shared Function SecureGetCSVDBStrings(SecUserName As String, SecPasswordEncrypted As String, CallDirectly As Boolean) As String()
 
         Dim OASXReturn(1) As String
         Try
@@ -421,7 +421,7 @@ Partial Module OASDataLog
         End Try
     End Function
 
-    Private Function localGetCSVDBStrings(CallDirectly As Boolean, IncludePassword As Boolean) As String()
+    Private Shared Function localGetCSVDBStrings(CallDirectly As Boolean, IncludePassword As Boolean) As String()
         ' This uses the same pattern as localGetCSVDBStringsWithFields: it runs inline when called
         ' directly or when stopped, and otherwise queues the request and waits on its GUID.
         If CallDirectly Or OASRuntime.m_Stopped Then
@@ -447,4 +447,4 @@ Partial Module OASDataLog
 
     End Function
 
-End Module
+End Class

@@ -1,9 +1,9 @@
 Imports System.Collections.Concurrent
 Imports System.IO
 
-Partial Module OASDataLog
+Partial Class OASDataLog
 
-    Private Sub ProcessDataLoggingMaster(state As Object)
+    Private Shared Sub ProcessDataLoggingMaster(state As Object)
 
         Dim intBroadcastResult As Integer
 
@@ -324,7 +324,7 @@ Partial Module OASDataLog
         End If
 
     End Sub
-    Friend Sub UpdateLogData(ParameterPath As String, Value As Object, TimeStamp As Date, Quality As Boolean)
+    Friend Shared Sub UpdateLogData(ParameterPath As String, Value As Object, TimeStamp As Date, Quality As Boolean)
 
         TestInstrumentation.IncrementDataLogWrite(ParameterPath)
 
@@ -342,7 +342,7 @@ Partial Module OASDataLog
     ''' Drains the three input queues in a fixed order (other sources, OPC values, then all client
     ''' raw values) and passes every value to every host. Finally each host prepares its post.
     ''' </summary>
-    Private Sub ProcessLogValues()
+    Private Shared Sub ProcessLogValues()
 
         Try
 
@@ -445,7 +445,7 @@ Partial Module OASDataLog
     ''' header to be sent and registers the tags, and a changed tag list deletes the node's disk
     ''' buffer files.
     ''' </summary>
-    Friend Sub RefreshLog(NetworkNode_OPCSystemsInstanceGUID As String, LoggingGroup As String, LoggingType As Integer, LoggingRate As Double, Tags() As String)
+    Friend Shared Sub RefreshLog(NetworkNode_OPCSystemsInstanceGUID As String, LoggingGroup As String, LoggingType As Integer, LoggingRate As Double, Tags() As String)
 
         Try
             Dim LogHostData As ClassLogHostData
@@ -542,7 +542,7 @@ Partial Module OASDataLog
     ''' file, or everything in the live sync queue. Returns an empty array when none applies and
     ''' Nothing on an unexpected error.
     ''' </summary>
-    Friend Function SyncGetLogData(NetworkNode_OPCSystemsInstanceGUID As String, LoggingGroup As String) As Object()
+    Friend Shared Function SyncGetLogData(NetworkNode_OPCSystemsInstanceGUID As String, LoggingGroup As String) As Object()
 
         Try
 
@@ -656,7 +656,7 @@ Partial Module OASDataLog
     ''' Deletes DataSrc_*.dlb and DataCSV_*.dlb files last written before the cutoff. Failures on
     ''' single files and a missing folder are ignored.
     ''' </summary>
-    Friend Sub CheckForOutLimitDiskBuffering()
+    Friend Shared Sub CheckForOutLimitDiskBuffering()
 
         Try
             ' LimitDiskBufferingTime is in hours. With 24 at 12:00 UTC, files last written before
@@ -707,7 +707,7 @@ Partial Module OASDataLog
     ''' <summary>
     ''' Adds one tag to a group without removing anything. Duplicates are ignored.
     ''' </summary>
-    Friend Sub AddDBTagToMonitor(DBGroupName As String, TagName As String)
+    Friend Shared Sub AddDBTagToMonitor(DBGroupName As String, TagName As String)
         Dim hshTagList As HashSet(Of String)
         SyncLock ListOfTagsForDBs
             If ListOfTagsForDBs.ContainsKey(TagName) Then
@@ -737,7 +737,7 @@ Partial Module OASDataLog
     ''' Replaces the group's node set with the nodes of TagNames, but only adds to the tag map, so
     ''' tags dropped from the group still list it. Nothing leaves both maps unchanged.
     ''' </summary>
-    Friend Sub AddDBTagsToMonitor(DBGroupName As String, TagNames() As String)
+    Friend Shared Sub AddDBTagsToMonitor(DBGroupName As String, TagNames() As String)
         If TagNames IsNot Nothing Then
             ' Both locks are taken in this order. AddDBTagToMonitor never holds them together.
             SyncLock ListOfTagsForDBs
@@ -774,4 +774,4 @@ Partial Module OASDataLog
         End If
     End Sub
 
-End Module
+End Class

@@ -3,25 +3,25 @@ Imports System.IO
 Imports BrilaRel
 Imports ProtoBuf
 
-Partial Module OASDrivers
+Partial Class OASDrivers
 
 #Region "Variables"
 
-    Private m_SystemErrorReturnValues As Boolean
+    Private Shared m_SystemErrorReturnValues As Boolean
     ''' <summary>
     ''' Upper bound on how long a CSV import waits for a response from the driver interface engine.
     ''' </summary>
     Friend Const DriverInterfaceConfigResponseTimeoutMs As Integer = 30000
-    Friend m_DriverInterfacesRuntimeAll As ClassDriverInterfacesAll
+    Friend Shared m_DriverInterfacesRuntimeAll As ClassDriverInterfacesAll
     ''' <summary>
     ''' Names passed to DriverInterfaceDone are queued here for a consumer elsewhere.
     ''' </summary>
-    Friend DriverInterfacesDoneQueue As ConcurrentQueue(Of String)
+    Friend Shared DriverInterfacesDoneQueue As ConcurrentQueue(Of String)
 
 #End Region 'Variables
 
     'Used to extract returns for driver tags
-    Friend Function ReturnValuesForOASDriver(ArrayOfValuesFromDriver As Object(), from_UDI_Ver_GUID_And_Bytes As Ver_GUID_And_Bytes, UseProtoBuf As Boolean) As Object
+    Friend Shared Function ReturnValuesForOASDriver(ArrayOfValuesFromDriver As Object(), from_UDI_Ver_GUID_And_Bytes As Ver_GUID_And_Bytes, UseProtoBuf As Boolean) As Object
         ' Two input forms are accepted: protobuf GUID/byte blocks when UseProtoBuf is set,
         ' otherwise the flat key/value object array. Both fill the same locals, so the steps after
         ' parsing don't depend on the form.
@@ -347,16 +347,16 @@ Partial Module OASDrivers
         End Try
     End Function
 
-    Friend Sub DriverInterfaceDone(Name As String)
+    Friend Shared Sub DriverInterfaceDone(Name As String)
         DriverInterfacesDoneQueue.Enqueue(Name)
     End Sub
 
-    Friend Function CheckDriverDisabledAndQualityOverride(DriverName As String) As Boolean
+    Friend Shared Function CheckDriverDisabledAndQualityOverride(DriverName As String) As Boolean
         Return m_DriverInterfacesRuntimeAll.CheckDriverDisabledAndQualityOverride(DriverName)
     End Function
 
 
-    Friend Function SecureCSVImportDriverInterfaces(SecUserName As String, SecPasswordEncrypted As String, DBStrings As String(), CallDirectly As Boolean) As String()
+    Friend Shared Function SecureCSVImportDriverInterfaces(SecUserName As String, SecPasswordEncrypted As String, DBStrings As String(), CallDirectly As Boolean) As String()
         Dim ReturnValues(1) As String
         Try
             ' The caller needs the "SetDriverParameter" right. The result is always a two-slot
@@ -375,7 +375,7 @@ Partial Module OASDrivers
         End Try
     End Function
 
-    Private Function localSecureCSVImportDriverInterfaces(DriverInterfaceStrings As String()) As String()
+    Private Shared Function localSecureCSVImportDriverInterfaces(DriverInterfaceStrings As String()) As String()
         Dim ReturnValues(1) As String
         Try
             Dim TransactionID As String = Guid.NewGuid.ToString
@@ -403,7 +403,7 @@ Partial Module OASDrivers
         End Try
     End Function
 
-    Private Function localSecureCSVImportDriverInterfacesProcess(DriverInterfaceStrings As String()) As String()
+    Private Shared Function localSecureCSVImportDriverInterfacesProcess(DriverInterfaceStrings As String()) As String()
         Dim ReturnValues(1) As String
         Try
             Dim DriverInterfaceCountVariableBlock As New ClassCSVImportState
@@ -481,4 +481,4 @@ Partial Module OASDrivers
     End Function
 
 
-End Module
+End Class

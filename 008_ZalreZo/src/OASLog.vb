@@ -3,14 +3,14 @@ Option Explicit On
 
 Imports Microsoft.Win32
 Imports System.Text
-Partial Module OASLicense
+Partial Class OASLicense
 
     ''' <summary>
     ''' Returns True when any 8-character run of str1 also occurs in str2. For example, "ABCDEFGHIJ"
     ''' and "xxCDEFGHIJ" share "CDEFGHIJ". If str1 is shorter than 8, the loop never runs and the
     ''' result is False. The comparison is case-sensitive.
     ''' </summary>
-    Friend Function HasCommonSubstring(ByVal str1 As String, ByVal str2 As String) As Boolean
+    Friend Shared Function HasCommonSubstring(ByVal str1 As String, ByVal str2 As String) As Boolean
         Dim i As Integer
         For i = 0 To str1.Length - 8
             Dim SubstringToCheck As String = str1.Substring(i, 8)
@@ -21,7 +21,7 @@ Partial Module OASLicense
         Return False
     End Function
 
-    Friend Sub checkLicenseErrors()
+    Friend Shared Sub checkLicenseErrors()
         If OASSystem.WinOS Then
             ' On Windows, an error is logged only when both the motherboard and the hard drive
             ' checks failed. m_SystemErrorLicenseMaster makes the "Accessed" recovery messages go
@@ -54,7 +54,7 @@ Partial Module OASLicense
     ''' </summary>
     ''' <param name="ForceNewNumber">True to always generate and store a new number.</param>
     ''' <returns>The license number, or 0 if it could not be read or stored.</returns>
-    Friend Function LastUsedRandomLicenseNumberFromReg(ByVal ForceNewNumber As Boolean) As Integer
+    Friend Shared Function LastUsedRandomLicenseNumberFromReg(ByVal ForceNewNumber As Boolean) As Integer
         Dim RegKey1 As RegistryKey
         Dim NewRandomNum As Integer
         Dim Random As System.Random
@@ -152,7 +152,7 @@ Partial Module OASLicense
     End Function
 
 
-    Friend Function EncryptLicenseString(ByVal InputString As String) As String
+    Friend Shared Function EncryptLicenseString(ByVal InputString As String) As String
         'LICENSE ENCRYPTION/DECRYPTION REOUTINES---
 
         'This encryption is designed to be crackable.  We want all software to be
@@ -269,7 +269,7 @@ Partial Module OASLicense
         Return EncryptedString
     End Function
 
-    Friend Function DecryptLicenseString(ByVal InputString As String) As String
+    Friend Shared Function DecryptLicenseString(ByVal InputString As String) As String
         'LICENSE ENCRYPTION/DECRYPTION REOUTINES---
 
         'This encryption is designed to be crackable.  We want all software to be
@@ -367,7 +367,7 @@ Partial Module OASLicense
     ''' Driver flags, UIEngine_License and Kafka_License do not count toward
     ''' AtLeastOneProductLicensed.
     ''' </summary>
-    Friend Sub SummarizeLicense()
+    Friend Shared Sub SummarizeLicense()
         'At least one license summary
         If AlarmNET_License _
             OrElse TrendNET_License _
@@ -408,7 +408,7 @@ Partial Module OASLicense
         End If
     End Sub
 
-    Friend Sub GenOptionsString()
+    Friend Shared Sub GenOptionsString()
         Dim Str As String
         Str = "Valid License for "
         If UIEngine_License Then If Str = "Valid License for " Then Str = Str & "UIEngine" Else Str = Str & " | UIEngine"
@@ -495,7 +495,7 @@ Partial Module OASLicense
         End If
     End Sub
 
-End Module
+End Class
 
 
 ''' <summary>

@@ -23,7 +23,7 @@ Imports System.Net.Mime.MediaTypeNames
 Imports System.Threading.Channels
 Imports ToolboxVB
 
-Partial Module OASRecipes
+Partial Class OASRecipes
 
 
     ''' <summary>
@@ -31,7 +31,7 @@ Partial Module OASRecipes
     ''' strings: the status, "Success" or "Error", and then a message with the added and updated
     ''' counts or the rows that failed.
     ''' </summary>
-    Private Function localCSVImportRecipesProcess(RecipeStrings() As String) As String()
+    Private Shared Function localCSVImportRecipesProcess(RecipeStrings() As String) As String()
         ' The bound 1 gives two slots: status at 0, message at 1.
         Dim aRetStr(1) As String
         Try
@@ -1139,4 +1139,4 @@ Partial Module OASRecipes
         End Try
     End Function
 
-End Module
+End Class

@@ -8,8 +8,6 @@ Imports BrilaRel
 
 
 Partial Class OASReports
-    'Holds Reports
-    Friend Shared Reports As ClassReports
     Friend Shared Function SecureGetReport_Parameter_Values(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, _
                                                  ByVal ReportName As String, ByVal Version As Integer, ByVal ConvertPropertiesVersion As Integer, ByVal UseProtobuf As Boolean)
         Try

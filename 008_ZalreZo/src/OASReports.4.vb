@@ -3,14 +3,14 @@ Imports System.Xml.Serialization
 Imports System.Web
 Imports System.Text.RegularExpressions
 
-Partial Module OASReports
+Partial Class OASReports
 #Region "Variables"
 #If 1 = 1 Then
     ''' <summary>
     ''' Shared report collection used by both the export and the test e-mail code. Export locks on
     ''' the object returned by GetReports while copying its entries.
     ''' </summary>
-    Friend Reports As ClassReports
+    Friend Shared Reports As ClassReports
 #End If
 
 #End Region
@@ -24,7 +24,7 @@ Partial Module OASReports
     ''' for one. Both end with the literal "Last Column", so adding, removing or moving a field
     ''' means changing both places together.
     ''' </summary>
-    Friend Function CSVReportHeaderString() As String
+    Friend Shared Function CSVReportHeaderString() As String
         Dim ReturnValue As String
 
         ReturnValue = "Report Name" & CSVDelimiter & _
@@ -97,7 +97,7 @@ Partial Module OASReports
     ''' Returns the report export rows, or a two-element "Error" array. The caller must hold both
     ''' the GetReportNames and the GetReportParameter rights.
     ''' </summary>
-    Friend Function SecureGetCSVReportStrings(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal CheckInstanceGUID As String) As String()
+    Friend Shared Function SecureGetCSVReportStrings(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal CheckInstanceGUID As String) As String()
         Try
 
             Dim Ret(1) As String
@@ -150,7 +150,7 @@ Partial Module OASReports
     ''' Returns "Success" in element 0 followed by one delimited row per report. On failure it
     ''' returns a two-element array of "Error" and a message.
     ''' </summary>
-    Private Function localGetCSVReportStrings() As String()
+    Private Shared Function localGetCSVReportStrings() As String()
         Try
 
             Dim Ret(1) As String
@@ -498,7 +498,7 @@ Partial Module OASReports
     ''' <summary>
     ''' Sends a test e-mail for the named report. The caller must hold the AddReport right.
     ''' </summary>
-    Friend Function SecureTestEMailReport(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal Name As String, ByVal CallDirectly As Boolean) As String()
+    Friend Shared Function SecureTestEMailReport(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal Name As String, ByVal CallDirectly As Boolean) As String()
         Try
 
             Dim Ret(1) As String
@@ -533,7 +533,7 @@ Partial Module OASReports
     ''' On success this returns a one-element array containing only "Success". Every failure returns
     ''' the two-element "Error" form, so callers must check element 0 before reading element 1.
     ''' </summary>
-    Private Function localTestEMailReport(ByVal Name As String, ByVal CallDirectly As Boolean) As String()
+    Private Shared Function localTestEMailReport(ByVal Name As String, ByVal CallDirectly As Boolean) As String()
         Try
 
             Dim Ret(1) As String
@@ -594,4 +594,4 @@ Partial Module OASReports
 #End Region
 #End Region
 #End Region
-End Module
+End Class

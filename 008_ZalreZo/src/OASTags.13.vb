@@ -8,7 +8,7 @@ Imports System.Net.Sockets
 
 Imports OASEngineService.ModuleCommon_Utils
 
-Partial Module OASTags
+Partial Class OASTags
 
 
 #Region "Variables"
@@ -22,7 +22,7 @@ Partial Module OASTags
     ''' <param name="ReferenceGroup"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Private Function localGetTag_Parameter_ValueProcess(Parameter As String, ParameterType As String, TagName As String, ReferenceGroup As String) As Object()
+    Private Shared Function localGetTag_Parameter_ValueProcess(Parameter As String, ParameterType As String, TagName As String, ReferenceGroup As String) As Object()
         ' Every answer is a three-element array: status "Success" or "Error", then the value or an
         ' error message, then a timestamp. Every error answer uses OASTime.dt1970 as its
         ' timestamp, and some successful answers do too, so callers must judge by element 0.
@@ -2676,4 +2676,4 @@ Partial Module OASTags
 #End Region
 
 
-End Module
+End Class

@@ -1,18 +1,18 @@
 Imports BrilaRel
 
-Partial Module OASTags
+Partial Class OASTags
 
     '==============================================================
 
-    Friend hashTableOfCentralTimeUpdates As Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with Top level Central Time)'
-    Friend hashTableOfQualityTimeUpdates As Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with Top level Quality Time)'
-    Friend hashTableOfProcessAlarms As Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with Alarm limits)'
-    Friend hashTableOfAVGUpdates As Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with AVG)'
+    Friend Shared hashTableOfCentralTimeUpdates As Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with Top level Central Time)'
+    Friend Shared hashTableOfQualityTimeUpdates As Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with Top level Quality Time)'
+    Friend Shared hashTableOfProcessAlarms As Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with Alarm limits)'
+    Friend Shared hashTableOfAVGUpdates As Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with AVG)'
 
-    Friend hashTableOfDateTimeUpdates As Dictionary(Of String, Object) '(Of Datetime path, having updates from DS to HMI with DateTime stamp - for Retentive Value source)'
-    Friend hashTableOfTotalUpdates As Dictionary(Of String, Object) '(Of "TimeString,TagName", means both, Total)'
+    Friend Shared hashTableOfDateTimeUpdates As Dictionary(Of String, Object) '(Of Datetime path, having updates from DS to HMI with DateTime stamp - for Retentive Value source)'
+    Friend Shared hashTableOfTotalUpdates As Dictionary(Of String, Object) '(Of "TimeString,TagName", means both, Total)'
 
-    Friend hashTableOfSimulationUpdates As Dictionary(Of String, Object) '(Of "State,TagName" means both )
+    Friend Shared hashTableOfSimulationUpdates As Dictionary(Of String, Object) '(Of "State,TagName" means both )
 
     ''' <summary>
     ''' Removes each named tag from its group. In runtime it also clears every live value, file
@@ -20,7 +20,7 @@ Partial Module OASTags
     ''' {"Success", "n / m tags deleted"}, e.g. "3 / 5 tags deleted" when two names were not
     ''' removed, or {"Error", message}. Success is returned even when no tag was removed.
     ''' </summary>
-    Private Function localRemoveTagsProcess(TagNames() As String, ReferenceGroups() As String) As String()
+    Private Shared Function localRemoveTagsProcess(TagNames() As String, ReferenceGroups() As String) As String()
 
         Dim retStrings(1) As String
         Try
@@ -347,7 +347,7 @@ Partial Module OASTags
     ''' reason text from ValidUserID to the error. Transaction and OPCUATracking entries name the
     ''' user only when the delete reports "Success".
     ''' </summary>
-    Friend Function SecureDeleteAllTags(SecUserName As String, SecPasswordEncrypted As String, CallDirectly As Boolean) As String()
+    Friend Shared Function SecureDeleteAllTags(SecUserName As String, SecPasswordEncrypted As String, CallDirectly As Boolean) As String()
         Dim retStrings(1) As String
 
         Try
@@ -390,7 +390,7 @@ Partial Module OASTags
     ''' Runs in the calling thread when CallDirectly is set or the service is stopped. Otherwise it
     ''' queues the request for the tag configuration worker and waits for its answer.
     ''' </summary>
-    Private Function localDeleteAllTags(ByVal CallDirectly As Boolean) As String()
+    Private Shared Function localDeleteAllTags(ByVal CallDirectly As Boolean) As String()
         Dim retStrings(1) As String
         Try
             If CallDirectly Or m_Stopped Then Return localDeleteAllTagsProcess()
@@ -425,7 +425,7 @@ Partial Module OASTags
     ''' Deletes every tag. Returns the single-element {"Success"}, or an empty array on any
     ''' exception rather than an error pair.
     ''' </summary>
-    Private Function localDeleteAllTagsProcess() As String()
+    Private Shared Function localDeleteAllTagsProcess() As String()
         Dim retStrings(1) As String
         Try
             If m_LogTransactionsTagConfig Then
@@ -482,7 +482,7 @@ Partial Module OASTags
     ''' A blank name is rejected before anything is queued. VB string equality treats Nothing as "",
     ''' so a Nothing name is rejected too.
     ''' </summary>
-    Private Function localAddGroup(ByVal GroupName As String, ByVal ReferenceGroup As String, ByVal CallDirectly As Boolean) As String()
+    Private Shared Function localAddGroup(ByVal GroupName As String, ByVal ReferenceGroup As String, ByVal CallDirectly As Boolean) As String()
         Dim retStrings(1) As String
         Try
 
@@ -527,7 +527,7 @@ Partial Module OASTags
     ''' letter case. An empty ReferenceGroup adds the group under the base group. Success returns a
     ''' single-element array, and errors return two.
     ''' </summary>
-    Private Function localAddGroupProcess(ByVal GroupName As String, ByVal ReferenceGroup As String) As String()
+    Private Shared Function localAddGroupProcess(ByVal GroupName As String, ByVal ReferenceGroup As String) As String()
         Dim retStrings(1) As String
         Try
             If GroupName.ToUpper = RemoteSCADAHostingStringUpperCase Then
@@ -564,7 +564,7 @@ Partial Module OASTags
         End Try
     End Function
 
-    Private Function localRemoveGroup(ByVal GroupName As String, ByVal ReferenceGroup As String, ByVal CallDirectly As Boolean) As String()
+    Private Shared Function localRemoveGroup(ByVal GroupName As String, ByVal ReferenceGroup As String, ByVal CallDirectly As Boolean) As String()
         Dim retStrings(1) As String
         Try
             ' A blank or Nothing name is rejected before anything is queued or removed.
@@ -607,7 +607,7 @@ Partial Module OASTags
     ''' group itself, and is set to its real parent only for the final RemoveGroup. Example:
     ''' GroupName "Line2" under "Area1" first resolves "Area1.Line2", then "Area1".
     ''' </summary>
-    Private Function localRemoveGroupProcess(ByVal GroupName As String, ByVal ReferenceGroup As String) As String()
+    Private Shared Function localRemoveGroupProcess(ByVal GroupName As String, ByVal ReferenceGroup As String) As String()
         Dim retStrings(1) As String
         Try
             Dim ReferencePath As String
@@ -720,7 +720,7 @@ Partial Module OASTags
     ''' An empty GroupNames array is rejected before queueing. The worker receives the two arrays as
     ''' passed, GroupNames first.
     ''' </summary>
-    Private Function localRemoveGroups(ByVal GroupNames() As String, ByVal ReferenceGroups() As String, ByVal CallDirectly As Boolean) As String()
+    Private Shared Function localRemoveGroups(ByVal GroupNames() As String, ByVal ReferenceGroups() As String, ByVal CallDirectly As Boolean) As String()
         Dim retStrings(1) As String
         Try
             If GroupNames.GetLength(0) < 1 Then
@@ -761,7 +761,7 @@ Partial Module OASTags
     ''' removed; otherwise it is the last error pair. Groups are removed by RemoveGroup alone,
     ''' without the per-tag SecureRemoveTag pass that localRemoveGroupProcess makes.
     ''' </summary>
-    Private Function localRemoveGroupsProcess(ByVal GroupNames() As String, ByVal ReferenceGroups() As String) As String()
+    Private Shared Function localRemoveGroupsProcess(ByVal GroupNames() As String, ByVal ReferenceGroups() As String) As String()
         Dim retStrings(1) As String
         Try
             Dim retBool As Boolean = True
@@ -809,4 +809,4 @@ Partial Module OASTags
         End Try
     End Function
 
-End Module
+End Class
