@@ -2,9 +2,7 @@ Imports System.Collections.Concurrent
 
 Partial Friend Class ClassAlarmDBConn
 
-    Private Const MaxPendingAlarmRows As Long = 500000L
 
-    Private Property m_ConnectionState As ConnectionStateTypes
 
     Friend Sub WriteValues(ByVal Values() As Object)
 

@@ -23,24 +23,10 @@ Partial Public Class ClassAlarmNotification
     Private m_SystemError02 As Boolean
     Private m_SystemError03 As Boolean
     Private m_SystemError04 As Boolean
-    Private m_SystemError05 As Boolean
-    Private m_SystemError06 As Boolean
-    Private m_SystemError07 As Boolean
-    Private m_SystemError08 As Boolean
-    Private m_SystemError09 As Boolean
-    Private m_SystemError10 As Boolean
-    Private m_SystemError11 As Boolean
-    Private m_SystemError12 As Boolean
-    Private m_SystemError13 As Boolean
-    Private m_SystemError14 As Boolean
     Private m_SystemError15 As Boolean
-    Private m_SystemError16 As Boolean
 
 #Region "Alarm notification email errors"
     Private Const EmailErrorLogIntervalSeconds As Integer = 60
-    Private ReadOnly m_EmailErrorLogLock As Object ' Lock for thread safety
-    Private m_EmailErrorsSuppressed As Integer
-    Private m_LastEmailErrorLogTime As DateTime
 #End Region
     Private m_SystemError17 As Boolean
     Private m_SystemError18 As Boolean
@@ -51,27 +37,6 @@ Partial Public Class ClassAlarmNotification
     Private m_SystemError23 As Boolean
     Private m_SystemError24 As Boolean
     Private m_SystemError25 As Boolean
-    Private m_SystemError26 As Boolean
-    Private m_SystemError27 As Boolean
-    Private m_SystemError28 As Boolean
-    Private m_SystemError29 As Boolean
-    Private m_SystemError30 As Boolean
-    Private m_SystemError31 As Boolean
-    Private m_SystemError32 As Boolean
-    Private m_SystemError33 As Boolean
-    Private m_SystemError34 As Boolean
-    Private m_SystemError35 As Boolean
-    Private m_SystemError36 As Boolean
-    Private m_SystemError37 As Boolean
-    Private m_SystemError38 As Boolean
-    Private m_SystemError39 As Boolean
-    Private m_SystemError40 As Boolean
-    Private m_SystemError41 As Boolean
-    Private m_SystemError42 As Boolean
-    Private m_SystemError43 As Boolean
-    Private m_SystemError44 As Boolean
-    Private m_SystemError45 As Boolean
-    Private m_SystemError46 As Boolean
     Private m_SystemError47 As Boolean
     Private m_SystemError48 As Boolean
     Private m_SystemError49 As Boolean
@@ -81,284 +46,21 @@ Partial Public Class ClassAlarmNotification
 #End Region
 
 #Region "alarm property changes"
-    Private m_Name As String
-    Private m_NetworkNodes() As String
 
 
-    Private m_IncludeActiveAlarm As Boolean
-    Private m_IncludeNotActiveAlarm As Boolean
-    Private m_IncludeActiveAckedAlarm As Boolean
-    Private m_IncludeNotActiveAckedAlarm As Boolean
-    Private m_IncludeSystemAlarm As Boolean
-    Private m_IncludeOPCAlarm As Boolean
-    Private m_IncludeTagClientAlarm As Boolean
-    Private m_IncludeHighHighAlarm As Boolean
-    Private m_IncludeHighAlarm As Boolean
-    Private m_IncludeLowAlarm As Boolean
-    Private m_IncludeLowLowAlarm As Boolean
-    Private m_IncludeDigitalAlarm As Boolean
-    Private m_IncludeROCAlarm As Boolean
-    Private m_IncludeTagEvents As Boolean
-    Private m_IncludeOperatorEvents As Boolean
-
-    Private m_MinPriority As Integer
-    Private m_MaxPriority As Integer
-    Private m_AlarmGroups() As String
-    Private m_colAlarmGroups As Dictionary(Of String, Object)
 
 
-    Private m_NotificationActive As Boolean
-    Private m_UseTagValueToActivateNotification As Boolean
-    Private m_TagForActivateNotification As String
 
-    Private m_EMailAlarms As Boolean
-    Private m_EMailFromAddress As String
-    Private m_EMailToAddress As String
-    Private m_UseTagValueForEMailToAddress As Boolean
-    Private m_TagForEMailToAddress As String
-    Private m_EMailCCAddress As String
-    Private m_EMailOutgoingMailServer As String
-    Private m_EMailUseCredentials As Boolean
-    Private m_EMailOutgoingPortNumber As Integer
-    Private m_EMailUsername As String
-    Private m_EMailPassword As String
-    Private m_EMailSubject As String
-    Private m_EMailSubjectFromAlarmMessage As Boolean
-    Private m_EMailIncludeAlarmID As Boolean
-    Private m_EMailIncludeAlarmType As Boolean
-    Private m_EMailIncludeAlarmGroup As Boolean
-    Private m_EMailIncludeAlarmPriority As Boolean
-    Private m_EMailIncludeAlarmText As Boolean
-    Private m_EMailIncludeAlarmActiveStatus As Boolean
-    Private m_EMailIncludeAlarmAcknowledgedStatus As Boolean
-    Private m_EMailIncludeTimeDelay As Boolean
-    Private m_EMailIncludeAlarmValue As Boolean
-    Private m_EMailAlarmValueFormat As String
-    Private m_EMailIncludeClearedValue As Boolean
-    Private m_EMailClearedValueFormat As String
-    Private m_EMailIncludeAlarmTime As Boolean
-    Private m_EMailIncludeClearedTime As Boolean
-    Private m_EMailIncludeAcknowledgedTime As Boolean
-    Private m_EMailDateAndTimeFormat As String
-    Private m_EMailIncludeAlarmLimit As Boolean
-    Private m_EMailAlarmLimitFormat As String
-    Private m_EMailIncludeDocument As Boolean
-    Private m_EMailIncludeComment As Boolean
-    Private m_EMailDisableSendingMultipleEMails As Boolean
-    Private m_EMailDisableSendingTimePeriodMinutes As Integer
-    Private m_EMailIncludeItemNames As Boolean
-    Private m_EMailDateOffset As Integer
-    Private m_EMailSSL As Boolean
-    Private m_EmailSSL3 As Boolean
-    Private m_EmailTLS As Boolean
-    Private m_EmailTLS11 As Boolean
-    Private m_EmailTLS12 As Boolean
-    Private m_AlternateMailConnection As Boolean
-    Private m_EMailResend As Boolean
-    Private m_EmailResendContinuously As Boolean
-    Private m_EMailResendToAddress As String
-    Private m_UseTagValueForEMailResendToAddress As Boolean
-    Private m_TagForEMailResendToAddress As String
-    Private m_ResendIncludeActiveAlarm As Boolean
-    Private m_ResendIncludeNotActiveAlarm As Boolean
-    Private m_ResendIncludeActiveAckedAlarm As Boolean
-    Private m_ResendIncludeNotActiveAckedAlarm As Boolean
-    Private m_ResendTimeDelay As Double
-    Private m_EMailEnableAcknowledge As Boolean
-    Private m_EMailIncomingMailServer As String
-    Private m_EMailIncomingPortNumber As Integer
-    Private m_EMailIncomingUsername As String
-    Private m_EMailIncomingPassword As String
-    Private m_EMailRequiredResponseToAcknowledge As String
-    Private m_EMailAcknowledgeSecurityUserName As String
-    Private m_EMailAcknowledgeSecurityPassword As String
 
-    Private m_SMSAlarms As Boolean
-    Private m_SMSProvider As ClassOASProperties.NotificationProviderTypes
-    Private m_SMSFromNumber As String
-    Private m_SMSToNumber As String
-    Private m_UseTagValueForSMSToNumber As Boolean
-    Private m_TagForSMSToNumber As String
-    Private m_SMSAccountUserName As String
-    Private m_SMSAccountAPIKey As String
-    Private m_SMSAccountSID As String
-    Private m_SMSAuthenticationToken As String
-    Private m_SMSIncludeAlarmID As Boolean
-    Private m_SMSIncludeAlarmType As Boolean
-    Private m_SMSIncludeAlarmGroup As Boolean
-    Private m_SMSIncludeAlarmPriority As Boolean
-    Private m_SMSIncludeAlarmText As Boolean
-    Private m_SMSIncludeAlarmActiveStatus As Boolean
-    Private m_SMSIncludeAlarmAcknowledgedStatus As Boolean
-    Private m_SMSIncludeTimeDelay As Boolean
-    Private m_SMSIncludeAlarmValue As Boolean
-    Private m_SMSAlarmValueFormat As String
-    Private m_SMSIncludeClearedValue As Boolean
-    Private m_SMSClearedValueFormat As String
-    Private m_SMSIncludeAlarmTime As Boolean
-    Private m_SMSIncludeClearedTime As Boolean
-    Private m_SMSIncludeAcknowledgedTime As Boolean
-    Private m_SMSDateAndTimeFormat As String
-    Private m_SMSIncludeAlarmLimit As Boolean
-    Private m_SMSAlarmLimitFormat As String
-    Private m_SMSIncludeDocument As Boolean
-    Private m_SMSIncludeComment As Boolean
-    Private m_SMSDisableSendingMultipleSMS As Boolean
-    Private m_SMSDisableSendingTimePeriodMinutes As Integer
-    Private m_SMSIncludeItemNames As Boolean
-    Private m_SMSDateOffset As Integer
-    Private m_SMSResend As Boolean
-    Private m_SMSResendContinuously As Boolean
-    Private m_SMSResendToNumber As String
-    Private m_UseTagValueForSMSResendToNumber As Boolean
-    Private m_TagForSMSResendToNumber As String
-    Private m_SMSResendIncludeActiveAlarm As Boolean
-    Private m_SMSResendIncludeNotActiveAlarm As Boolean
-    Private m_SMSResendIncludeActiveAckedAlarm As Boolean
-    Private m_SMSResendIncludeNotActiveAckedAlarm As Boolean
-    Private m_SMSResendTimeDelay As Double
 
-    Private m_VoiceAlarms As Boolean
-    Private m_VoiceProvider As ClassOASProperties.NotificationProviderTypes
-    Private m_VoiceFromNumber As String
-    Private m_VoiceToNumber As String
-    Private m_UseTagValueForVoiceToNumber As Boolean
-    Private m_TagForVoiceToNumber As String
-    Private m_VoiceAccountUserName As String
-    Private m_VoiceAccountAPIKey As String
-    Private m_VoiceLanguage As VoiceLanguages
-    Private m_VoiceAccountSID As String
-    Private m_VoiceAuthenticationToken As String
-    Private m_VoiceIncludeAlarmID As Boolean
-    Private m_VoiceIncludeAlarmType As Boolean
-    Private m_VoiceIncludeAlarmGroup As Boolean
-    Private m_VoiceIncludeAlarmPriority As Boolean
-    Private m_VoiceIncludeAlarmText As Boolean
-    Private m_VoiceIncludeAlarmActiveStatus As Boolean
-    Private m_VoiceIncludeAlarmAcknowledgedStatus As Boolean
-    Private m_VoiceIncludeTimeDelay As Boolean
-    Private m_VoiceIncludeAlarmValue As Boolean
-    Private m_VoiceAlarmValueFormat As String
-    Private m_VoiceIncludeClearedValue As Boolean
-    Private m_VoiceClearedValueFormat As String
-    Private m_VoiceIncludeAlarmTime As Boolean
-    Private m_VoiceIncludeClearedTime As Boolean
-    Private m_VoiceIncludeAcknowledgedTime As Boolean
-    Private m_VoiceDateAndTimeFormat As String
-    Private m_VoiceIncludeAlarmLimit As Boolean
-    Private m_VoiceAlarmLimitFormat As String
-    Private m_VoiceIncludeDocument As Boolean
-    Private m_VoiceIncludeComment As Boolean
-    Private m_VoiceDisableSendingMultipleVoice As Boolean
-    Private m_VoiceDisableSendingTimePeriodMinutes As Integer
-    Private m_VoiceIncludeItemNames As Boolean
-    Private m_VoiceDateOffset As Integer
-    Private m_VoiceResend As Boolean
-    Private m_VoiceResendContinuously As Boolean
-    Private m_VoiceResendToNumber As String
-    Private m_UseTagValueForVoiceResendToNumber As Boolean
-    Private m_TagForVoiceResendToNumber As String
-    Private m_VoiceResendIncludeActiveAlarm As Boolean
-    Private m_VoiceResendIncludeNotActiveAlarm As Boolean
-    Private m_VoiceResendIncludeActiveAckedAlarm As Boolean
-    Private m_VoiceResendIncludeNotActiveAckedAlarm As Boolean
-    Private m_VoiceResendTimeDelay As Double
 
-    Private m_WebhookAlarms As Boolean
-    Private m_WebhookTitle As String
-    Private m_WebhookEndpoints As String
-    Private m_WebhookDisableSendingMultiple As Boolean
-    Private m_WebhookDisableSendingTimePeriodMinutes As Integer
-    Private m_WebhookResend As Boolean
-    Private m_WebhookResendContinuously As Boolean
-    Private m_WebhookResendTimeDelay As Double
-    Private m_WebhookEnableAcknowledge As Boolean
-    Private m_WebhookAckBaseUrl As String
 
-    Private m_UseTagValueForActiveAlarms As Boolean
-    Private m_TagForActiveAlarms As String
-    Private m_UseTagValueForActiveNotAckedAlarms As Boolean
-    Private m_TagForActiveNotAckedAlarms As String
-    Private m_UseTagValueForActiveAckedAlarms As Boolean
-    Private m_TagForActiveAckedAlarms As String
-    Private m_UseTagValueForNotActiveNotAckedAlarms As Boolean
-    Private m_TagForNotActiveNotAckedAlarms As String
-    Private m_UseTagValueForNotActiveAckedAlarms As Boolean
-    Private m_TagForNotActiveAckedAlarms As String
-    Private m_UseTagValueForActiveAlarmsCount As Boolean
-    Private m_TagForActiveAlarmsCount As String
-    Private m_UseTagValueForActiveNotAckedAlarmsCount As Boolean
-    Private m_TagForActiveNotAckedAlarmsCount As String
-    Private m_UseTagValueForActiveAckedAlarmsCount As Boolean
-    Private m_TagForActiveAckedAlarmsCount As String
-    Private m_UseTagValueForNotActiveNotAckedAlarmsCount As Boolean
-    Private m_TagForNotActiveNotAckedAlarmsCount As String
-    Private m_UseTagValueForNotActiveAckedAlarmsCount As Boolean
-    Private m_TagForNotActiveAckedAlarmsCount As String
-    Private m_UseTagValueForNumberOfActiveAlarmsInPeriod As Boolean
-    Private m_TagForNumberOfActiveAlarmsInPeriod As String
-    Private m_TimePeriodForNumberOfActiveAlarms As Double
-    Private m_StoreNumberOfActiveAlarmsInPeriod As Boolean
-    Private m_UseTagValueForNumberOfAlarmsStillActiveMoreThanPeriod As Boolean
-    Private m_TagForNumberOfAlarmsStillActiveMoreThanPeriod As String
-    Private m_TimePeriodForNumberOfAlarmsStillActive As Double
-    Private m_FolderPathForNumberOfActiveAlarmsInPeriod As String
 
-    Private m_HashTableActiveNotAcked As Dictionary(Of String, Object)
-    Private m_HashTableActiveAcked As Dictionary(Of String, Object)
-    Private m_HashTableNotActiveNotAcked As Dictionary(Of String, Object)
-    Private m_HashTableNotActiveAcked As Dictionary(Of String, Object)
-    Private m_HashTablePrevious As Dictionary(Of String, Object)
-    Private m_HashTablePreviousForCheck As Dictionary(Of String, Object)
-    Private m_HashTableEMailed As Dictionary(Of String, Object)
-    Private m_HashTableEmailResend As Dictionary(Of String, Object)
-    Private m_HashTableSMSSent As Dictionary(Of String, Object)
-    Private m_HashTableSMSResend As Dictionary(Of String, Object)
-    Private m_HashTableVoiceSent As Dictionary(Of String, Object)
-    Private m_HashTableVoiceResend As Dictionary(Of String, Object)
-    Private m_HashTableWebhookSent As Dictionary(Of String, Object)
-    Private m_HashTableWebhookResend As Dictionary(Of String, Object)
-    Private m_HashTableComments As Dictionary(Of String, Object)
-    Private m_HashTableSMSComments As Dictionary(Of String, Object)
-    Private m_HashTableVoiceComments As Dictionary(Of String, Object)
 
-    Private m_OldestAlarmDateTime As DateTime
-    Private m_NumberOfAlarmsStillActive As Integer
-    Private m_NeedsStateWrite As Boolean
-    Private m_NeedsPreviousCountWrite As Boolean
-    Private m_NeedsStillActiveCountWrite As Boolean
-    Private m_LastMatchingIndex As Integer
-    Private m_NeedsRefreshAllLogData As Boolean
-    Private m_OPCSystemsRuntimeActive As Boolean
-    Private m_LastWatchDogDateTime As DateTime
-    Private m_PrevNotLicensedAlarm As Boolean
-    Private m_LastEmailedTime As DateTime
-    Private EMailToAddressToUse As String
-    Private EMailResendToAddressToUse As String
-    Private m_LastSMSTime As DateTime
-    Private SMSToNumberToUse As String
-    Private SMSResendToNumberToUse As String
-    Private m_LastVoiceTime As DateTime
-    Private VoiceToNumberToUse As String
-    Private m_LastWebhookTime As DateTime
-    Private VoiceResendToNumberToUse As String
-    Private localSMSProvider As ClassSMS
+
     Private pop As Pop3
-    Private m_PreviousAlarmIDsSentForAck As Dictionary(Of String, Object)
-    Private m_NetworkNodesAsRemoteSCADAHost As Dictionary(Of String, Object)
-    Private m_AlarmIDPreviouslyAdded As Dictionary(Of String, Object)
-    Friend NeedsAllAlarms As Boolean
-    Friend NeedsCheckOnNewNetworkNodes As Boolean
-    Private CheckForIncomingAckTimer As System.Threading.Timer
     Private m_CheckForIncomingAckTimerEnabled As Boolean
     Private m_InCheckForIncomingAck As Boolean
-    Private m_OPCSystemsClassAlarmNotification_TagForA_Added As Boolean
-    Private m_OPCSystemsClassAlarmNotification_TagForE_Added As Boolean
-    Private m_OPCSystemsClassAlarmNotification_TagForR_Added As Boolean
-    Private m_OPCSystemsClassAlarmNotification_TagForS_Added As Boolean
-    Private m_OPCSystemsClassAlarmNotification_TagSMSR_Added As Boolean
-    Private m_OPCSystemsClassAlarmNotification_TagForV_Added As Boolean
-    Private m_OPCSystemsClassAlarmNotification_TagVoiR_Added As Boolean
 #End Region
 
     ''' <summary>

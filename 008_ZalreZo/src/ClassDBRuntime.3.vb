@@ -13,147 +13,54 @@ Partial Public Class ClassDBRuntime
     ''' Each flag records that its section failed last time. This lets the next success log a
     ''' single recovery entry instead of one on every pass.
     ''' </summary>
-    Private m_SystemErrorSetParameters3 As Boolean
-    Private m_SystemErrorProcess2 As Boolean
-    Private m_SystemErrorProcess3 As Boolean
-    Private m_SystemErrorProcess4 As Boolean
-    Private m_SystemErrorMerlin4 As Boolean
 
 #Region "Internal Variables"
-    Private m_Name As String
-    Private m_DBFieldsArray As ClassDBField()
-    Private m_MerlinDBFieldsArray As ClassDBField()
-    Private m_LoggingType As LoggingTypeTypes
-    Private m_LoggingActive As Boolean
-    Private m_DateTimeFieldName As String
 
 #Region "High Res Logging"
 
 #End Region
 
 #Region "Non High Res Logging"
-    Private m_DateTimeFieldHighRes As Boolean
-    Private m_WithTimeZone As Boolean
-    Private m_LogWithTimeZone As Boolean
-    Private m_UseMilliSecondFieldName As Boolean
-    Private m_MilliSecondFieldName As String
-    Private m_UseMicroSecondFieldName As Boolean
-    Private m_MicroSecondFieldName As String
-    Private m_UseNanoSecondFieldName As Boolean
-    Private m_NanoSecondFieldName As String
 #End Region
 
 #Region "Data Change Narrow Variables"
-    Private m_DataChangeTagFieldName As String
-    Private m_DataChangeValueFieldName As String
-    Private m_DataChangeValueDataType As DataTypeTypes
-    Private m_DataChangeValueTextLength As Integer
 #End Region
 
-    Private m_CreatePrimaryIndexForEventLogging As Boolean
 
 #Region "Writing"
-    Private m_DoNotBufferWhenNullsAreNotAllowedInDatabase As Boolean
-    Private m_DoNotBufferOnError As Boolean
-    Private m_WriteDataImmediately As Boolean
-    Private m_DoNotBufferOnPrimaryIndexFailure As Boolean
-    Private m_EnableTransactionIDProcessing As Boolean
-    Private m_WriteSingleAfterMultipleWriteFail As Boolean
-    Private m_StoredProcedureLogging As Boolean
-    Private m_MultipleWriteWithTableLock As Boolean
-    Private m_MultipleWriteWithFireEvents As Boolean
-    Private m_BulkCopyBatchSize As Integer
-    Private m_BulkCopyTimeout As Integer
-    Private m_Timeout As Integer
-    Private m_NumberOfRetries As Integer
-    Private m_ReconnectTime As Integer
-    Private m_RetryWaitTime As Double
-    Private m_MultipleWriteLimit As Integer
-    Private m_UseGetAppLock As Boolean
 #End Region
 
-    Private m_CreateOnlyOneRecord As Boolean
-    Private m_RemoveOldData As Boolean
-    Private m_RemoveOldDataDays As Integer
-    Private m_UseDateAndTimeField As Boolean
-    Private m_CreateAndVerifyTable As Boolean
 
-    Private m_LogToDB As Boolean
-    Private m_DBProvider As DBProviderTypes
-    Private m_DBServerName As String
-    Private m_DatabaseName As String
-    Private m_TableName As String
-    Private m_MongoDBPort As Integer
-    Private m_CassandraPort As Integer
-    Private m_PostgreSQLPort As Integer
-    Private m_SQLServerPort As Integer
-    Private m_OraclePort As Integer
-    Private m_OracleUseTNSNamesFile As Boolean
-    Private m_OracleTNSNamesFolder As String
-    Private m_mySQLPort As Integer
-    Private m_MariaDBPort As Integer
 
 #Region "InfluxDB"
-    Private m_InfluxDBPort As Integer
-    Private m_InfluxDBRetentionTime As String
-    Private m_InfluxDBIndexedFields As String
-    Private m_InfluxDBVersion As VersionTypes
-    Private m_InfluxDBBucket As String
-    Private m_InfluxDBOrg As String
-    Private m_InfluxDBUrl As String
-    Private m_InfluxDBToken As String
 #End Region
 
 #Region "Redshift"
-    Private m_RedshiftPort As Integer
-    Private m_Cluster As String
-    Private m_AccessKey As String
-    Private m_SecretKey As String
-    Private m_AmazonRegion As String
-    Private m_Url As String
 #End Region
 
 #Region "SSL Security"
-    Private m_EnableSSL As Boolean
-    Private m_SSLCertificate As String
-    Private m_SSLKey As String
-    Private m_MySQLSSLMode As MySQLSSLModes
 #End Region
 
 #Region "MSSQL Security"
-    Private m_MongoDBSrv As Boolean
-    Private m_UseWinNTAuthentication As Boolean
-    Private m_TrustServerCertificate As Boolean
 #End Region
 
 #Region "Network Security"
 
-    Private m_ConnectTimeout As Integer
 #End Region
 
-    Private m_DBUserName As String
-    Private m_DBPassword As String
 
-    Private m_TimeStampOffsetHours As Integer
     ''' <summary>
     ''' These four sources make up the pending-value count returned by GetDataChangeQueueCount.
     ''' </summary>
-    Private m_DataChangeQueue As ConcurrentQueue(Of Object)
-    Private m_DataToWriteRowCount As Integer
-    Private m_NumberOfContinuousValues As Integer
 
     ''' <summary>
     ''' Cleared each time a parameter set is built. It is set again when the field layout cannot
     ''' be converted.
     ''' </summary>
-    Friend SendAllParameters As Boolean
-
-    Private m_DBConnParametersSent As Boolean
 
 
-    Friend WriteValuesQueue As ConcurrentQueue(Of Object)
 
-    Private m_PreviousDBConnActive As Boolean
+
 
 #End Region
 
@@ -554,8 +461,6 @@ Partial Public Class ClassDBRuntime
         End Try
     End Function
 
-    Private RefreshAllLogDataNeeded As Boolean
-    Private RefreshAllLogDataFullRefreshNeeded As Boolean
 
     ''' <summary>
     ''' Adds up all pending values: queued data changes, rows waiting to be written, the write

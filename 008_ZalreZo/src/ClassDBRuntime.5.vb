@@ -1,57 +1,20 @@
 Option Explicit On
 
 Partial Public Class ClassDBRuntime
-    Private m_SystemErrorRefresh1 As Boolean
-    Private m_SystemErrorProcess24 As Boolean
-    Friend DBConnInstanceGUID As String
-    Private m_TagForEventDrivenLogging As String
-    Private m_DataChangeTagsWithAlias() As ClassTagNamesWithAlias
-    Private m_KeepItemsOnScanWhenDisabled As Boolean
-    Private m_UpdateWithQueryString As Boolean
-    Private m_UseTagValueForQueryString As Boolean
-    Private m_TagForQueryString As String
-    Private m_ConvertTimestampsToUTC As Boolean
-    Private m_ConvertTimestampsToLocalTime As Boolean
 
-    Private m_DataChangeTagValuesHashtable As Dictionary(Of String, Object)
-    Private m_DataChangeRowTagValuesHashtable As Dictionary(Of String, Object)
 
-    Private m_OneOrMoreLocalTags As Boolean
 
-    Private m_NumberOfWriteHeaderRows As Integer
 
-    Private m_DataToWriteArray() As Object
 
-    Private m_UpdateQueue As Collections.Concurrent.ConcurrentQueue(Of Object)
-    Private m_AtLeaseOneRecordContainsUpdate As Boolean
-    Private m_DataToWriteQueue As Collections.Concurrent.ConcurrentQueue(Of Object)
 
-    Private m_DataToWriteRow() As Object
 
-    Private m_MatchingIndex As Integer
 
     'ContinuousNarrowLogging
-    Private m_LastDateTime As Date
-    Private m_LastDateTimeIsSet As Boolean
-    Private LastValuesArray() As Object
-    Private m_LastLocalDateTime As Date
 
     'EventDrivenWideNarrow
-    Private m_EventDrivenTagIndexes As Dictionary(Of String, Object)
-    Private m_NumberOfEventDrivenRowsPerEvent As Integer
-    Private m_NumberOfEventDrivenColumnsPerEvent As Integer
 
     'Snapshot
-    Private m_SnapshotQueue As Collections.Concurrent.ConcurrentQueue(Of Object)
 
-    Private RefreshAllLogCause01 As Boolean
-    Private RefreshAllLogCause02 As Boolean
-    Private RefreshAllLogCause03 As Boolean
-    Private RefreshAllLogCause04 As Boolean
-    Private RefreshAllLogCause05 As Boolean
-    Private RefreshAllLogCause06 As Boolean
-    Private RefreshAllLogCause07 As Boolean
-    Private m_RuntimeHasBeenStartAtLeastOnce As Boolean
     Friend Sub RefreshRemoteLogging()
         ' Only marks the group. The rebuild happens when RefreshAllLogData runs, and cause 07 is
         ' logged then.

@@ -7,26 +7,12 @@ Partial Public Class ClassDBRuntime
     ''' handler and cleared on the next success, which logs one OK message, so recovery is logged
     ''' once per failure.
     ''' </summary>
-    Private m_SystemErrorProcess11 As Boolean
-    Private m_SystemErrorProcess12 As Boolean
-    Private m_SystemErrorProcess13 As Boolean
-    Private m_SystemErrorProcess14 As Boolean
-    Private m_SystemErrorProcess15 As Boolean
-    Private m_SystemErrorProcess16 As Boolean
-    Private m_SystemErrorProcess17 As Boolean
-    Private m_SystemErrorProcess18 As Boolean
-    Private m_SystemErrorProcess19 As Boolean
 
     ''' <summary>
     ''' Seconds, as the conversions to ticks and milliseconds below show.
     ''' </summary>
-    Private m_LoggingRate As Double
-    Private m_IncrementTimeWhenMultipleTagsPerField As Double  'Seconds
 
-    Private m_InsertIfQueryRecordsDoNotExist As Boolean
-    Private m_QueryStringToUse As String
 
-    Private m_UseUpdateQueue As Boolean
 
     ''' <summary>
     ''' Drains the write queue into the array after the header rows, fills the header, sends, and

@@ -25,25 +25,10 @@ Partial Public Class ClassDBRuntime
 
 #Region " Private Variables "
 
-    Private m_SystemErrorStop1 As Boolean
-    Private m_SystemErrorSetParameters7 As Boolean
-    Private m_SystemErrorProcess7 As Boolean
-    Private m_SystemErrorProcess8 As Boolean
-    Private m_SystemErrorProcess9 As Boolean
-    Private m_SystemErrorProcess10 As Boolean
-    Private m_SystemErrorProcess20 As Boolean
     ''' <summary>
     ''' Keys are tunnel names. Only the keys are read when the errors are cleared.
     ''' </summary>
-    Private m_SystemErrorProcess22List As Dictionary(Of String, Object)
-    Private m_SystemErrorProcess23 As Boolean
-    Private m_SystemErrorLicense1 As Boolean
-    Private m_SystemErrorLinux01 As Boolean
 
-    Private m_RemoveOldCSVFilesDays As Integer
-    Private m_PathForCSVFileName As String
-    Private m_CSVFileName As String
-    Private m_CSVFileNameExtension As String
 
 #End Region
 

@@ -616,7 +616,6 @@ Partial Public Class ClassDriverInterfaceRuntime
     Private m_EnableByTag As Boolean = False
     Private m_EnableTag As String = ""
     Private m_GoodQualityWhenDisabled As Boolean = False
-    Private m_PreviousGoodQualityWhenDisabled = False
     Private m_EnableToUse As Boolean = False
     Private m_PreviousEnableToUse As Boolean = False
     Private m_PrevEnableToUseForCommTime As Boolean = False

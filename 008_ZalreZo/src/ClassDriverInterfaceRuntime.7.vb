@@ -10,7 +10,7 @@ Partial Public Class ClassDriverInterfaceRuntime
     ''' The X padding gives this and the other event-name prefixes the same length, so the device
     ''' name sits at one fixed offset in every event name this class registers.
     ''' </summary>
-    Private Const ForceFailoverEventPrefix = "WelreZoClassDriver_ForceFailoverXXXXX_"
+    Private Const ForceFailoverEventPrefix As String = "OPCSystemsClassDriver_ForceFailoverXXXXX_"
     Private m_WelreZoClassDriver_TagForPublishEvent_Added As Boolean
 
 #End Region 'Private Properties

@@ -750,7 +750,6 @@ Partial Public Class ClassDriverInterfaceRuntime
     Private m_AzureWriteValuesQueue As System.Collections.Concurrent.ConcurrentQueue(Of List(Of Object))
 
     Private m_OPCSystemsClassDriver_EnableByTagXXXXXXX_Added As Boolean
-    Private Const ForceFailoverEventPrefix As String = "OPCSystemsClassDriver_ForceFailoverXXXXX_"
 
     ' MQTT variables
     Private m_MQTTChannel As ClassMQTTChannel_45

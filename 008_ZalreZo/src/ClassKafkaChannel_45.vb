@@ -39,8 +39,6 @@ Partial Public Class ClassKafkaChannel_45
     ''' </summary>
     Private Const QueueFullWaitMs As Integer = 10000     ' total time to wait when the local producer queue is full
     Private Const QueueFullPollSliceMs As Integer = 100  ' check the cancel signal this often
-    ' Application-level identity header carried on every produced message.
-    Private Const MessageIdHeaderName As String = "oas-message-id"
     ' Per-thread reusable SHA-256 instance.
     <ThreadStatic> Private Shared m_MessageIdHash As Security.Cryptography.SHA256
     ''' <summary>

@@ -12,7 +12,6 @@ Partial Class ClassParameter
 
 
 #Region "Properties"
-    Public ReadOnly Property IsWriteOnly() As Boolean
 
     ''' <summary>
     ''' Sets the WriteOnly value for the parameter. Settings this to "True" will also set the Quality to "False"

@@ -16,10 +16,7 @@ Partial Friend Class ClassParameter
 
 #Region "Property Getters/Setters"
 
-    Public Property Value As Object
-    Public Property Quality As Boolean
 
-    Public Property OPCItem As String
 
     'Gain and Offset
     Public Property Offset() As Double

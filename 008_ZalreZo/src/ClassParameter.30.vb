@@ -49,22 +49,18 @@ Partial Class ClassParameter
     ''' m_LastTableNameToUse holds the name last returned by TableNameToUse(True). A difference
     ''' between them is what queues the driver items again.
     ''' </summary>
-    Private m_TableNameToUse As String
-    Private m_LastTableNameToUse As String
+    Private m_TableNameToUse As String = ""
+    Private m_LastTableNameToUse As String = ""
     ''' <summary>
     ''' Same pairing as the table name fields, for the where string.
     ''' </summary>
-    Private m_WhereStringToUse As String
-    Private m_LastWhereStringToUse As String
+    Private m_WhereStringToUse As String = ""
+    Private m_LastWhereStringToUse As String = ""
 
     ' raspberry PI
-    Private m_BCMPin As BCMPins
-    Private m_PinMode As PinModes
+    Private m_BCMPin As BCMPins = BCMPins.GPIO5
+    Private m_PinMode As PinModes = PinModes.Input
 
-    ''' <summary>
-    ''' Timestamp sent with every client post from the database setters below.
-    ''' </summary>
-    Dim m_CommonTime As DateTime
 #End Region ' Class Specific Variables
 
 #Region " Parameter MT Connect Tag Properties"

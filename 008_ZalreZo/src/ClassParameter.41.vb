@@ -77,10 +77,6 @@ Partial Friend Class ClassParameter
     Private m_QualityStatsResetTag As String = ""
 
     'We need to know if the value parameter comes from a SQL table or a Kafka topic
-    Private m_TableNameToUse As String = ""
-    Private m_LastTableNameToUse As String = ""
-    Private m_WhereStringToUse As String = ""
-    Private m_LastWhereStringToUse As String = ""
     Private m_OrderByStringToUse As String = ""
     Private m_LastOrderByStringToUse As String = ""
 
@@ -91,8 +87,6 @@ Partial Friend Class ClassParameter
     Private m_Units As String = ""
     Private m_Document As String = ""
     Private m_TagID As String = ""
-    Private m_BCMPin As BCMPins = BCMPins.GPIO5
-    Private m_PinMode As PinModes = PinModes.Input
     Private m_TagClientFailure As Boolean = False
 
     'Only if target is a DB Table

@@ -24,21 +24,12 @@ Partial Friend Class ClassParameter
 #Region "Member Variables"
     Private m_DataType As DataTypeTypes 'data type of the parameter (will be cast into DotNet type)
 
-    Private m_FullTagPath As String
     Private m_ShortTagName As String
 
     Private m_LastNVQTQuality As Boolean
     Private m_ParameterType As String '(v2.77.x. 12jun2025) used for internal reporting
 
-    Private isValueParam As Boolean
-    Private isHighHighParam As Boolean
-    Private isHighParam As Boolean
-    Private isLowParam As Boolean
-    Private isLowLowParam As Boolean
-    Private isDigitalParam As Boolean
-    Private isROCParam As Boolean
 
-    Private m_FullTagPathWithParameter As String
 
     Private m_Value As Object 'current parameter value
     Private m_ValueToUse As Object 'value after gain/offset, bitmask
@@ -63,10 +54,7 @@ Partial Friend Class ClassParameter
     Private m_PreviousValue As Object
     Private m_SimRandom As Random
 
-    Private m_ParameterSource As ParameterSourceType            ' Simulation, OPC, Driver, AWSIoTCoreGateway
-    Private m_ParameterMTConnectTag As ClassParameterMTConnectTag
     Private m_ParameterOPCItem As ClassParameterOPCItem
-    Private m_ParameterDatabaseTag As ClassParameterDatabaseTag
     Private m_ParameterModbusTag As ClassParameterModbusTag
     Private m_ParameterCANBusTag As ClassParameterCANBusTag
     Private m_ParameterDriverInterfaceTag As ClassParameterDriverInterfaceTag
@@ -85,7 +73,6 @@ Partial Friend Class ClassParameter
     ''' <summary>
     ''' (v2.22.3) Object for the BACnet specific parameters
     ''' </summary>
-    Private m_ParameterBACnetTag As ClassParameterBACnetTag
 
     'Targeted Value Change
     Private m_ParameterTarget As ClassParameterTarget

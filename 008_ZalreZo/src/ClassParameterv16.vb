@@ -141,14 +141,6 @@ Partial Friend Class ClassParameter
         PositiveOnly = 2
     End Enum
 
-    Public Enum SetAlarmTextTypes As Integer
-        None = 0
-        Preset = 1
-        Overwrite = 2
-        Append = 3
-        Calculation = 4
-    End Enum
-
     Public Enum SimulationTypes As Integer
         Ramp = 0
         Random = 1

@@ -125,11 +125,6 @@ Partial Public Class ClassRecipe
     Private m_DBProvider As DBProviderTypes
     Private m_DatabaseName As String
     Private m_TableName As String
-    'When loading an older saved version, we need to know which provider number was saved
-    <NonSerialized>
-    Private m_SavedVersionNumber As Integer
-    <NonSerialized>
-    Private m_SavedProviderNumber As Integer
 
     Private m_TableNameComplete As String     'Contains TableName as was entered (minus brackets)
     Private m_TableNameClean As String        'Does not contain schema or shortname, just table name or if also has schema, then just the schema and table name

@@ -7,7 +7,6 @@ Imports System.Security.Cryptography.X509Certificates
 Partial Friend Class FENREVELSecurity
 
 #Region "   Securities"
-    Friend Shared Property Securities As ClassSecurities
 
     Friend Shared Function SecureSaveSecurityConfiguration(ByVal Override As Boolean, ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal ConfigurationFilePath As String) As String()
 		Return {"Error", "Saving Security configuration is obsolete and no longer required."}

@@ -65,8 +65,6 @@ Partial Friend Class OASConfig
     ' EmitSetAttempt(... adding:=True) stashes a DeferredAddRow for the
     ' current thread. ConfirmOrDropDeferredAdd emits the AuditOp.Add
     ' completion row on success and drops the stash otherwise.
-    <ThreadStatic>
-    Private Shared s_deferredAdd As DeferredAddRow
 
     Private Shared Sub MarkRecentlyAdded(ByVal targetType As String, ByVal targetName As String)
         ' Records with an empty name are never tracked, so WasRecentlyAdded always returns False

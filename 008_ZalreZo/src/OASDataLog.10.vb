@@ -7,13 +7,12 @@ Imports MTConnect.Devices.Configurations
 
 Partial Friend Class OASDataLog
 
-    Friend Shared DBs As ClassDBs
     ''' <summary>
     ''' Configuration requests are queued here for the worker. Its results come back in
     ''' m_DBConfigResponses, keyed by each request's GUID.
     ''' </summary>
-    Friend Shared m_DBConfigQueue As ConcurrentQueue(Of Object)
-    Friend Shared m_DBConfigResponses As Dictionary(Of String, Object)
+    Friend Shared m_DBConfigQueue As New ConcurrentQueue(Of Object)
+    Friend Shared m_DBConfigResponses As New Dictionary(Of String, Object)
 #Region "Database Scripting"
 
     ''' <summary>

@@ -42,8 +42,6 @@ Partial Class OASDataLog
     ''' </summary>
     Private Shared ProcessDataLoggingConfigsTimer As New System.Threading.Timer(AddressOf ProcessDataLoggingConfigs, Nothing, 100, 100)
 
-    Friend Shared m_DBConfigQueue As New System.Collections.Concurrent.ConcurrentQueue(Of Object)
-    Friend Shared m_DBConfigResponses As New Dictionary(Of String, Object)
 
     Private Shared ProcessLogCount As Integer = 0
     Private Shared ProcessLogCountTarget As Integer = 0

@@ -49,11 +49,6 @@ Public Class SchemaField
     Public Property help As SchemaHelp
 End Class
 
-Public Class SchemaHelp
-    Public Property title As String
-    Public Property body As String
-End Class
-
 Public Class SchemaRange
     ''' <summary>
     ''' Both bounds are nullable, so a range can be open on either side.
