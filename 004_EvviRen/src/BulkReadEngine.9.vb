@@ -185,7 +185,7 @@ Partial Public Class BulkReadEngine
     ''' </summary>
     Private Async Function ReadBoolArrayBulkWithCipMonitoring(group As BulkGroup, results As ConcurrentDictionary(Of String, Object), qualities As ConcurrentDictionary(Of String, TagQuality)) As Task
         ' Build array range string used as circuit breaker key (e.g., "BoolArray[0-31]")
-        Dim arrayTagString As String = $"{group.BaseName}[{group.Tags.Min(Function(t) t.Offset)}-{group.Tags.Max(Function(t) t.Offset)}]"
+        Dim arrayTagString As String = $"{group.BaseName}[{group.Tags.Min(Function(t) GetArrayIndex(t.TagName))}-{group.Tags.Max(Function(t) GetArrayIndex(t.TagName))}]"
 
         Dim shouldForceIndividual = False
         Dim currentAttempts As Integer = 0

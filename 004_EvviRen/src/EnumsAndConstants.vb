@@ -236,4 +236,6 @@ Public Enum ControlLogixFamily
     CompactLogix_Legacy
     ControlLogix_5580_Series
     Micro800
+    CompactLogix_L1x_L2x
+    CompactLogix_L3x_EarlyFW
 End Enum

@@ -34,7 +34,7 @@ Partial Public Class PollingGroupManager
                             _qualityTracker.AssessTagQuality(tag.TagName, True, TagQualityLevel.Good)
                         End If
                     Catch ex As Exception
-                        RaiseEvent ErrorEvent($"Error adding tag {tag.TagName}: {ex.Message}", ex)
+                        RaiseEvent [Error]($"Error adding tag {tag.TagName}: {ex.Message}", ex)
                         Continue For
                     End Try
 
@@ -51,7 +51,7 @@ Partial Public Class PollingGroupManager
             RaiseInfoEvent($"✅ Added {successCount}/{tags.Count} tags to PollingGroup {pollingGroup.PollingRate}ms")
 
         Catch ex As Exception
-            RaiseEvent ErrorEvent($"Exception in AddTagsToGroup: {ex.Message}", ex)
+            RaiseEvent [Error]($"Exception in AddTagsToGroup: {ex.Message}", ex)
         End Try
 
         ' If the outer Catch runs, the tags added before the failure are still counted in this
@@ -61,7 +61,7 @@ Partial Public Class PollingGroupManager
 
     Private Async Sub OnPersistentTagFailure(tagName As String, reason As String, failureCount As Integer)
         Try
-            RaiseEvent WarningEvent($"Persistent CIP failure detected for {tagName}: {reason} (failure #{failureCount})")
+            RaiseEvent Warning($"Persistent CIP failure detected for {tagName}: {reason} (failure #{failureCount})")
 
             ' Check connection state before quarantining tags
             ' Don't quarantine tags when connection is down - treat as connection issue
@@ -76,7 +76,7 @@ Partial Public Class PollingGroupManager
 
             ' Don't quarantine tags when the underlying connection is down
             If Not isConnected Then
-                RaiseEvent DebugEvent($"Skipping quarantine for {tagName} because connection is down")
+                RaiseEvent Debug($"Skipping quarantine for {tagName} because connection is down")
                 ' A failure while the link is down is treated as a connection issue, so the tag
                 ' stays in its groups.
                 Return
@@ -85,7 +85,7 @@ Partial Public Class PollingGroupManager
             ' Move the tag to the bad tag manager for automated recovery
             Await MoveToBadTagManager(tagName, 1000, $"Persistent CIP failures: {reason}")
         Catch ex As Exception
-            RaiseEvent ErrorEvent($"Error handling persistent failure for {tagName}: {ex.Message}", ex)
+            RaiseEvent [Error]($"Error handling persistent failure for {tagName}: {ex.Message}", ex)
         End Try
     End Sub
 
@@ -161,7 +161,7 @@ Partial Public Class PollingGroupManager
 
             Try
 
-                RaiseEvent WarningEvent($"Moving tag {tagName} to bad tag recovery: {reason}")
+                RaiseEvent Warning($"Moving tag {tagName} to bad tag recovery: {reason}")
 
                 ' Find original tag info from groups before moving
                 Dim originalTagRequest As TagRequest = Nothing
@@ -172,7 +172,7 @@ Partial Public Class PollingGroupManager
                     ' and the tag stays where it is.
                     currentGroups = _pollingGroups.Values.ToList()
                 Catch ex As InvalidOperationException
-                    RaiseEvent WarningEvent($"Collection modified while moving tag {tagName} to bad tag manager")
+                    RaiseEvent Warning($"Collection modified while moving tag {tagName} to bad tag manager")
                     Return
                 End Try
 
@@ -182,7 +182,7 @@ Partial Public Class PollingGroupManager
                         If tagInfo IsNot Nothing Then
                             originalTagRequest = tagInfo
                             _originalTagInfo.TryAdd(tagName, originalTagRequest)
-                            RaiseEvent InfoEvent($"Stored original info for {tagName}: {originalTagRequest.DataType}, {originalTagRequest.PollingRate}ms")
+                            RaiseEvent Info($"Stored original info for {tagName}: {originalTagRequest.DataType}, {originalTagRequest.PollingRate}ms")
                             Exit For
                         End If
                     Catch ex As Exception
@@ -200,7 +200,7 @@ Partial Public Class PollingGroupManager
 
                     originalTagRequest = New TagRequest(tagName, dataType, originalPollingRate)
                     _originalTagInfo.TryAdd(tagName, originalTagRequest)
-                    RaiseEvent WarningEvent($"Could not find original tag info for {tagName}, using inferred: {dataType}, {originalPollingRate}ms")
+                    RaiseEvent Warning($"Could not find original tag info for {tagName}, using inferred: {dataType}, {originalPollingRate}ms")
 
                 End If
 
@@ -219,14 +219,14 @@ Partial Public Class PollingGroupManager
 
                     ' True when at least one group actually held the tag.
                     If removalResults.Any(Function(result) result) Then
-                        RaiseEvent InfoEvent($"Removed tag {tagName} from polling group")
+                        RaiseEvent Info($"Removed tag {tagName} from polling group")
                     Else
-                        RaiseEvent WarningEvent($"Tag {tagName} was not found in any polling group")
+                        RaiseEvent Warning($"Tag {tagName} was not found in any polling group")
                     End If
                 Catch ex As Exception
                     ' Even after a removal error, the tag is still handed to the bad tag manager
                     ' and dropped from the quality tracker.
-                    RaiseEvent ErrorEvent($"Error during tag removal operations: {ex.Message}", ex)
+                    RaiseEvent [Error]($"Error during tag removal operations: {ex.Message}", ex)
                 End Try
 
                 ' *** FIX #2: DO NOT CLEAR TAG DATA - KEEP BAD TAGS OUT OF ISSUE LOG ***
@@ -241,7 +241,7 @@ Partial Public Class PollingGroupManager
                 RaiseEvent BadTagDetected(tagName, reason)
 
             Catch ex As Exception
-                RaiseEvent ErrorEvent($"Exception moving tag {tagName} to bad tag manager: {ex.Message}", ex)
+                RaiseEvent [Error]($"Exception moving tag {tagName} to bad tag manager: {ex.Message}", ex)
             End Try
 
         End If

@@ -17,7 +17,7 @@ Partial Public Class PollingGroupManager
                     Dim errorMessage As String = moveData.Item3
 
                     Try
-                        RaiseEvent WarningEvent($"Moving tag {tagName} to bad tag recovery: {errorMessage}")
+                        RaiseEvent Warning($"Moving tag {tagName} to bad tag recovery: {errorMessage}")
 
                         ' Get tag info from one of the polling groups that has it
                         Dim tagInfo As TagRequest = Nothing
@@ -26,7 +26,7 @@ Partial Public Class PollingGroupManager
                         Try
                             groupsCopy = _pollingGroups.Values.ToList()
                         Catch ex As InvalidOperationException
-                            RaiseEvent WarningEvent($"Collection modified while moving tag {tagName} to bad tag manager")
+                            RaiseEvent Warning($"Collection modified while moving tag {tagName} to bad tag manager")
                             ' The entry is already dequeued, so skipping here means this tag is
                             ' neither moved to the bad tag manager nor queued again.
                             Continue While
@@ -41,7 +41,7 @@ Partial Public Class PollingGroupManager
                                     ' TryAdd keeps the first stored entry, so a later move of the
                                     ' same tag never overwrites the original settings.
                                     _originalTagInfo.TryAdd(tagName, tagInfo)
-                                    RaiseEvent InfoEvent($"Stored original info for {tagName}: {tagInfo.DataType}, {tagInfo.PollingRate}ms")
+                                    RaiseEvent Info($"Stored original info for {tagName}: {tagInfo.DataType}, {tagInfo.PollingRate}ms")
                                     Exit For
                                 End If
                             Catch ex As Exception
@@ -55,7 +55,7 @@ Partial Public Class PollingGroupManager
                             ' The polling rate comes from the queue entry, not from any group.
                             tagInfo = New TagRequest(tagName, inferredDataType, originalPollingRate)
                             _originalTagInfo.TryAdd(tagName, tagInfo)
-                            RaiseEvent WarningEvent($"Could not find original tag info for {tagName}, using inferred: {inferredDataType}, {originalPollingRate}ms")
+                            RaiseEvent Warning($"Could not find original tag info for {tagName}, using inferred: {inferredDataType}, {originalPollingRate}ms")
                         End If
 
                         ' Remove tag from ALL polling groups that contain it
@@ -73,22 +73,22 @@ Partial Public Class PollingGroupManager
                             ' True from any group counts as removed; all False means no group held
                             ' the tag.
                             If removeResults.Any(Function(result) result) Then
-                                RaiseEvent InfoEvent($"Removed tag {tagName} from polling group")
+                                RaiseEvent Info($"Removed tag {tagName} from polling group")
                             Else
-                                RaiseEvent WarningEvent($"Tag {tagName} was not found in any polling group")
+                                RaiseEvent Warning($"Tag {tagName} was not found in any polling group")
                             End If
                         Catch ex As Exception
-                            RaiseEvent ErrorEvent($"Error during tag removal operations: {ex.Message}", ex)
+                            RaiseEvent [Error]($"Error during tag removal operations: {ex.Message}", ex)
                         End Try
 
                         ' Always add to bad tag manager regardless of removal success
                         _badTagManager.AddBadTag(tagName, errorMessage)
                         ' The tag stops being tracked for quality once it is handed to recovery.
                         _qualityTracker.RemoveTag(tagName) ' Stop tracking quality for bad tag
-                        RaiseEvent BadTagDetectedEvent(tagName, errorMessage)
+                        RaiseEvent BadTagDetected(tagName, errorMessage)
 
                     Catch ex As Exception
-                        RaiseEvent ErrorEvent($"Exception moving tag {tagName} to bad tag manager: {ex.Message}", ex)
+                        RaiseEvent [Error]($"Exception moving tag {tagName} to bad tag manager: {ex.Message}", ex)
                     End Try
                 End If
 
@@ -111,7 +111,7 @@ Partial Public Class PollingGroupManager
         Try
             Return Await group.RemoveTag(tagName)
         Catch ex As Exception
-            RaiseEvent ErrorEvent($"Error removing tag {tagName} from group {group.PollingRate}ms: {ex.Message}", ex)
+            RaiseEvent [Error]($"Error removing tag {tagName} from group {group.PollingRate}ms: {ex.Message}", ex)
             Return False
         End Try
     End Function
@@ -123,7 +123,7 @@ Partial Public Class PollingGroupManager
             ' Calling this after dispose does nothing.
             If _disposed Then Return
 
-            RaiseEvent InfoEvent("🛑 Stopping all polling groups...")
+            RaiseEvent Info("🛑 Stopping all polling groups...")
 
             ' Take a snapshot of current groups to avoid collection modification during enumeration
             Dim groupsToStop As List(Of PollingGroup)
@@ -133,7 +133,7 @@ Partial Public Class PollingGroupManager
                 groupsToStop = _pollingGroups.Values.ToList()
             Catch ex As InvalidOperationException
                 ' Collection was modified during ToList(), fall back to individual stops
-                RaiseEvent WarningEvent("Collection modified during stop operation - using individual approach")
+                RaiseEvent Warning("Collection modified during stop operation - using individual approach")
                 shouldUseIndividual = True
             End Try
 
@@ -152,7 +152,7 @@ Partial Public Class PollingGroupManager
                         stopTasks.Add(StopSingleGroupSafely(group))
                     End If
                 Catch ex As Exception
-                    RaiseEvent ErrorEvent($"Error initiating stop for group: {ex.Message}", ex)
+                    RaiseEvent [Error]($"Error initiating stop for group: {ex.Message}", ex)
                 End Try
             Next
 
@@ -161,16 +161,16 @@ Partial Public Class PollingGroupManager
                 Try
                     Await Task.WhenAll(stopTasks).ConfigureAwait(False)
                 Catch ex As Exception
-                    RaiseEvent ErrorEvent($"Some groups failed to stop cleanly: {ex.Message}", ex)
+                    RaiseEvent [Error]($"Some groups failed to stop cleanly: {ex.Message}", ex)
                 End Try
             End If
 
             ' This count is the whole snapshot, including groups that were not running or failed
             ' to stop.
-            RaiseEvent InfoEvent($"✅ Stopped {groupsToStop.Count} polling groups")
+            RaiseEvent Info($"✅ Stopped {groupsToStop.Count} polling groups")
 
         Catch ex As Exception
-            RaiseEvent ErrorEvent($"Error in StopAllPolling: {ex.Message}", ex)
+            RaiseEvent [Error]($"Error in StopAllPolling: {ex.Message}", ex)
         End Try
     End Function
 
@@ -180,9 +180,9 @@ Partial Public Class PollingGroupManager
         Catch ex As OperationCanceledException
             ' Cancellation is reported as a warning, other failures as errors; neither is
             ' rethrown.
-            RaiseEvent WarningEvent($"Group {group.PollingRate}ms stop operation was cancelled")
+            RaiseEvent Warning($"Group {group.PollingRate}ms stop operation was cancelled")
         Catch ex As Exception
-            RaiseEvent ErrorEvent($"Error stopping group {group.PollingRate}ms: {ex.Message}", ex)
+            RaiseEvent [Error]($"Error stopping group {group.PollingRate}ms: {ex.Message}", ex)
         End Try
     End Function
 
@@ -206,11 +206,11 @@ Partial Public Class PollingGroupManager
                         Await StopSingleGroupSafely(group)
                     End If
                 Catch ex As Exception
-                    RaiseEvent ErrorEvent($"Error stopping group {groupId}: {ex.Message}", ex)
+                    RaiseEvent [Error]($"Error stopping group {groupId}: {ex.Message}", ex)
                 End Try
             Next
         Catch ex As Exception
-            RaiseEvent ErrorEvent($"Error in individual stop approach: {ex.Message}", ex)
+            RaiseEvent [Error]($"Error in individual stop approach: {ex.Message}", ex)
         End Try
     End Function
 

@@ -34,7 +34,7 @@ Partial Public Class PollingGroupManager
         End If
 
         ' --- 3) STORE ORIGINAL TAG INFO for reconnection ---
-        Dim admissibleTags = sortedTags.Where(Function(t) admissionResult.Admissible.ContainsKey(t.TagName)).ToList()
+        Dim admissibleTags = sortedTags.Where(Function(t) admissionResult.Admissible.Contains(t.TagName)).ToList()
         For Each tagReq In admissibleTags
             ' TryAdd keeps the first request seen for a tag name, so a later duplicate does not
             ' replace the stored original.

@@ -635,16 +635,16 @@ Public Class StructureOptimizer
     ''' </summary>
     Private Sub LogOptimizationSummary(bulkGroups As List(Of BulkReadGroup))
         Try
-            Dim timerGroups = bulkGroups.Count(Function(g) g.GroupType = BulkReadType.TimerStructure)
-            Dim counterGroups = bulkGroups.Count(Function(g) g.GroupType = BulkReadType.CounterStructure)
+            Dim timerGroups = bulkGroups.Where(Function(g) g.GroupType = BulkReadType.TimerStructure).Count()
+            Dim counterGroups = bulkGroups.Where(Function(g) g.GroupType = BulkReadType.CounterStructure).Count()
             ' Also includes INT, SINT and LINT groups, which are typed DintArray.
-            Dim dintGroups = bulkGroups.Count(Function(g) g.GroupType = BulkReadType.DintArray)
-            Dim realGroups = bulkGroups.Count(Function(g) g.GroupType = BulkReadType.RealArray)
-            Dim boolGroups = bulkGroups.Count(Function(g) g.GroupType = BulkReadType.BoolArray)
-            Dim individualGroups = bulkGroups.Count(Function(g) g.GroupType = BulkReadType.Individual)
+            Dim dintGroups = bulkGroups.Where(Function(g) g.GroupType = BulkReadType.DintArray).Count()
+            Dim realGroups = bulkGroups.Where(Function(g) g.GroupType = BulkReadType.RealArray).Count()
+            Dim boolGroups = bulkGroups.Where(Function(g) g.GroupType = BulkReadType.BoolArray).Count()
+            Dim individualGroups = bulkGroups.Where(Function(g) g.GroupType = BulkReadType.Individual).Count()
             Dim totalRequests = bulkGroups.Sum(Function(g) g.TagRequests.Count)
             ' IsHighPerformance is evaluated by BulkReadGroup itself.
-            Dim highPerfGroups = bulkGroups.Count(Function(g) g.IsHighPerformance)
+            Dim highPerfGroups = bulkGroups.Where(Function(g) g.IsHighPerformance).Count()
 
             RaiseEvent Info($"Optimization Summary: {totalRequests} requests → {bulkGroups.Count} groups " &
                            $"(Timers: {timerGroups}, Counters: {counterGroups}, DINT: {dintGroups}, REAL: {realGroups}, BOOL: {boolGroups}, Individual: {individualGroups})")
