@@ -279,15 +279,15 @@ Public Class PollingGroup
             _qualities = current
         End SyncLock
 
+        ' A Good value proves the controller answered; a poll where every tag failed counts as no answer.
+        _connectionHealthy = batch.GoodTagCount > 0
+        _channel?.ReportConnectionHealth(_connectionHealthy, $"PollingGroup {_pollingRate}ms")
+
         For Each change In changes
             RaiseEvent TagQualityChanged(change.Key, change.Value)
         Next
         RaiseEvent TagValuesBatchUpdated(batch)
         RaiseEvent BatchQualitySummary(New BatchQualitySummaryEventArgs(batch))
-
-        ' A Good value proves the controller answered; a poll where every tag failed counts as no answer.
-        _connectionHealthy = batch.GoodTagCount > 0
-        _channel?.ReportConnectionHealth(_connectionHealthy, $"PollingGroup {_pollingRate}ms")
     End Function
 
     Private Sub RaiseInfo(message As String)
