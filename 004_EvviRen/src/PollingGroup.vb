@@ -29,6 +29,7 @@ Public Class PollingGroup
     Private _pollSemaphore As SemaphoreSlim
     Private _lastPollTime As DateTime = DateTime.MinValue
     Private _lastResponseMs As Double
+    Private _lastNetworkMs As Double
     Private _tagsPerSecond As Double
     Private _connectionHealthy As Boolean = True
 
@@ -152,6 +153,13 @@ Public Class PollingGroup
         Return _lastResponseMs
     End Function
 
+    ''' <summary>Native-read time of the last poll in milliseconds.</summary>
+    Friend ReadOnly Property LastNetworkResponseMs As Double
+        Get
+            Return _lastNetworkMs
+        End Get
+    End Property
+
     ''' <summary>The stored request for a tag of this group, or Nothing.</summary>
     Public Function GetTagInfo(tagName As String) As TagRequest
         SyncLock _tagsLock
@@ -262,6 +270,7 @@ Public Class PollingGroup
         batch.PollingGroup = _pollingRate
         _lastPollTime = DateTime.UtcNow
         _lastResponseMs = batch.ResponseTimeMs
+        _lastNetworkMs = batch.NetworkResponseTimeMs
         _tagsPerSecond = snapshot.Count * 1000.0 / Math.Max(_pollingRate, batch.ResponseTimeMs)
 
         Dim changes As New List(Of KeyValuePair(Of String, TagQuality))

@@ -101,6 +101,24 @@ Partial Public Class PollingGroupManager
         }
     End Function
 
+    Public Function GetRecoveryStatistics() As RecoveryStatistics
+        Return _badTagManager.GetRecoveryStatistics()
+    End Function
+
+    Public Function GetBadTags() As List(Of BadTagInfo)
+        Return _badTagManager.GetBadTags()
+    End Function
+
+    ''' <summary>
+    ''' Mean over the groups that have polled of their last whole-read and native-read times, in
+    ''' milliseconds; 0 before any poll.
+    ''' </summary>
+    Public Function GetAverageResponseTimes() As (FullCycleMs As Double, NetworkMs As Double)
+        Dim polled = _pollingGroups.Values.Where(Function(g) g.LastPollTime > DateTime.MinValue).ToList()
+        If polled.Count = 0 Then Return (0.0, 0.0)
+        Return (polled.Average(Function(g) g.GetLastResponseTime()), polled.Average(Function(g) g.LastNetworkResponseMs))
+    End Function
+
     Public Function GetThrottlingStatus() As ThrottlingStatus
         Return _adaptiveThrottling.GetThrottlingStatus()
     End Function
