@@ -59,7 +59,7 @@ Partial Public Class PollingGroupManager
         End If
         _badTagManager.StartRecoveryPolling()
         _adaptiveThrottling.StartMonitoring()
-        Task.Run(AddressOf ConsumePendingBadTags)
+        Task.Factory.StartNew(AddressOf ConsumePendingBadTags, TaskCreationOptions.LongRunning)
     End Sub
 
     ''' <summary>The polling groups by key.</summary>
@@ -153,7 +153,7 @@ Partial Public Class PollingGroupManager
     End Function
 
     ''' <summary>
-    ''' A running group of this rate with room for more tags, or a new one wired to this manager.
+    ''' A group of this rate with room for more tags, or a new one wired to this manager.
     ''' </summary>
     Private Function GetOrCreatePollingGroup(pollingRate As Integer) As PollingGroup
         Dim existing = _pollingGroups.Values.FirstOrDefault(Function(g) g.PollingRate = pollingRate AndAlso g.TagCount < _optimalTagsPerGroup)
@@ -189,19 +189,22 @@ Partial Public Class PollingGroupManager
         Return PlcDataType.DINT
     End Function
 
-    ''' <summary>Moves queued failed tags to the bad-tag manager, one processor at a time.</summary>
-    Private Async Function ConsumePendingBadTags() As Task
+    ''' <summary>
+    ''' Runs on its own thread for the manager's life: moves queued failed tags to the bad-tag
+    ''' manager, one processor at a time.
+    ''' </summary>
+    Private Sub ConsumePendingBadTags()
         Try
             For Each item In _pendingBadTags.GetConsumingEnumerable()
                 _badTagMoveQueue.Enqueue(item)
                 If Interlocked.CompareExchange(_moveProcessorRunning, 1, 0) = 0 Then
-                    Await ProcessBadTagMoveQueue()
+                    ProcessBadTagMoveQueue().GetAwaiter().GetResult()
                 End If
             Next
         Catch ex As Exception
             RaiseEvent [Error]($"Bad tag queue stopped: {ex.Message}", ex)
         End Try
-    End Function
+    End Sub
 
     ''' <summary>Puts a tag the bad-tag manager found readable again back into polling.</summary>
     Private Async Sub OnBadTagRecovered(tagName As String)
