@@ -1069,7 +1069,7 @@ Public Class ClassABSmartChannel
 
             '——————— text strings ———————
             Case ClassOASProperties.DataTypeTypes.TextString
-                PlcDataTypeAux = PlcDataType.String
+                PlcDataTypeAux = PlcDataType.STR
 
 
             '──────── fallback ────────
@@ -2067,7 +2067,7 @@ Public Class ClassABSmartChannel
 
                 ' A non-string value is converted with Convert.ToString, which uses the current
                 ' culture. 1.5 may become "1,5".
-                Case PlcDataType.[String]
+                Case PlcDataType.STR
                     If TypeOf value Is String Then
                         localStorage = value
                     Else
@@ -2146,7 +2146,7 @@ Public Class ClassABSmartChannel
                 ' Any other processor type leaves ProcessorType at whatever a new
                 ' PlcConnectionConfig holds.
                 Case ABlogixProcessorTypes.ControlLogix
-                    m_cfg.ProcessorType = ProcessorType.ControlLogix
+                    m_cfg.ProcessorType = ProcessorType.LGX
                 Case ABlogixProcessorTypes.Micro800
                     m_cfg.ProcessorType = ProcessorType.Micro800
             End Select
