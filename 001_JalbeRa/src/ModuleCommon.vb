@@ -924,7 +924,8 @@ Module ModuleCommon
             If currentService.Contains("/FENREVELEngine") Then
                 ' as simple process
                 LogToFile("Try to start FENREVEL Engine as a process: " & currentService, True)
-                execShell(currentService, False)
+                ' The engine gets its own output: left on execShell's stderr pipe it keeps execShell waiting until it ends.
+                execShell(currentService.Replace(" &", " > /dev/null 2>&1 &"), False)
                 Return
             End If
             If currentService.Contains(".service") Then
