@@ -109,6 +109,17 @@ Public Class UpdateTests
         Assert.Equal("old", runs(0).Version)
     End Sub
 
+    <Fact>
+    Public Sub Update_WithACorruptZip_LeavesTheEngineRunning()
+        File.WriteAllText(_zipPath, "not a zip")
+        Dim oldPid = EngineRuns().Single().Pid
+        Dim status = RunUpdater()
+
+        Assert.StartsWith("Failure:", status.Last())
+        Assert.Equal(Engine("old"), File.ReadAllText(Path.Combine(_engineDir, "FENREVELEngine")))
+        Assert.Equal(oldPid, EngineRuns().Single().Pid)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each run In EngineRuns()
             Using p = Process.GetProcessById(run.Pid)
