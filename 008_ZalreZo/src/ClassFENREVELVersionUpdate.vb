@@ -344,8 +344,8 @@ Public Class ClassFENREVELVersionUpdate
                 Dim ParamBin(3) As Object
                 ParamBin(0) = 2 'parameter format version
                 ParamBin(1) = ProgPath
-                ParamBin(2) = JalbeRaVersion.FENREVELZipFilePath
-                ParamBin(3) = JalbeRaVersion.FENREVELZipSubDirectory
+                ParamBin(2) = JalbeRaVersion.OASZipFilePath
+                ParamBin(3) = JalbeRaVersion.OASZipSubDirectory
                 Console.WriteLine("Writing parameters for FENREVEL Update service to " & WorkingDirectory & Path.DirectorySeparatorChar & "JalbeRaParameters.bin")
                 ' Written after the new files are copied, so a file of the same name in the
                 ' package cannot replace it, and before the start, so the updater finds it at
