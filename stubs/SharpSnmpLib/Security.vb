@@ -305,9 +305,21 @@ Namespace Lextm.SharpSnmpLib.Security
                 End Using
             End If
             Dim aesKey = CipherKey(engineId, m_KeyLength)
+            ' AES-CFB128 over any length (RFC 3826): each block is XORed with E(previous
+            ' ciphertext block), the first with E(IV); the last block may be short.
             Using aes = System.Security.Cryptography.Aes.Create()
                 aes.Key = aesKey
-                Return If(encrypt, aes.EncryptCfb(data, Iv(parameters, aesKey), PaddingMode.None, 128), aes.DecryptCfb(data, Iv(parameters, aesKey), PaddingMode.None, 128))
+                Dim result(data.Length - 1) As Byte
+                Dim feedback = Iv(parameters, aesKey)
+                For offset = 0 To data.Length - 1 Step 16
+                    Dim stream = aes.EncryptEcb(feedback, PaddingMode.None)
+                    Dim n = Math.Min(16, data.Length - offset)
+                    For i = 0 To n - 1
+                        result(offset + i) = CByte(data(offset + i) Xor stream(i))
+                    Next
+                    If n = 16 Then feedback = If(encrypt, result, data).Skip(offset).Take(16).ToArray()
+                Next
+                Return result
             End Using
         End Function
     End Class

@@ -2,6 +2,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports Lextm.SharpSnmpLib
 Imports Lextm.SharpSnmpLib.Messaging
+Imports Lextm.SharpSnmpLib.Security
 Imports Xunit
 
 ' An SNMP v2c GET as the engine's SNMPAgentClient sends it, against a small UDP responder that
@@ -42,6 +43,18 @@ Public Class SnmpLoopbackTests
             Assert.Equal(-2, CType(vars(3).Data, Integer32).ToInt32())
             Assert.Equal(SnmpType.NoSuchObject, vars(4).Data.TypeCode)
         End Using
+    End Sub
+
+    ''' <summary>SNMPv3 keys: the trap hub checks digests with PasswordToKey, so it must give the
+    ''' RFC 3414 A.3 localized keys ("maplesyrup", engine ID 00...02).</summary>
+    <Fact>
+    Public Sub PasswordToKeyGivesTheRfc3414LocalizedKeys()
+        Dim password = New OctetString("maplesyrup").GetRaw()
+        Dim engine = Convert.FromHexString("000000000000000000000002")
+        Dim md5 = New MD5AuthenticationProvider(New OctetString("maplesyrup")).PasswordToKey(password, engine)
+        Dim sha = New SHA1AuthenticationProvider(New OctetString("maplesyrup")).PasswordToKey(password, engine)
+        Assert.Equal("526F5EED9FCCE26F8964C2930787D82B", Convert.ToHexString(md5))
+        Assert.Equal("6695FEBC9288E36282235FC7151F128497B38F3F", Convert.ToHexString(sha))
     End Sub
 
 End Class
