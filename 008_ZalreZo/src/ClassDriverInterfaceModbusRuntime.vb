@@ -610,6 +610,7 @@ Public Module ModbusSlaveNetworkExtensions
     ''' <summary>
     ''' Runs the slave network listener on its own thread. Cancelling the token stops it.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function ListenInBackgroundAsync(ByVal network As IModbusSlaveNetwork, ByVal cancellationToken As Threading.CancellationToken) As Threading.Tasks.Task
 
         If network Is Nothing Then Throw New ArgumentNullException("network")
