@@ -137,9 +137,28 @@ Namespace System.IO.BACnet
             If bbmd IsNot Nothing Then
                 SendRaw(Frame(BvlcDistributeBroadcast, npdu), bbmd)
             Else
-                SendRaw(Frame(BvlcOriginalBroadcast, npdu), New IPEndPoint(IPAddress.Broadcast, BroadcastPort))
+                SendRaw(Frame(BvlcOriginalBroadcast, npdu), New IPEndPoint(BroadcastAddress(), BroadcastPort))
             End If
         End Sub
+
+        ''' <summary>The directed broadcast of the bound interface's subnet; 255.255.255.255 when bound to all.</summary>
+        Private Function BroadcastAddress() As IPAddress
+            Dim local As IPAddress = Nothing
+            If Not IPAddress.TryParse(m_LocalIp, local) Then Return IPAddress.Broadcast
+            For Each nic In NetworkInformation.NetworkInterface.GetAllNetworkInterfaces()
+                For Each ua In nic.GetIPProperties().UnicastAddresses
+                    If ua.Address.Equals(local) AndAlso ua.IPv4Mask IsNot Nothing Then
+                        Dim ip = local.GetAddressBytes()
+                        Dim mask = ua.IPv4Mask.GetAddressBytes()
+                        For i As Integer = 0 To 3
+                            ip(i) = ip(i) Or Not mask(i)
+                        Next
+                        Return New IPAddress(ip)
+                    End If
+                Next
+            Next
+            Return IPAddress.Broadcast
+        End Function
 
         Friend Sub SendDistributeBroadcast(npdu As Byte(), bbmd As IPEndPoint)
             SendRaw(Frame(BvlcDistributeBroadcast, npdu), bbmd)

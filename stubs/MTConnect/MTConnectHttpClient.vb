@@ -26,7 +26,6 @@ Namespace MTConnect.Clients
 
         Private ReadOnly m_BaseUrl As String
         Private ReadOnly m_Device As String
-        Private ReadOnly m_Format As String
         Private m_Stop As CancellationTokenSource
         Private m_Worker As Task
 
@@ -53,7 +52,6 @@ Namespace MTConnect.Clients
             If Not String.Equals(If(documentFormat, "XML"), "XML", StringComparison.OrdinalIgnoreCase) Then Throw New NotSupportedException("Only XML MTConnect documents are read, not " & documentFormat)
             m_BaseUrl = baseUrl.Trim().TrimEnd("/"c)
             m_Device = If(device, "").Trim()
-            m_Format = "XML"
         End Sub
 
         Private Function RequestUrl(request As String) As String
