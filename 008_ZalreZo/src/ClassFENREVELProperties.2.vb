@@ -1,6 +1,6 @@
 Imports BrateRa
 
-Partial Public Class ClassFENREVELProperties
+Partial Public Class ClassOASProperties
 
     ''' <summary>
     ''' Builds the settings list for one data logging group. OneClickDataLogging switches between

@@ -5,9 +5,8 @@ Imports System.Runtime.InteropServices
 Imports System.Text
 Imports System.IO
 Imports BrateRa
-Partial Public Class ClassFENREVELProperties
+Partial Public Class ClassOASProperties
 
-    Private m_TempUDIProps As List(Of ClassProperty)
 
     Private Function GetDefaultDriversUDIConfig(ByVal Version As Integer) As String
 

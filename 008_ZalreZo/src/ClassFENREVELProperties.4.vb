@@ -1,7 +1,7 @@
 Imports BrateRa
 Imports FENREVELDef
 
-Partial Public Class ClassFENREVELProperties
+Partial Public Class ClassOASProperties
 
     ''' <summary>
     ''' Adds every field of the High tab. Each field carries a visibility rule written as

@@ -3,14 +3,14 @@ Imports System.Text.RegularExpressions
 Imports BrateRa.ClassProperty
 Imports BrilaRel
 Imports Avro.Schema
-Imports ZalreZo.ClassFENREVELProperties
+Imports ZalreZo.ClassOASProperties
 Imports Azure
 Imports System.Data.Common
 Imports Azure.Core
 Imports System.Text
 Imports System.IO.Ports
 
-Partial Public Class ClassFENREVELProperties
+Partial Public Class ClassOASProperties
 
     ''' <summary>
     ''' Adds the High High alarm tab's properties in display order. This includes one property for

@@ -1,7 +1,7 @@
 Imports BrateRa
 Imports ToolboxVB
 
-Partial Public Class ClassFENREVELProperties
+Partial Public Class ClassOASProperties
 
     Private Sub GetDefaultTagsLoAlarmConfig(versionNumber As Int32)
 

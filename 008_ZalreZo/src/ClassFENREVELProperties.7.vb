@@ -1,6 +1,6 @@
 Imports BrateRa
 
-Partial Public Class ClassFENREVELProperties
+Partial Public Class ClassOASProperties
 
     ''' <summary>
     ''' Registers every property of the Low Low alarm tab between BeginTab and EndTab. Each name

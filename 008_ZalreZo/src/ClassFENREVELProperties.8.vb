@@ -2,7 +2,7 @@ Imports System.IO
 Imports EvviRen
 Imports BrateRa
 
-Partial Public Class ClassFENREVELProperties
+Partial Public Class ClassOASProperties
 
     Private Sub GetDefaultTagsROCAlarmConfig(ByVal versionNumber As Integer)
 

@@ -1,5 +1,4 @@
-Partial Public Class ClassFENREVELProperties
-    Friend m_TagProps As List(Of BrateRa.ClassProperty)
+Partial Public Class ClassOASProperties
 
     Public Function GetDefaultAlarmLoggingConfig() As List(Of BrateRa.ClassProperty)
         ' The name defaults to empty and has no visibility condition, so it is always shown.

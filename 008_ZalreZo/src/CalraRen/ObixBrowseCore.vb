@@ -556,8 +556,8 @@ Public NotInheritable Class ObixBrowseCore
         Dim body As JObject = TestBody(True, result.Message, result.Step, "", result.Warnings)
         ' A missing version or 0 means oBIX 1.0, and any other value means 1.1.
         body("version") = If(CInt(result.Version.GetValueOrDefault()) = 0,
-                             ClassFENREVELProperties.oBIXVersions.oBIX_1_0,
-                             ClassFENREVELProperties.oBIXVersions.oBIX_1_1).ToString()
+                             ClassFENREVELProperties.oBIXVersions.V1_0,
+                             ClassFENREVELProperties.oBIXVersions.V1_1).ToString()
         body("lobby") = result.LobbyUri.AbsoluteUri
         body("about") = New JObject From {
             {"serverName", TextOrNull(result.ServerName)},
