@@ -13,7 +13,7 @@ Partial Public Class ClassOASProperties
         ' control of the active state is shown at a time. The same value-or-tag pairing repeats
         ' below for server, database, table, CSV path and CSV file name.
         AddBool("LoggingActive", "Logging Active", "Must be enabled for the logging group to be active." & vbCrLf & "The logging group's active state can also be controled dynamically with a Boolean Tag with the Activate Logging with Tag property",
-                True,, "Visible,!UseTagValueToActivateLogging.IsChecked")
+                True, "Visible,!UseTagValueToActivateLogging.IsChecked")
         AddBool("UseTagValueToActivateLogging", "Activate Logging with Tag -->", "Enable and disable the logging group with a Boolean Tag.",
                   False, "")
         AddStr("TagForActivateLogging", "", "Tag that will enable and disable the logging group when the Activate Logging with Tag is enabled.",
@@ -24,11 +24,11 @@ Partial Public Class ClassOASProperties
         ' Defaults to 90 days. It is shown only when RemoveOldData is checked, so the value is
         ' kept but not editable while deletion is off.
         AddInt("RemoveOldDataDays", "", "The number of days to keep database alarms when the property to Delete Old Data is enabled.",
-                  90,, "Visible,RemoveOldData.IsChecked", "Days")
+                  90, "Visible,RemoveOldData.IsChecked", "Days")
 
         ' Value is in hours. The default 0 leaves history timestamps unchanged.
         AddInt("WebHistoryTimeOffset", "Web History Time Offset", "This will offset the Date and Time returned from the database by the offset specified when a Web Alarm requests history.  Used in conjunction with the Tag Alarm Limits Time Stamp Offset to reverse the offset recorded.",
-               0,, "", "Hours")
+               0, "", "Hours")
 
         EndTab("Common")
 
@@ -162,34 +162,34 @@ Partial Public Class ClassOASProperties
         ' engine's port into another. mySQL and MariaDB both default to 3306. All of these share
         ' the label "Port", and their DBProvider conditions pick which one is shown.
         AddInt("MongoDBPort", "Port", "The port number to use for MongoDB.",
-                27017,, "Visible,DBProvider.MongoDB & LogToDB.IsChecked", "")
+                27017, "Visible,DBProvider.MongoDB & LogToDB.IsChecked", "")
 
         AddInt("CassandraPort", "Port", "The port number to use for Cassandra.",
-               9042,, "Visible,DBProvider.Cassandra & LogToDB.IsChecked", "")
+               9042, "Visible,DBProvider.Cassandra & LogToDB.IsChecked", "")
 
         AddInt("PostgreSQLPort", "Port", "The port number to use for PostgreSQL.",
-              5432,, "Visible,DBProvider.PostgreSQL & LogToDB.IsChecked", "")
+              5432, "Visible,DBProvider.PostgreSQL & LogToDB.IsChecked", "")
 
         AddInt("SQLServerPort", "Port", "The port number to use for SQL Server.",
-              1433,, "Visible,DBProvider.SQL_x_Server_x_MDSE | DBProvider.SQL_x_Server & LogToDB.IsChecked", "")
+              1433, "Visible,DBProvider.SQL_x_Server_x_MDSE | DBProvider.SQL_x_Server & LogToDB.IsChecked", "")
 
         AddInt("OraclePort", "Port", "The port number to use for Oracle.",
-               1521,, "Visible,DBProvider.Oracle & LogToDB.IsChecked", "")
+               1521, "Visible,DBProvider.Oracle & LogToDB.IsChecked", "")
 
         AddInt("mySQLPort", "Port", "The port number to use for mySQL.",
-               3306,, "Visible,DBProvider.mySQL & LogToDB.IsChecked", "")
+               3306, "Visible,DBProvider.mySQL & LogToDB.IsChecked", "")
 
         AddInt("MariaDBPort", "Port", "The port number to use for MariaDB.",
-               3306,, "Visible,DBProvider.MariaDB & LogToDB.IsChecked", "")
+               3306, "Visible,DBProvider.MariaDB & LogToDB.IsChecked", "")
 
         AddInt("InfluxDBPort", "Port", "The port number to use for InfluxDB.",
-               8086,, "Visible,DBProvider.InfluxDB & InfluxDBVersion.V1 & LogToDB.IsChecked", "")
+               8086, "Visible,DBProvider.InfluxDB & InfluxDBVersion.V1 & LogToDB.IsChecked", "")
 
-        AddInt("RedshiftPort", "Port", "The port number to use for Redshift.", 5439,, "Visible,DBProvider.Redshift & LogToDB.IsChecked", "")
+        AddInt("RedshiftPort", "Port", "The port number to use for Redshift.", 5439, "Visible,DBProvider.Redshift & LogToDB.IsChecked", "")
         ' When checked, the Database property is read as a tnsnames.ora service name, and
         ' OracleTNSNamesFolder becomes visible to locate the file.
         AddBool("OracleUseTNSNamesFile", "Use TNSNames File", "When enabled the Database property will be set to the service name within the tnsnames.ora file that is specified." &
-                vbCrLf & "Set the Database property to the ConnectionString to use with the tnsnames.ora file.", False,, "Visible,DBProvider.Oracle & LogToDB.IsChecked")
+                vbCrLf & "Set the Database property to the ConnectionString to use with the tnsnames.ora file.", False, "Visible,DBProvider.Oracle & LogToDB.IsChecked")
         AddStr("OracleTNSNamesFolder", "TNSNames Folder", "The folder path where the tnsnames.ora file is located.",
                           BrateRa.ClassProperty.ePropInputType.FolderPath, "Visible,DBProvider.Oracle & LogToDB.IsChecked & OracleUseTNSNamesFile.IsChecked")
 
@@ -214,7 +214,7 @@ Partial Public Class ClassOASProperties
 
         ' The default follows FENREVELSystem.WinOS rather than a fixed value.
         AddBool("UseWinNTAuthentication", "Use Windows Authentication", "Use Windows Logon Security Authentication when the provider is set to SQL Server Desktop or SQL Server.",
-               FENREVELSystem.WinOS,, "Visible,(DBProvider.SQL_x_Server_x_MDSE | DBProvider.SQL_x_Server) & LogToDB.IsChecked")
+               FENREVELSystem.WinOS, "Visible,(DBProvider.SQL_x_Server_x_MDSE | DBProvider.SQL_x_Server) & LogToDB.IsChecked")
 
         ' User Name and Password are hidden for SQL Server while Windows authentication is
         ' checked. They are never shown for SQLite, Firebase or InfluxDB V2, which have no entry
@@ -230,7 +230,7 @@ Partial Public Class ClassOASProperties
                 "Visible,((DBProvider.SQL_x_Server_x_MDSE | DBProvider.SQL_x_Server) | ((DBProvider.PostgreSQL | DBProvider.MariaDB | DBProvider.mySQL | DBProvider.MongoDB) & EnableSSL.IsChecked)) & LogToDB.IsChecked").Detail("Turn off to validate the server certificate against a trusted CA. Applies to SQL Server (always encrypted) and, when Enable SSL is on, to PostgreSQL / MariaDB / mySQL / MongoDB.")
 
         AddInt("ConnectTimeout", "Connect Timeout", "The amount of time to wait for the connection to succeed.",
-               15,, "Visible,(DBProvider.SQL_x_Server_x_MDSE | DBProvider.SQL_x_Server) & LogToDB.IsChecked", "Seconds")
+               15, "Visible,(DBProvider.SQL_x_Server_x_MDSE | DBProvider.SQL_x_Server) & LogToDB.IsChecked", "Seconds")
 
         ' Defaults to False, so by default each change is a separate record rather than an update
         ' in place.

@@ -158,7 +158,7 @@ See: https://docs.example/getting-started/getting-started-azure-iot-data-hub/", 
                     ' only narrow that test, never widen it.
                     Visibility = " & "
                     Dim OrsCnt As Integer = 0
-                    For Each str In OrsOut
+                    For Each str As String In OrsOut
                         ' With more than one | term, the whole OR group gets one pair of
                         ' parentheses. This makes the group combine with the Data Source test as a
                         ' unit, so the first term alone does not bind to it.
@@ -379,7 +379,7 @@ PutValue: a PUT of the value.
 Operation: the operation named in Write Operation.")
         AddStr("Value_oBIX_WriteOperation", "Write Operation", "Operation a write invokes, for example set, override or emergencyOverride.", "set", "Visible,Value_ParameterSource.oBIX & !Value_ReadOnlyValue.IsChecked & Value_oBIX_WriteMethod.Operation")
         ' 0 sends no duration.
-        AddInt("Value_oBIX_OverrideDuration", "Override Duration", "How long an override written by the operation lasts.", 0, , "Visible,Value_ParameterSource.oBIX & !Value_ReadOnlyValue.IsChecked & Value_oBIX_WriteMethod.Operation", "Seconds").Detail("Sent only when the operation takes a duration, as Niagara's override does. 0 sends no duration.")
+        AddInt("Value_oBIX_OverrideDuration", "Override Duration", "How long an override written by the operation lasts.", 0, "Visible,Value_ParameterSource.oBIX & !Value_ReadOnlyValue.IsChecked & Value_oBIX_WriteMethod.Operation", "Seconds").Detail("Sent only when the operation takes a duration, as Niagara's override does. 0 sends no duration.")
 
 
         AddStr("Value_KafkaTopic", "Topic", "The Kafka topic that supplies this parameter's value when the Data Source is Kafka.", "", "Visible,Value_ParameterSource.Kafka")
@@ -393,12 +393,12 @@ Operation: the operation named in Write Operation.")
         AddEnum(Of QosTypes)("Value_MQTTQoS", "Quality Of Service", "MQTT Quality Of Service.", QosTypes.AtMostOnce, "Visible,Value_ParameterSource.MQTT")
         ' 0 disables the timeout.
         AddInt("Value_MQTTTopicTimeout", "Topic Timeout", "MQTT Topic Timeout.  If an update is not received from the MQTT broker in the specified time the tag value is set to bad data quality.
-A value is 0 disables the timeout feature.", 0, , "Visible,Value_ParameterSource.MQTT", "Seconds")
+A value is 0 disables the timeout feature.", 0, "Visible,Value_ParameterSource.MQTT", "Seconds")
         AddBool("Value_MQTTIncludeTimeStamp", "Include Timestamp ", "Include the timestamp In the MQTT data.", False, "Visible,Value_ParameterSource.MQTT")
         AddBool("Value_MQTTIncludeQuality", "Include Quality", "Include the quality In the MQTT data.", False, "Visible,Value_ParameterSource.MQTT")
 
         AddStr("Value_AWSIoTGatewayTopic", "Topic", "AWS IoT Gateway Topic.", "", "Visible,Value_ParameterSource.AWS_x_IoT_x_Gateway")
-        AddInt("Value_AWSIoTGatewayTopicTimeout", "Topic Timeout", "AWS IoT Gateway Topic Timeout.", 0, , "Visible,Value_ParameterSource.AWS_x_IoT_x_Gateway", "Seconds")
+        AddInt("Value_AWSIoTGatewayTopicTimeout", "Topic Timeout", "AWS IoT Gateway Topic Timeout.", 0, "Visible,Value_ParameterSource.AWS_x_IoT_x_Gateway", "Seconds")
         AddBool("Value_AWSIoTGatewayIncludeTimeStamp", "Include Timestamp ", "Include the timestamp In the AWS IoT Gateway data.", False, "Visible,Value_ParameterSource.AWS_x_IoT_x_Gateway")
         AddBool("Value_AWSIoTGatewayIncludeQuality", "Include Quality", "Include the quality In the AWS IoT Gateway data.", False, "Visible,Value_ParameterSource.AWS_x_IoT_x_Gateway")
 
@@ -476,7 +476,7 @@ Valid range is 0 to FFFFFFFFFFFFFFFF
 Examples:
 Source value 255, Bitmask is F, result is 15.
 Source value 255, Bitmask is 1F, result is 31.
-When writing to the tag the Bitmask is not used.", "FFFFFFFFFFFFFFFF", , "Visible,Value_EnableBitmask.IsChecked & !Value_ParameterSource.Value & !Value_ParameterSource.JSON & !Value_ParameterSource.File & (Value_DataType.Double_x_Float | Value_DataType.Single_x_Float | Value_DataType.SByte | Value_DataType.Byte | Value_DataType.Short_x_Integer | Value_DataType.Unsigned_x_Short_x_Integer | Value_DataType.Integer | Value_DataType.Unsigned_x_Integer | Value_DataType.Long_x_Integer | Value_DataType.Unsigned_x_Long_x_Integer | Value_DataType.Object)")
+When writing to the tag the Bitmask is not used.", "FFFFFFFFFFFFFFFF", "Visible,Value_EnableBitmask.IsChecked & !Value_ParameterSource.Value & !Value_ParameterSource.JSON & !Value_ParameterSource.File & (Value_DataType.Double_x_Float | Value_DataType.Single_x_Float | Value_DataType.SByte | Value_DataType.Byte | Value_DataType.Short_x_Integer | Value_DataType.Unsigned_x_Short_x_Integer | Value_DataType.Integer | Value_DataType.Unsigned_x_Integer | Value_DataType.Long_x_Integer | Value_DataType.Unsigned_x_Long_x_Integer | Value_DataType.Object)")
         ' With the same example, value 182 and mask F0 leave the bits 1011. Packed down to the low
         ' end, they read as 11 instead of 176.
         AddBool("Value_BitmaskCompress", "Compress Bits", "When enabled a Bitmask that is applied compresses the masked bits to only the bit patter in the mask.
@@ -555,7 +555,7 @@ Set Sources To Tag Value: When the data sources quality is bad the value from an
         AddBool("Value_OverrideOPCQualityOnBadQuality", "Override OPC Quality When Bad", "Forces good OPC quality onto the OPC Systems.NET OPC Server output when Source When Bad is set to anything other than Normal Bad Quality and the Data Source is an OPC Item.", True, "Visible,(Value_ParameterSource.OPC | Value_ParameterSource.Tag) & !Value_SourceValuesOnBadQuality.Normal_x_Bad_x_Quality").Detail("Passes the value onto the OPC Systems.NET OPC Server as good quality even though the underlying data source quality is bad, when the Data Source When Bad Quality is set to something other than the default of Normal Bad Quality and the Data Source is set to an OPC Item.")
         AddEnum(Of DefaultDataTypes)("Value_DefaultValueType", "Default Value Type -->", "The data type to use when the Source When Bad is set to Set Sources to Default Value. See Source When Bad for full description.", DefaultDataTypes.Double_x_Float, "Visible,Value_SourceValuesOnBadQuality.Set_x_Sources_x_To_x_Default_x_Value")
         ' Stored as the string "0" and read using the Default Value Type chosen above.
-        AddStr("Value_DefaultValue", "Default Value", "The value to use when the Source When Bad is set to Set Sources to Default Value.  See Source When Bad for full description.", "0", , "Visible,Value_SourceValuesOnBadQuality.Set_x_Sources_x_To_x_Default_x_Value")
+        AddStr("Value_DefaultValue", "Default Value", "The value to use when the Source When Bad is set to Set Sources to Default Value.  See Source When Bad for full description.", "0", "Visible,Value_SourceValuesOnBadQuality.Set_x_Sources_x_To_x_Default_x_Value")
         AddStr("Value_TagForSourceOnBadQuality", "Tag When Bad", "When Source When Bad is set to Set Sources To Tag Value this is the tag parameter to use for the value to set the source when the data quality is bad.", BrateRa.ClassProperty.ePropInputType.Tag, "Visible,Value_SourceValuesOnBadQuality.Set_x_Sources_x_To_x_Tag_x_Value")
 
         ' Also serves as the default Alarm Text when an alarm limit is first enabled.
@@ -625,7 +625,7 @@ When disabled totalizing is paused.", True, "Visible,Value_Total_Enable.IsChecke
 
         ' Whole seconds, default 1. Each sample adds value times gain: a value of 5 with gain 2
         ' adds 10 every second, which is 36000 per hour at the default rate.
-        AddInt("Value_Total_Sample_Rate", "Total Sample Rate", "The rate at which the value * gain is added to the total in seconds.", 1, , "Visible,Value_Total_Enable.IsChecked & !Value_ParameterSource.JSON & !Value_DataType.JSON & !Value_DataType.Array_x_Double_x_Float & !Value_DataType.Array_x_Single_x_Float & !Value_DataType.Array_x_Integer & !Value_DataType.Array_x_Byte & !Value_DataType.Array_x_Boolean & !Value_DataType.Array_x_String", "Seconds")
+        AddInt("Value_Total_Sample_Rate", "Total Sample Rate", "The rate at which the value * gain is added to the total in seconds.", 1, "Visible,Value_Total_Enable.IsChecked & !Value_ParameterSource.JSON & !Value_DataType.JSON & !Value_DataType.Array_x_Double_x_Float & !Value_DataType.Array_x_Single_x_Float & !Value_DataType.Array_x_Integer & !Value_DataType.Array_x_Byte & !Value_DataType.Array_x_Boolean & !Value_DataType.Array_x_String", "Seconds")
         ' Hidden while Total Gain by Tag is checked. A negative gain makes the total fall on each
         ' sample.
         AddDouble("Value_Total_Gain", "Total Gain", "The gain will be multiplied to the value before adding to the total.

@@ -22,7 +22,7 @@ Partial Public Class ClassOASProperties
         ' Hidden while UseTagValueToActivateRoute is checked, so the route is controlled either by
         ' this checkbox or by the tag, never both at once.
         AddBool("RouteActive", "Route Active", "Must be enabled for the data route to be active." & vbCrLf &
-             "The data route group's active state can also be controled dynamically with a Boolean Tag with the Activate Route with Tag property", True, , "Visible,!UseTagValueToActivateRoute.IsChecked")
+             "The data route group's active state can also be controled dynamically with a Boolean Tag with the Activate Route with Tag property", True, "Visible,!UseTagValueToActivateRoute.IsChecked")
         AddBool("UseTagValueToActivateRoute", "Activate Route with Tag -->", "Enable and disable the data route group with a Boolean Tag.", False)
         ' The blank label and the "-->" on the checkbox above make this field read as that
         ' checkbox's continuation. Keep the two adjacent.
@@ -91,8 +91,8 @@ Partial Public Class ClassOASProperties
                 "The license is controlled by OAS License Hub and cannot be modified." & vbCrLf &
                 "==============================================", ePropInputType.Label, "Visible,RunningUnderLicenseHub.IsChecked")
         AddStr("LicenseInfo", "", "", ePropInputType.Label)
-        AddStr("EnabledProducts", "-->", "", , ePropInputType.Label)
-        AddStr("DisabledProducts", "", "", , ePropInputType.Label)
+        AddStr("EnabledProducts", "-->", "", ePropInputType.Label)
+        AddStr("DisabledProducts", "", "", ePropInputType.Label)
 
 
         Return m_TagProps

@@ -78,40 +78,45 @@ Partial Public Class ClassOASProperties
     ''' <summary>
     ''' Passing Nothing as the input type gives the default value of ePropInputType.
     ''' </summary>
-    Friend Function AddBool(name As String, displayName As String, description As String, defaultValue As Boolean, Optional binding As String = "") As ClassProperty
-        Return AddProp(m_TagProps, name, displayName, description, pType.Boolean, defaultValue, Nothing, binding)
+    Friend Function AddBool(name As String, displayName As String, description As String, Optional defaultValue As Boolean = False, Optional Visibility As String = "") As ClassProperty
+        Return AddProp(m_TagProps, name, displayName, description, pType.Boolean, defaultValue, Nothing, Visibility)
     End Function
 
-    Friend Function AddBool(name As String, displayName As String, description As String, defaultValue As Boolean, inputType As ePropInputType, Optional binding As String = "") As ClassProperty
-        Return AddProp(m_TagProps, name, displayName, description, pType.Boolean, defaultValue, inputType, binding)
+    Friend Function AddBool(name As String, displayName As String, description As String, defaultValue As Boolean, inputType As ePropInputType, Optional Visibility As String = "") As ClassProperty
+        Return AddProp(m_TagProps, name, displayName, description, pType.Boolean, defaultValue, inputType, Visibility)
     End Function
 
-    Friend Function AddStr(name As String, displayName As String, description As String, defaultValue As String, Optional binding As String = "") As ClassProperty
-        Return AddProp(m_TagProps, name, displayName, description, pType.String, defaultValue, Nothing, binding)
+    Friend Function AddStr(name As String, displayName As String, description As String, defaultValue As String, Optional Visibility As String = "") As ClassProperty
+        Return AddProp(m_TagProps, name, displayName, description, pType.String, defaultValue, Nothing, Visibility)
     End Function
 
-    Friend Function AddStr(name As String, displayName As String, description As String, Optional binding As String = "") As ClassProperty
-        Return AddProp(m_TagProps, name, displayName, description, pType.String, "", Nothing, binding)
+    Friend Function AddStr(name As String, displayName As String, description As String, Optional Visibility As String = "") As ClassProperty
+        Return AddProp(m_TagProps, name, displayName, description, pType.String, "", Nothing, Visibility)
     End Function
 
     Friend Function AddStr(name As String, displayName As String) As ClassProperty
         Return AddProp(m_TagProps, name, displayName, "", pType.String, "", Nothing)
     End Function
 
-    Friend Function AddStr(name As String, displayName As String, description As String, defaultValue As String, inputType As ePropInputType, Optional binding As String = "") As ClassProperty
-        Return AddProp(m_TagProps, name, displayName, description, pType.String, defaultValue, inputType, binding)
+    Friend Function AddStr(name As String, displayName As String, description As String, defaultValue As String, inputType As ePropInputType, Optional Visibility As String = "") As ClassProperty
+        Return AddProp(m_TagProps, name, displayName, description, pType.String, defaultValue, inputType, Visibility)
     End Function
 
-    Friend Function AddStr(name As String, displayName As String, description As String, inputType As ePropInputType, Optional binding As String = "") As ClassProperty
-        Return AddProp(m_TagProps, name, displayName, description, pType.String, "", inputType, binding)
+    Friend Function AddStr(name As String, displayName As String, description As String, inputType As ePropInputType, Optional Visibility As String = "") As ClassProperty
+        Return AddProp(m_TagProps, name, displayName, description, pType.String, "", inputType, Visibility)
     End Function
 
-    Friend Function AddInt(name As String, displayName As String, description As String, defaultValue As Int32, Optional binding As String = "", Optional unit As String = "") As ClassProperty
-        Return AddProp(m_TagProps, name, displayName, description, pType.Int32, defaultValue, Nothing, binding, unit)
+    ''' <summary>Callers that give the input type as its number (1 = TagBrowser, 20 = Password, ...).</summary>
+    Friend Function AddStr(name As String, displayName As String, description As String, inputType As Integer, Optional Visibility As String = "") As ClassProperty
+        Return AddStr(name, displayName, description, CType(inputType, ePropInputType), Visibility)
     End Function
 
-    Friend Function AddInt(name As String, displayName As String, description As String, defaultValue As Int32, inputType As ePropInputType, Optional binding As String = "", Optional unit As String = "") As ClassProperty
-        Return AddProp(m_TagProps, name, displayName, description, pType.Int32, defaultValue, inputType, binding, unit)
+    Friend Function AddInt(name As String, displayName As String, description As String, defaultValue As Int32, Optional Visibility As String = "", Optional Units As String = "") As ClassProperty
+        Return AddProp(m_TagProps, name, displayName, description, pType.Int32, defaultValue, Nothing, Visibility, Units)
+    End Function
+
+    Friend Function AddInt(name As String, displayName As String, description As String, defaultValue As Int32, inputType As ePropInputType, Optional Visibility As String = "", Optional Units As String = "") As ClassProperty
+        Return AddProp(m_TagProps, name, displayName, description, pType.Int32, defaultValue, inputType, Visibility, Units)
     End Function
 
     Friend Function AddInt16(name As String, displayName As String, description As String, defaultValue As Int16, Optional binding As String = "", Optional unit As String = "") As ClassProperty
@@ -134,16 +139,16 @@ Partial Public Class ClassOASProperties
         Return AddProp(m_TagProps, name, displayName, description, pType.StringArray, Nothing, inputType, binding)
     End Function
 
-    Friend Function AddEnum(name As String, displayName As String, description As String, defaultValue As Object, Optional binding As String = "") As ClassProperty
-        Return AddProp(m_TagProps, name, displayName, description, pType.Enumerable, defaultValue, Nothing, binding)
+    Friend Function AddEnum(name As String, displayName As String, description As String, Value As Object, Optional Visibility As String = "") As ClassProperty
+        Return AddProp(m_TagProps, name, displayName, description, pType.Enumerable, Value, Nothing, Visibility)
     End Function
 
     ''' <summary>
     ''' Stores the real enum type, not the Enumerable marker. ConvertPropertiesToArray detects
     ''' the enum by its value and expands it into triplets when sending.
     ''' </summary>
-    Friend Function AddEnum(Of TEnum As Structure)(name As String, displayName As String, description As String, defaultValue As TEnum, Optional binding As String = "") As ClassProperty
-        Dim NewProp As New ClassProperty(name, displayName, description, GetType(TEnum), defaultValue, Nothing, binding, "")
+    Friend Function AddEnum(Of TEnum As Structure)(name As String, displayName As String, description As String, Value As TEnum, Optional Visibility As String = "") As ClassProperty
+        Dim NewProp As New ClassProperty(name, displayName, description, GetType(TEnum), Value, Nothing, Visibility, "")
         m_TagProps.Add(NewProp)
         Return NewProp
     End Function
