@@ -1,4 +1,4 @@
-Imports ZalreZo.ClassFENREVELProperties
+Imports ZalreZo.ClassOASProperties
 Imports Newtonsoft
 Imports System.Security.Cryptography.X509Certificates
 

@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 Imports MySql.Data.MySqlClient
-Imports ZalreZo.ClassFENREVELProperties
+Imports ZalreZo.ClassOASProperties
 Imports Oracle.ManagedDataAccess.Client
 
 

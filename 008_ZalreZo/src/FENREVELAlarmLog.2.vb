@@ -1,5 +1,5 @@
 Imports BrateRa
-Imports ZalreZo.ClassFENREVELProperties
+Imports ZalreZo.ClassOASProperties
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Net.Security
 Imports System.Net.Sockets
@@ -20,7 +20,7 @@ Imports System.Text.Encodings
 Imports System.Net.Mail
 Imports ToolboxVB
 
-Partial Friend Class FENREVELAlarmLog
+Partial Friend Class OASAlarmLog
 
 #Region "Alarm Logging Parameter Functions"
 

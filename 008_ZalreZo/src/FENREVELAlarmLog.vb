@@ -1,7 +1,7 @@
 Imports System.Collections.Concurrent
 Imports System.Diagnostics.Metrics
 
-Partial Friend Class FENREVELAlarmLog
+Partial Friend Class OASAlarmLog
 
     ' ============================================================================
     '   Handles queueing, polling, filtering, and routing the alarm logging to
@@ -22,8 +22,6 @@ Partial Friend Class FENREVELAlarmLog
     ''' </summary>
     Friend Shared AlarmDBs As ClassAlarmDBs
 
-
-    Private Shared m_SystemErrorProcessAlarmDBConfigs As Boolean
 
     ''' <summary>
     ''' This array stays Nothing until SetParameterStrings runs.
@@ -58,9 +56,6 @@ Partial Friend Class FENREVELAlarmLog
 
     ' variables used to track the number of times RemoveAlarmLogThread is broadcast and processed in ProcessAlarmBroadcasts
     Friend Shared CountOfRemoveAlarmLogBroadcasts As Long = 0
-
-    '  variable to track the last ProcessAlarmCountStep1005Step value
-    Friend Shared m_LastProcessAlarmCountStep1005Step As Integer = 0
 
 
     ' Run Time Objects used to track the number of times SafeInvokeAlarmLogDataEvent is called an base and processed

@@ -1,4 +1,4 @@
-Partial Friend Class FENREVELAlarmLog
+Partial Friend Class OASAlarmLog
 
     ''' <summary>
     ''' Imports alarm logging groups from CSV lines. The first line is the header and each later

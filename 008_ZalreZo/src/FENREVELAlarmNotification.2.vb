@@ -1,6 +1,6 @@
 Imports ZalreZo.FENREVELLogs
 Imports ZalreZo.FENREVELRuntime
-Imports ZalreZo.FENREVELAlarmLog
+Imports ZalreZo.OASAlarmLog
 Imports BrateRa
 Imports System.Threading
 Partial Friend Class FENREVELAlarmNotification

@@ -20,16 +20,6 @@ Imports SparkplugBLibrary
 Imports ToolboxVB
 
 Partial Friend Class OASAlarmLog
-    Friend Shared m_LastUsedAlarmDBConfigurationFilePath As String
-
-    Friend Shared m_colAlarmLogThreadInstanceGUIDs As Dictionary(Of String, Object)
-
-    Friend Shared CountOfRemoveAlarmLogBroadcasts As Int64
-    Friend Shared CountOfSafeInvokeAlarmLogDataEvent As Int64
-
-    Friend Shared colAlarmLogHostData As Dictionary(Of String, Object)
-
-    Private Shared alarmLogDataQueue As ConcurrentQueue(Of Object)
 
     Private Shared Sub localSyncRefreshAlarmLogDataWithUser(SecUserName As String, SecPasswordEncrypted As String, NetworkNode_OPCSystemsInstanceGUID As String, LoggingGroup As String, Version As Integer, UseProtobuf As Boolean, localMasterOverride As Boolean)
         Try
@@ -551,11 +541,6 @@ Partial Friend Class OASAlarmLog
         End Try
     End Function
 
-    Friend Shared ReadOnly AlarmLogAlarmsQueued As Counter(Of Long)
-    Friend Shared ReadOnly AlarmLogPacketsDelivered As Counter(Of Long)
-    Friend Shared ReadOnly AlarmLogSubscribersDropped As Counter(Of Long)
-    Friend Shared ReadOnly AlarmLogPacketsPolled As Counter(Of Long)
-    Friend Shared ReadOnly AlarmLogRefreshes As Counter(Of Long)
 
 
 End Class

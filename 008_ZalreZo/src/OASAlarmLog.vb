@@ -1,18 +1,8 @@
 Imports System.Collections.Concurrent
 
 Partial Class OASAlarmLog
-    Friend Shared AlarmDBs As ClassAlarmDBs
 
 
-    ''' <summary>
-    ''' Pending configuration requests, each a ClassNameAndObject carrying an operation name,
-    ''' payload and TransactionID.
-    ''' </summary>
-    Friend Shared m_AlarmDBConfigQueue As ConcurrentQueue(Of Object)
-    ''' <summary>
-    ''' Replies from the configuration worker, keyed by TransactionID.
-    ''' </summary>
-    Friend Shared m_AlarmDBConfigResponses As Dictionary(Of String, Object)
     ''' <summary>
     ''' Builds a new group from DBName and adds it. A False from AddDB gives the "Cannot Add" error
     ''' rather than an exception.

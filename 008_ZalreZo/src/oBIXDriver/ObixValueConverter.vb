@@ -1,5 +1,5 @@
 Imports ZalreZo.oBIXCore
-Imports ClassFENREVELProperties
+Imports ClassOASProperties
 Imports Newtonsoft.Json
 
 Namespace oBIXDriver

@@ -1,7 +1,7 @@
 Imports System.Collections.Concurrent
 Imports System.Threading
 
-Imports ZalreZo.ClassFENREVELProperties
+Imports ZalreZo.ClassOASProperties
 Imports ZalreZo.oBIXCore
 
 Namespace oBIXDriver
