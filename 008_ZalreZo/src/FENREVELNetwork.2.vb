@@ -1,4 +1,4 @@
-Partial Friend Class FENREVELNetwork
+Partial Friend Class OASNetwork
 
     Private Shared Function GetOPCSystemsObject(ByVal ObjectName As String, ByVal ConvertPropertiesVersion As Integer) As Object
 

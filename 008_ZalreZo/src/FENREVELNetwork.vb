@@ -8,14 +8,13 @@ Imports ZalreZo.ModuleCommon
 Imports opcToolbox
 Imports ProtoBuf
 
-Partial Class FENREVELNetwork
+Partial Class OASNetwork
 
     ''' <summary>
     ''' Shared cache of open clients, keyed by the NetworkNode text as passed ("localhost" when
-    ''' empty), so "plc1" and "plc1:58724" are separate entries. It must be assigned before the
-    ''' first call, because SyncLock on Nothing throws.
+    ''' empty), so "plc1" and "plc1:58724" are separate entries.
     ''' </summary>
-    Private Shared colOPCWCF As Dictionary(Of String, Object)
+    Private Shared colOPCWCF As New Dictionary(Of String, Object)
     ''' <summary>
     ''' Returns a client for the node that has just answered a version probe, or Nothing. A cached
     ''' client is probed on every call, and it is rebuilt when the probe throws or when

@@ -40,7 +40,6 @@ Partial Class OASNetwork
     Private Shared m_RemoteSCADAMREs As New Dictionary(Of String, System.Threading.ManualResetEventSlim)
     Friend Shared m_ChartInstanceMREs As New Dictionary(Of String, System.Threading.ManualResetEventSlim)
     Friend Shared m_AlarmInstanceMREs As New Dictionary(Of String, System.Threading.ManualResetEventSlim)
-    Private Shared colOPCWCF As New Dictionary(Of String, Object)
     Private Shared m_DoNotAllowRemoteSCADAToItself As Boolean = False
 
 
