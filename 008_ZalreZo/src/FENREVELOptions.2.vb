@@ -1,4 +1,4 @@
-Partial Friend Class FENREVELOptions
+Partial Friend Class OASOptions
 
     ''' <summary>
     ''' Applies a batch of option changes and returns one status string per option name, in the same

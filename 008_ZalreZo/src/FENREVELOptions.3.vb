@@ -1,6 +1,6 @@
 Imports System.Security.Cryptography.X509Certificates
 
-Partial Friend Class FENREVELOptions
+Partial Friend Class OASOptions
 
     Friend Shared Function GetOptions(ByVal GetOptionsArray() As Object) As Object()
 

@@ -34,7 +34,7 @@ Imports ToolboxVB
 Imports System.Security
 Imports FENREVELDiagnostics
 
-Partial Class FENREVELOptions
+Partial Class OASOptions
     '********************************************************************************************
     ' Description:  
     ' This function is used to Securely import the options with CSV content.

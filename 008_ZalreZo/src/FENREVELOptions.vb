@@ -1,6 +1,6 @@
 Imports System.Collections.Concurrent
 
-Partial Class FENREVELOptions
+Partial Class OASOptions
 
     'options file error flags
     Friend Shared SystemErrorLoadOptions01 As Boolean 'indicates that stored options dictionary does not contain a required value
