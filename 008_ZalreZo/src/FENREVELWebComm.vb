@@ -1,21 +1,21 @@
 Imports BrilaRel.ABFunctions
 Imports FENREVELSecurity
 
-Partial Friend Class FENREVELWebComm
+Partial Friend Class OASWebComm
 
     ''' <summary>
     ''' Tag name to network node, filled the first time a readable tag is requested.
     ''' </summary>
-    Friend Shared m_GetWebClientTagsPreviousTags As Dictionary(Of String, Object)
+    Friend Shared m_GetWebClientTagsPreviousTags As New Dictionary(Of String, Object)
     ''' <summary>
     ''' Remote network node to the UTC time a tag on it was last requested.
     ''' </summary>
-    Friend Shared m_GetWebClientTagsActiveNodes As Dictionary(Of String, Object)
+    Friend Shared m_GetWebClientTagsActiveNodes As New Dictionary(Of String, Object)
     ''' <summary>
     ''' User key to the ClassClientTags object that holds that user's subscriptions.
     ''' </summary>
-    Friend Shared WebClientTagsHashtable As Dictionary(Of String, Object) 'Hold the ClassClientTagsHashtable
-    Private Shared m_NewValuesOnlyClients As Dictionary(Of String, Object) 'Holds the List of the Tags last sent to the Web Client for the NewValuesOnly option
+    Friend Shared WebClientTagsHashtable As New Dictionary(Of String, Object) 'Hold the ClassClientTagsHashtable
+    Private Shared m_NewValuesOnlyClients As New Dictionary(Of String, Object) 'Holds the List of the Tags last sent to the Web Client for the NewValuesOnly option
 
     ''' <summary>
     ''' Returns ClassTagValueQualAndDataType entries keyed by requested tag name. Readable tags

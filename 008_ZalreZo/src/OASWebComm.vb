@@ -30,9 +30,6 @@ Partial Class OASWebComm
         s_WebAlarmMeter.CreateCounter(Of Long)("alarm-rows-merged",
                                                unit:="rows", description:="Superseded rows skipped because a later packet in the same poll had the same alarm")
 
-    Friend Shared m_GetWebClientTagsPreviousTags As New Dictionary(Of String, Object)
-    Friend Shared m_GetWebClientTagsActiveNodes As New Dictionary(Of String, Object)
-    Friend Shared WebClientTagsHashtable As New Dictionary(Of String, Object)
     ''' <summary>
     ''' This is a ConcurrentDictionary so readers can enumerate it without a lock.
     ''' </summary>
@@ -46,7 +43,6 @@ Partial Class OASWebComm
     ''' </summary>
     Private Shared m_NetworkNodesForWebTrend As New Dictionary(Of String, Object) ' Objects
     Private Shared m_NetworkNodesForComm As New Dictionary(Of String, Object) ' Objects
-    Private Shared m_NewValuesOnlyClients As New Dictionary(Of String, Object) ' Objects
 
     Private Shared Sub WebClientTags_ValuesChanged(ByVal values() As Object, ByVal UserNamePasswordKey As String)
 
