@@ -8,7 +8,6 @@ Partial Class FENREVELWriteTagValues
     Friend Shared m_WriteTag_Parameter_Value_Index As Integer
     Private Shared m_SystemErrorSecurityWriteFail01 As Boolean = False
     Private Shared m_SystemErrorWriteTagFailList As Dictionary(Of String, Object) = New Dictionary(Of String, Object)
-    Private Shared m_TagParameterPaths As Dictionary(Of String, Object) = New Dictionary(Of String, Object)
 
     ''' <summary>
     ''' ConcurrentQueue lets callers on any thread enqueue without taking a lock.

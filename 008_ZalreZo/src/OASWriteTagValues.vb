@@ -14,14 +14,14 @@ Imports System.Collections.Concurrent
 Imports Newtonsoft.Json
 Imports Newtonsoft
 
-Partial Friend Class OASWriteTagValues
+Partial Friend Class FENREVELWriteTagValues
 
 
     ''' <summary>
     ''' Cache of parsed tag paths keyed by the tag string exactly as passed in, shared by both
     ''' methods below, so each name is parsed once. Entries are only ever added here.
     ''' </summary>
-    Private Shared m_TagParameterPaths As Dictionary(Of String, Object)
+    Private Shared m_TagParameterPaths As New Dictionary(Of String, Object)
 
     ''' <summary>
     ''' Applies one batch given as parallel arrays, where index i of every array belongs to Tags(i),
