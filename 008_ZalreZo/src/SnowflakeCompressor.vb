@@ -54,7 +54,7 @@ Friend NotInheritable Class SnowflakeCompressor
     ' codec dispatch/JIT cost. No-op when compression is Off.
     Friend Shared Sub Warmup(ByVal Mode As ClassFENREVELProperties.SnowflakeCompressionTypes)
         Try
-            If Mode = ClassFENREVELProperties.SnowflakeCompressionTypes.Off Then Return
+            If Mode = ClassFENREVELProperties.SnowflakeCompressionTypes.None Then Return
             Dim Sample As Byte() = System.Text.Encoding.UTF8.GetBytes(
                 "{""id"":""warmup"",""value"":0,""quality"":true,""timestamp"":""1970-01-01T00:00:00.000Z""}" & vbLf)
             Dim DummyEncoding As String = ""
