@@ -98,7 +98,7 @@ Friend Class SNMPAgentClient
     Friend Shared Function BuildPrivacy(ByVal auth As ClassOASProperties.SNMPAuthProtocols, ByVal authPassword As String, ByVal priv As ClassOASProperties.SNMPPrivProtocols, ByVal privPassword As String) As IPrivacyProvider
         Dim authProvider As IAuthenticationProvider
         Dim privacy As IPrivacyProvider
-        If auth = ClassOASProperties.SNMPAuthProtocols.NoAuth Then
+        If auth = ClassOASProperties.SNMPAuthProtocols.None Then
             authProvider = DefaultAuthenticationProvider.Instance
             privacy = New DefaultPrivacyProvider(authProvider)
         Else
@@ -113,7 +113,7 @@ Friend Class SNMPAgentClient
                 ' Any auth protocol other than the ones listed uses SHA1.
                 Case Else : authProvider = New SHA1AuthenticationProvider(authPwd)
             End Select
-            If priv = ClassOASProperties.SNMPPrivProtocols.NoPriv Then
+            If priv = ClassOASProperties.SNMPPrivProtocols.None Then
                 privacy = New DefaultPrivacyProvider(authProvider)
             Else
                 If privPassword.Length < 8 Then Throw New ArgumentException("SNMPv3 Privacy Password must be at least 8 characters.")

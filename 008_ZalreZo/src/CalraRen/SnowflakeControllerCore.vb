@@ -195,8 +195,8 @@ Friend Class SnowflakeControllerCore
         End If
 
         Dim type As ClassOASProperties.SnowflakeAuthTypes =
-            If(ProgrammaticToken, ClassOASProperties.SnowflakeAuthTypes.ProgrammaticAccessToken,
-                                  ClassOASProperties.SnowflakeAuthTypes.KeyPair)
+            If(ProgrammaticToken, ClassOASProperties.SnowflakeAuthTypes.Programmatic_x_Access_x_Token,
+                                  ClassOASProperties.SnowflakeAuthTypes.Key_x_Pair_x_JWT)
 
         Using Client As New SnowflakeRestClient(Probe.accountIdentifier,
                                                 Probe.accountHostOverride,
