@@ -1,6 +1,6 @@
 Imports System.Globalization
 Imports Microsoft.AspNetCore.Mvc
-Imports OASAlarmLog
+Imports ZalreZo.OASAlarmLog
 
 Namespace CalraRen
 Partial Public Class AlarmAnalyticsControllerCore

@@ -1,5 +1,5 @@
 Imports Microsoft.AspNetCore.Mvc
-Imports OASAlarmLog
+Imports ZalreZo.OASAlarmLog
 
 Namespace CalraRen
 ''' <summary>

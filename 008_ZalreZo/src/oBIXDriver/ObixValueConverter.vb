@@ -1,5 +1,5 @@
 Imports ZalreZo.oBIXCore
-Imports ClassOASProperties
+Imports ZalreZo.ClassOASProperties
 Imports Newtonsoft.Json
 
 Namespace oBIXDriver
