@@ -173,7 +173,7 @@ Namespace BACnetDriver
             Catch ex As Exception
                 ' A rejection means the device refuses the property itself, so reading it index by
                 ' index would be refused too.
-                If BACnetFailure.Classify(ex) = BACnetFailureKind.Rejection Then Throw
+                If BACnetFailure.Classify(ex) = BACnetFailureKind.Rejected Then Throw
                 listFailure = ExceptionDispatchInfo.Capture(ex)
             End Try
             Dim count As UInteger
@@ -476,7 +476,7 @@ Namespace BACnetDriver
                 End If
                 ' A rejected page stops name reads at once, so this page's objects are listed
                 ' without names too. A timeout or cancellation still tries each name on its own.
-                If accessFailure IsNot Nothing AndAlso BACnetFailure.Classify(accessFailure) = BACnetFailureKind.Rejection Then
+                If accessFailure IsNot Nothing AndAlso BACnetFailure.Classify(accessFailure) = BACnetFailureKind.Rejected Then
                     withNames = False
                 End If
                 For Each id In page
@@ -490,7 +490,7 @@ Namespace BACnetDriver
                         Catch ex As Exception
                             ' A rejection stops all remaining name reads. Any other failure leaves
                             ' only this object's name blank.
-                            If BACnetFailure.Classify(ex) = BACnetFailureKind.Rejection Then withNames = False
+                            If BACnetFailure.Classify(ex) = BACnetFailureKind.Rejected Then withNames = False
                         End Try
                     End If
                     ' Objects listed this way never have a description or units.

@@ -807,7 +807,7 @@ Namespace BACnetDriver
                   End If
                   ' The status properties of an object are dispatched before its values of the same poll.
                   For phase = 0 To 1
-                     For Each pv In obj.values
+                     For Each pv As BacnetPropertyValue In obj.values
                         ' Phase 0 takes the status properties, and phase 1 takes the rest.
                         If BACnetValueDispatcher.IsStatusProperty(pv.[property].propertyIdentifier) = (phase = 0) Then
                            ' KeyOf returns Nothing for an array index it can not key, and that
@@ -1081,7 +1081,7 @@ Namespace BACnetDriver
                   If result.values Is Nothing Then
                      Continue For
                   End If
-                  For Each pv In result.values
+                  For Each pv As BacnetPropertyValue In result.values
                      ' Positions are counted from the first entry of the chunk, and an answer for
                      ' another property or outside the chunk is ignored.
                      Dim position As Long = CLng(pv.[property].propertyArrayIndex) - offset

@@ -221,7 +221,7 @@ Namespace BACnetDriver
                     ' A bad entry is delivered with a Nothing value, tag -1 and good = False.
                     Dim reason As String = pending.Reason
                     If pending.Values IsNot Nothing Then
-                        Dim result As BACnetConversionResult = BACnetValueConverter.ToFenrevelValue(pending.Values, reg.TargetType)
+                        Dim result As BACnetConversionResult = BACnetValueConverter.ToOasValue(pending.Values, reg.TargetType)
                         value = result.Value
                         appTag = result.ApplicationTag
                         good = result.Good

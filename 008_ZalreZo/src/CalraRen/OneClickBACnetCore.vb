@@ -139,7 +139,7 @@ Public Class OneClickBACnetCore
 
         Dim response As New Messages.BACnetDeviceList With {.Devices = New List(Of Messages.BACnetDeviceNode)}
         ' discovered is always assigned here, because every failure in the Try returns.
-        For Each device In discovered
+        For Each device As ZalreZo.BACnetDriver.BACnetDiscoveredDevice In discovered
             response.Devices.Add(New Messages.BACnetDeviceNode With {
                 .DeviceInstance = device.DeviceInstance, .Address = device.Address,
                 .VendorId = device.VendorId, .ObjectName = device.ObjectName, .ModelName = device.ModelName})
