@@ -1,6 +1,6 @@
 ' Stands in for Bestcode.MathParser, the expression parser behind calculated tags and alarm-text calculations
 ' (ClassParameter) and the calculation function list of the web configuration (ConfigAppController): the members
-' the engine calls, evaluated by NCalc. Variable names are not case-sensitive, "^" is the power operator, and
+' the engine calls, evaluated by NCalc in Double. Variable names are not case-sensitive, "^" is the power operator, and
 ' AVG, MOVSUM, MOVMIN and MOVMAX return their first argument, the variable into which the engine itself writes
 ' the average or moving value over the time frame given as the second argument.
 Imports System.Globalization
@@ -52,7 +52,7 @@ Namespace Bestcode.MathParser
         ''' <summary>Evaluates Expression with the current variables; throws on a syntax error or an unknown variable.</summary>
         Public Sub Evaluate()
             If m_Parsed Is Nothing Then
-                Dim parsed As New NCalc.Expression(PowerToNCalc(m_Expression), ExpressionOptions.IgnoreCaseAtBuiltInFunctions)
+                Dim parsed As New NCalc.Expression(ToNCalc(m_Expression), ExpressionOptions.IgnoreCaseAtBuiltInFunctions)
                 parsed.CultureInfo = CultureInfo.InvariantCulture
                 AddHandler parsed.EvaluateParameter, Sub(name, args)
                                                          Dim v As Object = Nothing
@@ -82,21 +82,41 @@ Namespace Bestcode.MathParser
             Return BuiltInFunctions.Concat(WindowFunctions).ToArray()
         End Function
 
-        ''' <summary>"^" outside quoted text becomes NCalc's power operator "**".</summary>
-        Private Shared Function PowerToNCalc(expr As String) As String
+        ''' <summary>
+        ''' Outside quoted text, "^" becomes NCalc's power operator "**", and a whole-number literal gets
+        ''' ".0", so that the arithmetic is in Double, as with variables, and does not wrap at Int32.
+        ''' </summary>
+        Private Shared Function ToNCalc(expr As String) As String
             Dim sb As New Text.StringBuilder
             Dim quote As Char = Nothing
-            For Each c As Char In If(expr, "")
+            Dim prev As Char = " "c
+            Dim i As Integer = 0
+            expr = If(expr, "")
+            Do While i < expr.Length
+                Dim c As Char = expr(i)
                 If quote <> Nothing Then
                     If c = quote Then quote = Nothing
                 ElseIf c = """"c OrElse c = "'"c Then
                     quote = c
                 ElseIf c = "^"c Then
                     sb.Append("**")
-                    Continue For
+                    prev = c
+                    i += 1
+                    Continue Do
+                ElseIf Char.IsDigit(c) AndAlso Not (Char.IsLetterOrDigit(prev) OrElse prev = "_"c OrElse prev = "."c) Then
+                    Dim start As Integer = i
+                    Do While i < expr.Length AndAlso Char.IsDigit(expr(i))
+                        i += 1
+                    Loop
+                    sb.Append(expr, start, i - start)
+                    If i >= expr.Length OrElse Not (expr(i) = "."c OrElse expr(i) = "e"c OrElse expr(i) = "E"c) Then sb.Append(".0")
+                    prev = expr(i - 1)
+                    Continue Do
                 End If
                 sb.Append(c)
-            Next
+                prev = c
+                i += 1
+            Loop
             Return sb.ToString()
         End Function
 

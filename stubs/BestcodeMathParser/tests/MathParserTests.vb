@@ -25,6 +25,10 @@ Public Class MathParserTests
         parser.Evaluate()
         Assert.Equal(3.5, parser.ValueAsDouble)
 
+        parser.Expression = "Round(60 * 60 * 24 * 365 * 1000 * Tank1_Level / 7, 2)"
+        parser.Evaluate()
+        Assert.Equal(4505142857.14, parser.ValueAsDouble)
+
         parser.Expression = "if(Tank1_Level > 0, ""Running"", ""Stopped"")"
         parser.Evaluate()
         Assert.Equal("Running", parser.ValueAsString)
