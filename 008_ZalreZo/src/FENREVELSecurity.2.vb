@@ -4,7 +4,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Security.Cryptography
 Imports System.Security.Cryptography.X509Certificates
 
-Partial Friend Class FENREVELSecurity
+Partial Friend Class OASSecurity
 
 #Region "   Securities"
 

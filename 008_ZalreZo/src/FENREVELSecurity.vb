@@ -3,7 +3,7 @@ Option Explicit On
 Imports System.Security.Cryptography
 Imports System.Text
 
-Partial Friend Class FENREVELSecurity
+Partial Friend Class OASSecurity
 	Friend Shared m_SecurityConfigurationFilePath As String = ""
 	Friend Shared SystemErrorsSecurityWriteTags As New Dictionary(Of String, String)
 

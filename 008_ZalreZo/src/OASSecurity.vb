@@ -6,7 +6,6 @@ Imports AutomatedSolutions.ASCommStd
 Imports BrateRa
 
 Partial Friend Class OASSecurity
-    Friend Shared SecurityParameterTypesArray As String()
 
 #Region "Private Methods"
     ''' <summary>
