@@ -12,7 +12,7 @@ Imports ToolboxVB
 Imports AutomatedSolutions
 Imports System.Management
 
-Partial Friend Class FENREVELLicense
+Partial Friend Class OASLicense
 
     ''' <summary>
     ''' Builds the one-line status shown to users. A tag-limit overrun takes priority. The

@@ -6,7 +6,7 @@ Imports ToolboxVB
 Imports System.Xml.XPath
 Imports System.Security.Cryptography
 
-Partial Friend Class FENREVELLicense
+Partial Friend Class OASLicense
 
     Friend Shared Function localSetLicenseInfo2(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal Value As Object) As String()
 
