@@ -6,7 +6,7 @@ Imports Newtonsoft.Json
 Imports System.Text.Json.Serialization
 Imports DataUtilities
 
-Partial Class FENREVELTags
+Partial Class OASTags
 
     ''' <summary>
     ''' Maps each system sub-type to its parameter source one to one. ParameterSourceToSystemSubType

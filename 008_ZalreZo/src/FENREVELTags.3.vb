@@ -1,5 +1,5 @@
 Imports System.Threading
-Partial Class FENREVELTags
+Partial Class OASTags
 
 #Region "Remove Tags"
     Friend Shared Function SecureRemoveTag(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal TagName As String, ByVal ReferenceGroup As String, ByVal CallDirectly As Boolean, ByVal localMasterOverride As Boolean) As String()

@@ -1,5 +1,5 @@
 Imports System.Collections.Concurrent
-Partial Friend Class FENREVELTags
+Partial Friend Class OASTags
 
 #Region "CSV Stuff"
 

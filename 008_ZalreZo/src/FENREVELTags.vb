@@ -1,8 +1,7 @@
 Imports System.Collections.Generic
 Imports System.Collections.Concurrent
-Partial Class FENREVELTags
+Partial Class OASTags
 
-    Friend Shared BaseGroup As ClassGroup
 
     Private Shared ParametersArray As String()
 
@@ -11,14 +10,8 @@ Partial Class FENREVELTags
     Friend Shared AllPossibleParametersForLiveData As String()
     Private Shared ParameterTypesArray As String()
 
-    ''' <summary>
-    ''' 60000 ms is a 60-second limit.
-    ''' </summary>
-    Private Const c_TagGetTagPropertiesTimeoutMs As Integer = 60000
-
     Friend Shared m_LastUsedTagConfigurationFilePath As String
 
-    Friend Shared m_Tags As New Dictionary(Of String, Object)
     ''' <summary>
     ''' Change this through TagSetChanged so every increment is atomic. A plain "+= 1" from another
     ''' thread can lose an update.
@@ -67,7 +60,6 @@ Partial Class FENREVELTags
 
     Friend Shared m_AddTagsAndParametersQueue As New ConcurrentQueue(Of Object)
     Friend Shared m_AddTagsAndParametersResultsHashtable As New Dictionary(Of String, Object)
-    Friend Shared m_TagReferencesForValues As New Dictionary(Of String, Object)
 
     Private Shared m_TagGetTagPropertiesQueue As New ConcurrentQueue(Of Object)
     ''' <summary>
@@ -102,13 +94,6 @@ Partial Class FENREVELTags
     Friend Shared TrackingTags As New Dictionary(Of String, Object)
     Friend Shared TrackTags As Boolean = False
 
-    Friend Shared hashTableOfCentralTimeUpdates As New Dictionary(Of String, Object)
-    Friend Shared hashTableOfQualityTimeUpdates As New Dictionary(Of String, Object)
-    Friend Shared hashTableOfProcessAlarms As New Dictionary(Of String, Object)
-    Friend Shared hashTableOfAVGUpdates As New Dictionary(Of String, Object)
-    Friend Shared hashTableOfDateTimeUpdates As New Dictionary(Of String, Object)
-    Friend Shared hashTableOfTotalUpdates As New Dictionary(Of String, Object)
-    Friend Shared hashTableOfSimulationUpdates As New Dictionary(Of String, Object)
     Friend Shared hashTableOfSystemUpdates As New Dictionary(Of String, Object)
 
     ''' <summary>

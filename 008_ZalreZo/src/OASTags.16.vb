@@ -16,7 +16,7 @@ Partial Friend Class OASTags
     ''' Cache from tag name to the tag's value object (Tag.Value). GetTagValues fills it from
     ''' m_Tags so later requests for the same name take the faster lookup first.
     ''' </summary>
-    Friend Shared m_TagReferencesForValues As Dictionary(Of String, Object)
+    Friend Shared m_TagReferencesForValues As New Dictionary(Of String, Object)
 
     ''' <summary>
     ''' Always requests version 1 in array form, never protobuf. Any exception becomes {"Error",

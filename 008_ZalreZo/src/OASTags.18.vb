@@ -13,9 +13,6 @@ Partial Friend Class OASTags
 #Region "Tag Config"
 
 
-    Friend Shared m_SetTagParameterFromTagParameterConfigQueue As ConcurrentQueue(Of Object)
-    Friend Shared IgnoreTagCSVImportErrors As Boolean
-    Friend Shared m_CSVImportTagPropertyNames As Dictionary(Of String, Object)
 #End Region
 
 #Region "Retrieve Data"

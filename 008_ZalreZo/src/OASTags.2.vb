@@ -13,7 +13,7 @@ Partial Class OASTags
     ''' Keyed by full tag path, as in "Group.SubGroup.Tag". The values are cast to ClassTag. Lookups
     ''' and key snapshots in this file take SyncLock on this dictionary.
     ''' </summary>
-    Friend Shared m_Tags As Dictionary(Of String, Object)
+    Friend Shared m_Tags As New Dictionary(Of String, Object)
 
 #Region "Classic Tags Structures and Code - Base Routines for Tags"
 

@@ -6,15 +6,7 @@ Partial Friend Class OASTags
 
 #Region "Variables"
 
-    Private Shared m_NVQTNewValuesClientList As Dictionary(Of String, Object)
-    Private Shared m_NQNewGroupClientList As Dictionary(Of String, Object)
-    Private Shared m_NVQTLastTimeClientAccessed As Dictionary(Of String, Object)
-    Private Shared m_NewNVQTs As Dictionary(Of String, Object)
-    Private Shared m_GroupQList As Dictionary(Of String, Object)
-    Private Shared m_TagNVQTsQueue As Concurrent.ConcurrentQueue(Of Object)
-    Private Shared m_TagNVQTsResponses As Dictionary(Of String, Object)
 
-    Private Shared m_RootNameGroup As String
 
 #End Region 'Variables
 

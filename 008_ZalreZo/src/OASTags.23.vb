@@ -10,11 +10,6 @@ Partial Friend Class OASTags
     ' *******************************************************************************
 
     ''' <summary>
-    ''' The per-tag Group-column property set.
-    ''' </summary>
-    Friend Shared ReadOnly GroupCSVProperties As String()
-
-    ''' <summary>
     ''' Builds the Group-column header name for a per-tag group level
     ''' (e.g. GroupCSVColumnName(2, "ISA95 Lvl") = "G2 - ISA95 Lvl").
     ''' </summary>

@@ -9,14 +9,12 @@ Imports Avro
 Partial Friend Class OASTags
 
 
-    Friend Shared m_LastUsedTagConfigurationFilePath As String
 
     '************************************************************************************
     '*   Dictionary containing all tags known to the system.
     '*   It is used as a quick way to access a tag via its name.
     '************************************************************************************
 
-    Friend Shared NeedSaveTagFile As Boolean
 
     '************************************************************************************
     '*   Save and Load Tag Configurations

@@ -6,12 +6,6 @@ Imports System.Collections.Concurrent
 
 
 Partial Friend Class OASTags 'instance value for OAS tags that will behave somewhat like the OPCTags object
-    Friend Shared m_TagIDs As Dictionary(Of String, Object)
-    Friend Shared hashTableOfRefreshValues As Dictionary(Of String, Object)
-    Friend Shared m_TagConfigQueue As ConcurrentQueue(Of Object)
-    Friend Shared m_TagConfigResponses As Dictionary(Of String, Object)
-    Friend Shared m_AddTagsAndParametersQueue As ConcurrentQueue(Of Object)
-    Friend Shared m_AddTagsAndParametersResultsHashtable As Dictionary(Of String, Object)
 
 #Region "Get Tag Names"
 

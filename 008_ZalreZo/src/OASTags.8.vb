@@ -4,15 +4,15 @@ Partial Class OASTags
 
     '==============================================================
 
-    Friend Shared hashTableOfCentralTimeUpdates As Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with Top level Central Time)'
-    Friend Shared hashTableOfQualityTimeUpdates As Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with Top level Quality Time)'
-    Friend Shared hashTableOfProcessAlarms As Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with Alarm limits)'
-    Friend Shared hashTableOfAVGUpdates As Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with AVG)'
+    Friend Shared hashTableOfCentralTimeUpdates As New Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with Top level Central Time)'
+    Friend Shared hashTableOfQualityTimeUpdates As New Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with Top level Quality Time)'
+    Friend Shared hashTableOfProcessAlarms As New Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with Alarm limits)'
+    Friend Shared hashTableOfAVGUpdates As New Dictionary(Of String, Object) '(Of Data source path, having updates from DS to HMI with AVG)'
 
-    Friend Shared hashTableOfDateTimeUpdates As Dictionary(Of String, Object) '(Of Datetime path, having updates from DS to HMI with DateTime stamp - for Retentive Value source)'
-    Friend Shared hashTableOfTotalUpdates As Dictionary(Of String, Object) '(Of "TimeString,TagName", means both, Total)'
+    Friend Shared hashTableOfDateTimeUpdates As New Dictionary(Of String, Object) '(Of Datetime path, having updates from DS to HMI with DateTime stamp - for Retentive Value source)'
+    Friend Shared hashTableOfTotalUpdates As New Dictionary(Of String, Object) '(Of "TimeString,TagName", means both, Total)'
 
-    Friend Shared hashTableOfSimulationUpdates As Dictionary(Of String, Object) '(Of "State,TagName" means both )
+    Friend Shared hashTableOfSimulationUpdates As New Dictionary(Of String, Object) '(Of "State,TagName" means both )
 
     ''' <summary>
     ''' Removes each named tag from its group. In runtime it also clears every live value, file

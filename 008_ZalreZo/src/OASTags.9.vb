@@ -9,15 +9,6 @@ Partial Friend Class OASTags
     ''' </summary>
     Private Const c_TagGetTagPropertiesTimeoutMs As Integer = 60000
 
-    Private Shared ParametersArray As String()
-    Private Shared ParameterTypesArray As String()
-    Private Shared m_TagGetTagPropertiesQueue As ConcurrentQueue(Of Object)
-    ''' <summary>
-    ''' One slot per waiting Get Tags call, keyed by its GUID. Entries live only while that call is
-    ''' waiting.
-    ''' </summary>
-    Private Shared ReadOnly m_TagGetTagPropertiesSlots As ConcurrentDictionary(Of String, ClassTagGetTagPropertiesSlot)
-
     ''' <summary>
     ''' Renames a tag by duplicating it under the new path and then removing the old tag. Returns
     ''' {"Error" or "Success", message}.
