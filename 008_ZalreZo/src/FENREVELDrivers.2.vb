@@ -1,7 +1,7 @@
 Imports CallaTec.DriverInterfaces
 
 
-Partial Class FENREVELDrivers
+Partial Class OASDrivers
 
     Friend Shared Function SecureGetCSVDriverInterfaces(SecUserName As String, SecPasswordEncrypted As String, CallDirectly As Boolean) As String()
         Try

@@ -58,7 +58,7 @@ Imports NormeTra.UaBase
 Imports Google.Protobuf
 Imports System.Net.Mail
 
-Partial Class FENREVELDrivers
+Partial Class OASDrivers
 
 #Region "add table to MDB file, import CSV"
 

@@ -1,21 +1,10 @@
 Imports BrilaRel
 
-Partial Friend Class FENREVELDrivers
-    Private Shared m_SystemErrorReturnValues As Boolean
-
-    Private Shared m_SystemErrorGetNames As Boolean
-
-    Friend Const DriverInterfaceConfigResponseTimeoutMs As Integer = 30000
-    Friend Shared m_DriverInterfacesRuntimeAll As New ClassDriverInterfacesAll
+Partial Friend Class OASDrivers
     Friend Shared RuntimeChangedToActive As Boolean = False
-    Friend Shared ADriverPropertyChanged As Boolean = False
-    Friend Shared ADriverInterfaceTagRemoved As Boolean = False
-    Friend Shared ADriverInterfaceDynamicTagChanged As Boolean = False
     Private Shared m_DriverInterfaceConfigResponses As New Dictionary(Of String, Object)
     Private Shared ReadOnly m_DriverInterfaceConfigSignals As New Concurrent.ConcurrentDictionary(Of String, Threading.ManualResetEventSlim)
-    Friend Shared DriverInterfaceTagsToAddToRuntimeDynamic_Hashtable As New Dictionary(Of String, Object)
     Friend Shared ModbusInts As New Dictionary(Of String, Object)
-    Friend Shared DriverInterfacesDoneQueue As New Concurrent.ConcurrentQueue(Of String)
 
     ''' <summary>
     ''' The response is stored before the event is set, so a waiter woken by Set always finds it in

@@ -13,7 +13,7 @@ Partial Friend Class OASDrivers
     ''' Keyed by full tag path, and locked directly. It has to exist before a dynamic add, because
     ''' SyncLock on Nothing throws.
     ''' </summary>
-    Friend Shared DriverInterfaceTagsToAddToRuntimeDynamic_Hashtable As Dictionary(Of String, Object)
+    Friend Shared DriverInterfaceTagsToAddToRuntimeDynamic_Hashtable As New Dictionary(Of String, Object)
 
     ''' <summary>
     ''' Registers a batch of tags with their drivers. TagNames, ReferenceGroups and

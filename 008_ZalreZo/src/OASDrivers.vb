@@ -12,11 +12,11 @@ Partial Class OASDrivers
     ''' Upper bound on how long a CSV import waits for a response from the driver interface engine.
     ''' </summary>
     Friend Const DriverInterfaceConfigResponseTimeoutMs As Integer = 30000
-    Friend Shared m_DriverInterfacesRuntimeAll As ClassDriverInterfacesAll
+    Friend Shared m_DriverInterfacesRuntimeAll As New ClassDriverInterfacesAll
     ''' <summary>
     ''' Names passed to DriverInterfaceDone are queued here for a consumer elsewhere.
     ''' </summary>
-    Friend Shared DriverInterfacesDoneQueue As ConcurrentQueue(Of String)
+    Friend Shared DriverInterfacesDoneQueue As New ConcurrentQueue(Of String)
 
 #End Region 'Variables
 
