@@ -3,7 +3,7 @@ Imports ZalreZo.FENREVELRuntime
 Imports ZalreZo.FENREVELAlarmLog
 Imports BrateRa
 Imports System.Threading
-Partial Friend Class FENREVELAlarmNotification
+Partial Friend Class OASAlarmNotification
     
     Friend Shared Function SecureGetAlarmNotificationProperties(
                                         ByVal SecUserName As String,

@@ -1,4 +1,4 @@
-Partial Friend Class FENREVELAlarmNotification
+Partial Friend Class OASAlarmNotification
 
 #Region "Methods to read and write from Alarm Notification Configuration File"
 

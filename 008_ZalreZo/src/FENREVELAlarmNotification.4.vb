@@ -3,7 +3,7 @@ Option Explicit On
 
 Imports Newtonsoft.Json.Linq
 
-Partial Class FENREVELAlarmNotification
+Partial Class OASAlarmNotification
 
     ''' <summary>
     ''' Maps generic webhook Format enum to a stable text label for CSV export

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Information related to a Class Alarm Notification
 ''' </summary>
-Partial Friend Class FENREVELAlarmNotification
+Partial Friend Class OASAlarmNotification
 
 
     ''' <summary>

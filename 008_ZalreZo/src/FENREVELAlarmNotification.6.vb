@@ -1,6 +1,6 @@
 Imports System.Threading
 
-Partial Friend Class FENREVELAlarmNotification
+Partial Friend Class OASAlarmNotification
 #Region "Test E-Mail"
     ''' <summary>
     ''' Returns {"Error", message} on refusal or failure, otherwise whatever the local call returns,

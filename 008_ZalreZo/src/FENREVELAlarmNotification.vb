@@ -1,8 +1,7 @@
 Option Explicit On
 Option Strict On
 
-Partial Friend Class FENREVELAlarmNotification
-    Friend Shared AlarmNotifications As ClassAlarmNotifications
+Partial Friend Class OASAlarmNotification
 
 #Region "Secure RemoveAlarmNotifications"
 

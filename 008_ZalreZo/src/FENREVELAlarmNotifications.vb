@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Runtime.Serialization.Formatters.Binary
 
-Partial Friend Class FENREVELAlarmNotification
+Partial Friend Class OASAlarmNotification
 
     ''' <summary>
     ''' Set only after a successful save or load.

@@ -5,7 +5,6 @@ Partial Friend Class OASAlarmNotification
     ''' "Error" pair is returned.
     ''' </summary>
     Friend Shared AlarmNotifications As ClassAlarmNotifications
-    Friend Shared m_LastUsedAlarmNotificationConfigurationFilePath As String
     Friend Shared m_LoadDefaultAlarmNotificationConfiguration As Boolean = True
     Friend Shared m_AlarmNotificationConfigurationFilePath As String = "\DemoFiles" & System.IO.Path.DirectorySeparatorChar & "DemoAlarms.AlarmNotification"
 
