@@ -12,7 +12,7 @@ Imports BACnet
 Imports CIPLibrary
 Imports NModbus
 
-Partial Class FENREVELRecipes
+Partial Class OASRecipes
 
     '<summary>
     'Get Recipe Parameters for a Specific Recipe Name

@@ -1,7 +1,7 @@
 Imports System.Collections.Concurrent
 Imports System.Threading
 
-Partial Class FENREVELRecipes
+Partial Class OASRecipes
     Inherits Object
 
     ''' <summary>

@@ -2,7 +2,6 @@ Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Xml.Serialization
 
 Partial Class OASRecipes
-    Friend Shared m_LastUsedRecipeConfigurationFilePath As String
 
     '-----------------------------------------------------------------------------------------------
     ' Save Recipe Configuration Process

@@ -2,9 +2,6 @@ Imports System.Collections.Concurrent
 
 Partial Friend Class OASRecipes
 
-    Friend Shared m_ProcessRecipeShouldBeRunning As Boolean
-    Friend Shared m_ProcessRecipeCount As Integer
-    Private Shared m_InProcessRecipeMaster As Boolean
 
     Private Shared Sub ProcessRecipeMaster(state As Object)
         Dim localArrayOfResults() As Object
@@ -50,7 +47,6 @@ Partial Friend Class OASRecipes
 
     End Sub
 
-    Private Shared m_RecipeDataReturnedQueue As ConcurrentQueue(Of Object)
 
     Friend Shared Sub SetRecipeDataToReturn(localArrayOfResults As Object())
 

@@ -2,9 +2,6 @@ Imports System.Collections.Concurrent
 
 Partial Friend Class OASRecipes
 
-    Friend Shared Recipes As ClassRecipes
-    Private Shared m_RecipeConfigQueue As ConcurrentQueue(Of Object)
-    Private Shared m_RecipeConfigResponses As Dictionary(Of String, Object)
 
 #Region " untested "
 
