@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports Newtonsoft.Json
 
-Partial Friend Class FENREVELReports
+Partial Friend Class OASReports
 
     Private Shared Function localSaveReportConfiguration(ConfigurationFilePath As String) As String()
         Dim response(1) As String

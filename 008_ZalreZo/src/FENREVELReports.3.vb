@@ -1,4 +1,4 @@
-Partial Class FENREVELReports
+Partial Class OASReports
     ''' <summary>
     ''' Imports report definitions from CSV lines: the first element of ReportStrings is the header,
     ''' and each later element is one report. Missing reports are created, then every recognised

@@ -12,19 +12,13 @@ Imports ToolboxVB.SecurityVB
 Imports ToolboxVB.TrendingVB
 Imports ToolboxVB.TypeConversionVB
 
-Partial Class FENREVELReports
+Partial Class OASReports
 
     Friend Shared m_LoadDefaultReportConfiguration As Boolean
 
     Friend Shared m_ReportConfigurationFilePath As String = ""
 
     Friend Shared m_LastUsedReportConfigurationFilePath As String
-
-    ''' <summary>
-    ''' Every local function goes through this collection. If it is Nothing, calls throw, are
-    ''' caught, and return an error array.
-    ''' </summary>
-    Friend Shared Reports As ClassReports
 
     ''' <summary>
     ''' This is filled only by SetParameterStrings, and each index holds one fixed parameter name.

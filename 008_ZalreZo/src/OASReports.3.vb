@@ -470,7 +470,6 @@ Partial Class OASReports
             Return ReturnValues
         End Try
     End Function
-    Private Shared ReportParameterTypesArray As String()
 
     Friend Shared Function SecureGetReportProperties(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal GroupName As String, _
                                                      ByVal Version As Integer, ByVal CallDirectly As Boolean,
