@@ -177,7 +177,7 @@ Partial Public Class ClassMQTTChannel_45
                     End If
 
                     'Set MQTT Options for SSL
-                    Dim tlsOptions2 As MQTTnet.Client.MqttClientTlsOptions = New MQTTnet.Client.MqttClientTlsOptions
+                    Dim tlsOptions2 As MqttClientTlsOptions = New MqttClientTlsOptions
                     ' Any TLS setting not listed leaves SslProtocols.None, which lets the
                     ' operating system choose the protocol.
                     Dim SSLProtocol As System.Security.Authentication.SslProtocols
@@ -201,7 +201,7 @@ Partial Public Class ClassMQTTChannel_45
                             certificates.Add(Me.m_serverCert)
                         End If
 
-                        Dim optionsTLS As New MQTTnet.Client.MqttClientTlsOptionsBuilder()
+                        Dim optionsTLS As New MqttClientTlsOptionsBuilder()
                         optionsTLS.UseTls(True)
                         optionsTLS.WithClientCertificates(certificates)
                         optionsTLS.WithCertificateValidationHandler(AddressOf Me.certValidate)
@@ -214,7 +214,7 @@ Partial Public Class ClassMQTTChannel_45
                         tlsOptions2 = optionsTLS.Build
                     Else
 
-                        tlsOptions2 = New MQTTnet.Client.MqttClientTlsOptions
+                        tlsOptions2 = New MqttClientTlsOptions
                         tlsOptions2.UseTls = True
                         tlsOptions2.SslProtocol = SSLProtocol
                         tlsOptions2.AllowUntrustedCertificates = Me.m_AllowInvalidCertificate 'Will allow self-signed certificates
@@ -226,7 +226,7 @@ Partial Public Class ClassMQTTChannel_45
 
                     ' The configured session expiry applies only to plain MQTT. For Sparkplug B it
                     ' is overwritten with 0 further down.
-                    Dim optionsMQTT2 As MQTTnet.Client.MqttClientOptionsBuilder = New MqttClientOptionsBuilder _
+                    Dim optionsMQTT2 As MqttClientOptionsBuilder = New MqttClientOptionsBuilder() _
                     .WithClientId(Me.m_ClientID) _
                     .WithTcpServer(IPAddress, Port) _
                     .WithTlsOptions(tlsOptions2) _
@@ -358,7 +358,7 @@ Partial Public Class ClassMQTTChannel_45
 
                     ' The non-TLS branch repeats the Sparkplug will setup of the TLS branch. A
                     ' change to one must be made in both.
-                    Dim optionsMQTT As MQTTnet.Client.MqttClientOptionsBuilder = New MqttClientOptionsBuilder _
+                    Dim optionsMQTT As MqttClientOptionsBuilder = New MqttClientOptionsBuilder() _
                     .WithClientId(Me.m_ClientID) _
                     .WithTcpServer(IPAddress, Port) _
                     .WithCredentials(Me.m_UserName, Me.m_Password) _
@@ -484,7 +484,7 @@ Partial Public Class ClassMQTTChannel_45
                 End If
 
                 ' Create the client.
-                Me.m_client = New MqttFactory().CreateManagedMqttClient
+                Me.m_client = New MqttClientFactory().CreateManagedMqttClient
                 ' Register callback - when the
                 ' client receives a message.
                 ' Set up handler for incoming messages

@@ -500,7 +500,7 @@ Public Class ClassMQTTServer
 
             ' We build the MQTT server itself here. This is done so that we can stop / restart it etc as well as add its start / stop status etc
             'Otherwise the server can't be control any time after it is given the order to start.
-            MqttServer = New MqttFactory().CreateMqttServer(LocOptions)
+            MqttServer = New MqttServerFactory().CreateMqttServer(LocOptions)
             ' This is the sender id of injected messages. The validator and interceptors use
             ' it to recognise this service's own traffic.
             m_BrokerIdUsed = OASMQTTBrokerID & "_" & InstanceGUID
@@ -1419,7 +1419,7 @@ Public Class ClassMQTTServer
 
             ' A missing payload is logged. If the client is known, it is still queued below as
             ' a write of Nothing.
-            If args.ApplicationMessage.Payload Is Nothing Then
+            If args.ApplicationMessage.Payload.IsEmpty Then
                 values(0) = Nothing
                 m_SystemErrorMessageReceived = True
                 Call LogSystemErrorWithStack(0, True, "Service", "MQTT Broker", "Message Received", 1, "Empty Payload ", False, False, "", New System.Diagnostics.StackFrame(0, True))
@@ -3616,7 +3616,7 @@ Public Class ClassMQTTServer
                 ' as a retained value.
                 Dim LocRetained As New MqttApplicationMessage With {
                     .Topic = LocLast.Topic,
-                    .PayloadSegment = LocLast.PayloadSegment,
+                    .Payload = LocLast.Payload,
                     .QualityOfServiceLevel = LocLast.QualityOfServiceLevel,
                     .ContentType = LocLast.ContentType,
                     .PayloadFormatIndicator = LocLast.PayloadFormatIndicator,

@@ -30,7 +30,7 @@ Partial Public Class ClassMQTTChannel_45
         Await m_client.EnqueueAsync(message)
 
         If FENREVELLogs.m_LogTransactionsMQTT Then
-            FENREVELLogs.LogCustomString("Driver-" & m_Name, "Published payload: " & vbCrLf & Encoding.UTF8.GetString(message.PayloadSegment))
+            FENREVELLogs.LogCustomString("Driver-" & m_Name, "Published payload: " & vbCrLf & message.ConvertPayloadToString())
         End If
 
     End Function
