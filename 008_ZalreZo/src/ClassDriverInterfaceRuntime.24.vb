@@ -459,7 +459,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                 ' The channel object is kept after Shutdown and reused here when MQTT or Sparkplug
                 ' B is enabled again.
                 If m_MQTTChannel Is Nothing Then
-                    m_MQTTChannel = New ClassMQTTChannel(m_Name, Me)
+                    m_MQTTChannel = New ClassMQTTChannel_45(m_Name, Me)
                 End If
                 m_MQTTChannel.UpdateDriverInterfaceInfo(DriverInfo)
                 m_PreviousMQTT = True
