@@ -35,6 +35,8 @@ Public Class ClassDataRoute
     <NonSerialized()> Private m_DelayedWrites As New List(Of ClassDelayedWrite)
     <NonSerialized()> Private m_RouteCount As Long = 0
     <NonSerialized()> Private m_LastWrittenValues As New Dictionary(Of String, Object)
+    ''' <summary>Destinations written by a Destination_x_Change route whose new value has not come back yet.</summary>
+    <NonSerialized()> Private m_AwaitingDestinations As New HashSet(Of String)
     <NonSerialized()> Private m_SystemErrorProcess1 As Boolean
     <NonSerialized()> Private m_SystemErrorWrite2 As Boolean
 
@@ -90,6 +92,7 @@ Public Class ClassDataRoute
         If m_ChangedSources Is Nothing Then m_ChangedSources = New HashSet(Of String)
         If m_DelayedWrites Is Nothing Then m_DelayedWrites = New List(Of ClassDelayedWrite)
         If m_LastWrittenValues Is Nothing Then m_LastWrittenValues = New Dictionary(Of String, Object)
+        If m_AwaitingDestinations Is Nothing Then m_AwaitingDestinations = New HashSet(Of String)
         If m_DataRouteFields Is Nothing Then m_DataRouteFields = Array.Empty(Of ClassDataRouteField)()
         m_TagsHaveChanged = True
     End Sub
@@ -278,6 +281,7 @@ Public Class ClassDataRoute
                     m_TagsHaveChanged = True
                     m_Values.Clear()
                     m_ChangedSources.Clear()
+                    m_AwaitingDestinations.Clear()
                     m_LastEventValue = Nothing
                     m_EventFired = False
                     m_LastRouteTime = Date.MinValue
@@ -333,6 +337,7 @@ Public Class ClassDataRoute
                     Dim Previous As ClassTagAndValue = Nothing
                     Dim HadPrevious As Boolean = m_Values.TryGetValue(Item.TagName, Previous)
                     m_Values(Item.TagName) = Item
+                    m_AwaitingDestinations.Remove(Item.TagName)
 
                     If Item.TagName = m_TagForEventDrivenRoute AndAlso Item.Quality Then
                         Dim NewState As Boolean
@@ -401,8 +406,10 @@ Public Class ClassDataRoute
                                 Route = Field.UseSourceTag AndAlso m_ChangedSources.Contains(Field.SourceTag)
                             Case ClassOASProperties.RouteTypes.Destination_x_Change
                                 Dim Destination As ClassTagAndValue = Nothing
-                                If m_Values.TryGetValue(Field.DestinationTag, Destination) AndAlso Destination.Quality Then
+                                ' After a write the destination is left alone until its new value comes back.
+                                If Not m_AwaitingDestinations.Contains(Field.DestinationTag) AndAlso m_Values.TryGetValue(Field.DestinationTag, Destination) AndAlso Destination.Quality Then
                                     Route = Not ValuesEqual(Destination.Value, RouteValue)
+                                    If Route Then m_AwaitingDestinations.Add(Field.DestinationTag)
                                 End If
                         End Select
                         If Route Then

@@ -58,7 +58,7 @@ Friend NotInheritable Class MessageSchemaLibrary
             Result.RecordName = If(Parsed.Value(Of String)("name"), "")
             Dim Fields As JArray = TryCast(Parsed("fields"), JArray)
             Result.FieldCount = If(Fields Is Nothing, 0, Fields.Count)
-            Avro.Schema.Parse(Result.Schema)
+            If Not TypeOf Avro.Schema.Parse(Result.Schema) Is Avro.RecordSchema Then Result.ErrorText = "The schema is not an AVRO record schema." : Return Result
             Dim Analysis As MessageSchemaAnalysis = MessageSchemaAnalysis.Get(Result.Schema, Result.Mappings)
             Result.ManyTags = Analysis.HasTagCollections
             Result.ErrorText = Analysis.SaveError()
@@ -146,7 +146,10 @@ Friend NotInheritable Class MessageSchemaLibrary
                     Return False
                 End If
                 Try
-                    Avro.Schema.Parse(Schema)
+                    If Not TypeOf Avro.Schema.Parse(Schema) Is Avro.RecordSchema Then
+                        ErrorText = "The schema is not an AVRO record schema."
+                        Return False
+                    End If
                 Catch ex As Exception
                     ErrorText = "The schema is not a valid AVRO schema: " & ex.Message
                     Return False
