@@ -5,31 +5,31 @@ Imports System.Threading
 ''' <summary>
 ''' The values of the system data sources: this process (CPU, memory, threads, handles, GC,
 ''' uptime), the machine (CPU, memory, uptime, process count), its network interfaces and its
-''' disks. A one-second timer, started by StartSampling, takes the rates and percentages; the
+''' disks, for the system data sources and the system info page. A one-second timer, started by StartSampling, takes the rates and percentages; the
 ''' other values are read when asked for.
 ''' </summary>
-Friend NotInheritable Class ModuleSystemCounters
+Friend Module ModuleSystemCounters
 
-    Private Shared ReadOnly m_Lock As New Object
-    Private Shared m_Timer As Timer
-    Private Shared ReadOnly m_Process As Process = Process.GetCurrentProcess()
+    Private ReadOnly m_Lock As New Object
+    Private m_Timer As Timer
+    Private ReadOnly m_Process As Process = Process.GetCurrentProcess()
 
-    Private Shared m_CpuPercent As Double
-    Private Shared m_ProcessCpuPercent As Double
-    Private Shared m_NetworkReceivedKbps As Double
-    Private Shared m_NetworkSentKbps As Double
-    Private Shared m_NetworkErrorsPerSec As Double
+    Private m_CpuPercent As Double
+    Private m_ProcessCpuPercent As Double
+    Private m_NetworkReceivedKbps As Double
+    Private m_NetworkSentKbps As Double
+    Private m_NetworkErrorsPerSec As Double
 
-    Private Shared m_LastSampleTime As Date = Date.MinValue
-    Private Shared m_LastProcessCpu As TimeSpan
-    Private Shared m_LastSystemIdle As Long = -1
-    Private Shared m_LastSystemTotal As Long = -1
-    Private Shared m_LastBytesReceived As Long = -1
-    Private Shared m_LastBytesSent As Long = -1
-    Private Shared m_LastErrors As Long = -1
+    Private m_LastSampleTime As Date = Date.MinValue
+    Private m_LastProcessCpu As TimeSpan
+    Private m_LastSystemIdle As Long = -1
+    Private m_LastSystemTotal As Long = -1
+    Private m_LastBytesReceived As Long = -1
+    Private m_LastBytesSent As Long = -1
+    Private m_LastErrors As Long = -1
 
     ''' <summary>Starts the sampling timer once; later calls do nothing.</summary>
-    Friend Shared Sub StartSampling()
+    Friend Sub StartSampling()
         SyncLock m_Lock
             If m_Timer IsNot Nothing Then Exit Sub
             Sample(Nothing)
@@ -37,7 +37,7 @@ Friend NotInheritable Class ModuleSystemCounters
         End SyncLock
     End Sub
 
-    Private Shared Sub Sample(ByVal state As Object)
+    Private Sub Sample(ByVal state As Object)
         SyncLock m_Lock
             Try
                 Dim SampleTime As Date = Date.UtcNow
@@ -89,11 +89,11 @@ Friend NotInheritable Class ModuleSystemCounters
     End Structure
 
     <DllImport("kernel32.dll", SetLastError:=True)>
-    Private Shared Function GetSystemTimes(ByRef IdleTime As FILETIME, ByRef KernelTime As FILETIME, ByRef UserTime As FILETIME) As Boolean
+    Private Function GetSystemTimes(ByRef IdleTime As FILETIME, ByRef KernelTime As FILETIME, ByRef UserTime As FILETIME) As Boolean
     End Function
 
     ''' <summary>Idle and total CPU time of the machine since boot: /proc/stat on Linux, GetSystemTimes on Windows.</summary>
-    Private Shared Function TryReadSystemCpuTimes(ByRef Idle As Long, ByRef Total As Long) As Boolean
+    Private Function TryReadSystemCpuTimes(ByRef Idle As Long, ByRef Total As Long) As Boolean
         Try
             If RuntimeInformation.IsOSPlatform(OSPlatform.Linux) Then
                 For Each Line As String In IO.File.ReadLines("/proc/stat")
@@ -122,7 +122,7 @@ Friend NotInheritable Class ModuleSystemCounters
         Return False
     End Function
 
-    Private Shared Sub ReadNetworkTotals(ByRef Received As Long, ByRef Sent As Long, ByRef Errors As Long)
+    Private Sub ReadNetworkTotals(ByRef Received As Long, ByRef Sent As Long, ByRef Errors As Long)
         For Each Nic As NetworkInterface In NetworkInterface.GetAllNetworkInterfaces()
             If Nic.NetworkInterfaceType = NetworkInterfaceType.Loopback Then Continue For
             Try
@@ -140,7 +140,7 @@ Friend NotInheritable Class ModuleSystemCounters
     End Sub
 
     ''' <summary>MemTotal and MemAvailable of /proc/meminfo, else the GC's view of physical memory.</summary>
-    Private Shared Sub ReadMemory(ByRef TotalBytes As Double, ByRef AvailableBytes As Double)
+    Private Sub ReadMemory(ByRef TotalBytes As Double, ByRef AvailableBytes As Double)
         Try
             If IO.File.Exists("/proc/meminfo") Then
                 Dim Found As Integer = 0
@@ -159,76 +159,76 @@ Friend NotInheritable Class ModuleSystemCounters
         AvailableBytes = Math.Max(0, Info.TotalAvailableMemoryBytes - Info.MemoryLoadBytes)
     End Sub
 
-    Friend Shared ReadOnly Property CpuPercent As Double
+    Friend ReadOnly Property CpuPercent As Double
         Get
             Return m_CpuPercent
         End Get
     End Property
 
-    Friend Shared ReadOnly Property ProcessCpuPercent As Double
+    Friend ReadOnly Property ProcessCpuPercent As Double
         Get
             Return m_ProcessCpuPercent
         End Get
     End Property
 
-    Friend Shared ReadOnly Property WorkingSetMB As Double
+    Friend ReadOnly Property WorkingSetMB As Double
         Get
             Return Environment.WorkingSet / 1048576.0
         End Get
     End Property
 
-    Friend Shared ReadOnly Property PrivateBytesMB As Double
+    Friend ReadOnly Property PrivateBytesMB As Double
         Get
             m_Process.Refresh()
             Return m_Process.PrivateMemorySize64 / 1048576.0
         End Get
     End Property
 
-    Friend Shared ReadOnly Property ManagedHeapMB As Double
+    Friend ReadOnly Property ManagedHeapMB As Double
         Get
             Return GC.GetTotalMemory(False) / 1048576.0
         End Get
     End Property
 
-    Friend Shared ReadOnly Property ThreadCount As Double
+    Friend ReadOnly Property ThreadCount As Double
         Get
             m_Process.Refresh()
             Return m_Process.Threads.Count
         End Get
     End Property
 
-    Friend Shared ReadOnly Property HandleCount As Double
+    Friend ReadOnly Property HandleCount As Double
         Get
             m_Process.Refresh()
             Return m_Process.HandleCount
         End Get
     End Property
 
-    Friend Shared ReadOnly Property GCGen0 As Double
+    Friend ReadOnly Property GCGen0 As Double
         Get
             Return GC.CollectionCount(0)
         End Get
     End Property
 
-    Friend Shared ReadOnly Property GCGen1 As Double
+    Friend ReadOnly Property GCGen1 As Double
         Get
             Return GC.CollectionCount(1)
         End Get
     End Property
 
-    Friend Shared ReadOnly Property GCGen2 As Double
+    Friend ReadOnly Property GCGen2 As Double
         Get
             Return GC.CollectionCount(2)
         End Get
     End Property
 
-    Friend Shared ReadOnly Property UptimeSeconds As Double
+    Friend ReadOnly Property UptimeSeconds As Double
         Get
             Return (Date.Now - m_Process.StartTime).TotalSeconds
         End Get
     End Property
 
-    Friend Shared ReadOnly Property MemoryTotalMB As Double
+    Friend ReadOnly Property MemoryTotalMB As Double
         Get
             Dim Total, Available As Double
             ReadMemory(Total, Available)
@@ -236,7 +236,7 @@ Friend NotInheritable Class ModuleSystemCounters
         End Get
     End Property
 
-    Friend Shared ReadOnly Property MemoryAvailableMB As Double
+    Friend ReadOnly Property MemoryAvailableMB As Double
         Get
             Dim Total, Available As Double
             ReadMemory(Total, Available)
@@ -244,7 +244,7 @@ Friend NotInheritable Class ModuleSystemCounters
         End Get
     End Property
 
-    Friend Shared ReadOnly Property MemoryUsedMB As Double
+    Friend ReadOnly Property MemoryUsedMB As Double
         Get
             Dim Total, Available As Double
             ReadMemory(Total, Available)
@@ -252,7 +252,7 @@ Friend NotInheritable Class ModuleSystemCounters
         End Get
     End Property
 
-    Friend Shared ReadOnly Property MemoryUsedPercent As Double
+    Friend ReadOnly Property MemoryUsedPercent As Double
         Get
             Dim Total, Available As Double
             ReadMemory(Total, Available)
@@ -261,13 +261,13 @@ Friend NotInheritable Class ModuleSystemCounters
         End Get
     End Property
 
-    Friend Shared ReadOnly Property SystemUptimeSeconds As Double
+    Friend ReadOnly Property SystemUptimeSeconds As Double
         Get
             Return Environment.TickCount64 / 1000.0
         End Get
     End Property
 
-    Friend Shared ReadOnly Property ProcessCount As Double
+    Friend ReadOnly Property ProcessCount As Double
         Get
             Dim Processes As Process() = Process.GetProcesses()
             For Each P As Process In Processes
@@ -277,46 +277,47 @@ Friend NotInheritable Class ModuleSystemCounters
         End Get
     End Property
 
-    Friend Shared ReadOnly Property NetworkReceivedKbps As Double
+    Friend ReadOnly Property NetworkReceivedKbps As Double
         Get
             Return m_NetworkReceivedKbps
         End Get
     End Property
 
-    Friend Shared ReadOnly Property NetworkSentKbps As Double
+    Friend ReadOnly Property NetworkSentKbps As Double
         Get
             Return m_NetworkSentKbps
         End Get
     End Property
 
-    Friend Shared ReadOnly Property NetworkErrorsPerSec As Double
+    Friend ReadOnly Property NetworkErrorsPerSec As Double
         Get
             Return m_NetworkErrorsPerSec
         End Get
     End Property
 
     ''' <summary>1 when a network interface other than loopback is up, else 0.</summary>
-    Friend Shared ReadOnly Property NetworkAvailable As Double
+    Friend ReadOnly Property NetworkAvailable As Double
         Get
             Return If(NetworkInterface.GetIsNetworkAvailable(), 1.0, 0.0)
         End Get
     End Property
 
-    ''' <summary>
-    ''' Free and total bytes of a drive given as ClassParameterSystemTag.SystemDriveTypes (0 = C):
-    ''' on Windows the drive letter, elsewhere only 0, the root file system "/".
-    ''' </summary>
-    Friend Shared Function TryGetDiskForDrive(ByVal DriveIndex As Integer, ByRef FreeBytes As Long, ByRef TotalBytes As Long) As Boolean
+    ''' <summary>The root paths of the ready fixed volumes, e.g. "C:\" or "/".</summary>
+    Friend Function GetVolumeNames() As List(Of String)
+        Dim Names As New List(Of String)
+        For Each Drive As IO.DriveInfo In IO.DriveInfo.GetDrives()
+            Try
+                If Drive.IsReady AndAlso Drive.DriveType = IO.DriveType.Fixed AndAlso Drive.TotalSize > 0 Then Names.Add(Drive.RootDirectory.FullName)
+            Catch
+            End Try
+        Next
+        Return Names
+    End Function
+
+    ''' <summary>Free (available to this process) and total bytes of the volume holding the path.</summary>
+    Friend Function TryGetDisk(ByVal Volume As String, ByRef FreeBytes As Long, ByRef TotalBytes As Long) As Boolean
         Try
-            Dim Root As String
-            If RuntimeInformation.IsOSPlatform(OSPlatform.Windows) Then
-                Root = ChrW(AscW("C"c) + DriveIndex) & ":\"
-            ElseIf DriveIndex = 0 Then
-                Root = "/"
-            Else
-                Return False
-            End If
-            Dim Drive As New IO.DriveInfo(Root)
+            Dim Drive As New IO.DriveInfo(Volume)
             If Not Drive.IsReady Then Return False
             FreeBytes = Drive.AvailableFreeSpace
             TotalBytes = Drive.TotalSize
@@ -326,4 +327,14 @@ Friend NotInheritable Class ModuleSystemCounters
         End Try
     End Function
 
-End Class
+    ''' <summary>
+    ''' Free and total bytes of a drive given as ClassParameterSystemTag.SystemDriveTypes (0 = C):
+    ''' on Windows the drive letter, elsewhere only 0, the root file system "/".
+    ''' </summary>
+    Friend Function TryGetDiskForDrive(ByVal DriveIndex As Integer, ByRef FreeBytes As Long, ByRef TotalBytes As Long) As Boolean
+        If RuntimeInformation.IsOSPlatform(OSPlatform.Windows) Then Return TryGetDisk(ChrW(AscW("C"c) + DriveIndex) & ":\", FreeBytes, TotalBytes)
+        If DriveIndex = 0 Then Return TryGetDisk("/", FreeBytes, TotalBytes)
+        Return False
+    End Function
+
+End Module

@@ -380,7 +380,7 @@ Namespace CalraRen
                 .memoryTotalMB = Math.Round(MemoryTotalMB, 0),
                 .memoryAvailableMB = Math.Round(MemoryAvailableMB, 0),
                 .systemUptimeSeconds = Math.Round(SystemUptimeSeconds, 0),
-                .processCount = ProcessCount,
+                .processCount = ModuleSystemCounters.ProcessCount,
                 .process = New With {
                     .cpuPercent = Math.Round(ProcessCpuPercent, 1),
                     .workingSetMB = Math.Round(WorkingSetMB, 0),
