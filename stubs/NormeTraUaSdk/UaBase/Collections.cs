@@ -1,0 +1,422 @@
+// Stand-in for the OPC UA SDK base's generated collection types (ListOfX): lists that convert
+// to and from arrays.
+using System;
+using System.Collections.Generic;
+
+namespace NormeTra.UaBase
+{
+    public partial class StringCollection : List<string>, ICloneable
+    {
+        public StringCollection() { }
+        public StringCollection(int capacity) : base(capacity) { }
+        public StringCollection(IEnumerable<string> values) : base(values ?? Array.Empty<string>()) { }
+        public static implicit operator StringCollection(string[] values) => new StringCollection(values);
+        public static explicit operator string[](StringCollection values) => values?.ToArray();
+        public object Clone() { var c = new StringCollection(Count); foreach (var v in this) c.Add((string)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class ByteStringCollection : List<byte[]>, ICloneable
+    {
+        public ByteStringCollection() { }
+        public ByteStringCollection(int capacity) : base(capacity) { }
+        public ByteStringCollection(IEnumerable<byte[]> values) : base(values ?? Array.Empty<byte[]>()) { }
+        public static implicit operator ByteStringCollection(byte[][] values) => new ByteStringCollection(values);
+        public static explicit operator byte[][](ByteStringCollection values) => values?.ToArray();
+        public object Clone() { var c = new ByteStringCollection(Count); foreach (var v in this) c.Add((byte[])TypeUtils.Clone(v)); return c; }
+    }
+    public partial class VariantCollection : List<Variant>, ICloneable
+    {
+        public VariantCollection() { }
+        public VariantCollection(int capacity) : base(capacity) { }
+        public VariantCollection(IEnumerable<Variant> values) : base(values ?? Array.Empty<Variant>()) { }
+        public static implicit operator VariantCollection(Variant[] values) => new VariantCollection(values);
+        public static explicit operator Variant[](VariantCollection values) => values?.ToArray();
+        public object Clone() { var c = new VariantCollection(Count); foreach (var v in this) c.Add((Variant)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class StatusCodeCollection : List<StatusCode>, ICloneable
+    {
+        public StatusCodeCollection() { }
+        public StatusCodeCollection(int capacity) : base(capacity) { }
+        public StatusCodeCollection(IEnumerable<StatusCode> values) : base(values ?? Array.Empty<StatusCode>()) { }
+        public static implicit operator StatusCodeCollection(StatusCode[] values) => new StatusCodeCollection(values);
+        public static explicit operator StatusCode[](StatusCodeCollection values) => values?.ToArray();
+        public object Clone() { var c = new StatusCodeCollection(Count); foreach (var v in this) c.Add((StatusCode)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class DiagnosticInfoCollection : List<DiagnosticInfo>, ICloneable
+    {
+        public DiagnosticInfoCollection() { }
+        public DiagnosticInfoCollection(int capacity) : base(capacity) { }
+        public DiagnosticInfoCollection(IEnumerable<DiagnosticInfo> values) : base(values ?? Array.Empty<DiagnosticInfo>()) { }
+        public static implicit operator DiagnosticInfoCollection(DiagnosticInfo[] values) => new DiagnosticInfoCollection(values);
+        public static explicit operator DiagnosticInfo[](DiagnosticInfoCollection values) => values?.ToArray();
+        public object Clone() { var c = new DiagnosticInfoCollection(Count); foreach (var v in this) c.Add((DiagnosticInfo)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class DataValueCollection : List<DataValue>, ICloneable
+    {
+        public DataValueCollection() { }
+        public DataValueCollection(int capacity) : base(capacity) { }
+        public DataValueCollection(IEnumerable<DataValue> values) : base(values ?? Array.Empty<DataValue>()) { }
+        public static implicit operator DataValueCollection(DataValue[] values) => new DataValueCollection(values);
+        public static explicit operator DataValue[](DataValueCollection values) => values?.ToArray();
+        public object Clone() { var c = new DataValueCollection(Count); foreach (var v in this) c.Add((DataValue)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class NodeIdCollection : List<NodeId>, ICloneable
+    {
+        public NodeIdCollection() { }
+        public NodeIdCollection(int capacity) : base(capacity) { }
+        public NodeIdCollection(IEnumerable<NodeId> values) : base(values ?? Array.Empty<NodeId>()) { }
+        public static implicit operator NodeIdCollection(NodeId[] values) => new NodeIdCollection(values);
+        public static explicit operator NodeId[](NodeIdCollection values) => values?.ToArray();
+        public object Clone() { var c = new NodeIdCollection(Count); foreach (var v in this) c.Add((NodeId)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class ExpandedNodeIdCollection : List<ExpandedNodeId>, ICloneable
+    {
+        public ExpandedNodeIdCollection() { }
+        public ExpandedNodeIdCollection(int capacity) : base(capacity) { }
+        public ExpandedNodeIdCollection(IEnumerable<ExpandedNodeId> values) : base(values ?? Array.Empty<ExpandedNodeId>()) { }
+        public static implicit operator ExpandedNodeIdCollection(ExpandedNodeId[] values) => new ExpandedNodeIdCollection(values);
+        public static explicit operator ExpandedNodeId[](ExpandedNodeIdCollection values) => values?.ToArray();
+        public object Clone() { var c = new ExpandedNodeIdCollection(Count); foreach (var v in this) c.Add((ExpandedNodeId)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class QualifiedNameCollection : List<QualifiedName>, ICloneable
+    {
+        public QualifiedNameCollection() { }
+        public QualifiedNameCollection(int capacity) : base(capacity) { }
+        public QualifiedNameCollection(IEnumerable<QualifiedName> values) : base(values ?? Array.Empty<QualifiedName>()) { }
+        public static implicit operator QualifiedNameCollection(QualifiedName[] values) => new QualifiedNameCollection(values);
+        public static explicit operator QualifiedName[](QualifiedNameCollection values) => values?.ToArray();
+        public object Clone() { var c = new QualifiedNameCollection(Count); foreach (var v in this) c.Add((QualifiedName)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class LocalizedTextCollection : List<LocalizedText>, ICloneable
+    {
+        public LocalizedTextCollection() { }
+        public LocalizedTextCollection(int capacity) : base(capacity) { }
+        public LocalizedTextCollection(IEnumerable<LocalizedText> values) : base(values ?? Array.Empty<LocalizedText>()) { }
+        public static implicit operator LocalizedTextCollection(LocalizedText[] values) => new LocalizedTextCollection(values);
+        public static explicit operator LocalizedText[](LocalizedTextCollection values) => values?.ToArray();
+        public object Clone() { var c = new LocalizedTextCollection(Count); foreach (var v in this) c.Add((LocalizedText)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class ExtensionObjectCollection : List<ExtensionObject>, ICloneable
+    {
+        public ExtensionObjectCollection() { }
+        public ExtensionObjectCollection(int capacity) : base(capacity) { }
+        public ExtensionObjectCollection(IEnumerable<ExtensionObject> values) : base(values ?? Array.Empty<ExtensionObject>()) { }
+        public static implicit operator ExtensionObjectCollection(ExtensionObject[] values) => new ExtensionObjectCollection(values);
+        public static explicit operator ExtensionObject[](ExtensionObjectCollection values) => values?.ToArray();
+        public object Clone() { var c = new ExtensionObjectCollection(Count); foreach (var v in this) c.Add((ExtensionObject)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class UInt32Collection : List<uint>, ICloneable
+    {
+        public UInt32Collection() { }
+        public UInt32Collection(int capacity) : base(capacity) { }
+        public UInt32Collection(IEnumerable<uint> values) : base(values ?? Array.Empty<uint>()) { }
+        public static implicit operator UInt32Collection(uint[] values) => new UInt32Collection(values);
+        public static explicit operator uint[](UInt32Collection values) => values?.ToArray();
+        public object Clone() { var c = new UInt32Collection(Count); foreach (var v in this) c.Add((uint)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class Int32Collection : List<int>, ICloneable
+    {
+        public Int32Collection() { }
+        public Int32Collection(int capacity) : base(capacity) { }
+        public Int32Collection(IEnumerable<int> values) : base(values ?? Array.Empty<int>()) { }
+        public static implicit operator Int32Collection(int[] values) => new Int32Collection(values);
+        public static explicit operator int[](Int32Collection values) => values?.ToArray();
+        public object Clone() { var c = new Int32Collection(Count); foreach (var v in this) c.Add((int)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class DateTimeCollection : List<DateTime>, ICloneable
+    {
+        public DateTimeCollection() { }
+        public DateTimeCollection(int capacity) : base(capacity) { }
+        public DateTimeCollection(IEnumerable<DateTime> values) : base(values ?? Array.Empty<DateTime>()) { }
+        public static implicit operator DateTimeCollection(DateTime[] values) => new DateTimeCollection(values);
+        public static explicit operator DateTime[](DateTimeCollection values) => values?.ToArray();
+        public object Clone() { var c = new DateTimeCollection(Count); foreach (var v in this) c.Add((DateTime)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class ReadValueIdCollection : List<ReadValueId>, ICloneable
+    {
+        public ReadValueIdCollection() { }
+        public ReadValueIdCollection(int capacity) : base(capacity) { }
+        public ReadValueIdCollection(IEnumerable<ReadValueId> values) : base(values ?? Array.Empty<ReadValueId>()) { }
+        public static implicit operator ReadValueIdCollection(ReadValueId[] values) => new ReadValueIdCollection(values);
+        public static explicit operator ReadValueId[](ReadValueIdCollection values) => values?.ToArray();
+        public object Clone() { var c = new ReadValueIdCollection(Count); foreach (var v in this) c.Add((ReadValueId)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class WriteValueCollection : List<WriteValue>, ICloneable
+    {
+        public WriteValueCollection() { }
+        public WriteValueCollection(int capacity) : base(capacity) { }
+        public WriteValueCollection(IEnumerable<WriteValue> values) : base(values ?? Array.Empty<WriteValue>()) { }
+        public static implicit operator WriteValueCollection(WriteValue[] values) => new WriteValueCollection(values);
+        public static explicit operator WriteValue[](WriteValueCollection values) => values?.ToArray();
+        public object Clone() { var c = new WriteValueCollection(Count); foreach (var v in this) c.Add((WriteValue)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class BrowseDescriptionCollection : List<BrowseDescription>, ICloneable
+    {
+        public BrowseDescriptionCollection() { }
+        public BrowseDescriptionCollection(int capacity) : base(capacity) { }
+        public BrowseDescriptionCollection(IEnumerable<BrowseDescription> values) : base(values ?? Array.Empty<BrowseDescription>()) { }
+        public static implicit operator BrowseDescriptionCollection(BrowseDescription[] values) => new BrowseDescriptionCollection(values);
+        public static explicit operator BrowseDescription[](BrowseDescriptionCollection values) => values?.ToArray();
+        public object Clone() { var c = new BrowseDescriptionCollection(Count); foreach (var v in this) c.Add((BrowseDescription)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class BrowseResultCollection : List<BrowseResult>, ICloneable
+    {
+        public BrowseResultCollection() { }
+        public BrowseResultCollection(int capacity) : base(capacity) { }
+        public BrowseResultCollection(IEnumerable<BrowseResult> values) : base(values ?? Array.Empty<BrowseResult>()) { }
+        public static implicit operator BrowseResultCollection(BrowseResult[] values) => new BrowseResultCollection(values);
+        public static explicit operator BrowseResult[](BrowseResultCollection values) => values?.ToArray();
+        public object Clone() { var c = new BrowseResultCollection(Count); foreach (var v in this) c.Add((BrowseResult)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class ReferenceDescriptionCollection : List<ReferenceDescription>, ICloneable
+    {
+        public ReferenceDescriptionCollection() { }
+        public ReferenceDescriptionCollection(int capacity) : base(capacity) { }
+        public ReferenceDescriptionCollection(IEnumerable<ReferenceDescription> values) : base(values ?? Array.Empty<ReferenceDescription>()) { }
+        public static implicit operator ReferenceDescriptionCollection(ReferenceDescription[] values) => new ReferenceDescriptionCollection(values);
+        public static explicit operator ReferenceDescription[](ReferenceDescriptionCollection values) => values?.ToArray();
+        public object Clone() { var c = new ReferenceDescriptionCollection(Count); foreach (var v in this) c.Add((ReferenceDescription)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class BrowsePathCollection : List<BrowsePath>, ICloneable
+    {
+        public BrowsePathCollection() { }
+        public BrowsePathCollection(int capacity) : base(capacity) { }
+        public BrowsePathCollection(IEnumerable<BrowsePath> values) : base(values ?? Array.Empty<BrowsePath>()) { }
+        public static implicit operator BrowsePathCollection(BrowsePath[] values) => new BrowsePathCollection(values);
+        public static explicit operator BrowsePath[](BrowsePathCollection values) => values?.ToArray();
+        public object Clone() { var c = new BrowsePathCollection(Count); foreach (var v in this) c.Add((BrowsePath)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class BrowsePathResultCollection : List<BrowsePathResult>, ICloneable
+    {
+        public BrowsePathResultCollection() { }
+        public BrowsePathResultCollection(int capacity) : base(capacity) { }
+        public BrowsePathResultCollection(IEnumerable<BrowsePathResult> values) : base(values ?? Array.Empty<BrowsePathResult>()) { }
+        public static implicit operator BrowsePathResultCollection(BrowsePathResult[] values) => new BrowsePathResultCollection(values);
+        public static explicit operator BrowsePathResult[](BrowsePathResultCollection values) => values?.ToArray();
+        public object Clone() { var c = new BrowsePathResultCollection(Count); foreach (var v in this) c.Add((BrowsePathResult)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class BrowsePathTargetCollection : List<BrowsePathTarget>, ICloneable
+    {
+        public BrowsePathTargetCollection() { }
+        public BrowsePathTargetCollection(int capacity) : base(capacity) { }
+        public BrowsePathTargetCollection(IEnumerable<BrowsePathTarget> values) : base(values ?? Array.Empty<BrowsePathTarget>()) { }
+        public static implicit operator BrowsePathTargetCollection(BrowsePathTarget[] values) => new BrowsePathTargetCollection(values);
+        public static explicit operator BrowsePathTarget[](BrowsePathTargetCollection values) => values?.ToArray();
+        public object Clone() { var c = new BrowsePathTargetCollection(Count); foreach (var v in this) c.Add((BrowsePathTarget)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class RelativePathElementCollection : List<RelativePathElement>, ICloneable
+    {
+        public RelativePathElementCollection() { }
+        public RelativePathElementCollection(int capacity) : base(capacity) { }
+        public RelativePathElementCollection(IEnumerable<RelativePathElement> values) : base(values ?? Array.Empty<RelativePathElement>()) { }
+        public static implicit operator RelativePathElementCollection(RelativePathElement[] values) => new RelativePathElementCollection(values);
+        public static explicit operator RelativePathElement[](RelativePathElementCollection values) => values?.ToArray();
+        public object Clone() { var c = new RelativePathElementCollection(Count); foreach (var v in this) c.Add((RelativePathElement)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class CallMethodRequestCollection : List<CallMethodRequest>, ICloneable
+    {
+        public CallMethodRequestCollection() { }
+        public CallMethodRequestCollection(int capacity) : base(capacity) { }
+        public CallMethodRequestCollection(IEnumerable<CallMethodRequest> values) : base(values ?? Array.Empty<CallMethodRequest>()) { }
+        public static implicit operator CallMethodRequestCollection(CallMethodRequest[] values) => new CallMethodRequestCollection(values);
+        public static explicit operator CallMethodRequest[](CallMethodRequestCollection values) => values?.ToArray();
+        public object Clone() { var c = new CallMethodRequestCollection(Count); foreach (var v in this) c.Add((CallMethodRequest)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class CallMethodResultCollection : List<CallMethodResult>, ICloneable
+    {
+        public CallMethodResultCollection() { }
+        public CallMethodResultCollection(int capacity) : base(capacity) { }
+        public CallMethodResultCollection(IEnumerable<CallMethodResult> values) : base(values ?? Array.Empty<CallMethodResult>()) { }
+        public static implicit operator CallMethodResultCollection(CallMethodResult[] values) => new CallMethodResultCollection(values);
+        public static explicit operator CallMethodResult[](CallMethodResultCollection values) => values?.ToArray();
+        public object Clone() { var c = new CallMethodResultCollection(Count); foreach (var v in this) c.Add((CallMethodResult)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class EndpointDescriptionCollection : List<EndpointDescription>, ICloneable
+    {
+        public EndpointDescriptionCollection() { }
+        public EndpointDescriptionCollection(int capacity) : base(capacity) { }
+        public EndpointDescriptionCollection(IEnumerable<EndpointDescription> values) : base(values ?? Array.Empty<EndpointDescription>()) { }
+        public static implicit operator EndpointDescriptionCollection(EndpointDescription[] values) => new EndpointDescriptionCollection(values);
+        public static explicit operator EndpointDescription[](EndpointDescriptionCollection values) => values?.ToArray();
+        public object Clone() { var c = new EndpointDescriptionCollection(Count); foreach (var v in this) c.Add((EndpointDescription)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class ApplicationDescriptionCollection : List<ApplicationDescription>, ICloneable
+    {
+        public ApplicationDescriptionCollection() { }
+        public ApplicationDescriptionCollection(int capacity) : base(capacity) { }
+        public ApplicationDescriptionCollection(IEnumerable<ApplicationDescription> values) : base(values ?? Array.Empty<ApplicationDescription>()) { }
+        public static implicit operator ApplicationDescriptionCollection(ApplicationDescription[] values) => new ApplicationDescriptionCollection(values);
+        public static explicit operator ApplicationDescription[](ApplicationDescriptionCollection values) => values?.ToArray();
+        public object Clone() { var c = new ApplicationDescriptionCollection(Count); foreach (var v in this) c.Add((ApplicationDescription)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class ServerOnNetworkCollection : List<ServerOnNetwork>, ICloneable
+    {
+        public ServerOnNetworkCollection() { }
+        public ServerOnNetworkCollection(int capacity) : base(capacity) { }
+        public ServerOnNetworkCollection(IEnumerable<ServerOnNetwork> values) : base(values ?? Array.Empty<ServerOnNetwork>()) { }
+        public static implicit operator ServerOnNetworkCollection(ServerOnNetwork[] values) => new ServerOnNetworkCollection(values);
+        public static explicit operator ServerOnNetwork[](ServerOnNetworkCollection values) => values?.ToArray();
+        public object Clone() { var c = new ServerOnNetworkCollection(Count); foreach (var v in this) c.Add((ServerOnNetwork)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class UserTokenPolicyCollection : List<UserTokenPolicy>, ICloneable
+    {
+        public UserTokenPolicyCollection() { }
+        public UserTokenPolicyCollection(int capacity) : base(capacity) { }
+        public UserTokenPolicyCollection(IEnumerable<UserTokenPolicy> values) : base(values ?? Array.Empty<UserTokenPolicy>()) { }
+        public static implicit operator UserTokenPolicyCollection(UserTokenPolicy[] values) => new UserTokenPolicyCollection(values);
+        public static explicit operator UserTokenPolicy[](UserTokenPolicyCollection values) => values?.ToArray();
+        public object Clone() { var c = new UserTokenPolicyCollection(Count); foreach (var v in this) c.Add((UserTokenPolicy)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class SignedSoftwareCertificateCollection : List<SignedSoftwareCertificate>, ICloneable
+    {
+        public SignedSoftwareCertificateCollection() { }
+        public SignedSoftwareCertificateCollection(int capacity) : base(capacity) { }
+        public SignedSoftwareCertificateCollection(IEnumerable<SignedSoftwareCertificate> values) : base(values ?? Array.Empty<SignedSoftwareCertificate>()) { }
+        public static implicit operator SignedSoftwareCertificateCollection(SignedSoftwareCertificate[] values) => new SignedSoftwareCertificateCollection(values);
+        public static explicit operator SignedSoftwareCertificate[](SignedSoftwareCertificateCollection values) => values?.ToArray();
+        public object Clone() { var c = new SignedSoftwareCertificateCollection(Count); foreach (var v in this) c.Add((SignedSoftwareCertificate)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class HistoryReadValueIdCollection : List<HistoryReadValueId>, ICloneable
+    {
+        public HistoryReadValueIdCollection() { }
+        public HistoryReadValueIdCollection(int capacity) : base(capacity) { }
+        public HistoryReadValueIdCollection(IEnumerable<HistoryReadValueId> values) : base(values ?? Array.Empty<HistoryReadValueId>()) { }
+        public static implicit operator HistoryReadValueIdCollection(HistoryReadValueId[] values) => new HistoryReadValueIdCollection(values);
+        public static explicit operator HistoryReadValueId[](HistoryReadValueIdCollection values) => values?.ToArray();
+        public object Clone() { var c = new HistoryReadValueIdCollection(Count); foreach (var v in this) c.Add((HistoryReadValueId)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class AddNodesItemCollection : List<AddNodesItem>, ICloneable
+    {
+        public AddNodesItemCollection() { }
+        public AddNodesItemCollection(int capacity) : base(capacity) { }
+        public AddNodesItemCollection(IEnumerable<AddNodesItem> values) : base(values ?? Array.Empty<AddNodesItem>()) { }
+        public static implicit operator AddNodesItemCollection(AddNodesItem[] values) => new AddNodesItemCollection(values);
+        public static explicit operator AddNodesItem[](AddNodesItemCollection values) => values?.ToArray();
+        public object Clone() { var c = new AddNodesItemCollection(Count); foreach (var v in this) c.Add((AddNodesItem)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class AddNodesResultCollection : List<AddNodesResult>, ICloneable
+    {
+        public AddNodesResultCollection() { }
+        public AddNodesResultCollection(int capacity) : base(capacity) { }
+        public AddNodesResultCollection(IEnumerable<AddNodesResult> values) : base(values ?? Array.Empty<AddNodesResult>()) { }
+        public static implicit operator AddNodesResultCollection(AddNodesResult[] values) => new AddNodesResultCollection(values);
+        public static explicit operator AddNodesResult[](AddNodesResultCollection values) => values?.ToArray();
+        public object Clone() { var c = new AddNodesResultCollection(Count); foreach (var v in this) c.Add((AddNodesResult)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class AddReferencesItemCollection : List<AddReferencesItem>, ICloneable
+    {
+        public AddReferencesItemCollection() { }
+        public AddReferencesItemCollection(int capacity) : base(capacity) { }
+        public AddReferencesItemCollection(IEnumerable<AddReferencesItem> values) : base(values ?? Array.Empty<AddReferencesItem>()) { }
+        public static implicit operator AddReferencesItemCollection(AddReferencesItem[] values) => new AddReferencesItemCollection(values);
+        public static explicit operator AddReferencesItem[](AddReferencesItemCollection values) => values?.ToArray();
+        public object Clone() { var c = new AddReferencesItemCollection(Count); foreach (var v in this) c.Add((AddReferencesItem)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class DeleteNodesItemCollection : List<DeleteNodesItem>, ICloneable
+    {
+        public DeleteNodesItemCollection() { }
+        public DeleteNodesItemCollection(int capacity) : base(capacity) { }
+        public DeleteNodesItemCollection(IEnumerable<DeleteNodesItem> values) : base(values ?? Array.Empty<DeleteNodesItem>()) { }
+        public static implicit operator DeleteNodesItemCollection(DeleteNodesItem[] values) => new DeleteNodesItemCollection(values);
+        public static explicit operator DeleteNodesItem[](DeleteNodesItemCollection values) => values?.ToArray();
+        public object Clone() { var c = new DeleteNodesItemCollection(Count); foreach (var v in this) c.Add((DeleteNodesItem)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class DeleteReferencesItemCollection : List<DeleteReferencesItem>, ICloneable
+    {
+        public DeleteReferencesItemCollection() { }
+        public DeleteReferencesItemCollection(int capacity) : base(capacity) { }
+        public DeleteReferencesItemCollection(IEnumerable<DeleteReferencesItem> values) : base(values ?? Array.Empty<DeleteReferencesItem>()) { }
+        public static implicit operator DeleteReferencesItemCollection(DeleteReferencesItem[] values) => new DeleteReferencesItemCollection(values);
+        public static explicit operator DeleteReferencesItem[](DeleteReferencesItemCollection values) => values?.ToArray();
+        public object Clone() { var c = new DeleteReferencesItemCollection(Count); foreach (var v in this) c.Add((DeleteReferencesItem)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class TransferResultCollection : List<TransferResult>, ICloneable
+    {
+        public TransferResultCollection() { }
+        public TransferResultCollection(int capacity) : base(capacity) { }
+        public TransferResultCollection(IEnumerable<TransferResult> values) : base(values ?? Array.Empty<TransferResult>()) { }
+        public static implicit operator TransferResultCollection(TransferResult[] values) => new TransferResultCollection(values);
+        public static explicit operator TransferResult[](TransferResultCollection values) => values?.ToArray();
+        public object Clone() { var c = new TransferResultCollection(Count); foreach (var v in this) c.Add((TransferResult)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class SimpleAttributeOperandCollection : List<SimpleAttributeOperand>, ICloneable
+    {
+        public SimpleAttributeOperandCollection() { }
+        public SimpleAttributeOperandCollection(int capacity) : base(capacity) { }
+        public SimpleAttributeOperandCollection(IEnumerable<SimpleAttributeOperand> values) : base(values ?? Array.Empty<SimpleAttributeOperand>()) { }
+        public static implicit operator SimpleAttributeOperandCollection(SimpleAttributeOperand[] values) => new SimpleAttributeOperandCollection(values);
+        public static explicit operator SimpleAttributeOperand[](SimpleAttributeOperandCollection values) => values?.ToArray();
+        public object Clone() { var c = new SimpleAttributeOperandCollection(Count); foreach (var v in this) c.Add((SimpleAttributeOperand)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class ContentFilterElementCollection : List<ContentFilterElement>, ICloneable
+    {
+        public ContentFilterElementCollection() { }
+        public ContentFilterElementCollection(int capacity) : base(capacity) { }
+        public ContentFilterElementCollection(IEnumerable<ContentFilterElement> values) : base(values ?? Array.Empty<ContentFilterElement>()) { }
+        public static implicit operator ContentFilterElementCollection(ContentFilterElement[] values) => new ContentFilterElementCollection(values);
+        public static explicit operator ContentFilterElement[](ContentFilterElementCollection values) => values?.ToArray();
+        public object Clone() { var c = new ContentFilterElementCollection(Count); foreach (var v in this) c.Add((ContentFilterElement)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class ContentFilterElementResultCollection : List<ContentFilterElementResult>, ICloneable
+    {
+        public ContentFilterElementResultCollection() { }
+        public ContentFilterElementResultCollection(int capacity) : base(capacity) { }
+        public ContentFilterElementResultCollection(IEnumerable<ContentFilterElementResult> values) : base(values ?? Array.Empty<ContentFilterElementResult>()) { }
+        public static implicit operator ContentFilterElementResultCollection(ContentFilterElementResult[] values) => new ContentFilterElementResultCollection(values);
+        public static explicit operator ContentFilterElementResult[](ContentFilterElementResultCollection values) => values?.ToArray();
+        public object Clone() { var c = new ContentFilterElementResultCollection(Count); foreach (var v in this) c.Add((ContentFilterElementResult)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class QueryDataSetCollection : List<QueryDataSet>, ICloneable
+    {
+        public QueryDataSetCollection() { }
+        public QueryDataSetCollection(int capacity) : base(capacity) { }
+        public QueryDataSetCollection(IEnumerable<QueryDataSet> values) : base(values ?? Array.Empty<QueryDataSet>()) { }
+        public static implicit operator QueryDataSetCollection(QueryDataSet[] values) => new QueryDataSetCollection(values);
+        public static explicit operator QueryDataSet[](QueryDataSetCollection values) => values?.ToArray();
+        public object Clone() { var c = new QueryDataSetCollection(Count); foreach (var v in this) c.Add((QueryDataSet)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class ParsingResultCollection : List<ParsingResult>, ICloneable
+    {
+        public ParsingResultCollection() { }
+        public ParsingResultCollection(int capacity) : base(capacity) { }
+        public ParsingResultCollection(IEnumerable<ParsingResult> values) : base(values ?? Array.Empty<ParsingResult>()) { }
+        public static implicit operator ParsingResultCollection(ParsingResult[] values) => new ParsingResultCollection(values);
+        public static explicit operator ParsingResult[](ParsingResultCollection values) => values?.ToArray();
+        public object Clone() { var c = new ParsingResultCollection(Count); foreach (var v in this) c.Add((ParsingResult)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class NodeTypeDescriptionCollection : List<NodeTypeDescription>, ICloneable
+    {
+        public NodeTypeDescriptionCollection() { }
+        public NodeTypeDescriptionCollection(int capacity) : base(capacity) { }
+        public NodeTypeDescriptionCollection(IEnumerable<NodeTypeDescription> values) : base(values ?? Array.Empty<NodeTypeDescription>()) { }
+        public static implicit operator NodeTypeDescriptionCollection(NodeTypeDescription[] values) => new NodeTypeDescriptionCollection(values);
+        public static explicit operator NodeTypeDescription[](NodeTypeDescriptionCollection values) => values?.ToArray();
+        public object Clone() { var c = new NodeTypeDescriptionCollection(Count); foreach (var v in this) c.Add((NodeTypeDescription)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class StructureFieldCollection : List<StructureField>, ICloneable
+    {
+        public StructureFieldCollection() { }
+        public StructureFieldCollection(int capacity) : base(capacity) { }
+        public StructureFieldCollection(IEnumerable<StructureField> values) : base(values ?? Array.Empty<StructureField>()) { }
+        public static implicit operator StructureFieldCollection(StructureField[] values) => new StructureFieldCollection(values);
+        public static explicit operator StructureField[](StructureFieldCollection values) => values?.ToArray();
+        public object Clone() { var c = new StructureFieldCollection(Count); foreach (var v in this) c.Add((StructureField)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class EnumFieldCollection : List<EnumField>, ICloneable
+    {
+        public EnumFieldCollection() { }
+        public EnumFieldCollection(int capacity) : base(capacity) { }
+        public EnumFieldCollection(IEnumerable<EnumField> values) : base(values ?? Array.Empty<EnumField>()) { }
+        public static implicit operator EnumFieldCollection(EnumField[] values) => new EnumFieldCollection(values);
+        public static explicit operator EnumField[](EnumFieldCollection values) => values?.ToArray();
+        public object Clone() { var c = new EnumFieldCollection(Count); foreach (var v in this) c.Add((EnumField)TypeUtils.Clone(v)); return c; }
+    }
+    public partial class ArgumentCollection : List<Argument>, ICloneable
+    {
+        public ArgumentCollection() { }
+        public ArgumentCollection(int capacity) : base(capacity) { }
+        public ArgumentCollection(IEnumerable<Argument> values) : base(values ?? Array.Empty<Argument>()) { }
+        public static implicit operator ArgumentCollection(Argument[] values) => new ArgumentCollection(values);
+        public static explicit operator Argument[](ArgumentCollection values) => values?.ToArray();
+        public object Clone() { var c = new ArgumentCollection(Count); foreach (var v in this) c.Add((Argument)TypeUtils.Clone(v)); return c; }
+    }
+}

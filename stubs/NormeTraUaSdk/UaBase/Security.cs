@@ -1,0 +1,235 @@
+// Stand-in for the OPC UA SDK base's security pieces, on System.Security.Cryptography:
+// ICertificate/Certificate, ISecurityProvider (BouncyCastleSecurityProvider), crypto providers,
+// SecurityPolicyUris, SecurityUtils (nonces, signatures, certificate loading) and the user
+// identity tokens with their password encryption.
+using System;
+using System.Collections.Generic;
+using System.Security.Cryptography;
+using System.Security.Cryptography.X509Certificates;
+using System.Text;
+
+namespace NormeTra.UaBase
+{
+    public static class SecurityPolicyUris
+    {
+        public const string None = "http://opcfoundation.org/UA/SecurityPolicy#None";
+        public const string Basic128Rsa15 = "http://opcfoundation.org/UA/SecurityPolicy#Basic128Rsa15";
+        public const string Basic256 = "http://opcfoundation.org/UA/SecurityPolicy#Basic256";
+        public const string Basic256Sha256 = "http://opcfoundation.org/UA/SecurityPolicy#Basic256Sha256";
+        public const string Aes128_Sha256_RsaOaep = "http://opcfoundation.org/UA/SecurityPolicy#Aes128_Sha256_RsaOaep";
+        public const string Aes256_Sha256_RsaPss = "http://opcfoundation.org/UA/SecurityPolicy#Aes256_Sha256_RsaPss";
+    }
+
+    public interface ICertificate
+    {
+        byte[] GetRawData(bool includePrivateKey);
+        string Thumbprint { get; }
+        string SubjectName { get; }
+        string ApplicationUri { get; }
+        DateTime NotBefore { get; }
+        DateTime NotAfter { get; }
+        X509Certificate2 X509 { get; }
+    }
+
+    /// <summary>An X.509 certificate; the application URI is read from its subject alternative name.</summary>
+    public class Certificate : ICertificate
+    {
+        public Certificate(X509Certificate2 certificate) { X509 = certificate ?? throw new ArgumentNullException(nameof(certificate)); }
+        public X509Certificate2 X509 { get; }
+        public byte[] GetRawData(bool includePrivateKey) => includePrivateKey && X509.HasPrivateKey ? X509.Export(X509ContentType.Pkcs12) : X509.RawData;
+        public string Thumbprint => X509.Thumbprint;
+        public string SubjectName => X509.Subject;
+        public DateTime NotBefore => X509.NotBefore;
+        public DateTime NotAfter => X509.NotAfter;
+        public string ApplicationUri
+        {
+            get
+            {
+                foreach (var ext in X509.Extensions)
+                {
+                    if (ext.Oid?.Value != "2.5.29.17") continue;
+                    var text = new AsnEncodedData(ext.Oid, ext.RawData).Format(false);
+                    foreach (var part in text.Split(new[] { ',', '\n' }, StringSplitOptions.RemoveEmptyEntries))
+                    {
+                        var p = part.Trim();
+                        int eq = p.IndexOfAny(new[] { '=', ':' });
+                        if (eq > 0 && p.Substring(0, eq).Trim().StartsWith("URL", StringComparison.OrdinalIgnoreCase)) return p.Substring(eq + 1).Trim();
+                    }
+                }
+                return null;
+            }
+        }
+        public override string ToString() => SubjectName;
+    }
+
+    public class CryptoProviderSettings { public string SecurityProfileUri { get; set; } }
+
+    public interface ICryptoProvider : IDisposable
+    {
+        string SecurityProfileUri { get; }
+        byte[] Sign(ICertificate certificate, byte[] data);
+        byte[] EncryptAsymmetric(ICertificate certificate, byte[] data);
+        string AsymmetricSignatureAlgorithm { get; }
+        string AsymmetricEncryptionAlgorithm { get; }
+    }
+
+    public interface ISecurityProvider
+    {
+        ICryptoProvider CreateCryptoProvider(CryptoProviderSettings settings);
+    }
+
+    /// <summary>The security provider the engine chooses; here built on System.Security.Cryptography.</summary>
+    public class BouncyCastleSecurityProvider : ISecurityProvider
+    {
+        public ICryptoProvider CreateCryptoProvider(CryptoProviderSettings settings) => new RsaCryptoProvider(settings?.SecurityProfileUri);
+    }
+
+    internal sealed class RsaCryptoProvider : ICryptoProvider
+    {
+        private readonly HashAlgorithmName m_hash;
+        private readonly RSAEncryptionPadding m_encryption;
+        private readonly RSASignaturePadding m_signature;
+
+        public RsaCryptoProvider(string uri)
+        {
+            SecurityProfileUri = uri;
+            switch (uri)
+            {
+                case SecurityPolicyUris.Basic128Rsa15:
+                    m_hash = HashAlgorithmName.SHA1; m_encryption = RSAEncryptionPadding.Pkcs1; m_signature = RSASignaturePadding.Pkcs1;
+                    AsymmetricSignatureAlgorithm = "http://www.w3.org/2000/09/xmldsig#rsa-sha1"; AsymmetricEncryptionAlgorithm = "http://www.w3.org/2001/04/xmlenc#rsa-1_5"; break;
+                case SecurityPolicyUris.Basic256:
+                    m_hash = HashAlgorithmName.SHA1; m_encryption = RSAEncryptionPadding.OaepSHA1; m_signature = RSASignaturePadding.Pkcs1;
+                    AsymmetricSignatureAlgorithm = "http://www.w3.org/2000/09/xmldsig#rsa-sha1"; AsymmetricEncryptionAlgorithm = "http://www.w3.org/2001/04/xmlenc#rsa-oaep"; break;
+                case SecurityPolicyUris.Basic256Sha256:
+                case SecurityPolicyUris.Aes128_Sha256_RsaOaep:
+                    m_hash = HashAlgorithmName.SHA256; m_encryption = RSAEncryptionPadding.OaepSHA1; m_signature = RSASignaturePadding.Pkcs1;
+                    AsymmetricSignatureAlgorithm = "http://www.w3.org/2001/04/xmldsig-more#rsa-sha256"; AsymmetricEncryptionAlgorithm = "http://www.w3.org/2001/04/xmlenc#rsa-oaep"; break;
+                case SecurityPolicyUris.Aes256_Sha256_RsaPss:
+                    m_hash = HashAlgorithmName.SHA256; m_encryption = RSAEncryptionPadding.OaepSHA256; m_signature = RSASignaturePadding.Pss;
+                    AsymmetricSignatureAlgorithm = "http://opcfoundation.org/UA/security/rsa-pss-sha2-256"; AsymmetricEncryptionAlgorithm = "http://opcfoundation.org/UA/security/rsa-oaep-sha2-256"; break;
+                default:
+                    throw new StatusException(StatusCodes.BadSecurityPolicyRejected, "Security policy '{0}' is not supported.", uri);
+            }
+        }
+
+        public string SecurityProfileUri { get; }
+        public string AsymmetricSignatureAlgorithm { get; }
+        public string AsymmetricEncryptionAlgorithm { get; }
+
+        public byte[] Sign(ICertificate certificate, byte[] data)
+        {
+            using (var rsa = certificate.X509.GetRSAPrivateKey() ?? throw new StatusException(StatusCodes.BadCertificateInvalid, "The certificate has no private key."))
+                return rsa.SignData(data, m_hash, m_signature);
+        }
+
+        public byte[] EncryptAsymmetric(ICertificate certificate, byte[] data)
+        {
+            using (var rsa = certificate.X509.GetRSAPublicKey()) return rsa.Encrypt(data, m_encryption);
+        }
+
+        public void Dispose() { }
+    }
+
+    public static class SecurityUtils
+    {
+        public static byte[] GetNonce(int length) { var n = new byte[length]; RandomNumberGenerator.Fill(n); return n; }
+
+        public static byte[] Concat(byte[] a, byte[] b)
+        {
+            a = a ?? Array.Empty<byte>(); b = b ?? Array.Empty<byte>();
+            var r = new byte[a.Length + b.Length];
+            Buffer.BlockCopy(a, 0, r, 0, a.Length); Buffer.BlockCopy(b, 0, r, a.Length, b.Length);
+            return r;
+        }
+
+        /// <summary>The first certificate of a DER blob (which may hold a chain), or null for none.</summary>
+        public static ICertificate LoadCertificate(byte[] data, bool throwOnError)
+        {
+            var chain = LoadCertificateChain(data, throwOnError);
+            return chain != null && chain.Length > 0 ? chain[0] : null;
+        }
+
+        public static ICertificate[] LoadCertificateChain(byte[] data) => LoadCertificateChain(data, false);
+
+        private static ICertificate[] LoadCertificateChain(byte[] data, bool throwOnError)
+        {
+            if (data == null || data.Length == 0) return null;
+            var list = new List<ICertificate>();
+            try
+            {
+                var collection = new X509Certificate2Collection();
+                collection.Import(data);
+                foreach (var c in collection) list.Add(new Certificate(c));
+            }
+            catch (CryptographicException e)
+            {
+                if (throwOnError) throw new StatusException(StatusCodes.BadCertificateInvalid, e);
+                return null;
+            }
+            return list.ToArray();
+        }
+
+        public static SignatureData Sign(ISecurityProvider provider, string securityPolicyUri, ICertificate certificate, byte[] data)
+        {
+            if (string.IsNullOrEmpty(securityPolicyUri) || securityPolicyUri == SecurityPolicyUris.None || certificate == null) return new SignatureData();
+            using (var crypto = provider.CreateCryptoProvider(new CryptoProviderSettings { SecurityProfileUri = securityPolicyUri }))
+                return new SignatureData { Algorithm = crypto.AsymmetricSignatureAlgorithm, Signature = crypto.Sign(certificate, data) };
+        }
+    }
+
+    public class UserIdentityToken { public string PolicyId { get; set; } }
+    public class AnonymousIdentityToken : UserIdentityToken { }
+
+    /// <summary>User name and password; Encrypt seals the password (with the server nonce) for the server's key.</summary>
+    public class UserNameIdentityToken : UserIdentityToken
+    {
+        public string UserName { get; set; }
+        public byte[] Password { get; set; }
+        public string EncryptionAlgorithm { get; set; }
+        public string DecryptedPassword { get; set; }
+
+        public void Encrypt(ISecurityProvider provider, ICertificate certificate, byte[] nonce, string securityPolicyUri)
+        {
+            byte[] plain = Encoding.UTF8.GetBytes(DecryptedPassword ?? "");
+            if (string.IsNullOrEmpty(securityPolicyUri) || securityPolicyUri == SecurityPolicyUris.None) { Password = plain; EncryptionAlgorithm = null; return; }
+            Password = IssuedIdentityToken.Seal(provider, certificate, plain, nonce, securityPolicyUri, out var algorithm);
+            EncryptionAlgorithm = algorithm;
+        }
+    }
+
+    public class X509IdentityToken : UserIdentityToken
+    {
+        public byte[] CertificateData { get; set; }
+        public ICertificate Certificate { get; set; }
+        public SignatureData Sign(ISecurityProvider provider, byte[] data, string securityPolicyUri) => SecurityUtils.Sign(provider, securityPolicyUri, Certificate, data);
+    }
+
+    public class IssuedIdentityToken : UserIdentityToken
+    {
+        public byte[] TokenData { get; set; }
+        public string EncryptionAlgorithm { get; set; }
+        public byte[] DecryptedTokenData { get; set; }
+
+        public void Encrypt(ISecurityProvider provider, ICertificate certificate, byte[] nonce, string securityPolicyUri)
+        {
+            if (string.IsNullOrEmpty(securityPolicyUri) || securityPolicyUri == SecurityPolicyUris.None) { TokenData = DecryptedTokenData; EncryptionAlgorithm = null; return; }
+            TokenData = Seal(provider, certificate, DecryptedTokenData, nonce, securityPolicyUri, out var algorithm);
+            EncryptionAlgorithm = algorithm;
+        }
+
+        /// <summary>Length-prefixed secret followed by the nonce, encrypted with the certificate's public key.</summary>
+        internal static byte[] Seal(ISecurityProvider provider, ICertificate certificate, byte[] secret, byte[] nonce, string policy, out string algorithm)
+        {
+            secret = secret ?? Array.Empty<byte>(); nonce = nonce ?? Array.Empty<byte>();
+            var block = new byte[4 + secret.Length + nonce.Length];
+            BitConverter.GetBytes(secret.Length + nonce.Length).CopyTo(block, 0);
+            secret.CopyTo(block, 4); nonce.CopyTo(block, 4 + secret.Length);
+            using (var crypto = provider.CreateCryptoProvider(new CryptoProviderSettings { SecurityProfileUri = policy }))
+            {
+                algorithm = crypto.AsymmetricEncryptionAlgorithm;
+                return crypto.EncryptAsymmetric(certificate, block);
+            }
+        }
+    }
+}
