@@ -35,7 +35,7 @@ namespace NormeTra.UaClient
         /// <summary>
         /// Stores an async result for an connect operation.
         /// </summary>
-        private class ConnectAsyncResult : SessionAsyncResult
+        private partial class ConnectAsyncResult : SessionAsyncResult
         {
             /// <summary>
             /// Constructor of <see cref="ConnectAsyncResult" />.

@@ -55,6 +55,7 @@ namespace NormeTra.UaBase
 
         public static void Error(string format, params object[] args) => Write(TraceLevel.Error, null, format, args);
         public static void Error(Exception e, string format, params object[] args) => Write(TraceLevel.Error, e, format, args);
+        public static void Error(StatusCode statusCode, string format, params object[] args) => Write(TraceLevel.Error, null, "[" + statusCode + "] " + format, args);
         public static void Warning(string format, params object[] args) => Write(TraceLevel.Warning, null, format, args);
         public static void Warning(Exception e, string format, params object[] args) => Write(TraceLevel.Warning, e, format, args);
         public static void SystemInfo(string format, params object[] args) => Write(TraceLevel.SystemInfo, null, format, args);
@@ -69,5 +70,6 @@ namespace NormeTra.UaBase
         public static void EndDataBlock(TraceBlock block) { if (block != null) Write(TraceLevel.Data, null, block.Text.ToString(), null); }
     }
 
-    public class TraceBaseModuleInfo : ITraceModuleInfo { public string Name => "UaBase"; }
+    public class TraceBaseModuleInfo : ITraceModuleInfo { public string Name => "NormeTra.Base"; }
+    public class TraceStackModuleInfo : ITraceModuleInfo { public string Name => "NormeTra.Stack"; }
 }

@@ -5,6 +5,8 @@ namespace NormeTra.UaBase
 {
     public static class TypeUtils
     {
+        public static readonly System.Text.Encoding UTF8 = new System.Text.UTF8Encoding(false);
+
         /// <summary>Deep copy: ICloneable values clone themselves, arrays element by element, others are values.</summary>
         public static object Clone(object value)
         {
