@@ -195,6 +195,8 @@ namespace NormeTra.UaBase
         public ExtensionObject ToExtensionObject() => m_value as ExtensionObject ?? (m_value == null ? null : throw new InvalidCastException("Not an ExtensionObject."));
         public T[] ToArray<T>() => m_value == null ? null : m_value is T[] a ? a : ConvertArray<T>((IEnumerable)m_value);
         public string[] ToStringArray() => ToArray<string>();
+        public byte[][] ToByteStringArray() => ToArray<byte[]>();
+        public uint[] ToUInt32Array() => ToArray<uint>();
         public int[] ToInt32Array() => ToArray<int>();
         public double[] ToDoubleArray() => ToArray<double>();
         public ExtensionObject[] ToExtensionObjectArray() => ToArray<ExtensionObject>();

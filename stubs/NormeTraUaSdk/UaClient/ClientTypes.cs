@@ -19,6 +19,7 @@ namespace NormeTra.UaClient
 {
     public class TraceClientModuleInfo : ITraceModuleInfo { public string Name => "NormeTra.Client"; }
     public class TraceClientModule : TraceBase<TraceClientModuleInfo> { }
+    internal class Trace : TraceBase<TraceClientModuleInfo> { }
 
     public enum SecuritySelection { None = 0, BestAvailable = 1, Highest = 2, BestPerformance = 3 }
     public enum RetryInitialConnect { No = 0, Yes = 1 }
