@@ -345,6 +345,7 @@ namespace NormeTra.UaBase
     {
         public ByteString(byte[] value) { Value = value; }
         public byte[] Value { get; }
+        public static bool IsNull(byte[] value) => value == null || value.Length == 0;
         public static implicit operator ByteString(byte[] value) => new ByteString(value);
         public static implicit operator byte[](ByteString value) => value.Value;
         public override string ToString() => Value == null ? "(null)" : BitConverter.ToString(Value).Replace("-", "");

@@ -1,0 +1,75 @@
+using System;
+using System.Collections.Generic;
+using NormeTra.UaBase;
+using NormeTra.UaSchema;
+using Xunit;
+
+namespace NormeTra.UaClient.Tests
+{
+    public class SessionReadTests
+    {
+        private static Session Connect(string url)
+        {
+            var application = new ApplicationInstanceBase();
+            application.SetApplicationSettings(new ConfigurationInMemory { ApplicationName = "Engine", ApplicationUri = "urn:test:engine", ProductName = "Engine", ApplicationType = ApplicationType.Client });
+            application.Start();
+            var session = new Session(application);
+            session.Connect(url, SecuritySelection.None);
+            return session;
+        }
+
+        [Fact]
+        public void NodeIdFromItsStringReadsTheSameNodeAndTheValueConvertsToWhatTheEngineReads()
+        {
+            var server = new LoopbackTestServer("opc.tcp://localhost:48401");
+            var level = new NodeId("Tank.Level", 1);
+            server.Values[level] = new DataValue(new Variant((short)42), StatusCodes.Good, DateTime.UtcNow, DateTime.UtcNow);
+            server.Values[new NodeId(7u, 1)] = new DataValue(new Variant("12.5"));
+
+            // The engine keeps item ids as text ("ns=1;s=Tank.Level") and parses them back.
+            string text = level.ToString();
+            Assert.Equal("ns=1;s=Tank.Level", text);
+            var parsed = NodeId.Parse(text);
+            Assert.Equal(level, parsed);
+            Assert.True(parsed == level);
+            Assert.Equal(new NodeId(7u, 1), NodeId.Parse(new NodeId(7u, 1).ToString()));
+
+            using (var session = Connect("opc.tcp://127.0.0.1:48401"))
+            {
+                Assert.Equal(ServerConnectionStatus.Connected, session.ConnectionStatus);
+                Assert.Equal(1, session.NamespaceUris.GetIndex("urn:test:plant"));
+
+                var results = ServiceClient.Read(session, new List<ReadValueId>
+                {
+                    new ReadValueId { NodeId = parsed, AttributeId = Attributes.Value },
+                    new ReadValueId { NodeId = NodeId.Parse("ns=1;i=7"), AttributeId = Attributes.Value },
+                    new ReadValueId { NodeId = NodeId.Parse("ns=1;s=Missing"), AttributeId = Attributes.Value }
+                }, 0, TimestampsToReturn.Both, new RequestSettings { OperationTimeout = 10000 });
+
+                Assert.True(StatusCode.IsGood(results[0].StatusCode));
+                Assert.Equal(BuiltInType.Int16, results[0].WrappedValue.DataType);
+                Assert.Equal(42, results[0].WrappedValue.ToInt32());
+                Assert.Equal(42.0, results[0].WrappedValue.ToDouble());
+                Assert.Equal("42", results[0].WrappedValue.ToString());
+                Assert.Equal(12.5, results[1].WrappedValue.ToDouble());
+                Assert.True(StatusCode.IsBad(results[2].StatusCode));
+                Assert.Equal("BadNodeIdUnknown", results[2].StatusCode.ToString());
+                Assert.Throws<InvalidCastException>(() => results[2].WrappedValue.ToInt32());
+
+                session.Disconnect();
+                Assert.Equal(ServerConnectionStatus.Disconnected, session.ConnectionStatus);
+            }
+        }
+
+        [Fact]
+        public void ConnectToAnUrlNoServerAnswersFailsWithACommunicationError()
+        {
+            var application = new ApplicationInstanceBase();
+            application.SetApplicationSettings(new ConfigurationInMemory { ApplicationName = "Engine", ApplicationUri = "urn:test:engine", ProductName = "Engine" });
+            var session = new Session(application);
+            var e = Assert.Throws<StatusException>(() => session.Connect("opc.tcp://localhost:48499", SecuritySelection.None));
+            Assert.Equal(StatusCodes.BadCommunicationError, e.StatusCode.Code);
+            Assert.Equal(ServerConnectionStatus.Disconnected, session.ConnectionStatus);
+        }
+    }
+}
