@@ -159,6 +159,8 @@ namespace NormeTra.UaBase
         {
             InnerNodeId = new NodeId(idType, identifier, namespaceIndex); NamespaceUri = namespaceUri; ServerIndex = serverIndex;
         }
+        public ExpandedNodeId(IdType idType, object identifier, string namespaceUri, ushort namespaceIndex)
+            : this(idType, identifier, namespaceIndex, namespaceUri, 0) { }
         public ExpandedNodeId(object identifier, ushort namespaceIndex, string namespaceUri, uint serverIndex)
             : this(identifier is uint ? IdType.Numeric : identifier is Guid ? IdType.Guid : identifier is byte[] ? IdType.Opaque : IdType.String, identifier, namespaceIndex, namespaceUri, serverIndex) { }
 
@@ -267,7 +269,13 @@ namespace NormeTra.UaBase
     }
 
     /// <summary>The server's namespace URIs; the index of a URI is the NamespaceIndex of its nodes.</summary>
-    public class NamespaceTable : List<string>
+    public class StringTable : List<string>
+    {
+        public StringTable() { }
+        public StringTable(IEnumerable<string> strings) : base(strings) { }
+    }
+
+    public class NamespaceTable : StringTable
     {
         public NamespaceTable() { Add(Namespaces.OpcUa); }
         public NamespaceTable(IEnumerable<string> uris) : base(uris) { }

@@ -37,6 +37,9 @@ namespace NormeTra.UaBase
         public Certificate(X509Certificate2 certificate) { X509 = certificate ?? throw new ArgumentNullException(nameof(certificate)); }
         /// <summary>The first certificate of DER data.</summary>
         public Certificate(byte[] data, bool throwOnError) : this(X509CertificateLoader.LoadCertificate(data)) { }
+        /// <summary>A certificate with its private key from a PFX file.</summary>
+        public static ICertificate LoadPrivateKey(string pfxFilePath, string password)
+            => new Certificate(X509CertificateLoader.LoadPkcs12FromFile(pfxFilePath, password, X509KeyStorageFlags.Exportable));
         public int PublicKeySize => X509.PublicKey.GetRSAPublicKey()?.KeySize ?? 0;
         public X509Certificate2 X509 { get; }
         public byte[] GetRawData(bool includePrivateKey) => includePrivateKey && X509.HasPrivateKey ? X509.Export(X509ContentType.Pkcs12) : X509.RawData;

@@ -112,6 +112,8 @@ namespace NormeTra.UaBase
         public LocalizedText DisplayName { get; set; }
         public NodeClass NodeClass { get; set; }
         public ExpandedNodeId TypeDefinition { get; set; }
+        /// <summary>The data type of this structure (ReferenceDescription, i=518).</summary>
+        public ExpandedNodeId TypeId => new ExpandedNodeId(518u);
         public override string ToString() => DisplayName?.Text ?? BrowseName?.Name ?? NodeId?.ToString();
     }
 

@@ -47,6 +47,8 @@ namespace NormeTra.UaBase
             return string.IsNullOrEmpty(Message) ? text : text + " [" + Message + "]";
         }
         public string ToString(string format, IFormatProvider formatProvider) => ToString();
+        /// <summary>With the message and the code in hex, or the name alone.</summary>
+        public string ToString(bool detailed) => detailed ? ToString() + string.Format(CultureInfo.InvariantCulture, " (0x{0:X8})", Code) : (StatusCodes.GetBrowseName(Code) ?? string.Format(CultureInfo.InvariantCulture, "0x{0:X8}", Code));
         public int CompareTo(object obj) => obj is StatusCode s ? Code.CompareTo(s.Code) : obj is uint u ? Code.CompareTo(u) : 1;
         public override bool Equals(object obj) => obj is StatusCode s ? s.Code == Code : obj is uint u && u == Code;
         public override int GetHashCode() => Code.GetHashCode();

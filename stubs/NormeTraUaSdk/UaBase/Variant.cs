@@ -288,6 +288,23 @@ namespace NormeTra.UaBase
         public static implicit operator Variant(double v) => new Variant(v);
         public static implicit operator Variant(string v) => new Variant(v);
         public static implicit operator Variant(NodeId v) => new Variant(v);
+        public static implicit operator Variant(sbyte v) => new Variant(v);
+        public static implicit operator Variant(byte v) => new Variant(v);
+        public static implicit operator Variant(short v) => new Variant(v);
+        public static implicit operator Variant(ushort v) => new Variant(v);
+        public static implicit operator Variant(long v) => new Variant(v);
+        public static implicit operator Variant(ulong v) => new Variant(v);
+        public static implicit operator Variant(float v) => new Variant(v);
+        public static implicit operator Variant(DateTime v) => new Variant(v);
+        public static implicit operator Variant(Guid v) => new Variant(v);
+        public static implicit operator Variant(byte[] v) => new Variant(v);
+        public static implicit operator Variant(LocalizedText v) => new Variant(v);
+        public static implicit operator Variant(QualifiedName v) => new Variant(v);
+        public static implicit operator Variant(ExtensionObject v) => new Variant(v);
+        public static implicit operator Variant(ExtensionObject[] v) => new Variant(v);
+        /// <summary>An array of structures travels as an array of ExtensionObjects.</summary>
+        public static implicit operator Variant(GenericEncodeableObject[] v)
+            => v == null ? Null : new Variant(Array.ConvertAll(v, o => o == null ? null : new ExtensionObject(o.BinaryEncodingId ?? o.TypeId, o)), new TypeInfo(BuiltInType.ExtensionObject, ValueRanks.OneDimension));
     }
 
     /// <summary>A value with its status and timestamps.</summary>

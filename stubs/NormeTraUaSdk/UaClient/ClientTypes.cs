@@ -30,7 +30,7 @@ namespace NormeTra.UaClient
     public enum ServerConnectionStatus
     {
         Disconnected = 0, Connected = 1, ConnectionWarningWatchdogTimeout = 2, ConnectionErrorClientReconnect = 3,
-        ServerShutdownInProgress = 4, ServerShutdown = 5, SessionAutomaticallyRecreated = 6, Connecting = 7, LicenseExpired = 8
+        ServerShutdownInProgress = 4, ServerShutdown = 5, SessionAutomaticallyRecreated = 6, Connecting = 7, LicenseExpired = 8, ReconnectStarted = 9
     }
 
     public enum SubscriptionConnectionStatus { Created = 0, Deleted = 1, Transferring = 2, Transferred = 3, Error = 4 }

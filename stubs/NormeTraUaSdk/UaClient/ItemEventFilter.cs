@@ -63,6 +63,7 @@ namespace NormeTra.UaClient
         }
 
         public T GetValue<T>(List<Variant> eventFields) => GetValue(eventFields, default(T));
+        public T GetValue<T>(List<Variant> eventFields, QualifiedName browseName) => GetValue(eventFields, default(T), browseName);
 
         public T GetValue<T>(List<Variant> eventFields, T defaultValue, params QualifiedName[] browsePath)
         {

@@ -617,15 +617,23 @@ namespace NormeTra.UaClient
 
         public List<StatusCode> EndWrite(IAsyncResult result) => EndOperation<List<StatusCode>>(result);
 
-        public List<Variant> Call(NodeId objectToCall, NodeId methodToCall, List<Variant> inputArguments) => Call(objectToCall, methodToCall, inputArguments, null, out _, out _);
+        /// <summary>Calls a method; a bad result throws, else the output arguments are returned.</summary>
+        public List<Variant> Call(NodeId objectToCall, NodeId methodToCall, List<Variant> inputArguments)
+        {
+            Call(objectToCall, methodToCall, inputArguments, null, out _, out var outputArguments);
+            return outputArguments;
+        }
 
-        public List<Variant> Call(NodeId objectToCall, NodeId methodToCall, List<Variant> inputArguments, RequestSettings settings, out List<StatusCode> inputArgumentErrors, out List<Variant> outputArguments2)
+        public StatusCode Call(NodeId objectToCall, NodeId methodToCall, List<Variant> inputArguments, out List<StatusCode> inputArgumentErrors, out List<Variant> outputArguments)
+            => Call(objectToCall, methodToCall, inputArguments, null, out inputArgumentErrors, out outputArguments);
+
+        public StatusCode Call(NodeId objectToCall, NodeId methodToCall, List<Variant> inputArguments, RequestSettings settings, out List<StatusCode> inputArgumentErrors, out List<Variant> outputArguments)
         {
             var results = CallList(new List<CallMethodRequest> { new CallMethodRequest { ObjectId = objectToCall, MethodId = methodToCall, InputArguments = new VariantCollection(inputArguments ?? new List<Variant>()) } }, settings);
             inputArgumentErrors = results[0].InputArgumentResults?.ToList() ?? new List<StatusCode>();
             if (results[0].StatusCode.IsBad()) throw new StatusException(results[0].StatusCode);
-            outputArguments2 = results[0].OutputArguments?.ToList() ?? new List<Variant>();
-            return outputArguments2;
+            outputArguments = results[0].OutputArguments?.ToList() ?? new List<Variant>();
+            return results[0].StatusCode;
         }
 
         public List<CallMethodResult> CallList(IList<CallMethodRequest> methodsToCall, RequestSettings settings) => EndCallList(BeginCallList(methodsToCall, settings, null, null));

@@ -24,7 +24,7 @@ namespace NormeTra.UaClient
         public MonitoringMode MonitoringMode { get; set; } = MonitoringMode.Reporting;
         public uint MonitoredItemId { get; internal set; }
         public uint ClientHandle { get; internal set; }
-        public StatusCode Error { get; internal set; }
+        public StatusCode LastError { get; internal set; }
         public Subscription Subscription { get; internal set; }
     }
 
@@ -107,7 +107,7 @@ namespace NormeTra.UaClient
         public uint SubscriptionId { get; private set; }
         public SubscriptionConnectionStatus ConnectionStatus { get; private set; } = SubscriptionConnectionStatus.Deleted;
         public StatusCode LastError { get; private set; }
-        public List<MonitoredItem> MonitoredItems { get { lock (m_lock) return new List<MonitoredItem>(m_items); } }
+        public MonitoredItem[] MonitoredItems { get { lock (m_lock) return m_items.ToArray(); } }
 
         public event DataChangedEventHandler DataChanged;
         public event NewEventsEventHandler NewEvents;
@@ -162,7 +162,7 @@ namespace NormeTra.UaClient
                     var item = monitoredItems[ii];
                     StatusCode status = exists != null && exists[ii].StatusCode.IsBad() && exists[ii].StatusCode.Code != StatusCodes.BadAttributeIdInvalid
                         ? exists[ii].StatusCode : new StatusCode(StatusCodes.Good);
-                    item.Error = status;
+                    item.LastError = status;
                     if (status.IsGood())
                     {
                         item.Subscription = this;
