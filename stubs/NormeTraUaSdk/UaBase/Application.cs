@@ -70,10 +70,32 @@ namespace NormeTra.UaBase
         public ApplicationLicenseException(string message) : base(message) { }
     }
 
-    /// <summary>The SDK licence check at session creation. The stand-in holds no licence of the SDK's
-    /// maker; it refuses a client that names no product URI, which the SDK binds its licence to.</summary>
+    /// <summary>The SDK's licence registry. A process registers the licence file it embeds
+    /// (AddProcessLicenses); the stand-in cannot read the SDK maker's licence format, so it keeps
+    /// the text and checks only what it can: the resource is there, and a client names the
+    /// product URI the SDK binds its licence to.</summary>
     public static class ApplicationLicenseManager
     {
+        private static readonly System.Collections.Generic.List<string> s_licenses = new System.Collections.Generic.List<string>();
+
+        public static int LicenseCount { get { lock (s_licenses) return s_licenses.Count; } }
+
+        /// <summary>Registers the licence embedded in the assembly under that name; throws when it is not there.</summary>
+        public static void AddProcessLicenses(System.Reflection.Assembly assembly, string licenseName)
+        {
+            if (assembly == null) throw new ArgumentNullException(nameof(assembly));
+            string resource = Array.Find(assembly.GetManifestResourceNames(), n => n.EndsWith(licenseName ?? "", StringComparison.OrdinalIgnoreCase));
+            if (resource == null)
+                throw new ApplicationLicenseException("The licence '" + licenseName + "' is not embedded in " + assembly.GetName().Name + ".");
+            using (var stream = assembly.GetManifestResourceStream(resource))
+            using (var reader = new StreamReader(stream))
+            {
+                string text = reader.ReadToEnd();
+                if (string.IsNullOrWhiteSpace(text)) throw new ApplicationLicenseException("The licence '" + licenseName + "' is empty.");
+                lock (s_licenses) s_licenses.Add(text);
+            }
+        }
+
         public static void CheckProductUri(ApplicationDescription description)
         {
             if (description == null || string.IsNullOrEmpty(description.ProductUri))

@@ -197,5 +197,9 @@ namespace NormeTra.UaBase
         public const uint BadCertificateUriInvalid = 0x80170000;
         public const uint BadCertificateUntrusted = 0x801A0000;
         public const uint BadCertificateRevoked = 0x801D0000;
+        public const uint BadDataUnavailable = 0x80FD0000;
+        public const uint BadLicenseExpired = 0x810E0000;
+        public const uint BadLicenseLimitsExceeded = 0x810F0000;
+        public const uint BadLicenseNotAvailable = 0x81100000;
     }
 }
