@@ -18,7 +18,8 @@ namespace NormeTra.UaClient.Tests
         public EndpointDescriptionCollection GetEndpoints(string endpointUrl) => new EndpointDescriptionCollection
         {
             new EndpointDescription { EndpointUrl = m_url, Server = Description, SecurityMode = MessageSecurityMode.None, SecurityPolicyUri = SecurityPolicyUris.None,
-                UserIdentityTokens = new UserTokenPolicyCollection { new UserTokenPolicy(UserTokenType.Anonymous) } }
+                UserIdentityTokens = new UserTokenPolicyCollection { new UserTokenPolicy(UserTokenType.Anonymous),
+                    new UserTokenPolicy(UserTokenType.UserName) { SecurityPolicyUri = SecurityPolicyUris.None } } }
         };
 
         public NodeId CreateSession(ApplicationDescription client, string endpointUrl, string sessionName, byte[] clientNonce, double requestedTimeout, out NodeId authenticationToken, out double revisedTimeout, out byte[] serverNonce)
@@ -27,7 +28,8 @@ namespace NormeTra.UaClient.Tests
             return new NodeId(Guid.NewGuid(), 1);
         }
 
-        public byte[] ActivateSession(NodeId authenticationToken, ExtensionObject userIdentityToken) => new byte[32];
+        public UserIdentityToken LastIdentity;
+        public byte[] ActivateSession(NodeId authenticationToken, ExtensionObject userIdentityToken) { LastIdentity = userIdentityToken.Body as UserIdentityToken; return new byte[32]; }
         public void CloseSession(NodeId authenticationToken, bool deleteSubscriptions) { }
 
         public DataValueCollection Read(NodeId authenticationToken, double maxAge, TimestampsToReturn timestampsToReturn, ReadValueIdCollection nodesToRead)

@@ -8,12 +8,17 @@ namespace NormeTra.UaClient.Tests
 {
     public class SessionReadTests
     {
-        private static Session Connect(string url)
+        private static Session NewSession()
         {
             var application = new ApplicationInstanceBase();
             application.SetApplicationSettings(new ConfigurationInMemory { ApplicationName = "Engine", ApplicationUri = "urn:test:engine", ProductName = "Engine", ApplicationType = ApplicationType.Client });
             application.Start();
-            var session = new Session(application);
+            return new Session(application);
+        }
+
+        private static Session Connect(string url)
+        {
+            var session = NewSession();
             session.Connect(url, SecuritySelection.None);
             return session;
         }
@@ -70,6 +75,27 @@ namespace NormeTra.UaClient.Tests
             var e = Assert.Throws<StatusException>(() => session.Connect("opc.tcp://localhost:48499", SecuritySelection.None));
             Assert.Equal(StatusCodes.BadCommunicationError, e.StatusCode.Code);
             Assert.Equal(ServerConnectionStatus.Disconnected, session.ConnectionStatus);
+        }
+    
+        [Fact]
+        public void AUserNameGoesOutUnencryptedOnlyWhenTheInsecureCredentialsHandlerAllowsIt()
+        {
+            var server = new LoopbackTestServer("opc.tcp://localhost:48402");
+
+            var refused = NewSession();
+            refused.UserIdentity = new UserIdentity("operator", "secret");
+            var e = Assert.Throws<StatusException>(() => refused.Connect("opc.tcp://localhost:48402", SecuritySelection.None));
+            Assert.Equal(StatusCodes.BadSecurityModeInsufficient, e.StatusCode.Code);
+            Assert.Null(server.LastIdentity);
+
+            var allowed = NewSession();
+            allowed.UserIdentity = new UserIdentity("operator", "secret");
+            allowed.InsecureCredentials += (sender, args) => args.AllowInsecureCredentials = true;
+            allowed.Connect("opc.tcp://localhost:48402", SecuritySelection.None);
+            var token = Assert.IsType<UserNameIdentityToken>(server.LastIdentity);
+            Assert.Equal("operator", token.UserName);
+            Assert.Equal("secret", System.Text.Encoding.UTF8.GetString(token.Password));
+            allowed.Disconnect();
         }
     }
 }

@@ -101,6 +101,8 @@ namespace NormeTra.UaBase
             SecurityProfileUri = uri;
             switch (uri)
             {
+                case SecurityPolicyUris.None:
+                    m_hash = HashAlgorithmName.SHA256; m_encryption = null; m_signature = null; break;
                 case SecurityPolicyUris.Basic128Rsa15:
                     m_hash = HashAlgorithmName.SHA1; m_encryption = RSAEncryptionPadding.Pkcs1; m_signature = RSASignaturePadding.Pkcs1;
                     AsymmetricSignatureAlgorithm = "http://www.w3.org/2000/09/xmldsig#rsa-sha1"; AsymmetricEncryptionAlgorithm = "http://www.w3.org/2001/04/xmlenc#rsa-1_5"; break;
@@ -125,12 +127,14 @@ namespace NormeTra.UaBase
 
         public byte[] Sign(ICertificate certificate, byte[] data)
         {
+            if (m_signature == null) return null;
             using (var rsa = certificate.X509.GetRSAPrivateKey() ?? throw new StatusException(StatusCodes.BadCertificateInvalid, "The certificate has no private key."))
                 return rsa.SignData(data, m_hash, m_signature);
         }
 
         public byte[] EncryptAsymmetric(ICertificate certificate, byte[] data)
         {
+            if (m_encryption == null) return data;
             using (var rsa = certificate.X509.GetRSAPublicKey()) return rsa.Encrypt(data, m_encryption);
         }
 
