@@ -78,8 +78,6 @@ namespace NormeTra.UaBase
     {
         private static readonly System.Collections.Generic.List<string> s_licenses = new System.Collections.Generic.List<string>();
 
-        public static int LicenseCount { get { lock (s_licenses) return s_licenses.Count; } }
-
         /// <summary>Registers the licence embedded in the assembly under that name; throws when it is not there.</summary>
         public static void AddProcessLicenses(System.Reflection.Assembly assembly, string licenseName)
         {

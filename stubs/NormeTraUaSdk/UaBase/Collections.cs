@@ -68,15 +68,6 @@ namespace NormeTra.UaBase
         public static explicit operator NodeId[](NodeIdCollection values) => values?.ToArray();
         public object Clone() { var c = new NodeIdCollection(Count); foreach (var v in this) c.Add((NodeId)TypeUtils.Clone(v)); return c; }
     }
-    public partial class ExpandedNodeIdCollection : List<ExpandedNodeId>, ICloneable
-    {
-        public ExpandedNodeIdCollection() { }
-        public ExpandedNodeIdCollection(int capacity) : base(capacity) { }
-        public ExpandedNodeIdCollection(IEnumerable<ExpandedNodeId> values) : base(values ?? Array.Empty<ExpandedNodeId>()) { }
-        public static implicit operator ExpandedNodeIdCollection(ExpandedNodeId[] values) => new ExpandedNodeIdCollection(values);
-        public static explicit operator ExpandedNodeId[](ExpandedNodeIdCollection values) => values?.ToArray();
-        public object Clone() { var c = new ExpandedNodeIdCollection(Count); foreach (var v in this) c.Add((ExpandedNodeId)TypeUtils.Clone(v)); return c; }
-    }
     public partial class QualifiedNameCollection : List<QualifiedName>, ICloneable
     {
         public QualifiedNameCollection() { }
@@ -85,15 +76,6 @@ namespace NormeTra.UaBase
         public static implicit operator QualifiedNameCollection(QualifiedName[] values) => new QualifiedNameCollection(values);
         public static explicit operator QualifiedName[](QualifiedNameCollection values) => values?.ToArray();
         public object Clone() { var c = new QualifiedNameCollection(Count); foreach (var v in this) c.Add((QualifiedName)TypeUtils.Clone(v)); return c; }
-    }
-    public partial class LocalizedTextCollection : List<LocalizedText>, ICloneable
-    {
-        public LocalizedTextCollection() { }
-        public LocalizedTextCollection(int capacity) : base(capacity) { }
-        public LocalizedTextCollection(IEnumerable<LocalizedText> values) : base(values ?? Array.Empty<LocalizedText>()) { }
-        public static implicit operator LocalizedTextCollection(LocalizedText[] values) => new LocalizedTextCollection(values);
-        public static explicit operator LocalizedText[](LocalizedTextCollection values) => values?.ToArray();
-        public object Clone() { var c = new LocalizedTextCollection(Count); foreach (var v in this) c.Add((LocalizedText)TypeUtils.Clone(v)); return c; }
     }
     public partial class ExtensionObjectCollection : List<ExtensionObject>, ICloneable
     {
@@ -112,15 +94,6 @@ namespace NormeTra.UaBase
         public static implicit operator UInt32Collection(uint[] values) => new UInt32Collection(values);
         public static explicit operator uint[](UInt32Collection values) => values?.ToArray();
         public object Clone() { var c = new UInt32Collection(Count); foreach (var v in this) c.Add((uint)TypeUtils.Clone(v)); return c; }
-    }
-    public partial class Int32Collection : List<int>, ICloneable
-    {
-        public Int32Collection() { }
-        public Int32Collection(int capacity) : base(capacity) { }
-        public Int32Collection(IEnumerable<int> values) : base(values ?? Array.Empty<int>()) { }
-        public static implicit operator Int32Collection(int[] values) => new Int32Collection(values);
-        public static explicit operator int[](Int32Collection values) => values?.ToArray();
-        public object Clone() { var c = new Int32Collection(Count); foreach (var v in this) c.Add((int)TypeUtils.Clone(v)); return c; }
     }
     public partial class DateTimeCollection : List<DateTime>, ICloneable
     {
@@ -248,15 +221,6 @@ namespace NormeTra.UaBase
         public static explicit operator ApplicationDescription[](ApplicationDescriptionCollection values) => values?.ToArray();
         public object Clone() { var c = new ApplicationDescriptionCollection(Count); foreach (var v in this) c.Add((ApplicationDescription)TypeUtils.Clone(v)); return c; }
     }
-    public partial class ServerOnNetworkCollection : List<ServerOnNetwork>, ICloneable
-    {
-        public ServerOnNetworkCollection() { }
-        public ServerOnNetworkCollection(int capacity) : base(capacity) { }
-        public ServerOnNetworkCollection(IEnumerable<ServerOnNetwork> values) : base(values ?? Array.Empty<ServerOnNetwork>()) { }
-        public static implicit operator ServerOnNetworkCollection(ServerOnNetwork[] values) => new ServerOnNetworkCollection(values);
-        public static explicit operator ServerOnNetwork[](ServerOnNetworkCollection values) => values?.ToArray();
-        public object Clone() { var c = new ServerOnNetworkCollection(Count); foreach (var v in this) c.Add((ServerOnNetwork)TypeUtils.Clone(v)); return c; }
-    }
     public partial class UserTokenPolicyCollection : List<UserTokenPolicy>, ICloneable
     {
         public UserTokenPolicyCollection() { }
@@ -274,69 +238,6 @@ namespace NormeTra.UaBase
         public static implicit operator SignedSoftwareCertificateCollection(SignedSoftwareCertificate[] values) => new SignedSoftwareCertificateCollection(values);
         public static explicit operator SignedSoftwareCertificate[](SignedSoftwareCertificateCollection values) => values?.ToArray();
         public object Clone() { var c = new SignedSoftwareCertificateCollection(Count); foreach (var v in this) c.Add((SignedSoftwareCertificate)TypeUtils.Clone(v)); return c; }
-    }
-    public partial class HistoryReadValueIdCollection : List<HistoryReadValueId>, ICloneable
-    {
-        public HistoryReadValueIdCollection() { }
-        public HistoryReadValueIdCollection(int capacity) : base(capacity) { }
-        public HistoryReadValueIdCollection(IEnumerable<HistoryReadValueId> values) : base(values ?? Array.Empty<HistoryReadValueId>()) { }
-        public static implicit operator HistoryReadValueIdCollection(HistoryReadValueId[] values) => new HistoryReadValueIdCollection(values);
-        public static explicit operator HistoryReadValueId[](HistoryReadValueIdCollection values) => values?.ToArray();
-        public object Clone() { var c = new HistoryReadValueIdCollection(Count); foreach (var v in this) c.Add((HistoryReadValueId)TypeUtils.Clone(v)); return c; }
-    }
-    public partial class AddNodesItemCollection : List<AddNodesItem>, ICloneable
-    {
-        public AddNodesItemCollection() { }
-        public AddNodesItemCollection(int capacity) : base(capacity) { }
-        public AddNodesItemCollection(IEnumerable<AddNodesItem> values) : base(values ?? Array.Empty<AddNodesItem>()) { }
-        public static implicit operator AddNodesItemCollection(AddNodesItem[] values) => new AddNodesItemCollection(values);
-        public static explicit operator AddNodesItem[](AddNodesItemCollection values) => values?.ToArray();
-        public object Clone() { var c = new AddNodesItemCollection(Count); foreach (var v in this) c.Add((AddNodesItem)TypeUtils.Clone(v)); return c; }
-    }
-    public partial class AddNodesResultCollection : List<AddNodesResult>, ICloneable
-    {
-        public AddNodesResultCollection() { }
-        public AddNodesResultCollection(int capacity) : base(capacity) { }
-        public AddNodesResultCollection(IEnumerable<AddNodesResult> values) : base(values ?? Array.Empty<AddNodesResult>()) { }
-        public static implicit operator AddNodesResultCollection(AddNodesResult[] values) => new AddNodesResultCollection(values);
-        public static explicit operator AddNodesResult[](AddNodesResultCollection values) => values?.ToArray();
-        public object Clone() { var c = new AddNodesResultCollection(Count); foreach (var v in this) c.Add((AddNodesResult)TypeUtils.Clone(v)); return c; }
-    }
-    public partial class AddReferencesItemCollection : List<AddReferencesItem>, ICloneable
-    {
-        public AddReferencesItemCollection() { }
-        public AddReferencesItemCollection(int capacity) : base(capacity) { }
-        public AddReferencesItemCollection(IEnumerable<AddReferencesItem> values) : base(values ?? Array.Empty<AddReferencesItem>()) { }
-        public static implicit operator AddReferencesItemCollection(AddReferencesItem[] values) => new AddReferencesItemCollection(values);
-        public static explicit operator AddReferencesItem[](AddReferencesItemCollection values) => values?.ToArray();
-        public object Clone() { var c = new AddReferencesItemCollection(Count); foreach (var v in this) c.Add((AddReferencesItem)TypeUtils.Clone(v)); return c; }
-    }
-    public partial class DeleteNodesItemCollection : List<DeleteNodesItem>, ICloneable
-    {
-        public DeleteNodesItemCollection() { }
-        public DeleteNodesItemCollection(int capacity) : base(capacity) { }
-        public DeleteNodesItemCollection(IEnumerable<DeleteNodesItem> values) : base(values ?? Array.Empty<DeleteNodesItem>()) { }
-        public static implicit operator DeleteNodesItemCollection(DeleteNodesItem[] values) => new DeleteNodesItemCollection(values);
-        public static explicit operator DeleteNodesItem[](DeleteNodesItemCollection values) => values?.ToArray();
-        public object Clone() { var c = new DeleteNodesItemCollection(Count); foreach (var v in this) c.Add((DeleteNodesItem)TypeUtils.Clone(v)); return c; }
-    }
-    public partial class DeleteReferencesItemCollection : List<DeleteReferencesItem>, ICloneable
-    {
-        public DeleteReferencesItemCollection() { }
-        public DeleteReferencesItemCollection(int capacity) : base(capacity) { }
-        public DeleteReferencesItemCollection(IEnumerable<DeleteReferencesItem> values) : base(values ?? Array.Empty<DeleteReferencesItem>()) { }
-        public static implicit operator DeleteReferencesItemCollection(DeleteReferencesItem[] values) => new DeleteReferencesItemCollection(values);
-        public static explicit operator DeleteReferencesItem[](DeleteReferencesItemCollection values) => values?.ToArray();
-        public object Clone() { var c = new DeleteReferencesItemCollection(Count); foreach (var v in this) c.Add((DeleteReferencesItem)TypeUtils.Clone(v)); return c; }
-    }
-    public partial class TransferResultCollection : List<TransferResult>, ICloneable
-    {
-        public TransferResultCollection() { }
-        public TransferResultCollection(int capacity) : base(capacity) { }
-        public TransferResultCollection(IEnumerable<TransferResult> values) : base(values ?? Array.Empty<TransferResult>()) { }
-        public static implicit operator TransferResultCollection(TransferResult[] values) => new TransferResultCollection(values);
-        public static explicit operator TransferResult[](TransferResultCollection values) => values?.ToArray();
-        public object Clone() { var c = new TransferResultCollection(Count); foreach (var v in this) c.Add((TransferResult)TypeUtils.Clone(v)); return c; }
     }
     public partial class SimpleAttributeOperandCollection : List<SimpleAttributeOperand>, ICloneable
     {
@@ -400,23 +301,5 @@ namespace NormeTra.UaBase
         public static implicit operator StructureFieldCollection(StructureField[] values) => new StructureFieldCollection(values);
         public static explicit operator StructureField[](StructureFieldCollection values) => values?.ToArray();
         public object Clone() { var c = new StructureFieldCollection(Count); foreach (var v in this) c.Add((StructureField)TypeUtils.Clone(v)); return c; }
-    }
-    public partial class EnumFieldCollection : List<EnumField>, ICloneable
-    {
-        public EnumFieldCollection() { }
-        public EnumFieldCollection(int capacity) : base(capacity) { }
-        public EnumFieldCollection(IEnumerable<EnumField> values) : base(values ?? Array.Empty<EnumField>()) { }
-        public static implicit operator EnumFieldCollection(EnumField[] values) => new EnumFieldCollection(values);
-        public static explicit operator EnumField[](EnumFieldCollection values) => values?.ToArray();
-        public object Clone() { var c = new EnumFieldCollection(Count); foreach (var v in this) c.Add((EnumField)TypeUtils.Clone(v)); return c; }
-    }
-    public partial class ArgumentCollection : List<Argument>, ICloneable
-    {
-        public ArgumentCollection() { }
-        public ArgumentCollection(int capacity) : base(capacity) { }
-        public ArgumentCollection(IEnumerable<Argument> values) : base(values ?? Array.Empty<Argument>()) { }
-        public static implicit operator ArgumentCollection(Argument[] values) => new ArgumentCollection(values);
-        public static explicit operator Argument[](ArgumentCollection values) => values?.ToArray();
-        public object Clone() { var c = new ArgumentCollection(Count); foreach (var v in this) c.Add((Argument)TypeUtils.Clone(v)); return c; }
     }
 }

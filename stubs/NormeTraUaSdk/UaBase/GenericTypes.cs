@@ -50,7 +50,6 @@ namespace NormeTra.UaBase
         public GenericStructureDataTypeField this[int index] => m_fields[index];
         /// <summary>The field names, in order.</summary>
         public List<string> Fields => m_fields.Select(f => f.Name).ToList();
-        public IEnumerable<GenericStructureDataTypeField> FieldDescriptions => m_fields;
         public int IndexOf(string name) => m_fields.FindIndex(f => f.Name == name);
 
         public void AddField(string name, GenericDataType typeDescription, int valueRank, bool isOptional = false)

@@ -35,7 +35,6 @@ namespace NormeTra.UaBase
         public ushort NamespaceIndex { get; private set; }
         public IdType IdType { get; private set; }
         public object Identifier { get; private set; }
-        public uint NumericIdentifier => IdType == IdType.Numeric ? (uint)Identifier : 0u;
 
         public bool IsNullNodeId => IsNull(this);
         public static bool IsNull(NodeId nodeId)
@@ -281,6 +280,5 @@ namespace NormeTra.UaBase
         public NamespaceTable(IEnumerable<string> uris) : base(uris) { }
         public string GetString(uint index) => index < Count ? this[(int)index] : null;
         public int GetIndex(string uri) => uri == null ? -1 : IndexOf(uri);
-        public ushort GetIndexOrAppend(string uri) { int i = GetIndex(uri); if (i < 0) { Add(uri); i = Count - 1; } return (ushort)i; }
     }
 }

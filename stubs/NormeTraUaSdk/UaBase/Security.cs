@@ -55,11 +55,11 @@ namespace NormeTra.UaBase
                 {
                     if (ext.Oid?.Value != "2.5.29.17") continue;
                     var text = new AsnEncodedData(ext.Oid, ext.RawData).Format(false);
+                    // "URI:urn:x, DNS:host" (Unix) or "URL=urn:x, DNS Name=host" (Windows)
                     foreach (var part in text.Split(new[] { ',', '\n' }, StringSplitOptions.RemoveEmptyEntries))
                     {
                         var p = part.Trim();
-                        int eq = p.IndexOfAny(new[] { '=', ':' });
-                        if (eq > 0 && p.Substring(0, eq).Trim().StartsWith("URL", StringComparison.OrdinalIgnoreCase)) return p.Substring(eq + 1).Trim();
+                        if (p.StartsWith("URI:", StringComparison.OrdinalIgnoreCase) || p.StartsWith("URL=", StringComparison.OrdinalIgnoreCase)) return p.Substring(4).Trim();
                     }
                 }
                 return null;

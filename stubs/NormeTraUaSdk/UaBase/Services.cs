@@ -85,7 +85,6 @@ namespace NormeTra.UaBase
         public override string ToString() => EndpointUrl + " [" + SecurityMode + ", " + SecurityPolicyUri + "]";
     }
 
-    public class ServerOnNetwork { public uint RecordId { get; set; } public string ServerName { get; set; } public string DiscoveryUrl { get; set; } public StringCollection ServerCapabilities { get; set; } = new StringCollection(); }
 
     public class SignatureData { public string Algorithm { get; set; } public byte[] Signature { get; set; } }
     public class SignedSoftwareCertificate { public byte[] CertificateData { get; set; } public byte[] Signature { get; set; } }
@@ -190,7 +189,6 @@ namespace NormeTra.UaBase
     // Subscriptions
     public class TransferResult { public StatusCode StatusCode { get; set; } public UInt32Collection AvailableSequenceNumbers { get; set; } = new UInt32Collection(); }
     public class MonitoringFilter { }
-    public class DataChangeFilter : MonitoringFilter { public DataChangeTrigger Trigger { get; set; } = DataChangeTrigger.StatusValue; public uint DeadbandType { get; set; } public double DeadbandValue { get; set; } }
     public class SimpleAttributeOperand { public NodeId TypeDefinitionId { get; set; } = ObjectTypeIds.BaseEventType; public QualifiedNameCollection BrowsePath { get; set; } = new QualifiedNameCollection(); public uint AttributeId { get; set; } = Attributes.Value; public string IndexRange { get; set; } }
     public class ContentFilterElement { public FilterOperator FilterOperator { get; set; } public ExtensionObjectCollection FilterOperands { get; set; } = new ExtensionObjectCollection(); }
     public class ContentFilter { public ContentFilterElementCollection Elements { get; set; } = new ContentFilterElementCollection(); }
@@ -209,7 +207,4 @@ namespace NormeTra.UaBase
     public class DataTypeDefinition { }
     public class StructureField { public string Name { get; set; } public LocalizedText Description { get; set; } public NodeId DataType { get; set; } public int ValueRank { get; set; } = -1; public UInt32Collection ArrayDimensions { get; set; } public uint MaxStringLength { get; set; } public bool IsOptional { get; set; } }
     public class StructureDefinition : DataTypeDefinition { public NodeId DefaultEncodingId { get; set; } public NodeId BaseDataType { get; set; } public StructureType StructureType { get; set; } public StructureFieldCollection Fields { get; set; } = new StructureFieldCollection(); }
-    public class EnumField { public long Value { get; set; } public LocalizedText DisplayName { get; set; } public LocalizedText Description { get; set; } public string Name { get; set; } }
-    public class EnumDefinition : DataTypeDefinition { public EnumFieldCollection Fields { get; set; } = new EnumFieldCollection(); }
-    public class Argument { public string Name { get; set; } public NodeId DataType { get; set; } public int ValueRank { get; set; } = -1; public UInt32Collection ArrayDimensions { get; set; } public LocalizedText Description { get; set; } }
 }

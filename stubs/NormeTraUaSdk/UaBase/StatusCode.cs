@@ -27,7 +27,6 @@ namespace NormeTra.UaBase
         public string Message { get; set; }
         public Exception InnerException { get; set; }
         public DiagnosticInfo DiagnosticInfo { get; set; }
-        public uint CodeBits => Code & 0xFFFF0000;
 
         public bool IsGood() => (Code & 0xC0000000) == 0;
         public bool IsBad() => (Code & 0x80000000) != 0;

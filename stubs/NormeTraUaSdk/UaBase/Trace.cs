@@ -70,6 +70,5 @@ namespace NormeTra.UaBase
         public static void EndDataBlock(TraceBlock block) { if (block != null) Write(TraceLevel.Data, null, block.Text.ToString(), null); }
     }
 
-    public class TraceBaseModuleInfo : ITraceModuleInfo { public string Name => "NormeTra.Base"; }
     public class TraceStackModuleInfo : ITraceModuleInfo { public string Name => "NormeTra.Stack"; }
 }

@@ -45,7 +45,6 @@ namespace NormeTra.UaBase
 
         public static void Register(string endpointUrl, ILoopbackServer server) => s_servers[Key(endpointUrl)] = server;
         public static void Unregister(string endpointUrl) => s_servers.TryRemove(Key(endpointUrl), out _);
-        public static IEnumerable<string> RegisteredUrls => s_servers.Keys;
 
         public static ILoopbackServer Find(string url)
         {

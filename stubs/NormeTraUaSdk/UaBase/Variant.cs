@@ -192,16 +192,10 @@ namespace NormeTra.UaBase
         public StatusCode ToStatusCode() => m_value is StatusCode s ? s : new StatusCode(Convert.ToUInt32(Scalar("StatusCode"), Inv));
         public QualifiedName ToQualifiedName() => m_value as QualifiedName ?? (m_value is string s ? QualifiedName.Parse(s) : throw new InvalidCastException("Not a QualifiedName."));
         public LocalizedText ToLocalizedText() => m_value as LocalizedText ?? new LocalizedText(Convert.ToString(Scalar("LocalizedText"), Inv));
-        public ExtensionObject ToExtensionObject() => m_value as ExtensionObject ?? (m_value == null ? null : throw new InvalidCastException("Not an ExtensionObject."));
         public T[] ToArray<T>() => m_value == null ? null : m_value is T[] a ? a : ConvertArray<T>((IEnumerable)m_value);
         public string[] ToStringArray() => ToArray<string>();
         public byte[][] ToByteStringArray() => ToArray<byte[]>();
-        public uint[] ToUInt32Array() => ToArray<uint>();
-        public int[] ToInt32Array() => ToArray<int>();
-        public double[] ToDoubleArray() => ToArray<double>();
         public ExtensionObject[] ToExtensionObjectArray() => ToArray<ExtensionObject>();
-        public LocalizedText[] ToLocalizedTextArray() => ToArray<LocalizedText>();
-        public Variant[] ToVariantArray() { if (m_value == null) return null; var list = new List<Variant>(); foreach (var o in (IEnumerable)m_value) list.Add(new Variant(o)); return list.ToArray(); }
 
         private static T[] ConvertArray<T>(IEnumerable values)
         {
@@ -217,35 +211,6 @@ namespace NormeTra.UaBase
             if (m_value == null) return defaultValue;
             try { return (T)Convert.ChangeType(Scalar(typeof(T).Name), Nullable.GetUnderlyingType(typeof(T)) ?? typeof(T), Inv); }
             catch (Exception) { return defaultValue; }
-        }
-
-        /// <summary>Converts to another built-in type (the value kept where no conversion applies).</summary>
-        public Variant ConvertTo(BuiltInType type)
-        {
-            switch (type)
-            {
-                case BuiltInType.Boolean: return new Variant(ToBoolean());
-                case BuiltInType.SByte: return new Variant(ToSByte());
-                case BuiltInType.Byte: return new Variant(ToByte());
-                case BuiltInType.Int16: return new Variant(ToInt16());
-                case BuiltInType.UInt16: return new Variant(ToUInt16());
-                case BuiltInType.Int32: case BuiltInType.Enumeration: case BuiltInType.Integer: return new Variant(ToInt32());
-                case BuiltInType.UInt32: case BuiltInType.UInteger: return new Variant(ToUInt32());
-                case BuiltInType.Int64: return new Variant(ToInt64());
-                case BuiltInType.UInt64: return new Variant(ToUInt64());
-                case BuiltInType.Float: return new Variant(ToFloat());
-                case BuiltInType.Double: case BuiltInType.Number: return new Variant(ToDouble());
-                case BuiltInType.String: return new Variant(ToString());
-                case BuiltInType.DateTime: return new Variant(ToDateTime());
-                case BuiltInType.Guid: return new Variant(ToGuid());
-                case BuiltInType.ByteString: return new Variant(ToByteString());
-                case BuiltInType.NodeId: return new Variant(ToNodeId());
-                case BuiltInType.ExpandedNodeId: return new Variant(ToExpandedNodeId());
-                case BuiltInType.StatusCode: return new Variant(ToStatusCode());
-                case BuiltInType.QualifiedName: return new Variant(ToQualifiedName());
-                case BuiltInType.LocalizedText: return new Variant(ToLocalizedText());
-                default: return this;
-            }
         }
 
         public override string ToString()
@@ -340,14 +305,11 @@ namespace NormeTra.UaBase
         public ExtensionObject(ExpandedNodeId typeId, object body) { TypeId = typeId; Body = body; }
         public ExpandedNodeId TypeId { get; set; } = ExpandedNodeId.Null;
         public object Body { get; set; }
-        public ExtensionObjectEncoding Encoding => Body == null ? ExtensionObjectEncoding.None : Body is byte[] ? ExtensionObjectEncoding.Binary : Body is XmlElement ? ExtensionObjectEncoding.Xml : ExtensionObjectEncoding.EncodeableObject;
         public static bool IsNull(ExtensionObject value) => value == null || value.Body == null;
         public static object ToEncodeable(ExtensionObject value) => value?.Body;
         public object Clone() => new ExtensionObject(TypeId, TypeUtils.Clone(Body));
         public override string ToString() => Body?.ToString() ?? "";
     }
-
-    public enum ExtensionObjectEncoding { None = 0, Binary = 1, Xml = 2, EncodeableObject = 3, Json = 4 }
 
     /// <summary>A structure that knows its type ids.</summary>
     public interface IEncodeable

@@ -48,8 +48,6 @@ namespace NormeTra.UaClient
                 SelectClauses.Add(new QualifiedName(name));
         }
 
-        public EventFilter ToEventFilter() => new EventFilter { SelectClauses = new SimpleAttributeOperandCollection(SelectClauses), WhereClause = WhereClause };
-
         /// <summary>The index of the clause with this browse path (an empty path: the ConditionId), or -1.</summary>
         public int IndexOf(params QualifiedName[] browsePath)
         {

@@ -84,7 +84,6 @@ namespace NormeTra.UaClient
         public bool IsReverseConnectEnabled => false;
         public string ClientListeningUrl { get; set; }
         public ServerConnectionStatus ConnectionStatus { get; private set; } = ServerConnectionStatus.Disconnected;
-        public State SessionState => m_state;
         public NodeId SessionId => m_sessionId;
         public NamespaceTable NamespaceUris => m_currentNamespaceTable;
 
