@@ -25,11 +25,19 @@ namespace NormeTra.UaClient.Tests
         public NodeId CreateSession(ApplicationDescription client, string endpointUrl, string sessionName, byte[] clientNonce, double requestedTimeout, out NodeId authenticationToken, out double revisedTimeout, out byte[] serverNonce)
         {
             authenticationToken = new NodeId(Guid.NewGuid(), 0); revisedTimeout = requestedTimeout; serverNonce = new byte[32];
+            lock (m_tokens) m_tokens.Add(authenticationToken);
             return new NodeId(Guid.NewGuid(), 1);
         }
 
         public UserIdentityToken LastIdentity;
-        public byte[] ActivateSession(NodeId authenticationToken, ExtensionObject userIdentityToken) { LastIdentity = userIdentityToken.Body as UserIdentityToken; return new byte[32]; }
+        private readonly HashSet<NodeId> m_tokens = new HashSet<NodeId>();
+
+        public byte[] ActivateSession(NodeId authenticationToken, ExtensionObject userIdentityToken)
+        {
+            lock (m_tokens) if (!m_tokens.Contains(authenticationToken)) throw new StatusException(StatusCodes.BadSessionIdInvalid);
+            LastIdentity = userIdentityToken.Body as UserIdentityToken;
+            return new byte[32];
+        }
         public void CloseSession(NodeId authenticationToken, bool deleteSubscriptions) { }
 
         public DataValueCollection Read(NodeId authenticationToken, double maxAge, TimestampsToReturn timestampsToReturn, ReadValueIdCollection nodesToRead)

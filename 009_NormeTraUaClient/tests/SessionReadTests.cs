@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Threading;
 using NormeTra.UaBase;
 using NormeTra.UaSchema;
 using Xunit;
@@ -96,6 +97,29 @@ namespace NormeTra.UaClient.Tests
             Assert.Equal("operator", token.UserName);
             Assert.Equal("secret", System.Text.Encoding.UTF8.GetString(token.Password));
             allowed.Disconnect();
+        }
+    
+        [Fact]
+        public void WhenTheServerGoesAwayTheWatchdogReportsItAndTheSessionIsRecreatedWhenItReturns()
+        {
+            const string url = "opc.tcp://localhost:48403";
+            new LoopbackTestServer(url);
+            var statuses = new List<ServerConnectionStatus>();
+            var session = NewSession();
+            session.WatchdogCycleTime = 100;
+            session.ReconnectDelay = 100;
+            session.ConnectionStatusUpdate += (sender, e) => { lock (statuses) statuses.Add(e.Status); };
+            session.Connect(url, SecuritySelection.None);
+
+            LoopbackTransport.Unregister(url);
+            Assert.True(SpinWait.SpinUntil(() => session.ConnectionStatus == ServerConnectionStatus.ConnectionErrorClientReconnect, 5000));
+            var server = new LoopbackTestServer(url);
+            server.Values[new NodeId(1u, 1)] = new DataValue(new Variant(5));
+            Assert.True(SpinWait.SpinUntil(() => session.ConnectionStatus == ServerConnectionStatus.SessionAutomaticallyRecreated, 5000));
+            Assert.Equal(5, session.Read(new List<ReadValueId> { new ReadValueId { NodeId = new NodeId(1u, 1) } })[0].WrappedValue.ToInt32());
+            lock (statuses) Assert.Equal(new[] { ServerConnectionStatus.Connected, ServerConnectionStatus.ConnectionWarningWatchdogTimeout,
+                ServerConnectionStatus.ConnectionErrorClientReconnect, ServerConnectionStatus.SessionAutomaticallyRecreated }, statuses);
+            session.Disconnect();
         }
     }
 }

@@ -102,11 +102,14 @@ namespace NormeTra.UaBase
         public EndpointConfiguration EndpointConfiguration { get; protected set; }
         public bool Disposed { get; private set; }
 
+        /// <summary>The server of the channel; the channel breaks when that server left its URL (stopped or replaced).</summary>
         protected ILoopbackServer Server
         {
             get
             {
                 if (Disposed) throw new StatusException(StatusCodes.BadSecureChannelClosed, "The channel is closed.");
+                if (!ReferenceEquals(LoopbackTransport.Find(Endpoint?.EndpointUrl), m_server))
+                    throw new StatusException(StatusCodes.BadSecureChannelClosed, "The server at {0} was restarted.", Endpoint?.EndpointUrl);
                 return m_server;
             }
         }

@@ -86,6 +86,7 @@ namespace NormeTra.UaClient
         public ServerConnectionStatus ConnectionStatus { get; private set; } = ServerConnectionStatus.Disconnected;
         public NodeId SessionId => m_sessionId;
         public NamespaceTable NamespaceUris => m_currentNamespaceTable;
+        internal bool IsConnected => m_state == State.Connected;
 
         public event ServerConnectionStatusUpdateEventHandler ConnectionStatusUpdate;
         public event InsecureCredentialsEventHandler InsecureCredentials;
@@ -355,10 +356,12 @@ namespace NormeTra.UaClient
                     EndpointDescription = result.Endpoint;
                     m_currentNamespaceTable = namespaces;
                     m_connectedOnce = true;
+                    if (ReferenceEquals(m_currentReconnectRequest, result)) m_currentReconnectRequest = null;
                     ChangeSessionState(State.Connected);
                     foreach (var subscription in m_subscriptions.Values) subscription.UpdateStatus(SubscriptionConnectionStatus.Created, StatusCodes.Good);
                 }
-                RaiseConnectionStatusUpdateEvent(ServerConnectionStatus.Connected, StatusCodes.Good);
+                // A reconnect reports SessionAutomaticallyRecreated when it completes (OnReconnectComplete).
+                if (!(result is ReconnectAsyncResult)) RaiseConnectionStatusUpdateEvent(ServerConnectionStatus.Connected, StatusCodes.Good);
                 result.OperationCompleted();
             }
             catch (Exception e)
@@ -386,6 +389,7 @@ namespace NormeTra.UaClient
             }
             lock (m_lock)
             {
+                if (ReferenceEquals(m_currentReconnectRequest, result)) m_currentReconnectRequest = null;
                 if (m_state != State.Disposed) ChangeSessionState(State.Disconnected);
             }
             RaiseConnectionStatusUpdateEvent(ServerConnectionStatus.Disconnected, new StatusCode(e));

@@ -119,13 +119,14 @@ namespace NormeTra.UaClient
             lock (m_lock)
             {
                 if (ConnectionStatus == SubscriptionConnectionStatus.Created) return;
-                if (Session.ConnectionStatus != ServerConnectionStatus.Connected && Session.ConnectionStatus != ServerConnectionStatus.SessionAutomaticallyRecreated)
+                if (!Session.IsConnected)
                     throw new StatusException(StatusCodes.BadNotConnected, "The session is not connected.");
                 SubscriptionId = (uint)Interlocked.Increment(ref s_nextId);
                 ConnectionStatus = SubscriptionConnectionStatus.Created;
-                Session.AddSubscription(this);
                 StartTimer();
             }
+            // Outside the subscription's lock: the session takes its own lock first when it updates subscriptions.
+            Session.AddSubscription(this);
         }
 
         public void Delete() => Delete(null);
@@ -137,8 +138,8 @@ namespace NormeTra.UaClient
                 m_timer?.Dispose(); m_timer = null;
                 if (ConnectionStatus == SubscriptionConnectionStatus.Deleted) return;
                 ConnectionStatus = SubscriptionConnectionStatus.Deleted;
-                Session.RemoveSubscription(this);
             }
+            Session.RemoveSubscription(this);
         }
 
         public List<StatusCode> CreateMonitoredItems(IList<MonitoredItem> monitoredItems) => CreateMonitoredItems(monitoredItems, null);
@@ -151,7 +152,7 @@ namespace NormeTra.UaClient
             var checks = new List<ReadValueId>();
             foreach (var item in monitoredItems) checks.Add(new ReadValueId { NodeId = item.NodeId, AttributeId = Attributes.NodeId });
             List<DataValue> exists = null;
-            if (Session.ConnectionStatus == ServerConnectionStatus.Connected)
+            if (Session.IsConnected)
             {
                 try { exists = Session.Read(checks, 0, TimestampsToReturn.Neither, settings ?? DefaultRequestSettings); } catch (StatusException) { exists = null; }
             }
@@ -231,7 +232,7 @@ namespace NormeTra.UaClient
                     if (ConnectionStatus != SubscriptionConnectionStatus.Created || !PublishingEnabled) return;
                     foreach (var item in m_items) if (item is DataMonitoredItem d && d.MonitoringMode == MonitoringMode.Reporting) items.Add(d);
                 }
-                if (items.Count == 0 || Session.ConnectionStatus != ServerConnectionStatus.Connected) return;
+                if (items.Count == 0 || !Session.IsConnected) return;
                 var nodes = new List<ReadValueId>();
                 foreach (var item in items) nodes.Add(new ReadValueId { NodeId = item.NodeId, AttributeId = item.AttributeId, IndexRange = item.IndexRange });
                 List<DataValue> values;
