@@ -168,9 +168,30 @@ namespace NormeTra.UaBase
             var list = new List<ICertificate>();
             try
             {
-                var collection = new X509Certificate2Collection();
-                collection.Import(data);
-                foreach (var c in collection) list.Add(new Certificate(c));
+                // The blob is one DER certificate or several back to back (a chain): split by the
+                // length of each outer SEQUENCE.
+                int offset = 0;
+                while (offset < data.Length)
+                {
+                    if (data[offset] != 0x30 || offset + 2 > data.Length) throw new CryptographicException("Not a DER certificate.");
+                    int length = data[offset + 1], header = 2;
+                    if ((length & 0x80) != 0)
+                    {
+                        int count = length & 0x7F;
+                        length = 0;
+                        for (int ii = 0; ii < count; ii++) length = (length << 8) | data[offset + 2 + ii];
+                        header += count;
+                    }
+                    var der = new byte[header + length];
+                    Buffer.BlockCopy(data, offset, der, 0, der.Length);
+                    list.Add(new Certificate(X509CertificateLoader.LoadCertificate(der)));
+                    offset += der.Length;
+                }
+            }
+            catch (ArgumentException e)
+            {
+                if (throwOnError) throw new StatusException(StatusCodes.BadCertificateInvalid, e);
+                return null;
             }
             catch (CryptographicException e)
             {
