@@ -854,7 +854,7 @@ Public Class ClassAzureIoT_45
             BufferredFileNames.Clear()
 
             Try
-                Dim thisDir As New IO.DirectoryInfo(DirectoryPath)
+                Dim thisDir As New System.IO.DirectoryInfo(DirectoryPath)
                 Dim FileName As String
                 Files = thisDir.GetFiles(SearchPattern) ' note that GetFiles reads the list into memory so you have to update it every time you need it or call this function...
 
@@ -1709,7 +1709,7 @@ Public Class ClassAzureIoT_45
                                 If OASStoreAndForward.StoreDataLogBufferPathToUse.Contains(Path.DirectorySeparatorChar) Then
                                     Dim lastIndex As Integer = OASStoreAndForward.StoreDataLogBufferPathToUse.LastIndexOf(Path.DirectorySeparatorChar)
                                     Dim directory As String = OASStoreAndForward.StoreDataLogBufferPathToUse.Substring(0, lastIndex + 1)
-                                    Dim localDirectory As New IO.DirectoryInfo(directory)
+                                    Dim localDirectory As New System.IO.DirectoryInfo(directory)
                                     If Not localDirectory.Exists Then
                                         localDirectory.Create()
                                     End If

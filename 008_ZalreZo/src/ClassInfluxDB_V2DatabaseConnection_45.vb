@@ -118,7 +118,7 @@ Public Class ClassInfluxDB_V2DatabaseConnection_45
             End If
             ' Result blocks until the list arrives. The name match is exact and case-sensitive,
             ' and the first match wins.
-            For Each org In orgsTask.Result
+            For Each org As Organization In orgsTask.Result
                 If org.Name.Equals(dbConnProps.Organization) Then
                     m_Organization = org
                     If LogTransactions Then

@@ -326,8 +326,8 @@ Partial Friend Class OASTags
                 ConfigurationFilePath = configFilesDir & ConfigurationFilePath
             End If
 
-            If ConfigurationFilePath.LastIndexOf(IO.Path.DirectorySeparatorChar) < 0 Then
-                ConfigurationFilePath = configFilesDir & IO.Path.DirectorySeparatorChar & ConfigurationFilePath
+            If ConfigurationFilePath.LastIndexOf(System.IO.Path.DirectorySeparatorChar) < 0 Then
+                ConfigurationFilePath = configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
 
             If Not ConfigurationFilePath.ToLower.EndsWith(".tags") Then
