@@ -326,9 +326,9 @@ Partial Public Class ClassDriverInterfaceRuntime
     If m_Driver <> DriverTypes.oBIX Then Return
     Dim tracker = m_oBIX_AlarmTracker
     If tracker Is Nothing Then Return
-    ' The ack goes to the server only when both remote ack and import are on. When AckInFenrevel
+    ' The ack goes to the server only when both remote ack and import are on. When AckInOas
     ' returns False, the session is not told.
-    If Not tracker.AckInFenrevel(alarmId, user, m_oBIX_AlarmAckRemote AndAlso m_oBIX_ImportAlarms) Then Return
+    If Not tracker.AckInOas(alarmId, user, m_oBIX_AlarmAckRemote AndAlso m_oBIX_ImportAlarms) Then Return
     Dim session = m_oBIX_Client
     If session IsNot Nothing Then session.AlarmAcked()
   End Sub

@@ -443,7 +443,7 @@ Public NotInheritable Class ObixBrowseCore
 
         ' The query looks back WindowDays from the engine's clock and asks for at most MaxRecords
         ' records.
-        Dim queried = Await target.Client.QueryAlarmsAsync(m_Engine.Now().AddDays(-WindowDays), Nothing, MaxRecords, ct).ConfigureAwait(False)
+        Dim queried = Await target.Client.QueryAlarmsAsync(m_Engine.Now.Invoke().AddDays(-WindowDays), Nothing, MaxRecords, ct).ConfigureAwait(False)
         ' On a failed query only the tracker's rows are listed, and cut stays false.
         If queried.Failure IsNot Nothing Then
             notes.Add("the alarm query failed, " & queried.Failure & "; only the sources kept are listed")
@@ -550,7 +550,7 @@ Public NotInheritable Class ObixBrowseCore
         ' Without a session factory or log on the engine, an ObixHttpSession and the engine's
         ' session log are used.
         Dim result As ObixConnectionTestResult =
-            Await ObixConnectionTest.RunAsync(given, If(m_Engine.Session, Function(s, l) New ObixHttpSession(s, Nothing, l)),
+            Await ObixConnectionTest.RunAsync(given, If(m_Engine.Session, New Func(Of ObixSessionSettings, ObixSessionLog, ObixHttpSession)(Function(s, l) New ObixHttpSession(s, Nothing, l))),
                                               If(m_Engine.Log, ObixSessionLog.Engine), ct).ConfigureAwait(False)
         If Not result.Ok Then Return TestAnswer(False, result.Message, result.Step, result.Failure, result.Warnings)
         Dim body As JObject = TestBody(True, result.Message, result.Step, "", result.Warnings)

@@ -437,7 +437,7 @@ Public NotInheritable Class ObixObject
             Dim hash As New HashCode()
             hash.Add(Kind)
             hash.Add(IsNull)
-            For Each text In {[Name], [Href], [Rid], [Val], [Display], [DisplayName], [Icon], [Min], [Max],
+            For Each text As String In {[Name], [Href], [Rid], [Val], [Display], [DisplayName], [Icon], [Min], [Max],
                               [Range], [Status], [Tz], [Unit]}
                 hash.Add(text, StringComparer.Ordinal)
             Next

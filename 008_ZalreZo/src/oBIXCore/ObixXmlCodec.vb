@@ -90,7 +90,7 @@ Namespace oBIXCore
             ArgumentNullException.ThrowIfNull(body, NameOf(body))
 
             ' A 1.0 fragment is written in the 1.0 namespace, so it is first brought inside what 1.0 defines.
-            If version = ObixVersion.V10 Then root = DowngradeTo10(root)
+            If version = ObixVersion.V1_0 Then root = DowngradeTo10(root)
 
             Dim ns As String = ObixVersions.NamespaceOf(version)
             Using xml As XmlWriter = XmlWriter.Create(body, WriterSettings)

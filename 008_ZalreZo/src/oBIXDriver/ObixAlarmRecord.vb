@@ -70,7 +70,7 @@ Namespace oBIXDriver
                 Return False
             End If
 
-            Dim nodeNameObj = [record].Other("fenrevel_origin")
+            Dim nodeNameObj = [record].Other("oas_origin")
 
             ' Only records whose origin matches this node name, ignoring case, can be echoes.
             If nodeNameObj Is Nothing OrElse nodeNameObj.IsNull OrElse
@@ -104,7 +104,7 @@ Namespace oBIXDriver
 
         ''' <summary>The alarm id the record carries, falls back on the last segment of its uri.</summary>
         Friend Shared Function FenrevelAlarmIdOf(ByVal [record] As ObixAlarmRecord) As String
-            Dim idObj = [record].Other("fenrevel_alarmId")
+            Dim idObj = [record].Other("oas_alarmId")
 
             If idObj IsNot Nothing AndAlso Not idObj.IsNull AndAlso Not String.IsNullOrEmpty(idObj.Val) Then
                 Return idObj.Val

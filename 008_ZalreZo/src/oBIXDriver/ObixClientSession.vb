@@ -405,7 +405,7 @@ Friend NotInheritable Class ObixClientSession
                 ' Each write is completed on its own; a failing completion is logged and the rest
                 ' still complete.
                 pending.Complete(New ObixWriteOutcome With {
-                    .Result = dto.IODWResultCodes.DeviceOffline,
+                    .Result = ObixWriteResults.NoConnection,
                     .Reason = "the server is offline"})
             Catch ex As Exception
                 m_Log.Error(m_Prefix & "the result of a write to " & pending.Tag & " failed: " _

@@ -44,6 +44,9 @@ Namespace oBIXDriver
         Function DeleteAsync(href As String, Optional ct As CancellationToken = Nothing) As Task(Of ObixResponse)
         Function WriteAsync(method As HttpMethod, href As String, body As ObixObject, Optional ct As CancellationToken = Nothing) As Task(Of ObixResponse)
         Function AsideAsync(method As HttpMethod, href As String, body As ObixObject, Optional ct As CancellationToken = Nothing) As Task(Of ObixResponse)
+        ReadOnly Property InterfaceName As String
+        ReadOnly Property TimeoutMs As Integer
+        ReadOnly Property Log As ObixSessionLog
     End Interface
 
 End Namespace

@@ -90,21 +90,21 @@ Namespace oBIXDriver
 #End Region
 
         ''' <summary>the name of the oBIX Interface which this session connects.</summary>
-        Friend ReadOnly Property InterfaceName As String
+        Friend ReadOnly Property InterfaceName As String Implements IObixTransport.InterfaceName
             Get
                 Return m_Settings.InterfaceName
             End Get
         End Property
 
         ''' <summary>the number of milliseconds after which an attempt is given up when no answer arrives by then.</summary>
-        Friend ReadOnly Property TimeoutMs As Integer
+        Friend ReadOnly Property TimeoutMs As Integer Implements IObixTransport.TimeoutMs
             Get
                 Return m_Settings.TimeoutMs
             End Get
         End Property
 
         ''' <summary>on which the transactions of this session are logged.</summary>
-        Friend ReadOnly Property Log As ObixSessionLog
+        Friend ReadOnly Property Log As ObixSessionLog Implements IObixTransport.Log
             Get
                 Return m_Log
             End Get

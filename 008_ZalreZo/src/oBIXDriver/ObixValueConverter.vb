@@ -268,7 +268,7 @@ Namespace oBIXDriver
 
         Friend Shared Function IsArray(type As DataType) As Boolean
             Select Case type
-                Case DataType.ArrayOf_Boolean, DataType.ArrayOf_Float, DataType.ArrayOf_Integer, DataType.ArrayOf_String, DataType.ArrayOf_oBIX, DataType.ArrayOf_UA_Variant
+                Case DataType.Array_x_Double_x_Float, DataType.Array_x_Single_x_Float, DataType.Array_x_Integer, DataType.Array_x_Byte, DataType.Array_x_Boolean, DataType.Array_x_String
                     Return True
             End Select
             Return False

@@ -137,7 +137,7 @@ Namespace oBIXDriver
       Dim ended = New List(Of Ended)()
       Dim overflow = False
       SyncLock m_Lock
-        For Each write In writes
+        For Each write As ObixQueuedWrite In writes
           ' Enqueue is called before OrElse so that it runs for every write; with the operands
           ' swapped, writes after the first overflow would never be queued or ended.
           overflow = Enqueue(write, ended) OrElse overflow
@@ -170,7 +170,7 @@ Namespace oBIXDriver
           m_Stopped = True
           m_StopReason = reason
           Dim ended = New List(Of Ended)(m_Waiting.Count)
-          For Each write In m_Waiting
+          For Each write As ObixQueuedWrite In m_Waiting
             ' Each waiting write ends with 23; the batch being sent is ended through the
             ' cancellation.
             ended.Add(New Ended(write, Outcome(23, reason)))
@@ -233,7 +233,7 @@ Namespace oBIXDriver
       ' catches what Complete throws, so one failure does not stop the chain. The default
       ' scheduler keeps these off any ambient scheduler.
       m_Delivery = m_Delivery.ContinueWith(Sub(previous)
-                                             For Each write In ended
+                                             For Each write As Ended In ended
                                                Finish(write.Write, write.Outcome)
                                              Next
                                            End Sub, CancellationToken.None, TaskContinuationOptions.None, TaskScheduler.Default)
@@ -414,7 +414,7 @@ Namespace oBIXDriver
 
     ''' <summary> Finish every write in the list with the given outcome, one after another.</summary>
     Private Sub FinishAll(writes As IEnumerable(Of ObixQueuedWrite), result As Integer, reason As String)
-      For Each write In writes
+      For Each write As ObixQueuedWrite In writes
         Finish(write, Outcome(result, reason))
       Next
     End Sub
@@ -474,7 +474,7 @@ Namespace oBIXDriver
       ' A queue already stopping sends nothing; the caller fails the writes with the stop reason.
       ct.ThrowIfCancellationRequested()
       Dim sendable = New List(Of ObixQueuedWrite)(taken.Count)
-      For Each write In taken
+      For Each write As ObixQueuedWrite In taken
         Dim refusal = ObixWriter.Refusal(write.Request)
         If refusal Is Nothing Then
           sendable.Add(write)

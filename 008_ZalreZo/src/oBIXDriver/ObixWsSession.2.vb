@@ -270,7 +270,7 @@ Implements IDisposable, IObixTransport
 		Dim kind As ObixWsMessageKind? = message.Kind
 		' kind is Nullable. When the envelope is unknown, both tests are not True and the message
 		' goes to the Else branch.
-		If kind = ObixWsMessageKind.Answer Then
+		If kind = ObixWsMessageKind.Response Then
 			If Not message.Rid.HasValue Then
 				Drop("an answer with no rid: " & message.Problem)
 				Return

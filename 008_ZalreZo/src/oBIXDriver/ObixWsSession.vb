@@ -20,21 +20,21 @@ Partial Friend NotInheritable Class ObixWsSession
 	Private _UpdatesWaitingAtClose As Integer
 
 	''' <summary>The interface's name, for every log line.</summary>
-	Friend ReadOnly Property InterfaceName As String
+	Friend ReadOnly Property InterfaceName As String Implements IObixTransport.InterfaceName
 		Get
 			Return m_Settings.InterfaceName
 		End Get
 	End Property
 
 	''' <summary>The time allowed for an answer, in milliseconds.</summary>
-	Friend ReadOnly Property TimeoutMs As Integer
+	Friend ReadOnly Property TimeoutMs As Integer Implements IObixTransport.TimeoutMs
 		Get
 			Return m_Settings.TimeoutMs
 		End Get
 	End Property
 
 	''' <summary>The log the session writes to.</summary>
-	Friend ReadOnly Property Log As ObixSessionLog
+	Friend ReadOnly Property Log As ObixSessionLog Implements IObixTransport.Log
 		Get
 			Return m_Log
 		End Get

@@ -183,7 +183,7 @@ Namespace oBIXDriver
             ' Reads under the same lock the log callback takes, so collector lines added from
             ' another thread are not missed or torn.
             SyncLock warnings
-                For Each text In warnings
+                For Each text As String In warnings
                     Dim line = Strip(text, prefix)
                     ' "connected to " lines are success notes, not warnings, and are left out. The
                     ' "warning, " lead-in is trimmed so each entry is the finding alone.

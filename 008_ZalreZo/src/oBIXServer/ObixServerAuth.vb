@@ -85,6 +85,11 @@ Namespace oBIXServer
     '       Description: Authentication using the given clock for cache expiration.
     '===============================================================================================================
     '
+    Friend Sub New()
+      ' The server's own instances expire their cache entries by the UTC clock.
+      Me.New(Function() DateTime.UtcNow)
+    End Sub
+    '
     Friend Sub New(clock As Func(Of DateTime))
       '
       '~~~ Keep the clock and make a fresh random key.

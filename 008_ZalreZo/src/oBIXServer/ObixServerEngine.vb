@@ -537,7 +537,7 @@ Namespace oBIXServer
                 End Try
                 If db Is Nothing OrElse Not ObixServerEngine.IsReadable(db) Then Continue For
                 Select Case db.LoggingType
-                    Case LoggingTypeTypes.Continuous, LoggingTypeTypes.Windowing_DB, LoggingTypeTypes.Windowing_CSV, LoggingTypeTypes.TagChange_CSV, LoggingTypeTypes.TagChange_DB
+                    Case LoggingTypeTypes.Continuous
                         logs.Add(db)
                 End Select
             Next

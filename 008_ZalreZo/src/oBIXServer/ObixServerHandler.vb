@@ -390,7 +390,7 @@ Friend NotInheritable Class ObixServerHandler
 
         ' An addressing fault resolves to no target; it is the caller, not the server, that is at
         ' fault, so nothing is written to the log.
-        If ObixHrefs.CheckInRoot(root, root, request.RawTarget, target) <> ObixHrefFault.None _
+        If ObixHrefs.CheckInRoot(root, root, request.RawTarget, target) <> ObixHrefCheck.Ok _
             Then Return Nothing
 
         Dim basePath = ObixHrefs.Normalize(root).AbsolutePath

@@ -145,7 +145,7 @@ Namespace oBIXServer
             ' record carries it too.
             request.Authority = lobby.Authority
             If ObixHrefs.CheckInRoot(lobby, lobby, HttpHref(wire.Href), resolved) _
-               <> UriAuthority.Inside Then
+               <> ObixHrefCheck.Ok Then
                 ' Not an object under this lobby - answer an obix:BadUriErr and keep
                 ' the href away from the engine.
                 Dim none = ObixServerHandler.ErrAnswer(200, "obix:BadUriErr",
