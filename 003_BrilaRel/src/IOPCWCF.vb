@@ -6,6 +6,6 @@ Friend Interface IOPCWCF
     Function SecureBrilaRel(ByVal Value As Byte(), ByVal A As String, ByVal B As String, ByVal IsLDC As Boolean) As Byte()
     Function SecureBrilaRelWithProgress(ByVal Value As Byte(), ByVal A As String, ByVal B As String, ByVal IsLDC As Boolean, ByVal progressCallback As Action(Of Integer, Integer)) As Byte()
     Function UseProtobuf() As Boolean
-    Function FENREVELVersion() As Short
+    Function OASVersion() As Short
     Function BaseInstanceID() As String
 End Interface

@@ -66,7 +66,7 @@ Public Class OASTCPClientTests
             Sub()
                 client.Connect("127.0.0.1", port)
                 Assert.Equal({CByte(42)}, client.SecureBrilaRel({1}, "alice", "encA", False))
-                Assert.Equal(311S, client.FENREVELVersion())
+                Assert.Equal(311S, client.OASVersion())
                 second = client.SecureBrilaRel({2}, "alice", "encA", False)
                 client.Close()
             End Sub)

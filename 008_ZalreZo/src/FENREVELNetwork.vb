@@ -51,7 +51,7 @@ Partial Class OASNetwork
 
                         Dim memStream As New IO.MemoryStream
 
-                        Dim tPacket As New BrilaRel.FENREVELPacket()
+                        Dim tPacket As New BrilaRel.OASPacket()
                         ' Routing through a remote hosting name needs packet Version 2 with
                         ' LDCMode 1 and LDCHost. A direct call uses Version 1. The same rule holds
                         ' for every packet built in this file.
@@ -71,10 +71,10 @@ Partial Class OASNetwork
                         ' The last argument is True exactly when a remote hosting name is given.
                         Dim resp() As Byte = tOPCWCF.SecureBrilaRel(byteValues, ServiceUserName, EncryptedServicePassword, (RemoteSCADAHostingName <> ""))
                         Dim rVer As Response_GetVersion_6 = Serializer.Deserialize(Of Response_GetVersion_6)(New IO.MemoryStream(resp))
-                        If rVer.FENREVELVersion < 1 Then
+                        If rVer.OASVersion < 1 Then
                             failed = True
                         Else
-                            Dim sNum As Integer = rVer.FENREVELVersion
+                            Dim sNum As Integer = rVer.OASVersion
                         End If
                     Catch ex As Exception
                         failed = True
@@ -168,7 +168,7 @@ Partial Class OASNetwork
 
                                 Dim memStream As New IO.MemoryStream
 
-                                Dim tPacket As New BrilaRel.FENREVELPacket()
+                                Dim tPacket As New BrilaRel.OASPacket()
                                 If RemoteSCADAHostingName <> "" Then
                                     tPacket.Version = 2
                                     tPacket.LDCMode = 1
@@ -184,10 +184,10 @@ Partial Class OASNetwork
 
                                 Dim resp() As Byte = tOPCWCF.SecureBrilaRel(byteValues, ServiceUserName, EncryptedServicePassword, (RemoteSCADAHostingName <> ""))
                                 Dim rVer As Response_GetVersion_6 = Serializer.Deserialize(Of Response_GetVersion_6)(New IO.MemoryStream(resp))
-                                If rVer.FENREVELVersion < 1 Then
+                                If rVer.OASVersion < 1 Then
                                     mFailed = True
                                 Else
-                                    Dim sNum As Integer = rVer.FENREVELVersion
+                                    Dim sNum As Integer = rVer.OASVersion
                                 End If
                             Catch ex As Exception
                                 mFailed = True
@@ -240,7 +240,7 @@ Partial Class OASNetwork
 
                                             Dim memStream1 As New IO.MemoryStream
 
-                                            Dim tPacket1 As New BrilaRel.FENREVELPacket()
+                                            Dim tPacket1 As New BrilaRel.OASPacket()
                                             If RemoteSCADAHostingName <> "" Then
                                                 tPacket1.Version = 2
                                                 tPacket1.LDCMode = 1
@@ -256,10 +256,10 @@ Partial Class OASNetwork
 
                                             Dim resp1() As Byte = tOPCWCF.SecureBrilaRel(byteValues1, ServiceUserName, EncryptedServicePassword, (RemoteSCADAHostingName <> ""))
                                             Dim rVer1 As Response_GetVersion_6 = Serializer.Deserialize(Of Response_GetVersion_6)(New IO.MemoryStream(resp1))
-                                            If rVer1.FENREVELVersion < 1 Then
+                                            If rVer1.OASVersion < 1 Then
                                                 mFailed = True
                                             Else
-                                                Dim sNum1 As Integer = rVer1.FENREVELVersion
+                                                Dim sNum1 As Integer = rVer1.OASVersion
                                             End If
 
                                         End If
@@ -344,7 +344,7 @@ Partial Class OASNetwork
 
                             Dim memStream As New IO.MemoryStream
 
-                            Dim tPacket As New BrilaRel.FENREVELPacket()
+                            Dim tPacket As New BrilaRel.OASPacket()
                             If RemoteSCADAHostingName <> "" Then
                                 tPacket.Version = 2
                                 tPacket.LDCMode = 1
@@ -360,10 +360,10 @@ Partial Class OASNetwork
 
                             Dim resp() As Byte = tOPCWCF.SecureBrilaRel(byteValues, ServiceUserName, EncryptedServicePassword, (RemoteSCADAHostingName <> ""))
                             Dim rVer As Response_GetVersion_6 = Serializer.Deserialize(Of Response_GetVersion_6)(New IO.MemoryStream(resp))
-                            If rVer.FENREVELVersion < 1 Then
+                            If rVer.OASVersion < 1 Then
                                 mFailed = True
                             Else
-                                Dim sNum As Integer = rVer.FENREVELVersion
+                                Dim sNum As Integer = rVer.OASVersion
                             End If
                         Catch ex As Exception
                             mFailed = True
@@ -416,7 +416,7 @@ Partial Class OASNetwork
 
                                         Dim memStream1 As New IO.MemoryStream
 
-                                        Dim tPacket1 As New BrilaRel.FENREVELPacket()
+                                        Dim tPacket1 As New BrilaRel.OASPacket()
                                         If RemoteSCADAHostingName <> "" Then
                                             tPacket1.Version = 2
                                             tPacket1.LDCMode = 1
@@ -432,10 +432,10 @@ Partial Class OASNetwork
 
                                         Dim resp1() As Byte = tOPCWCF.SecureBrilaRel(byteValues1, ServiceUserName, EncryptedServicePassword, (RemoteSCADAHostingName <> ""))
                                         Dim rVer1 As Response_GetVersion_6 = Serializer.Deserialize(Of Response_GetVersion_6)(New IO.MemoryStream(resp1))
-                                        If rVer1.FENREVELVersion < 1 Then
+                                        If rVer1.OASVersion < 1 Then
                                             mFailed = True
                                         Else
-                                            Dim sNum1 As Integer = rVer1.FENREVELVersion
+                                            Dim sNum1 As Integer = rVer1.OASVersion
                                         End If
                                     End If
                                 End If
@@ -520,7 +520,7 @@ Partial Class OASNetwork
                         Dim bytes7() As Byte = stream7.ToArray()
 
                         Dim stream2 As New IO.MemoryStream()
-                        Dim packet As New BrilaRel.FENREVELPacket()
+                        Dim packet As New BrilaRel.OASPacket()
                         If RemoteSCADAHost <> "" Then
                             packet.Version = 2
                             packet.LDCMode = 1
@@ -531,7 +531,7 @@ Partial Class OASNetwork
                         ' Packing with ConfigPack applies only when the server reports version 311
                         ' or higher and no remote host is named. Otherwise the wrapped bytes go
                         ' unpacked as DirectClassic.
-                        If cOPCWCF.FENREVELVersion >= 311 AndAlso RemoteSCADAHost = "" Then
+                        If cOPCWCF.OASVersion >= 311 AndAlso RemoteSCADAHost = "" Then
                             packet.CommandNumber = FENREVELCommands.ClassicWrap
                             ' The key comes from ComputeABAsString over the service user name and
                             ' encrypted password, together with the server's BaseInstanceID. The
@@ -548,7 +548,7 @@ Partial Class OASNetwork
                         ' This condition must stay identical to the one used when packing. If they
                         ' differ, the reply is returned still packed, or unpacking is applied to
                         ' plain bytes.
-                        If cOPCWCF.FENREVELVersion >= 311 AndAlso RemoteSCADAHost = "" Then
+                        If cOPCWCF.OASVersion >= 311 AndAlso RemoteSCADAHost = "" Then
                             wrappedReturn = BrilaRel.ABFunctions.ConfigUnPack(BrilaRel.ABFunctions.ComputeABAsString(ServiceUserName, EncryptedServicePassword), cOPCWCF.BaseInstanceID, wrappedReturn)
                         End If
                         Return wrappedReturn

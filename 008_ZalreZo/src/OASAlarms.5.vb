@@ -148,7 +148,7 @@ Partial Friend Class OASAlarms
                                         Dim PBArg(LatchResetsArray.Length - 1) As BrilaRel.Strings_Array
                                         For ii As Integer = 0 To LatchResetsArray.Length - 1
                                             Dim SA As New BrilaRel.Strings_Array
-                                            SA = LatchResetsArray(ii)
+                                            SA.theStrings = LatchResetsArray(ii)
                                             PBArg(ii) = SA
                                         Next
                                         ProtoBuf.Serializer.Serialize(Of BrilaRel.Strings_Array())(strmLatches, PBArg)

@@ -698,7 +698,7 @@ Friend Class OASTCPClient
         Return m_UseProtobuf
     End Function
 
-    Friend Function FENREVELVersion() As Short Implements IOPCWCF.FENREVELVersion
+    Friend Function OASVersion() As Short Implements IOPCWCF.OASVersion
         Return m_FENREVELVersion
     End Function
 
