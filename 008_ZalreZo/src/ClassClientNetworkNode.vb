@@ -1705,11 +1705,11 @@ Friend Class ClassClientNetworkNode
                             m_RefreshClientTagDataNeeded = True
                         Else
                             If SupportsClient = 1 Then
-                                Dim OPCTCPPrimary As New OASTCP.OASTCPClient()
+                                Dim OPCTCPPrimary As New BrilaRel.OASTCP.OASTCPClient()
                                 OPCTCPPrimary.Connect(RemoteNetworkNode, ClientTCPPortNumber)
                                 m_OPCWCF = OPCTCPPrimary
                             ElseIf SupportsClient = 2 Then
-                                Dim OPCTCPBackup As New OASTCP.OASTCPClient()
+                                Dim OPCTCPBackup As New BrilaRel.OASTCP.OASTCPClient()
                                 OPCTCPBackup.Connect(RemoteNetworkNode, ClientBackupPortNumber)
                                 m_OPCWCF = OPCTCPBackup
                             End If
@@ -1848,7 +1848,7 @@ Friend Class ClassClientNetworkNode
                                     SupportsClient = CheckPreferredNetwork(RemoteNetworkNodeB, ClientBackupPortNumber, BackupPortUsed, NewGUID, True, UseNewSharedMemoryB)
 
                                     If SupportsClient = 2 Then
-                                        Dim OPCTCP As New OASTCP.OASTCPClient()
+                                        Dim OPCTCP As New BrilaRel.OASTCP.OASTCPClient()
                                         OPCTCP.Connect(RemoteNetworkNodeB, ClientBackupPortNumber)
                                         m_OPCWCF = OPCTCP
                                         Dim DataStream As New MemoryStream()
