@@ -13,3 +13,11 @@ End Enum
 Friend Enum ServerFunctions
     GetVersion = 1
 End Enum
+
+''' <summary>
+''' Version numbers of a call or message as a trend client sends them.
+''' </summary>
+Friend Enum eVer
+    ver1 = 1
+    ver2 = 2
+End Enum
