@@ -991,7 +991,7 @@ Partial Friend Class ClassDriverInterface
         ' tokens and connection strings.
         Dim retProperties As New List(Of BrateRa.ClassProperty)
 
-        Dim OASProp1 As New BrateRa.ClassOASProperties()
+        Dim OASProp1 As New ClassOASProperties()
         ' The output list follows the order of the names above. Adding a property anywhere
         ' above changes the position of every one after it.
         For index As Integer = 0 To PropertyNames.Count - 1

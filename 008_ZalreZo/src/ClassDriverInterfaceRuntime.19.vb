@@ -744,7 +744,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                 'happens to the new queue every time so the correct amount of time has passed, like a native value.
                 '==============================================================================================================================================================================
                 'This is where we need to transfer the new latest value to the queue before we publish.
-                If m_Publish_Latest_Value_Only = True OrElse (m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypeEnum.None) Then
+                If m_Publish_Latest_Value_Only = True OrElse (m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypes.None) Then
                     ' Latest-only keeps just the newest value per tag. Those values are appended
                     ' to the queue in m_Tags_To_Publish order and the dictionary is then cleared,
                     ' so values for tags not in m_Tags_To_Publish are dropped. Event Hubs with a
@@ -760,7 +760,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                 End If
 
                 'Add a check on publish all tags to a single topic or if AzureIoT is doing basic messaging by enforcement.
-                If m_Publish_All_Tags_As_One_Topic = True OrElse (m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypeEnum.None) Then 'This is where we publish a single message with name of the driver as key and array of tag objects
+                If m_Publish_All_Tags_As_One_Topic = True OrElse (m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypes.None) Then 'This is where we publish a single message with name of the driver as key and array of tag objects
                     'This will create a JSON message of all the tags and values that were updated in a publish interval.
                     '[
                     ' "TagName", 
@@ -797,7 +797,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                     ' each value. For Event Hubs with a schema it becomes an entry in
                     ' publishValuesList instead of a JSON property.
                     If m_Publish_Include_Payload_Timestamp = True And m_Publish_Include_Payload_Timestamp_In_Each_Value = False Then
-                        If m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypeEnum.None Then
+                        If m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypes.None Then
                             Select Case m_Publish_Payload_Timestamp_Type
                                 Case ClassOASProperties.TimestampTypes.Custom
                                     ' DateTime.ToString throws FormatException if the custom
@@ -873,7 +873,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                     End If
 
                     If m_Publish_Include_Payload_Id = True Then
-                        If m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypeEnum.None Then
+                        If m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypes.None Then
                             publishValuesList.Add(New ClassTagAndValue(m_Publish_Payload_Id_Name, m_Publish_Payload_Id, True))
                         Else
                             Dim lIDKVPString As JProperty = New JProperty(m_Publish_Payload_Id_Name, m_Publish_Payload_Id)
@@ -885,7 +885,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                     ' without copying it. Tags added to lTagArray later therefore show up inside
                     ' lDriverObject without being added again.
                     Dim lValuesArrayString As New JProperty(m_Publish_Values_Id, lTagArray)
-                    If Not (m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypeEnum.None) Then 'See that we are not using the schema type and to only allow this when those conditions are met.
+                    If Not (m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypes.None) Then 'See that we are not using the schema type and to only allow this when those conditions are met.
                         ' With m_Publish_Values_Id empty, the values never enter lDriverObject.
                         ' The array is then sent on its own or under m_Publish_Payload_Name, and
                         ' the header fields built above (deviceId, topic, payload timestamp,
@@ -939,7 +939,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                                 AddKafkaSharedTopicValues(publishValuesList, value, tagPublishAlias)
                                             ElseIf m_Driver = DriverTypes.Snowflake Then
                                                 publishValuesList.Add(value)
-                                            ElseIf m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypeEnum.None Then
+                                            ElseIf m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypes.None Then
                                                 publishValuesList.Add(New ClassTagAndValue(tagPublishAlias, value.Value, value.Quality))
                                             Else
                                                 ' Each identity from PublishIdsOf becomes its own
@@ -1233,7 +1233,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                     AddKafkaSharedTopicValues(publishValuesList, value, tagPublishAlias)
                                 ElseIf m_Driver = DriverTypes.Snowflake Then
                                     publishValuesList.Add(value)
-                                ElseIf m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypeEnum.None Then
+                                ElseIf m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypes.None Then
                                     publishValuesList.Add(New ClassTagAndValue(tagPublishAlias, value.Value, value.Quality))
                                 Else
                                     ' Keep this entry build in step with the held-value build
@@ -1457,7 +1457,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                         End While
 
                         'Next, we will add any tags that are not in the queue or 'Tags For Period' that are in the include list before the last 2 loops break out.
-                        If m_Include_All_Tags_Each_Publish = True OrElse (m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypeEnum.None) Then
+                        If m_Include_All_Tags_Each_Publish = True OrElse (m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypes.None) Then
                             For Each lTag In m_Tags_To_Publish
                                 If Not tagsPublished.Contains(lTag.TagName) Then 'verify that the tag name has not already been added.
                                     'See if we have a value stored in the hold publish tags and publish per the tag name for all tag aliases.
@@ -1470,7 +1470,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                             AddKafkaSharedTopicValues(publishValuesList, value, tagPublishAlias)
                                         ElseIf m_Driver = DriverTypes.Snowflake Then
                                             publishValuesList.Add(value)
-                                        ElseIf m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypeEnum.None Then
+                                        ElseIf m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypes.None Then
                                             publishValuesList.Add(New ClassTagAndValue(tagPublishAlias, value.Value, value.Quality))
                                         Else
                                             ' Same entry build as in the queue loop.
@@ -1697,7 +1697,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                             AddKafkaSharedTopicValues(publishValuesList, New ClassClientTagData(lTag.TagName, Nothing, False, state.CurrentTime, 0), tagPublishAlias)
                                         ElseIf m_Driver = DriverTypes.Snowflake Then
                                             publishValuesList.Add(New ClassClientTagData(lTag.TagName, Nothing, False, state.CurrentTime, 0))
-                                        ElseIf m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypeEnum.None Then
+                                        ElseIf m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypes.None Then
                                             publishValuesList.Add(New ClassTagAndValue(tagPublishAlias, Nothing, False))
                                         Else
                                             For Each strTagIdentity As String In PublishIdsOf(lTag.TagName, tagPublishAlias)
@@ -2306,7 +2306,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                     End While
 
                     'Next, we will add any tags that are not in the queue or 'Tags For Period' that are in the include list before the last 2 loops break out.
-                    If m_Include_All_Tags_Each_Publish = True OrElse (m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypeEnum.None) Then
+                    If m_Include_All_Tags_Each_Publish = True OrElse (m_Driver = DriverTypes.AzureIoT AndAlso m_Azure_Type = ClassOASProperties.AzureTypes.Event_x_Hubs AndAlso m_Schema_Type <> ClassOASProperties.SchemaTypes.None) Then
                         For Each lTag In m_Tags_To_Publish
                             If Not tagsPublished.Contains(lTag.TagName) Then 'verify that the tag name has not already been added.
                                 'See if we have a value stored in the hold publish tags and publish per the tag name for all tag aliases.

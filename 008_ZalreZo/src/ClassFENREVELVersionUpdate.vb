@@ -39,18 +39,18 @@ Public Class ClassFENREVELVersionUpdate
                         End If
                         Console.WriteLine("Removed Backup Directory " & BackupDirectory)
                         ' Logs the recovery only once after an earlier failed delete set the flag.
-                        If JalbeRaVersion.SystemErrorUpdateFENREVELVersion03 Then
-                            JalbeRaVersion.SystemErrorUpdateFENREVELVersion03 = False
+                        If JalbeRaVersion.SystemErrorUpdateOASVersion03 Then
+                            JalbeRaVersion.SystemErrorUpdateOASVersion03 = False
                             FENREVELLogs.LogSystemError(0, False, "Update Version", "Update", "Status", 3, "Backup directory " & BackupDirectory & " removed.", False, False, "")
                         End If
                     Catch ex As Exception
-                        JalbeRaVersion.SystemErrorUpdateFENREVELVersion03 = True
+                        JalbeRaVersion.SystemErrorUpdateOASVersion03 = True
                         FENREVELLogs.LogSystemErrorWithStack(0, True, "Update Version", "Update", "Status", 3, "Unable to delete backup directory " & BackupDirectory, False, False, "", New StackFrame(0, True))
                         Console.WriteLine("Unable to remove Backup Directory " & BackupDirectory & vbNewLine & ex.Message)
                     End Try
                 Else
-                    If JalbeRaVersion.SystemErrorUpdateFENREVELVersion03 Then
-                        JalbeRaVersion.SystemErrorUpdateFENREVELVersion03 = False
+                    If JalbeRaVersion.SystemErrorUpdateOASVersion03 Then
+                        JalbeRaVersion.SystemErrorUpdateOASVersion03 = False
                         FENREVELLogs.LogSystemError(0, False, "Update Version", "Update", "Status", 3, "Backup directory " & BackupDirectory & " removed.", False, False, "")
                     End If
                 End If
@@ -96,12 +96,12 @@ Public Class ClassFENREVELVersionUpdate
                         Directory.Delete(BackupDirectory, True)
                     End If
                     Console.WriteLine("Removed Backup Directory " & BackupDirectory)
-                    If JalbeRaVersion.SystemErrorUpdateFENREVELVersion03 Then
-                        JalbeRaVersion.SystemErrorUpdateFENREVELVersion03 = False
+                    If JalbeRaVersion.SystemErrorUpdateOASVersion03 Then
+                        JalbeRaVersion.SystemErrorUpdateOASVersion03 = False
                         FENREVELLogs.LogSystemError(0, False, "Update Version", "Update", "Status", 3, "Backup directory " & BackupDirectory & " removed.", False, False, "")
                     End If
                 Catch ex As Exception
-                    JalbeRaVersion.SystemErrorUpdateFENREVELVersion03 = True
+                    JalbeRaVersion.SystemErrorUpdateOASVersion03 = True
                     FENREVELLogs.LogSystemErrorWithStack(0, True, "Update Version", "Update", "Status", 3, "Unable to delete backup directory " & BackupDirectory, False, False, "", New StackFrame(0, True))
                     Console.WriteLine("Unable to remove Backup Directory " & BackupDirectory & vbNewLine & ex.Message)
                 End Try
@@ -117,8 +117,8 @@ Public Class ClassFENREVELVersionUpdate
 
         ' The error flags latch. After a failed run, the next start logs one clearing message and
         ' resets the flag.
-        If JalbeRaVersion.SystemErrorUpdateFENREVELVersion02 Then
-            JalbeRaVersion.SystemErrorUpdateFENREVELVersion02 = False
+        If JalbeRaVersion.SystemErrorUpdateOASVersion02 Then
+            JalbeRaVersion.SystemErrorUpdateOASVersion02 = False
             FENREVELLogs.LogSystemError(0, False, "Update Version", "Update", "Status", 1, "Starting FENREVEL Version Update", False, False, "")
         End If
 
@@ -185,7 +185,7 @@ Public Class ClassFENREVELVersionUpdate
             ' above only decides where the extract goes.
             If Not File.Exists(JalbeRaVersion.UpdateZipFilePath) Then
                 'there is no need to create the FENREVELDownloads folder. The FENREVEL VersionUpdate service will create it as required
-                JalbeRaVersion.SystemErrorUpdateFENREVELVersion02 = True
+                JalbeRaVersion.SystemErrorUpdateOASVersion02 = True
                 FENREVELLogs.LogSystemErrorWithStack(0, True, "Update Version", "Update", "Status", 1, "Download file " & JalbeRaVersion.UpdateZipFilePath & " could not be found.", False, False, "", New StackFrame(0, True))
                 Console.WriteLine("*** Download file " & JalbeRaVersion.UpdateZipFilePath & " could not be found." & vbNewLine)
                 Return False
@@ -204,7 +204,7 @@ Public Class ClassFENREVELVersionUpdate
             results = Unzip(JalbeRaVersion.UpdateZipFilePath, ZipFileExtractPath)
             If results <> "Success" Then
                 Console.WriteLine(results & vbNewLine)
-                JalbeRaVersion.SystemErrorUpdateFENREVELVersion02 = True
+                JalbeRaVersion.SystemErrorUpdateOASVersion02 = True
                 FENREVELLogs.LogSystemErrorWithStack(0, True, "Update Version", "Update", "Status", 1, "Error extracting latest FENREVEL Update application from zip file." & vbNewLine & results, False, False, "", New StackFrame(0, True))
                 Console.WriteLine("*** Error extracting latest FENREVEL Update application from zip file." & vbNewLine & results)
                 Return False
@@ -219,7 +219,7 @@ Public Class ClassFENREVELVersionUpdate
             ' download before retrying.
             results = DeleteFile(JalbeRaVersion.UpdateZipFilePath)
             If results <> "Success" Then
-                JalbeRaVersion.SystemErrorUpdateFENREVELVersion02 = True
+                JalbeRaVersion.SystemErrorUpdateOASVersion02 = True
                 FENREVELLogs.LogSystemErrorWithStack(0, True, "Update Version", "Update", "Status", 1, "Error deleting FENREVEL Update zip file." & vbNewLine & results, False, False, "", New StackFrame(0, True))
                 Console.WriteLine("*** Error deleting FENREVEL Update zip file." & vbNewLine & results)
                 Return False
@@ -237,7 +237,7 @@ Public Class ClassFENREVELVersionUpdate
 
             results = StopService("FENREVEL Update")
             If results <> "Success" Then
-                JalbeRaVersion.SystemErrorUpdateFENREVELVersion02 = True
+                JalbeRaVersion.SystemErrorUpdateOASVersion02 = True
                 FENREVELLogs.LogSystemErrorWithStack(0, True, "Update Version", "Update", "Status", 1, "Error stopping FENREVEL Update Service." & vbNewLine & results, False, False, "", New StackFrame(0, True))
                 Console.WriteLine("*** Error stopping FENREVEL Update Service." & vbNewLine & results)
                 Return False
@@ -262,12 +262,12 @@ Public Class ClassFENREVELVersionUpdate
                             Directory.Delete(BackupDirectory, True)
                         End If
                         Console.WriteLine("Removed Backup Directory " & BackupDirectory)
-                        If JalbeRaVersion.SystemErrorUpdateFENREVELVersion03 Then
-                            JalbeRaVersion.SystemErrorUpdateFENREVELVersion03 = False
+                        If JalbeRaVersion.SystemErrorUpdateOASVersion03 Then
+                            JalbeRaVersion.SystemErrorUpdateOASVersion03 = False
                             FENREVELLogs.LogSystemError(0, False, "Update Version", "Update", "Status", 3, "Backup directory " & BackupDirectory & " removed.", False, False, "")
                         End If
                     Catch ex As Exception
-                        JalbeRaVersion.SystemErrorUpdateFENREVELVersion03 = True
+                        JalbeRaVersion.SystemErrorUpdateOASVersion03 = True
                         FENREVELLogs.LogSystemErrorWithStack(0, True, "Update Version", "Update", "Status", 3, "Unable to delete backup directory " & BackupDirectory, False, False, "", New StackFrame(0, True))
                         Console.WriteLine("Unable to remove Backup Directory " & BackupDirectory & vbNewLine & ex.Message)
                     End Try
@@ -279,7 +279,7 @@ Public Class ClassFENREVELVersionUpdate
                 Try
                     Directory.CreateDirectory(BackupDirectory)
                 Catch ex As Exception
-                    JalbeRaVersion.SystemErrorUpdateFENREVELVersion02 = True
+                    JalbeRaVersion.SystemErrorUpdateOASVersion02 = True
                     FENREVELLogs.LogSystemErrorWithStack(0, True, "Update Version", "Update", "Status", 1, "Could not create back directory " & BackupDirectory & vbNewLine & results, False, False, "", New StackFrame(0, True))
                     Console.WriteLine("*** Could not create back directory " & BackupDirectory & vbNewLine & results)
                     Return False
@@ -294,7 +294,7 @@ Public Class ClassFENREVELVersionUpdate
                 Try
                     Directory.CreateDirectory(WorkingDirectory)
                 Catch ex As Exception
-                    JalbeRaVersion.SystemErrorUpdateFENREVELVersion02 = True
+                    JalbeRaVersion.SystemErrorUpdateOASVersion02 = True
                     FENREVELLogs.LogSystemErrorWithStack(0, True, "Update Version", "Update", "Status", 1, "Could not create directory " & WorkingDirectory & vbNewLine & results, False, False, "", New StackFrame(0, True))
                     Console.WriteLine("*** Could not create directory " & WorkingDirectory & vbNewLine & results)
                     Return False
@@ -304,7 +304,7 @@ Public Class ClassFENREVELVersionUpdate
             'Copy the exising update files to the backup directory
             results = CopyFilesOnly(WorkingDirectory, BackupDirectory)
             If results <> "Success" Then
-                JalbeRaVersion.SystemErrorUpdateFENREVELVersion02 = True
+                JalbeRaVersion.SystemErrorUpdateOASVersion02 = True
                 FENREVELLogs.LogSystemErrorWithStack(0, True, "Update Version", "Update", "Status", 1, "Error backing up existing FENREVEL Update Service." & vbNewLine & results, False, False, "", New StackFrame(0, True))
                 Console.WriteLine("*** Error backing up existing FENREVEL Update Service." & vbNewLine & results)
                 Return False
@@ -319,7 +319,7 @@ Public Class ClassFENREVELVersionUpdate
             'copy the new update files to the FENREVEL update folder
             results = CopyDirectory(ZipFileExtractPath & Path.DirectorySeparatorChar & JalbeRaVersion.UpdateZipSubDirectory, WorkingDirectory)
             If results <> "Success" Then
-                JalbeRaVersion.SystemErrorUpdateFENREVELVersion02 = True
+                JalbeRaVersion.SystemErrorUpdateOASVersion02 = True
                 FENREVELLogs.LogSystemErrorWithStack(0, True, "Update Version", "Update", "Status", 1, "Error updating existing FENREVEL Update Service." & vbNewLine & results, False, False, "", New StackFrame(0, True))
                 Console.WriteLine("*** Error updating existing FENREVEL Update Service." & vbNewLine & results)
                 Return False
@@ -362,7 +362,7 @@ Public Class ClassFENREVELVersionUpdate
                 End If
 
             Catch ex As Exception
-                JalbeRaVersion.SystemErrorUpdateFENREVELVersion02 = True
+                JalbeRaVersion.SystemErrorUpdateOASVersion02 = True
                 FENREVELLogs.LogSystemErrorWithStack(0, True, "Update Version", "Update", "Status", 1, "Error writing parameters for FENREVEL Update service to " & WorkingDirectory, False, False, "", New StackFrame(0, True))
                 Console.WriteLine("*** Error writing parameters for FENREVEL Update service to " & WorkingDirectory)
                 Return False
@@ -374,7 +374,7 @@ Public Class ClassFENREVELVersionUpdate
             ' UpdateStep is 11 here, so a start failure makes Start copy the backup back.
             If results <> "Success" Then
                 Console.WriteLine(results & vbNewLine)
-                JalbeRaVersion.SystemErrorUpdateFENREVELVersion02 = True
+                JalbeRaVersion.SystemErrorUpdateOASVersion02 = True
                 FENREVELLogs.LogSystemErrorWithStack(0, True, "Update Version", "Update", "Status", 1, "Error starting FENREVEL Update Service." & vbNewLine & results, False, False, "", New StackFrame(0, True))
                 Return False
             Else
@@ -388,7 +388,7 @@ Public Class ClassFENREVELVersionUpdate
             Return True
 
         Catch ex As Exception
-            JalbeRaVersion.SystemErrorUpdateFENREVELVersion02 = True
+            JalbeRaVersion.SystemErrorUpdateOASVersion02 = True
             FENREVELLogs.LogSystemErrorWithStack(0, True, "Update Version", "Update", "Status", 1, "Error in updating FENREVEL Update application." & vbNewLine & ex.Message, False, False, "", New StackFrame(0, True))
             Return False
         End Try

@@ -163,12 +163,12 @@ Public MustInherit Class ClassNoSQLDatabaseConnection_45
                 ' only after a failure, so the OK message is logged once per recovery.
                 If m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_" & "DatabaseConnection1") Then
                     m_NoSQLSystemErrors.Remove(GroupType & "_+_" & Name & "_+_" & "DatabaseConnection1")
-                    ZalreZo.FENREVELLogs.LogSystemError(0, False, "DBConnection", DBConnName, "Connection - 001", 1, "ClassSQLDatabaseConnection: SetDBConnNameState: Main OK", False, False, "")
+                    ZalreZo.OASLogs.LogSystemError(0, False, "DBConnection", DBConnName, "Connection - 001", 1, "ClassSQLDatabaseConnection: SetDBConnNameState: Main OK", False, False, "")
                 End If
             End SyncLock
 
         Catch ex As Exception
-            ZalreZo.FENREVELLogs.LogSystemErrorWithStack(0, True, "DBConnection", DBConnName, "Connection - 001", 1, "ClassSQLDatabaseConnection: SetDBConnNameState: " & DBConnName & " Main Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
+            ZalreZo.OASLogs.LogSystemErrorWithStack(0, True, "DBConnection", DBConnName, "Connection - 001", 1, "ClassSQLDatabaseConnection: SetDBConnNameState: " & DBConnName & " Main Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
             SyncLock m_NoSQLSystemErrors
                 If Not m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_" & "DatabaseConnection1") Then
                     m_NoSQLSystemErrors.Add(GroupType & "_+_" & Name & "_+_" & "DatabaseConnection1", True)
@@ -399,7 +399,7 @@ Public MustInherit Class ClassNoSQLDatabaseConnection_45
                     ' The command text is logged when alarm-log transaction logging is on, or when
                     ' data-log transaction logging is on for all groups or for this connection's
                     ' Name.
-                    If ZalreZo.FENREVELLogs.m_LogTransactionsAlarmLog OrElse ZalreZo.FENREVELLogs.m_LogTransactionsAlarmLog OrElse (ZalreZo.FENREVELLogs.m_LogTransactionsDataLog AndAlso (ZalreZo.FENREVELLogs.m_LogTransactionsDataLog_Group = "" OrElse ZalreZo.FENREVELLogs.m_LogTransactionsDataLog_Group = Me.Name)) Then ZalreZo.FENREVELLogs.LogCustomString(Me.Name, "InsertManyRecords CommandText: " & insertStatement.ToString)
+                    If ZalreZo.OASLogs.m_LogTransactionsAlarmLog OrElse ZalreZo.OASLogs.m_LogTransactionsAlarmLog OrElse (ZalreZo.OASLogs.m_LogTransactionsDataLog AndAlso (ZalreZo.OASLogs.m_LogTransactionsDataLog_Group = "" OrElse ZalreZo.OASLogs.m_LogTransactionsDataLog_Group = Me.Name)) Then ZalreZo.OASLogs.LogCustomString(Me.Name, "InsertManyRecords CommandText: " & insertStatement.ToString)
 
                     dbCommand.CommandText = insertStatement.ToString
 
@@ -416,7 +416,7 @@ Public MustInherit Class ClassNoSQLDatabaseConnection_45
             SyncLock m_NoSQLSystemErrors
                 If m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_" & "InsertManyRecords") Then
                     m_NoSQLSystemErrors.Remove(GroupType & "_+_" & Name & "_+_" & "InsertManyRecords")
-                    ZalreZo.FENREVELLogs.LogSystemError(0, False, GroupType, Name, System.Reflection.MethodBase.GetCurrentMethod().Name, 1, Me.GetType().Name & ": " & DBName & " OK", False, False, "")
+                    ZalreZo.OASLogs.LogSystemError(0, False, GroupType, Name, System.Reflection.MethodBase.GetCurrentMethod().Name, 1, Me.GetType().Name & ": " & DBName & " OK", False, False, "")
                 End If
             End SyncLock
             Return True
@@ -424,8 +424,8 @@ Public MustInherit Class ClassNoSQLDatabaseConnection_45
         Catch ex As Exception
             ' Exception details go to the custom log under the same switches, keyed by
             ' ClassNoSQLDatabaseConnection.
-            If ZalreZo.FENREVELLogs.m_LogTransactionsAlarmLog OrElse (ZalreZo.FENREVELLogs.m_LogTransactionsDataLog AndAlso (ZalreZo.FENREVELLogs.m_LogTransactionsDataLog_Group = "" OrElse ZalreZo.FENREVELLogs.m_LogTransactionsDataLog_Group = "ClassNoSQLDatabaseConnection")) Then ZalreZo.FENREVELLogs.LogCustomString("ClassNoSQLDatabaseConnection", ex, "")
-            ZalreZo.FENREVELLogs.LogSystemErrorWithStack(0, True, GroupType, Name, System.Reflection.MethodBase.GetCurrentMethod().Name, 1, Me.GetType().Name & ": " & DBName & " Main Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
+            If ZalreZo.OASLogs.m_LogTransactionsAlarmLog OrElse (ZalreZo.OASLogs.m_LogTransactionsDataLog AndAlso (ZalreZo.OASLogs.m_LogTransactionsDataLog_Group = "" OrElse ZalreZo.OASLogs.m_LogTransactionsDataLog_Group = "ClassNoSQLDatabaseConnection")) Then ZalreZo.OASLogs.LogCustomString("ClassNoSQLDatabaseConnection", ex, "")
+            ZalreZo.OASLogs.LogSystemErrorWithStack(0, True, GroupType, Name, System.Reflection.MethodBase.GetCurrentMethod().Name, 1, Me.GetType().Name & ": " & DBName & " Main Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
             ' The key is added only once, so repeated failures leave a single entry until a later
             ' success removes it.
             SyncLock m_NoSQLSystemErrors

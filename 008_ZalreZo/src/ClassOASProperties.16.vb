@@ -86,9 +86,9 @@ Universal Driver Interfaces will also appear here in the Data Source property", 
         ' configFilesDir is concatenated when this method runs, so the help shows the directory as
         ' it was at that moment. The default file type is Text.
         AddEnum(Of DataSourcesFile)("Value_ParameterSourceFile", "File Type", "Select the file type When the Data Source is set to File
-FileBinary: Reads value from binary file with the file name of the full tag path And parameter name And extension .bin located in the directory " & BrateRa.OASSystem.configFilesDir & ". When value is written to Tag the file will be updated with New value.
-FileText: Reads value from text file with the file name of the full tag path And parameter name And extension .txt located in the directory " & BrateRa.OASSystem.configFilesDir & ". When value is written to Tag the file will be updated with New value.
-FileXML: Reads value from xml file With the file name Of the full tag path And parameter name And extension .xml located In the directory " & BrateRa.OASSystem.configFilesDir & ". When value is written To Tag the file will be updated With New value.", DataSourcesFile.Text, "Visible,Value_ParameterSource.File")
+FileBinary: Reads value from binary file with the file name of the full tag path And parameter name And extension .bin located in the directory " & OASSystem.configFilesDir & ". When value is written to Tag the file will be updated with New value.
+FileText: Reads value from text file with the file name of the full tag path And parameter name And extension .txt located in the directory " & OASSystem.configFilesDir & ". When value is written to Tag the file will be updated with New value.
+FileXML: Reads value from xml file With the file name Of the full tag path And parameter name And extension .xml located In the directory " & OASSystem.configFilesDir & ". When value is written To Tag the file will be updated With New value.", DataSourcesFile.Text, "Visible,Value_ParameterSource.File")
         ' Every Time value is read only; the default is Date_x_Time_x_String.
         AddEnum(Of DataSourcesTime)("Value_ParameterSourceTime", "Time Type", "The date/time value to read when the Data Source is Time. All Time values are read-only.", DataSourcesTime.Date_x_Time_x_String, "Visible,Value_ParameterSource.Time").Detail("Select the Date And time type When the Data Source is set to Time
 Year: The current year as an Integer. Value is read only.
@@ -132,11 +132,11 @@ See: https://docs.example/getting-started/getting-started-azure-iot-data-hub/", 
         ' least as many entries as AllTagUDIDriverNamesList or the indexer throws. The lock on
         ' m_AllDriversConfig is held for the whole walk, so any writer that takes the same lock
         ' waits until every driver property has been added.
-        SyncLock BrateRa.OASUDI.m_UDIDriverSDK.m_AllDriversConfig
+        SyncLock OASUDI.m_UDIDriverSDK.m_AllDriversConfig
             ' One property per entry. Entry i pairs driver name i with property name, label, help,
             ' type, default, input type, units and binding i.
-            For i = 0 To BrateRa.OASUDI.m_UDIDriverSDK.AllTagUDIDriverNamesList.Count - 1
-                Dim Visibility As String = BrateRa.OASUDI.m_UDIDriverSDK.AllTagUDIPropertyBindingList(i)
+            For i = 0 To OASUDI.m_UDIDriverSDK.AllTagUDIDriverNamesList.Count - 1
+                Dim Visibility As String = OASUDI.m_UDIDriverSDK.AllTagUDIPropertyBindingList(i)
                 ' An empty binding leaves Visibility as an empty string. The property then carries
                 ' only the Data Source test for its driver.
                 If Visibility <> "" Then
@@ -178,7 +178,7 @@ See: https://docs.example/getting-started/getting-started-azure-iot-data-hub/", 
                             ' Value_MyDrv__Port.IsChecked))". Each term is prefixed with "Value_",
                             ' the driver name and "__". The driver name itself gets no space
                             ' replacement.
-                            Visibility &= "Value_" & BrateRa.OASUDI.m_UDIDriverSDK.AllTagUDIDriverNamesList(i) & "__" & Ands
+                            Visibility &= "Value_" & OASUDI.m_UDIDriverSDK.AllTagUDIDriverNamesList(i) & "__" & Ands
                             AndsCnt += 1
                         Next
                         ' AndsCnt now equals the number of & terms, so this closes exactly the
@@ -193,7 +193,7 @@ See: https://docs.example/getting-started/getting-started-azure-iot-data-hub/", 
                 ' The key is "Value_" plus the driver's property name. The rule is
                 ' "Visible,Value_ParameterSource." plus the driver name plus the rewritten
                 ' binding, so the property only shows when that driver is the Data Source.
-                Dim prop As BrateRa.ClassProperty = New BrateRa.ClassProperty("Value_" & BrateRa.OASUDI.m_UDIDriverSDK.AllTagUDIPropertyNamesList(i), BrateRa.OASUDI.m_UDIDriverSDK.AllTagUDIPropertyDescList(i), BrateRa.OASUDI.m_UDIDriverSDK.AllTagUDIPropertyHelpList(i), BrateRa.OASUDI.m_UDIDriverSDK.AllTagUDIPropertyTypeList(i), BrateRa.OASUDI.m_UDIDriverSDK.AllTagUDIPropertyDefaultValuesList(i), CType(BrateRa.OASUDI.m_UDIDriverSDK.AllTagUDIPropertyInputTypeList(i), BrateRa.ClassProperty.ePropInputType), "Visible,Value_ParameterSource." & BrateRa.OASUDI.m_UDIDriverSDK.AllTagUDIDriverNamesList(i) & Visibility, BrateRa.OASUDI.m_UDIDriverSDK.AllTagUDIPropertyUnitsList(i))
+                Dim prop As BrateRa.ClassProperty = New BrateRa.ClassProperty("Value_" & OASUDI.m_UDIDriverSDK.AllTagUDIPropertyNamesList(i), OASUDI.m_UDIDriverSDK.AllTagUDIPropertyDescList(i), OASUDI.m_UDIDriverSDK.AllTagUDIPropertyHelpList(i), OASUDI.m_UDIDriverSDK.AllTagUDIPropertyTypeList(i), OASUDI.m_UDIDriverSDK.AllTagUDIPropertyDefaultValuesList(i), CType(OASUDI.m_UDIDriverSDK.AllTagUDIPropertyInputTypeList(i), BrateRa.ClassProperty.ePropInputType), "Visible,Value_ParameterSource." & OASUDI.m_UDIDriverSDK.AllTagUDIDriverNamesList(i) & Visibility, OASUDI.m_UDIDriverSDK.AllTagUDIPropertyUnitsList(i))
                 ' Driver properties bypass the Add helpers and are appended to m_TagProps as built
                 ' from entry i of the lists.
                 m_TagProps.Add(prop)
@@ -436,7 +436,7 @@ None: Byte array will be returned from structure value.", OPCUAStructureConversi
 
         ' The rule for this entry comes from ValuePollingRateVisibleString, not from a literal
         ' here.
-        AddDouble("Value_DriverInterfacePollingRate", "Polling Rate -->", "Polling rate for Driver Interface item.", 1, BrateRa.OASUDI.m_UDIDriverSDK.ValuePollingRateVisibleString, "Seconds")
+        AddDouble("Value_DriverInterfacePollingRate", "Polling Rate -->", "Polling rate for Driver Interface item.", 1, OASUDI.m_UDIDriverSDK.ValuePollingRateVisibleString, "Seconds")
         ' Shown only for OPC UA, and hidden while driver Device Read is checked.
         AddDouble("Value_DriverInterfacePublishingInterval", "Publishing Interval -->", "Publishing interval for OPC UA item.", 1, "Visible,Value_ParameterSource.OPC_x_UA & !Value_DriverInterfaceEnableDeviceRead.IsChecked", "Seconds")
         ' The driver interface keep-on-scan, enable-by-tag and device-read entries each carry

@@ -31,7 +31,7 @@ Partial Friend Class ClassParameter
         If m_ParameterSource <> ParameterSourceType.Calc AndAlso localSetAlarmText = False Then Exit Sub
         ' Alarm text is built only for a JavaScript SetAlarmText alarm. OrElse keeps
         ' m_ParameterAlarm from being read when it is Nothing.
-        If localSetAlarmText AndAlso (m_ParameterAlarm Is Nothing OrElse m_ParameterAlarm.m_SetAlarmText <> FENREVELAlarms.SetAlarmTextType.JavaScript) Then Exit Sub
+        If localSetAlarmText AndAlso (m_ParameterAlarm Is Nothing OrElse m_ParameterAlarm.m_SetAlarmText <> SetAlarmTextTypes.Calculation) Then Exit Sub
 
         If FENREVELTags.TrackTags AndAlso FENREVELLogs.m_LogErrors Then
             If FENREVELTags.TrackingTags.ContainsKey(m_FullTagPath) Then

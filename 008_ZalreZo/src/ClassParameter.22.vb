@@ -625,20 +625,18 @@ Partial Class ClassParameter
                     OASClientTags.UpdateClientTagData(m_FullTagPath & "." & localParameterNameToRefresh, "None", m_CommonTime, True, &HC0)
                 Else
                     Dim setAlarmText As String = ""
-                    ' SetAlarmTextType is mapped to short client words rather than enum names:
-                    ' NoSet is "None", PresetFromText is "Preset", OverwriteFromTag is
-                    ' "Overwrite", AppendFromTag is "Append", PresetFromCalculation is
-                    ' "Calculation". Any other value posts "".
+                    ' SetAlarmTextType is posted as the SetAlarmTextTypes member's name (None, Preset,
+                    ' Overwrite, Append, Calculation). Any other value posts "".
                     Select Case m_ParameterAlarm.m_SetAlarmText
-                        Case SetAlarmTextType.NoSet
+                        Case SetAlarmTextTypes.None
                             setAlarmText = "None"
-                        Case SetAlarmTextType.PresetFromText
+                        Case SetAlarmTextTypes.Preset
                             setAlarmText = "Preset"
-                        Case SetAlarmTextType.OverwriteFromTag
+                        Case SetAlarmTextTypes.Overwrite
                             setAlarmText = "Overwrite"
-                        Case SetAlarmTextType.AppendFromTag
+                        Case SetAlarmTextTypes.Append
                             setAlarmText = "Append"
-                        Case SetAlarmTextType.PresetFromCalculation
+                        Case SetAlarmTextTypes.Calculation
                             setAlarmText = "Calculation"
                     End Select
                     OASClientTags.UpdateClientTagData(m_FullTagPath & "." & localParameterNameToRefresh, setAlarmText, m_CommonTime, True, &HC0)

@@ -92,7 +92,7 @@ Partial Friend Class ClassParameter
 
                     ' An unset tag compares equal to "" in VB, so Nothing also takes this Desc
                     ' fallback for the three Desc-based options.
-                    If m_ParameterAlarm.m_SetAlarmTextTag = "" And (m_ParameterAlarm.m_SetAlarmText = SetAlarmTextOptions.AppendToDesc Or m_ParameterAlarm.m_SetAlarmText = SetAlarmTextOptions.PrependToDesc Or m_ParameterAlarm.m_SetAlarmText = SetAlarmTextOptions.ReplaceDesc) Then
+                    If m_ParameterAlarm.m_SetAlarmTextTag = "" And (m_ParameterAlarm.m_SetAlarmText = SetAlarmTextTypes.Preset Or m_ParameterAlarm.m_SetAlarmText = SetAlarmTextTypes.Append Or m_ParameterAlarm.m_SetAlarmText = SetAlarmTextTypes.Overwrite) Then
                         'if we don't have a tag to check for new alarm text, then just make sure the AlarmTextToUse is the Desc and we are done
                         If m_Desc IsNot Nothing Then
                             AlarmTextToUse = m_Desc
@@ -105,7 +105,7 @@ Partial Friend Class ClassParameter
                     End If
                     ' ClientCalculation without a calculation string falls back to Desc; a
                     ' Nothing calculation counts as empty.
-                    If m_ParameterAlarm.m_SetAlarmTextCalculation = "" And m_ParameterAlarm.m_SetAlarmText = SetAlarmTextOptions.ClientCalculation Then
+                    If m_ParameterAlarm.m_SetAlarmTextCalculation = "" And m_ParameterAlarm.m_SetAlarmText = SetAlarmTextTypes.Calculation Then
                         'if we don't have a calculation to create new alarm text, then just make sure the AlarmTextToUse is the Desc and we are done
                         If m_Desc IsNot Nothing Then
                             AlarmTextToUse = m_Desc
@@ -124,7 +124,7 @@ Partial Friend Class ClassParameter
                         ' cached value, leaves AlarmTextToUse and the published text
                         ' unchanged.
                         Select Case m_ParameterAlarm.m_SetAlarmText
-                            Case SetAlarmTextOptions.ClientCalculation
+                            Case SetAlarmTextTypes.Calculation
                                 'don't going get the alarm text from the calculation each time
                                 If m_ParameterAlarm.m_LastAlarmTextValue IsNot Nothing Then
                                     ' The cached value is used as-is, without Desc, so the
@@ -135,7 +135,7 @@ Partial Friend Class ClassParameter
                                     End If
                                     Call UpdateAlarmTextToUse(AlarmTextToUse)
                                 End If
-                            Case SetAlarmTextOptions.PrependToDesc
+                            Case SetAlarmTextTypes.Append
                                 'This one should change anyway because of the Desc
                                 If m_Desc IsNot Nothing And m_ParameterAlarm.m_LastAlarmTextValue IsNot Nothing Then
                                     ' Desc comes first here. Example: Desc "Tank 1 level" and
@@ -147,7 +147,7 @@ Partial Friend Class ClassParameter
                                     End If
                                     Call UpdateAlarmTextToUse(AlarmTextToUse)
                                 End If
-                            Case SetAlarmTextOptions.ReplaceDesc
+                            Case SetAlarmTextTypes.Overwrite
                                 If m_ParameterAlarm.m_LastAlarmTextValue IsNot Nothing Then
                                     ' Replaces Desc entirely, giving the same result as the
                                     ' ClientCalculation branch for the same cached text.
@@ -157,7 +157,7 @@ Partial Friend Class ClassParameter
                                     End If
                                     Call UpdateAlarmTextToUse(AlarmTextToUse)
                                 End If
-                            Case SetAlarmTextOptions.AppendToDesc
+                            Case SetAlarmTextTypes.Preset
                                 If m_Desc IsNot Nothing And m_ParameterAlarm.m_LastAlarmTextValue IsNot Nothing Then
                                     ' Cached text comes first here. Example: cached text
                                     ' "sensor offline" and Desc "Tank 1 level" give "sensor
@@ -278,7 +278,7 @@ Partial Friend Class ClassParameter
                         End If
                         Exit Property
                     End If
-                    If m_ParameterAlarm.m_SetAlarmTextTag = "" And (m_ParameterAlarm.m_SetAlarmText = SetAlarmTextOptions.AppendToDesc Or m_ParameterAlarm.m_SetAlarmText = SetAlarmTextOptions.PrependToDesc Or m_ParameterAlarm.m_SetAlarmText = SetAlarmTextOptions.ReplaceDesc) Then
+                    If m_ParameterAlarm.m_SetAlarmTextTag = "" And (m_ParameterAlarm.m_SetAlarmText = SetAlarmTextTypes.Preset Or m_ParameterAlarm.m_SetAlarmText = SetAlarmTextTypes.Append Or m_ParameterAlarm.m_SetAlarmText = SetAlarmTextTypes.Overwrite) Then
                         'if we don't have a tag to check for new alarm text, then just make sure the AlarmTextToUse is the Desc and we are done
                         If m_Desc IsNot Nothing Then
                             AlarmTextToUse = m_Desc
@@ -289,7 +289,7 @@ Partial Friend Class ClassParameter
                         End If
                         Exit Property
                     End If
-                    If m_ParameterAlarm.m_SetAlarmTextCalculation = "" And m_ParameterAlarm.m_SetAlarmText = SetAlarmTextOptions.ClientCalculation Then
+                    If m_ParameterAlarm.m_SetAlarmTextCalculation = "" And m_ParameterAlarm.m_SetAlarmText = SetAlarmTextTypes.Calculation Then
                         'if we don't have a calculation to create new alarm text, then just make sure the AlarmTextToUse is the Desc and we are done
                         If m_Desc IsNot Nothing Then
                             AlarmTextToUse = m_Desc
@@ -304,7 +304,7 @@ Partial Friend Class ClassParameter
                     'unless we have to change the alarm text 
                     If m_ParameterAlarm.m_LastAlarmTextValueSet = True Then
                         Select Case m_ParameterAlarm.m_SetAlarmText
-                            Case SetAlarmTextOptions.ClientCalculation
+                            Case SetAlarmTextTypes.Calculation
                                 'don't going get the alarm text from the calculation each time
                                 If m_ParameterAlarm.m_LastAlarmTextValue IsNot Nothing Then
                                     AlarmTextToUse = m_ParameterAlarm.m_LastAlarmTextValue
@@ -313,7 +313,7 @@ Partial Friend Class ClassParameter
                                     End If
                                     Call UpdateAlarmTextToUse(AlarmTextToUse)
                                 End If
-                            Case SetAlarmTextOptions.PrependToDesc
+                            Case SetAlarmTextTypes.Append
                                 'This one should change anyway because of the Desc
                                 If m_Desc IsNot Nothing And m_ParameterAlarm.m_LastAlarmTextValue IsNot Nothing Then
                                     AlarmTextToUse = m_Desc & " " & m_ParameterAlarm.m_LastAlarmTextValue
@@ -322,7 +322,7 @@ Partial Friend Class ClassParameter
                                     End If
                                     Call UpdateAlarmTextToUse(AlarmTextToUse)
                                 End If
-                            Case SetAlarmTextOptions.ReplaceDesc
+                            Case SetAlarmTextTypes.Overwrite
                                 If m_ParameterAlarm.m_LastAlarmTextValue IsNot Nothing Then
                                     AlarmTextToUse = m_ParameterAlarm.m_LastAlarmTextValue
                                     If RemoveCRLFFromAlarms = True Then
@@ -330,7 +330,7 @@ Partial Friend Class ClassParameter
                                     End If
                                     Call UpdateAlarmTextToUse(AlarmTextToUse)
                                 End If
-                            Case SetAlarmTextOptions.AppendToDesc
+                            Case SetAlarmTextTypes.Preset
                                 If m_Desc IsNot Nothing And m_ParameterAlarm.m_LastAlarmTextValue IsNot Nothing Then
                                     AlarmTextToUse = m_ParameterAlarm.m_LastAlarmTextValue & " " & m_Desc
                                     If RemoveCRLFFromAlarms = True Then

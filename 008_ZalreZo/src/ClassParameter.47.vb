@@ -280,11 +280,11 @@ Partial Friend Class ClassParameter
                   Or m_ParameterSource = ParameterSourceType.FileXML Then
                 m_Quality = True
                 m_ActualQuality = True
-                m_OPCQuality = CType(OPCQualityEnumerations.OPC_QUALITY_GOOD, Short)
+                m_OPCQuality = CType(Global.OPCQuality.Good, Short)
             Else
                 m_Quality = False
                 m_ActualQuality = False
-                m_OPCQuality = CShort(OPCQualityEnumerations.OPC_QUALITY_BAD)
+                m_OPCQuality = CShort(Global.OPCQuality.Bad)
             End If
 
             'Load channels
@@ -404,7 +404,7 @@ Partial Friend Class ClassParameter
                         m_ValueToUse = False
                         m_Quality = True
                         m_ActualQuality = True
-                        m_OPCQuality = CShort(OPCQualityEnumerations.OPC_QUALITY_GOOD)
+                        m_OPCQuality = CShort(Global.OPCQuality.Good)
                     End If
                 Else
                     IndexWithinArray += 1

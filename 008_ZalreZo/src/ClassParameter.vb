@@ -208,7 +208,7 @@ Partial Friend Class ClassParameter
             'but not checked if True/False... the parent tag will update the Alarm based on the calculation
             'but when the SetAlarmText is posted, this method should ensure that the SourceValueForAlarmText is
             'read from the tag.Value tag.
-            If m_ParameterAlarm.m_SetAlarmText = ClassParameterAlarm.SetAlarmTextType.SourceValue Then
+            If m_ParameterAlarm.m_SetAlarmText = SetAlarmTextTypes.Calculation Then
                 ' Pushes the parent tag's current Value into the alarm text calculation before
                 ' returning, so the text reflects the latest value.
                 CalcTagClientValueUpdate(m_FullTagPath & ".Value", ParentTag.Value.Value, ParentTag.Value.TimeStamp, ParentTag.Value.Quality, True, False)
@@ -247,15 +247,15 @@ Partial Friend Class ClassParameter
                         ' the state being left, which is why a change to good adds to BadTime.
                         m_Quality_BadTime += TS.Ticks / 10000000
                         If HasClients Then
-                            If CheckForNeedsPosting("Quality_GoodCount") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_GoodCount", m_Quality_GoodCount, CommonTime, True, CByte(OPCQuality.Good))
-                            If CheckForNeedsPosting("Quality_BadTime") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_BadTime", m_Quality_BadTime, CommonTime, True, CByte(OPCQuality.Good))
+                            If CheckForNeedsPosting("Quality_GoodCount") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_GoodCount", m_Quality_GoodCount, CommonTime, True, CByte(Global.OPCQuality.Good))
+                            If CheckForNeedsPosting("Quality_BadTime") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_BadTime", m_Quality_BadTime, CommonTime, True, CByte(Global.OPCQuality.Good))
                         End If
                     Else
                         m_Quality_BadCount += 1
                         m_Quality_GoodTime += TS.Ticks / 10000000
                         If HasClients Then
-                            If CheckForNeedsPosting("Quality_BadCount") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_BadCount", m_Quality_BadCount, CommonTime, True, CByte(OPCQuality.Good))
-                            If CheckForNeedsPosting("Quality_GoodTime") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_GoodTime", m_Quality_GoodTime, CommonTime, True, CByte(OPCQuality.Good))
+                            If CheckForNeedsPosting("Quality_BadCount") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_BadCount", m_Quality_BadCount, CommonTime, True, CByte(Global.OPCQuality.Good))
+                            If CheckForNeedsPosting("Quality_GoodTime") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_GoodTime", m_Quality_GoodTime, CommonTime, True, CByte(Global.OPCQuality.Good))
                         End If
                     End If
                 End If
@@ -268,10 +268,10 @@ Partial Friend Class ClassParameter
                 ' set just above.
                 If NewQuality Then
                     m_Quality_GoodCount += 1
-                    If HasClients Then If CheckForNeedsPosting("Quality_GoodCount") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_GoodCount", m_Quality_GoodCount, CommonTime, True, CByte(OPCQuality.Good))
+                    If HasClients Then If CheckForNeedsPosting("Quality_GoodCount") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_GoodCount", m_Quality_GoodCount, CommonTime, True, CByte(Global.OPCQuality.Good))
                 Else
                     m_Quality_BadCount += 1
-                    If HasClients Then If CheckForNeedsPosting("Quality_BadCount") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_BadCount", m_Quality_BadCount, CommonTime, True, CByte(OPCQuality.Good))
+                    If HasClients Then If CheckForNeedsPosting("Quality_BadCount") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_BadCount", m_Quality_BadCount, CommonTime, True, CByte(Global.OPCQuality.Good))
                 End If
                 m_Quality_SetOnce = True
                 'there is not change, no need to post time or count
@@ -279,10 +279,10 @@ Partial Friend Class ClassParameter
             'read and write count
             If NewQuality Then
                 m_Quality_GoodReadCount += 1
-                If HasClients Then If CheckForNeedsPosting("Quality_GoodReadCount") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_GoodReadCount", m_Quality_GoodReadCount, CommonTime, True, CByte(OPCQuality.Good))
+                If HasClients Then If CheckForNeedsPosting("Quality_GoodReadCount") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_GoodReadCount", m_Quality_GoodReadCount, CommonTime, True, CByte(Global.OPCQuality.Good))
             Else
                 m_Quality_BadReadCount += 1
-                If HasClients Then If CheckForNeedsPosting("Quality_BadReadCount") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_BadReadCount", m_Quality_BadReadCount, CommonTime, True, CByte(OPCQuality.Good))
+                If HasClients Then If CheckForNeedsPosting("Quality_BadReadCount") Then OASClientTags.UpdateClientTagData(m_FullTagPath & ".Quality_BadReadCount", m_Quality_BadReadCount, CommonTime, True, CByte(Global.OPCQuality.Good))
             End If
             'always update the previous value
             m_Quality_Prev = NewQuality
@@ -548,7 +548,7 @@ Partial Friend Class ClassParameter
             ' forced good and posted to clients only on the first call. Per-sample read quality
             ' still follows the bitmask result below.
             m_ActualQuality = True 'this is always good
-            m_OPCQuality = CByte(OPCQuality.Good)
+            m_OPCQuality = CByte(Global.OPCQuality.Good)
             If m_QualityPostedAsGood = False Then
                 m_QualityPostedAsGood = True 'only need to post value once as "good"
                 localQualityClientUpdate()

@@ -14,7 +14,7 @@ Partial Friend Class OASNetwork
 
                 Case "CSVDriverInterfaceHeaderString"
 
-                    Return BrateRa.FENREVELDrivers.CSVDriverInterfaceHeaderString
+                    Return OASDrivers.CSVDriverInterfaceHeaderString
 
                 Case "LastUsedUDPBroadcastConfigurationFilePath"
 
@@ -38,7 +38,7 @@ Partial Friend Class OASNetwork
 
                 Case "GetDriverInterface_ParameterType_Strings"
 
-                    Return BrateRa.FENREVELDrivers.GetDriverInterface_ParameterType_Strings
+                    Return OASDrivers.GetDriverInterface_ParameterType_Strings
 
                 Case "MaximumDataLoggingRecords"
 
@@ -74,7 +74,7 @@ Partial Friend Class OASNetwork
 
                 Case "LicenseCode"
 
-                    Return FENREVEL_CommonModule.FENREVELLicense.RawLicenseCode
+                    Return FENREVEL_CommonModule.OASLicense.RawLicenseCode
 
                 Case "LicenseKey" ' To prevent it from returning a string including the license key.
 
@@ -87,16 +87,16 @@ Partial Friend Class OASNetwork
                         Dim LicenseInfoValues(54) As Object
 
                         LicenseInfoValues(i) = 13 : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.LicenseString : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.LicenseDemoMode : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.FullyLicensed : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.LicenseString : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.LicenseDemoMode : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.FullyLicensed : i += 1
 
                         Dim daysLeft As Integer = 0
                         Try
-                            If FENREVEL_CommonModule.FENREVELLicense.LicenseDemoDate < DateTime.UtcNow() Then
+                            If FENREVEL_CommonModule.OASLicense.LicenseDemoDate < DateTime.UtcNow() Then
                                 daysLeft = 0
                             Else
-                                Dim t As TimeSpan = FENREVEL_CommonModule.FENREVELLicense.LicenseDemoDate - DateTime.UtcNow()
+                                Dim t As TimeSpan = FENREVEL_CommonModule.OASLicense.LicenseDemoDate - DateTime.UtcNow()
                                 daysLeft = t.Days
                             End If
                         Catch
@@ -106,22 +106,22 @@ Partial Friend Class OASNetwork
                         End Try
 
                         LicenseInfoValues(i) = daysLeft : i += 1 '4
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.AlarmNET_License : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.TrendNET_License : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.DataLog_License : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.Report_License : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.WinFormHMI_License : i += 1 '9
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.DataRoute_License : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.WebHMI_License : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.Recipe_License : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.NETDataConnector_License : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.WebAlarm_License : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.WebTrend_License : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.OPCClient_License : i += 1 '16
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.OPCGauge_License : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.WPFHMI_License : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.RestrictedNumberOfTags : i += 1 '19
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.RestrictedNumberOfClients : i += 1 '20
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.AlarmNET_License : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.TrendNET_License : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.DataLog_License : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.Report_License : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.WinFormHMI_License : i += 1 '9
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.DataRoute_License : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.WebHMI_License : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.Recipe_License : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.NETDataConnector_License : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.WebAlarm_License : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.WebTrend_License : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.OPCClient_License : i += 1 '16
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.OPCGauge_License : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.WPFHMI_License : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.RestrictedNumberOfTags : i += 1 '19
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.RestrictedNumberOfClients : i += 1 '20
                         '21 - 27 are legacy license elements that are retained to prevent conversion errors
                         LicenseInfoValues(i) = 0 : i += 1
                         LicenseInfoValues(i) = 0 : i += 1
@@ -130,36 +130,36 @@ Partial Friend Class OASNetwork
                         LicenseInfoValues(i) = 0 : i += 1
                         LicenseInfoValues(i) = 0 : i += 1
                         LicenseInfoValues(i) = 0 : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.ExpirationMonth : i += 1
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.ExpirationDay : i += 1 '29
-                        LicenseInfoValues(i) = FENREVEL_CommonModule.FENREVELLicense.ExpirationYear : i += 1 '30
-                        LicenseInfoValues(i) = New Date(FENREVEL_CommonModule.FENREVELLicense.ExpirationYear, FENREVEL_CommonModule.FENREVELLicense.ExpirationMonth, FENREVEL_CommonModule.FENREVELLicense.ExpirationDay) < Now()
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.ExpirationMonth : i += 1
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.ExpirationDay : i += 1 '29
+                        LicenseInfoValues(i) = FENREVEL_CommonModule.OASLicense.ExpirationYear : i += 1 '30
+                        LicenseInfoValues(i) = New Date(FENREVEL_CommonModule.OASLicense.ExpirationYear, FENREVEL_CommonModule.OASLicense.ExpirationMonth, FENREVEL_CommonModule.OASLicense.ExpirationDay) < Now()
                         i += 1 '31
                         LicenseInfoValues(i) = FENREVEL_CommonModule.ModuleCommon.LicenseSerialNumber : i += 1 '32
                         LicenseInfoValues(i) = "" : i += 1 '33
 
                         'New numbering (2.8.0.0 +)
-                        LicenseInfoValues(34) = FENREVEL_CommonModule.FENREVELLicense.Excel_License
-                        LicenseInfoValues(35) = FENREVEL_CommonModule.FENREVELLicense.DeveloperLicense
-                        LicenseInfoValues(36) = FENREVEL_CommonModule.FENREVELLicense.DeveloperLicenseLimit
-                        LicenseInfoValues(37) = FENREVEL_CommonModule.FENREVELLicense.Modbus_License
-                        LicenseInfoValues(38) = FENREVEL_CommonModule.FENREVELLicense.ABLogix_License
-                        LicenseInfoValues(39) = FENREVEL_CommonModule.FENREVELLicense.ABClassic_License
-                        LicenseInfoValues(40) = FENREVEL_CommonModule.FENREVELLicense.Siemens_License
-                        LicenseInfoValues(41) = FENREVEL_CommonModule.FENREVELLicense.MQTT_License
-                        LicenseInfoValues(42) = FENREVEL_CommonModule.FENREVELLicense.AWSIoTGateway_License
-                        LicenseInfoValues(43) = FENREVEL_CommonModule.FENREVELLicense.REST_License
-                        LicenseInfoValues(44) = FENREVEL_CommonModule.FENREVELLicense.PCL_License
-                        LicenseInfoValues(45) = FENREVEL_CommonModule.FENREVELLicense.Azure_License
-                        LicenseInfoValues(46) = FENREVEL_CommonModule.FENREVELLicense.MTConnect_License
-                        LicenseInfoValues(47) = FENREVEL_CommonModule.FENREVELLicense.UIEngine_License
-                        LicenseInfoValues(48) = FENREVEL_CommonModule.FENREVELLicense.Kafka_License
-                        LicenseInfoValues(49) = FENREVEL_CommonModule.FENREVELLicense.ABSmart_License
-                        LicenseInfoValues(50) = FENREVEL_CommonModule.FENREVELLicense.MCP_License
-                        LicenseInfoValues(51) = FENREVEL_CommonModule.FENREVELLicense.Snowflake_License
-                        LicenseInfoValues(52) = FENREVEL_CommonModule.FENREVELLicense.SNMP_License
-                        LicenseInfoValues(53) = FENREVEL_CommonModule.FENREVELLicense.oBIX_License
-                        LicenseInfoValues(54) = FENREVEL_CommonModule.FENREVELLicense.BACnet_License
+                        LicenseInfoValues(34) = FENREVEL_CommonModule.OASLicense.Excel_License
+                        LicenseInfoValues(35) = FENREVEL_CommonModule.OASLicense.DeveloperLicense
+                        LicenseInfoValues(36) = FENREVEL_CommonModule.OASLicense.DeveloperLicenseLimit
+                        LicenseInfoValues(37) = FENREVEL_CommonModule.OASLicense.Modbus_License
+                        LicenseInfoValues(38) = FENREVEL_CommonModule.OASLicense.ABLogix_License
+                        LicenseInfoValues(39) = FENREVEL_CommonModule.OASLicense.ABClassic_License
+                        LicenseInfoValues(40) = FENREVEL_CommonModule.OASLicense.Siemens_License
+                        LicenseInfoValues(41) = FENREVEL_CommonModule.OASLicense.MQTT_License
+                        LicenseInfoValues(42) = FENREVEL_CommonModule.OASLicense.AWSIoTGateway_License
+                        LicenseInfoValues(43) = FENREVEL_CommonModule.OASLicense.REST_License
+                        LicenseInfoValues(44) = FENREVEL_CommonModule.OASLicense.PCL_License
+                        LicenseInfoValues(45) = FENREVEL_CommonModule.OASLicense.Azure_License
+                        LicenseInfoValues(46) = FENREVEL_CommonModule.OASLicense.MTConnect_License
+                        LicenseInfoValues(47) = FENREVEL_CommonModule.OASLicense.UIEngine_License
+                        LicenseInfoValues(48) = FENREVEL_CommonModule.OASLicense.Kafka_License
+                        LicenseInfoValues(49) = FENREVEL_CommonModule.OASLicense.ABSmart_License
+                        LicenseInfoValues(50) = FENREVEL_CommonModule.OASLicense.MCP_License
+                        LicenseInfoValues(51) = FENREVEL_CommonModule.OASLicense.Snowflake_License
+                        LicenseInfoValues(52) = FENREVEL_CommonModule.OASLicense.SNMP_License
+                        LicenseInfoValues(53) = FENREVEL_CommonModule.OASLicense.oBIX_License
+                        LicenseInfoValues(54) = FENREVEL_CommonModule.OASLicense.BACnet_License
 
                         Return LicenseInfoValues
 
@@ -275,51 +275,51 @@ Partial Friend Class OASNetwork
 
                 Case "DeleteLogErrors"
 
-                    Return FENREVEL_CommonModule.FENREVELLogs.DeleteLogErrors
+                    Return FENREVEL_CommonModule.OASLogs.DeleteLogErrors
 
                 Case "DeleteLogErrorsDays"
 
-                    Return FENREVEL_CommonModule.FENREVELLogs.DeleteLogErrorsDays
+                    Return FENREVEL_CommonModule.OASLogs.DeleteLogErrorsDays
 
                 Case "DeleteLogOPCErrors"
 
-                    Return FENREVEL_CommonModule.FENREVELLogs.DeleteLogOPCErrors
+                    Return FENREVEL_CommonModule.OASLogs.DeleteLogOPCErrors
 
                 Case "DeleteLogOPCErrorsDays"
 
-                    Return FENREVEL_CommonModule.FENREVELLogs.DeleteLogOPCErrorsDays
+                    Return FENREVEL_CommonModule.OASLogs.DeleteLogOPCErrorsDays
 
                 Case "EnableTimeOnAndCountFile"
 
-                    Return FENREVEL_CommonModule.FENREVELTimeOnAndCounts.EnableTimeOnAndCountFile
+                    Return FENREVEL_CommonModule.OASTimeOnAndCounts.EnableTimeOnAndCountFile
 
                 Case "TimeOnAndCountFilePath"
 
-                    Return FENREVEL_CommonModule.FENREVELTimeOnAndCounts.TimeOnAndCountFilePath
+                    Return FENREVEL_CommonModule.OASTimeOnAndCounts.TimeOnAndCountFilePath
 
                 Case "EnableRetainTotals"
 
-                    Return FENREVEL_CommonModule.FENREVELTotals.EnableRetainTotals
+                    Return FENREVEL_CommonModule.OASTotals.EnableRetainTotals
 
                 Case "TotalsFilePath"
 
-                    Return FENREVEL_CommonModule.FENREVELTotals.TotalsFilePath
+                    Return FENREVEL_CommonModule.OASTotals.TotalsFilePath
 
                 Case "EnableRetainTrendsFile"
 
-                    Return FENREVEL_CommonModule.FENREVELTrends.EnableRetainTrendsFile
+                    Return FENREVEL_CommonModule.OASTrends.EnableRetainTrendsFile
 
                 Case "RetainTrendsFilePath"
 
-                    Return FENREVEL_CommonModule.FENREVELTrends.RetainTrendsFilePath
+                    Return FENREVEL_CommonModule.OASTrends.RetainTrendsFilePath
 
                 Case "EnableRetainAlarmsFile"
 
-                    Return FENREVEL_CommonModule.FENREVELAlarms.EnableRetainAlarmsFile
+                    Return FENREVEL_CommonModule.OASAlarms.EnableRetainAlarmsFile
 
                 Case "RetainAlarmsFilePath"
 
-                    Return FENREVEL_CommonModule.FENREVELAlarms.RetainAlarmsFilePath
+                    Return FENREVEL_CommonModule.OASAlarms.RetainAlarmsFilePath
 
                 Case "StoreDataLogBufferToDisk"
 
@@ -332,19 +332,19 @@ Partial Friend Class OASNetwork
                 Case "KillLicense"
 
                     Dim foundMatch As String = ""
-                    If Not FENREVEL_CommonModule.FENREVELUsers.ValidUserID("", "", "KillLicense", foundMatch, True) Then
+                    If Not FENREVEL_CommonModule.OASUsers.ValidUserID("", "", "KillLicense", foundMatch, True) Then
                         Return ("Invalid Security Access to Kill License" & vbCrLf & vbCrLf & foundMatch)
                     End If
 
-                    If Not FENREVEL_CommonModule.FENREVELLicense.FullyLicensed Then
+                    If Not FENREVEL_CommonModule.OASLicense.FullyLicensed Then
                         Return ("Not Licensed")
                     End If
 
                     ' Record event
-                    If FENREVEL_CommonModule.FENREVELLogs.m_LogErrors Then FENREVEL_CommonModule.FENREVELLogs.LogError("License Tracking: Killing License")
+                    If FENREVEL_CommonModule.OASLogs.m_LogErrors Then FENREVEL_CommonModule.OASLogs.LogError("License Tracking: Killing License")
 
                     ' Get Existing Code
-                    Dim killCode As String = FENREVEL_CommonModule.FENREVELLicense.RawLicenseCode
+                    Dim killCode As String = FENREVEL_CommonModule.OASLicense.RawLicenseCode
 
                     'Scramble with date
                     killCode = killCode.Remove(0, 0)
@@ -352,14 +352,14 @@ Partial Friend Class OASNetwork
                     killCode = ModuleCommon_Utils.ScrambleCode(killCode)
 
                     ' Kill License
-                    FENREVEL_CommonModule.FENREVELLicense.DisableLicense()
+                    FENREVEL_CommonModule.OASLicense.DisableLicense()
 
-                    FENREVEL_CommonModule.FENREVELLicense.LicenseKey = ""
-                    FENREVEL_CommonModule.FENREVELLicense.LicenseDemoDate = DateTime.UtcNow().AddYears(-1000)
-                    FENREVEL_CommonModule.FENREVELLicense.SaveLicenseFile(False, True)
+                    FENREVEL_CommonModule.OASLicense.LicenseKey = ""
+                    FENREVEL_CommonModule.OASLicense.LicenseDemoDate = DateTime.UtcNow().AddYears(-1000)
+                    FENREVEL_CommonModule.OASLicense.SaveLicenseFile(False, True)
 
                     ' Record event
-                    If FENREVEL_CommonModule.FENREVELLogs.m_LogErrors Then FENREVEL_CommonModule.FENREVELLogs.LogError("License Tracking: Kill Code: " & killCode)
+                    If FENREVEL_CommonModule.OASLogs.m_LogErrors Then FENREVEL_CommonModule.OASLogs.LogError("License Tracking: Kill Code: " & killCode)
 
                     Return killCode
 
@@ -367,7 +367,7 @@ Partial Friend Class OASNetwork
                 Case "GetSystemStatus"
 
                     Dim foundMatch As String = ""
-                    If Not FENREVEL_CommonModule.FENREVELUsers.ValidUserID("", "", "GetSystemStatus", foundMatch, False) Then
+                    If Not FENREVEL_CommonModule.OASUsers.ValidUserID("", "", "GetSystemStatus", foundMatch, False) Then
                         Return ("Invalid Security Access to Obtain System Status" & vbCrLf & vbCrLf & foundMatch)
                     End If
 
@@ -382,7 +382,7 @@ Partial Friend Class OASNetwork
 
         Catch ex As Exception
 
-            If FENREVEL_CommonModule.FENREVELLogs.m_LogErrors Then FENREVEL_CommonModule.FENREVELLogs.LogError("ModuleCommon: GetOPCSystemsObject: Main Exception: " & ex.Message)
+            If FENREVEL_CommonModule.OASLogs.m_LogErrors Then FENREVEL_CommonModule.OASLogs.LogError("ModuleCommon: GetOPCSystemsObject: Main Exception: " & ex.Message)
 
         End Try
 

@@ -293,7 +293,7 @@ Partial Class FENREVELWriteTagValues
 
                     ' Unlike the handler further down, this one logs only when m_LogErrors is set
                     ' and does not add the path to the failure list.
-                    If ZalreZo.FENREVELLogs.m_LogErrors = True Then ZalreZo.FENREVELLogs.LogError("WriteTag_Parameter_Value: Exception: " & ex.Message)
+                    If ZalreZo.OASLogs.m_LogErrors = True Then ZalreZo.OASLogs.LogError("WriteTag_Parameter_Value: Exception: " & ex.Message)
 
                     If UseGuid = True Then
                         Try
@@ -628,7 +628,7 @@ Partial Class FENREVELWriteTagValues
                             m_SystemErrorWriteTagFailList.Add(tagpath, 0)
                             ' The second argument is True when raising the failure and False in
                             ' the matching recovery call below.
-                            ZalreZo.FENREVELLogs.LogSystemError(0, True, "Write", "Failure", tagpath, 1, "Write Failure to Tag: Data Source " & locP.ParameterSource.ToString & " is not valid to write to.", False, False, "")
+                            ZalreZo.OASLogs.LogSystemError(0, True, "Write", "Failure", tagpath, 1, "Write Failure to Tag: Data Source " & locP.ParameterSource.ToString & " is not valid to write to.", False, False, "")
                         End If
 
                     End SyncLock
@@ -650,7 +650,7 @@ Partial Class FENREVELWriteTagValues
 
                         If m_SystemErrorWriteTagFailList.ContainsKey(tagpath) = True Then
                             m_SystemErrorWriteTagFailList.Remove(tagpath)
-                            ZalreZo.FENREVELLogs.LogSystemError(0, False, "Write", "Failure", tagpath, 1, "Write to Tag: Data Source " & locP.ParameterSource.ToString & " is valid to write to.", False, False, "")
+                            ZalreZo.OASLogs.LogSystemError(0, False, "Write", "Failure", tagpath, 1, "Write to Tag: Data Source " & locP.ParameterSource.ToString & " is valid to write to.", False, False, "")
                         End If
 
                     End SyncLock
@@ -686,7 +686,7 @@ Partial Class FENREVELWriteTagValues
 
                         If m_SystemErrorWriteTagFailList.ContainsKey(tagpath) = False Then
                             m_SystemErrorWriteTagFailList.Add(tagpath, 0)
-                            ZalreZo.FENREVELLogs.LogSystemError(0, True, "Write", "Failure", tagpath, 1, "Write Failure to Tag: Exception: " & ex2.Message, False, False, "")
+                            ZalreZo.OASLogs.LogSystemError(0, True, "Write", "Failure", tagpath, 1, "Write Failure to Tag: Exception: " & ex2.Message, False, False, "")
                         End If
 
                     End SyncLock
@@ -712,7 +712,7 @@ Partial Class FENREVELWriteTagValues
 
             SetWriteTagsResult(UseWriteTagsResult, writeTagsGuid, writeTagsIndex, 10)
 
-            If ZalreZo.FENREVELLogs.m_LogErrors = True Then ZalreZo.FENREVELLogs.LogError("ModuleCommon: WriteTag_Parameter_Value: Main Exception: " & exMain.Message)
+            If ZalreZo.OASLogs.m_LogErrors = True Then ZalreZo.OASLogs.LogError("ModuleCommon: WriteTag_Parameter_Value: Main Exception: " & exMain.Message)
 
         End Try
 

@@ -559,7 +559,7 @@ Partial Class OASDataLog
         Dim wrapText As Boolean = False
         Dim checkValidCharacters As Boolean = False
 
-        If returnType = ModuleCommon.CleanDBFieldTypes.Clean AndAlso (dbProvider = DBProviderTypes.SQLServer Or dbProvider = DBProviderTypes.SQLServerDesktop_MDSE) Then checkValidCharacters = True
+        If returnType = ModuleCommon.CleanDBFieldTypes.Complete AndAlso (dbProvider = DBProviderTypes.SQLServer Or dbProvider = DBProviderTypes.SQLServerDesktop_MDSE) Then checkValidCharacters = True
         Dim checkFirstCharacter As Boolean = False
         Dim addPublicSchema As Boolean = False
 
@@ -572,17 +572,17 @@ Partial Class OASDataLog
                     DBWrapText1 = "["
                     DBWrapText2 = "]"
                     wrapText = True
-                    If returnType = ModuleCommon.CleanDBFieldTypes.Clean Then checkValidCharacters = True
+                    If returnType = ModuleCommon.CleanDBFieldTypes.Complete Then checkValidCharacters = True
                 Case DBProviderTypes.SQLServerDesktop_MDSE
                     DBWrapText1 = "["
                     DBWrapText2 = "]"
                     wrapText = True
-                    If returnType = ModuleCommon.CleanDBFieldTypes.Clean Then checkValidCharacters = True
+                    If returnType = ModuleCommon.CleanDBFieldTypes.Complete Then checkValidCharacters = True
                 Case DBProviderTypes.SQLServer
                     DBWrapText1 = "["
                     DBWrapText2 = "]"
                     wrapText = True
-                    If returnType = ModuleCommon.CleanDBFieldTypes.Clean Then checkValidCharacters = True
+                    If returnType = ModuleCommon.CleanDBFieldTypes.Complete Then checkValidCharacters = True
                 Case DBProviderTypes.Oracle
                     maxCharacters = 30
                     DBWrapText1 = """"

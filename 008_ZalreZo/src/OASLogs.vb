@@ -114,7 +114,7 @@ Public Class OASLogs
   End Sub
 
   ' best to use this version of the call as it records the stack frame
-  Friend Shared Sub LogSystemErrorWithStack(ByVal LogType As Integer, ByVal IsError As Boolean, ByVal SystemType As String, ByVal Group As String, ByVal Category As String, ByVal MessageID As Integer, ByVal LogString As String, ByVal ForcePrevMessage As Boolean, ByVal KeepInstance As Boolean, ByVal KeepInstanceID As String, ByVal theStackFrame As StackFrame)
+  Friend Shared Sub LogSystemErrorWithStack(ByVal LogType As Integer, ByVal IsError As Boolean, ByVal SystemType As String, ByVal Group As String, ByVal Category As String, ByVal MessageID As Integer, ByVal LogString As String, Optional ByVal ForcePrevMessage As Boolean = False, Optional ByVal KeepInstance As Boolean = False, Optional ByVal KeepInstanceID As String = "", Optional ByVal theStackFrame As StackFrame = Nothing)
 
     ' Any failure reading the frame leaves "unknown" for that part and the message is still
     ' logged.
@@ -157,7 +157,7 @@ Public Class OASLogs
 
   End Sub
 
-  Friend Shared Sub LogSystemError(ByVal LogType As Integer, ByVal IsError As Boolean, ByVal SystemType As String, ByVal Group As String, ByVal Category As String, ByVal MessageID As Integer, ByVal LogString As String, ByVal ForcePrevMessage As Boolean, ByVal KeepInstance As Boolean, ByVal KeepInstanceID As String)
+  Friend Shared Sub LogSystemError(ByVal LogType As Integer, ByVal IsError As Boolean, ByVal SystemType As String, ByVal Group As String, ByVal Category As String, ByVal MessageID As Integer, ByVal LogString As String, Optional ByVal ForcePrevMessage As Boolean = False, Optional ByVal KeepInstance As Boolean = False, Optional ByVal KeepInstanceID As String = "")
 
     ' This only queues the message. Stored errors, counts and status flags change on the next
     ' ProcessLogs pass, about a second later. The constructor takes the text before MessageID,

@@ -123,36 +123,36 @@ Public Class ClassDatabaseRecord
     ''' <summary>
     ''' Any provider not listed here throws, so a new provider type has to be added to this mapping.
     ''' </summary>
-    Friend Shared Function ToDBProviderType(driverProvider As ClassOASProperties.DriverDBProviderTypes) As ModuleCommon.DBProviderTypes
+    Friend Shared Function ToDBProviderType(driverProvider As ClassOASProperties.DriverDBProviderTypes) As DBProviderTypes
         Select Case driverProvider
             Case ClassOASProperties.DriverDBProviderTypes.SQL_x_Server
-                Return ModuleCommon.DBProviderTypes.SQLServer
+                Return DBProviderTypes.SQLServer
             Case ClassOASProperties.DriverDBProviderTypes.Oracle
-                Return ModuleCommon.DBProviderTypes.Oracle
+                Return DBProviderTypes.Oracle
             Case ClassOASProperties.DriverDBProviderTypes.mySQL
-                Return ModuleCommon.DBProviderTypes.mySQL
+                Return DBProviderTypes.mySQL
             Case ClassOASProperties.DriverDBProviderTypes.Cassandra
-                Return ModuleCommon.DBProviderTypes.Cassandra
+                Return DBProviderTypes.Cassandra
             Case ClassOASProperties.DriverDBProviderTypes.PostgreSQL
-                Return ModuleCommon.DBProviderTypes.PostgreSQL
+                Return DBProviderTypes.PostgreSQL
             Case ClassOASProperties.DriverDBProviderTypes.MariaDB
-                Return ModuleCommon.DBProviderTypes.MariaDB
+                Return DBProviderTypes.MariaDB
             Case ClassOASProperties.DriverDBProviderTypes.SQLite
-                Return ModuleCommon.DBProviderTypes.SQLite
+                Return DBProviderTypes.SQLite
             Case ClassOASProperties.DriverDBProviderTypes.MongoDB
-                Return ModuleCommon.DBProviderTypes.MongoDB
+                Return DBProviderTypes.MongoDB
             Case ClassOASProperties.DriverDBProviderTypes.InfluxDB
-                Return ModuleCommon.DBProviderTypes.InfluxDB
+                Return DBProviderTypes.InfluxDB
             Case ClassOASProperties.DriverDBProviderTypes.Firebase
-                Return ModuleCommon.DBProviderTypes.Firebase
+                Return DBProviderTypes.Firebase
             Case ClassOASProperties.DriverDBProviderTypes.SQL_x_Server_x_MDSE
-                Return ModuleCommon.DBProviderTypes.SQLServerDesktop_MDSE
+                Return DBProviderTypes.SQLServerDesktop_MDSE
             Case ClassOASProperties.DriverDBProviderTypes.MS_x_Access
-                Return ModuleCommon.DBProviderTypes.MSAccess
+                Return DBProviderTypes.MSAccess
             Case ClassOASProperties.DriverDBProviderTypes.ODBC
-                Return ModuleCommon.DBProviderTypes.ODBC
+                Return DBProviderTypes.ODBC
             Case ClassOASProperties.DriverDBProviderTypes.Redshift
-                Return ModuleCommon.DBProviderTypes.Redshift
+                Return DBProviderTypes.Redshift
             Case Else
                 Throw New ArgumentOutOfRangeException(NameOf(driverProvider), driverProvider, "Database driver provider not mapped in ClassDatabaseRecord.ToDBProviderType")
         End Select

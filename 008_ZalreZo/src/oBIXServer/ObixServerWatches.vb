@@ -968,21 +968,21 @@ Namespace oBIXServer
 			Dim key As New Text.StringBuilder
 			' The unit separator keeps fields apart, so "ab" then "c" cannot key the same as "a"
 			' then "bc".
-			key.Append(answer.Kind.ToString).Append(ControlChars.Us)
+			key.Append(answer.Kind.ToString).Append(ChrW(&H1F))
 
 			If answer.Kind = ObixKind.Err Then
 				' An err is keyed by its contracts and display text alone.
-				key.Append(String.Join(" ", answer.Is)).Append(ControlChars.Us).Append(answer.Display)
+				key.Append(String.Join(" ", answer.Is)).Append(ChrW(&H1F)).Append(answer.Display)
 				Return key.ToString
 			End If
 
 			' A missing status keys the same as "ok", so a status that appears as "ok" is not seen
 			' as a change.
-			key.Append(If(answer.IsNull, "null", "")).Append(ControlChars.Us).Append(answer.Val).Append(ControlChars.Us).Append(If(answer.Status, "ok"))
+			key.Append(If(answer.IsNull, "null", "")).Append(ChrW(&H1F)).Append(answer.Val).Append(ChrW(&H1F)).Append(If(answer.Status, "ok"))
 			If answer.Kind = ObixKind.List Then
 				For Each c As ObixObject In answer.Children
 					' A list also keys each child's val, so a change inside the list is sent.
-					key.Append(ControlChars.Us).Append(If(c.IsNull, "null", c.Val))
+					key.Append(ChrW(&H1F)).Append(If(c.IsNull, "null", c.Val))
 				Next
 			End If
 
