@@ -510,7 +510,7 @@ Partial Class ClassDBConn_45
                             ' A shared entry that was never initialized is connected again
                             ' while both locks are held, so other groups wait on these locks
                             ' until that connect returns.
-                            If Me.localNoSQLDatabaseConnection.State = ClassEnumerations_45.ConnectionStateTypes_45.NotInitialized Then
+                            If Me.localNoSQLDatabaseConnection.State = ClassEnumerations_45.ConnectionStateTypes_45.NotIntialized Then
                                 If FENREVELLogs.m_LogTransactionsDataLog = True Then
                                     If FENREVELLogs.m_LogTransactionsDataLog_Group = "" OrElse FENREVELLogs.m_LogTransactionsDataLog_Group = Me.m_DBName Then
                                         FENREVELLogs.LogCustomString(Me.m_DBName, "ClassDBConn:OpenConnection: Not Intialized - Calling Connect")

@@ -234,7 +234,7 @@ Public Class ClassDriverInterfaceModbusRuntimeAddressUpdate
             ' Length counts bits for coils and discrete inputs, and 16-bit registers for register
             ' types.
             Select Case m_ModbusMemoryType
-                Case ClassParameterModbusTag.ModbusMemoryTypes.Coil, ClassParameterModbusTag.ModbusMemoryTypes.DiscreteInput
+                Case ClassParameterModbusTag.ModbusMemoryTypes.CoilStatus, ClassParameterModbusTag.ModbusMemoryTypes.InputStatus
                     Length = 1
                 Case ClassParameterModbusTag.ModbusMemoryTypes.HoldingRegister, ClassParameterModbusTag.ModbusMemoryTypes.InputRegister
                     Select Case m_ModbusDataType

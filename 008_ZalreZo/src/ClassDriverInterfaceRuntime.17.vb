@@ -128,7 +128,7 @@ Partial Public Class ClassDriverInterfaceRuntime
     Private ReadOnly Property SchemaLogCategory As String
         Get
             Select Case m_Driver
-                Case DriverTypes.SQL, DriverTypes.MongoDB, DriverTypes.InfluxDB, DriverTypes.Kafka, DriverTypes.Snowflake
+                Case DriverTypes.Database, DriverTypes.Kafka, DriverTypes.Snowflake
                     Return m_Driver.ToString
                 Case Else
                     Return "Message Schemas"

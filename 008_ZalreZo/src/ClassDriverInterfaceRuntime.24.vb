@@ -56,7 +56,7 @@ Partial Public Class ClassDriverInterfaceRuntime
             m_LastFailoverReconnectTime = m_LastReconnectTime
             m_LastFailoverMode = FailOverState.FirstConnect
 
-            If m_Driver = DriverTypes.AutomatedSolutions Then
+            If m_Driver = DriverTypes.ABLogix Or m_Driver = DriverTypes.ABClassic Or m_Driver = DriverTypes.Siemens Then
                 m_NeedsUpdateTags = True
             End If
             ' Slot order in DriverInfo is a positional contract with UpdateDriverInterfaceInfo.

@@ -502,7 +502,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                     ' with Enron, or one entry per coil.
                                     If tempStartAddress = groupOfWrites_StartAddress + ListVarAsModbusBufferOutput.Count Then
                                         Select Case tempMemoryType
-                                            Case ClassParameterModbusTag.ModbusMemoryTypes.CoilStatus, ClassParameterModbusTag.ModbusMemoryTypes.DiscreteInput
+                                            Case ClassParameterModbusTag.ModbusMemoryTypes.CoilStatus, ClassParameterModbusTag.ModbusMemoryTypes.InputStatus
                                                 ' A coil adds one entry, so the group is flushed
                                                 ' when one more entry would exceed the limit.
                                                 If state.LocalModbusMaxPerPacketToUse < ListVarAsModbusBufferOutput.Count + 1 Then
@@ -578,7 +578,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                             ' discrete inputs and input registers are read-only in Modbus. As
                             ' slave, all four types are accepted.
                             Select Case tempMemoryType
-                                Case ClassParameterModbusTag.ModbusMemoryTypes.CoilStatus, ClassParameterModbusTag.ModbusMemoryTypes.DiscreteInput
+                                Case ClassParameterModbusTag.ModbusMemoryTypes.CoilStatus, ClassParameterModbusTag.ModbusMemoryTypes.InputStatus
 
                                     If m_ModbusType = ModbusTypes.Slave Or tempMemoryType = ClassParameterModbusTag.ModbusMemoryTypes.CoilStatus Then
 

@@ -43,7 +43,7 @@ Partial Public Class ClassDriverInterfaceRuntime
             ' TCP connections choose their framing from m_ModbusEthernetType and all others from
             ' m_SerialType. The chosen value selects the serial or IP master and slave object.
             Dim SerialType As SerialTypes
-            If m_Connection = ConnectionTypes.TCP_IP Then
+            If m_Connection = ConnectionTypes.Ethernet Then
                 SerialType = m_ModbusEthernetType
             Else
                 SerialType = m_SerialType

@@ -161,7 +161,7 @@ DataTypeTypes.JSON
                 If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.SetToDefaults Then
                     UpdateValue(m_DefaultValue, m_ValueTime, False, True, UpdateValueTypes.FromRetainFile, False, Nothing, False, 0, "", False)
                 End If
-                If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.DoNotChangeValue Then
+                If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.HoldToLastGoodValue Then
                     UpdateValue(Value, m_ValueTime, False, False, UpdateValueTypes.FromRetainFile, False, Nothing, False, 0, "", False)
                 End If
                 If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.SetToTagValue Then
@@ -202,7 +202,7 @@ DataTypeTypes.JSON
                 ' A write takes effect only outside runtime, or when the source is Default or one
                 ' of the three file types. In runtime with any other source the assignment is
                 ' dropped, with no log entry and no quality change.
-                If Not FENREVELRuntime.m_InRuntime OrElse m_ParameterSource = ParameterSourceType.Default OrElse m_ParameterSource = ParameterSourceType.FileBinary OrElse m_ParameterSource = ParameterSourceType.FileText OrElse m_ParameterSource = ParameterSourceType.FileXML Then
+                If Not FENREVELRuntime.m_InRuntime OrElse m_ParameterSource = ParameterSourceType.Value OrElse m_ParameterSource = ParameterSourceType.FileBinary OrElse m_ParameterSource = ParameterSourceType.FileText OrElse m_ParameterSource = ParameterSourceType.FileXML Then
                     If Value Is Nothing Then
                         ' The same bad-quality rules apply as in SetValue, with every update
                         ' tagged FromOther.
@@ -211,7 +211,7 @@ DataTypeTypes.JSON
                         If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.SetToDefaults Then
                             UpdateValue(m_DefaultValue, m_ValueTime, False, True, UpdateValueTypes.FromOther, False, Nothing, False, 0, "", False)
                         End If
-                        If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.DoNotChangeValue Then
+                        If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.HoldToLastGoodValue Then
                             UpdateValue(Value, m_ValueTime, False, False, UpdateValueTypes.FromOther, False, Nothing, False, 0, "", False)
                         End If
                         If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.SetToTagValue Then
@@ -482,33 +482,33 @@ DataTypeTypes.JSON
                         ' FileText, FileXML or OPCItem, or if the data type is any array type. For
                         ' example, an OPCItem source of type ArrayDouble with the flag off still
                         ' posts True.
-                        FENREVELClientTags.UpdateClientTagData(m_FullTagPath & ".IsReadOnly", Me.m_ReadOnlyValue Or m_ParameterSource <> ParameterSourceType.Default And m_ParameterSource <> ParameterSourceType.FileBinary And m_ParameterSource <> ParameterSourceType.FileText And m_ParameterSource <> ParameterSourceType.FileXML And m_ParameterSource <> ParameterSourceType.OPCItem Or m_DataType = DataTypeTypes.ArrayBool Or m_DataType = DataTypeTypes.ArrayByte Or m_DataType = DataTypeTypes.ArrayDouble Or m_DataType = DataTypeTypes.ArrayInteger Or m_DataType = DataTypeTypes.ArraySingle Or m_DataType = DataTypeTypes.ArrayString, m_CommonTime, True, 192)
+                        FENREVELClientTags.UpdateClientTagData(m_FullTagPath & ".IsReadOnly", Me.m_ReadOnlyValue Or m_ParameterSource <> ParameterSourceType.Value And m_ParameterSource <> ParameterSourceType.FileBinary And m_ParameterSource <> ParameterSourceType.FileText And m_ParameterSource <> ParameterSourceType.FileXML And m_ParameterSource <> ParameterSourceType.OPCItem Or m_DataType = DataTypeTypes.ArrayBool Or m_DataType = DataTypeTypes.ArrayByte Or m_DataType = DataTypeTypes.ArrayDouble Or m_DataType = DataTypeTypes.ArrayInteger Or m_DataType = DataTypeTypes.ArraySingle Or m_DataType = DataTypeTypes.ArrayString, m_CommonTime, True, 192)
                     End If
                 ElseIf Me.isHighHighParam Then
                     If Me.CheckForNeedsPosting("HighHighAlarmIsReadOnly") Then
                         ' This is the same derived expression as IsReadOnly. Each alarm role posts
                         ' it under its own name, so all seven copies must change together.
-                        FENREVELClientTags.UpdateClientTagData(m_FullTagPath & ".HighHighAlarmIsReadOnly", Me.m_ReadOnlyValue Or m_ParameterSource <> ParameterSourceType.Default And m_ParameterSource <> ParameterSourceType.FileBinary And m_ParameterSource <> ParameterSourceType.FileText And m_ParameterSource <> ParameterSourceType.FileXML And m_ParameterSource <> ParameterSourceType.OPCItem Or m_DataType = DataTypeTypes.ArrayBool Or m_DataType = DataTypeTypes.ArrayByte Or m_DataType = DataTypeTypes.ArrayDouble Or m_DataType = DataTypeTypes.ArrayInteger Or m_DataType = DataTypeTypes.ArraySingle Or m_DataType = DataTypeTypes.ArrayString, m_CommonTime, True, 192)
+                        FENREVELClientTags.UpdateClientTagData(m_FullTagPath & ".HighHighAlarmIsReadOnly", Me.m_ReadOnlyValue Or m_ParameterSource <> ParameterSourceType.Value And m_ParameterSource <> ParameterSourceType.FileBinary And m_ParameterSource <> ParameterSourceType.FileText And m_ParameterSource <> ParameterSourceType.FileXML And m_ParameterSource <> ParameterSourceType.OPCItem Or m_DataType = DataTypeTypes.ArrayBool Or m_DataType = DataTypeTypes.ArrayByte Or m_DataType = DataTypeTypes.ArrayDouble Or m_DataType = DataTypeTypes.ArrayInteger Or m_DataType = DataTypeTypes.ArraySingle Or m_DataType = DataTypeTypes.ArrayString, m_CommonTime, True, 192)
                     End If
                 ElseIf Me.isHighParam Then
                     If Me.CheckForNeedsPosting("HighAlarmIsReadOnly") Then
-                        FENREVELClientTags.UpdateClientTagData(m_FullTagPath & ".HighAlarmIsReadOnly", Me.m_ReadOnlyValue Or m_ParameterSource <> ParameterSourceType.Default And m_ParameterSource <> ParameterSourceType.FileBinary And m_ParameterSource <> ParameterSourceType.FileText And m_ParameterSource <> ParameterSourceType.FileXML And m_ParameterSource <> ParameterSourceType.OPCItem Or m_DataType = DataTypeTypes.ArrayBool Or m_DataType = DataTypeTypes.ArrayByte Or m_DataType = DataTypeTypes.ArrayDouble Or m_DataType = DataTypeTypes.ArrayInteger Or m_DataType = DataTypeTypes.ArraySingle Or m_DataType = DataTypeTypes.ArrayString, m_CommonTime, True, 192)
+                        FENREVELClientTags.UpdateClientTagData(m_FullTagPath & ".HighAlarmIsReadOnly", Me.m_ReadOnlyValue Or m_ParameterSource <> ParameterSourceType.Value And m_ParameterSource <> ParameterSourceType.FileBinary And m_ParameterSource <> ParameterSourceType.FileText And m_ParameterSource <> ParameterSourceType.FileXML And m_ParameterSource <> ParameterSourceType.OPCItem Or m_DataType = DataTypeTypes.ArrayBool Or m_DataType = DataTypeTypes.ArrayByte Or m_DataType = DataTypeTypes.ArrayDouble Or m_DataType = DataTypeTypes.ArrayInteger Or m_DataType = DataTypeTypes.ArraySingle Or m_DataType = DataTypeTypes.ArrayString, m_CommonTime, True, 192)
                     End If
                 ElseIf Me.isLowParam Then
                     If Me.CheckForNeedsPosting("LowAlarmIsReadOnly") Then
-                        FENREVELClientTags.UpdateClientTagData(m_FullTagPath & ".LowAlarmIsReadOnly", Me.m_ReadOnlyValue Or m_ParameterSource <> ParameterSourceType.Default And m_ParameterSource <> ParameterSourceType.FileBinary And m_ParameterSource <> ParameterSourceType.FileText And m_ParameterSource <> ParameterSourceType.FileXML And m_ParameterSource <> ParameterSourceType.OPCItem Or m_DataType = DataTypeTypes.ArrayBool Or m_DataType = DataTypeTypes.ArrayByte Or m_DataType = DataTypeTypes.ArrayDouble Or m_DataType = DataTypeTypes.ArrayInteger Or m_DataType = DataTypeTypes.ArraySingle Or m_DataType = DataTypeTypes.ArrayString, m_CommonTime, True, 192)
+                        FENREVELClientTags.UpdateClientTagData(m_FullTagPath & ".LowAlarmIsReadOnly", Me.m_ReadOnlyValue Or m_ParameterSource <> ParameterSourceType.Value And m_ParameterSource <> ParameterSourceType.FileBinary And m_ParameterSource <> ParameterSourceType.FileText And m_ParameterSource <> ParameterSourceType.FileXML And m_ParameterSource <> ParameterSourceType.OPCItem Or m_DataType = DataTypeTypes.ArrayBool Or m_DataType = DataTypeTypes.ArrayByte Or m_DataType = DataTypeTypes.ArrayDouble Or m_DataType = DataTypeTypes.ArrayInteger Or m_DataType = DataTypeTypes.ArraySingle Or m_DataType = DataTypeTypes.ArrayString, m_CommonTime, True, 192)
                     End If
                 ElseIf Me.isLowLowParam Then
                     If Me.CheckForNeedsPosting("LowLowAlarmIsReadOnly") Then
-                        FENREVELClientTags.UpdateClientTagData(m_FullTagPath & ".LowLowAlarmIsReadOnly", Me.m_ReadOnlyValue Or m_ParameterSource <> ParameterSourceType.Default And m_ParameterSource <> ParameterSourceType.FileBinary And m_ParameterSource <> ParameterSourceType.FileText And m_ParameterSource <> ParameterSourceType.FileXML And m_ParameterSource <> ParameterSourceType.OPCItem Or m_DataType = DataTypeTypes.ArrayBool Or m_DataType = DataTypeTypes.ArrayByte Or m_DataType = DataTypeTypes.ArrayDouble Or m_DataType = DataTypeTypes.ArrayInteger Or m_DataType = DataTypeTypes.ArraySingle Or m_DataType = DataTypeTypes.ArrayString, m_CommonTime, True, 192)
+                        FENREVELClientTags.UpdateClientTagData(m_FullTagPath & ".LowLowAlarmIsReadOnly", Me.m_ReadOnlyValue Or m_ParameterSource <> ParameterSourceType.Value And m_ParameterSource <> ParameterSourceType.FileBinary And m_ParameterSource <> ParameterSourceType.FileText And m_ParameterSource <> ParameterSourceType.FileXML And m_ParameterSource <> ParameterSourceType.OPCItem Or m_DataType = DataTypeTypes.ArrayBool Or m_DataType = DataTypeTypes.ArrayByte Or m_DataType = DataTypeTypes.ArrayDouble Or m_DataType = DataTypeTypes.ArrayInteger Or m_DataType = DataTypeTypes.ArraySingle Or m_DataType = DataTypeTypes.ArrayString, m_CommonTime, True, 192)
                     End If
                 ElseIf Me.isDigitalParam Then
                     If Me.CheckForNeedsPosting("DigitalAlarmIsReadOnly") Then
-                        FENREVELClientTags.UpdateClientTagData(m_FullTagPath & ".DigitalAlarmIsReadOnly", Me.m_ReadOnlyValue Or m_ParameterSource <> ParameterSourceType.Default And m_ParameterSource <> ParameterSourceType.FileBinary And m_ParameterSource <> ParameterSourceType.FileText And m_ParameterSource <> ParameterSourceType.FileXML And m_ParameterSource <> ParameterSourceType.OPCItem Or m_DataType = DataTypeTypes.ArrayBool Or m_DataType = DataTypeTypes.ArrayByte Or m_DataType = DataTypeTypes.ArrayDouble Or m_DataType = DataTypeTypes.ArrayInteger Or m_DataType = DataTypeTypes.ArraySingle Or m_DataType = DataTypeTypes.ArrayString, m_CommonTime, True, 192)
+                        FENREVELClientTags.UpdateClientTagData(m_FullTagPath & ".DigitalAlarmIsReadOnly", Me.m_ReadOnlyValue Or m_ParameterSource <> ParameterSourceType.Value And m_ParameterSource <> ParameterSourceType.FileBinary And m_ParameterSource <> ParameterSourceType.FileText And m_ParameterSource <> ParameterSourceType.FileXML And m_ParameterSource <> ParameterSourceType.OPCItem Or m_DataType = DataTypeTypes.ArrayBool Or m_DataType = DataTypeTypes.ArrayByte Or m_DataType = DataTypeTypes.ArrayDouble Or m_DataType = DataTypeTypes.ArrayInteger Or m_DataType = DataTypeTypes.ArraySingle Or m_DataType = DataTypeTypes.ArrayString, m_CommonTime, True, 192)
                     End If
                 ElseIf Me.isROCParam Then
                     If Me.CheckForNeedsPosting("ROCAlarmIsReadOnly") Then
-                        FENREVELClientTags.UpdateClientTagData(m_FullTagPath & ".ROCAlarmIsReadOnly", Me.m_ReadOnlyValue Or m_ParameterSource <> ParameterSourceType.Default And m_ParameterSource <> ParameterSourceType.FileBinary And m_ParameterSource <> ParameterSourceType.FileText And m_ParameterSource <> ParameterSourceType.FileXML And m_ParameterSource <> ParameterSourceType.OPCItem Or m_DataType = DataTypeTypes.ArrayBool Or m_DataType = DataTypeTypes.ArrayByte Or m_DataType = DataTypeTypes.ArrayDouble Or m_DataType = DataTypeTypes.ArrayInteger Or m_DataType = DataTypeTypes.ArraySingle Or m_DataType = DataTypeTypes.ArrayString, m_CommonTime, True, 192)
+                        FENREVELClientTags.UpdateClientTagData(m_FullTagPath & ".ROCAlarmIsReadOnly", Me.m_ReadOnlyValue Or m_ParameterSource <> ParameterSourceType.Value And m_ParameterSource <> ParameterSourceType.FileBinary And m_ParameterSource <> ParameterSourceType.FileText And m_ParameterSource <> ParameterSourceType.FileXML And m_ParameterSource <> ParameterSourceType.OPCItem Or m_DataType = DataTypeTypes.ArrayBool Or m_DataType = DataTypeTypes.ArrayByte Or m_DataType = DataTypeTypes.ArrayDouble Or m_DataType = DataTypeTypes.ArrayInteger Or m_DataType = DataTypeTypes.ArraySingle Or m_DataType = DataTypeTypes.ArrayString, m_CommonTime, True, 192)
                     End If
                 End If
             Catch ex As Exception

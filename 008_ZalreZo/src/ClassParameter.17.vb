@@ -233,7 +233,7 @@ Partial Class ClassParameter
                     ' Masking is used only when enabled, the source is not None or a file, and the
                     ' data type is numeric. Otherwise m_UseBitmask stays false even with
                     ' EnableBitmask true.
-                    If m_EnableBitmask = True AndAlso m_ParameterSource <> ParameterSourceType.None AndAlso
+                    If m_EnableBitmask = True AndAlso m_ParameterSource <> ParameterSourceType.Value AndAlso
                                       m_ParameterSource <> ParameterSourceType.FileBinary AndAlso
                                       m_ParameterSource <> ParameterSourceType.FileText AndAlso
                                       m_ParameterSource <> ParameterSourceType.FileXML AndAlso
@@ -572,7 +572,7 @@ Partial Class ClassParameter
                 Dim UseGainOffsetValue As Boolean = False
                 'Set the new value
                 If (value <> 1 OrElse m_Offset <> 0) AndAlso
-                                    m_ParameterSource <> ParameterSourceType.None AndAlso
+                                    m_ParameterSource <> ParameterSourceType.Value AndAlso
                                     m_ParameterSource <> ParameterSourceType.FileBinary AndAlso
                                     m_ParameterSource <> ParameterSourceType.FileText AndAlso
                                     m_ParameterSource <> ParameterSourceType.FileXML AndAlso

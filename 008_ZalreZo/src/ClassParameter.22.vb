@@ -579,7 +579,7 @@ Partial Class ClassParameter
                             rocAlarmTypeString = "NegativeAndPositive"
                         Case ROCAlarmType.NegativeOnly
                             rocAlarmTypeString = "NegativeOnly"
-                        Case ROCAlarmType.PostiveOnly
+                        Case ROCAlarmType.PositiveOnly
                             rocAlarmTypeString = "PostiveOnly"
                     End Select
                     OASClientTags.UpdateClientTagData(m_FullTagPath & "." & localParameterNameToRefresh, rocAlarmTypeString, m_CommonTime, True, &HC0)

@@ -14,7 +14,7 @@ Partial Class ClassParameter
             ' The VB string operator treats Nothing as equal to "", so an unset string field
             ' counts as default here and in every check below.
             If m_Desc <> "" Then Return False
-            If m_ParameterSource <> ParameterSourceType.None Then Return False
+            If m_ParameterSource <> ParameterSourceType.Value Then Return False
             ' A sub-object that is Nothing counts as default, so only objects that exist are
             ' inspected.
             If m_ParameterSNMPTag IsNot Nothing Then
@@ -51,7 +51,7 @@ Partial Class ClassParameter
                 If m_ParameterAlarm.m_DigitalAlarmTextAppendFalse <> "" Then Return False
                 If m_ParameterAlarm.m_AlarmPriority <> AlarmPriorityTypes.None Then Return False
                 If m_ParameterAlarm.m_AlarmGroup <> "" Then Return False
-                If m_ParameterAlarm.m_ROCAlarmType <> ROCAlarmTypes.None Then Return False
+                If m_ParameterAlarm.m_ROCAlarmType <> ROCAlarmTypes.NegativeAndPositive Then Return False
                 ' The default delay differs by kind: 3600 for ROC parameters and 0 for all others.
                 ' Both branches must be kept in step with whatever sets these defaults.
                 If isROCParam Then
@@ -110,8 +110,8 @@ Partial Class ClassParameter
             Catch ex As Exception
                 Return False
             End Try
-            If m_SourceValuesOnBadQuality <> ValuesOnBadQualityTypes.None Then Return False
-            If m_DefaultValueType <> DataTypeTypes.None Then Return False
+            If m_SourceValuesOnBadQuality <> ValuesOnBadQualityTypes.NormalBadQuality Then Return False
+            If m_DefaultValueType <> DataTypeTypes.DoubleFloat Then Return False
             Return True
         Catch ex As Exception
             ' The error is logged only when error logging is switched on. The False result is

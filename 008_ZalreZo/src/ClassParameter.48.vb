@@ -311,7 +311,7 @@ Partial Friend Class ClassParameter
                 m_ParameterModbusTag.m_ZeroBasedAddressing = True AndAlso
                 m_ParameterModbusTag.m_ModbusMemoryType = ClassParameterModbusTag.ModbusMemoryTypes.HoldingRegister AndAlso
                 m_ParameterModbusTag.m_ModbusMemoryType = ClassParameterModbusTag.ModbusMemoryTypes.HoldingRegister AndAlso
-                m_ParameterModbusTag.m_ModbusDataType = ClassParameterModbusTag.ModbusDataTypes.ShortInteger AndAlso
+                m_ParameterModbusTag.m_ModbusDataType = ClassParameterModbusTag.ModbusDataTypes.SignedInteger16Bit AndAlso
                 m_ParameterModbusTag.m_ModbusNumberOfWordsForString = 2 AndAlso
                 m_ParameterModbusTag.m_ModbusMaxWordsPerPacket = 125 AndAlso
                 m_ParameterModbusTag.m_ModbusMaxBitsPerPacket = 2000 AndAlso
@@ -412,7 +412,7 @@ Partial Friend Class ClassParameter
             If m_ParameterCANBusTag IsNot Nothing AndAlso
                 m_ParameterCANBusTag.m_BlockNumber = 0 AndAlso
                 m_ParameterCANBusTag.m_Index = 1 AndAlso
-                m_ParameterCANBusTag.m_BlockType = ClassParameterCANBusTag.CanBusBlockTypes.Word Then
+                m_ParameterCANBusTag.m_BlockType = ClassParameterCANBusTag.CanBusBlockTypes.Binary Then
                 EquivalentData = True
             End If
 
@@ -532,7 +532,7 @@ Partial Friend Class ClassParameter
             ' written near the end, which reads it again. Reusing EquivalentData for another
             ' check between here and there would change whether the System tag block is
             ' written without changing its flag bit.
-            If (m_ParameterSystemTag Is Nothing OrElse m_ParameterSystemTag.m_SystemDrive = ClassParameterSystemTag.SystemDriveTypes.None) Then
+            If (m_ParameterSystemTag Is Nothing OrElse m_ParameterSystemTag.m_SystemDrive = ClassParameterSystemTag.SystemDriveTypes.DriveC) Then
                 EquivalentData = True
             End If
 

@@ -881,7 +881,7 @@ Partial Class ClassParameter
                               ' trimmed and become NUL characters in the string.
                               ValueToSet = Encoding.Default.GetString(RawString)
                         End Select
-                     Case ClassParameterModbusTag.ModbusMemoryTypes.Coil, ClassParameterModbusTag.ModbusMemoryTypes.InputStatus
+                     Case ClassParameterModbusTag.ModbusMemoryTypes.CoilStatus, ClassParameterModbusTag.ModbusMemoryTypes.InputStatus
                         ' Coils and input statuses carry a single value at index 6, converted with
                         ' CBool; data type and swap flags are not used.
                         ValueToSet = CBool(RawValueReturned(6))
@@ -1535,7 +1535,7 @@ Partial Class ClassParameter
             End If
 
             'Now that the value match, update the tag
-            If m_ParameterOPCUATag.m_StructureConversion = ClassParameterOPCUATag.StructureConversionTypes.No Then
+            If m_ParameterOPCUATag.m_StructureConversion = ClassParameterOPCUATag.StructureConversionTypes.None Then
                ' Without structure conversion, the quality at index 6 replaces the Quality
                ' argument.
                ValueToSet = RawValueReturned(5)

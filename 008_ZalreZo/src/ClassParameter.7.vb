@@ -42,7 +42,7 @@ Partial Friend Class ClassParameter
 
             If Me.m_ParameterTarget Is Nothing Then
                 Return Nothing
-            ElseIf Not Me.m_ParameterTarget.m_TargetEnable Or Not Me.m_ParameterTarget.m_TargetDestinationType = ClassParameterTarget.TargetDestinationTypes.OPC Or Me.m_ParameterTarget.m_TargetOPCItem = "" Then
+            ElseIf Not Me.m_ParameterTarget.m_TargetEnable Or Not Me.m_ParameterTarget.m_TargetDestinationType = ClassParameterTarget.TargetDestinationTypes.OPCItem Or Me.m_ParameterTarget.m_TargetOPCItem = "" Then
                 Return Nothing
             End If
             'OPC Comm processing

@@ -119,7 +119,7 @@ Partial Friend Class ClassParameter
                         If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.SetToDefaults Then
                             UpdateValue(m_DefaultValue, TimeStamp, False, True, UpdateValueTypes.FromOther, UseGuid, locOPCUAWriteData, UseWriteTagsResult, writeTagsIndex, writeTagsGuid, True)
                         End If
-                        If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.UseLastValue Then
+                        If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.HoldToLastGoodValue Then
                             UpdateValue(Value, TimeStamp, False, False, UpdateValueTypes.FromOther, UseGuid, locOPCUAWriteData, UseWriteTagsResult, writeTagsIndex, writeTagsGuid, True)
                         End If
                         If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.SetToTagValue Then
@@ -194,7 +194,7 @@ Partial Friend Class ClassParameter
                         If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.SetToDefaults Then
                             UpdateValue(m_DefaultValue, TimeStamp, False, True, UpdateValueTypes.FromOther, UseGuid, locOPCUAWriteData, UseWriteTagsResult, writeTagsIndex, writeTagsGuid, True)
                         End If
-                        If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.UseLastValue Then
+                        If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.HoldToLastGoodValue Then
                             UpdateValue(Value, TimeStamp, False, False, UpdateValueTypes.FromOther, UseGuid, locOPCUAWriteData, UseWriteTagsResult, writeTagsIndex, writeTagsGuid, True)
                         End If
                         If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.SetToTagValue Then
@@ -329,7 +329,7 @@ Partial Friend Class ClassParameter
                     If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.SetToDefaults Then
                         UpdateValue(m_DefaultValue, TimeStamp, False, True, UpdateValueTypes.FromOther, False, Nothing, False, 0, "", True)
                     End If
-                    If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.UseLastValue Then
+                    If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.HoldToLastGoodValue Then
                         UpdateValue(Value, TimeStamp, False, False, UpdateValueTypes.FromOther, False, Nothing, False, 0, "", True)
                     End If
                     If m_SourceValuesOnBadQuality = ValuesOnBadQualityTypes.SetToTagValue Then

@@ -994,7 +994,7 @@ Friend Module ConfigValidators
 
             Dim report = CertInspector.Inspect(spec)
             For Each f In report.Findings
-                If f.Severity = CertSeverity.Ok Then Continue For
+                If f.Severity = CertSeverity.Info Then Continue For
                 Dim level As String = If(f.Severity = CertSeverity.Critical, "error", "warning")
                 Dim msg As String = $"{label}: {f.What}"
                 If f.FirstFix <> "" Then msg &= " " & f.FirstFix

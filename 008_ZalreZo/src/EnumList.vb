@@ -141,6 +141,7 @@ Public Enum LoggingTypeTypes
     Snapshot
     ContinuousNarrow
     EventDrivenNarrow
+    None
 End Enum
 
 Public Enum SimulationTypes

@@ -355,7 +355,7 @@ Friend Class OASTarget
                                         ToWrite = True
                                     End If
                                 Else
-                                    If localTarget.TargetDestinationType = ClassParameterTarget.TargetDestinationTypes.OPC Then
+                                    If localTarget.TargetDestinationType = ClassParameterTarget.TargetDestinationTypes.OPCItem Then
                                         ' The OPC update rate is in milliseconds at 10,000
                                         ' ticks each, so 500 gives 5,000,000 ticks. A rate of
                                         ' 0 makes the target due on every pass. A clock moved
@@ -379,7 +379,7 @@ Friend Class OASTarget
                                     ' throttle applies even if the write later fails.
                                     localTarget.LastWriteAttemptTimeInTicks = timeInTicks
 
-                                    If localTarget.TargetDestinationType <> ClassParameterTarget.TargetDestinationTypes.OPC Then
+                                    If localTarget.TargetDestinationType <> ClassParameterTarget.TargetDestinationTypes.OPCItem Then
                                         If localTarget.TargetDestinationType = ClassParameterTarget.TargetDestinationTypes.Tag Then
 
                                             ' Only local tag targets check HasNewValue. Client

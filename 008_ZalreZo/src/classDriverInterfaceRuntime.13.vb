@@ -65,7 +65,7 @@ Partial Public Class ClassDriverInterfaceRuntime
             Dim currentGroup As ClassGroup = OASTagGroups.GetGroupFromBase(currentPath)
 
             ' If group exists and has valid level
-            If currentGroup IsNot Nothing AndAlso currentGroup.Isa95Level <> Isa95Level.None Then
+            If currentGroup IsNot Nothing AndAlso currentGroup.Isa95Level <> Isa95Level.Unassigned Then
                 ' Determine the name to use
                 Dim groupName As String = If(String.IsNullOrEmpty(currentGroup.ExportNameOverride),
                                             currentGroup.Name, currentGroup.ExportNameOverride)
@@ -439,7 +439,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                 Dim currentPath As String = String.Join(".", parentSegments.Take(i + 1))
                 Dim currentGroup As ClassGroup = OASTagGroups.GetGroupFromBase(currentPath)
 
-                If currentGroup IsNot Nothing AndAlso currentGroup.Isa95Level <> Isa95Level.None Then
+                If currentGroup IsNot Nothing AndAlso currentGroup.Isa95Level <> Isa95Level.Unassigned Then
                     Dim groupName As String = If(String.IsNullOrEmpty(currentGroup.ExportNameOverride),
                                                 currentGroup.Name,
                                                 currentGroup.ExportNameOverride)

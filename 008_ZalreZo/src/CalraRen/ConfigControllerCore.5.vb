@@ -366,7 +366,7 @@ Partial Public Class ConfigControllerCore
                     End Select
                     ' Only the Static group source names its group.
                     Dim sinkMatches As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-                    If aes.AlarmGroupSource = ClassAEOPCServer.AlarmGroupSources.[Static] AndAlso
+                    If aes.AlarmGroupSource = ClassAEOPCServer.AlarmGroupSources.StaticName AndAlso
                        Not String.IsNullOrWhiteSpace(aes.AlarmGroupStaticName) Then
                         sinkMatches.Add(aes.AlarmGroupStaticName)
                     End If

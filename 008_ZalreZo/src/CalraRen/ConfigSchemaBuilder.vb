@@ -189,8 +189,8 @@ Public Module ConfigSchemaBuilder
 
         ' NoChangeApplied leaves applyTiming unset. Any value other than ApplyImmediately reports
         ' "restart".
-        If p.ApplyTiming <> ClassProperty.eApplyTiming.NoChangeApplied Then
-            f.applyTiming = If(p.ApplyTiming = ClassProperty.eApplyTiming.ApplyImmediately, "immediate", "restart")
+        If p.ApplyTiming <> ClassProperty.eApplyTiming.Unspecified Then
+            f.applyTiming = If(p.ApplyTiming = ClassProperty.eApplyTiming.Immediate, "immediate", "restart")
         End If
 
         f.help = New SchemaHelp() With {
