@@ -140,7 +140,7 @@ Public Class ClassAWSIoTGatewayChannel_45
     Private m_LastReconnectTime As Date = Date.UtcNow.AddYears(-100)
     Private m_LastFailoverReconnectTime As Date = Date.UtcNow.AddYears(-100)
     Private m_CheckToReturnToOnlineRate As Double = 60
-    Private m_LastFailoverMode As OASConstants.FailOverState = OASConstants.FailOverState.FirstConnect
+    Private m_LastFailoverMode As FailOverState = FailOverState.FirstConnect
     Private m_Driver As DriverTypes = DriverTypes.Modbus
     Private m_ClientConnected As Boolean = False
 

@@ -831,7 +831,7 @@ Public Class ClassDriverInterfacesAll
                                 ' Runtimes with Driver None and ModbusType Slave are left in
                                 ' m_RuntimeInterfaces and in the scheduling maps when runtime
                                 ' stops. Only the others are shut down and removed.
-                                If localDriverInterfaceRuntime.Driver = enumDriverInterface.None AndAlso localDriverInterfaceRuntime.ModbusType = ModbusTypes.Slave Then
+                                If localDriverInterfaceRuntime.Driver = DriverTypes.Modbus AndAlso localDriverInterfaceRuntime.ModbusType = ModbusTypes.Slave Then
                                     ' Leave threads running for servers
                                 Else
                                     localDriverInterfaceRuntime.Shutdown("Runtime Stopped")

@@ -19,7 +19,7 @@ Partial Class ClassParameter
             ' inspected.
             If m_ParameterSNMPTag IsNot Nothing Then
                 If m_ParameterSNMPTag.m_SNMPOid <> "" Then Return False
-                If m_ParameterSNMPTag.m_SNMPWriteType <> SNMP_Write_Types.None Then Return False
+                If m_ParameterSNMPTag.m_SNMPWriteType <> SNMPValueTypes.Auto Then Return False
             End If
             If m_ParameteroBIXTag IsNot Nothing Then
                 If Not m_ParameteroBIXTag.IsDefault Then Return False
@@ -44,7 +44,7 @@ Partial Class ClassParameter
                 If m_ParameterAlarm.m_AlarmEnable Then Return False
                 If m_ParameterAlarm.m_LatchEnable Then Return False
                 If m_ParameterAlarm.m_LogAsEvent Then Return False
-                If m_ParameterAlarm.m_SetAlarmText <> ValueChangeTypes.None Then Return False
+                If m_ParameterAlarm.m_SetAlarmText <> SetAlarmTextTypes.None Then Return False
                 If m_ParameterAlarm.m_SetAlarmTextTag <> "" Then Return False
                 If m_ParameterAlarm.m_SetAlarmTextCalculation <> "" Then Return False
                 If m_ParameterAlarm.m_DigitalAlarmTextAppendTrue <> "" Then Return False

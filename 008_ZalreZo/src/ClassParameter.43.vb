@@ -87,7 +87,7 @@ Partial Friend Class ClassParameter
 
                         If OASRuntime.m_InRuntime = True Then
                             m_ActualQuality = False
-                            m_OPCQuality = OpcTagQuality.Bad
+                            m_OPCQuality = Global.OPCQuality.Bad
                             localQualityClientUpdate()
                             Dim TimeStamp As Date
                             If TimeStampIsUTC = True Then
@@ -1094,7 +1094,7 @@ Partial Friend Class ClassParameter
                 ' time frame. A failure in the parameter's own calculation is only logged.
                 If localSetAlarmText Then
                     m_ActualQuality = False
-                    m_OPCQuality = OpcTagQuality.Bad
+                    m_OPCQuality = Global.OPCQuality.Bad
                     Quality = False
                     localQualityClientUpdate()
                 End If

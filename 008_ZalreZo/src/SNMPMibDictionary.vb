@@ -99,7 +99,7 @@ Friend NotInheritable Class SNMPMibDictionary
                 report.Note = "Cannot load the imported MIBs: " & ex.Message
                 ' A failure while logging is swallowed so that the report is still published.
                 Try
-                    FENREVELLogs.LogSystemErrorWithStack(FENREVELSystemsService.SystemErrorType.AssemblyExceptionError, True, "SNMP",
+                    FENREVELLogs.LogSystemErrorWithStack(0, True, "SNMP",
                                                     "MIB Dictionary", "Import", 2,
                                                     report.Note, False, False, "", New StackFrame(0, True))
                 Catch
@@ -203,7 +203,7 @@ Friend NotInheritable Class SNMPMibDictionary
         Catch ex As Exception
             s_LoadError = "Cannot load the SNMP MIB dictionary: " & ex.Message
             Try
-                FENREVELLogs.LogSystemErrorWithStack(FENREVELSystemsService.SystemErrorType.AssemblyExceptionError, True, "SNMP",
+                FENREVELLogs.LogSystemErrorWithStack(0, True, "SNMP",
                                                 "MIB Dictionary", "Load", 1, s_LoadError, False, False, "", New StackFrame(0, True))
             Catch
             End Try

@@ -1,0 +1,6 @@
+''' <summary>
+''' The LogType of LogSystemError: 0 is the error log (1 would be the communications log).
+''' </summary>
+Friend Enum ErrorBehavior
+    WriteToLog = 0
+End Enum
