@@ -328,7 +328,7 @@ Partial Friend Class ClassParameter
             'Save the aBTag tag info
             EquivalentData = False
             If m_ParameterABLogixTag IsNot Nothing AndAlso
-                m_ParameterABLogixTag.m_ABLogixDataType = ClassParameterABLogixTag.ABLogixDataTypes.ShortInteger AndAlso
+                m_ParameterABLogixTag.m_ABLogixDataType = ClassOASProperties.ABLogixDataTypes.AUTO AndAlso
                 m_ParameterABLogixTag.m_ABLogixAddress = "" Then
                 EquivalentData = True
             End If
@@ -427,7 +427,7 @@ Partial Friend Class ClassParameter
                 m_ParameterOPCUATag.m_NodeID = "" AndAlso
                 m_ParameterOPCUATag.m_Namespace = "" AndAlso
                 m_ParameterOPCUATag.m_IdType = ClassParameterOPCUATag.IdTypes.IdTypeString AndAlso
-                m_ParameterOPCUATag.m_StructureConversion = ClassParameterOPCUATag.StructureConversionType.None AndAlso
+                m_ParameterOPCUATag.m_StructureConversion = ClassParameterOPCUATag.StructureConversionTypes.JSON AndAlso
                 m_ParameterOPCUATag.m_RegisterNodeID = False AndAlso
                 m_ParameterOPCUATag.m_QueueSize = 1 AndAlso
                 m_ParameterOPCUATag.m_DiscardOldest = True AndAlso
@@ -511,7 +511,7 @@ Partial Friend Class ClassParameter
             'Save the Database info
             Dim EquivalentDataDatabase As Boolean = False
             If m_ParameterDatabaseTag IsNot Nothing AndAlso m_ParameterDatabaseTag.m_TableName = "" AndAlso m_ParameterDatabaseTag.m_UseTagValueForTableName = False AndAlso m_ParameterDatabaseTag.m_TagForTableName = "" AndAlso
-                m_ParameterDatabaseTag.m_FieldName = "" AndAlso m_ParameterDatabaseTag.m_FieldDataType = ClassParameterDatabaseTag.FieldDataTypes.None AndAlso
+                m_ParameterDatabaseTag.m_FieldName = "" AndAlso m_ParameterDatabaseTag.m_FieldDataType = ClassOASProperties.DBFieldTypes.Double AndAlso
                 m_ParameterDatabaseTag.m_WhereString = "" AndAlso
                 m_ParameterDatabaseTag.m_UseTagValueForWhereString = False AndAlso
                 m_ParameterDatabaseTag.m_TagForWhereString = "" AndAlso m_ParameterDatabaseTag.m_OrderByString = "" AndAlso

@@ -62,8 +62,8 @@ Partial Public Class ClassRecipe
                     End If
                     ' This check is independent of the data type check, so one tag can produce
                     ' both an error and a warning.
-                    If tag.ParameterSource = ClassParameter.ParameterSources.Static Then
-                        ' ParameterSources.Static = 0 = "User entered value" — a query string from a static tag is a smell.
+                    If tag.ParameterSource = ClassParameter.ParameterSourceType.Value Then
+                        ' ParameterSourceType.Value = 0 = "User entered value" — a query string from a static tag is a smell.
                         llResults.Add({"warning", $"The query-string tag ""{m_TagForQueryString}"" has no data source (its value is entered manually). A Calculation usually builds the query from a device value — e.g. ""Where Field_Name = "" & [TagName.Value].", "TagForQueryString"})
                     End If
                 End If

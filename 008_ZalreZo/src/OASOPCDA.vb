@@ -380,12 +380,12 @@ Class OASOPCDA
     End Function
     ''' <summary>
     ''' Every call returns Error with the not-supported message, whatever the node, GUID or spec
-    ''' version. The product name comes from My.OEMSettings.
+    ''' version. The product name comes from OEMSettings.
     ''' </summary>
     Private Shared Function localGetListOfOPCServers3(NodeName As String, AppGUID As String, SpecVersion As Integer) As String()
         Dim arrResult(1) As String
         arrResult(0) = "Error"
-        arrResult(1) = "Cross-Platform " & My.OEMSettings.OEM_Short_Product_Name & " Engine does not support Classic OPC"
+        arrResult(1) = "Cross-Platform " & OEMSettings.OEM_Short_Product_Name & " Engine does not support Classic OPC"
 
         Return arrResult
     End Function
@@ -481,7 +481,7 @@ Class OASOPCDA
     Private Shared Function localGetOPCBranches4(NodeName As String, AppGUID As String, ServerName As String, Optional ReferencePath As String = "") As String()
         Dim arrResult(1) As String
         arrResult(0) = "Error"
-        arrResult(1) = "Cross-Platform " & My.OEMSettings.OEM_Short_Product_Name & " Engine does not support Classic OPC"
+        arrResult(1) = "Cross-Platform " & OEMSettings.OEM_Short_Product_Name & " Engine does not support Classic OPC"
         Return arrResult
     End Function
     ''' <summary>
@@ -491,7 +491,7 @@ Class OASOPCDA
     Friend Shared Function localGetBrowseOPCItems3(NodeName As String, appGUID As String, ServerName As String, ReferencePath As String, GetAllOPCItems As Boolean) As String()
         Dim arrResult(1) As String
         arrResult(0) = "Error"
-        arrResult(1) = "Cross-Platform " & My.OEMSettings.OEM_Short_Product_Name & " Engine does not support Classic OPC"
+        arrResult(1) = "Cross-Platform " & OEMSettings.OEM_Short_Product_Name & " Engine does not support Classic OPC"
         Return arrResult
     End Function
 #End Region
@@ -582,7 +582,7 @@ Class OASOPCDA
     Private Shared Function localGetPropertyItems(NodeName As String, appGUID As String, ServerName As String, FullItemPath As String, PropertiesToReturn() As Boolean, ReturnAsProtobuf As Boolean) As Object
         Dim arrResult(1) As Object 'If resulting array has error it will be element 0 and result in element 1 - If success then element 0 will have Success and result in element 1
         arrResult(0) = "Error"
-        arrResult(1) = "Cross-Platform " & My.OEMSettings.OEM_Short_Product_Name & " Engine does not support Classic OPC"
+        arrResult(1) = "Cross-Platform " & OEMSettings.OEM_Short_Product_Name & " Engine does not support Classic OPC"
         Return arrResult
     End Function
     ''' <summary>
@@ -593,7 +593,7 @@ Class OASOPCDA
         Dim arrResult(1) As Object 'If resulting array has error it will be element 0 and result in element 1 - If success then element 0 will have Success and result in element 1
 
         arrResult(0) = "Error"
-        arrResult(1) = "Cross-Platform " & My.OEMSettings.OEM_Short_Product_Name & " Engine does not support Classic OPC"
+        arrResult(1) = "Cross-Platform " & OEMSettings.OEM_Short_Product_Name & " Engine does not support Classic OPC"
         Return arrResult
     End Function
 #End Region
