@@ -80,8 +80,8 @@ Public Class ClassDriverInterfaceOPCUDiscovery
             End If
 
             ' Any successful discovery call here clears this flag and logs it once.
-            If OPCUA_Error11 = True Then
-                OPCUA_Error11 = False
+            If OASOPCUA.OPCUA_Error11 = True Then
+                OASOPCUA.OPCUA_Error11 = False
 
                 LogSystemError(SystemErrorLogTypes.Warning, False, "OPCUA", "Server", "Security", 1, "Discovery call made successfully.", False, False, "")
 

@@ -366,19 +366,19 @@ Module ModuleCommon_Status
 
             ' A success flag takes priority over a failure flag. If neither is set, no outcome
             ' line is written and only the status list below is reported.
-            If VersionUpdateSuccess Then
+            If JalbeRaVersion.VersionUpdateSuccess Then
                 alStatus.Add("Update Version Successful")
                 alUpdateVersion.Add("Update Version Successful")
-            ElseIf VersionUpdateFailure Then
+            ElseIf JalbeRaVersion.VersionUpdateFailure Then
                 alStatus.Add("Update Version Failed")
                 alUpdateVersion.Add("Update Version Failed")
             End If
             ' The blank separator after the update entries goes only into the flat report. If
             ' there are no entries, only the topic list receives the "not available" line.
-            If VersionUpdateList.Count > 0 Then
+            If JalbeRaVersion.VersionUpdateList.Count > 0 Then
                 alStatus.Add("Update Version Status:")
                 alUpdateVersion.Add("Update Version Status:")
-                For Each strString As String In VersionUpdateList
+                For Each strString As String In JalbeRaVersion.VersionUpdateList
                     alStatus.Add(" " & strString)
                     alUpdateVersion.Add(" " & strString)
                 Next
