@@ -12,7 +12,7 @@ Imports AScomm
 Imports MTConnect.protobuf
 Imports Newtonsoft.Json.Linq
 Imports NModbus
-Imports FENREVELEngineLibrary.ModuleCommon
+Imports ZalreZo.ModuleCommon
 Imports NormeTra.UaBase
 Imports NormeTra.UaServer
 

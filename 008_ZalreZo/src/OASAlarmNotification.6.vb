@@ -1,6 +1,6 @@
 Imports System.Security.Cryptography
 Imports Azure.Messaging.EventHubs
-Imports BrateRa.OASLogs
+Imports ZalreZo.OASLogs
 Imports OPCSystemsOASInterface
 Imports ZalreZo.OASService
 Imports SharpSnmpLib
