@@ -40,6 +40,9 @@ Partial Public Class ClassMQTTChannel_45
             ' Nothing connects before the first deploy has given the settings, nor after Shutdown.
             If m_DriverInterfaceParameterHaveBeenSetOnce AndAlso Not m_HasBeenShutdown Then
                 Step0 = 1
+                ' The first run after a deploy connects even when no setting differed from the
+                ' defaults.
+                If Not m_ConnectedCalledAtLeastOnce Then m_DriverInterfaceParameterHasChanged = True
                 ' The managed client reconnects by itself. Back on the primary settings no
                 ' restart is needed; on the failover settings the flag stays, so the primary is
                 ' tried again once the check interval has passed.
@@ -360,8 +363,10 @@ Partial Public Class ClassMQTTChannel_45
     Private Function PublishRow(ByVal Row As Object(), ByVal LogMessage As StringBuilder) As Boolean
         Dim Topic As String = CStr(Row(2))
         Try
-            Dim IncludeTimeStamp As Boolean = Row(4) IsNot Nothing AndAlso CBool(Row(4))
-            Dim IncludeQuality As Boolean = Row(5) IsNot Nothing AndAlso CBool(Row(5))
+            ' Rows from the publish step fill only topic and value; the other slots count only
+            ' when they hold their type.
+            Dim IncludeTimeStamp As Boolean = TypeOf Row(4) Is Boolean AndAlso CBool(Row(4))
+            Dim IncludeQuality As Boolean = TypeOf Row(5) Is Boolean AndAlso CBool(Row(5))
             Dim QoS As MQTTnet.Protocol.MqttQualityOfServiceLevel = MQTTnet.Protocol.MqttQualityOfServiceLevel.AtLeastOnce
             SyncLock PollingList
                 If m_AddressesAndDelegates.ContainsKey(Topic) Then
@@ -375,9 +380,9 @@ Partial Public Class ClassMQTTChannel_45
                 End If
             End SyncLock
 
-            Publish(NewMessage(Topic, CStr(Row(6)), QoS))
-            If IncludeQuality Then Publish(NewMessage(Topic & "/Quality", (Row(8) IsNot Nothing AndAlso CBool(Row(8))).ToString, QoS))
-            If IncludeTimeStamp Then Publish(NewMessage(Topic & "/Timestamp", If(Row(7) Is Nothing, "", CDate(Row(7)).ToString("o")), QoS))
+            Publish(NewMessage(Topic, If(Row(6) Is Nothing, "", Row(6).ToString), QoS))
+            If IncludeQuality Then Publish(NewMessage(Topic & "/Quality", (TypeOf Row(8) Is Boolean AndAlso CBool(Row(8))).ToString, QoS))
+            If IncludeTimeStamp Then Publish(NewMessage(Topic & "/Timestamp", If(TypeOf Row(7) Is Date, CDate(Row(7)).ToString("o"), ""), QoS))
 
             If m_SystemErrorItem01List.ContainsKey(Topic) Then
                 m_SystemErrorItem01List.Remove(Topic)
