@@ -439,10 +439,6 @@ Partial Public Class ClassMQTTChannel_45
                     End Try
                 End If
                 BufferredFileNames.RemoveAt(0)
-                If BufferredFileNames.Count < 1 Then
-                    m_CheckBufferedState = True
-                    GetAllBufferedFileNames(m_Name)
-                End If
             Loop
             m_checkForBufferFiles = False
 
@@ -589,6 +585,9 @@ Partial Public Class ClassMQTTChannel_45
                 Dim BirthSeen As Boolean
                 SyncLock m_SpBNTopicsRecieved
                     BirthSeen = m_SpBNTopicsRecieved.ContainsKey(NodeKey)
+                End SyncLock
+                SyncLock m_SpBNodeSeqs
+                    BirthSeen = BirthSeen AndAlso m_SpBNodeSeqs.ContainsKey(NodeKey)
                 End SyncLock
                 If Not BirthSeen Then
                     ' Data from a node whose birth was not seen cannot be resolved: ask for one.
