@@ -1,7 +1,6 @@
 ''' <summary>
-''' The functions of the byte-array call (SecureOPCSystems) a node answers without a protobuf
-''' packet; the number goes first in the function's parameters, e.g. {1, "GetVersion", {GetVersion}}.
+''' The parameter of a GetVersion request (SecureOPCSystems), which the other callers send as 1.
 ''' </summary>
-Public Enum ServerFunctions
+Friend Enum ServerFunctions
     GetVersion = 1
 End Enum

@@ -1,10 +1,12 @@
-''' <summary>Small codes without a more specific meaning.</summary>
-Public NotInheritable Class SimpleEnums
+''' <summary>
+''' Write results recorded with SetWriteTagsResult: 0 is a good write; 9 is the code the other
+''' write paths record for an unknown tag or parameter.
+''' </summary>
+Friend Class SimpleEnums
 
-    ''' <summary>A write-tags result (SetWriteTagsResult) that only tells success from failure.</summary>
-    Public Enum WriteTagResult
+    Friend Enum WriteTagResult
         Good = 0
-        Bad = 1
+        Bad = 9
     End Enum
 
 End Class
