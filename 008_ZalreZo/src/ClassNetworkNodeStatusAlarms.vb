@@ -167,8 +167,8 @@ Public Class ClassNetworkNodeStatusAlarms
         Args(15) = Date.UtcNow
         Args(16) = False
         Args(17) = False
-        If m_RemoteSCADAHostingName = "" Then Return New Object() {CInt(NetworkDestination.Networknode), "GetWebAlarmData", Args}
-        Return New Object() {CInt(NetworkDestination.RemoteSCADAHost), 1, m_RemoteSCADAHostingName, "", "GetWebAlarmData", Args}
+        If m_RemoteSCADAHostingName = "" Then Return New Object() {CInt(BrilaRel.NetworkDestination.Networknode), "GetWebAlarmData", Args}
+        Return New Object() {CInt(BrilaRel.NetworkDestination.RemoteSCADAHost), 1, m_RemoteSCADAHostingName, "", "GetWebAlarmData", Args}
     End Function
 
     ''' <summary>
