@@ -258,10 +258,10 @@ Partial Class ClassAlarmDBConn
                         If ColumnFound = True Then
                             If ColumnChanged = True Then sqlstr = sqlstr & ", "
                             ColumnChanged = True
-                            ' With m_SelmeRio set, Active and Acked are INTEGER; otherwise they
+                            ' With m_ZALDETORGarvaRen set, Active and Acked are INTEGER; otherwise they
                             ' are BIT. A table created earlier keeps its existing types, so
-                            ' changing m_SelmeRio later does not convert these columns.
-                            If Me.m_SelmeRio = True Then
+                            ' changing m_ZALDETORGarvaRen later does not convert these columns.
+                            If Me.m_ZALDETORGarvaRen = True Then
                                 sqlstr = sqlstr & "ADD COLUMN Active INTEGER NULL"
                             Else
                                 sqlstr = sqlstr & "ADD COLUMN Active BIT NULL"
@@ -275,7 +275,7 @@ Partial Class ClassAlarmDBConn
                         If ColumnFound = True Then
                             If ColumnChanged = True Then sqlstr = sqlstr & ", "
                             ColumnChanged = True
-                            If Me.m_SelmeRio = True Then
+                            If Me.m_ZALDETORGarvaRen = True Then
                                 sqlstr = sqlstr & "ADD COLUMN Acked INTEGER NULL"
                             Else
                                 sqlstr = sqlstr & "ADD COLUMN Acked BIT NULL"
@@ -394,10 +394,10 @@ Partial Class ClassAlarmDBConn
                             sqlstr = sqlstr & "ADD COLUMN Comment CHAR(255) NULL"
                         End If
 
-                        ' The extended equipment columns are added only while m_SelmeRio is True.
+                        ' The extended equipment columns are added only while m_ZALDETORGarvaRen is True.
                         ' When it is False they are neither added nor removed, so a table created
                         ' earlier with them keeps them.
-                        If Me.m_SelmeRio = True Then
+                        If Me.m_ZALDETORGarvaRen = True Then
                             ColumnFound = True
                             For iLoc = 0 To ColumnCount - 1
                                 If CType(ColumnList(iLoc), String) = "EquipmentType".ToUpper Then ColumnFound = False : Exit For
@@ -515,7 +515,7 @@ Partial Class ClassAlarmDBConn
                         sqlstr = sqlstr & ", AlarmGroup CHAR(255) NULL"
                         sqlstr = sqlstr & ", Priority INTEGER NULL"
                         sqlstr = sqlstr & ", AlarmText CHAR(255) NULL"
-                        If Me.m_SelmeRio = True Then
+                        If Me.m_ZALDETORGarvaRen = True Then
                             sqlstr = sqlstr & ", Active INTEGER NULL"
                             sqlstr = sqlstr & ", Acked INTEGER NULL"
                         Else
@@ -533,7 +533,7 @@ Partial Class ClassAlarmDBConn
                         sqlstr = sqlstr & ", Units CHAR(255) NULL"
                         sqlstr = sqlstr & ", Document CHAR(255) NULL"
                         sqlstr = sqlstr & ", Comment CHAR(255) NULL"
-                        If Me.m_SelmeRio = True Then
+                        If Me.m_ZALDETORGarvaRen = True Then
                             sqlstr = sqlstr & ", EquipmentType INTEGER NULL"
                             sqlstr = sqlstr & ", BuildingNumber INTEGER NULL"
                             sqlstr = sqlstr & ", Zone_Column INTEGER NULL"
@@ -684,10 +684,10 @@ Partial Class ClassAlarmDBConn
                             If ColumnFound = True Then
                                 If ColumnChanged = True Then sqlstr = sqlstr & ", "
                                 ColumnChanged = True
-                                If Me.m_SelmeRio = True Then
+                                If Me.m_ZALDETORGarvaRen = True Then
                                     sqlstr = sqlstr & " Active INTEGER NULL"
                                 Else
-                                    ' Oracle has no BIT column type, so without m_SelmeRio the
+                                    ' Oracle has no BIT column type, so without m_ZALDETORGarvaRen the
                                     ' Active and Acked columns are CHAR(1) here.
                                     sqlstr = sqlstr & " Active CHAR(1) NULL"
                                 End If
@@ -700,7 +700,7 @@ Partial Class ClassAlarmDBConn
                             If ColumnFound = True Then
                                 If ColumnChanged = True Then sqlstr = sqlstr & ", "
                                 ColumnChanged = True
-                                If Me.m_SelmeRio = True Then
+                                If Me.m_ZALDETORGarvaRen = True Then
                                     sqlstr = sqlstr & " Acked INTEGER NULL"
                                 Else
                                     sqlstr = sqlstr & " Acked CHAR(1) NULL"
@@ -836,7 +836,7 @@ Partial Class ClassAlarmDBConn
                                 sqlstr = sqlstr & " AlarmComment CHAR(255) NULL"
                             End If
 
-                            If Me.m_SelmeRio = True Then
+                            If Me.m_ZALDETORGarvaRen = True Then
                                 ColumnFound = True
                                 For iLoc = 0 To ColumnCount - 1
                                     If CType(ColumnList(iLoc), String) = "EquipmentType".ToUpper Then ColumnFound = False : Exit For
@@ -954,7 +954,7 @@ Partial Class ClassAlarmDBConn
                             sqlstr = sqlstr & ", AlarmGroup CHAR(255) NULL"
                             sqlstr = sqlstr & ", Priority INTEGER NULL"
                             sqlstr = sqlstr & ", AlarmText CHAR(255) NULL"
-                            If Me.m_SelmeRio = True Then
+                            If Me.m_ZALDETORGarvaRen = True Then
                                 sqlstr = sqlstr & ", Active INTEGER NULL"
                                 sqlstr = sqlstr & ", Acked INTEGER NULL"
                             Else
@@ -978,7 +978,7 @@ Partial Class ClassAlarmDBConn
                             sqlstr = sqlstr & ", Units CHAR(255) NULL"
                             sqlstr = sqlstr & ", Document CHAR(255) NULL"
                             sqlstr = sqlstr & ", AlarmComment CHAR(255) NULL"
-                            If Me.m_SelmeRio = True Then
+                            If Me.m_ZALDETORGarvaRen = True Then
                                 sqlstr = sqlstr & ", EquipmentType INTEGER NULL"
                                 sqlstr = sqlstr & ", BuildingNumber INTEGER NULL"
                                 sqlstr = sqlstr & ", Zone_Column INTEGER NULL"
@@ -1230,7 +1230,7 @@ Partial Class ClassAlarmDBConn
                     TempColumn.Name = "Active"
                     TempColumn.Nullable = True
                     TempColumn.DataType = Microsoft.SqlServer.Management.Smo.DataType.NVarChar(255)
-                    If Me.m_SelmeRio = True Then
+                    If Me.m_ZALDETORGarvaRen = True Then
                         If Me.m_Provider = DBProviderTypes.Oracle Then
                             TempColumn.DataType = Microsoft.SqlServer.Management.Smo.DataType.Numeric(4, 0)
                         Else
@@ -1265,7 +1265,7 @@ Partial Class ClassAlarmDBConn
                     TempColumn.Parent = TempTable
                     TempColumn.Name = "Acked"
                     TempColumn.Nullable = True
-                    If Me.m_SelmeRio = True Then
+                    If Me.m_ZALDETORGarvaRen = True Then
                         If Me.m_Provider = DBProviderTypes.Oracle Then
                             TempColumn.DataType = Microsoft.SqlServer.Management.Smo.DataType.Numeric(4, 0)
                         Else
@@ -1585,7 +1585,7 @@ Partial Class ClassAlarmDBConn
                 ' of them sets its own. A failure on BuildingNumber, Level, AlarmGUID or any other
                 ' of them is logged as the EquipmentType step.
                 ErrorPosition = "EquipmentType Column Check"
-                If Me.m_SelmeRio = True Then
+                If Me.m_ZALDETORGarvaRen = True Then
                     '###################################################################
                     ColumnAlreadyCreated = False
                     Try

@@ -11,7 +11,7 @@ Partial Friend Class ClassAlarmDBConn
 
     ''' <summary>
     ''' Drops any existing insert procedure for this logging group and builds a CREATE statement for
-    ''' the provider and the m_SelmeRio column set. It then binds typed parameters on the member
+    ''' the provider and the m_ZALDETORGarvaRen column set. It then binds typed parameters on the member
     ''' command in the procedure's order, creates the procedure and switches the command to call it.
     ''' Every failure after the DROP takes the same exit: state set to ErrorCreatingStoredProcedure,
     ''' a system alarm queued, the connection or connections closed, and an early return.
@@ -38,7 +38,7 @@ Partial Friend Class ClassAlarmDBConn
             End If
 
             ' Dim x(n) gives n + 1 slots. The binding code indexes up to 17, or up to 26 with
-            ' m_SelmeRio (27 parameters). A smaller m_NumberOfAlarmFields throws
+            ' m_ZALDETORGarvaRen (27 parameters). A smaller m_NumberOfAlarmFields throws
             ' IndexOutOfRangeException, which the branch's outer catch turns into the failure
             ' path.
             Dim Parameter(m_NumberOfAlarmFields) As Microsoft.Data.SqlClient.SqlParameter
@@ -218,11 +218,11 @@ Partial Friend Class ClassAlarmDBConn
 
             End Select
 
-            ' With m_SelmeRio the procedure takes 27 parameters and also fills eight extra columns
+            ' With m_ZALDETORGarvaRen the procedure takes 27 parameters and also fills eight extra columns
             ' plus AlarmGUID. The VALUES list maps by position: AdditionalAlarmLogDataInteger01 to
             ' EquipmentType, 02 to BuildingNumber, 03 to Zone_Column, 04 to Level, 05 to ID, 06 to
             ' Class, 07 to Category and 08 to Manufacturer.
-            If m_SelmeRio Then
+            If m_ZALDETORGarvaRen Then
                 If m_Provider = DBProviderTypes.Oracle Then
                     ' Oracle's comment column is AlarmComment, where the MySQL and SQL Server
                     ' statements use Comment. CREATE OR REPLACE also overwrites a procedure that
@@ -255,7 +255,7 @@ Partial Friend Class ClassAlarmDBConn
                     strSQLCreateFinal &= ")"
                 End If
             Else
-                ' Without m_SelmeRio the procedure takes the 18 base parameters only, and the
+                ' Without m_ZALDETORGarvaRen the procedure takes the 18 base parameters only, and the
                 ' binding code below adds the same 18.
                 If m_Provider = DBProviderTypes.Oracle Then
                     strSQLCreateFinal = "CREATE OR REPLACE PROCEDURE " & TempTableName & " (inAlarmID string, inAlarmType string, inAlarmGroup string, inPriority integer, inAlarmText string, inActive integer, inAcked integer, inTimeDelay integer, inAlarmValue float, inClearedValue float, inAlarmLimit float, inAlarmDateTime timestamp, inClearedDateTime timestamp, inAckedDateTime timestamp, inAckedUser string, inUnits string, inDocument string, inComment string"
@@ -938,7 +938,7 @@ Partial Friend Class ClassAlarmDBConn
                         End Try
                         Exit Sub
                     End Try
-                    ' Position 17, the last base parameter; without m_SelmeRio, j ends here at 17.
+                    ' Position 17, the last base parameter; without m_ZALDETORGarvaRen, j ends here at 17.
                     j += 1
                     m_OraParameter(j) = New OracleParameter
                     With m_OraParameter(j)
@@ -975,9 +975,9 @@ Partial Friend Class ClassAlarmDBConn
                         End Try
                         Exit Sub
                     End Try
-                    ' Positions 18 to 26 exist only with m_SelmeRio, in the order of the extended
+                    ' Positions 18 to 26 exist only with m_ZALDETORGarvaRen, in the order of the extended
                     ' CREATE list.
-                    If m_SelmeRio Then
+                    If m_ZALDETORGarvaRen Then
                         ' Position 18, feeds EquipmentType.
                         j += 1
                         m_OraParameter(j) = New OracleParameter
@@ -2024,7 +2024,7 @@ Partial Friend Class ClassAlarmDBConn
                         End Try
 
                         ' Positions 18 to 26, in the order of the extended MySQL CREATE list.
-                        If m_SelmeRio Then
+                        If m_ZALDETORGarvaRen Then
                             j += 1
                             p_Parameter(j) = New MySql.Data.MySqlClient.MySqlParameter
                             With p_Parameter(j)
@@ -2784,7 +2784,7 @@ Partial Friend Class ClassAlarmDBConn
                             Exit Sub
                         End Try
                         ' Position 11. No Value is set on the three date parameters. Their type
-                        ' follows m_DateTimeFieldHighRes, as the non-m_SelmeRio CREATE text does
+                        ' follows m_DateTimeFieldHighRes, as the non-m_ZALDETORGarvaRen CREATE text does
                         ' with DateTime2(7).
                         j += 1
                         Parameter(j) = New SqlParameter
@@ -3053,7 +3053,7 @@ Partial Friend Class ClassAlarmDBConn
                             Exit Sub
                         End Try
                         ' Positions 18 to 26, in the order of the extended SQL Server CREATE list.
-                        If m_SelmeRio Then
+                        If m_ZALDETORGarvaRen Then
                             j += 1
                             Parameter(j) = New SqlParameter
                             With Parameter(j)

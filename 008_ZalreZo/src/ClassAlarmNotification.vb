@@ -465,8 +465,12 @@ Partial Public Class ClassAlarmNotification
         Dim ConfigTagReferencesList As New List(Of String())
 
         Try
-            Dim SetConfigTagReference1 As New StandardSubDelegateNoReturnTypeTwoParams(AddressOf SubSetConfigTagReference1)
-            Dim SetConfigTagReference2 As New StandardSubDelegateNoReturnTypeTwoParams(AddressOf SubSetConfigTagReference2)
+            Dim SetConfigTagReference1 = Sub(flag As Boolean, tag As String, what As String)
+                                             If flag AndAlso Not String.IsNullOrWhiteSpace(tag) Then ConfigTagReferencesList.Add({"in", what, tag})
+                                         End Sub
+            Dim SetConfigTagReference2 = Sub(flag As Boolean, tag As String, what As String)
+                                             If flag AndAlso Not String.IsNullOrWhiteSpace(tag) Then ConfigTagReferencesList.Add({"out", what, tag})
+                                         End Sub
 
             SetConfigTagReference1(UseTagValueToActivateNotification, TagForActivateNotification, "activate")
             SetConfigTagReference1(UseTagValueForEMailToAddress, TagForEMailToAddress, "email to")

@@ -158,7 +158,7 @@ Class ClassAlarmToProcess
                    ByVal localAdditionalAlarmLogDataInteger04 As Integer, ByVal localAdditionalAlarmLogDataInteger05 As Integer, ByVal localAdditionalAlarmLogDataInteger06 As Integer,
                    ByVal localAdditionalAlarmLogDataInteger07 As Integer, ByVal localAdditionalAlarmLogDataInteger08 As Integer, ByVal localTagName As String,
                    ByVal localTagReference As String, ByVal localTagParameter As String, ByVal localTimeStampOffsetHours As Integer, ByVal localAlarmLimit As Double,
-                   ByVal localDocument As String, ByVal localComment As String)
+                   ByVal localDocument As String, Optional ByVal localComment As String = "")
         m_AlarmID = localAlarmID
         m_AlarmType = localAlarmType
         m_Group = localGroup

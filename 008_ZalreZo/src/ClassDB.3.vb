@@ -472,19 +472,19 @@ Partial Public Class ClassDB
         Dim lstTagReferences As New List(Of String())
         Try
 
-            ' Each entry is {tag name, description, tag type}. A reference is added only when its
+            ' Each entry is {"in"|"out", description, tag name}. A reference is added only when its
             ' flag is True and the tag name is not blank.
             Dim AddTagReference = Sub(b As Boolean, t As String, d As String)
                                       If Not b Then Exit Sub
                                       If String.IsNullOrWhiteSpace(t) Then Exit Sub
-                                      lstTagReferences.Add(New String(2) {t, d, driverTagReferenceTagTypes.Internal})
+                                      lstTagReferences.Add(New String(2) {"in", d, t})
 
                                   End Sub
 
             Dim AddStatusTagReference = Sub(b As Boolean, t As String, d As String)
                                             If Not b Then Exit Sub
                                             If String.IsNullOrWhiteSpace(t) Then Exit Sub
-                                            lstTagReferences.Add(New String(2) {t, d, driverTagReferenceTagTypes.Internal})
+                                            lstTagReferences.Add(New String(2) {"out", d, t})
 
                                         End Sub
 

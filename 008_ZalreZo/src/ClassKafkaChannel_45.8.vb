@@ -160,9 +160,9 @@ Partial Public Class ClassKafkaChannel_45
 		Try
 			'Missing field or any null (JTokenType.Null, or JSON null for union) case
 			If jsonToken Is Nothing OrElse jsonToken.Type = JTokenType.Null Then
-				If schema.Tag = Schema.Type.Union Then
+				If schema.Tag = Avro.Schema.Type.Union Then
 					Return Nothing
-				ElseIf schema.Tag = Schema.Type.Null Then
+				ElseIf schema.Tag = Avro.Schema.Type.Null Then
 					Return Nothing
 				Else
 					Throw New Exception($"the value is null, but the schema type is {schema.Tag.ToString.ToLowerInvariant}, which does not allow null (use a union with ""null"")")
@@ -170,45 +170,45 @@ Partial Public Class ClassKafkaChannel_45
 			End If
 
 			Select Case schema.Tag
-				Case Schema.Type.Null
+				Case Avro.Schema.Type.Null
 					Return Nothing
 
-				Case Schema.Type.Boolean
+				Case Avro.Schema.Type.Boolean
 					Return jsonToken.ToObject(Of Boolean)()
 
-				Case Schema.Type.Int
+				Case Avro.Schema.Type.Int
 					Return jsonToken.ToObject(Of Integer)()
 
-				Case Schema.Type.Long
+				Case Avro.Schema.Type.Long
 					Return jsonToken.ToObject(Of Long)()
 
-				Case Schema.Type.Float
+				Case Avro.Schema.Type.Float
 					Return jsonToken.ToObject(Of Single)()
 
-				Case Schema.Type.Double
+				Case Avro.Schema.Type.Double
 					Return jsonToken.ToObject(Of Double)()
 
-				Case Schema.Type.String
+				Case Avro.Schema.Type.String
 					Return jsonToken.ToObject(Of String)()
 
-				Case Schema.Type.Bytes
+				Case Avro.Schema.Type.Bytes
 					Return ConvertJsonToBytes(jsonToken)
 
-				Case Schema.Type.Enumeration
+				Case Avro.Schema.Type.Enumeration
 					Dim enumSchema = CType(schema, EnumSchema)
 					Dim enumValue = jsonToken.ToObject(Of String)()
 					Return New GenericEnum(enumSchema, enumValue)
 
-				Case Schema.Type.Logical
+				Case Avro.Schema.Type.Logical
 					Return ConvertLogicalType(jsonToken, schema, fieldName)
 
-				Case Schema.Type.Array
+				Case Avro.Schema.Type.Array
 					Return ConvertJsonArrayToAvro(jsonToken, CType(schema, ArraySchema), fieldName)
 
-				Case Schema.Type.Map
+				Case Avro.Schema.Type.Map
 					Return ConvertJsonMapToAvro(jsonToken, CType(schema, MapSchema), fieldName)
 
-				Case Schema.Type.Record
+				Case Avro.Schema.Type.Record
 					' A non-object value for a record becomes Nothing rather than an exception.
 					If jsonToken.Type = JTokenType.Object Then
 						Return ConvertJsonObjectToRecord(CType(jsonToken, JObject), CType(schema, RecordSchema))
@@ -216,7 +216,7 @@ Partial Public Class ClassKafkaChannel_45
 						Return Nothing
 					End If
 
-				Case Schema.Type.Union
+				Case Avro.Schema.Type.Union
 					Return ConvertJsonUnionToAvro(jsonToken, CType(schema, UnionSchema), fieldName)
 
 				Case Else
@@ -258,31 +258,31 @@ Partial Public Class ClassKafkaChannel_45
 
 	Private Function GetArrayElementType(schema As Schema) As Type
 		Select Case schema.Tag
-			Case Schema.Type.Boolean
+			Case Avro.Schema.Type.Boolean
 				Return GetType(Boolean)
-			Case Schema.Type.Int
+			Case Avro.Schema.Type.Int
 				Return GetType(Integer)
-			Case Schema.Type.Long
+			Case Avro.Schema.Type.Long
 				Return GetType(Long)
-			Case Schema.Type.Float
+			Case Avro.Schema.Type.Float
 				Return GetType(Single)
-			Case Schema.Type.Double
+			Case Avro.Schema.Type.Double
 				Return GetType(Double)
-			Case Schema.Type.String
+			Case Avro.Schema.Type.String
 				Return GetType(String)
-			Case Schema.Type.Bytes
+			Case Avro.Schema.Type.Bytes
 				Return GetType(Byte())
-			Case Schema.Type.Record
+			Case Avro.Schema.Type.Record
 				Return GetType(GenericRecord)
-			Case Schema.Type.Enumeration
+			Case Avro.Schema.Type.Enumeration
 				Return GetType(String)
-			Case Schema.Type.Array
+			Case Avro.Schema.Type.Array
 				Return GetType(Array)
-			Case Schema.Type.Map
+			Case Avro.Schema.Type.Map
 				Return GetType(Dictionary(Of String, Object))
-			Case Schema.Type.Union
+			Case Avro.Schema.Type.Union
 				Return GetType(Object)
-			Case Schema.Type.Logical
+			Case Avro.Schema.Type.Logical
 				Dim logicalSchema = CType(schema, LogicalSchema)
 				Return GetArrayElementType(logicalSchema.BaseSchema)
 			Case Else
@@ -325,45 +325,45 @@ Partial Public Class ClassKafkaChannel_45
 		'The gather bit
 		Dim candidates As New List(Of Schema)
 		For Each memberSchema In unionSchema.Schemas
-			If memberSchema.Tag <> Schema.Type.Null Then
+			If memberSchema.Tag <> Avro.Schema.Type.Null Then
 				Dim isCompatible As Boolean = False
 				'Now we gather a list of compatible types.
 				'We start with matching the type of the incoming data to what
 				'schema might suggest. If not, we move on to the more generic comparisons
 				Select Case jsonToken.Type
 					Case JTokenType.Integer
-						If memberSchema.Tag = Schema.Type.Long OrElse memberSchema.Tag = Schema.Type.Int Then
+						If memberSchema.Tag = Avro.Schema.Type.Long OrElse memberSchema.Tag = Avro.Schema.Type.Int Then
 							isCompatible = True
-						ElseIf memberSchema.Tag = Schema.Type.Double OrElse memberSchema.Tag = Schema.Type.Float Then
+						ElseIf memberSchema.Tag = Avro.Schema.Type.Double OrElse memberSchema.Tag = Avro.Schema.Type.Float Then
 							string_int_long_enum.Add(memberSchema)
 						End If
 					Case JTokenType.Float
-						If memberSchema.Tag = Schema.Type.Double Then
+						If memberSchema.Tag = Avro.Schema.Type.Double Then
 							int_doub.Add(memberSchema)
-						ElseIf memberSchema.Tag = Schema.Type.Float Then
+						ElseIf memberSchema.Tag = Avro.Schema.Type.Float Then
 							isCompatible = True
-						ElseIf memberSchema.Tag = Schema.Type.Long OrElse memberSchema.Tag = Schema.Type.Int Then
+						ElseIf memberSchema.Tag = Avro.Schema.Type.Long OrElse memberSchema.Tag = Avro.Schema.Type.Int Then
 							string_int_long_enum.Add(memberSchema)
 						End If
 					Case JTokenType.Boolean
-						If memberSchema.Tag = Schema.Type.Boolean Then
+						If memberSchema.Tag = Avro.Schema.Type.Boolean Then
 							isCompatible = True
 						End If
 					Case JTokenType.String
-						If memberSchema.Tag = Schema.Type.String Then
+						If memberSchema.Tag = Avro.Schema.Type.String Then
 							isCompatible = True
-						ElseIf memberSchema.Tag = Schema.Type.Enumeration Then
+						ElseIf memberSchema.Tag = Avro.Schema.Type.Enumeration Then
 							string_int_long_enum.Add(memberSchema)
 						End If
 					Case JTokenType.Array
-						If memberSchema.Tag = Schema.Type.Array Then
+						If memberSchema.Tag = Avro.Schema.Type.Array Then
 							isCompatible = True
 						End If
 					Case JTokenType.Object
 						'handle union of record
-						If memberSchema.Tag = Schema.Type.Record Then
+						If memberSchema.Tag = Avro.Schema.Type.Record Then
 							isCompatible = True
-						ElseIf memberSchema.Tag = Schema.Type.Map Then
+						ElseIf memberSchema.Tag = Avro.Schema.Type.Map Then
 							string_int_long_enum.Add(memberSchema)
 						End If
 				End Select
@@ -394,7 +394,7 @@ Partial Public Class ClassKafkaChannel_45
 		'If we get here it is very likely the value does not fit in the union as though it is a value type
 		'So we try the complex structures
 		For Each memberSchema In unionSchema.Schemas
-			If memberSchema.Tag <> Schema.Type.Null AndAlso Not candidates.Contains(memberSchema) Then
+			If memberSchema.Tag <> Avro.Schema.Type.Null AndAlso Not candidates.Contains(memberSchema) Then
 				Try
 					Return ConvertJsonValueToAvro(jsonToken, memberSchema, fieldName)
 				Catch ex As Exception
@@ -430,16 +430,16 @@ Partial Public Class ClassKafkaChannel_45
 			Else
 				'For other logical types we convert to the underlying value
 				Select Case baseSchema.Tag
-					Case Schema.Type.Long
+					Case Avro.Schema.Type.Long
 						Dim longValue = jsonToken.ToObject(Of Long)()
 						Return longValue
-					Case Schema.Type.Int
+					Case Avro.Schema.Type.Int
 						Dim intValue = jsonToken.ToObject(Of Integer)()
 						Return intValue
-					Case Schema.Type.String
+					Case Avro.Schema.Type.String
 						Dim stringValue = jsonToken.ToObject(Of String)()
 						Return stringValue
-					Case Schema.Type.Bytes
+					Case Avro.Schema.Type.Bytes
 						'Bytes logical types take the UTF-8 bytes of the text value
 						Dim byteValue = jsonToken.ToObject(Of String)()
 						' Unlike ConvertJsonToBytes, no base64 decoding is tried here; the text is
@@ -692,7 +692,7 @@ Partial Public Class ClassKafkaChannel_45
 
 		Dim resolved As Schema
 		Try
-			resolved = Schema.Parse(fetch.Item1)
+			resolved = Avro.Schema.Parse(fetch.Item1)
 		Catch localEx As Exception
 			LogSchemaDecodeFailure($"Schema ID {schemaId} was fetched from Schema Registry but could not be parsed: {localEx.Message}")
 			Return Nothing

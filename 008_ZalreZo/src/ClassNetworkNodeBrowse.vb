@@ -49,8 +49,8 @@ Public Class ClassNetworkNodeBrowse
                 If m_NetworkNode = "localhost" Then
                     m_WCFVersion = OASVersion.VersionNumber
                     Dim ReturnedParameters As Object()
-                    ReturnedParameters = ClassByteConvert.FromByte(ZalreZo.OASNetwork.SecureWCFOPCSystems(ToByte(2, 1,
-                    m_RemoteSCADAHostingName, "", "GetVersion", New Object() {1}), False, False, False, "", "", ""))
+                    ReturnedParameters = ClassByteConvert.FromByte(ZalreZo.OASNetwork.SecureWCFOPCSystems(ToByte(New Object() {2, 1,
+                    m_RemoteSCADAHostingName, "", "GetVersion", New Object() {1}}), False, False, False, "", "", ""))
                     Try
                         m_OPCSystemsVersion = CInt(ReturnedParameters(0))
                     Catch ex As Exception
@@ -140,7 +140,7 @@ Public Class ClassNetworkNodeBrowse
                     ' The same question is then asked through SecureOPCSystems.
                     If ChangeToProtobuf Then
                         Try
-                            Dim ReturnedParameters As Object() = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ToByte(1, "GetVersion", New Object() {1})))
+                            Dim ReturnedParameters As Object() = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ToByte(New Object() {1, "GetVersion", New Object() {1}})))
                             m_WCFVersion = CInt(ReturnedParameters(0))
                         Catch ex As Exception
                             ' When the older call also fails on the preferred port, the backup
@@ -224,8 +224,8 @@ Public Class ClassNetworkNodeBrowse
                                         ChangeToProtobuf = True
                                     End Try
                                     If ChangeToProtobuf Then
-                                        Dim ReturnedParameters As Object() = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ToByte(2, 1, m_RemoteSCADAHostingName,
-                                                                                                                                         "", "GetVersion", New Object() {1})))
+                                        Dim ReturnedParameters As Object() = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ToByte(New Object() {2, 1, m_RemoteSCADAHostingName,
+                                                                                                                                         "", "GetVersion", New Object() {1}})))
                                         m_OPCSystemsVersion = CInt(ReturnedParameters(0))
                                     End If
                                 End If
@@ -300,8 +300,8 @@ Public Class ClassNetworkNodeBrowse
                        New Object() {1, "SecureGetOPCSystemsObject", New Object() {1, UserName, EncryptedPassword, "RemoteSCADAHostingNodesConnected"}})
                 Else
                     Try
-                        ReturnedParameters = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ClassByteConvert.ToByte(
-                                            1, "SecureGetOPCSystemsObject", New Object() {1, UserName, EncryptedPassword, "RemoteSCADAHostingNodesConnected"})))
+                        ReturnedParameters = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ClassByteConvert.ToByte(New Object() {
+                                            1, "SecureGetOPCSystemsObject", New Object() {1, UserName, EncryptedPassword, "RemoteSCADAHostingNodesConnected"}})))
                     Catch ex As Exception
                         ' When the older call fails, the connection is dropped, so the next call
                         ' reconnects and probes the version again.
@@ -381,12 +381,12 @@ Public Class ClassNetworkNodeBrowse
                     Strings.CopyTo(ReturnedParameters, 0)
                 ElseIf m_RemoteSCADAHostingName <> "" Then
                     If m_NetworkNode = "localhost" Then
-                        ReturnedParameters = ClassByteConvert.FromByte(OASNetwork.SecureWCFOPCSystems(ToByte(2, 1,
-                               m_RemoteSCADAHostingName, "", "SecureGetGroupNames", New Object() {2, UserName, EncryptedPassword, ReferenceGroup, "OPCUA"}),
+                        ReturnedParameters = ClassByteConvert.FromByte(OASNetwork.SecureWCFOPCSystems(ToByte(New Object() {2, 1,
+                               m_RemoteSCADAHostingName, "", "SecureGetGroupNames", New Object() {2, UserName, EncryptedPassword, ReferenceGroup, "OPCUA"}}),
                                False, False, False, "", "", ""))
                     Else
-                        ReturnedParameters = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ToByte(2, 1,
-                               m_RemoteSCADAHostingName, "", "SecureGetGroupNames", New Object() {2, UserName, EncryptedPassword, ReferenceGroup, "OPCUA"})))
+                        ReturnedParameters = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ToByte(New Object() {2, 1,
+                               m_RemoteSCADAHostingName, "", "SecureGetGroupNames", New Object() {2, UserName, EncryptedPassword, ReferenceGroup, "OPCUA"}})))
                     End If
                 Else
                     If m_NetworkNode = "localhost" Then
@@ -394,8 +394,8 @@ Public Class ClassNetworkNodeBrowse
                                New Object() {2, UserName, EncryptedPassword, ReferenceGroup, "OPCUA"}})
                     Else
                         ReturnedParameters = ClassByteConvert.FromByte(
-                                  m_OPCWCF.SecureOPCSystems(ToByte(1, "SecureGetGroupNames",
-                               New Object() {2, UserName, EncryptedPassword, ReferenceGroup, "OPCUA"})))
+                                  m_OPCWCF.SecureOPCSystems(ToByte(New Object() {1, "SecureGetGroupNames",
+                               New Object() {2, UserName, EncryptedPassword, ReferenceGroup, "OPCUA"}})))
                     End If
                 End If
             End If
@@ -489,11 +489,11 @@ Public Class ClassNetworkNodeBrowse
                         TagParameters(4) = "OPCUA"
                     End If
                     If m_NetworkNode = "localhost" Then
-                        ReturnedParameters = ClassByteConvert.FromByte(OASNetwork.SecureWCFOPCSystems(ToByte(2, 1,
-                                m_RemoteSCADAHostingName, "", "SecureGetTagNames", TagParameters), False, False, False, "", "", ""))
+                        ReturnedParameters = ClassByteConvert.FromByte(OASNetwork.SecureWCFOPCSystems(ToByte(New Object() {2, 1,
+                                m_RemoteSCADAHostingName, "", "SecureGetTagNames", TagParameters}), False, False, False, "", "", ""))
                     Else
-                        ReturnedParameters = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ToByte(2, 1,
-                                m_RemoteSCADAHostingName, "", "SecureGetTagNames", TagParameters)))
+                        ReturnedParameters = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ToByte(New Object() {2, 1,
+                                m_RemoteSCADAHostingName, "", "SecureGetTagNames", TagParameters})))
                     End If
                 Else
                     Dim TagParameters(4) As Object
@@ -511,7 +511,7 @@ Public Class ClassNetworkNodeBrowse
                         ' uses 3 as well, to match the layout version used by this method.
                         ReturnedParameters = OASNetwork.SecureLocalOPCSystems(New Object() {3, "SecureGetTagNames", TagParameters})
                     Else
-                        ReturnedParameters = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ToByte(3, "SecureGetTagNames", TagParameters)))
+                        ReturnedParameters = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ToByte(New Object() {3, "SecureGetTagNames", TagParameters})))
                     End If
                 End If
             End If
@@ -630,14 +630,14 @@ Public Class ClassNetworkNodeBrowse
                 ' always returns.
                 If m_RemoteSCADAHostingName <> "" Then
                     If m_NetworkNode = "localhost" Then
-                        ReturnedParameters = ClassByteConvert.FromByte(OASNetwork.SecureWCFOPCSystems(ToByte(2, 1,
+                        ReturnedParameters = ClassByteConvert.FromByte(OASNetwork.SecureWCFOPCSystems(ToByte(New Object() {2, 1,
                                 m_RemoteSCADAHostingName, "", "SecureGetTagsAndProperties",
-                                New Object() {2, UserName, EncryptedPassword, ReferenceGroup, False, 1, OPCUABrowseDirect, "OPCUA", False}),
+                                New Object() {2, UserName, EncryptedPassword, ReferenceGroup, False, 1, OPCUABrowseDirect, "OPCUA", False}}),
                                 False, False, False, "", "", ""))
                     Else
-                        ReturnedParameters = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ToByte(2, 1,
+                        ReturnedParameters = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ToByte(New Object() {2, 1,
                                 m_RemoteSCADAHostingName, "", "SecureGetTagsAndProperties",
-                                New Object() {2, UserName, EncryptedPassword, ReferenceGroup, False, 1, OPCUABrowseDirect, "OPCUA", False})))
+                                New Object() {2, UserName, EncryptedPassword, ReferenceGroup, False, 1, OPCUABrowseDirect, "OPCUA", False}})))
                     End If
                 Else
                     If m_NetworkNode = "localhost" Then
@@ -646,8 +646,8 @@ Public Class ClassNetworkNodeBrowse
                         ReturnedParameters = OASNetwork.SecureLocalOPCSystems(New Object() {1, "SecureGetTagsAndProperties",
                                 New Object() {2, UserName, EncryptedPassword, ReferenceGroup, False, 1, OPCUABrowseDirect, "OPCUA", m_NetworkNode = "localhost"}})
                     Else
-                        ReturnedParameters = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ToByte(1, "SecureGetTagsAndProperties",
-                                                         New Object() {2, UserName, EncryptedPassword, ReferenceGroup, False, 1, OPCUABrowseDirect, "OPCUA", m_NetworkNode = "localhost"})))
+                        ReturnedParameters = ClassByteConvert.FromByte(m_OPCWCF.SecureOPCSystems(ToByte(New Object() {1, "SecureGetTagsAndProperties",
+                                                         New Object() {2, UserName, EncryptedPassword, ReferenceGroup, False, 1, OPCUABrowseDirect, "OPCUA", m_NetworkNode = "localhost"}})))
                     End If
                 End If
                 If ReturnedParameters Is Nothing Then

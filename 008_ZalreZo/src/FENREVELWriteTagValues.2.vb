@@ -90,7 +90,7 @@ Partial Friend Class FENREVELWriteTagValues
                                 If locBrowseParam.IsBitItem Then
                                     'Change to obtain INT64 bits so bits past 31 can be accessed and written
 
-                                    If locTagObj.Value.LastInt64ForBitWriteReady() Then
+                                    If locTagObj.Value.LastInt64ForBitWriteReady Then
                                         Dim locValue As Long
                                         locValue = locTagObj.Value.LastInt64ForBitWrite
                                         ' CType to Boolean accepts Booleans, numbers and
@@ -115,7 +115,7 @@ Partial Friend Class FENREVELWriteTagValues
                                         ' same tag, even within this batch, starts from this word
                                         ' rather than the older one.
                                         locTagObj.Value.LastInt64ForBitWrite = locValue
-                                    ElseIf locTagObj.Value.LastUInt64ForBitWriteReady() Then
+                                    ElseIf locTagObj.Value.LastUInt64ForBitWriteReady Then
                                         Dim locValue As ULong
                                         locValue = locTagObj.Value.LastUInt64ForBitWrite
                                         If CType(Values(locIndex), Boolean) = True Then
@@ -329,7 +329,7 @@ Partial Friend Class FENREVELWriteTagValues
                         If locBrowseParam.IsBitItem Then
                             'Change to obtain INT64 bits so bits past 31 can be accessed and written
 
-                            If locTagObj.Value.LastInt64ForBitWriteReady() Then
+                            If locTagObj.Value.LastInt64ForBitWriteReady Then
                                 Dim locValue As Long
                                 locValue = locTagObj.Value.LastInt64ForBitWrite
                                 If CType(Values(locIndex), Boolean) = True Then
@@ -340,7 +340,7 @@ Partial Friend Class FENREVELWriteTagValues
                                 End If
                                 Values(locIndex) = locValue
                                 locTagObj.Value.LastInt64ForBitWrite = locValue
-                            ElseIf locTagObj.Value.LastUInt64ForBitWriteReady() Then
+                            ElseIf locTagObj.Value.LastUInt64ForBitWriteReady Then
                                 Dim locValue As ULong
                                 locValue = locTagObj.Value.LastUInt64ForBitWrite
                                 If CType(Values(locIndex), Boolean) = True Then
@@ -559,7 +559,7 @@ Partial Friend Class FENREVELWriteTagValues
                         If locBrowseParam.IsBitItem Then
                             'Change to obtain INT64 bits so bits past 31 can be accessed and written
 
-                            If locTagObj.Value.LastInt64ForBitWriteReady() Then
+                            If locTagObj.Value.LastInt64ForBitWriteReady Then
                                 Dim locValue As Long
                                 locValue = locTagObj.Value.LastInt64ForBitWrite
                                 If CType(Values(locIndex), Boolean) = True Then
@@ -570,7 +570,7 @@ Partial Friend Class FENREVELWriteTagValues
                                 End If
                                 Values(locIndex) = locValue
                                 locTagObj.Value.LastInt64ForBitWrite = locValue
-                            ElseIf locTagObj.Value.LastUInt64ForBitWriteReady() Then
+                            ElseIf locTagObj.Value.LastUInt64ForBitWriteReady Then
                                 Dim locValue As ULong
                                 locValue = locTagObj.Value.LastUInt64ForBitWrite
                                 If CType(Values(locIndex), Boolean) = True Then
@@ -767,7 +767,7 @@ Partial Friend Class FENREVELWriteTagValues
 
                                     If locBrowseParam.IsBitItem Then
                                         'Change to obtain INT64 bits so bits past 31 can be accessed and written
-                                        If locTagObj.Value.LastInt64ForBitWriteReady() Then
+                                        If locTagObj.Value.LastInt64ForBitWriteReady Then
                                             Dim locValue As Long
                                             locValue = locTagObj.Value.LastInt64ForBitWrite
                                             If CType(Values(locIndex), Boolean) = True Then
@@ -780,7 +780,7 @@ Partial Friend Class FENREVELWriteTagValues
                                             ' whole word that replaces the Boolean.
                                             Values(locIndex) = locValue
                                             locTagObj.Value.LastInt64ForBitWrite = locValue
-                                        ElseIf locTagObj.Value.LastUInt64ForBitWriteReady() Then
+                                        ElseIf locTagObj.Value.LastUInt64ForBitWriteReady Then
                                             Dim locValue As ULong
                                             locValue = locTagObj.Value.LastUInt64ForBitWrite
                                             If CType(Values(locIndex), Boolean) = True Then

@@ -171,7 +171,7 @@ Partial Friend Class OASTags
             ' The license and user checks do not return early. They set ErrorOccured, and the
             ' tag loop below is skipped. If both checks fail, the user-check message replaces
             ' the license message.
-            If OASLicense.AtLeastOneProductLicensed() = False Then
+            If OASLicense.AtLeastOneProductLicensed = False Then
 
                 ErrorOccured = True
                 ErrorString = OEM_Product_Name & " license does not permit this call." & vbNewLine & "Please contact " & OEM_Support_Email & " to update the license."

@@ -24,7 +24,7 @@ Public Class ClassWriteValue
     ''' HasTimeStamp stays False and TimeStamp keeps the default Date, so check HasTimeStamp before
     ''' reading TimeStamp.
     ''' </summary>
-    Public Sub New(ByVal SetOperatorName As String, ByVal SetEncryptedPassword As String, ByVal SetTag As String, ByVal SetValue As Object, ByVal localIncludeQuality As Boolean, ByVal localOPCQuality As Short)
+    Public Sub New(ByVal SetOperatorName As String, ByVal SetEncryptedPassword As String, ByVal SetTag As String, ByVal SetValue As Object, Optional ByVal localIncludeQuality As Boolean = False, Optional ByVal localOPCQuality As Short = 192)
         OperatorName = SetOperatorName
         EncryptedPassword = SetEncryptedPassword
         Tag = SetTag
@@ -32,7 +32,7 @@ Public Class ClassWriteValue
         IncludeQuality = localIncludeQuality
         OPCQuality = localOPCQuality
     End Sub
-    Public Sub New(ByVal SetOperatorName As String, ByVal SetEncryptedPassword As String, ByVal SetTag As String, ByVal SetValue As Object, ByVal SetTimeStamp As Date, ByVal localIncludeQuality As Boolean, ByVal localOPCQuality As Short)
+    Public Sub New(ByVal SetOperatorName As String, ByVal SetEncryptedPassword As String, ByVal SetTag As String, ByVal SetValue As Object, ByVal SetTimeStamp As Date, Optional ByVal localIncludeQuality As Boolean = False, Optional ByVal localOPCQuality As Short = 192)
         Try
             OperatorName = SetOperatorName
             EncryptedPassword = SetEncryptedPassword
@@ -50,7 +50,7 @@ Public Class ClassWriteValue
     ''' HasEventData is always set, even when the event fields are empty or Nothing. The timestamp
     ''' is kept only when SetHasTimeStamp is True; otherwise TimeStamp keeps the default Date.
     ''' </summary>
-    Public Sub New(ByVal SetOperatorName As String, ByVal SetEncryptedPassword As String, ByVal SetTag As String, ByVal SetValue As Object, ByVal SetHasTimeStamp As Boolean, ByVal SetTimeStamp As Date, ByVal SetEventDescription As String, ByVal SetEventPriority As Integer, ByVal SetEventGroup As String, ByVal localIncludeQuality As Boolean, ByVal localOPCQuality As Short)
+    Public Sub New(ByVal SetOperatorName As String, ByVal SetEncryptedPassword As String, ByVal SetTag As String, ByVal SetValue As Object, ByVal SetHasTimeStamp As Boolean, ByVal SetTimeStamp As Date, ByVal SetEventDescription As String, ByVal SetEventPriority As Integer, ByVal SetEventGroup As String, Optional ByVal localIncludeQuality As Boolean = False, Optional ByVal localOPCQuality As Short = 192)
         Try
             OperatorName = SetOperatorName
             EncryptedPassword = SetEncryptedPassword
