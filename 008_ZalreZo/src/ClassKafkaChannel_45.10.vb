@@ -529,7 +529,7 @@ Partial Public Class ClassKafkaChannel_45
                 Try
                     ' A consumer build failure is only recorded. It does not stop the attempt;
                     ' only a missing admin client does.
-                    m_consumer = New ConsumerBuilder(Of String, Byte())(Config).SetLogHandler(AddressOf KafkaLogHandler).SetErrorHandler(AddressOf KafkaErrorHandler).Build()
+                    m_consumer = New ConsumerBuilder(Of String, Byte())(Config).SetLogHandler(AddressOf ConsumerOnLog).SetErrorHandler(AddressOf Consumer_ErrorHandler).Build()
 
                 Catch ex As Exception
                     m_LastClientBuildError = "Consumer: " & ex.Message
@@ -562,7 +562,7 @@ Partial Public Class ClassKafkaChannel_45
                     End Try
 
                     'Create a new client with the configuration.
-                    m_adminClient = New AdminClientBuilder(adminClientConfig).SetLogHandler(AddressOf KafkaAdminLogHandler).SetErrorHandler(AddressOf KafkaAdminErrorHandler).Build()
+                    m_adminClient = New AdminClientBuilder(adminClientConfig).SetLogHandler(AddressOf AdminClientOnLog).SetErrorHandler(AddressOf AdminClientOnError).Build()
 
                 Catch ex As Exception
                     m_LastClientBuildError = "AdminClient: " & ex.Message
@@ -638,7 +638,7 @@ Partial Public Class ClassKafkaChannel_45
                     End If
 
                     If (producerNeedsRebuild = True) Then
-                        m_producer = New ProducerBuilder(Of String, String)(producerConfig).SetLogHandler(AddressOf KafkaProducerLogHandler).SetErrorHandler(AddressOf KafkaProducerErrorHandler).Build()
+                        m_producer = New ProducerBuilder(Of String, String)(producerConfig).SetLogHandler(AddressOf ProducerOnLog).SetErrorHandler(AddressOf Producer_ErrorHandler).Build()
 
                         Try
                             If Not (m_producerBytes Is Nothing) Then
@@ -648,7 +648,7 @@ Partial Public Class ClassKafkaChannel_45
                         Catch
                         End Try
 
-                        m_producerBytes = New ProducerBuilder(Of String, Byte())(producerConfig).SetLogHandler(AddressOf KafkaProducerByteLogHandler).SetErrorHandler(AddressOf KafkaProducerByteErrorHandler).Build()
+                        m_producerBytes = New ProducerBuilder(Of String, Byte())(producerConfig).SetLogHandler(Sub(p, m) CaptureKafkaLog(m)).SetErrorHandler(Sub(p, e) Producer_ErrorHandler(Nothing, e)).Build()
 
                         ' The signature is stored only after both producers were built.
                         m_ProducerConfigSignature = producerConfigSignature

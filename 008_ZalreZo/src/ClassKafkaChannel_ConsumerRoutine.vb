@@ -6,76 +6,9 @@ Imports Confluent.SchemaRegistry
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
-Partial Public Class ClassKafkaChannel
+Partial Public Class ClassKafkaChannel_45
     Implements IDriverChannel
 
-    Private m_producer As IProducer(Of String, String)
-    Private m_producerBytes As IProducer(Of String, Byte())
-    Private m_adminClient As IAdminClient
-
-    Private BufferredFileNames As List(Of Object)
-
-    Dim m_SystemErrorKafkaConfig01 As Boolean
-    Dim m_SystemErrorKafkaConfig02 As Boolean
-    Dim m_SystemErrorABConfig03 As Boolean
-    Dim m_SystemErrorConfig04 As Boolean
-    Dim m_SystemErrorConfig05 As Boolean
-    Dim m_SystemErrorConfig06 As Boolean
-
-    Dim m_SystemErrorChannel01 As Boolean
-
-    Dim m_SystemErrorItem01List As Dictionary(Of String, Object)
-
-    Dim m_SystemErrorClientConnectedList As Dictionary(Of String, Object)
-
-    Dim m_SystemErrorKafkaComm01 As Boolean
-    Dim m_SystemErrorKafkaComm02 As Boolean
-    Dim m_SystemErrorKafkaComm03 As Boolean
-    Dim m_SystemErrorKafkaComm04 As Boolean
-    Dim m_SystemErrorKafkaComm05 As Boolean
-    ' Track the last time a producer or consumer error occurred
-    Dim m_LastProducerErrorTime As DateTime
-    ' Flag for a raised consumer error
-    Dim m_SystemErrorKafkaComm06 As Boolean
-    Dim m_SystemErrorKafkaComm07 As Boolean
-
-    Dim m_SystemError003IsDisconnect As Boolean
-
-    Dim m_SystemErrorKafkaLicense01 As Boolean
-
-    Dim m_Name As String
-
-    ' Signature of the broker/SASL/TLS settings the current producer was built
-    ' with. When the Config Reload bumps m_ProducerConfigurationChanged,
-    ' CheckStoreAndForward compares the JSON config to this signature and force-
-    ' rebuilds the producers if they differ (otherwise the next Flush throws
-    ' "Handle has been closed" because they were never disposed).
-    Dim m_ProducerConfigSignature As String
-
-    Dim m_LastInFirstOut As Boolean
-    Dim m_ClientConnected As Boolean
-    Dim m_InTimerRoutine As Integer
-    Dim m_ShuttingDown As Boolean
-    Dim m_PendingDisconnect As Boolean
-    Dim m_HasBeenShutdown As Boolean
-    Dim m_ResetStoreAndForward As Boolean
-    Dim m_SimulationTags As Dictionary(Of String, Object)
-    Dim m_CheckBufferedState As Boolean
-
-    ' ============================================================================
-    ' Consumer-side Schema Registry deserialization
-    '
-    ' A per-channel client + schema cache used by the consumer routine to resolve
-    ' incoming Avro-framed payloads (0x00 + schema-id(4) + payload) into JSON that
-    ' can be delivered to tags. Kept separate from the producer client so the
-    ' producer and consumer do not contend with one another or require rebuilding
-    ' when a producer-side configuration key changes.
-    ' ============================================================================
-    Private m_ConsumerRegistryClient As KafkaSchemaRegistryClient
-    Private ReadOnly m_ConsumerSchemaLock As Object
-    Private ReadOnly m_ConsumerSchemaCache As Dictionary(Of Integer, Avro.Schema)
-    Private m_ConsumerSchemaCacheEndpoint As String
-    Private m_SystemErrorSchemaDecode As Boolean
 
     ''' <summary>
     ''' Gets the consumer-side Schema Registry client, building it on demand from
