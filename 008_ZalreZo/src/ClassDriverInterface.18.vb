@@ -24,7 +24,6 @@ Imports NModbus.Device
 Imports BrateRa.Azure
 Imports BrateRa.Opc
 Imports BrateRa.Webserver
-Imports protobuf = Google.Protobuf
 Imports BrateRa
 Imports FenrevelFileTransfer = BrateRa.Ftp.Ftp_Services.FenrevelFileTransfer
 Imports OpcDa = BrateRa.Opc.OpcDa

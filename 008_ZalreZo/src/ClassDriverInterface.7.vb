@@ -6,7 +6,6 @@ Imports System.Collections.Concurrent
 Imports System.Net.Mail
 Imports System.Numerics
 Imports System.Runtime.Serialization
-Imports protobuf = ProtoBuf
 Imports BrateRa.OasAPI
 
 Imports System.Net.NetworkInformation

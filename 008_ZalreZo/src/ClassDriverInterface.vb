@@ -515,13 +515,13 @@ Imports M2Mqtt.Messages
         End Set
     End Property
 
-    Friend ReadOnly Property Name As String
+    Friend ReadOnly Property Name As String Implements IDriverInterface.Name
         Get
             Return m_Name
         End Get
     End Property
 
-    Friend ReadOnly Property DriverTypeAsString As String
+    Friend ReadOnly Property DriverTypeAsString As String Implements IDriverInterface.DriverTypeAsString
         Get
             Return m_Driver
         End Get
@@ -640,7 +640,7 @@ Imports M2Mqtt.Messages
         End Get
     End Property
 
-    Friend ReadOnly Property ModbusType As ModbusTypes
+    Friend ReadOnly Property ModbusType As ModbusTypes Implements IDriverInterface.ModbusType
         Get
             Return m_ModbusType
         End Get

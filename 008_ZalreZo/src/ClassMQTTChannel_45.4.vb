@@ -64,10 +64,10 @@ Partial Public Class ClassMQTTChannel_45
             Dim pattern As String = "MQTT_" & localGroupName & "_MQTT*.mqb"
             BufferredFileNames.Clear()
             Try
-                Dim dir As New IO.DirectoryInfo(directory)
+                Dim dir As New System.IO.DirectoryInfo(directory)
                 Dim fileInf() As System.IO.FileInfo = dir.GetFiles(pattern)
                 Dim filename As String
-                For Each f As IO.FileInfo In fileInf
+                For Each f As System.IO.FileInfo In fileInf
                     filename = f.FullName
                     BufferredFileNames.Add(filename)
                 Next

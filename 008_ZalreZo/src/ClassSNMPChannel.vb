@@ -1037,7 +1037,7 @@ Friend Class ClassSNMPChannel
 
         Dim typeText = status.TypeCode.ToString
         Select Case dataType
-            Case ClassParameter.DataTypeTypes.ByteArray, ClassParameter.DataTypeTypes.Bits, ClassParameter.DataTypeTypes.CharULong, ClassParameter.DataTypeTypes.Timer
+            Case ClassParameter.DataTypeTypes.ArrayByte
                 'NO SIMPLE COMPARE
                 Return ""
             Case Else

@@ -9,4 +9,7 @@ Friend Interface IDriverInterface
     Function GetPropertyNamesAndValues(Version As Integer, ConvertPropertiesVersion As Integer, UseProtobuf As Boolean) As Object
     Function GetCSVString() As String
     Sub SetProperties(PropertyNames As String(), Values As Object(), Version As Integer)
+    ReadOnly Property Name As String
+    ReadOnly Property DriverTypeAsString As String
+    ReadOnly Property ModbusType As ModbusTypes
 End Interface

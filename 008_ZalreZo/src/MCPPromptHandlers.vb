@@ -45,8 +45,8 @@ Friend Class MCPPromptHandlers
         Dim matchingTags As New List(Of String)
 
         ' The lock is held for the whole scan, including the per-tag browse checks.
-        SyncLock OASTags.m_Tags.SyncRoot
-            For Each entry As DictionaryEntry In OASTags.m_Tags
+        SyncLock OASTags.m_Tags
+            For Each entry As KeyValuePair(Of String, Object) In OASTags.m_Tags
                 Dim tagName As String = entry.Key.ToString()
 
                 ' Simple wildcard matching
@@ -107,7 +107,7 @@ Friend Class MCPPromptHandlers
 
         ' Get current alarm count directly from colAlarms
         Dim alarmCount As Integer = 0
-        SyncLock OASAlarms.colAlarms.SyncRoot
+        SyncLock OASAlarms.colAlarms
             ' Only the count is copied under the lock. The alarm list may change before the reply
             ' is sent.
             alarmCount = OASAlarms.colAlarms.Count

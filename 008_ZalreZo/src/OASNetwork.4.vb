@@ -96,12 +96,12 @@ Partial Class OASNetwork
                     End SyncLock
                     If SortedNodes.GetLength(0) > 0 Then
                         Dim tempSortedNodes As New List(Of String)
-                        For Each TimeValue In SortedNodes
+                        For Each TimeValue As String In SortedNodes
                             tempSortedNodes.Add(TimeValue)
                         Next 'temp order by
                         tempSortedNodes.Sort()
                         Dim SortedNodesCount As Integer = 0
-                        For Each TimeValue In tempSortedNodes
+                        For Each TimeValue As String In tempSortedNodes
                             SortedNodes(SortedNodesCount) = TimeValue
                             SortedNodesCount = SortedNodesCount + 1
                         Next
@@ -119,12 +119,12 @@ Partial Class OASNetwork
                     End SyncLock
                     If SortedNodes.GetLength(0) > 0 Then
                         Dim tempSortedNodes As New List(Of String)
-                        For Each TimeValue In SortedNodes
+                        For Each TimeValue As String In SortedNodes
                             tempSortedNodes.Add(TimeValue)
                         Next 'temp order by
                         tempSortedNodes.Sort()
                         Dim SortedNodesCount As Integer = 0
-                        For Each TimeValue In tempSortedNodes
+                        For Each TimeValue As String In tempSortedNodes
                             SortedNodes(SortedNodesCount) = TimeValue
                             SortedNodesCount = SortedNodesCount + 1
                         Next
@@ -937,7 +937,7 @@ Partial Class OASNetwork
                     ReturnValue(0) = "Success"
                     Dim tempList As New List(Of Object)
                     SyncLock OASLDC.AllowedRemoteSCADAHostingNames
-                        For Each Host In OASLDC.AllowedRemoteSCADAHostingNames
+                        For Each Host As KeyValuePair(Of String, Object) In OASLDC.AllowedRemoteSCADAHostingNames
                             tempList.Add(Host.Key)
                         Next
                     End SyncLock
@@ -960,7 +960,7 @@ Partial Class OASNetwork
 
                     ReturnValue(0) = "Success"
                     Dim tempList As New List(Of Object)
-                    For Each Host In NetworkNodesToAckRedudantServices
+                    For Each Host As String In NetworkNodesToAckRedudantServices
                         tempList.Add(Host)
                     Next
 
@@ -982,7 +982,7 @@ Partial Class OASNetwork
 
                     ReturnValue(0) = "Success"
                     Dim tempList As New List(Of Object)
-                    For Each Host In BrowseNetworkNodes
+                    For Each Host As String In BrowseNetworkNodes
                         tempList.Add(Host)
                     Next
 

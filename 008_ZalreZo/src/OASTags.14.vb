@@ -1,4 +1,3 @@
-Imports c = ZalreZo.OASCommon
 
 Partial Friend Class OASTags
 

@@ -50,32 +50,32 @@ Partial Friend Class OASTags
                     Case "localAddTag"
                         ' Arguments are passed by position. Value must be an array with at least
                         ' as many elements as the call reads.
-                        Dim RequestParameters() = TagConfigRequestCNO.Value
+                        Dim RequestParameters As Object() = TagConfigRequestCNO.Value
                         Dim NewClassCNO As New ClassNameAndObject(TagConfigRequestCNO.Name, localAddTagProcess(RequestParameters(0), RequestParameters(1)), TagConfigRequestCNO.Id)
                         m_TagConfigResponses.Add(TagConfigRequestCNO.Id, NewClassCNO)
 
                     Case "localDuplicateTag"
-                        Dim RequestParameters() = TagConfigRequestCNO.Value
+                        Dim RequestParameters As Object() = TagConfigRequestCNO.Value
                         Dim NewClassCNO As New ClassNameAndObject(TagConfigRequestCNO.Name, localDuplicateTagProcess(RequestParameters(0), RequestParameters(1), RequestParameters(2)), TagConfigRequestCNO.Id)
                         m_TagConfigResponses.Add(TagConfigRequestCNO.Id, NewClassCNO)
 
                     Case "localRemoveTag"
-                        Dim RequestParameters() = TagConfigRequestCNO.Value
+                        Dim RequestParameters As Object() = TagConfigRequestCNO.Value
                         Dim NewClassCNO As New ClassNameAndObject(TagConfigRequestCNO.Name, localRemoveTagProcess(RequestParameters(0), RequestParameters(1)), TagConfigRequestCNO.Id)
                         m_TagConfigResponses.Add(TagConfigRequestCNO.Id, NewClassCNO)
 
                     Case "localRemoveTags"
-                        Dim RequestParameters() = TagConfigRequestCNO.Value
+                        Dim RequestParameters As Object() = TagConfigRequestCNO.Value
                         Dim NewClassCNO As New ClassNameAndObject(TagConfigRequestCNO.Name, localRemoveTagsProcess(RequestParameters(0), RequestParameters(1)), TagConfigRequestCNO.Id)
                         m_TagConfigResponses.Add(TagConfigRequestCNO.Id, NewClassCNO)
 
                     Case "localRenameGroup"
-                        Dim RequestParameters() = TagConfigRequestCNO.Value
+                        Dim RequestParameters As Object() = TagConfigRequestCNO.Value
                         Dim NewClassCNO As New ClassNameAndObject(TagConfigRequestCNO.Name, localRenameGroupProcess(RequestParameters(0), RequestParameters(1), RequestParameters(2), RequestParameters(3), RequestParameters(4)), TagConfigRequestCNO.Id)
                         m_TagConfigResponses.Add(TagConfigRequestCNO.Id, NewClassCNO)
 
                     Case "localSetTag_Parameter_Values"
-                        Dim RequestParameters() = TagConfigRequestCNO.Value
+                        Dim RequestParameters As Object() = TagConfigRequestCNO.Value
                         Dim NewClassCNO As New ClassNameAndObject(TagConfigRequestCNO.Name, localSetTag_Parameter_ValuesProcessVersion2(RequestParameters(0), RequestParameters(1), RequestParameters(2), RequestParameters(3), RequestParameters(4), RequestParameters(5)), TagConfigRequestCNO.Id)
                         m_TagConfigResponses.Add(TagConfigRequestCNO.Id, NewClassCNO)
 
@@ -85,7 +85,7 @@ Partial Friend Class OASTags
                         localSetMultipleTags(TagConfigRequestCNO.Value)
 
                     Case "localResetTrendXSamples"
-                        Dim RequestParameters() = TagConfigRequestCNO.Value
+                        Dim RequestParameters As Object() = TagConfigRequestCNO.Value
                         Dim NewClassCNO As New ClassNameAndObject(TagConfigRequestCNO.Name, OASTrends.localResetTrendXSamplesProcess(RequestParameters(0)), TagConfigRequestCNO.Id)
                         m_TagConfigResponses.Add(TagConfigRequestCNO.Id, NewClassCNO)
 
@@ -95,22 +95,22 @@ Partial Friend Class OASTags
                         m_TagConfigResponses.Add(TagConfigRequestCNO.Id, NewClassCNO)
 
                     Case "localAddGroup"
-                        Dim RequestParameters() = TagConfigRequestCNO.Value
+                        Dim RequestParameters As Object() = TagConfigRequestCNO.Value
                         Dim NewClassCNO As New ClassNameAndObject(TagConfigRequestCNO.Name, localAddGroupProcess(RequestParameters(0), RequestParameters(1)), TagConfigRequestCNO.Id)
                         m_TagConfigResponses.Add(TagConfigRequestCNO.Id, NewClassCNO)
 
                     Case "localRemoveGroup"
-                        Dim RequestParameters() = TagConfigRequestCNO.Value
+                        Dim RequestParameters As Object() = TagConfigRequestCNO.Value
                         Dim NewClassCNO As New ClassNameAndObject(TagConfigRequestCNO.Name, localRemoveGroupProcess(RequestParameters(0), RequestParameters(1)), TagConfigRequestCNO.Id)
                         m_TagConfigResponses.Add(TagConfigRequestCNO.Id, NewClassCNO)
 
                     Case "localRemoveGroups"
-                        Dim RequestParameters() = TagConfigRequestCNO.Value
+                        Dim RequestParameters As Object() = TagConfigRequestCNO.Value
                         Dim NewClassCNO As New ClassNameAndObject(TagConfigRequestCNO.Name, localRemoveGroupsProcess(RequestParameters(0), RequestParameters(1)), TagConfigRequestCNO.Id)
                         m_TagConfigResponses.Add(TagConfigRequestCNO.Id, NewClassCNO)
 
                     Case "localSaveConfiguration"
-                        Dim RequestParameters() = TagConfigRequestCNO.Value
+                        Dim RequestParameters As Object() = TagConfigRequestCNO.Value
                         Dim NewClassCNO As New ClassNameAndObject(TagConfigRequestCNO.Name, localSaveConfigurationProcess(RequestParameters(0), RequestParameters(1)), TagConfigRequestCNO.Id)
                         m_TagConfigResponses.Add(TagConfigRequestCNO.Id, NewClassCNO)
 

@@ -46,7 +46,7 @@ Namespace CalraRen
             ' fill in empty fields in case any are missing
             If alarmlist.filter Is Nothing Then
                 'defaults
-                alarmlist.filter = New AlarmFilter With {.alarmgroups = New List(Of String), .alarmtypes = New List(Of String), .includeactive = True, .includeactiveacked = True, .includenotactive = True, .includenotactivenotacked = True, .maxpriority = 10000, .minpriority = 0}
+                alarmlist.filter = New Messages.AlarmFilter With {.alarmgroups = New List(Of String), .alarmtypes = New List(Of String), .includeactive = True, .includeactiveacked = True, .includenotactive = True, .includenotactivenotacked = True, .maxpriority = 10000, .minpriority = 0}
             End If
 
             'this is un-boxed here to avoid issues with parameter passing.

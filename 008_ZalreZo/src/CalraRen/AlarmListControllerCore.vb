@@ -85,7 +85,7 @@ Public Class AlarmListControllerCore
     ' This change is written into the caller's AlarmList object, which the session may hold, so
     ' the defaults persist across later reads.
     If alarmlist.filter Is Nothing Then
-      alarmlist.filter = New AlarmFilter With {.alarmgroups = New List(Of String), .alarmtypes = New List(Of String), .maxpriority = 10000, .minpriority = 0}
+      alarmlist.filter = New Messages.AlarmFilter With {.alarmgroups = New List(Of String), .alarmtypes = New List(Of String), .maxpriority = 10000, .minpriority = 0}
     End If
     With alarmlist.filter
       ' Null and empty filter lists are both passed on as Nothing.

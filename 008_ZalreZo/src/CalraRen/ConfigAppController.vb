@@ -1190,8 +1190,7 @@ Partial Public Class ConfigAppController
     'True when the tag's data type can carry text.
     Private Shared Function IsTextCapableType(dt As ClassParameter.DataTypeTypes) As Boolean
         Select Case dt
-            Case ClassParameter.DataTypeTypes.TextString, ClassParameter.DataTypeTypes.ArrayString,
-                 ClassParameter.DataTypeTypes.IECString, ClassParameter.DataTypeTypes.ArrayIEC0Strings
+            Case ClassParameter.DataTypeTypes.TextString, ClassParameter.DataTypeTypes.ArrayString
                 Return True
             Case Else
                 Return False

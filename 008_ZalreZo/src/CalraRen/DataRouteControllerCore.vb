@@ -43,7 +43,7 @@ Namespace CalraRen
                     If String.IsNullOrWhiteSpace(networknode) And String.IsNullOrWhiteSpace(ldc) Then
                         ' The final True is the only difference from the matching call in
                         ' UpdateGroups, which passes False.
-                        Result = OASDataRoute.SecureSetDataRoute_Parameter_Values(session.Username, session.CryptPassword, names, vals, name, 2, True)
+                        Result = OASDataRoute.SecureSetDataRoute_Parameter_Values(session.Username, session.CryptPassword, names, vals, name, 2, True, False, False)
                     Else
                         Result = RESTServiceModule.GetLDCData("SecureSetDataRoute_Parameter_Values", {1, "", session.CryptPassword, names, vals, name, True}, networknode, ldc)
                     End If
@@ -107,7 +107,7 @@ Namespace CalraRen
             End If
 
             If String.IsNullOrWhiteSpace(networknode) And String.IsNullOrWhiteSpace(ldc) Then
-                Result = OASDataRoute.SecureAddDataRoute(session.Username, session.CryptPassword, routeName)
+                Result = OASDataRoute.SecureAddDataRoute(session.Username, session.CryptPassword, routeName, False, False)
             Else
                 Result = RESTServiceModule.GetLDCData("SecureAddDataRoute", {1, "", session.CryptPassword, routeName}, networknode, ldc)
             End If
@@ -156,7 +156,7 @@ Namespace CalraRen
 
                     Dim name As String = group.Name
                     If String.IsNullOrWhiteSpace(networknode) And String.IsNullOrWhiteSpace(ldc) Then
-                        Result = OASDataRoute.SecureSetDataRoute_Parameter_Values(session.Username, session.CryptPassword, names, vals, name, 2, False)
+                        Result = OASDataRoute.SecureSetDataRoute_Parameter_Values(session.Username, session.CryptPassword, names, vals, name, 2, False, False, False)
                     Else
                         Result = RESTServiceModule.GetLDCData("SecureSetDataRoute_Parameter_Values", {1, "", session.CryptPassword, names, vals, name, False}, networknode, ldc)
                     End If
@@ -220,7 +220,7 @@ Namespace CalraRen
             Dim vals As Object() = routeInfo(1)
 
             If String.IsNullOrWhiteSpace(networknode) And String.IsNullOrWhiteSpace(ldc) Then
-                Result = OASDataRoute.SecureSetDataRoute_Parameter_Values(session.Username, session.CryptPassword, names, vals, routeName, 2, False)
+                Result = OASDataRoute.SecureSetDataRoute_Parameter_Values(session.Username, session.CryptPassword, names, vals, routeName, 2, False, False, False)
             Else
                 Result = RESTServiceModule.GetLDCData("SecureSetDataRoute_Parameter_Values", {1, "", session.CryptPassword, names, vals, routeName, False}, networknode, ldc)
             End If
@@ -260,7 +260,7 @@ Namespace CalraRen
             Dim groupName As String = name
             Dim Result As String()
             If String.IsNullOrWhiteSpace(networknode) And String.IsNullOrWhiteSpace(ldc) Then
-                Result = OASDataRoute.SecureRemoveDataRoute(session.Username, session.CryptPassword, groupName)
+                Result = OASDataRoute.SecureRemoveDataRoute(session.Username, session.CryptPassword, groupName, False)
             Else
                 Result = RESTServiceModule.GetLDCData("SecureRemoveDataRoute", {1, "", session.CryptPassword, name}, networknode, ldc)
             End If

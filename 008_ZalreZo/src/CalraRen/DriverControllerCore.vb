@@ -486,13 +486,13 @@ Public Class DriverControllerCore
 
                 ' Every block below follows one rule. A property is set only when its name appears
                 ' in the names array and the row holds a non-null value at that index; otherwise
-                ' the Driver keeps its own default. The "Driver" column goes into biw.
+                ' the Driver keeps its own default. The "Driver" column goes into Driver.
                 If opcnameIndexes.ContainsKey("Driver") Then
                     indexOpcValue = CType(opcnameIndexes("Driver"), Integer)
                     If opchvalues(indexOpcValue) IsNot Nothing Then
                         ' The value is assigned as Object, so it is converted to the property's
                         ' type at run time and throws if it cannot be converted.
-                        fndRiver.biw = opchvalues(indexOpcValue)
+                        fndRiver.Driver = opchvalues(indexOpcValue)
                     End If
                 End If
                 If opcnameIndexes.ContainsKey("Enable") Then

@@ -40,7 +40,7 @@ Public Class LDCControllerCore
                 Else
                     ' The remote form passes an empty string where the local call takes the
                     ' username. The inner array mirrors the local arguments.
-                    result = RESTServiceModule.GetLDCData("SecureSetOPCSystemsObject", {1, "", session.CryptPassword, "AddRemoteSCADAHostServer", {1, group.EnableHosting, group.Server, group.HostingName}}, networknode, ldc)
+                    result = RESTServiceModule.GetLDCData("SecureSetOPCSystemsObject", {1, "", session.CryptPassword, "AddRemoteSCADAHostServer", New Object() {1, group.EnableHosting, group.Server, group.HostingName}}, networknode, ldc)
                 End If
 
                 ' A Nothing result aborts the whole batch. Groups earlier in the list have already
@@ -97,7 +97,7 @@ Public Class LDCControllerCore
                 If String.IsNullOrWhiteSpace(networknode) And String.IsNullOrWhiteSpace(ldc) Then
                     result = FENREVELNetwork.SecureSetOPCSystemsObject(session.Username, session.CryptPassword, "AddRemoteSCADAHostServer", New Object() {1, group.EnableHosting, group.Server, group.HostingName})
                 Else
-                    result = RESTServiceModule.GetLDCData("SecureSetOPCSystemsObject", {1, "", session.CryptPassword, "AddRemoteSCADAHostServer", {1, group.EnableHosting, group.Server, group.HostingName}}, networknode, ldc)
+                    result = RESTServiceModule.GetLDCData("SecureSetOPCSystemsObject", {1, "", session.CryptPassword, "AddRemoteSCADAHostServer", New Object() {1, group.EnableHosting, group.Server, group.HostingName}}, networknode, ldc)
                 End If
             End If
 
@@ -147,7 +147,7 @@ Public Class LDCControllerCore
                 If String.IsNullOrWhiteSpace(networknode) And String.IsNullOrWhiteSpace(ldc) Then
                     result = FENREVELNetwork.SecureSetOPCSystemsObject(session.Username, session.CryptPassword, "RemoteSCADAHostServer", {1, partialerr, group.EnableHosting, group.Server, group.HostingName})
                 Else
-                    result = RESTServiceModule.GetLDCData("SecureSetOPCSystemsObject", {1, "", session.CryptPassword, "RemoteSCADAHostServer", {1, partialerr, group.EnableHosting, group.Server, group.HostingName}}, networknode, ldc)
+                    result = RESTServiceModule.GetLDCData("SecureSetOPCSystemsObject", {1, "", session.CryptPassword, "RemoteSCADAHostServer", New Object() {1, partialerr, group.EnableHosting, group.Server, group.HostingName}}, networknode, ldc)
                 End If
 
                 If result Is Nothing Then Throw New RESTNetworkException
@@ -203,7 +203,7 @@ Public Class LDCControllerCore
             If String.IsNullOrWhiteSpace(networknode) And String.IsNullOrWhiteSpace(ldc) Then
                 result = FENREVELNetwork.SecureSetOPCSystemsObject(session.Username, session.CryptPassword, "RemoteSCADAHostServer", {1, partialmsg, group.EnableHosting, group.Server, group.HostingName})
             Else
-                result = RESTServiceModule.GetLDCData("SecureSetOPCSystemsObject", {1, "", session.CryptPassword, "RemoteSCADAHostServer", {1, partialmsg, group.EnableHosting, group.Server, group.HostingName}}, networknode, ldc)
+                result = RESTServiceModule.GetLDCData("SecureSetOPCSystemsObject", {1, "", session.CryptPassword, "RemoteSCADAHostServer", New Object() {1, partialmsg, group.EnableHosting, group.Server, group.HostingName}}, networknode, ldc)
             End If
 
             Dim response As New CalraRen.Messages.Response With {.status = "OK"}
@@ -239,7 +239,7 @@ Public Class LDCControllerCore
         If String.IsNullOrWhiteSpace(networknode) And String.IsNullOrWhiteSpace(ldc) Then
             result = FENREVELNetwork.SecureSetOPCSystemsObject(session.Username, session.CryptPassword, "DeleteRemoteSCADAHostServer", New Object() {1, name})
         Else
-            result = RESTServiceModule.GetLDCData("SecureSetOPCSystemsObject", {1, "", session.CryptPassword, "DeleteRemoteSCADAHostServer", {1, name}}, networknode, ldc)
+            result = RESTServiceModule.GetLDCData("SecureSetOPCSystemsObject", {1, "", session.CryptPassword, "DeleteRemoteSCADAHostServer", New Object() {1, name}}, networknode, ldc)
         End If
 
         Dim response As New CalraRen.Messages.Response With {.status = "OK"}

@@ -219,7 +219,7 @@ Namespace CalraRen
         End Sub
 
         '----------------------------------------------------------------------------------------------------------------------
-        Private Function ToTagArray(tl As TagList) As String()
+        Private Function ToTagArray(tl As Messages.TagList) As String()
             Dim tagArray As New List(Of String)
             If tl IsNot Nothing Then
                 For Each t In tl.tags
@@ -257,7 +257,7 @@ Namespace CalraRen
 
                 Dim obj As Object = Nothing
                 session.TagLists.TryGetValue(tlid, obj)
-                Dim tl = TryCast(obj, TagList)
+                Dim tl = TryCast(obj, Messages.TagList)
                 If tl IsNot Nothing Then
                     ' An empty or unknown taglist still marks the collector active but adds no
                     ' tags.
@@ -279,7 +279,7 @@ Namespace CalraRen
                     If tlid IsNot Nothing Then
                         Dim obj As Object = Nothing
                         session.TagLists.TryGetValue(tlid, obj)
-                        Dim tl = TryCast(obj, TagList)
+                        Dim tl = TryCast(obj, Messages.TagList)
                         If tl IsNot Nothing Then
                             session.RemoveTagList(tlid)
                         End If

@@ -8,13 +8,13 @@ Public Class TagListController
 
     <Route("taglists")>
     <HttpPost>
-    Public Function CreateTagList(<FromBody> taglist As TagList) As IActionResult
+    Public Function CreateTagList(<FromBody> taglist As Messages.TagList) As IActionResult
         Return New ObjectResult(TagListControllerCore.CreateTagList(session, taglist))
     End Function
 
     <Route("taglists")>
     <HttpPut>
-    Public Function UpdateTagList(<FromBody> taglist As TagList) As IActionResult
+    Public Function UpdateTagList(<FromBody> taglist As Messages.TagList) As IActionResult
         Dim result As Messages.Response = TagListControllerCore.UpdateTagList(session, taglist)
         If result Is Nothing Then
             Return New NotFoundResult
@@ -26,7 +26,7 @@ Public Class TagListController
     <Route("taglists/{id}")>
     <HttpGet>
     Public Function GetTagList(ByVal id As String, <FromQuery> Optional newonly As Boolean = False, <FromQuery> Optional skipinit As Boolean = False) As IActionResult
-        Dim tagListResult As TagList = TagListControllerCore.GetTagList(session, id, newonly, skipinit)
+        Dim tagListResult As Messages.TagList = TagListControllerCore.GetTagList(session, id, newonly, skipinit)
         If tagListResult Is Nothing Then
             Return New NotFoundResult
         Else
@@ -47,7 +47,7 @@ Public Class TagListController
 
     <Route("taglists/set")>
     <HttpPost>
-    Public Function SetTagList(<FromBody> taglist As TagList) As IActionResult
+    Public Function SetTagList(<FromBody> taglist As Messages.TagList) As IActionResult
         Return New ObjectResult(TagListControllerCore.SetTagList(session, taglist))
     End Function
 

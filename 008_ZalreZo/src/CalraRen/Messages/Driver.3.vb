@@ -30,11 +30,10 @@ Namespace CalraRen.Messages
                 ' error.
                 ListOfValues.Add(Name)
             End If
-            ' This is the one plain entry whose key differs from its property: the value of biw is
-            ' sent under the name "Driver".
-            If biw IsNot Nothing Then
+            ' The driver type is sent under the name "Driver".
+            If Me.Driver IsNot Nothing Then
                 ListOfNames.Add("Driver")
-                ListOfValues.Add(biw)
+                ListOfValues.Add(Me.Driver)
             End If
             ' Apart from the four shared-key settings near the end, no block looks at any other
             ' property. EnableTag is sent even when EnableByTag is absent or False, and the same
