@@ -246,7 +246,7 @@ Public Class ClassDriverInterfaceOPCUDiscovery
             Dim seenKeys As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
             Dim distinctUrls As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
-            For Each port In s_CommonOPCUAPorts
+            For Each port As Integer In s_CommonOPCUAPorts
                 ' Fast socket check — only attempt OPC UA discovery if the port is responding
                 If Not IsPortOpen(HostName, port, 400) Then
                     Continue For

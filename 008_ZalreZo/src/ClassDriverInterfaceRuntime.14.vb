@@ -124,7 +124,7 @@ Partial Public Class ClassDriverInterfaceRuntime
       If Not m_oBIX_ImportAlarms Then Return Nothing
       If m_oBIX_AlarmTracker Is Nothing Then
         Dim queue = oBIXAlarmQueue()
-        Dim publise As New ObixAlarmPosting(AddressOf queue.PostedAcked)
+        Dim publise As New ObixAlarmPosting(AddressOf ObixAlarmPosting.ToEngine, AddressOf queue.PostedAcked, Function() ModuleCommon.TimeStampIsUTC)
         m_oBIX_AlarmTracker = New ObixAlarmTracker(publise, oBIXAlarmMapping(), ObixSessionLog.Engine, m_oBIX_Counters, m_oBIX_WriteLog)
       End If
       Return m_oBIX_AlarmTracker

@@ -238,5 +238,21 @@ Partial Friend Class OASDataLog
 
     End Function
 
+    ' One setting of a data logging group: the flat (version 1) form of all its settings is read
+    ' and the entry whose name in DBParameterTypesArray equals ParameterType is returned as
+    ' {"Success", value}; a missing group or an unknown name gives {"Error", message}.
+    Private Shared Function localGetDB_Parameter_ValueProcess(ParameterType As String, DBName As String) As Object()
+        Dim AllValues As Object() = TryCast(localGetDB_Parameter_ValuesProcess(DBName, 1, 0, False), Object())
+        If AllValues Is Nothing OrElse CStr(AllValues(0)) <> "Success" Then
+            Return New Object() {"Error", If(AllValues Is Nothing, "Error obtaining Data Logging parameter value", AllValues(1))}
+        End If
+        Dim FlatValues As Object() = CType(AllValues(1), Object())
+        Dim Index As Integer = Array.IndexOf(DBParameterTypesArray, ParameterType)
+        If Index < 1 OrElse Index >= FlatValues.Length Then
+            Return New Object() {"Error", "Cannot Obtain Data Logging Parameter, Invalid Parameter Type " & ParameterType}
+        End If
+        Return New Object() {"Success", FlatValues(Index)}
+    End Function
+
 
 End Class

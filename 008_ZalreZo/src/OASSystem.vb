@@ -268,7 +268,7 @@ Friend Class OASSystem
                             ' Version 3 and later get the value as bytes from ClassByteConvert;
                             ' older clients get ToString text. A conversion failure sends "".
                             If localVersion >= 3 Then
-                                RemoteValueString = ClassByteConvert.ToByte(TagValue)
+                                RemoteValueString = ClassByteConvert.ToByte(CType(TagValue, Object()))
                             Else
                                 RemoteValueString = TagValue.ToString
                             End If

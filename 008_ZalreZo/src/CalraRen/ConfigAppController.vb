@@ -2260,7 +2260,7 @@ Partial Public Class ConfigAppController
         Dim wasAborted = False
         Try
             Dim index = 0
-            For Each target In targets
+            For Each target As Tuple(Of String, String, String) In targets
                 If aborted.IsCancellationRequested Then
                     wasAborted = True
                     Exit For
