@@ -578,7 +578,7 @@ Partial Public Class ClassDB
                     Dim tagValues As Object() = CType(readTags(1), Object())
                     Dim tagErrorCodes As Integer() = CType(readTags(2), Integer())
                     If tagValues Is Nothing OrElse tagErrorCodes Is Nothing OrElse tagValues.Length < 1 OrElse tagErrorCodes.Length < 1 Then Return "misconfigured"
-                    If tagErrorCodes(0) <> TagErrors.NoError Then Return "misconfigured"
+                    If tagErrorCodes(0) <> 0 Then Return "misconfigured"
 
                     ' A Nothing value reads as off. CBool throws for a value it cannot convert,
                     ' and the inner Catch turns that into "misconfigured".

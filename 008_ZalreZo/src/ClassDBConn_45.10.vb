@@ -384,7 +384,7 @@ Partial Friend Class ClassDBConn_45
                                                             FilterDefinition = DirectCast(localNoSQLDatabaseConnection, ClassMongoDatabaseConnection_45) _
                                                                     .BsonDocFilter("EQ", m_Fields(0).DBFieldName, valuesArray(m_NumberOfWriteHeaderRows + (RowIndex * (FieldCount + 1)) + 1))
                                                         End If
-                                                        FilterDefinitionVariable = MongoDB.Driver.IMongoCollectionExtensions.Find(localNoSQLDatabaseConnection.DBTable, FilterDefinition).ToList
+                                                        FilterDefinitionVariable = MongoDB.Driver.IAsyncCursorSourceExtensions.ToList(MongoDB.Driver.IMongoCollectionExtensions.Find(DirectCast(localNoSQLDatabaseConnection, ClassMongoDatabaseConnection_45).DBTable, FilterDefinition))
                                                         localDataList = localNoSQLDatabaseConnection.GetTableData(FilterDefinitionVariable, CurrentColumnsInTable)
 
                                                     Case Else

@@ -175,10 +175,10 @@ Partial Class ClassDBConn_45
                 If SetDBProvider.Equals(ClassEnumerations_45.DBProviderTypes_45.InfluxDB) Then
                     Select Case myInfluxDBVersion
                         Case "V1"
-                            SetInfluxDBVersion = MitaTroLibrary.ClassOASProperties.VersionTypes.V1
+                            SetInfluxDBVersion = ClassOASProperties.VersionTypes.V1
                             SetDBProvider = ClassEnumerations_45.DBProviderTypes_45.InfluxDB
                         Case "V2"
-                            SetInfluxDBVersion = MitaTroLibrary.ClassOASProperties.VersionTypes.V2
+                            SetInfluxDBVersion = ClassOASProperties.VersionTypes.V2
                             SetDBProvider = ClassEnumerations_45.DBProviderTypes_45.InfluxDBv2
                     End Select
                 End If

@@ -1970,7 +1970,7 @@ Partial Public Class ClassDBRuntime
 
                             Dim obj As Object = Nothing
                             Me.m_DataChangeQueue.TryDequeue(obj)
-                            DataToWrite = CType(obj, ClassDBRuntime.ClassClientTagData)
+                            DataToWrite = CType(obj, ClassClientTagData)
                             If m_TagForQueryString = DataToWrite.TagName And m_UseTagValueForQueryString Then
                                 If DataToWrite.Quality = True Then
                                     Try

@@ -128,7 +128,7 @@ Partial Class ClassDriverInterface
             Dim TLSVersion As ClassOASProperties.TLSVersions = m_TLSVersion
             Dim UserName As String = m_UserName
             Dim Password As String = m_Password
-            Dim LastWill As ClassMQTTLastWill = m_LastWill
+            Dim LastWill As String = m_LastWill
             Dim KeepAliveTime As Double = m_KeepAliveTime
             Dim SessionExpiryInterval As UInteger = m_SessionExpiryInterval
             Dim ReconnectTime As Double = m_ReconnectTime

@@ -654,7 +654,7 @@ Partial Public Class ClassDriverInterfaceRuntime
     Private m_BACnet_LocalPort As Integer = 47808
     Private m_BACnet_UseBBMD As Boolean = False
     Private m_BACnet_BBMDAddress As String = ""
-    Private m_BACnet_BBMDTimeToLive As Integer = ClassDriverInterface.PublishTopicRefreshSeconds
+    Private m_BACnet_BBMDTimeToLive As Integer = PublishTopicRefreshSeconds
     Private m_BACnet_DiscoveryCacheLifetime As Integer = 3600
     Private m_BACnet_EnableCOV As Boolean = False
     Private m_BACnet_COVLifetime As Integer = 300

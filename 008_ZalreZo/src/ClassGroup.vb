@@ -319,7 +319,7 @@ Friend Class ClassGroup
                     '
                     ' Add the AHDA Tag full tag path to the MQTT broker tags in case we need to stream it
                     '
-                    AddMQTTBrokerTags(New String() {FullTagName})
+                    OASMQTT.AddMQTTBrokerTags(New String() {FullTagName})
                     '
                     Step1 = 16
                     If (localTag.Value.ParameterSource = ClassParameter.ParameterSourceType.Value) Or (localTag.Value.ParameterSource = ClassParameter.ParameterSourceType.FileBinary) Or (localTag.Value.ParameterSource = ClassParameter.ParameterSourceType.FileText) Or (localTag.Value.ParameterSource = ClassParameter.ParameterSourceType.FileXML) Then 'Just made new tag or tag changed to a Value

@@ -590,9 +590,9 @@ Friend Class ClassReadAlarmDB_45
                             If m_UseQueryString Then
                                 QueryDefinition = mcl.ParseForMongoDBQueryClause2(sExecuteString)
                                 SortDefinition = mcl.ParseForMongoDBOrderByClause(sExecuteString)
-                                results = localNoSQLDatabaseConnection.GetTableData(mcl.OpenCollection.Find(Of BsonDocument)(QueryDefinition).Sort(SortDefinition).ToList(), alarmHeaders)
+                                results = localNoSQLDatabaseConnection.GetTableData(mcl.OpenCollection().Find(QueryDefinition).Sort(SortDefinition).ToList(), alarmHeaders)
                             Else
-                                results = localNoSQLDatabaseConnection.GetTableData(mcl.OpenCollection.Find(Of BsonDocument)(MongoHistoryFilter).Sort(MongoDB.Driver.Builders(Of BsonDocument).Sort.Ascending("AlarmDateTime")).ToList(), alarmHeaders)
+                                results = localNoSQLDatabaseConnection.GetTableData(mcl.OpenCollection().Find(MongoHistoryFilter).Sort(MongoDB.Driver.Builders(Of BsonDocument).Sort.Ascending("AlarmDateTime")).ToList(), alarmHeaders)
                             End If
                         Catch ex As Exception
                             LogReadError("MongoDB read", ex)

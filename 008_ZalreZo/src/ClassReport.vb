@@ -1632,4 +1632,20 @@ Public Class ClassReport
     '' Needs no destructor logic
 #End Region
 
+    ' A report template must be a file of this machine: a UNC path (\\server\share or //server/share)
+    ' or a path on a mapped network drive is not local.
+    Private Shared Function IsLocalPath(ByVal FilePath As String) As Boolean
+        If String.IsNullOrWhiteSpace(FilePath) Then Return False
+        Dim trimmed As String = FilePath.Trim()
+        If trimmed.StartsWith("\\") OrElse trimmed.StartsWith("//") Then Return False
+        Try
+            Dim root As String = System.IO.Path.GetPathRoot(System.IO.Path.GetFullPath(trimmed))
+            If String.IsNullOrEmpty(root) OrElse root.StartsWith("\\") OrElse root.StartsWith("//") Then Return False
+            If OperatingSystem.IsWindows() Then Return New System.IO.DriveInfo(root).DriveType <> System.IO.DriveType.Network
+            Return True
+        Catch
+            Return False
+        End Try
+    End Function
+
 End Class

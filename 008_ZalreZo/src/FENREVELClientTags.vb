@@ -2358,7 +2358,7 @@ Friend Class FENREVELClientTags
                                 End If
                             Else
                                 'legacy formating
-                                result1 = OPCSystemsProto.ClassByteConvert.FromByte(result2)
+                                result1 = ClassByteConvert.FromByte(result2)
                                 tmpobject(2) = result1
                             End If
 
@@ -2454,12 +2454,12 @@ returnHere:
 
         Try
 
-            Dim tmpTotalByteArray As Byte() = OPCSystemsProto.ClassByteConvert.ToByte(CType(localSyncGetClientTagData(0, NetworkNode_OPCSystemsInstanceGUID, 1, UseProtobuf), Object()))
+            Dim tmpTotalByteArray As Byte() = ClassByteConvert.ToByte(CType(localSyncGetClientTagData(0, NetworkNode_OPCSystemsInstanceGUID, 1, UseProtobuf), Object()))
 
             If tmpTotalByteArray Is Nothing Then
                 Return Nothing
             Else
-                Return OPCSystemsProto.ClassAppCommandTranslator.ToBinaryFromByte(tmpTotalByteArray)
+                Return ClassAppCommandTranslator.ToBinaryFromByte(tmpTotalByteArray)
             End If
 
         Catch ex As Exception

@@ -6,7 +6,7 @@ Partial Friend Class OASNetwork
 
             If ObjectName.StartsWith("SyncGetClientTagData") Then
 
-                Return FENREVEL_DataClients.FENREVELClientTags.localSyncGetClientTagDataBinary(ObjectName.Remove(0, 20), False)
+                Return FENREVELClientTags.localSyncGetClientTagDataBinary(ObjectName.Remove(0, 20), False)
 
             End If
 

@@ -118,17 +118,17 @@ Partial Friend Class OASOptions
                             ' The rate is held to the range 10 to 1000. For example, 5 becomes 10.
                             If updateRate < 10 Then updateRate = 10
                             If updateRate > 1000 Then updateRate = 1000
-                            FENREVELDataServiceCommRate = updateRate
+                            OASDataServiceCommRate = updateRate
                             ' The update flag is raised whenever this option is sent, even if the
                             ' clamped rate did not change.
-                            NeedFENREVELDataServiceCommRateUpdate = True
+                            NeedOASDataServiceCommRateUpdate = True
                             StatusArray(i) = "Success"
                         Case "FENREVELDatabaseServiceCommRate"
                             Dim updateRate As Integer = Values(i)
                             If updateRate < 10 Then updateRate = 10
                             If updateRate > 1000 Then updateRate = 1000
-                            FENREVELDatabaseServiceCommRate = updateRate
-                            NeedFENREVELDatabaseServiceCommRateUpdate = True
+                            OASDatabaseServiceCommRate = updateRate
+                            NeedOASDatabaseServiceCommRateUpdate = True
                             StatusArray(i) = "Success"
                         Case "UTCDateTimeStringAsISO8601"
                             UTCDateTimeStringAsISO8601 = Values(i)
@@ -422,10 +422,10 @@ Partial Friend Class OASOptions
                             OASMQTTBrokerMaxPendingMessages = CInt(Values(i))
                             ' The running broker is told about the new limit right away. The ?.
                             ' skips the call when no broker instance exists.
-                            m_Server?.ApplyPendingLimit()
+                            OASMQTT.m_Server?.ApplyPendingLimit()
                         Case "OASMQTTBrokerAutoSizePendingMessages"
                             OASMQTTBrokerAutoSizePendingMessages = CType(Values(i), Boolean)
-                            m_Server?.ApplyPendingLimit()
+                            OASMQTT.m_Server?.ApplyPendingLimit()
                         Case "OASMQTTBrokerGroupMaxTagsPerMessage"
                             ' Negative values are stored as 0.
                             OASMQTTBrokerGroupMaxTagsPerMessage = Math.Max(0, CInt(Values(i)))

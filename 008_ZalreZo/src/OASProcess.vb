@@ -602,7 +602,7 @@ Friend Class OASProcess
             End Try
 
             ' This is called even when the licence or server creation above failed.
-            OASOPCUA.CreateOAS_OPCUA_Application()
+            OASOPCUA.CreateFENREVEL_OPCUA_Application()
 
             Index = 67
             Try

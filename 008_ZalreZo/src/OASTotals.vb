@@ -51,7 +51,7 @@ Friend Class OASTotals
                     If HasTotalValues = True AndAlso OASTags.m_Tags.ContainsKey(fullTagPath) = True Then
                         ' m_Tags is keyed by full tag path, which is the same key StoreTotals
                         ' writes.
-                        Dim aTag As ClassOPCItemTag = CType(OASTags.m_Tags(fullTagPath), ClassTag).Value
+                        Dim aTag As ClassParameter = CType(OASTags.m_Tags(fullTagPath), ClassTag).Value
                         aTag.SetTotalValues(byteObjects, atIndex)
 
                     End If

@@ -117,7 +117,7 @@ Namespace CalraRen
         End Function
 
         <HttpPut, Route("alarmanalytics/config")>
-        Public Function PutConfig(<FromBody> cfg As CalraRen.AlarmAnalyticsConfig) As IActionResult
+        Public Function PutConfig(<FromBody> cfg As AlarmAnalyticsConfig) As IActionResult
             ' There is no null-body check here, unlike shelve, so a missing or unreadable body
             ' reaches the core as Nothing.
             Return AlarmAnalyticsControllerCore.PutConfig(session, cfg)
@@ -129,7 +129,7 @@ Namespace CalraRen
         End Function
 
         <HttpPut, Route("alarmanalytics/philosophy")>
-        Public Function PutPhilosophy(<FromBody> cfg As CalraRen.AlarmPhilosophyConfig) As IActionResult
+        Public Function PutPhilosophy(<FromBody> cfg As AlarmPhilosophyConfig) As IActionResult
             Return AlarmAnalyticsControllerCore.PutPhilosophy(session, cfg)
         End Function
 

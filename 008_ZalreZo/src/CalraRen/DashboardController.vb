@@ -64,9 +64,9 @@ Namespace CalraRen
                 Dim strmRdr As New StreamReader(Me.Request.Body)
                 Dim body As String = strmRdr.ReadToEnd()
                 strmRdr.Close()
-                ' The body is read before this check. Callers at Name_Browse access or lower are
+                ' The body is read before this check. Callers without dashboard access are
                 ' rejected.
-                If UIEngine.ConfigSecurity.DashAccessLevel(session) <= UIEngine.ConfigSecurity.AccessLevel.Name_Browse Then
+                If UIEngine.ConfigSecurity.DashAccessLevel(session) <= UIEngine.ConfigSecurity.DashboardAccessLevel.NOACCESS Then
                     Return New UnauthorizedResult
                 End If
                 Dim delta As JToken = JToken.Parse(body)

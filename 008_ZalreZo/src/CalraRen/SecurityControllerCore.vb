@@ -424,7 +424,7 @@ Public Class SecurityControllerCore
                     '    8 KillLicense (boolean)
                     If htname.ContainsKey("UpdateFENREVELVersion") Then
                         propertyIndex = CType(htname("UpdateFENREVELVersion"), Integer)
-                        If values(propertyIndex) IsNot Nothing Then result.UpdateFENREVELVersion = values(propertyIndex)
+                        If values(propertyIndex) IsNot Nothing Then result.UpdateOASVersion = values(propertyIndex)
                     End If
                     '    9 UpdateFENREVELVersion (boolean)
                     If htname.ContainsKey("GetCustomObjectNames") Then
