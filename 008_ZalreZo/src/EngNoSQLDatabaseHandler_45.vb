@@ -5,7 +5,7 @@ Imports Microsoft.Data.SqlClient
 ''' Class ClassSQLServerDatabaseConnection.
 ''' </summary>
 ''' <remarks>Generic database functions should go in here</remarks>
-Public Class ClassSQLServerDatabaseConnection_45
+Partial Public Class ClassSQLServerDatabaseConnection_45
     Inherits ClassNoSQLDatabaseConnection_45
     Private DBConnection As SqlConnection
     Private DBDataAdapter As SqlDataReader

@@ -109,7 +109,7 @@ Partial Friend Class OASWebComm
                             ' messages and SyncGetChartData get the unscaled values.
                             OASTrends.SecureSyncRefreshChartData(localUserName, ppw,
                                                        localChartInstanceGUID, localSampleRate * 1000, localTimeFrame * 1000,
-                                                       currentnetworknodeandremotescadahostandtag.ListOfTags.ToArray, TrendDataForCharts.logger_password_usage.write_password)
+                                                       currentnetworknodeandremotescadahostandtag.ListOfTags.ToArray, eVer.ver2)
                         Else
                             ' Each failing group overwrites returnstring, so only the last
                             ' error is returned, and a later successful group does not clear
@@ -1009,7 +1009,7 @@ Partial Friend Class OASWebComm
                                     End If
                                     OASTrends.SecureSyncRefreshChartData(localUserName, ppw,
                                                        localChartInstanceGUID, localSampleRate * 1000, localTimeFrame * 1000,
-                                                       currStand_Node_RemoteSCADA_Tag.ListOfTags.ToArray, TrendDataForCharts.logger_password_usage.write_password)
+                                                       currStand_Node_RemoteSCADA_Tag.ListOfTags.ToArray, eVer.ver2)
 
                                     Dim chartInstanceFound As Boolean = False
                                     Dim waitCount As Integer = 0
@@ -1254,7 +1254,7 @@ Partial Friend Class OASWebComm
                                         Else
                                             pbc.Version = 1
                                         End If
-                                        pbc.CommandNumber = CommandsAndParameters.NetworkCommand.C_NC_Get_Chart_Data
+                                        pbc.CommandNumber = 368
                                         pbc.DataAsBytes = workbytes4
                                         ProtoBuf.Serializer.Serialize(Of OASPacket)(mspbc, pbc)
                                         Dim workBytes2bc() As Byte = mspbc.ToArray
