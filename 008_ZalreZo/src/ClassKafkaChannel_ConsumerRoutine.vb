@@ -10,16 +10,7 @@ Partial Public Class ClassKafkaChannel_45
     Implements IDriverChannel
     ' The fields are declared once, in ClassKafkaChannel_45.vb.
 
-    ' ============================================================================
-    ' Consumer-side Schema Registry deserialization
-    '
-    ' A per-channel client + schema cache used by the consumer routine to resolve
-    ' incoming Avro-framed payloads (0x00 + schema-id(4) + payload) into JSON that
-    ' can be delivered to tags. Kept separate from the producer client so the
-    ' producer and consumer do not contend with one another or require rebuilding
-    ' when a producer-side configuration key changes.
-    ' ============================================================================
-
+    ' =====================================================================
     ''' <summary>
     ''' Gets the consumer-side Schema Registry client, building it on demand from
     ''' the channel's active Schema Registry settings. The client is cached on the
