@@ -25,6 +25,34 @@ Partial Friend Class OASLists
 
     Friend Shared SyncReadTagsROCHashtable As New Dictionary(Of String, Object)
 
+    ''' <summary>
+    ''' Fills the shared name lists once per process. RESTNames_To_CSVNames maps each tag
+    ''' property's REST name (parameter and property joined by "_", as in "Value_DataType",
+    ''' the names of the tag property definitions) to the CSV column heading the engine reads
+    ''' and writes ("Value - Data Type"); "TagName" maps to the "Tag" column. Where two
+    ''' headings set one property ("- Desc" and "- Alarm Text") the first listed is kept.
+    ''' </summary>
+    Friend Shared Sub SetupLists()
+
+        OASTags.SetupCSVParameterLists()
+
+        SyncLock ModuleCommon.RESTNames_To_CSVNames
+            If ModuleCommon.RESTNames_To_CSVNames.Count > 0 Then Exit Sub
+            ModuleCommon.RESTNames_To_CSVNames.Add("TagName", "Tag")
+            SyncLock OASTags.m_CSVImportTagPropertyNames
+                For Each heading As KeyValuePair(Of String, Object) In OASTags.m_CSVImportTagPropertyNames
+                    Dim names As ClassCSVParameterAndPropertyName = CType(heading.Value, ClassCSVParameterAndPropertyName)
+                    If names.ParameterName = "Tag" Then Continue For
+                    Dim restName As String = names.ParameterName & "_" & names.PropertyName
+                    If Not ModuleCommon.RESTNames_To_CSVNames.ContainsKey(restName) Then
+                        ModuleCommon.RESTNames_To_CSVNames.Add(restName, heading.Key)
+                    End If
+                Next
+            End SyncLock
+        End SyncLock
+
+    End Sub
+
     Friend Shared Function RESTNamesToCSVNamesForTests() As Dictionary(Of String, Object)
 
         ' SetupLists runs only while the map is empty, so a filled map is never rebuilt.

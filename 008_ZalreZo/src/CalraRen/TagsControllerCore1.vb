@@ -320,5 +320,106 @@ Namespace CalraRen
             Return New ObjectResult(response)
         End Function
 
+        ''' <summary>
+        ''' Reads tag configurations through SecureGetTagProperties and maps each row onto a
+        ''' Messages.Tags. Three forms: name set (one tag, or "return_defaults" for the default
+        ''' template) gives one Tags or 404; GetAllTags gives the tags of group ref as a list;
+        ''' UseLists gives the tags named in tags and in groups as a list, with only the columns
+        ''' in parameters (column headings) when any are given. With trend only trend points
+        ''' are listed.
+        ''' </summary>
+        Public Shared Function GetTagProperties(un As String, cryptpassword As String, ref As String, name As String, GetAllTags As Boolean, UseLists As Boolean,
+                                                tags As List(Of String), groups As List(Of String), parameters As List(Of String),
+                                                networknode As String, ldc As String, trend As Boolean) As IActionResult
+            If un = "" Then Return New UnauthorizedResult
+
+            Dim referenceGroups() As String = Nothing
+            Dim desiredColumns() As String = Nothing
+            Dim tagNames() As String = Nothing
+            If UseLists Then
+                If groups IsNot Nothing Then referenceGroups = groups.ToArray
+                If tags IsNot Nothing Then tagNames = tags.ToArray
+                If parameters IsNot Nothing AndAlso parameters.Count > 0 Then desiredColumns = parameters.ToArray
+            ElseIf GetAllTags Then
+                referenceGroups = {If(ref, "")}
+            Else
+                tagNames = {name}
+            End If
+
+            Dim ret() As Object
+            If String.IsNullOrWhiteSpace(networknode) And String.IsNullOrWhiteSpace(ldc) Then
+                ret = TryCast(FENREVELTags.SecureGetTagProperties(un, cryptpassword, referenceGroups, desiredColumns, tagNames, True, False, False), Object())
+            Else
+                ret = RESTServiceModule.GetLDCData("SecureGetTagProperties", {1, "", cryptpassword, referenceGroups, desiredColumns, tagNames, True}, networknode, ldc)
+            End If
+
+            ' The reply is {"Success", column headings, row, row...} or {"Error", message}.
+            If ret Is Nothing OrElse ret.Length < 1 Then Throw New RESTNetworkException
+            If CStr(ret(0)) <> "Success" Then
+                Dim errmsg As String = If(ret.Length > 1, CStr(ret(1)), "")
+                If errmsg.Contains("Invalid Security Access") Then
+                    Return New UnauthorizedResult
+                ElseIf errmsg.Contains("Does Not Exist") OrElse errmsg.Contains("does not exist") Then
+                    Return New NotFoundResult
+                Else
+                    Throw New Exception(errmsg)
+                End If
+            End If
+
+            Dim foundTags As New List(Of ZalreZo.CalraRen.Messages.Tags)
+            If ret.Length > 1 Then
+                Dim headings() As Object = CType(ret(1), Object())
+                ' Heading to column index; a heading named twice keeps its first column.
+                Dim namesAndIndexes As New Dictionary(Of String, Object)
+                For ii As Integer = 0 To headings.Length - 1
+                    Dim heading As String = If(headings(ii) Is Nothing, "", headings(ii).ToString)
+                    If heading <> "" AndAlso Not namesAndIndexes.ContainsKey(heading) Then namesAndIndexes.Add(heading, ii)
+                Next
+                ' Heading back to REST name, the first REST name of a heading kept.
+                Dim csvToREST As New Dictionary(Of String, String)
+                For Each restName As KeyValuePair(Of String, Object) In RESTNames_To_CSVNames
+                    If Not csvToREST.ContainsKey(CStr(restName.Value)) Then csvToREST.Add(CStr(restName.Value), restName.Key)
+                Next
+                Dim oBIXHeadings As New HashSet(Of String) From {"Value - oBIX Href", "Value - oBIX Field", "Value - oBIX Value Child", "Value - oBIX Write Method", "Value - oBIX Write Operation", "Value - oBIX Override Duration"}
+
+                For r As Integer = 2 To ret.Length - 1
+                    Dim rowValues() As Object = TryCast(ret(r), Object())
+                    If rowValues Is Nothing Then Continue For
+                    Dim d As New ZalreZo.CalraRen.Messages.Tags
+                    For Each column As KeyValuePair(Of String, Object) In namesAndIndexes
+                        Dim index As Integer = CInt(column.Value)
+                        If index >= rowValues.Length OrElse rowValues(index) Is Nothing Then Continue For
+                        If column.Key = "Tag" Then
+                            ' The template is reported with an empty name, like the tag reads do.
+                            d.TagName = If(CStr(rowValues(index)) = "return_defaults", "", CStr(rowValues(index)))
+                        ElseIf Not oBIXHeadings.Contains(column.Key) Then
+                            Dim restName As String = Nothing
+                            If Not csvToREST.TryGetValue(column.Key, restName) Then restName = column.Key
+                            d.Properties(restName) = Newtonsoft.Json.Linq.JToken.FromObject(rowValues(index))
+                        End If
+                    Next
+                    ReadoBIXFields(d, namesAndIndexes, rowValues)
+
+                    If trend AndAlso namesAndIndexes.ContainsKey("Value - Is Trend Point") Then
+                        Dim trendValue As Object = rowValues(CInt(namesAndIndexes("Value - Is Trend Point")))
+                        Dim isTrendPoint As Boolean
+                        If trendValue Is Nothing OrElse Not Boolean.TryParse(trendValue.ToString, isTrendPoint) OrElse Not isTrendPoint Then Continue For
+                    End If
+                    foundTags.Add(d)
+                Next
+            End If
+
+            If GetAllTags OrElse UseLists Then Return New ObjectResult(foundTags)
+            If name = "return_defaults" Then
+                If foundTags.Count = 0 Then Throw New RESTNetworkException
+                Return New ObjectResult(foundTags(0))
+            End If
+            ' The one tag asked for, matched by its exact full path; no match gives 404.
+            For Each found In foundTags
+                If String.Equals(found.TagName, name, StringComparison.Ordinal) Then Return New ObjectResult(found)
+            Next
+            Return New NotFoundResult
+        End Function
+
     End Class
 End Namespace
