@@ -36,6 +36,23 @@ Partial Friend Class OASLists
 
         OASTags.SetupCSVParameterLists()
 
+        ' The connection settings the Value parameter posts to clients (driver interface, Modbus,
+        ' OPC UA, database and enumeration items). ClassTag.AddClientItems hands these names to
+        ' Value, since no prefix and no name in ClassTag.RefreshValues routes them there.
+        SyncLock AddClientItemsList
+            For Each ConnectionParameter As String In {"ABLogixDataType", "AcknowledgeAlarmsEnable", "AcknowledgeAlarmsGroups",
+                    "DriverInterface", "DriverInterfaceDeviceReadTag", "DriverInterfaceEnableComm", "DriverInterfaceEnableCommTag", "DriverInterfaceEnableDeviceRead",
+                    "DriverInterfaceKeepItemOnScan", "DriverInterfacePollingRate", "EnumeratedIndex", "FieldDataType", "FieldName", "IsWriteOnly",
+                    "ModbusAddress", "ModbusBitPosition", "ModbusByteSwap", "ModbusDataType", "ModbusDeviceAddress", "ModbusLittleEndian", "ModbusMaxBitsPerPacket",
+                    "ModbusMaxWordsPerPacket", "ModbusMemoryType", "ModbusNumberOfWordsForString", "ModbusWordSwap", "ModbusZeroBasedAddressing",
+                    "OPCEnableComm", "OPCEnableCommTag", "OPCUADiscardOldest", "OPCUAIdType", "OPCUANamespace", "OPCUANodeID", "OPCUAQueueSize",
+                    "OPCUARegisterNodeID", "OPCUASamplingInterval", "OPCUAStructureConversion", "OrderByString", "QualityStatsResetByTag", "QualityStatsResetTag",
+                    "TableName", "TagForOrderByString", "TagForTableName", "TagForWhereString", "UseEnumeratedIndex", "UseTagValueForOrderByString",
+                    "UseTagValueForTableName", "UseTagValueForWhereString", "WhereString"}
+                AddClientItemsList.Add(ConnectionParameter)
+            Next
+        End SyncLock
+
         SyncLock ModuleCommon.RESTNames_To_CSVNames
             If ModuleCommon.RESTNames_To_CSVNames.Count > 0 Then Exit Sub
             ModuleCommon.RESTNames_To_CSVNames.Add("TagName", "Tag")
