@@ -204,7 +204,7 @@ Partial Friend Class OASLicense
     Private Shared Sub LicenseHubHeartbeat(state As Object)
         Try
             If Not RunningUnderLicenseHub Then Exit Sub
-            Dim results As LicenseResponse =
+            Dim results As HeartbeatResponse =
                 LicenseHubClient.SendHeartbeat(ModuleCommon.NewStartInstanceGUID, OASTags.GetTagCount(),
                                                LicenseHubUtils.GetDriversInUse())
             LicenseHubUtils.HandleHeartbeatResponse(results)
