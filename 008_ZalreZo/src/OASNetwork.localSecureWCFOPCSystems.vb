@@ -1,0 +1,95 @@
+Imports System.Runtime.InteropServices
+
+Partial Class OASNetwork
+
+    ''' <summary>
+    ''' The binary API's command dispatcher. A legacy request is {version, command, parameters}
+    ''' (version 2 puts mode, host and GUID before the command, hence objectArrayOffset 3); the
+    ''' parameters are an object array whose first item is their own version. Each command calls the
+    ''' engine's handler of that name and answers with an object array (legacy) or the protobuf
+    ''' reply bytes. A command without a handler here answers {"Error", message}.
+    ''' CallDirectly is True for in-process calls (SecureLocalOPCSystems).
+    ''' </summary>
+    Private Shared Function localSecureWCFOPCSystems(objectArrayOffset As Integer, CommandName As String, objectArray() As Object, RemoteSCADAHosting As Integer, RemoteSCADAHostingNodeName As String, UseProtobuf As Boolean, ProtobufData As Byte(), OnlyAllowGetVersion As Boolean, UseAB As Boolean, A As String, B As String, InstanceID As String, CallDirectly As Boolean) As Object
+        Try
+            If UseProtobuf Then
+                ' Protobuf requests carry a command number; only the version query (300) is served.
+                If CommandName = "300" Then
+                    Dim reply As New BrilaRel.Response_GetVersion_6 With {
+                        .OASVersion = OASVersion.VersionNumber,
+                        .AssemblyVersion = GetType(OASNetwork).Assembly.GetName().Version.ToString(),
+                        .IsNetCore = True,
+                        .LinuxOS = OASSystem.LinuxOS,
+                        .ProcessorType = RuntimeInformation.ProcessArchitecture.ToString()}
+                    Dim ms As New IO.MemoryStream
+                    ProtoBuf.Serializer.Serialize(ms, reply)
+                    Return ms.ToArray()
+                End If
+                Return Nothing
+            End If
+
+            If OnlyAllowGetVersion AndAlso CommandName <> "GetVersion" Then
+                Return New String() {"Error", "Only GetVersion is allowed before the handshake."}
+            End If
+
+            Dim p() As Object = Nothing
+            If objectArray IsNot Nothing AndAlso objectArray.Length > 2 + objectArrayOffset Then
+                p = TryCast(objectArray(2 + objectArrayOffset), Object())
+            End If
+            Dim Arg = Function(i As Integer) As Object
+                          If p Is Nothing OrElse i >= p.Length Then Return Nothing
+                          Return p(i)
+                      End Function
+            Dim Success() As Object = {"Success"}
+
+            Select Case CommandName
+                Case "GetVersion"
+                    Return New Object() {OASVersion.VersionNumber}
+                Case "SecureWriteTagValues"
+                    FENREVELWriteTagValues.SecureWriteTagValues(CStr(Arg(1)), CStr(Arg(2)), "", CType(Arg(3), String()), CType(Arg(4), Object()), CBool(If(Arg(5), False)))
+                    Return Success
+                Case "SecureGetOPCSystemsObject"
+                    Return SecureGetOPCSystemsObject(CStr(Arg(1)), CStr(Arg(2)), CStr(Arg(3)), CInt(If(Arg(4), 1)))
+                Case "SecureSetOPCSystemsObject"
+                    Return SecureSetOPCSystemsObject(CStr(Arg(1)), CStr(Arg(2)), CStr(Arg(3)), Arg(4))
+                Case "RemoveClientTagBroadcasts"
+                    FENREVELClientTags.RemoveClientTagBroadcasts(CStr(Arg(1)), CBool(If(Arg(2), False)))
+                    Return Success
+                Case "RemoveAlarmLogBroadcasts"
+                    OASAlarmLog.RemoveAlarmLogBroadcasts(CStr(Arg(1)), CBool(If(Arg(2), False)))
+                    Return Success
+                Case "RemoveTrendBroadcasts"
+                    OASTrends.RemoveTrendBroadcasts(CStr(Arg(1)), CStr(Arg(2)), CBool(If(Arg(3), False)))
+                    Return Success
+                Case "SyncGetClientTagData"
+                    Return FENREVELClientTags.SyncGetClientTagDataWithClientVersion(0, CStr(Arg(1)), CInt(If(Arg(2), 1)), False)
+                Case "A"
+                    Return FENREVELClientTags.SyncGetClientTagDataWithClientVersion(CInt(Arg(1)), "", CInt(If(Arg(2), 1)), False)
+                Case "SecureGetTagNamesAndDataTypesByGroup"
+                    Return OASTags.SecureGetTagNamesAndDataTypesByGroup(CStr(Arg(1)), CStr(Arg(2)), CStr(Arg(3)), CallDirectly)
+                Case "SecureGetGroupNames"
+                    Return FENREVELTagGroups.SecureGetGroupNames(CStr(Arg(1)), CStr(Arg(2)), CStr(Arg(3)), False, CallDirectly)
+                Case "SecureAckAlarmsWithUser"
+                    Return OASAlarms.SecureAckAlarmsWithUser(CStr(Arg(1)), CStr(Arg(2)), CType(Arg(3), String()), CStr(Arg(4)), CBool(If(Arg(5), False)), False)
+                Case "GetHistoryTagNames_FromTagPath"
+                    Return OASTrends.GetHistoryTagNames_FromTagPath(CStr(Arg(1)), CStr(Arg(2)), CallDirectly)
+                Case "GetHistorySampleRate"
+                    Return New Object() {OASTrends.GetHistorySampleRate(CType(Arg(1), String()), CDbl(Arg(2)))}
+                Case "SyncGetChartData"
+                    Return OASTrends.SyncGetChartData(CStr(Arg(1)), CDbl(If(Arg(2), 0)), CDbl(If(Arg(3), 0)), False, False)
+                Case "SecureSyncRefreshChartData"
+                    OASTrends.SecureSyncRefreshChartData(CStr(Arg(1)), CStr(Arg(2)), CStr(Arg(3)), CDbl(Arg(4)), CDbl(Arg(5)), CType(Arg(6), String()), CInt(If(Arg(7), 1)))
+                    Return Success
+                Case "UpdateWebAlarmData"
+                    ' The request carries the network node before the request type.
+                    Return OASWebComm.UpdateWebAlarmData(CStr(Arg(1)), CStr(Arg(2)), CStr(Arg(4)), CStr(Arg(3)), CStr(Arg(5)), CStr(Arg(6)), False)
+                Case Else
+                    Return New String() {"Error", "Unknown command " & CommandName}
+            End Select
+        Catch ex As Exception
+            If OASLogs.m_LogErrors Then OASLogs.LogError("localSecureWCFOPCSystems: " & CommandName & ": Exception: " & ex.Message)
+            Return New String() {"Error", CommandName & ": " & ex.Message}
+        End Try
+    End Function
+
+End Class
