@@ -80,6 +80,10 @@ Partial Class OASNetwork
                 Case "SecureSyncRefreshChartData"
                     OASTrends.SecureSyncRefreshChartData(CStr(Arg(1)), CStr(Arg(2)), CStr(Arg(3)), CDbl(Arg(4)), CDbl(Arg(5)), CType(Arg(6), String()), CInt(If(Arg(7), 1)))
                     Return Success
+                Case "SyncReadTags"
+                    Return OASTags.SyncReadTags(CStr(Arg(1)), CStr(Arg(2)), CType(Arg(3), String()), CBool(If(Arg(4), False)), False)
+                Case "SecureSetOptions"
+                    Return OASOptions.SecureSetOptions(CStr(Arg(1)), CStr(Arg(2)), CType(Arg(3), String()), CType(Arg(4), Object()), CInt(Arg(0)), False)
                 Case "UpdateWebAlarmData"
                     ' The request carries the network node before the request type.
                     Return OASWebComm.UpdateWebAlarmData(CStr(Arg(1)), CStr(Arg(2)), CStr(Arg(4)), CStr(Arg(3)), CStr(Arg(5)), CStr(Arg(6)), False)

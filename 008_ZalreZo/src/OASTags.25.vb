@@ -120,7 +120,7 @@ Partial Friend Class OASTags
 
             Dim SaveFilePath As String
             SaveFilePath = ConfigurationFilePath
-            ConfigurationFilePath = SetConfigFilePath(ConfigurationFilePath, ".Tags")
+            ConfigurationFilePath = OASConvert.SetConfigFilePath(ConfigurationFilePath, ".Tags")
 
             Dim UserMessage As String = ""
             If Not OASUsers.ValidUserID(SecUserName, SecPasswordEncrypted, "SaveTagConfiguration", UserMessage, False) Then
@@ -187,7 +187,7 @@ Partial Friend Class OASTags
             If ConfigurationFilePath.EndsWith(".tags") Then
                 ConfigurationFilePath = ConfigurationFilePath.Remove(ConfigurationFilePath.Length - 5) & ".Tags" 'file extension changed to Tags for V8
             End If
-            ConfigurationFilePath = SetConfigFilePath(ConfigurationFilePath, ".Tags")
+            ConfigurationFilePath = OASConvert.SetConfigFilePath(ConfigurationFilePath, ".Tags")
 
             If OldVersion Then
                 Try
