@@ -84,6 +84,109 @@ Partial Class OASNetwork
                     Return OASTags.SyncReadTags(CStr(Arg(1)), CStr(Arg(2)), CType(Arg(3), String()), CBool(If(Arg(4), False)), False)
                 Case "SecureSetOptions"
                     Return OASOptions.SecureSetOptions(CStr(Arg(1)), CStr(Arg(2)), CType(Arg(3), String()), CType(Arg(4), Object()), CInt(Arg(0)), False)
+                ' Configuration requests of the REST API's remote nodes: {version, user, password, ...}.
+                Case "SecureSaveConfiguration"
+                    Return OASTags.SecureSaveConfiguration(Arg(1), Arg(2), Arg(3), False, CallDirectly)
+                Case "SecureSaveDBConfiguration"
+                    Return OASDataLog.SecureSaveDBConfiguration(Arg(1), Arg(2), Arg(3), CallDirectly)
+                Case "SecureSaveAlarmDBConfiguration"
+                    Return OASAlarmLog.SecureSaveAlarmDBConfiguration(Arg(1), Arg(2), Arg(3), CallDirectly)
+                Case "SecureSaveAlarmNotificationConfiguration"
+                    Return OASAlarmNotification.SecureSaveAlarmNotificationConfiguration(Arg(1), Arg(2), Arg(3), CallDirectly)
+                Case "SecureSaveRecipeConfiguration"
+                    Return OASRecipes.SecureSaveRecipeConfiguration(Arg(1), Arg(2), Arg(3), CallDirectly)
+                Case "SecureSaveDataRouteConfiguration"
+                    Return OASDataRoute.SecureSaveDataRouteConfiguration(Arg(1), Arg(2), Arg(3), CallDirectly)
+                Case "SecureSaveSecurityConfiguration"
+                    Return OASSecurity.SecureSaveSecurityConfiguration(False, Arg(1), Arg(2), Arg(3))
+                Case "SecureLoadConfiguration"
+                    Return OASTags.SecureLoadConfiguration(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+                Case "SecureLoadDBConfiguration"
+                    Return OASDataLog.SecureLoadDBConfiguration(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+                Case "SecureLoadAlarmDBConfiguration"
+                    Return OASAlarmLog.SecureLoadAlarmDBConfiguration(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+                Case "SecureLoadAlarmNotificationConfiguration"
+                    Return OASAlarmNotification.SecureLoadAlarmNotificationConfiguration(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+                Case "SecureLoadRecipeConfiguration"
+                    Return OASRecipes.SecureLoadRecipeConfiguration(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+                Case "SecureLoadDataRouteConfiguration"
+                    Return OASDataRoute.SecureLoadDataRouteConfiguration(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+                Case "SecureLoadSecurityConfiguration"
+                    Return OASSecurity.SecureLoadSecurityConfiguration(Arg(1), Arg(2), Arg(3))
+                Case "SecureAddUser"
+                    Return OASUsers.SecureAddUser(Arg(1), Arg(2), Arg(3))
+                Case "SecureRemoveUser"
+                    Return OASUsers.SecureRemoveUser(Arg(1), Arg(2), Arg(3))
+                Case "SecureGetUsersProperties"
+                    Return OASUsers.SecureGetUsersProperties(Arg(1), Arg(2), Arg(3), CBool(If(Arg(4), False)))
+                Case "SecureAddSecurity"
+                    Return OASSecurity.SecureAddSecurity(Arg(1), Arg(2), Arg(3))
+                Case "SecureRemoveSecurity"
+                    Return OASSecurity.SecureRemoveSecurity(Arg(1), Arg(2), Arg(3))
+                Case "SecureGetSecurityProperties"
+                    Return OASSecurity.SecureGetSecurityProperties(Arg(1), Arg(2), Arg(3), CBool(If(Arg(4), False)))
+                Case "SecureAddDataRoute"
+                    Return OASDataRoute.SecureAddDataRoute(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+                Case "SecureRemoveDataRoute"
+                    Return OASDataRoute.SecureRemoveDataRoute(Arg(1), Arg(2), Arg(3), CallDirectly)
+                Case "SecureGetRouteAnalysis"
+                    Return OASDataRoute.SecureGetRouteAnalysis(Arg(1), Arg(2), Arg(3))
+                Case "SecureAddAlarmNotification"
+                    Return OASAlarmNotification.SecureAddAlarmNotification(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+                Case "SecureRemoveAlarmNotification"
+                    Return OASAlarmNotification.SecureRemoveAlarmNotification(Arg(1), Arg(2), Arg(3), CallDirectly)
+                Case "SecureGetCSVAlarmNotificationEndpointsStrings"
+                    Return OASAlarmNotification.SecureGetCSVAlarmNotificationEndpointsStrings(Arg(1), Arg(2), CallDirectly)
+                Case "SecureGetTagNames"
+                    Return OASTags.SecureGetTagNames(Arg(1), Arg(2), Arg(3), CBool(If(Arg(4), False)), False, CallDirectly)
+                Case "SecureAddTag"
+                    Return OASTags.SecureAddTag(Arg(1), Arg(2), Arg(3), Arg(4), CallDirectly, False)
+                Case "SecureRemoveTag"
+                    Return OASTags.SecureRemoveTag(Arg(1), Arg(2), Arg(3), Arg(4), CallDirectly, False)
+                Case "SecureAddGroup"
+                    Return FENREVELTagGroups.SecureAddGroup(Arg(1), Arg(2), Arg(3), Arg(4), CallDirectly, False)
+                Case "SecureRenameGroup"
+                    Return FENREVELTagGroups.SecureRenameGroup(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), CallDirectly)
+                Case "SecureRemoveGroup"
+                    Return FENREVELTagGroups.SecureRemoveGroup(Arg(1), Arg(2), Arg(3), Arg(4), CallDirectly)
+                Case "SecureGetTrendPointGroupNames"
+                    Return FENREVELTagGroups.SecureGetTrendPointGroupNames(Arg(1), Arg(2), Arg(3), CallDirectly)
+                Case "GetParameterNames"
+                    Return OASTags.GetParameterNames(Arg(1))
+                Case "SecureGetLDCProperties"
+                    Return OASLDC.SecureGetLDCProperties(Arg(1), Arg(2), Arg(3), CInt(Arg(0)), CallDirectly, CInt(If(Arg(4), 1)), CBool(If(Arg(5), False)))
+                Case "SecureGetAlarmLogProperties"
+                    Return OASAlarmLog.SecureGetAlarmLogProperties(Arg(1), Arg(2), Arg(3), CInt(Arg(0)), CallDirectly, CInt(If(Arg(4), 1)), CBool(If(Arg(5), False)))
+                Case "SecureGetRecipeProperties"
+                    Return OASRecipes.SecureGetRecipeProperties(Arg(1), Arg(2), Arg(3), CInt(Arg(0)), CallDirectly, CInt(If(Arg(4), 1)), CBool(If(Arg(5), False)))
+                Case "SecureGetDriverInterfaceProperties"
+                    Return OASDrivers.SecureGetDriverInterfaceProperties(Arg(1), Arg(2), Arg(3), CInt(Arg(0)), CallDirectly, CInt(If(Arg(4), 1)), CBool(If(Arg(5), False)), False)
+                Case "SecureGetCSVDriverInterfaces"
+                    Return OASDrivers.SecureGetCSVDriverInterfaces(Arg(1), Arg(2), CallDirectly)
+                Case "SecureCSVImportDriverInterfaces"
+                    Return OASDrivers.SecureCSVImportDriverInterfaces(Arg(1), Arg(2), Arg(3), CallDirectly)
+                Case "SecureGetDataLoggingData"
+                    Return OASTrends.SecureGetDataLoggingData(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5))
+                Case "TestSchemaRegistryConnection"
+                    Return OASDrivers.TestSchemaRegistryConnection(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5))
+                Case "SecureRemoveDB"
+                    Return OASDataLog.SecureRemoveDB(Arg(1), Arg(2), Arg(3), CallDirectly)
+                Case "SecureTestDBConnection"
+                    Return OASDataLog.SecureTestDBConnection(Arg(1), Arg(2), Arg(3))
+                Case "SecureVerifyTable"
+                    Return OASDataLog.SecureVerifyTable(Arg(1), Arg(2), Arg(3))
+                Case "SecureAddAlarmDB"
+                    Return OASAlarmLog.SecureAddAlarmDB(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+                Case "SecureVerifyAlarmTable"
+                    Return OASAlarmLog.SecureVerifyAlarmTable(Arg(1), Arg(2), Arg(3))
+                Case "SecureGetAlarmRecentRows"
+                    Return OASAlarmLog.SecureGetAlarmRecentRows(Arg(1), Arg(2), Arg(3), Arg(4))
+                Case "SecureGetCSVAlarmDBStrings"
+                    Return OASAlarmLog.SecureGetCSVAlarmDBStrings(Arg(1), Arg(2), CallDirectly)
+                Case "SecureGetUDPBroadcastProperties"
+                    Return OASUDPBroadcast.SecureGetUDPBroadcastProperties(Arg(1), Arg(2), CInt(If(Arg(3), 1)), CBool(If(Arg(4), False)), False)
+                Case "SecureGetUDPReceiveProperties"
+                    Return OASUDPReceive.SecureGetUDPReceiveProperties(Arg(1), Arg(2), CInt(If(Arg(3), 1)), CBool(If(Arg(4), False)), False)
                 Case "UpdateWebAlarmData"
                     ' The request carries the network node before the request type.
                     Return OASWebComm.UpdateWebAlarmData(CStr(Arg(1)), CStr(Arg(2)), CStr(Arg(4)), CStr(Arg(3)), CStr(Arg(5)), CStr(Arg(6)), False)
