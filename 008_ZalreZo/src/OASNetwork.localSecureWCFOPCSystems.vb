@@ -187,6 +187,60 @@ Partial Class OASNetwork
                     Return OASUDPBroadcast.SecureGetUDPBroadcastProperties(Arg(1), Arg(2), CInt(If(Arg(3), 1)), CBool(If(Arg(4), False)), False)
                 Case "SecureGetUDPReceiveProperties"
                     Return OASUDPReceive.SecureGetUDPReceiveProperties(Arg(1), Arg(2), CInt(If(Arg(3), 1)), CBool(If(Arg(4), False)), False)
+                Case "SecureSetUDPBroadcastProperties"
+                    Return OASUDPBroadcast.SecureSetUDPBroadcastProperties(Arg(1), Arg(2), Arg(3), Arg(4))
+                Case "SecureSetUDPReceiveProperties"
+                    Return OASUDPReceive.SecureSetUDPReceiveProperties(Arg(1), Arg(2), Arg(3), Arg(4))
+                Case "SecureSetUser_Parameter_Values"
+                    Return OASUsers.SecureSetUser_Parameter_Values(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), CInt(Arg(0)))
+                Case "SecureSetSecurity_Parameter_Values"
+                    Return OASSecurity.SecureSetSecurity_Parameter_Values(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), CInt(Arg(0)))
+                Case "SecureSetDataRoute_Parameter_Values"
+                    Return OASDataRoute.SecureSetDataRoute_Parameter_Values(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), CInt(Arg(0)), CBool(If(Arg(6), False)), CallDirectly, False)
+                Case "SecureSetDB_Parameter_Values"
+                    Return OASDataLog.SecureSetDB_Parameter_Values(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), CInt(Arg(0)), CBool(If(Arg(6), False)), CallDirectly, False)
+                Case "SecureSetAlarmNotification_Parameter_Values"
+                    Return OASAlarmNotification.SecureSetAlarmNotification_Parameter_Values(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), CInt(Arg(0)), CallDirectly, False)
+                Case "SecureSetRecipe_Parameter_Values"
+                    Return OASRecipes.SecureSetRecipe_Parameter_Values(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), CInt(Arg(0)), CallDirectly, False)
+                Case "SecureSetTag_Parameter_Values"
+                    Return OASTags.SecureSetTag_Parameter_Values(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), Arg(6), Arg(7), CInt(If(Arg(8), Arg(0))), CallDirectly, If(ModuleCommon.TimeStampIsUTC, DateTime.UtcNow, DateTime.Now), False)
+                Case "SecureSetTagProperties"
+                    Return OASTags.SecureSetTagProperties(Arg(1), Arg(2), Arg(3), CBool(If(Arg(4), False)), False, "")
+                Case "SecureGetTag_Parameter_Value"
+                    Return OASTags.SecureGetTag_Parameter_Value(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), Arg(6), CallDirectly)
+                Case "SecureGetTag_Parameter_Values"
+                    Return OASTags.SecureGetTag_Parameter_Values(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), CInt(If(Arg(6), Arg(0))), CallDirectly)
+                Case "SecureGetTag_Parameters_Values"
+                    Return OASTags.SecureGetTag_Parameters_Values(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), CInt(If(Arg(6), Arg(0))), CallDirectly)
+                Case "SecureGetCSVTagStringsByGroup"
+                    Return OASTags.SecureGetCSVTagStringsByGroup(Arg(1), Arg(2), Arg(3), Arg(4), CallDirectly, CBool(If(Arg(5), False)))
+                Case "SecureCSVImport"
+                    Return OASTags.SecureCSVImport(Arg(1), Arg(2), Arg(3))
+                Case "SecureCSVImportAlarmDBs"
+                    Return OASAlarmLog.SecureCSVImportAlarmDBs(Arg(1), Arg(2), Arg(3), CallDirectly)
+                Case "SecureCSVImportAlarmNotifications"
+                    Return OASAlarmNotification.SecureCSVImportAlarmNotifications(Arg(1), Arg(2), Arg(3), CallDirectly)
+                Case "SecureCSVImportAlarmNotificationEndpoints"
+                    Return OASAlarmNotification.SecureCSVImportAlarmNotificationEndpoints(Arg(1), Arg(2), Arg(3), CallDirectly)
+                Case "SecureGetCSVAlarmNotificationStrings"
+                    Return OASAlarmNotification.SecureGetCSVAlarmNotificationStrings(Arg(1), Arg(2), CallDirectly)
+                Case "SecureGetDataRouteProperties"
+                    Return OASDataRoute.SecureGetDataRouteProperties(Arg(1), Arg(2), Arg(3), CInt(Arg(0)), CallDirectly, CInt(If(Arg(4), 1)), CBool(If(Arg(5), False)))
+                Case "SecureGetAlarmNotificationProperties"
+                    Return OASAlarmNotification.SecureGetAlarmNotificationProperties(Arg(1), Arg(2), Arg(3), CInt(Arg(0)), CallDirectly, CInt(If(Arg(4), 1)), CBool(If(Arg(5), False)))
+                Case "SecureGetDataLogProperties"
+                    Return OASDataLog.SecureGetDataLogProperties(Arg(1), Arg(2), Arg(3), CInt(Arg(0)), CallDirectly, CInt(If(Arg(4), 1)), CBool(If(Arg(5), False)))
+                Case "SecureAddDB"
+                    Return OASDataLog.SecureAddDB(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+                Case "SecureRemoveAlarmDB"
+                    Return OASAlarmLog.SecureRemoveAlarmDB(Arg(1), Arg(2), Arg(3), CallDirectly)
+                Case "SecureAddRecipe"
+                    Return OASRecipes.SecureAddRecipe(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+                Case "SecureRemoveRecipe"
+                    Return OASRecipes.SecureRemoveRecipe(Arg(1), Arg(2), Arg(3), CallDirectly)
+                Case "SecureVerifyRecipeTable"
+                    Return OASRecipes.SecureVerifyRecipeTable(Arg(1), Arg(2), Arg(3))
                 Case "UpdateWebAlarmData"
                     ' The request carries the network node before the request type.
                     Return OASWebComm.UpdateWebAlarmData(CStr(Arg(1)), CStr(Arg(2)), CStr(Arg(4)), CStr(Arg(3)), CStr(Arg(5)), CStr(Arg(6)), False)
