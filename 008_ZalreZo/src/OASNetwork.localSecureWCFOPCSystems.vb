@@ -241,6 +241,22 @@ Partial Class OASNetwork
                     Return OASRecipes.SecureRemoveRecipe(Arg(1), Arg(2), Arg(3), CallDirectly)
                 Case "SecureVerifyRecipeTable"
                     Return OASRecipes.SecureVerifyRecipeTable(Arg(1), Arg(2), Arg(3))
+                Case "SecureSyncHistoryChartDataReturnAllData"
+                    OASTrends.SecureSyncHistoryChartDataReturnAllData(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), Arg(6), Arg(7), Arg(8), Arg(9), Arg(10), Arg(11), CallDirectly, CBool(If(Arg(12), False)))
+                    Return Success
+                Case "SecureSyncHistoryChartDataWithStrings"
+                    OASTrends.SecureSyncHistoryChartDataWithStrings(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), Arg(6), Arg(7), Arg(8), Arg(9), Arg(10), Arg(11), CBool(If(Arg(12), False)), CallDirectly)
+                    Return Success
+                Case "RemoveAlarmBroadcasts"
+                    OASAlarms.RemoveAlarmBroadcasts(Arg(1), Arg(2))
+                    Return Success
+                Case "SecureLatchResets"
+                    OASAlarms.SecureLatchResets(Arg(1))
+                    Return Success
+                Case "SyncGetAlarmData"
+                    Return OASAlarms.SyncGetAlarmData(Arg(1), False)
+                Case "SyncGetAlarmLogData"
+                    Return OASAlarmLog.SyncGetAlarmLogData(Arg(1), Arg(2), False)
                 Case "UpdateWebAlarmData"
                     ' The request carries the network node before the request type.
                     Return OASWebComm.UpdateWebAlarmData(CStr(Arg(1)), CStr(Arg(2)), CStr(Arg(4)), CStr(Arg(3)), CStr(Arg(5)), CStr(Arg(6)), False)
