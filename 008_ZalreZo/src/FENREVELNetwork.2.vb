@@ -14,7 +14,7 @@ Partial Friend Class OASNetwork
 
                 Case "CSVDriverInterfaceHeaderString"
 
-                    Return BrateRa.FENREVELDrivers.CSVDriverInterfaceHeaderString
+                    Return OASDrivers.CSVDriverInterfaceHeaderString
 
                 Case "LastUsedUDPBroadcastConfigurationFilePath"
 

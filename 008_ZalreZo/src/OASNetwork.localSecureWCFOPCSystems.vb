@@ -257,6 +257,14 @@ Partial Class OASNetwork
                     Return OASAlarms.SyncGetAlarmData(Arg(1), False)
                 Case "SyncGetAlarmLogData"
                     Return OASAlarmLog.SyncGetAlarmLogData(Arg(1), Arg(2), False)
+                Case "CSVDriverInterfaceHeaderString"
+                    Return New Object() {OASDrivers.CSVDriverInterfaceHeaderString()}
+                Case "CSVAlarmDBHeaderString"
+                    Return New Object() {OASAlarmLog.CSVAlarmDBHeaderString()}
+                Case "CSVAlarmNotificationHeaderString"
+                    Return New Object() {OASAlarmNotification.CSVAlarmNotificationHeaderString()}
+                Case "CSVAlarmNotificationEndpointsHeaderString"
+                    Return New Object() {OASAlarmNotification.CSVAlarmNotificationEndpointsHeaderString()}
                 Case "UpdateWebAlarmData"
                     ' The request carries the network node before the request type.
                     Return OASWebComm.UpdateWebAlarmData(CStr(Arg(1)), CStr(Arg(2)), CStr(Arg(4)), CStr(Arg(3)), CStr(Arg(5)), CStr(Arg(6)), False)
