@@ -1,6 +1,6 @@
 Imports System.Text.Json.Serialization
 
-Partial Friend Class ClassDriverInterface
+Partial Public Class ClassDriverInterface
     Implements System.Runtime.Serialization.ISerializable
     Implements IDriverInterface
 

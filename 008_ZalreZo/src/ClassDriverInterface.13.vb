@@ -1,6 +1,6 @@
 Imports System.Runtime.Serialization
 
-Partial Friend Class ClassDriverInterface
+Partial Public Class ClassDriverInterface
     Implements ISerializable, IDriverInterface
 
 #Region " Old DBServer Properties "

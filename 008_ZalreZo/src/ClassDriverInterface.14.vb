@@ -8,7 +8,7 @@ Imports MongoDB.Bson
 Imports Microsoft.Azure.Devices.Client
 Imports M2Mqtt.Messages
 
-Partial Friend Class ClassDriverInterface
+Partial Public Class ClassDriverInterface
     Implements System.Runtime.Serialization.ISerializable
     Implements IDriverInterface
 

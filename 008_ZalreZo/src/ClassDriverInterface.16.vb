@@ -3,7 +3,7 @@ Imports System.Runtime.Serialization
 Imports System.Security.Cryptography
 Imports BrateRa
 
-Partial Friend Class ClassDriverInterface
+Partial Public Class ClassDriverInterface
     Implements System.Runtime.Serialization.ISerializable, IDriverInterface
 #Region "Variables"
 

@@ -35,7 +35,7 @@ Imports System.Runtime.CompilerServices
 Imports BrateRa.FenrevelClasses.ClassCustomizableDataFormat
 Imports NormeTra.UaBase
 
-Partial Friend Class ClassDriverInterface
+Partial Public Class ClassDriverInterface
     Implements IDriverInterface
     Implements ISerializable
 

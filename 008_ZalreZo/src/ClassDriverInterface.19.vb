@@ -1,7 +1,7 @@
 Option Explicit On
 Imports System.Runtime.Serialization
 
-Friend Partial Class ClassDriverInterface
+Public Partial Class ClassDriverInterface
     Implements ISerializable, IDriverInterface
 
     ''' <summary>

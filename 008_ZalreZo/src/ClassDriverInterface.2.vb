@@ -3,7 +3,7 @@ Imports Newtonsoft
 Imports System.Security.Cryptography.X509Certificates
 
 
-Partial Friend Class ClassDriverInterface
+Partial Public Class ClassDriverInterface
     Implements System.Runtime.Serialization.ISerializable, IDriverInterface
 
 

@@ -4,7 +4,7 @@ Imports MQTTnet
 Imports BrateRa
 Imports ZalreZo.ClassOASProperties
 
-Partial Friend Class ClassDriverInterface
+Partial Public Class ClassDriverInterface
     Implements Runtime.Serialization.ISerializable,    IDriverInterface
 
     ''' <summary>

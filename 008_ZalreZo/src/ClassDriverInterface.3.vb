@@ -20,7 +20,7 @@ Imports System.Security.Cryptography.X509Certificates
 Imports System.Security.Cryptography
 Imports Newtonsoft
 
-Partial Friend Class ClassDriverInterface
+Partial Public Class ClassDriverInterface
     Implements System.Runtime.Serialization.ISerializable
     Implements IDriverInterface
 

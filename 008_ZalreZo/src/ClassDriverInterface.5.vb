@@ -1,7 +1,7 @@
 Option Explicit On
 Option Strict On
 
-Partial Friend Class ClassDriverInterface
+Partial Public Class ClassDriverInterface
 
 #Region "NV Pair functions"
 

@@ -4,7 +4,7 @@ Imports AutomatedSolutions.ASCommStd
 Imports BrateRa
 Imports OAS_DriverSDK
 
-Partial Friend Class ClassDriverInterface
+Partial Public Class ClassDriverInterface
 
     Implements IDriverInterface
 

@@ -14,7 +14,7 @@ Imports System.Security.Cryptography
 Imports ZalreZo.Classes
 Imports Azure.Core
 
-Partial Friend Class ClassDriverInterface
+Partial Public Class ClassDriverInterface
     Implements ISerializable
     Implements IDriverInterface
     ''' <summary>

@@ -13,7 +13,7 @@ Imports M2Mqtt.Messages
 ' CLASS: ClassDriverInterface ** Driver Interface for Communication Ports
 ' Handles the drivers for the communication ports that the OAS uses to connect to
 
-<Serializable> Partial Friend Class ClassDriverInterface : Implements System.Runtime.Serialization.ISerializable, IDriverInterface
+<Serializable> Partial Public Class ClassDriverInterface : Implements System.Runtime.Serialization.ISerializable, IDriverInterface
 
     ''' <summary>
     ''' The class implements ISerializable, so its own GetObjectData and serialization constructor

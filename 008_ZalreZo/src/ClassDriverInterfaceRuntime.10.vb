@@ -15,7 +15,7 @@ Partial Public Class ClassDriverInterfaceRuntime
     Private Sub New()
         ' The constructor is Private, so only code inside this class creates instances. Base-class
         ' setup runs first, then every field below gets its default.
-        MyBase.New()
+        MyBase.New(New String() {}, New Object() {})
 
         m_LogDetails = True
 

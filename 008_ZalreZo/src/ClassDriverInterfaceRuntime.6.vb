@@ -20,9 +20,10 @@ Partial Public Class ClassDriverInterfaceRuntime
     '******************************************************************************************************
 
     Public Sub New(ByVal PropertyNames() As String, ByVal Values() As Object)
-        ' Every field gets its default here, before SetProperties runs at the end with the given
-        ' names and values. Any property missing from those arrays keeps the value assigned below.
+        ' The base configuration takes the given names and values first; every runtime field then
+        ' gets its default here, before the configuration's property set is applied at the end.
         ' A default moved after that call would overwrite the value passed in.
+        MyBase.New(PropertyNames, Values)
         m_LogDetails = True
         spBConvert = New SparkplugBLibrary.convert()
         m_SystemError02 = False
@@ -663,8 +664,8 @@ Partial Public Class ClassDriverInterfaceRuntime
         m_SchemaProblemsLogged = New HashSet(Of String)(StringComparer.Ordinal)
         ' Also stays Nothing after the constructor, unlike the collections created just above it.
         m_SnowflakeReportedMap = Nothing
-        ' Initialize with the values from PropertyNames/Values
-        SetProperties(PropertyNames, Values)
+        ' Initialize with the values from PropertyNames/Values, as the base configuration holds them
+        ApplyPropertySet(GetPropertySet())
     End Sub
 
 End Class
