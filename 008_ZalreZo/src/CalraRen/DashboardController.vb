@@ -48,7 +48,7 @@ Namespace CalraRen
                 If session Is Nothing OrElse Not UIEngine.ConfigSecurity.HasDashAccess(session) Then
                     Return New UnauthorizedResult
                 End If
-                Return New ObjectResult(DashboardControllerCore.ResetDashboardConfig(session, True))
+                Return New ObjectResult(UIEngine.ConfigStore.ResetDashboardConfig(session, True))
             Finally
                 _configLock.ExitWriteLock()
             End Try
@@ -165,7 +165,7 @@ Namespace CalraRen
                 If session Is Nothing Then Return New UnauthorizedResult()
                 ' Group properties are read with the session's stored credentials while holding
                 ' the shared read lock.
-                Return DashboardControllerCore.GetGroupProperties(session.Username, session.CryptPassword, True, "", networknode, ldc)
+                Return UsersControllerCore.GetGroupProperties(session.Username, session.CryptPassword, True, "", networknode, ldc)
             Finally
                 _configLock.ExitReadLock()
             End Try
