@@ -1,3 +1,4 @@
+Imports Microsoft.AspNetCore.Mvc
 Imports Microsoft.AspNetCore.StaticFiles
 Imports Newtonsoft.Json.Linq
 
@@ -28,6 +29,32 @@ Friend NotInheritable Class DashboardControllerCore
         If project Is Nothing Then Return Nothing
         If String.IsNullOrEmpty(scr) Then Return TryCast(project, JObject)
         Return TryCast(UIEngine.ConfigUtils.locateScreen(project, scr), JObject)
+    End Function
+
+    ''' <summary>
+    ''' Replaces the dashboard configuration with an imported one (DashAdmin only). With
+    ''' retainProjects the current projects whose id the import does not hold are kept after the
+    ''' imported ones; a project of the same id is replaced by the imported one. An import without
+    ''' a projects array is refused.
+    ''' </summary>
+    Friend Shared Async Function ImportConfig(ByVal session As WebRESTSession, ByVal config As JObject, ByVal retainProjects As Boolean) As Task(Of IActionResult)
+        If UIEngine.ConfigSecurity.DashAccessLevel(session) <> UIEngine.ConfigSecurity.DashboardAccessLevel.DashAdmin Then Return New UnauthorizedResult()
+        Dim imported As JArray = TryCast(config?("projects"), JArray)
+        If imported Is Nothing Then Return New BadRequestObjectResult("The imported configuration has no projects.")
+
+        If retainProjects Then
+            Dim ids As New HashSet(Of String)(imported.Select(Function(p) If(p("id")?.Value(Of String)(), "")))
+            Dim current As JArray = TryCast(UIEngine.ConfigStore.GetRawConfig(session)("projects"), JArray)
+            If current IsNot Nothing Then
+                For Each project As JToken In current
+                    If Not ids.Contains(If(project("id")?.Value(Of String)(), "")) Then imported.Add(project.DeepClone())
+                Next
+            End If
+        End If
+
+        Await UIEngine.ConfigStore.UpdateDashConfig(session, config)
+        Dim result As New Messages.Response With {.status = "OK", .messages = New List(Of String) From {"Config Imported"}, .data = config}
+        Return New ObjectResult(result)
     End Function
 
     ''' <summary>
