@@ -21,19 +21,7 @@ namespace NormeTra.UaServer
     public partial class ServerManager : SessionServerBase, IServerMethods, IServerConfigurationMethods, Model.ITraceObjectMethods
     {
         #region RequestServerStateChangeData Class
-        /// <summary>
-        /// Stores data for calling RequestServerStateChange.
-        /// </summary>
-        private class RequestServerStateChangeData
-        {
-            /// <summary>
-            /// Created once per shutdown or restart request and passed to the shutdown timer as its
-            /// state object.
-            /// </summary>
-            public bool Restart;
-            public ServerState State;
-            public DateTime EstimatedReturnTime;
-        }
+        // RequestServerStateChangeData: built once, from ServerManager_VerifyAndModifyMonitoedItem.cs (the same fields).
         #endregion
 
         #region Private Methods

@@ -1053,26 +1053,7 @@ namespace NormeTra.UaServer
         }
 
         #region AsyncOperation
-        /// <summary>
-        /// Tracks the progress of an async operation which may span many NodeManagers.
-        /// </summary>
-        private class BrowseAsyncRequestData : AsyncRequestData
-        {
-            /// <summary>
-            /// The request.
-            /// </summary>
-            public BrowseRequest Request;
-
-            /// <summary>
-            /// The results.
-            /// </summary>
-            public BrowseResultCollection Results;
-
-            /// <summary>
-            /// The number of continuation points used.
-            /// </summary>
-            public int ContinuationPointCount;
-        }
+        // BrowseAsyncRequestData: built once, from ServerManager.15.cs (the fuller copy, with DiagnosticInfos).
         #endregion
         #endregion
     }

@@ -308,10 +308,10 @@ namespace NormeTra.UaServer
         }
         #endregion
         #region Public Properties
-        private Range m_PasswordLength;
+        private NormeTra.UaBase.Range m_PasswordLength;
 
         [UaInstanceDeclaration(NamespaceUri= "http://opcfoundation.org/UA/")]
-        public Range PasswordLength {
+        public NormeTra.UaBase.Range PasswordLength {
             get { return m_PasswordLength; }
             set { this.SetField(ref m_PasswordLength, value, nameof(this.PasswordLength)); }
         }

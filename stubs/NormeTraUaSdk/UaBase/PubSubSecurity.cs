@@ -52,7 +52,6 @@ namespace NormeTra.UaBase
 
     public interface IPubSubSecurityGroup
     {
-        string SecurityPolicyUri { get; }
         PubSubSecurityKey GetGoodSecurityKey();
         PubSubSecurityKey GetSecurityKey(uint securityTokenId);
         Task StartAsync();

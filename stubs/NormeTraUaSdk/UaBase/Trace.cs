@@ -70,5 +70,30 @@ namespace NormeTra.UaBase
         public static void EndDataBlock(TraceBlock block) { if (block != null) Write(TraceLevel.Data, null, block.Text.ToString(), null); }
     }
 
-    public class TraceStackModuleInfo : ITraceModuleInfo { public string Name => "NormeTra.Stack"; }
+    /// <summary>Base of the trace modules; its statics trace under the base name, as TraceBase does for a module.</summary>
+    public class TraceModuleInfo : ITraceModuleInfo
+    {
+        public string Name { get; protected set; } = "NormeTra";
+        public static bool IncludeError => TraceBase<TraceModuleInfo>.IncludeError;
+        public static bool IncludeWarning => TraceBase<TraceModuleInfo>.IncludeWarning;
+        public static bool IncludeSystemInfo => TraceBase<TraceModuleInfo>.IncludeSystemInfo;
+        public static bool IncludeInfo => TraceBase<TraceModuleInfo>.IncludeInfo;
+        public static bool IncludeInterfaceCall => TraceBase<TraceModuleInfo>.IncludeInterfaceCall;
+        public static bool IncludeData => TraceBase<TraceModuleInfo>.IncludeData;
+        public static bool IncludeProgramFlow => TraceBase<TraceModuleInfo>.IncludeProgramFlow;
+        public static void Error(string format, params object[] args) => TraceBase<TraceModuleInfo>.Error(format, args);
+        public static void Error(Exception e, string format, params object[] args) => TraceBase<TraceModuleInfo>.Error(e, format, args);
+        public static void Warning(string format, params object[] args) => TraceBase<TraceModuleInfo>.Warning(format, args);
+        public static void Warning(Exception e, string format, params object[] args) => TraceBase<TraceModuleInfo>.Warning(e, format, args);
+        public static void SystemInfo(string format, params object[] args) => TraceBase<TraceModuleInfo>.SystemInfo(format, args);
+        public static void Info(string format, params object[] args) => TraceBase<TraceModuleInfo>.Info(format, args);
+        public static void InterfaceCall(string format, params object[] args) => TraceBase<TraceModuleInfo>.InterfaceCall(format, args);
+        public static void ProgramFlow(string format, params object[] args) => TraceBase<TraceModuleInfo>.ProgramFlow(format, args);
+        public static void Data(string format, params object[] args) => TraceBase<TraceModuleInfo>.Data(format, args);
+        public static TraceBlock StartDataBlock() => TraceBase<TraceModuleInfo>.StartDataBlock();
+        public static void Data(TraceBlock block, string format, params object[] args) => TraceBase<TraceModuleInfo>.Data(block, format, args);
+        public static void EndDataBlock(TraceBlock block) => TraceBase<TraceModuleInfo>.EndDataBlock(block);
+    }
+
+    public class TraceStackModuleInfo : TraceModuleInfo { public TraceStackModuleInfo() { Name = "NormeTra.Stack"; } }
 }

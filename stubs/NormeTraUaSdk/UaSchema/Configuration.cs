@@ -14,7 +14,7 @@ namespace NormeTra.UaSchema
         string ApplicationUri { get; }
         string ProductName { get; }
         string ProductUri { get; }
-        ApplicationType ApplicationType { get; }
+        NormeTra.UaBase.ApplicationType ApplicationType { get; }
         CertificateIdentifier ApplicationCertificate { get; }
         CertificateStoreIdentifier TrustedCertificateStore { get; }
         CertificateStoreIdentifier IssuerCertificateStore { get; }
@@ -27,13 +27,13 @@ namespace NormeTra.UaSchema
         SessionSettings SessionSettings { get; }
     }
 
-    public class ConfigurationInMemory : IConfiguration
+    public partial class ConfigurationInMemory : IConfiguration
     {
         public string ApplicationName { get; set; }
         public string ApplicationUri { get; set; }
         public string ProductName { get; set; }
         public string ProductUri { get; set; }
-        public ApplicationType ApplicationType { get; set; }
+        public NormeTra.UaBase.ApplicationType ApplicationType { get; set; }
         public CertificateIdentifier ApplicationCertificate { get; set; }
         public CertificateStoreIdentifier TrustedCertificateStore { get; set; }
         public CertificateStoreIdentifier IssuerCertificateStore { get; set; }

@@ -1,0 +1,162 @@
+// Stand-in for the server part of the OPC UA SDK's configuration schema (NormeTra.UaSchema):
+// base addresses, security profiles, server, user identity, subscription, history and redundancy
+// settings, installation settings and the configuration extensions a server application keeps.
+using System;
+using System.Collections.Generic;
+
+namespace NormeTra.UaSchema
+{
+
+    public class ListOfBaseAddresses : List<string> { }
+
+    public class SecurityProfile
+    {
+        public string ProfileUri { get; set; }
+        public bool Enabled { get; set; } = true;
+    }
+
+    public class ListOfSecurityProfiles : List<SecurityProfile> { }
+
+    public class DiscoveryRegistrationSettings
+    {
+        public bool Enabled { get; set; }
+        public string Url { get; set; }
+        public int RegistrationInterval { get; set; } = 30000;
+        public bool DisableRegisterServer2 { get; set; }
+    }
+
+    public class UserManagementSettings
+    {
+        public string FilePath { get; set; }
+        public uint MaxUsers { get; set; }
+        public uint MinPasswordLength { get; set; }
+        public uint MaxPasswordLength { get; set; }
+        public uint PasswordOptions { get; set; }
+        public string PasswordRestrictions { get; set; }
+        public bool DisableOnlineConfiguration { get; set; }
+    }
+
+    public class UserIdentitySettings
+    {
+        public bool EnableAnonymous { get; set; } = true;
+        public bool EnableUserName { get; set; }
+        public bool EnableCertificate { get; set; }
+        public bool DisableUserCertificateTrustListOnlineConfiguration { get; set; }
+        public UserManagementSettings UserManagement { get; set; }
+    }
+
+    public class RedundancyCapabilities
+    {
+        public NormeTra.UaBase.RedundancySupport RedundancySupport { get; set; }
+        public string[] AlternativeServerList { get; set; }
+    }
+
+    public class HistoryCapabilities
+    {
+        public bool AccessHistoryDataCapability { get; set; }
+        public bool AccessHistoryEventsCapability { get; set; }
+        public uint MaxReturnDataValues { get; set; }
+        public uint MaxReturnEventValues { get; set; }
+        public bool InsertDataCapability { get; set; }
+        public bool ReplaceDataCapability { get; set; }
+        public bool UpdateDataCapability { get; set; }
+        public bool DeleteRawCapability { get; set; }
+        public bool DeleteAtTimeCapability { get; set; }
+        public bool InsertEventCapability { get; set; }
+        public bool ReplaceEventCapability { get; set; }
+        public bool UpdateEventCapability { get; set; }
+        public bool DeleteEventCapability { get; set; }
+        public bool InsertAnnotationCapability { get; set; }
+        public bool ServerTimestampSupported { get; set; }
+    }
+
+    public class ServerSettings
+    {
+        public string ProductUri { get; set; }
+        public string ProductName { get; set; }
+        public string ManufacturerName { get; set; }
+        public string SoftwareVersion { get; set; }
+        public string BuildNumber { get; set; }
+        public DateTime BuildDate { get; set; }
+        public bool IsAuditActivated { get; set; }
+        public string[] AvailableLocaleIds { get; set; }
+        public string[] AvailableServerProfiles { get; set; }
+        public string[] Capabilities { get; set; }
+        public uint[] SupportedPollingIntervals { get; set; }
+        public bool DisableUseLeafCertificateOnlyForSignature { get; set; }
+        public bool AllowDepreciatedPolicies { get; set; }
+        public DiscoveryRegistrationSettings DiscoveryRegistration { get; set; }
+        public string RoleConfigurationsFilePath { get; set; }
+        public RedundancyCapabilities RedundancyCapabilities { get; set; }
+        public HistoryCapabilities HistoryCapabilities { get; set; }
+        public UserIdentitySettings UserIdentity { get; set; }
+        public bool DisableNodeManagementServices { get; set; }
+        public bool DisableQueryServices { get; set; }
+    }
+
+    public class SubscriptionSettings
+    {
+        public uint MaxSubscriptionCount { get; set; } = 1000;
+        public uint MaxNotificationsPerPublish { get; set; } = 10000;
+        public uint MinPublishingInterval { get; set; } = 50;
+        public uint MaxPublishingInterval { get; set; } = 3600000;
+        public uint MaxMonitoredItemCount { get; set; }
+    }
+
+    public class SessionLimitSettings
+    {
+        public uint MaxSessionCount { get; set; } = 100;
+        public uint MaxSessionTimeout { get; set; } = 3600000;
+        public uint MinSessionTimeout { get; set; } = 10000;
+    }
+
+    public class InstallationSettings
+    {
+        public bool GenerateCertificateIfNone { get; set; }
+        public bool DeleteCertificateOnUninstall { get; set; }
+    }
+
+    /// <summary>Who may access a node (from a NodeSet file): user and group names with their access.</summary>
+    public class NodeAccessInfo
+    {
+        public NodeAccessEntry[] User { get; set; }
+        public NodeAccessEntry[] Group { get; set; }
+        public uint Others { get; set; }
+    }
+
+    public class NodeAccessEntry
+    {
+        public string Name { get; set; }
+        public uint AccessMask { get; set; }
+    }
+
+    public partial class ConfigurationInMemory
+    {
+        private readonly Dictionary<Type, object> m_extensions = new Dictionary<Type, object>();
+
+        public ListOfBaseAddresses BaseAddresses { get; set; }
+        public ListOfSecurityProfiles SecurityProfiles { get; set; }
+        public ServerSettings ServerSettings { get => Get<ServerSettings>(); set => Set(value, null); }
+        public SubscriptionSettings SubscriptionSettings { get => Get<SubscriptionSettings>(); set => Set(value, null); }
+
+        /// <summary>Stores a configuration extension (one per type); the name is kept for files that name their extensions.</summary>
+        public void Set<T>(T extension, string name) where T : class
+        {
+            lock (m_extensions)
+            {
+                if (extension == null) m_extensions.Remove(typeof(T));
+                else m_extensions[typeof(T)] = extension;
+            }
+        }
+
+        public T Get<T>() where T : class
+        {
+            lock (m_extensions) return m_extensions.TryGetValue(typeof(T), out var value) ? (T)value : null;
+        }
+    }
+}
+
+namespace NormeTra.UaBase
+{
+    public enum RedundancySupport { None = 0, Cold = 1, Warm = 2, Hot = 3, Transparent = 4, HotAndMirrored = 5 }
+}

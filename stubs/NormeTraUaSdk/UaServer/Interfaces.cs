@@ -1,0 +1,45 @@
+// Stand-in declarations for the remaining OPC UA SDK server types that the server classes name:
+// the PubSub runtime interfaces, user, role and certificate interfaces, and the standard models
+// the generated model library would provide (members as the callers use them).
+using System;
+using System.Collections.Generic;
+using NormeTra.UaBase;
+
+namespace NormeTra.UaServer
+{
+    public interface IDataSetMessageSink { }
+    public interface IDataSetMessageSource { }
+    public interface IPubSubConnection { }
+    public interface IPubSubConnectionProvider { }
+    public interface IWriterGroup { }
+    public interface IReaderGroup { }
+    public interface IPubSubElement { }
+    public interface IDataSetWriter { }
+    public interface IDataSetReader { }
+    public interface IWriterGroupMethods { }
+    public interface IWriterGroupAsyncMethods { }
+    public interface IUserManager { }
+    public interface IUserManagementMethods { }
+    public interface IUserManagementAsyncMethods { }
+    public interface ITrustListMethods { }
+    public interface INodeAccessInfo { }
+    public interface INodeAccessInfoFactory { }
+    public interface IDefinitionHelper { }
+    public interface IModelMapper { }
+    public interface IRolePermissions { }
+    public interface IStructureDefinitionSettings { NodeId BinaryEncodingId { get; } NodeId XmlEncodingId { get; } StructureFieldDataSettingsCollection Fields { get; } DataTypeNode DataTypeNode { get; set; } }
+    public interface IEnumDefinitionSettings { EnumFieldCollection Fields { get; } }
+    public interface IDataTypeDefinitionSettings { }
+    [Flags] public enum PubSubDataTypeFlags { None = 0, IncludeChildren = 1, IncludePersistOnlyData = 2, PubSubBackup = 4 }
+    public enum ReducedPubSubState { Disabled = 0, Paused = 1, Enabled = 2 }
+    public enum PubSubElementState { Stopped = 0, Starting = 1, Started = 2, Paused = 3, Restarting = 4, StartError = 5 }
+    [Flags] public enum FileAccessModes { None = 0, Read = 1, Write = 2, EraseExisting = 4, Append = 8, Erase = 4 }
+    [Flags] public enum NodeMetadataMask { None = 0, NodeClass = 1, BrowseName = 2, DisplayName = 4, TypeDefinition = 8, DataType = 16, All = 31 }
+}
+namespace NormeTra.UaBase
+{
+    public interface IScopeMapper { }
+    public interface ICertificateValidator { }
+    public interface ICertificateStore { }
+    [Flags] public enum PermissionTypeDataType : uint { None = 0, Browse = 1, ReadRolePermissions = 2, WriteAttribute = 4, WriteRolePermissions = 8, WriteHistorizing = 16, Read = 32, Write = 64, ReadHistory = 128, InsertHistory = 256, ModifyHistory = 512, DeleteHistory = 1024, ReceiveEvents = 2048, Call = 4096, AddReference = 8192, RemoveReference = 16384, DeleteNode = 32768, AddNode = 65536 }
+}

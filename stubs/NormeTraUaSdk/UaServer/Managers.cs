@@ -1,0 +1,507 @@
+// Stand-in for the OPC UA SDK server's managers that part 010 creates but does not hold:
+// RootNodeManager (routes every node operation to the node manager of the node's namespace),
+// SubscriptionManager and the server Subscription, FilterManager (event filters), AggregateManager,
+// NotifierManager, CrossReferenceManager and the ServerInternalClient (the server's calls to its
+// own address space), with the condition model base and the generic data type definitions.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading;
+using System.Threading.Tasks;
+using NormeTra.UaBase;
+
+namespace NormeTra.UaServer
+{
+    /// <summary>Routes each node operation to the node manager that owns the node's namespace.</summary>
+    public class RootNodeManager : IDisposable
+    {
+        private readonly ServerManager m_server;
+        private readonly List<INodeManager> m_nodeManagers = new List<INodeManager>();
+        private readonly Dictionary<ushort, INodeManager> m_byNamespace = new Dictionary<ushort, INodeManager>();
+        private readonly Dictionary<NodeId, List<INodeManager>> m_notifierManagers = new Dictionary<NodeId, List<INodeManager>>();
+        private readonly object m_lock = new object();
+
+        public RootNodeManager(ServerManager server) { m_server = server; }
+
+        public ServerManager Server => m_server;
+
+        /// <summary>The node manager of namespace 0 (the server's own address space).</summary>
+        public BaseNodeManager CoreNodeManager { get; private set; }
+
+        public void Startup()
+        {
+            CoreNodeManager = new CoreNodeManager(m_server);
+            CoreNodeManager.Startup();
+        }
+
+        /// <summary>Registers the node manager for the namespace (added to the server's table if new); returns its index.</summary>
+        public ushort AddNodeManager(string namespaceUri, INodeManager nodeManager)
+        {
+            lock (m_lock)
+            {
+                var table = m_server.NamespaceUris;
+                int index = table.GetIndex(namespaceUri);
+                if (index < 0) { table.Add(namespaceUri); index = table.Count - 1; }
+                AddNodeManager(nodeManager, (ushort)index);
+                return (ushort)index;
+            }
+        }
+
+        public void Shutdown()
+        {
+            INodeManager[] managers;
+            lock (m_lock) managers = m_nodeManagers.ToArray();
+            foreach (var manager in managers.Reverse()) manager.Shutdown();
+        }
+
+        /// <summary>Adds a node manager for the namespaces given (a later one takes a namespace over).</summary>
+        public void AddNodeManager(INodeManager nodeManager, params ushort[] namespaceIndexes)
+        {
+            lock (m_lock)
+            {
+                if (!m_nodeManagers.Contains(nodeManager)) m_nodeManagers.Add(nodeManager);
+                foreach (var index in namespaceIndexes ?? new ushort[0]) m_byNamespace[index] = nodeManager;
+            }
+        }
+
+        public void RemoveNodeManager(INodeManager nodeManager)
+        {
+            lock (m_lock)
+            {
+                m_nodeManagers.Remove(nodeManager);
+                foreach (var key in m_byNamespace.Where(p => p.Value == nodeManager).Select(p => p.Key).ToList()) m_byNamespace.Remove(key);
+            }
+        }
+
+        /// <summary>The node managers in the order they were added.</summary>
+        public INodeManager FindNodeManager(int index) { lock (m_lock) return index >= 0 && index < m_nodeManagers.Count ? m_nodeManagers[index] : null; }
+
+        public INodeManager GetNodeManager(NodeId nodeId)
+        {
+            if (nodeId == null) return null;
+            lock (m_lock) return m_byNamespace.TryGetValue(nodeId.NamespaceIndex, out var manager) ? manager : null;
+        }
+
+        public StatusCode GetNodeHandle(RequestContext context, NodeId nodeId, uint attributeId, out NodeAttributeHandle handle)
+        {
+            handle = null;
+            var manager = GetNodeManager(nodeId);
+            return manager == null ? StatusCodes.BadNodeIdUnknown : manager.GetNodeHandle(context, nodeId, attributeId, out handle);
+        }
+
+        public StatusCode GetBrowseHandle(RequestContext context, ViewHandle view, NodeId nodeId, out BrowseHandle handle)
+        {
+            handle = null;
+            var manager = GetNodeManager(nodeId);
+            return manager == null ? StatusCodes.BadNodeIdUnknown : manager.GetBrowseHandle(context, view, nodeId, out handle);
+        }
+
+        public StatusCode GetViewHandle(RequestContext context, ViewDescription view, out ViewHandle handle)
+        {
+            handle = null;
+            if (view == null || NodeId.IsNull(view.ViewId)) return StatusCodes.Good;
+            var manager = GetNodeManager(view.ViewId);
+            return manager == null ? StatusCodes.BadViewIdUnknown : manager.GetViewHandle(context, view, out handle);
+        }
+
+        public StatusCode GetNotifierHandle(RequestContext context, NodeId nodeId, out NotifierHandle handle)
+        {
+            handle = null;
+            var manager = GetNodeManager(nodeId);
+            return manager == null ? StatusCodes.BadNodeIdUnknown : manager.GetNotifierHandle(context, nodeId, out handle);
+        }
+
+        public StatusCode GetMethodHandle(RequestContext context, NodeId objectId, NodeId methodId, out MethodHandle handle)
+        {
+            handle = null;
+            var manager = GetNodeManager(objectId);
+            return manager == null ? StatusCodes.BadNodeIdUnknown : manager.GetMethodHandle(context, objectId, methodId, out handle);
+        }
+
+        public StatusCode GetHistoryDataHandle(RequestContext context, NodeId variableId, out HistoryDataHandle handle)
+        {
+            handle = null;
+            var manager = GetNodeManager(variableId);
+            return manager == null ? StatusCodes.BadNodeIdUnknown : manager.GetHistoryDataHandle(context, variableId, out handle);
+        }
+
+        public StatusCode GetHistoryEventHandle(RequestContext context, NodeId notifierId, out HistoryEventHandle handle)
+        {
+            handle = null;
+            var manager = GetNodeManager(notifierId);
+            return manager == null ? StatusCodes.BadNodeIdUnknown : manager.GetHistoryEventHandle(context, notifierId, out handle);
+        }
+
+        public void SessionOpened(Session session) { foreach (var m in Managers()) m.SessionOpened(session); }
+        public void SessionActivated(Session session) { foreach (var m in Managers()) m.SessionActivated(session); }
+        public void SessionClosed(Session session) { foreach (var m in Managers()) m.SessionClosed(session); }
+
+        private INodeManager[] Managers() { lock (m_lock) return m_nodeManagers.ToArray(); }
+
+        private BaseNodeManager Owner(NodeId nodeId) => GetNodeManager(nodeId) as BaseNodeManager ?? throw new StatusException(StatusCodes.BadNodeIdUnknown);
+
+        public ModelHandle LinkModelToNode(NodeId rootId, object instance, object syncLock = null, IModelMapper mapper = null, double minimumSamplingInterval = 1000, bool useValuesFromAddressspace = false)
+            => Owner(rootId).LinkModelToNode(rootId, instance, syncLock, mapper, minimumSamplingInterval, useValuesFromAddressspace);
+
+        public StatusCode AddReference(RequestContext context, NodeId sourceId, NodeId referenceTypeId, bool isInverse, ExpandedNodeId targetId, bool addBidirectional)
+            => Owner(sourceId).AddReference(context, sourceId, referenceTypeId, isInverse, targetId, addBidirectional);
+
+        public StatusCode DeleteReference(RequestContext context, NodeId sourceId, NodeId referenceTypeId, bool isInverse, ExpandedNodeId targetId, bool deleteBidirectional)
+            => Owner(sourceId).DeleteReference(context, sourceId, referenceTypeId, isInverse, targetId, deleteBidirectional);
+
+        public StatusCode AddNode(RequestContext context, AddNodeSettings settings, out NodeId nodeId)
+        {
+            nodeId = null;
+            var target = settings?.RequestedNodeId != null && !NodeId.IsNull(settings.RequestedNodeId) ? settings.RequestedNodeId : settings?.ParentNodeId;
+            var manager = GetNodeManager(target) as BaseNodeManager;
+            return manager == null ? StatusCodes.BadNodeIdUnknown : manager.AddNode(context, settings, out nodeId);
+        }
+
+        public StatusCode DeleteNode(RequestContext context, NodeId nodeId, bool deleteChildren)
+        {
+            var manager = GetNodeManager(nodeId) as BaseNodeManager;
+            return manager == null ? StatusCodes.BadNodeIdUnknown : manager.DeleteNode(context, nodeId, deleteChildren);
+        }
+
+        /// <summary>Tells the node manager of the parent notifier that a node manager has event sources below it.</summary>
+        public void AddNotifier(NodeId parentId, INodeManager nodeManager)
+        {
+            lock (m_lock)
+            {
+                if (!m_notifierManagers.TryGetValue(parentId, out var list)) m_notifierManagers[parentId] = list = new List<INodeManager>();
+                if (!list.Contains(nodeManager)) list.Add(nodeManager);
+            }
+        }
+
+        /// <summary>Reports an event to the node managers (to the notifier's, or the Server object's).</summary>
+        public void ReportEvent(NodeId notifierId, GenericEvent e)
+        {
+            var manager = (notifierId == null ? CoreNodeManager : GetNodeManager(notifierId) as BaseNodeManager) ?? CoreNodeManager;
+            manager?.ReportEvent(notifierId ?? ObjectIds.Server, e);
+        }
+
+        public void Dispose()
+        {
+            foreach (var m in Managers()) (m as IDisposable)?.Dispose();
+            lock (m_lock) { m_nodeManagers.Clear(); m_byNamespace.Clear(); }
+        }
+    }
+
+    /// <summary>The node manager of namespace 0: the server's own standard nodes.</summary>
+    public class CoreNodeManager : BaseNodeManager
+    {
+        public CoreNodeManager(ServerManager server) : base(server, Namespaces.OpcUa) { }
+    }
+
+    public class SubscriptionLimits
+    {
+        public SubscriptionLimits() { }
+        public SubscriptionLimits(ApplicationInstanceBase application) { }
+        public int MaxSubscriptionCount { get; set; } = 1000;
+        public int MaxSubscriptionsPerSession { get; set; } = 100;
+        public double MinPublishingInterval { get; set; } = 50;
+        public double MaxPublishingInterval { get; set; } = 3600000;
+        public uint MaxNotificationsPerPublish { get; set; } = 10000;
+        public uint MaxMonitoredItemsPerSubscription { get; set; } = 100000;
+    }
+
+    public class SubscriptionManager : IDisposable
+    {
+        private readonly ServerManager m_server;
+        private readonly SubscriptionLimits m_limits;
+        public SubscriptionManager(ServerManager server, SubscriptionLimits limits) { m_server = server; m_limits = limits; }
+        public void Startup() { }
+        public void Shutdown() { }
+        public void Dispose() { }
+    }
+
+    public class Subscription
+    {
+    }
+
+    /// <summary>Keeps the event fields (by browse path) that event filters select.</summary>
+    public class FilterManager
+    {
+        private readonly ServerManager m_server;
+        private readonly Dictionary<string, int> m_handles = new Dictionary<string, int>();
+        private readonly List<string> m_paths = new List<string> { null };
+        public FilterManager(ServerManager server) { m_server = server; }
+
+        /// <summary>A handle (from 1) for the field's browse path; the same path gives the same handle.</summary>
+        public int CreateFieldHandle(string browsePath)
+        {
+            lock (m_handles)
+            {
+                if (!m_handles.TryGetValue(browsePath, out int handle)) { handle = m_paths.Count; m_paths.Add(browsePath); m_handles[browsePath] = handle; }
+                return handle;
+            }
+        }
+
+        public string GetFieldPath(int handle) { lock (m_handles) return handle > 0 && handle < m_paths.Count ? m_paths[handle] : null; }
+
+        /// <summary>Every known field is kept on the events (a filter selects from them when it reads).</summary>
+        public bool IsSubscribed(int fieldHandle) => fieldHandle > 0;
+    }
+
+    public class AggregateConfiguration : ICloneable
+    {
+        public bool UseServerCapabilitiesDefaults { get; set; }
+        public bool TreatUncertainAsBad { get; set; }
+        public byte PercentDataBad { get; set; } = 100;
+        public byte PercentDataGood { get; set; } = 100;
+        public bool UseSlopedExtrapolation { get; set; }
+        public object Clone() => MemberwiseClone();
+    }
+
+    public class AggregateManager : IDisposable
+    {
+        private readonly ServerManager m_server;
+        public AggregateManager(ServerManager server) { m_server = server; }
+        public void Dispose() { }
+    }
+
+    public class NotifierManager
+    {
+        private readonly ServerManager m_server;
+        private readonly INodeManager m_nodeManager;
+        private readonly INotifierManagerCallback m_callback;
+        public NotifierManager(ServerManager server, INodeManager nodeManager, INotifierManagerCallback callback) { m_server = server; m_nodeManager = nodeManager; m_callback = callback; }
+    }
+
+    public class CrossReferenceManager
+    {
+        private readonly ServerManager m_server;
+        private readonly INodeManager m_nodeManager;
+        public CrossReferenceManager(ServerManager server, INodeManager nodeManager) { m_server = server; m_nodeManager = nodeManager; }
+    }
+
+    public class ServerInternalClient
+    {
+        private readonly ServerManager m_server;
+        public ServerInternalClient(ServerManager server) { m_server = server; }
+    }
+
+    public class EventMonitoredItem
+    {
+    }
+
+    /// <summary>An instance of ConditionType: its state, and the event that reports it.</summary>
+    [UaTypeDefinition(NodeId = 2782, NamespaceUri = Namespaces.OpcUa)]
+    public class ConditionModel : BaseEventModel, ICondition, IMethodDispatcher
+    {
+        public ConditionModel() : this(null) { }
+        public ConditionModel(ConditionModel template, DummyArgument dummy = null) : base(template)
+        {
+            if (template != null)
+            {
+                ConditionName = template.ConditionName; BranchId = template.BranchId; Retain = template.Retain; Quality = template.Quality;
+                LastSeverity = template.LastSeverity; Comment = template.Comment; ClientUserId = template.ClientUserId;
+                EnabledState = template.EnabledState != null ? new TwoStateVariableModel(template.EnabledState) : null;
+            }
+            if (EnabledState == null) EnabledState = new TwoStateVariableModel();
+        }
+
+        [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public string ConditionName { get; set; }
+        [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public NodeId BranchId { get; set; }
+        [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public bool Retain { get; set; }
+        [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public TwoStateVariableModel EnabledState { get; set; }
+        [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public StatusCode Quality { get; set; }
+        [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public ushort LastSeverity { get; set; }
+        [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public LocalizedText Comment { get; set; }
+        [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public string ClientUserId { get; set; }
+        public IConditionMethods ConditionMethods { get; set; }
+
+        public bool IsEnabled => EnabledState != null && EnabledState.Id;
+
+        /// <summary>Sets the state a new condition starts in (enabled, not retained).</summary>
+        protected virtual void Initialize()
+        {
+            if (EnabledState == null) EnabledState = new TwoStateVariableModel();
+            EnabledState.Id = true;
+            EnabledState.Value = new LocalizedText("Enabled");
+            UpdateRetain();
+        }
+
+        public virtual void ActivateModel(RequestContext context) => Initialize();
+
+        public virtual void UpdateEnabledEffectiveDisplayName()
+        {
+            EnabledState.EffectiveTransitionTime = Time;
+        }
+
+        /// <summary>A condition is retained while it is enabled; subtypes add their states.</summary>
+        public virtual void UpdateRetain() => Retain = IsEnabled;
+
+        public void Enable() => SetEnabled(true);
+        public void Disable() => SetEnabled(false);
+
+        private void SetEnabled(bool enabled)
+        {
+            if (EnabledState.Id == enabled) throw new StatusException(enabled ? StatusCodes.BadConditionAlreadyEnabled : StatusCodes.BadConditionAlreadyDisabled);
+            EnabledState.Id = enabled;
+            EnabledState.Value = new LocalizedText(enabled ? "Enabled" : "Disabled");
+            EnabledState.TransitionTime = DateTime.UtcNow;
+            Time = DateTime.UtcNow;
+            UpdateEnabledEffectiveDisplayName();
+            UpdateRetain();
+        }
+
+        public void AddComment(byte[] eventId, LocalizedText comment, string clientUserId)
+        {
+            if (!IsEnabled) throw new StatusException(StatusCodes.BadConditionDisabled);
+            Comment = comment; ClientUserId = clientUserId; Time = DateTime.UtcNow;
+        }
+
+        /// <summary>Writes the condition's fields into the event.</summary>
+        public virtual void UpdateEvent(GenericEvent e)
+        {
+            e.Set(BrowseNames.ConditionName, new Variant(ConditionName));
+            e.Set(BrowseNames.BranchId, new Variant(BranchId));
+            e.Set(BrowseNames.Retain, new Variant(Retain));
+            e.Set("EnabledState", new Variant(EnabledState?.Value));
+            e.Set(e.ToPath("EnabledState", "Id"), new Variant(IsEnabled));
+            e.Set("Quality", new Variant(Quality));
+            e.Set("LastSeverity", new Variant(LastSeverity));
+            e.Set("Comment", new Variant(Comment));
+            e.Set("ClientUserId", new Variant(ClientUserId));
+        }
+
+        /// <summary>A new event for the condition's current state (EventId and Time made new where asked).</summary>
+        public GenericEvent CreateEvent(FilterManager manager, bool autoGenerateEventIdAndTime)
+        {
+            if (autoGenerateEventIdAndTime) { EventId = Guid.NewGuid().ToByteArray(); Time = DateTime.UtcNow; }
+            var e = new GenericEvent(manager);
+            e.Initialize(EventId, EventType ?? ObjectTypeIds.ConditionType, SourceNode, SourceName, (EventSeverity)Severity, Message);
+            e.Time = Time;
+            UpdateEvent(e);
+            return e;
+        }
+
+        GenericEvent ICondition.CreateEvent(FilterManager manager, bool autoGenerateEventIdAndTime) => CreateEvent(manager, autoGenerateEventIdAndTime);
+
+        public virtual CallMethodEventHandler GetMethodDispatcher(RequestContext context, NodeId objectId, NodeId methodId) => DispatchMethod;
+        public virtual CallAsyncMethodEventHandler GetAsyncMethodDispatcher(RequestContext context, NodeId objectId, NodeId methodId) => null;
+
+        public virtual StatusCode DispatchMethod(RequestContext context, MethodHandle methodHandle, IList<Variant> inputArguments, List<StatusCode> inputArgumentResults, List<Variant> outputArguments)
+        {
+            var methods = ConditionMethods;
+            if (methods == null) return StatusCodes.BadNotImplemented;
+            var id = methodHandle.MethodDeclarationId ?? methodHandle.MethodId;
+            if (id == MethodIds.ConditionType_Enable) return methods.Enable(context, this);
+            if (id == MethodIds.ConditionType_Disable) return methods.Disable(context, this);
+            if (id == MethodIds.ConditionType_AddComment)
+                return methods.AddComment(context, this, inputArguments.Count > 0 ? inputArguments[0].Value as byte[] : null, inputArguments.Count > 1 ? inputArguments[1].Value as LocalizedText : null);
+            return StatusCodes.BadMethodInvalid;
+        }
+
+        public virtual Task<CallMethodResult> DispatchMethodAsync(RequestContext context, MethodHandle methodHandle, IList<Variant> inputArguments)
+        {
+            var results = new List<StatusCode>(); var outputs = new List<Variant>();
+            var status = DispatchMethod(context, methodHandle, inputArguments, results, outputs);
+            return Task.FromResult(new CallMethodResult { StatusCode = status, InputArgumentResults = new StatusCodeCollection(results), OutputArguments = new VariantCollection(outputs) });
+        }
+    }
+
+    public class DialogConditionModel : ConditionModel
+    {
+        public DialogConditionModel() : this(null) { }
+        public DialogConditionModel(DialogConditionModel template, DummyArgument dummy = null) : base(template) { }
+    }
+
+    public class TrustListOutOfDateAlarmModel : BaseEventModel
+    {
+        public TrustListOutOfDateAlarmModel() : this(null) { }
+        public TrustListOutOfDateAlarmModel(TrustListOutOfDateAlarmModel template, DummyArgument dummy = null) : base(template) { }
+    }
+
+    public class CertificateExpirationAlarmModel : BaseEventModel
+    {
+        public CertificateExpirationAlarmModel() : this(null) { }
+        public CertificateExpirationAlarmModel(CertificateExpirationAlarmModel template, DummyArgument dummy = null) : base(template) { }
+    }
+
+    public class AddressSpaceFileModel : FileModel
+    {
+        public AddressSpaceFileModel() : this(null) { }
+        public AddressSpaceFileModel(AddressSpaceFileModel template, DummyArgument dummy = null) : base(template) { }
+    }
+
+    public class ModificationInfo
+    {
+        public DateTime ModificationTime { get; set; }
+        public HistoryUpdateType UpdateType { get; set; }
+        public string UserName { get; set; }
+    }
+
+    public enum HistoryUpdateType { Insert = 1, Replace = 2, Update = 3, Delete = 4 }
+
+    public class GenericDataTypeDefinition { }
+    public class GenericSimpleDataTypeDefinition : GenericDataTypeDefinition
+    {
+        public GenericSimpleDataTypeDefinition(QualifiedName name, NodeId dataTypeId, BuiltInType builtInType) { Name = name; DataTypeId = dataTypeId; BuiltInType = builtInType; }
+        public QualifiedName Name { get; private set; }
+        public NodeId DataTypeId { get; private set; }
+        public BuiltInType BuiltInType { get; private set; }
+    }
+    public class GenericStructuredDataTypeDefinition : GenericDataTypeDefinition { }
+    public class GenericEnumerationDataTypeDefinition : GenericDataTypeDefinition { }
+    public class GenericOptionSetDataTypeDefinition : GenericDataTypeDefinition
+    {
+        public enum Length { Int32 = 0, UInt16, UInt32, UInt64, OptionSet }
+        public GenericOptionSetDataTypeDefinition(Length length) { OptionSetLength = length; }
+        public Length OptionSetLength { get; private set; }
+    }
+    public class StructureFieldDataSettingsCollection : List<StructureField> { }
+
+    public class SchemaBuilder
+    {
+        public SchemaBuilder(string namespaceUri, string namespaceUriForSchema) { NamespaceUri = namespaceUri; NamespaceUriForSchema = namespaceUriForSchema; }
+        public string NamespaceUri { get; private set; }
+        public string NamespaceUriForSchema { get; private set; }
+    }
+
+    public class PathBuilder { }
+
+    /// <summary>A browse name with its namespace as a URI, independent of any namespace table.</summary>
+    public class AbsoluteName
+    {
+        public AbsoluteName(string namespaceUri, string name) { NamespaceUri = namespaceUri; Name = name; }
+        public string NamespaceUri { get; private set; }
+        public string Name { get; private set; }
+
+        private static ushort IndexOf(NamespaceTable table, string uri)
+        {
+            int index = table.GetIndex(uri ?? Namespaces.OpcUa);
+            if (index < 0) throw new StatusException(StatusCodes.BadNodeIdUnknown, "The namespace {0} is not known.", uri);
+            return (ushort)index;
+        }
+
+        public static QualifiedName[] ToQualifiedNames(IList<AbsoluteName> names, NamespaceTable namespaceUris)
+            => (names ?? new AbsoluteName[0]).Select(n => new QualifiedName(n.Name, IndexOf(namespaceUris, n.NamespaceUri))).ToArray();
+
+        /// <summary>Parses "/1:A/2:B", whose namespace indexes refer to pathNamespaces, into names of the server's table.</summary>
+        public static QualifiedName[] ToQualifiedNames(string browsePath, StringTable pathNamespaces, NamespaceTable namespaceUris)
+        {
+            var result = new List<QualifiedName>();
+            foreach (var name in QualifiedPath.Parse(browsePath))
+            {
+                string uri = pathNamespaces != null && name.NamespaceIndex < pathNamespaces.Count ? pathNamespaces[name.NamespaceIndex] : namespaceUris.GetString(name.NamespaceIndex);
+                result.Add(new QualifiedName(name.Name, IndexOf(namespaceUris, uri)));
+            }
+            return result.ToArray();
+        }
+    }
+
+    public class StateMachineEventArgs<TState, TTransition> : EventArgs
+    {
+        public StateMachineEventArgs(TState oldState, TState newState, TTransition transition) { OldState = oldState; NewState = newState; Transition = transition; }
+        public TState OldState { get; private set; }
+        public TState NewState { get; private set; }
+        public TTransition Transition { get; private set; }
+    }
+
+    public class UANodeSet { }
+    public class UABinaryFileDataType { }
+
+    public class SecurityProvider { }
+}

@@ -1,0 +1,159 @@
+// Stand-in for the OPC UA SDK's model layer base: the attributes that map a model class to an
+// OPC UA type and its instance declarations (UaTypeDefinition, UaInstanceDeclaration,
+// UaReference, UaAutoNodeVersion), DummyArgument, and the model base classes BaseObjectModel,
+// BaseVariableModel and BaseDataVariableModel(<T>) that the generated models derive from.
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using NormeTra.UaServer;
+
+namespace NormeTra.UaBase
+{
+    /// <summary>Marks a model class with the OPC UA type (NodeId in NamespaceUri) it stands for.</summary>
+    [AttributeUsage(AttributeTargets.Class | AttributeTargets.Interface, Inherited = false)]
+    public sealed class UaTypeDefinitionAttribute : Attribute
+    {
+        public uint NodeId { get; set; }
+        public string NodeIdString { get; set; }
+        public string NamespaceUri { get; set; }
+    }
+
+    /// <summary>Marks a model property as an instance declaration of the type (by BrowseName, default the property name), its Value, or one of the node's attributes.</summary>
+    [AttributeUsage(AttributeTargets.Property | AttributeTargets.Field, Inherited = true)]
+    public sealed class UaInstanceDeclarationAttribute : Attribute
+    {
+        public string BrowseName { get; set; }
+        public string NamespaceUri { get; set; }
+        public bool IsValue { get; set; }
+        public bool IsAttribute { get; set; }
+        public uint AttributeId { get; set; }
+        public uint ModellingRule { get; set; }
+    }
+
+    /// <summary>Marks a model property that follows a reference (of ReferenceTypeId, forward unless IsInverse) instead of a hierarchical child.</summary>
+    [AttributeUsage(AttributeTargets.Property | AttributeTargets.Field, Inherited = true)]
+    public sealed class UaReferenceAttribute : Attribute
+    {
+        public uint ReferenceTypeId { get; set; }
+        public string NamespaceUri { get; set; }
+        public bool IsInverse { get; set; }
+    }
+
+    /// <summary>Marks a model whose NodeVersion property the server keeps up to date.</summary>
+    [AttributeUsage(AttributeTargets.Class | AttributeTargets.Property, Inherited = true)]
+    public sealed class UaAutoNodeVersionAttribute : Attribute { }
+
+    /// <summary>The optional second argument of the generated copy constructors; it tells them apart from the type's other constructors.</summary>
+    public sealed class DummyArgument { }
+}
+
+namespace NormeTra.UaServer
+{
+    public class PropertyChangeRequestedEventArgs : EventArgs
+    {
+        private object m_value;
+        public PropertyChangeRequestedEventArgs(string propertyName, object value) { PropertyName = propertyName; m_value = value; }
+        public string PropertyName { get; private set; }
+        /// <summary>The requested value; a handler that sets it replaces what is stored.</summary>
+        public object Value { get => m_value; set { m_value = value; IsValueReplaced = true; } }
+        public bool IsValueReplaced { get; private set; }
+        /// <summary>Bad: the change is refused; uncertain: stored, then reported.</summary>
+        public StatusCode StatusCode { get; set; }
+    }
+
+    public class StatusCodeChangedEventArgs : EventArgs
+    {
+        public StatusCodeChangedEventArgs(string propertyName) { PropertyName = propertyName; }
+        public string PropertyName { get; private set; }
+    }
+
+    /// <summary>An instance of BaseObjectType or a subtype, as a .NET object.</summary>
+    [UaTypeDefinition(NodeId = 58, NamespaceUri = Namespaces.OpcUa)]
+    public class BaseObjectModel : ModelControllerBase
+    {
+        public BaseObjectModel() : this(null) { }
+        public BaseObjectModel(BaseObjectModel template, DummyArgument dummy = null)
+        {
+            if (template != null)
+            {
+                NodeId = template.NodeId; BrowseName = template.BrowseName; DisplayName = template.DisplayName;
+                Description = template.Description; EventNotifier = template.EventNotifier;
+            }
+        }
+
+        [UaInstanceDeclaration(AttributeId = Attributes.NodeId, IsAttribute = true)]
+        public NodeId NodeId { get; set; }
+        [UaInstanceDeclaration(AttributeId = Attributes.BrowseName, IsAttribute = true)]
+        public QualifiedName BrowseName { get; set; }
+        [UaInstanceDeclaration(AttributeId = Attributes.DisplayName, IsAttribute = true)]
+        public LocalizedText DisplayName { get; set; }
+        [UaInstanceDeclaration(AttributeId = Attributes.Description, IsAttribute = true)]
+        public LocalizedText Description { get; set; }
+        [UaInstanceDeclaration(AttributeId = Attributes.EventNotifier, IsAttribute = true)]
+        public byte EventNotifier { get; set; }
+    }
+
+    /// <summary>An instance of BaseVariableType or a subtype: its value and the variable attributes.</summary>
+    [UaTypeDefinition(NodeId = 62, NamespaceUri = Namespaces.OpcUa)]
+    public class BaseVariableModel : ModelControllerBase
+    {
+        private object m_value;
+        public BaseVariableModel() : this(null) { }
+        public BaseVariableModel(BaseVariableModel template, DummyArgument dummy = null)
+        {
+            if (template != null)
+            {
+                m_value = template.m_value; NodeId = template.NodeId; BrowseName = template.BrowseName; DisplayName = template.DisplayName;
+                DataType = template.DataType; ValueRank = template.ValueRank; ArrayDimensions = template.ArrayDimensions;
+                AccessLevel = template.AccessLevel; Timestamp = template.Timestamp; StatusCode = template.StatusCode;
+            }
+        }
+
+        [UaInstanceDeclaration(IsValue = true)]
+        public object Value { get => m_value; set => SetField(ref m_value, value, nameof(Value)); }
+        public NodeId NodeId { get; set; }
+        public QualifiedName BrowseName { get; set; }
+        public LocalizedText DisplayName { get; set; }
+        public LocalizedText Description { get; set; }
+        public NodeId DataType { get; set; }
+        public int ValueRank { get; set; } = ValueRanks.Scalar;
+        public uint[] ArrayDimensions { get; set; }
+        public byte AccessLevel { get; set; } = AccessLevels.CurrentRead;
+        public DateTime Timestamp { get; set; }
+        public StatusCode StatusCode { get; set; }
+    }
+
+    [UaTypeDefinition(NodeId = 63, NamespaceUri = Namespaces.OpcUa)]
+    public class BaseDataVariableModel : BaseVariableModel
+    {
+        public BaseDataVariableModel() : this(null) { }
+        public BaseDataVariableModel(BaseDataVariableModel template, DummyArgument dummy = null) : base(template) { }
+    }
+
+    [UaTypeDefinition(NodeId = 63, NamespaceUri = Namespaces.OpcUa)]
+    public class BaseDataVariableModel<T> : BaseDataVariableModel
+    {
+        public BaseDataVariableModel() : this(null) { }
+        public BaseDataVariableModel(BaseDataVariableModel<T> template, DummyArgument dummy = null) : base(template) { }
+
+        [UaInstanceDeclaration(IsValue = true)]
+        public new T Value
+        {
+            get { object v = base.Value; return v == null ? default(T) : (T)v; }
+            set { base.Value = value; }
+        }
+    }
+
+    [UaTypeDefinition(NodeId = 68, NamespaceUri = Namespaces.OpcUa)]
+    public class PropertyModel<T> : BaseVariableModel
+    {
+        public PropertyModel() : this(null) { }
+        public PropertyModel(PropertyModel<T> template, DummyArgument dummy = null) : base(template) { }
+        [UaInstanceDeclaration(IsValue = true)]
+        public new T Value
+        {
+            get { object v = base.Value; return v == null ? default(T) : (T)v; }
+            set { base.Value = value; }
+        }
+    }
+}

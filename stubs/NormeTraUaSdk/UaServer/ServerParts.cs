@@ -1,0 +1,284 @@
+// Stand-in for further OPC UA SDK server parts the server classes name: the event object
+// (GenericEvent, EventData), the condition model base, PubSub data set messages, the message
+// context, role configuration files, certificate groups, node metadata, history continuation
+// points and the PubSub diagnostics event arguments.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Xml.Serialization;
+using NormeTra.UaBase;
+
+namespace NormeTra.UaServer
+{
+    /// <summary>An event as the server reports it: its fields by browse path, read by event filters.</summary>
+    public class GenericEvent
+    {
+        private readonly Dictionary<string, Variant> m_fields = new Dictionary<string, Variant>();
+        public GenericEvent(FilterManager manager) { Manager = manager; }
+        public FilterManager Manager { get; private set; }
+
+        public static string ToPath(params QualifiedName[] browsePath) => string.Join("/", browsePath.Select(b => b?.ToString()));
+        public static string ToPath(IEnumerable<QualifiedName> browsePath) => string.Join("/", browsePath.Select(b => b?.ToString()));
+        public string ToPath(params string[] browseNames) => string.Join("/", browseNames);
+
+        /// <summary>Sets a field by the handle the filter manager gave its browse path.</summary>
+        public void Set(int fieldHandle, Variant value) => Set(Manager?.GetFieldPath(fieldHandle) ?? fieldHandle.ToString(), value);
+
+        public void Set(string browsePath, Variant value) { lock (m_fields) m_fields[browsePath ?? ""] = value; }
+        public void Set(QualifiedName browseName, Variant value) => Set(ToPath(browseName), value);
+        public void Set(IEnumerable<QualifiedName> browsePath, Variant value) => Set(ToPath(browsePath), value);
+        public Variant Get(string browsePath) { lock (m_fields) return m_fields.TryGetValue(browsePath ?? "", out var v) ? v : Variant.Null; }
+        public Variant Get(QualifiedName browseName) => Get(ToPath(browseName));
+
+        public byte[] EventId { get => Get(BrowseNames.EventId).Value as byte[]; set => Set(BrowseNames.EventId, new Variant(value)); }
+        public NodeId EventType { get => Get(BrowseNames.EventType).Value as NodeId; set => Set(BrowseNames.EventType, new Variant(value)); }
+        public NodeId SourceNode { get => Get(BrowseNames.SourceNode).Value as NodeId; set => Set(BrowseNames.SourceNode, new Variant(value)); }
+        public string SourceName { get => Get(BrowseNames.SourceName).Value as string; set => Set(BrowseNames.SourceName, new Variant(value)); }
+        public DateTime Time { get { var v = Get(BrowseNames.Time).Value; return v is DateTime d ? d : DateTime.MinValue; } set => Set(BrowseNames.Time, new Variant(value)); }
+        public LocalizedText Message { get => Get(BrowseNames.Message).Value as LocalizedText; set => Set(BrowseNames.Message, new Variant(value)); }
+        public ushort Severity { get { var v = Get(BrowseNames.Severity).Value; return v is ushort s ? s : (ushort)0; } set => Set(BrowseNames.Severity, new Variant(value)); }
+
+        /// <summary>Sets the EventId and times that every event carries.</summary>
+        public void Initialize(byte[] eventId, NodeId eventType, NodeId sourceNode, string sourceName, EventSeverity severity, LocalizedText message)
+        {
+            EventId = eventId ?? Guid.NewGuid().ToByteArray(); EventType = eventType; SourceNode = sourceNode; SourceName = sourceName;
+            Severity = (ushort)severity; Message = message; Time = DateTime.UtcNow; Set(BrowseNames.ReceiveTime, new Variant(DateTime.UtcNow));
+        }
+    }
+
+    /// <summary>The fields an event monitored item takes from one event.</summary>
+    public class EventData
+    {
+        public EventData() { }
+        public EventData(IList<Variant> fields) { EventFields = new List<Variant>(fields); }
+        public List<Variant> EventFields { get; set; } = new List<Variant>();
+        public NodeId ConditionId { get; set; }
+        public bool IsRefresh { get; set; }
+    }
+
+    /// <summary>The browse names of the standard event fields.</summary>
+    public static class BrowseNames
+    {
+        public const string EventId = "EventId", EventType = "EventType", SourceNode = "SourceNode", SourceName = "SourceName", Time = "Time",
+            ReceiveTime = "ReceiveTime", Message = "Message", Severity = "Severity", Retain = "Retain", ConditionName = "ConditionName", BranchId = "BranchId";
+    }
+
+    /// <summary>A PubSub data set message as a writer produces it and a reader consumes it.</summary>
+    public abstract class DataSetMessage
+    {
+        public ushort DataSetWriterId { get; set; }
+        public uint SequenceNumber { get; set; }
+        public DateTime Timestamp { get; set; }
+        public StatusCode Status { get; set; }
+        public ConfigurationVersionDataType MetaDataVersion { get; set; }
+
+        public static uint SequenceNumberToUInt(object sequenceNumber) => sequenceNumber == null ? 0u : Convert.ToUInt32(sequenceNumber);
+
+        public class DataKeyFrame : DataSetMessage { public DataValue[] Fields { get; set; } }
+        public class DataDeltaFrame : DataSetMessage { public Dictionary<int, DataValue> Fields { get; set; } = new Dictionary<int, DataValue>(); public int FieldCount { get; set; } }
+        public class Event : DataSetMessage { public Variant[] Fields { get; set; } }
+        public class KeepAlive : DataSetMessage { }
+    }
+
+    public class PubSubElementDiagnosticsEventArgs : EventArgs { public StatusCode Status { get; set; } public string Message { get; set; } }
+    public class PubSubConnectionDiagnosticsEventArgs : PubSubElementDiagnosticsEventArgs { }
+    public class WriterGroupDiagnosticsEventArgs : PubSubElementDiagnosticsEventArgs { }
+    public class ReaderGroupDiagnosticsEventArgs : PubSubElementDiagnosticsEventArgs { }
+    public class DataSetWriterDiagnosticsEventArgs : PubSubElementDiagnosticsEventArgs { }
+    public class DataSetReaderDiagnosticsEventArgs : PubSubElementDiagnosticsEventArgs { }
+
+    /// <summary>What a node manager is asked about a node (class, names, type, data type).</summary>
+    public class NodeMetadata
+    {
+        public NodeId NodeId { get; set; }
+        public NodeClass NodeClass { get; set; }
+        public QualifiedName BrowseName { get; set; }
+        public LocalizedText DisplayName { get; set; }
+        public ExpandedNodeId TypeDefinition { get; set; }
+        public NodeId DataType { get; set; }
+        public StatusCode StatusCode { get; set; }
+    }
+
+    /// <summary>How a node manager answers an attribute of a node (in memory, or through a handle of the application).</summary>
+    public class NodeAttributeConfiguration
+    {
+        public uint HandleType { get; set; }
+        public object HandleData { get; set; }
+    }
+
+    public class HistoryDataReadRawContinuationPoint : HistoryContinuationPoint { public IHistoryDataEnumerator Reader { get; set; } }
+    public class HistoryDataReadProcessedContinuationPoint : HistoryContinuationPoint { public IHistoryDataEnumerator Reader { get; set; } public object Calculator { get; set; } }
+    public class HistoryDataReadAtTimeContinuationPoint : HistoryContinuationPoint { public IHistoryDataEnumerator Reader { get; set; } public int Index { get; set; } }
+
+    /// <summary>A group of certificates the server trusts (store locations and certificate types).</summary>
+    public class CertificateGroup
+    {
+        public string Name { get; set; }
+        public NodeId Id { get; set; }
+        public string TrustedStoreLocation { get; set; }
+        public string IssuersStoreLocation { get; set; }
+        public string RejectedStoreLocation { get; set; }
+        public List<CertificateType> CertificateTypes { get; set; } = new List<CertificateType>();
+
+        public class CertificateType
+        {
+            public NodeId Id { get; set; }
+            public string StorePath { get; set; }
+            public string SubjectName { get; set; }
+        }
+    }
+}
+
+namespace NormeTra.UaServer
+{
+    /// <summary>A role of the role configuration file: its identities, applications and endpoints.</summary>
+    public class RoleType
+    {
+        public string Name { get; set; }
+        public string NodeId { get; set; }
+        public bool CustomConfiguration { get; set; }
+        public bool DisableOnlineConfiguration { get; set; }
+        public bool IgnorePermissions { get; set; }
+        public bool ApplicationsMode { get; set; }
+        public bool EndpointsMode { get; set; }
+        public IdentityMappingRuleType[] Identities { get; set; }
+        public string[] Applications { get; set; }
+        public EndpointType[] Endpoints { get; set; }
+        public IdentityMappingRuleType[] GetIdentities() => Identities ?? new IdentityMappingRuleType[0];
+        public EndpointType[] GetEndpoints() => Endpoints ?? new EndpointType[0];
+        public void SetIdentities(IEnumerable<IdentityMappingRuleType> identities) => Identities = identities?.ToArray();
+        public void SetEndpoints(IEnumerable<EndpointType> endpoints) => Endpoints = endpoints?.ToArray();
+    }
+
+    /// <summary>The role configuration file's content.</summary>
+    public class RoleConfigurations
+    {
+        public string[] NamespaceTable { get; set; }
+        public RoleType[] Roles { get; set; }
+        public bool EnableOnlineConfiguration { get; set; }
+        public uint MaxIdentitiesPerRole { get; set; }
+        public uint MaxApplicationsPerRole { get; set; }
+        public uint MaxEndpointsPerRole { get; set; }
+        [XmlIgnore] public string FilePath { get; set; }
+    }
+
+}
+
+namespace NormeTra.UaServer.RoleConfiguration
+{
+    /// <summary>Reads and writes the role configuration file (XML).</summary>
+    public static class RoleConfigurationHandler
+    {
+        public static RoleConfigurations Load(string file)
+        {
+            using (var stream = File.OpenRead(file))
+            {
+                var result = (RoleConfigurations)new XmlSerializer(typeof(RoleConfigurations)).Deserialize(stream);
+                result.FilePath = file;
+                return result;
+            }
+        }
+
+        public static void Save(RoleConfigurations configurations)
+        {
+            if (string.IsNullOrEmpty(configurations?.FilePath)) throw new InvalidOperationException("The role configuration has no file.");
+            using (var stream = File.Create(configurations.FilePath)) new XmlSerializer(typeof(RoleConfigurations)).Serialize(stream, configurations);
+        }
+    }
+}
+
+namespace NormeTra.UaServer.UserManagement
+{
+    /// <summary>A user of the server's user management.</summary>
+    public class UserConfiguration
+    {
+        public string UserName { get; set; }
+        public string PasswordHash { get; set; }
+        public uint UserConfigurationMask { get; set; }
+        public string Description { get; set; }
+        public NodeId[] RoleIds { get; set; }
+    }
+}
+
+namespace NormeTra.UaBase.Security
+{
+    /// <summary>Raised when a certificate fails validation; Accept lets it pass.</summary>
+    public class CertificateValidationEventArgs : EventArgs
+    {
+        public CertificateValidationEventArgs(ICertificate certificate, StatusCode error) { Certificate = certificate; Error = error; }
+        public ICertificate Certificate { get; private set; }
+        public StatusCode Error { get; private set; }
+        public string Thumbprint => Certificate?.Thumbprint;
+        public bool Accept { get; set; }
+        public bool AcceptAll { get; set; }
+    }
+}
+
+namespace NormeTra.UaBase
+{
+    public static class NamespaceUris { public const string OpcUa = Namespaces.OpcUa; }
+
+    public class CertificateValidationEventArgs : Security.CertificateValidationEventArgs
+    {
+        public CertificateValidationEventArgs(ICertificate certificate, StatusCode error) : base(certificate, error) { }
+        public StatusCode StatusCode => Error;
+    }
+
+    /// <summary>The limits and tables a message is encoded and decoded with.</summary>
+    public class MessageContext
+    {
+        public MessageContext() { }
+        public MessageContext(MessageContext template)
+        {
+            if (template == null) return;
+            NamespaceUris = template.NamespaceUris; ServerUris = template.ServerUris; MaxArrayLength = template.MaxArrayLength;
+            MaxStringLength = template.MaxStringLength; MaxByteStringLength = template.MaxByteStringLength; MaxMessageSize = template.MaxMessageSize;
+        }
+        public NamespaceTable NamespaceUris { get; set; } = new NamespaceTable();
+        public StringTable ServerUris { get; set; } = new StringTable();
+        public int MaxArrayLength { get; set; } = 65535;
+        public int MaxStringLength { get; set; } = 1048576;
+        public int MaxByteStringLength { get; set; } = 1048576;
+        public int MaxMessageSize { get; set; } = 4194304;
+    }
+
+    /// <summary>A list that tells whether it was changed since it was made.</summary>
+    public class TrackedObjectList<T> : List<T>
+    {
+        public TrackedObjectList() { }
+        public TrackedObjectList(IEnumerable<T> items) : base(items) { }
+        public bool IsChanged { get; set; }
+    }
+
+    public struct Uuid : IEquatable<Uuid>
+    {
+        private readonly Guid m_guid;
+        public Uuid(Guid guid) { m_guid = guid; }
+        public Uuid(string text) { m_guid = new Guid(text); }
+        public static readonly Uuid Empty = new Uuid(Guid.Empty);
+        public static implicit operator Guid(Uuid u) => u.m_guid;
+        public static implicit operator Uuid(Guid g) => new Uuid(g);
+        public bool Equals(Uuid other) => m_guid == other.m_guid;
+        public override bool Equals(object obj) => obj is Uuid u && Equals(u);
+        public override int GetHashCode() => m_guid.GetHashCode();
+        public override string ToString() => m_guid.ToString();
+    }
+
+    /// <summary>A multi-dimensional array as a variant carries it: the elements in row order and the dimensions.</summary>
+    public class Matrix : ICloneable
+    {
+        public Matrix(Array elements, BuiltInType builtInType, params int[] dimensions) { Elements = elements; BuiltInType = builtInType; Dimensions = dimensions; }
+        public Array Elements { get; private set; }
+        public BuiltInType BuiltInType { get; private set; }
+        public int[] Dimensions { get; private set; }
+        public object Clone() => new Matrix((Array)Elements?.Clone(), BuiltInType, (int[])Dimensions?.Clone());
+    }
+
+    public class AnnotationDataType { public string Message { get; set; } public string UserName { get; set; } public DateTime AnnotationTime { get; set; } }
+    public class QuantityDimension { public sbyte MassExponent { get; set; } public sbyte LengthExponent { get; set; } public sbyte TimeExponent { get; set; } public sbyte ElectricCurrentExponent { get; set; } public sbyte AmountOfSubstanceExponent { get; set; } public sbyte LuminousIntensityExponent { get; set; } public sbyte AbsoluteTemperatureExponent { get; set; } public sbyte DimensionlessExponent { get; set; } }
+    public class PriorityMappingEntryType { public string MappingUri { get; set; } public string PriorityLabel { get; set; } public byte PriorityValue_PCP { get; set; } public uint PriorityValue_DSCP { get; set; } }
+    public class LldpManagementAddressTxPortType { public uint AddressSubtype { get; set; } public string ManAddress { get; set; } public bool TxEnable { get; set; } public uint AddrLen { get; set; } public uint IfSubtype { get; set; } public uint IfId { get; set; } }
+    public class LldpManagementAddressType { public uint AddressSubtype { get; set; } public string Address { get; set; } public uint IfSubtype { get; set; } public uint IfId { get; set; } }
+    public class LldpTlvType { public uint TlvType { get; set; } public byte[] TlvInfo { get; set; } }
+}

@@ -1,0 +1,206 @@
+// Stand-in for the OPC UA SDK's monitoring and history structures, continuation points and the
+// small interfaces and delegates of the server framework (user access, type table, views,
+// session and subscription events) that the server's own classes implement or raise.
+using System;
+using System.Collections.Generic;
+using NormeTra.UaServer;
+
+namespace NormeTra.UaBase
+{
+    public class MonitoringParameters
+    {
+        public uint ClientHandle { get; set; }
+        public double SamplingInterval { get; set; }
+        public ExtensionObject Filter { get; set; }
+        public uint QueueSize { get; set; }
+        public bool DiscardOldest { get; set; } = true;
+    }
+
+    public class MonitoredItemCreateRequest
+    {
+        public ReadValueId ItemToMonitor { get; set; } = new ReadValueId();
+        public MonitoringMode MonitoringMode { get; set; } = MonitoringMode.Reporting;
+        public MonitoringParameters RequestedParameters { get; set; } = new MonitoringParameters();
+    }
+
+    public class MonitoredItemModifyRequest
+    {
+        public uint MonitoredItemId { get; set; }
+        public MonitoringParameters RequestedParameters { get; set; } = new MonitoringParameters();
+    }
+
+    public class MonitoredItemCreateResult
+    {
+        public StatusCode StatusCode { get; set; }
+        public uint MonitoredItemId { get; set; }
+        public double RevisedSamplingInterval { get; set; }
+        public uint RevisedQueueSize { get; set; }
+        public ExtensionObject FilterResult { get; set; }
+    }
+
+    public class MonitoredItemModifyResult
+    {
+        public StatusCode StatusCode { get; set; }
+        public double RevisedSamplingInterval { get; set; }
+        public uint RevisedQueueSize { get; set; }
+        public ExtensionObject FilterResult { get; set; }
+    }
+
+    public class MonitoredItemCreateResultCollection : List<MonitoredItemCreateResult>
+    {
+        public MonitoredItemCreateResultCollection() { }
+        public MonitoredItemCreateResultCollection(int capacity) : base(capacity) { }
+    }
+
+    public class MonitoredItemModifyResultCollection : List<MonitoredItemModifyResult>
+    {
+        public MonitoredItemModifyResultCollection() { }
+        public MonitoredItemModifyResultCollection(int capacity) : base(capacity) { }
+    }
+
+    public class SubscriptionAcknowledgement { public uint SubscriptionId { get; set; } public uint SequenceNumber { get; set; } }
+
+    public class NotificationMessage
+    {
+        public uint SequenceNumber { get; set; }
+        public DateTime PublishTime { get; set; }
+        public ExtensionObjectCollection NotificationData { get; set; } = new ExtensionObjectCollection();
+    }
+
+    public class HistoryReadResult
+    {
+        public StatusCode StatusCode { get; set; }
+        public byte[] ContinuationPoint { get; set; }
+        public ExtensionObject HistoryData { get; set; }
+    }
+
+    public class HistoryReadResultCollection : List<HistoryReadResult>
+    {
+        public HistoryReadResultCollection() { }
+        public HistoryReadResultCollection(int capacity) : base(capacity) { }
+    }
+
+    public class HistoryUpdateResult
+    {
+        public StatusCode StatusCode { get; set; }
+        public StatusCodeCollection OperationResults { get; set; } = new StatusCodeCollection();
+        public DiagnosticInfoCollection DiagnosticInfos { get; set; } = new DiagnosticInfoCollection();
+    }
+
+    public class HistoryUpdateResultCollection : List<HistoryUpdateResult>
+    {
+        public HistoryUpdateResultCollection() { }
+        public HistoryUpdateResultCollection(int capacity) : base(capacity) { }
+    }
+
+    public class RolePermissionTypeCollection : List<RolePermissionType>
+    {
+        public RolePermissionTypeCollection() { }
+        public RolePermissionTypeCollection(IEnumerable<RolePermissionType> items) : base(items) { }
+    }
+
+    public class KeyValuePairCollection : List<KeyValuePair>
+    {
+        public KeyValuePairCollection() { }
+        public KeyValuePairCollection(IEnumerable<KeyValuePair> items) : base(items) { }
+    }
+
+    public class PublishedDataSetDataTypeCollection : List<PublishedDataSetDataType> { }
+    public class SecurityGroupDataTypeCollection : List<SecurityGroupDataType> { }
+    public class EnumFieldCollection : List<EnumField> { }
+
+    /// <summary>A node and one of its attributes, as a dictionary key.</summary>
+    public struct NodeAttributeId : IEquatable<NodeAttributeId>
+    {
+        public NodeAttributeId(NodeId nodeId, uint attributeId) { NodeId = nodeId; AttributeId = attributeId; }
+        public NodeId NodeId { get; }
+        public uint AttributeId { get; }
+        public bool Equals(NodeAttributeId other) => AttributeId == other.AttributeId && Equals(NodeId, other.NodeId);
+        public override bool Equals(object obj) => obj is NodeAttributeId o && Equals(o);
+        public override int GetHashCode() => (NodeId?.GetHashCode() ?? 0) * 31 + (int)AttributeId;
+    }
+
+    /// <summary>A relative path of browse names ("/1:Folder/1:Variable"), as the model layer names children.</summary>
+    public class QualifiedPath : List<QualifiedName>
+    {
+        public static readonly QualifiedPath Empty = new QualifiedPath();
+        public QualifiedPath() { }
+        public QualifiedPath(IEnumerable<QualifiedName> names) : base(names) { }
+
+        public static QualifiedPath Parse(string path)
+        {
+            var result = new QualifiedPath();
+            if (string.IsNullOrEmpty(path)) return result;
+            foreach (var part in path.Split(new[] { '/', '.' }, StringSplitOptions.RemoveEmptyEntries)) result.Add(QualifiedName.Parse(part));
+            return result;
+        }
+
+        public QualifiedPath Append(QualifiedName name) { var p = new QualifiedPath(this) { name }; return p; }
+        public override string ToString() => Count == 0 ? "" : "/" + string.Join("/", this);
+        public override bool Equals(object obj) => obj is QualifiedPath p && p.Count == Count && ToString() == p.ToString();
+        public override int GetHashCode() => ToString().GetHashCode();
+    }
+}
+
+namespace NormeTra.UaServer
+{
+    [Flags]
+    public enum UserAccessMask : uint
+    {
+        None = 0, Browse = 1, Read = 2, Write = 4, ReadDataHistory = 8, InsertDataHistory = 16, UpdateDataHistory = 32, DeleteDataHistory = 64,
+        ReadRolePermissions = 128, ModifyRolePermissions = 256, WriteMetadata = 512, Call = 1024, ReceiveEvents = 2048
+    }
+
+    public enum SessionEventReason { Created = 0, Activated = 1, Closing = 2 }
+
+    public delegate void SessionEventHandler(Session session, SessionEventReason reason);
+    public delegate void ImpersonateEventHandler(Session session, ImpersonateEventArgs args);
+    public delegate void IdentityValidationCompletedEventHandler(Session session, ImpersonateEventArgs args);
+    public delegate void ServerStateChangedEventHandler(object sender, ServerStateChangedEventArgs e);
+    public delegate void UntrustedUserCertificateEventHandler(object sender, UntrustedUserCertificateEventArgs e);
+    public delegate void SubscriptionEventHandler(Subscription subscription);
+    public delegate void QueryCompletedEventHandler(QueryHandle queryHandle, object callbackData, List<QueryDataSet> results, StatusCode statusCode, bool doNotBlockThread);
+
+    /// <summary>Decides whether the user of the context may act on a node.</summary>
+    public interface IUserAccessManager
+    {
+        bool HasAccess(RequestContext context, NodeAttributeHandle nodeHandle, UserAccessMask accessMasks);
+        bool HasAccess(RequestContext context, MethodHandle methodHandle);
+        bool HasAccess(RequestContext context, BrowseHandle browseHandle);
+        bool HasAccess(RequestContext context, HistoryDataHandle nodeHandle, UserAccessMask accessMasks);
+        bool HasAccess(RequestContext context, HistoryEventHandle nodeHandle, UserAccessMask accessMasks);
+    }
+
+    public interface ITypeTable
+    {
+        bool IsTypeOf(NodeId subTypeId, NodeId superTypeId);
+        bool IsTypeOf(ExpandedNodeId subTypeId, ExpandedNodeId superTypeId);
+        NodeId FindSuperType(NodeId typeId);
+        bool IsKnown(NodeId typeId);
+    }
+
+    public interface IViewManager { }
+
+    public class HistoryContinuationPoint : ContinuationPoint { }
+    public class QueryContinuationPoint : ContinuationPoint
+    {
+        public QueryHandle QueryHandle { get; set; }
+        public ViewHandle View { get; set; }
+    }
+
+    public class DataMonitoringResult
+    {
+        public StatusCode StatusCode { get; set; }
+        public double RevisedSamplingInterval { get; set; }
+        public uint RevisedQueueSize { get; set; }
+        public ExtensionObject FilterResult { get; set; }
+        public bool SdkMustApplyFilter { get; set; }
+    }
+
+    public class EventMonitoringResult
+    {
+        public StatusCode StatusCode { get; set; }
+        public uint RevisedQueueSize { get; set; }
+        public ExtensionObject FilterResult { get; set; }
+    }
+}

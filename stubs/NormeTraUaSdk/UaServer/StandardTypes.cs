@@ -1,0 +1,603 @@
+// Stand-in for the OPC UA SDK base's generated structures and enumerations of the standard
+// (PubSub configuration, roles, user management, trust lists, diagnostics, LLDP): plain data
+// holders with the fields the specification names.
+using System;
+using System.Collections.Generic;
+
+namespace NormeTra.UaBase
+{
+    public class ConfigurationVersionDataType : ICloneable
+    {
+        public uint MajorVersion { get; set; }
+        public uint MinorVersion { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class KeyValuePair : ICloneable
+    {
+        public QualifiedName Key { get; set; }
+        public Variant Value { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class FieldMetaData : ICloneable
+    {
+        public string Name { get; set; }
+        public LocalizedText Description { get; set; }
+        public DataSetFieldFlags FieldFlags { get; set; }
+        public byte BuiltInType { get; set; }
+        public NodeId DataType { get; set; }
+        public int ValueRank { get; set; }
+        public uint[] ArrayDimensions { get; set; }
+        public uint MaxStringLength { get; set; }
+        public Guid DataSetFieldId { get; set; }
+        public KeyValuePair[] Properties { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class DataTypeSchemaHeader : ICloneable
+    {
+        public string[] Namespaces { get; set; }
+        public StructureDescription[] StructureDataTypes { get; set; }
+        public EnumDescription[] EnumDataTypes { get; set; }
+        public SimpleTypeDescription[] SimpleDataTypes { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class StructureDescription : ICloneable
+    {
+        public NodeId DataTypeId { get; set; }
+        public QualifiedName Name { get; set; }
+        public StructureDefinition StructureDefinition { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class EnumDescription : ICloneable
+    {
+        public NodeId DataTypeId { get; set; }
+        public QualifiedName Name { get; set; }
+        public EnumDefinition EnumDefinition { get; set; }
+        public byte BuiltInType { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class SimpleTypeDescription : ICloneable
+    {
+        public NodeId DataTypeId { get; set; }
+        public QualifiedName Name { get; set; }
+        public NodeId BaseDataType { get; set; }
+        public byte BuiltInType { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class EnumField : EnumValueType
+    {
+        public string Name { get; set; }
+    }
+    public class EnumValueType : ICloneable
+    {
+        public long Value { get; set; }
+        public LocalizedText DisplayName { get; set; }
+        public LocalizedText Description { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class EnumDefinition : DataTypeDefinition
+    {
+        public EnumField[] Fields { get; set; }
+    }
+    public class DataSetMetaDataType : DataTypeSchemaHeader
+    {
+        public string Name { get; set; }
+        public LocalizedText Description { get; set; }
+        public FieldMetaData[] Fields { get; set; }
+        public Guid DataSetClassId { get; set; }
+        public ConfigurationVersionDataType ConfigurationVersion { get; set; }
+    }
+    public class PublishedDataSetDataType : ICloneable
+    {
+        public string Name { get; set; }
+        public string[] DataSetFolder { get; set; }
+        public DataSetMetaDataType DataSetMetaData { get; set; }
+        public KeyValuePair[] ExtensionFields { get; set; }
+        public ExtensionObject DataSetSource { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class PublishedDataSetSourceDataType : ICloneable
+    {
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class PublishedVariableDataType : ICloneable
+    {
+        public NodeId PublishedVariable { get; set; }
+        public uint AttributeId { get; set; }
+        public double SamplingIntervalHint { get; set; }
+        public uint DeadbandType { get; set; }
+        public double DeadbandValue { get; set; }
+        public string IndexRange { get; set; }
+        public Variant SubstituteValue { get; set; }
+        public QualifiedName[] MetaDataProperties { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class PublishedDataItemsDataType : PublishedDataSetSourceDataType
+    {
+        public PublishedVariableDataType[] PublishedData { get; set; }
+    }
+    public class PublishedEventsDataType : PublishedDataSetSourceDataType
+    {
+        public NodeId EventNotifier { get; set; }
+        public SimpleAttributeOperand[] SelectedFields { get; set; }
+        public ContentFilter Filter { get; set; }
+    }
+    public class PublishedDataSetCustomSourceDataType : PublishedDataSetSourceDataType
+    {
+        public bool CyclicDataSet { get; set; }
+    }
+    public class NetworkAddressDataType : ICloneable
+    {
+        public string NetworkInterface { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class NetworkAddressUrlDataType : NetworkAddressDataType
+    {
+        public string Url { get; set; }
+    }
+    public class ConnectionTransportDataType : ICloneable
+    {
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class DatagramConnectionTransportDataType : ConnectionTransportDataType
+    {
+        public ExtensionObject DiscoveryAddress { get; set; }
+    }
+    public class BrokerConnectionTransportDataType : ConnectionTransportDataType
+    {
+        public string ResourceUri { get; set; }
+        public string AuthenticationProfileUri { get; set; }
+    }
+    public class WriterGroupTransportDataType : ICloneable
+    {
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class DatagramWriterGroupTransportDataType : WriterGroupTransportDataType
+    {
+        public byte MessageRepeatCount { get; set; }
+        public double MessageRepeatDelay { get; set; }
+    }
+    public class BrokerWriterGroupTransportDataType : WriterGroupTransportDataType
+    {
+        public string QueueName { get; set; }
+        public string ResourceUri { get; set; }
+        public string AuthenticationProfileUri { get; set; }
+        public BrokerTransportQualityOfService RequestedDeliveryGuarantee { get; set; }
+    }
+    public class WriterGroupMessageDataType : ICloneable
+    {
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class UadpWriterGroupMessageDataType : WriterGroupMessageDataType
+    {
+        public uint GroupVersion { get; set; }
+        public DataSetOrderingType DataSetOrdering { get; set; }
+        public UadpNetworkMessageContentMask NetworkMessageContentMask { get; set; }
+        public double SamplingOffset { get; set; }
+        public double[] PublishingOffset { get; set; }
+    }
+    public class JsonWriterGroupMessageDataType : WriterGroupMessageDataType
+    {
+        public JsonNetworkMessageContentMask NetworkMessageContentMask { get; set; }
+    }
+    public class ReaderGroupTransportDataType : ICloneable
+    {
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class ReaderGroupMessageDataType : ICloneable
+    {
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class DataSetWriterTransportDataType : ICloneable
+    {
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class BrokerDataSetWriterTransportDataType : DataSetWriterTransportDataType
+    {
+        public string QueueName { get; set; }
+        public string ResourceUri { get; set; }
+        public string AuthenticationProfileUri { get; set; }
+        public BrokerTransportQualityOfService RequestedDeliveryGuarantee { get; set; }
+        public string MetaDataQueueName { get; set; }
+        public double MetaDataUpdateTime { get; set; }
+    }
+    public class DataSetWriterMessageDataType : ICloneable
+    {
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class UadpDataSetWriterMessageDataType : DataSetWriterMessageDataType
+    {
+        public UadpDataSetMessageContentMask DataSetMessageContentMask { get; set; }
+        public ushort ConfiguredSize { get; set; }
+        public ushort NetworkMessageNumber { get; set; }
+        public ushort DataSetOffset { get; set; }
+    }
+    public class JsonDataSetWriterMessageDataType : DataSetWriterMessageDataType
+    {
+        public JsonDataSetMessageContentMask DataSetMessageContentMask { get; set; }
+    }
+    public class DataSetReaderTransportDataType : ICloneable
+    {
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class BrokerDataSetReaderTransportDataType : DataSetReaderTransportDataType
+    {
+        public string QueueName { get; set; }
+        public string ResourceUri { get; set; }
+        public string AuthenticationProfileUri { get; set; }
+        public BrokerTransportQualityOfService RequestedDeliveryGuarantee { get; set; }
+        public string MetaDataQueueName { get; set; }
+    }
+    public class DataSetReaderMessageDataType : ICloneable
+    {
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class UadpDataSetReaderMessageDataType : DataSetReaderMessageDataType
+    {
+        public uint GroupVersion { get; set; }
+        public ushort NetworkMessageNumber { get; set; }
+        public ushort DataSetOffset { get; set; }
+        public Guid DataSetClassId { get; set; }
+        public UadpNetworkMessageContentMask NetworkMessageContentMask { get; set; }
+        public UadpDataSetMessageContentMask DataSetMessageContentMask { get; set; }
+        public double PublishingInterval { get; set; }
+        public double ReceiveOffset { get; set; }
+        public double ProcessingOffset { get; set; }
+    }
+    public class JsonDataSetReaderMessageDataType : DataSetReaderMessageDataType
+    {
+        public JsonNetworkMessageContentMask NetworkMessageContentMask { get; set; }
+        public JsonDataSetMessageContentMask DataSetMessageContentMask { get; set; }
+    }
+    public class DataSetWriterDataType : ICloneable
+    {
+        public string Name { get; set; }
+        public bool Enabled { get; set; }
+        public ushort DataSetWriterId { get; set; }
+        public DataSetFieldContentMask DataSetFieldContentMask { get; set; }
+        public uint KeyFrameCount { get; set; }
+        public string DataSetName { get; set; }
+        public KeyValuePair[] DataSetWriterProperties { get; set; }
+        public ExtensionObject TransportSettings { get; set; }
+        public ExtensionObject MessageSettings { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class PubSubGroupDataType : ICloneable
+    {
+        public string Name { get; set; }
+        public bool Enabled { get; set; }
+        public MessageSecurityMode SecurityMode { get; set; }
+        public string SecurityGroupId { get; set; }
+        public EndpointDescription[] SecurityKeyServices { get; set; }
+        public uint MaxNetworkMessageSize { get; set; }
+        public KeyValuePair[] GroupProperties { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class WriterGroupDataType : PubSubGroupDataType
+    {
+        public ushort WriterGroupId { get; set; }
+        public double PublishingInterval { get; set; }
+        public double KeepAliveTime { get; set; }
+        public byte Priority { get; set; }
+        public string[] LocaleIds { get; set; }
+        public string HeaderLayoutUri { get; set; }
+        public ExtensionObject TransportSettings { get; set; }
+        public ExtensionObject MessageSettings { get; set; }
+        public DataSetWriterDataType[] DataSetWriters { get; set; }
+    }
+    public class SubscribedDataSetDataType : ICloneable
+    {
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class TargetVariablesDataType : SubscribedDataSetDataType
+    {
+        public FieldTargetDataType[] TargetVariables { get; set; }
+    }
+    public class SubscribedDataSetMirrorDataType : SubscribedDataSetDataType
+    {
+        public string ParentNodeName { get; set; }
+        public RolePermissionType[] RolePermissions { get; set; }
+    }
+    public class FieldTargetDataType : ICloneable
+    {
+        public Guid DataSetFieldId { get; set; }
+        public string ReceiverIndexRange { get; set; }
+        public NodeId TargetNodeId { get; set; }
+        public uint AttributeId { get; set; }
+        public string WriteIndexRange { get; set; }
+        public OverrideValueHandling OverrideValueHandling { get; set; }
+        public Variant OverrideValue { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class DataSetReaderDataType : ICloneable
+    {
+        public string Name { get; set; }
+        public bool Enabled { get; set; }
+        public Variant PublisherId { get; set; }
+        public ushort WriterGroupId { get; set; }
+        public ushort DataSetWriterId { get; set; }
+        public DataSetMetaDataType DataSetMetaData { get; set; }
+        public DataSetFieldContentMask DataSetFieldContentMask { get; set; }
+        public double MessageReceiveTimeout { get; set; }
+        public uint KeyFrameCount { get; set; }
+        public string HeaderLayoutUri { get; set; }
+        public MessageSecurityMode SecurityMode { get; set; }
+        public string SecurityGroupId { get; set; }
+        public EndpointDescription[] SecurityKeyServices { get; set; }
+        public KeyValuePair[] DataSetReaderProperties { get; set; }
+        public ExtensionObject TransportSettings { get; set; }
+        public ExtensionObject MessageSettings { get; set; }
+        public ExtensionObject SubscribedDataSet { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class ReaderGroupDataType : PubSubGroupDataType
+    {
+        public ExtensionObject TransportSettings { get; set; }
+        public ExtensionObject MessageSettings { get; set; }
+        public DataSetReaderDataType[] DataSetReaders { get; set; }
+    }
+    public class PubSubConnectionDataType : ICloneable
+    {
+        public string Name { get; set; }
+        public bool Enabled { get; set; }
+        public Variant PublisherId { get; set; }
+        public string TransportProfileUri { get; set; }
+        public ExtensionObject Address { get; set; }
+        public KeyValuePair[] ConnectionProperties { get; set; }
+        public ExtensionObject TransportSettings { get; set; }
+        public WriterGroupDataType[] WriterGroups { get; set; }
+        public ReaderGroupDataType[] ReaderGroups { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class StandaloneSubscribedDataSetDataType : ICloneable
+    {
+        public string Name { get; set; }
+        public string[] DataSetFolder { get; set; }
+        public DataSetMetaDataType DataSetMetaData { get; set; }
+        public ExtensionObject SubscribedDataSet { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class SecurityGroupDataType : ICloneable
+    {
+        public string Name { get; set; }
+        public string[] SecurityGroupFolder { get; set; }
+        public double KeyLifetime { get; set; }
+        public string SecurityPolicyUri { get; set; }
+        public uint MaxFutureKeyCount { get; set; }
+        public uint MaxPastKeyCount { get; set; }
+        public string SecurityGroupId { get; set; }
+        public RolePermissionType[] RolePermissions { get; set; }
+        public KeyValuePair[] GroupProperties { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class PubSubKeyPushTargetDataType : ICloneable
+    {
+        public string ApplicationUri { get; set; }
+        public string[] PushTargetFolder { get; set; }
+        public string EndpointUrl { get; set; }
+        public string SecurityPolicyUri { get; set; }
+        public UserTokenPolicy UserTokenType { get; set; }
+        public ushort RequestedKeyCount { get; set; }
+        public double RetryInterval { get; set; }
+        public KeyValuePair[] PushTargetProperties { get; set; }
+        public string[] SecurityGroups { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class PubSubConfigurationDataType : ICloneable
+    {
+        public PublishedDataSetDataType[] PublishedDataSets { get; set; }
+        public PubSubConnectionDataType[] Connections { get; set; }
+        public bool Enabled { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class PubSubConfiguration2DataType : PubSubConfigurationDataType
+    {
+        public StandaloneSubscribedDataSetDataType[] SubscribedDataSets { get; set; }
+        public DataSetMetaDataType[] DataSetClasses { get; set; }
+        public EndpointDescription[] DefaultSecurityKeyServices { get; set; }
+        public SecurityGroupDataType[] SecurityGroups { get; set; }
+        public PubSubKeyPushTargetDataType[] PubSubKeyPushTargets { get; set; }
+        public uint ConfigurationVersion { get; set; }
+        public KeyValuePair[] ConfigurationProperties { get; set; }
+    }
+    public class PubSubConfigurationRefDataType : ICloneable
+    {
+        public PubSubConfigurationRefMask ConfigurationMask { get; set; }
+        public ushort ElementIndex { get; set; }
+        public ushort ConnectionIndex { get; set; }
+        public ushort GroupIndex { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class PubSubConfigurationValueDataType : ICloneable
+    {
+        public PubSubConfigurationRefDataType ConfigurationElement { get; set; }
+        public string Name { get; set; }
+        public Variant Identifier { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class RolePermissionType : ICloneable
+    {
+        public NodeId RoleId { get; set; }
+        public PermissionType Permissions { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class IdentityMappingRuleType : ICloneable
+    {
+        public IdentityCriteriaType CriteriaType { get; set; }
+        public string Criteria { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class EndpointType : ICloneable
+    {
+        public string EndpointUrl { get; set; }
+        public MessageSecurityMode SecurityMode { get; set; }
+        public string SecurityPolicyUri { get; set; }
+        public string TransportProfileUri { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class UserManagementDataType : ICloneable
+    {
+        public string UserName { get; set; }
+        public UserConfigurationMask UserConfiguration { get; set; }
+        public string Description { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class TrustListDataType : ICloneable
+    {
+        public uint SpecifiedLists { get; set; }
+        public byte[][] TrustedCertificates { get; set; }
+        public byte[][] TrustedCrls { get; set; }
+        public byte[][] IssuerCertificates { get; set; }
+        public byte[][] IssuerCrls { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class AliasNameDataType : ICloneable
+    {
+        public QualifiedName AliasName { get; set; }
+        public ExpandedNodeId[] ReferencedNodes { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class TimeZoneDataType : ICloneable
+    {
+        public short Offset { get; set; }
+        public bool DaylightSavingInOffset { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class UnsignedRationalNumber : ICloneable
+    {
+        public uint Numerator { get; set; }
+        public uint Denominator { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class ServerDiagnosticsSummaryDataType : ICloneable
+    {
+        public uint ServerViewCount { get; set; }
+        public uint CurrentSessionCount { get; set; }
+        public uint CumulatedSessionCount { get; set; }
+        public uint SecurityRejectedSessionCount { get; set; }
+        public uint RejectedSessionCount { get; set; }
+        public uint SessionTimeoutCount { get; set; }
+        public uint SessionAbortCount { get; set; }
+        public uint CurrentSubscriptionCount { get; set; }
+        public uint CumulatedSubscriptionCount { get; set; }
+        public uint PublishingIntervalCount { get; set; }
+        public uint SecurityRejectedRequestsCount { get; set; }
+        public uint RejectedRequestsCount { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class SamplingIntervalDiagnosticsDataType : ICloneable
+    {
+        public double SamplingInterval { get; set; }
+        public uint MonitoredItemCount { get; set; }
+        public uint MaxMonitoredItemCount { get; set; }
+        public uint DisabledMonitoredItemCount { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class SubscriptionDiagnosticsDataType : ICloneable
+    {
+        public NodeId SessionId { get; set; }
+        public uint SubscriptionId { get; set; }
+        public byte Priority { get; set; }
+        public double PublishingInterval { get; set; }
+        public uint MaxKeepAliveCount { get; set; }
+        public uint MaxLifetimeCount { get; set; }
+        public uint MaxNotificationsPerPublish { get; set; }
+        public bool PublishingEnabled { get; set; }
+        public uint ModifyCount { get; set; }
+        public uint EnableCount { get; set; }
+        public uint DisableCount { get; set; }
+        public uint RepublishRequestCount { get; set; }
+        public uint RepublishMessageRequestCount { get; set; }
+        public uint RepublishMessageCount { get; set; }
+        public uint TransferRequestCount { get; set; }
+        public uint TransferredToAltClientCount { get; set; }
+        public uint TransferredToSameClientCount { get; set; }
+        public uint PublishRequestCount { get; set; }
+        public uint DataChangeNotificationsCount { get; set; }
+        public uint EventNotificationsCount { get; set; }
+        public uint NotificationsCount { get; set; }
+        public uint LatePublishRequestCount { get; set; }
+        public uint CurrentKeepAliveCount { get; set; }
+        public uint CurrentLifetimeCount { get; set; }
+        public uint UnacknowledgedMessageCount { get; set; }
+        public uint DiscardedMessageCount { get; set; }
+        public uint MonitoredItemCount { get; set; }
+        public uint DisabledMonitoredItemCount { get; set; }
+        public uint MonitoringQueueOverflowCount { get; set; }
+        public uint NextSequenceNumber { get; set; }
+        public uint EventQueueOverFlowCount { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class SessionDiagnosticsDataType : ICloneable
+    {
+        public NodeId SessionId { get; set; }
+        public string SessionName { get; set; }
+        public ApplicationDescription ClientDescription { get; set; }
+        public string ServerUri { get; set; }
+        public string EndpointUrl { get; set; }
+        public string[] LocaleIds { get; set; }
+        public double ActualSessionTimeout { get; set; }
+        public uint MaxResponseMessageSize { get; set; }
+        public DateTime ClientConnectionTime { get; set; }
+        public DateTime ClientLastContactTime { get; set; }
+        public uint CurrentSubscriptionsCount { get; set; }
+        public uint CurrentMonitoredItemsCount { get; set; }
+        public uint CurrentPublishRequestsInQueue { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    public class Argument : ICloneable
+    {
+        public string Name { get; set; }
+        public NodeId DataType { get; set; }
+        public int ValueRank { get; set; }
+        public uint[] ArrayDimensions { get; set; }
+        public LocalizedText Description { get; set; }
+        public virtual object Clone() => MemberwiseClone();
+    }
+    [Flags] public enum DataSetFieldFlags : ushort { None = 0, PromotedField = 1 }
+    [Flags] public enum DataSetFieldContentMask : uint { None = 0, StatusCode = 1, SourceTimestamp = 2, ServerTimestamp = 4, SourcePicoSeconds = 8, ServerPicoSeconds = 16, RawData = 32 }
+    [Flags] public enum JsonNetworkMessageContentMask : uint { None = 0, NetworkMessageHeader = 1, DataSetMessageHeader = 2, SingleDataSetMessage = 4, PublisherId = 8, DataSetClassId = 16, ReplyTo = 32, WriterGroupName = 64 }
+    [Flags] public enum JsonDataSetMessageContentMask : uint { None = 0, DataSetWriterId = 1, MetaDataVersion = 2, SequenceNumber = 4, Timestamp = 8, Status = 16, MessageType = 32, DataSetWriterName = 64, FieldEncoding1 = 128, PublisherId = 256, WriterGroupName = 512, MinorVersion = 1024 }
+    [Flags] public enum UadpNetworkMessageContentMask : uint { None = 0, PublisherId = 1, GroupHeader = 2, WriterGroupId = 4, GroupVersion = 8, NetworkMessageNumber = 16, SequenceNumber = 32, PayloadHeader = 64, Timestamp = 128, PicoSeconds = 256, DataSetClassId = 512, PromotedFields = 1024 }
+    [Flags] public enum UadpDataSetMessageContentMask : uint { None = 0, Timestamp = 1, PicoSeconds = 2, Status = 4, MajorVersion = 8, MinorVersion = 16, SequenceNumber = 32 }
+    public enum DataSetOrderingType : int { Undefined = 0, AscendingWriterId = 1, AscendingWriterIdSingle = 2 }
+    public enum BrokerTransportQualityOfService : int { NotSpecified = 0, BestEffort = 1, AtLeastOnce = 2, AtMostOnce = 3, ExactlyOnce = 4 }
+    public enum OverrideValueHandling : int { Disabled = 0, LastUsableValue = 1, OverrideValue = 2 }
+    public enum PubSubState : int { Disabled = 0, Paused = 1, Operational = 2, Error = 3, PreOperational = 4 }
+    [Flags] public enum PubSubConfigurationRefMask : uint { None = 0, ElementAdd = 1, ElementMatch = 2, ElementModify = 4, ElementRemove = 8, ReferenceWriter = 16, ReferenceReader = 32, ReferenceWriterGroup = 64, ReferenceReaderGroup = 128, ReferenceConnection = 256, ReferencePubDataset = 512, ReferenceSubDataset = 1024, ReferenceSecurityGroup = 2048, ReferencePushTarget = 4096 }
+    public enum PubSubDiagnosticsCounterClassification : int { Information = 0, Error = 1 }
+    public enum DiagnosticsLevel : int { Basic = 0, Advanced = 1, Info = 2, Log = 3, Debug = 4 }
+    public enum IdentityCriteriaType : int { UserName = 1, Thumbprint = 2, Role = 3, GroupId = 4, Anonymous = 5, AuthenticatedUser = 6, Application = 7, X509Subject = 8 }
+    [Flags] public enum UserConfigurationMask : uint { None = 0, NoDelete = 1, Disabled = 2, NoChangeByUser = 4, MustChangePassword = 8 }
+    [Flags] public enum PasswordOptionsMask : uint { None = 0, SupportInitialPasswordChange = 1, SupportDisableUser = 2, SupportDisableDeleteForUser = 4, SupportNoChangeForUser = 8, SupportDescriptionForUser = 16, RequiresUpperCaseCharacters = 32, RequiresLowerCaseCharacters = 64, RequiresDigitCharacters = 128, RequiresSpecialCharacters = 256 }
+    [Flags] public enum TrustListMasks : uint { None = 0, TrustedCertificates = 1, TrustedCrls = 2, IssuerCertificates = 4, IssuerCrls = 8, All = 15 }
+    [Flags] public enum TrustListValidationOptions : uint { None = 0, SuppressCertificateExpired = 1, SuppressHostNameInvalid = 2, SuppressRevocationStatusUnknown = 4, SuppressIssuerCertificateExpired = 8, SuppressIssuerRevocationStatusUnknown = 16, CheckRevocationStatusOnline = 32, CheckRevocationStatusOffline = 64 }
+    public enum NegotiationStatus : int { InProgress = 0, Complete = 1, Failed = 2, Unknown = 3, NoNegotiation = 4 }
+    public enum TsnFailureCode : int { NoFailure = 0, InsufficientBandwidth = 1, InsufficientResources = 2, InsufficientTrafficClassBandwidth = 3, StreamIdInUse = 4, StreamDestinationAddressInUse = 5, StreamPreemptedByHigherRank = 6, LatencyHasChanged = 7, EgressPortNotAvbCapable = 8, UseDifferentDestinationAddress = 9, OutOfMsrpResources = 10, OutOfMmrpResources = 11, CannotStoreDestinationAddress = 12, PriorityIsNotAnSrcClass = 13, MaxFrameSizeTooLarge = 14, MaxFanInPortsLimitReached = 15, FirstValueChangedForStreamId = 16, VlanBlockedOnEgress = 17, VlanTaggingDisabledOnEgress = 18, SrClassPriorityMismatch = 19, FeatureNotPropagated = 20, MaxLatencyExceeded = 21, BridgeDoesNotProvideNetworkId = 22, StreamTransformNotSupported = 23, StreamIdTypeNotSupported = 24, FeatureNotSupported = 25 }
+    public enum TsnStreamState : int { Disabled = 0, Configuring = 1, Ready = 2, Operational = 3, Error = 4 }
+    public enum TsnTalkerStatus : int { None = 0, Ready = 1, Failed = 2 }
+    public enum TsnListenerStatus : int { None = 0, Ready = 1, PartialFailed = 2, Failed = 3 }
+    public enum Duplex : int { Full = 0, Half = 1, Unknown = 2 }
+    public enum ChassisIdSubtype : int { ChassisComponent = 1, InterfaceAlias = 2, PortComponent = 3, MacAddress = 4, NetworkAddress = 5, InterfaceName = 6, Local = 7 }
+    public enum PortIdSubtype : int { InterfaceAlias = 1, PortComponent = 2, MacAddress = 3, NetworkAddress = 4, InterfaceName = 5, AgentCircuitId = 6, Local = 7 }
+    [Flags] public enum LldpSystemCapabilitiesMap : uint { None = 0, Other = 1, Repeater = 2, Bridge = 4, WlanAccessPoint = 8, Router = 16, Telephone = 32, DocsisCableDevice = 64, StationOnly = 128, CvlanComponent = 256, SvlanComponent = 512, TwoPortMacRelay = 1024 }
+}
+
+namespace NormeTra.UaBase
+{
+    // The numeric ids of the standard types the model attributes name (namespace 0).
+    public static class ObjectTypes
+    {
+        public const uint BaseObjectType = 58, FolderType = 61, CertificateGroupType = 12555, FileDirectoryType = 13353, PubSubConfigurationType = 25482,
+            PubSubConnectionType = 14209, PublishSubscribeType = 14416, ReaderGroupMessageType = 21091, ReaderGroupTransportType = 21090, ReaderGroupType = 17999;
+    }
+
+    public static class VariableTypes
+    {
+        public const uint BaseVariableType = 62, BaseDataVariableType = 63, PropertyType = 68, TwoStateVariableType = 8995, PubSubDiagnosticsCounterType = 19725;
+    }
+
+    public static class ReferenceTypes
+    {
+        public const uint References = 31, Organizes = 35, HasComponent = 47, HasProperty = 46, HasTypeDefinition = 40, DataSetToWriter = 14936;
+    }
+}
