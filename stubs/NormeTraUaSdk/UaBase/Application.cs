@@ -5,6 +5,8 @@ using System;
 using System.IO;
 using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
+using System.Collections.Generic;
+using System.Linq;
 using System.Threading;
 using NormeTra.UaSchema;
 
@@ -164,6 +166,95 @@ namespace NormeTra.UaBase
         }
 
         public void Stop() { IsRunning = false; }
+
+        /// <summary>The settings the application was given (a server's base addresses, profiles and server settings among them).</summary>
+        public ConfigurationInMemory ApplicationSettings => Configuration as ConfigurationInMemory;
+
+        public T GetConfigurationExtension<T>(bool required, string name) where T : class => ApplicationSettings?.Get<T>();
+
+        /// <summary>An in-memory configuration has no file: there is nothing to save.</summary>
+        public void SaveConfiguration(bool overwrite) { }
+
+        /// <summary>The server's endpoints: each base address with each enabled security profile (built by Start).</summary>
+        public EndpointDescriptionCollection Endpoints { get; private set; }
+
+        /// <summary>The certificate groups of a server: the default application group with the own certificate (built by Start).</summary>
+        public List<CertificateGroup> CertificateGroups { get; } = new List<CertificateGroup>();
+
+        public ICertificateStore TrustedStore => Store(Configuration?.TrustedCertificateStore);
+        public ICertificateStore IssuerStore => Store(Configuration?.IssuerCertificateStore);
+        public ICertificateStore RejectedStore => Store(Configuration?.RejectedCertificatesStore);
+        private static ICertificateStore Store(CertificateStoreIdentifier id) => string.IsNullOrEmpty(id?.StorePath) ? null : new DirectoryCertificateStore(id.StorePath);
+
+        /// <summary>Makes the new certificate the application's own one.</summary>
+        public void ChangeCertificate(ICertificate oldCertificate, ICertificate newCertificate)
+        {
+            lock (m_lock) if (newCertificate != null) ApplicationCertificate = newCertificate;
+        }
+
+        public ISecurityGroupProviderService SecurityGroupProviderService { get; set; }
+
+        /// <summary>Starts the application, then the server on it; the callback (if any) runs when the server has started.</summary>
+        public void Start(ISessionServer server, WaitCallback callback, object callbackData, bool runAsService)
+        {
+            Start();
+            Endpoints = BuildEndpoints();
+            BuildCertificateGroups();
+            server?.Start(this);
+            callback?.Invoke(callbackData);
+        }
+
+        private EndpointDescriptionCollection BuildEndpoints()
+        {
+            var result = new EndpointDescriptionCollection();
+            var settings = ApplicationSettings;
+            if (settings?.BaseAddresses == null) return result;
+            var identity = settings.ServerSettings?.UserIdentity;
+            var description = new ApplicationDescription
+            {
+                ApplicationUri = ApplicationUri, ProductUri = ProductUri, ApplicationName = new LocalizedText(ApplicationName),
+                ApplicationType = ApplicationType, DiscoveryUrls = new StringCollection(settings.BaseAddresses)
+            };
+            var profiles = settings.SecurityProfiles != null && settings.SecurityProfiles.Count > 0
+                ? settings.SecurityProfiles.Where(p => p.Enabled).Select(p => p.ProfileUri).ToList()
+                : new List<string> { SecurityPolicyUris.None };
+            foreach (var address in settings.BaseAddresses)
+            {
+                foreach (var profile in profiles)
+                {
+                    bool none = profile == SecurityPolicyUris.None;
+                    var tokens = new UserTokenPolicyCollection();
+                    if (identity == null || identity.EnableAnonymous) tokens.Add(new UserTokenPolicy(UserTokenType.Anonymous));
+                    if (identity != null && identity.EnableUserName) tokens.Add(new UserTokenPolicy(UserTokenType.UserName) { SecurityPolicyUri = profile });
+                    if (identity != null && identity.EnableCertificate) tokens.Add(new UserTokenPolicy(UserTokenType.Certificate) { SecurityPolicyUri = profile });
+                    result.Add(new EndpointDescription
+                    {
+                        EndpointUrl = address, Server = description, ServerCertificate = ApplicationCertificate?.GetRawData(false),
+                        SecurityMode = none ? MessageSecurityMode.None : MessageSecurityMode.SignAndEncrypt, SecurityPolicyUri = profile,
+                        UserIdentityTokens = tokens, TransportProfileUri = "http://opcfoundation.org/UA-Profile/Transport/uatcp-uasc-uabinary",
+                        SecurityLevel = (byte)(none ? 0 : 1)
+                    });
+                }
+            }
+            return result;
+        }
+
+        private void BuildCertificateGroups()
+        {
+            CertificateGroups.Clear();
+            var id = Configuration?.ApplicationCertificate;
+            var group = new CertificateGroup
+            {
+                Name = "DefaultApplicationGroup", Id = ObjectIds.ServerConfiguration_CertificateGroups_DefaultApplicationGroup,
+                TrustedStoreLocation = Configuration?.TrustedCertificateStore?.StorePath, IssuersStoreLocation = Configuration?.IssuerCertificateStore?.StorePath,
+                RejectedStoreLocation = Configuration?.RejectedCertificatesStore?.StorePath
+            };
+            group.CertificateTypes.Add(new CertificateGroup.CertificateType
+            {
+                Id = ObjectTypeIds.ApplicationCertificateType, StorePath = id?.StorePath, SubjectName = id?.SubjectName, Thumbprint = ApplicationCertificate?.Thumbprint
+            });
+            CertificateGroups.Add(group);
+        }
 
         private static string OwnPfxPath(CertificateIdentifier id) => Path.Combine(id.StorePath, "private", "own.pfx");
 

@@ -3,6 +3,7 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.Linq;
 using System.Globalization;
 using System.Xml;
 
@@ -307,6 +308,9 @@ namespace NormeTra.UaBase
         public object Body { get; set; }
         public static bool IsNull(ExtensionObject value) => value == null || value.Body == null;
         public static object ToEncodeable(ExtensionObject value) => value?.Body;
+        /// <summary>The bodies of type T of the extension objects (null for a null array).</summary>
+        public static T[] GetArray<T>(IEnumerable<ExtensionObject> values) where T : class => values?.Select(v => v?.Body as T).ToArray();
+        public static T GetObject<T>(ExtensionObject value) where T : class => value?.Body as T;
         public object Clone() => new ExtensionObject(TypeId, TypeUtils.Clone(Body));
         public override string ToString() => Body?.ToString() ?? "";
     }

@@ -50,6 +50,21 @@ namespace NormeTra.UaBase
         public bool IsAccessRestrictionSet { get; private set; }
         public object UserData { get; set; }
         public IList<ReferenceNode> References => m_references;
+        public INodeAccessInfo Permissions { get; set; }
+
+        /// <summary>A copy of the node's attributes and references.</summary>
+        public virtual Node Copy()
+        {
+            var copy = (Node)MemberwiseClone();
+            typeof(Node).GetField(nameof(m_references), System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).SetValue(copy, new List<ReferenceNode>(FindAllReferences()));
+            return copy;
+        }
+
+        /// <summary>The target of the one reference of the type and direction; null where there is none.</summary>
+        public ExpandedNodeId FindSingleReference(NodeId referenceTypeId, bool isInverse)
+        {
+            lock (m_references) return m_references.FirstOrDefault(r => r.ReferenceTypeId == referenceTypeId && r.IsInverse == isInverse)?.TargetId;
+        }
 
         public void SetAccessRestriction(ushort restrictions) { AccessRestrictions = restrictions; IsAccessRestrictionSet = true; }
         public void UnsetAccessRestriction() { AccessRestrictions = 0; IsAccessRestrictionSet = false; }
@@ -226,6 +241,7 @@ namespace NormeTra.UaBase
 
     public class MethodNode : InstanceNode
     {
+        public NodeId MethodDeclarationId { get; set; }
         public bool Executable { get; set; } = true;
         public bool UserExecutable { get; set; } = true;
 
@@ -297,6 +313,7 @@ namespace NormeTra.UaBase
 
     public class ViewNode : Node
     {
+        public NodeId ParentNodeId { get; set; }
         public bool ContainsNoLoops { get; set; }
         public byte EventNotifier { get; set; }
 
@@ -311,6 +328,8 @@ namespace NormeTra.UaBase
     // The AddNodes service's node attribute structures.
     public class NodeAttributes
     {
+        public ushort? AccessRestrictions { get; set; }
+        public RolePermissionType[] RolePermissions { get; set; }
         public uint SpecifiedAttributes { get; set; }
         public LocalizedText DisplayName { get; set; }
         public LocalizedText Description { get; set; }

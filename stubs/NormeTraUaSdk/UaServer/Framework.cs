@@ -204,3 +204,20 @@ namespace NormeTra.UaServer
 {
     public enum TraceLevel { None = 0, Error = 1, Warning = 2, SystemInfo = 3, Info = 4, InterfaceCall = 5, Constructor = 6, ProgramFlow = 7, Data = 8 }
 }
+
+namespace NormeTra.UaServer
+{
+    /// <summary>What a server application carries for the server's PubSub (the connection provider of its transports).</summary>
+    public static class ApplicationInstanceServerExtensions
+    {
+        private static readonly System.Runtime.CompilerServices.ConditionalWeakTable<ApplicationInstanceBase, IPubSubConnectionProvider> s_providers = new();
+
+        public static void SetPubSubConnectionProvider(this ApplicationInstanceBase application, IPubSubConnectionProvider provider) => s_providers.AddOrUpdate(application, provider);
+
+        extension(ApplicationInstanceBase application)
+        {
+            /// <summary>The PubSub connection provider set for the application; null where none is (then the server runs no PubSub).</summary>
+            public IPubSubConnectionProvider PubSubConnectionProvider => s_providers.TryGetValue(application, out var provider) ? provider : null;
+        }
+    }
+}

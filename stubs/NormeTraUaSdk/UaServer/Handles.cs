@@ -4,6 +4,7 @@
 // TransactionHandle.Callback and WriteCompleteEventHandler).
 using System;
 using System.Collections.Generic;
+using System.Threading;
 using NormeTra.UaBase;
 
 namespace NormeTra.UaServer
@@ -16,7 +17,8 @@ namespace NormeTra.UaServer
         Call, HistoryReadRaw, HistoryReadProcessed, HistoryReadAtTime, HistoryReadModified, HistoryReadEvent,
         HistoryUpdateData, HistoryUpdateStructureData, HistoryUpdateEvent, HistoryDeleteRaw, HistoryDeleteModified,
         HistoryDeleteAtTime, HistoryDeleteEvent, Browse, Translate, Query, CreateEventMonitoredItems,
-        ModifyEventMonitoredItems, DeleteEventMonitoredItems, SetEventMonitoringMode
+        ModifyEventMonitoredItems, DeleteEventMonitoredItems, SetEventMonitoringMode,
+        HistoryReadEvents, HistoryUpdateEvents, HistoryDeleteEvents, HistoryUpdateStructured
     }
 
     public delegate void ReadCompleteEventHandler(NodeAttributeOperationHandle operationHandle, object callbackData, DataValue value, bool doNotBlockThread);
@@ -41,6 +43,8 @@ namespace NormeTra.UaServer
         public IUserAccessManager UserAccessManager { get; set; }
         public object UserData { get; set; }
         public BrowseHandle BrowseHandle { get; set; }
+        public NodeAttributesType Type { get; set; }
+        public object NodeData { get; set; }
     }
 
     public class NodeAttributeHandle : HandleBase
@@ -52,8 +56,6 @@ namespace NormeTra.UaServer
         }
         public IIOManager IOManager { get; private set; }
         public uint AttributeId { get; private set; }
-        public NodeAttributesType Type { get; set; }
-        public object NodeData { get; set; }
     }
 
     public class MethodHandle : HandleBase
@@ -69,6 +71,7 @@ namespace NormeTra.UaServer
         public IMethodDispatcher Dispatcher { get; set; }
         public IAsyncMethodDispatcher AsyncDispatcher { get; set; }
         public object MethodData { get; set; }
+        public SynchronizationContext SynchronizationContext { get; set; }
     }
 
     public class NotifierHandle : HandleBase
@@ -128,6 +131,10 @@ namespace NormeTra.UaServer
 
     public class ModelMapping
     {
+        public QualifiedName[] BrowsePath { get; set; }
+        public object Instance { get; set; }
+        public object MappingData { get; set; }
+        public StatusCode StatusCode { get; set; }
         public string Name { get; set; }
         public NodeId NodeId { get; set; }
         public uint AttributeId { get; set; }
@@ -160,6 +167,8 @@ namespace NormeTra.UaServer
         public NodeId ObjectId => MethodHandle?.NodeId;
         public NodeId MethodId => MethodHandle?.MethodId;
         public IMethodManager MethodManager => MethodHandle?.MethodManager;
+        public IAsyncMethodDispatcher AsyncDispatcher => MethodHandle?.AsyncDispatcher;
+        public SynchronizationContext SynchronizationContext => MethodHandle?.SynchronizationContext;
     }
 
     public class NotifierOperationHandle : OperationHandle
@@ -201,6 +210,8 @@ namespace NormeTra.UaServer
         public IEventManager EventManager => NotifierHandle?.EventManager;
         public object ItemHandle { get; set; }
         public object UserData { get; set; }
+        public uint AttributeId => NodeHandle?.AttributeId ?? Attributes.EventNotifier;
+        public int ItemType { get; set; }
     }
 
     public class MonitoredItemOperationHandle : OperationHandle

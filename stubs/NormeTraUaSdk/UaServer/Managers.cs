@@ -275,11 +275,146 @@ namespace NormeTra.UaServer
         public CrossReferenceManager(ServerManager server, INodeManager nodeManager) { m_server = server; m_nodeManager = nodeManager; }
     }
 
+    /// <summary>The server's calls to its own address space: each goes to the node manager of the node, as a client's call would.</summary>
     public class ServerInternalClient
     {
         private readonly ServerManager m_server;
         public ServerInternalClient(ServerManager server) { m_server = server; }
+
+        private IAdvancedNodeManager Advanced(RequestContext context, NodeId nodeId, uint attributeId, out NodeAttributeHandle handle)
+        {
+            var error = m_server.RootNodeManager.GetNodeHandle(context, nodeId, attributeId, out handle);
+            if (StatusCode.IsBad(error)) throw new StatusException(error);
+            return handle.NodeManager as IAdvancedNodeManager ?? throw new StatusException(StatusCodes.BadNotSupported);
+        }
+
+        public DataValue ReadAttribute(RequestContext context, NodeId nodeId, uint attributeId)
+        {
+            try { return Advanced(context, nodeId, attributeId, out var handle).ReadAttribute(context, handle); }
+            catch (StatusException e) { return new DataValue(e.StatusCode); }
+        }
+
+        /// <summary>The attribute's value as T; default(T) where it cannot be read or is of another type.</summary>
+        public T ReadAttribute<T>(RequestContext context, NodeId nodeId, uint attributeId)
+        {
+            var value = ReadAttribute(context, nodeId, attributeId);
+            if (value == null || StatusCode.IsBad(value.StatusCode)) return default(T);
+            var raw = value.Value;
+            if (raw is T typed) return typed;
+            if (raw is ExtensionObject eo && eo.Body is T body) return body;
+            if (raw != null && typeof(T).IsEnum) return (T)Enum.ToObject(typeof(T), raw);
+            return default(T);
+        }
+
+        public T ReadValue<T>(RequestContext context, NodeId nodeId, QualifiedName componentName, T defaultValue = default(T))
+        {
+            try { return Advanced(context, nodeId, Attributes.Value, out var handle).ReadValue(context, handle, componentName, defaultValue); }
+            catch (StatusException) { return defaultValue; }
+        }
+
+        public T ReadValue<T>(RequestContext context, NodeId nodeId, string componentName, T defaultValue = default(T)) => ReadValue(context, nodeId, new QualifiedName(componentName), defaultValue);
+
+        public List<DataValue> Read(RequestContext context, TimestampsToReturn timestampsToReturn, IList<ReadValueId> nodesToRead)
+            => nodesToRead.Select(n => ReadAttribute(context, n.NodeId, n.AttributeId)).ToList();
+
+        public StatusCode WriteAttribute(RequestContext context, NodeId nodeId, uint attributeId, object value)
+        {
+            try { return Advanced(context, nodeId, attributeId, out var handle).WriteAttribute(context, handle, value is Variant v ? v : new Variant(value)) ?? StatusCodes.Good; }
+            catch (StatusException e) { return e.StatusCode; }
+        }
+
+        public StatusCode WriteValue(RequestContext context, NodeId nodeId, QualifiedName componentName, object value)
+        {
+            try { return Advanced(context, nodeId, Attributes.Value, out var handle).WriteValue(context, handle, componentName, value is Variant v ? v : new Variant(value)); }
+            catch (StatusException e) { return e.StatusCode; }
+        }
+
+        public StatusCode WriteValue(RequestContext context, NodeId nodeId, string componentName, object value) => WriteValue(context, nodeId, new QualifiedName(componentName), value);
+
+        private BrowseHandle GetBrowseHandle(RequestContext context, ViewHandle view, NodeId nodeId, INodeManager nodeManager, out StatusCode error)
+        {
+            BrowseHandle handle;
+            error = nodeManager != null ? nodeManager.GetBrowseHandle(context, view, nodeId, out handle) : m_server.RootNodeManager.GetBrowseHandle(context, view, nodeId, out handle);
+            return handle;
+        }
+
+        public Node GetNodeAttributes(RequestContext context, NodeId nodeId, NodeClass expectedNodeClass)
+        {
+            var handle = GetBrowseHandle(context, null, nodeId, null, out var error);
+            if (StatusCode.IsBad(error) || handle == null) return null;
+            return (handle.NodeManager as IAdvancedNodeManager)?.GetNodeAttributes(context, handle, expectedNodeClass);
+        }
+
+        public NodeMetadata GetNodeMetadata(RequestContext context, NodeId nodeId, NodeMetadataMask fieldsToReturn, NodeClass nodeClassFilter)
+        {
+            var handle = GetBrowseHandle(context, null, nodeId, null, out var error);
+            if (StatusCode.IsBad(error) || handle == null) return null;
+            return (handle.NodeManager as IAdvancedNodeManager)?.GetNodeMetadata(context, handle, fieldsToReturn, nodeClassFilter);
+        }
+
+        /// <summary>Browses one node through its node manager (or the one given); the references are added to results.</summary>
+        public StatusCode Browse(RequestContext context, ViewHandle view, uint maxReferencesPerNode, BrowseDescription settings, INodeManager nodeManager,
+            IList<ReferenceDescription> results, out ContinuationPoint continuationPoint)
+        {
+            continuationPoint = null;
+            var handle = GetBrowseHandle(context, view, settings.NodeId, nodeManager, out var error);
+            if (StatusCode.IsBad(error)) return error;
+            var start = new ContinuationPoint { NodeToBrowse = handle, ViewToBrowse = view, Settings = settings, MaxReferencesPerNode = maxReferencesPerNode, NodeManager = handle.NodeManager };
+            return Continue(context, handle.NodeManager, new BrowseOperationHandle(handle, view), start, results, out continuationPoint);
+        }
+
+        public IList<ReferenceDescription> Browse(RequestContext context, ViewHandle view, BrowseDescription settings)
+        {
+            var results = new List<ReferenceDescription>();
+            var error = Browse(context, view, 0, settings, null, results, out var cp);
+            while (StatusCode.IsGood(error) && cp != null) error = BrowseNext(context, cp, results, out cp);
+            return StatusCode.IsBad(error) ? null : results;
+        }
+
+        public StatusCode BrowseNext(RequestContext context, ContinuationPoint continuationPoint, IList<ReferenceDescription> results, out ContinuationPoint revisedContinuationPoint)
+        {
+            revisedContinuationPoint = null;
+            if (continuationPoint == null) return StatusCodes.BadContinuationPointInvalid;
+            return Continue(context, continuationPoint.NodeManager, new BrowseOperationHandle(continuationPoint.NodeToBrowse, continuationPoint.ViewToBrowse), continuationPoint, results, out revisedContinuationPoint);
+        }
+
+        private StatusCode Continue(RequestContext context, INodeManager nodeManager, BrowseOperationHandle operation, ContinuationPoint continuationPoint,
+            IList<ReferenceDescription> results, out ContinuationPoint revised)
+        {
+            BrowseResult browseResult = null; ContinuationPoint next = null;
+            using (var done = new ManualResetEventSlim())
+            {
+                BrowseCompletedEventHandler callback = (op, data, result, cp, doNotBlock) => { browseResult = result; next = cp; done.Set(); };
+                var error = nodeManager.BeginBrowse(context, operation, continuationPoint, false, callback, null);
+                if (StatusCode.IsBad(error)) { revised = null; return error; }
+                done.Wait();
+            }
+            revised = next;
+            if (browseResult == null) return StatusCodes.BadUnexpectedError;
+            if (browseResult.References != null) foreach (var r in browseResult.References) results.Add(r);
+            return browseResult.StatusCode;
+        }
+
+        /// <summary>Follows the relative path from the element at index on, through the node managers; the targets are added to result.</summary>
+        public StatusCode Translate(RequestContext context, NodeId startingNode, RelativePath relativePath, uint index, BrowsePathResult result)
+        {
+            var handle = GetBrowseHandle(context, null, startingNode, null, out var error);
+            if (StatusCode.IsBad(error)) return error;
+            BrowsePathResult translated = null;
+            using (var done = new ManualResetEventSlim())
+            {
+                TranslateCompletedEventHandler callback = (op, data, r, doNotBlock) => { translated = r; done.Set(); };
+                error = handle.NodeManager.BeginTranslate(context, new BrowseOperationHandle(handle, null), relativePath, index, callback, null);
+                if (StatusCode.IsBad(error)) return error;
+                done.Wait();
+            }
+            result.StatusCode = translated.StatusCode;
+            if (translated.Targets != null) foreach (var t in translated.Targets) result.Targets.Add(t);
+            return StatusCodes.Good;
+        }
     }
+
+    public delegate void TranslateCompletedEventHandler(BrowseOperationHandle operationHandle, object callbackData, BrowsePathResult result, bool doNotBlockThread);
 
     public class EventMonitoredItem
     {
@@ -294,20 +429,53 @@ namespace NormeTra.UaServer
         {
             if (template != null)
             {
-                ConditionName = template.ConditionName; BranchId = template.BranchId; Retain = template.Retain; Quality = template.Quality;
-                LastSeverity = template.LastSeverity; Comment = template.Comment; ClientUserId = template.ClientUserId;
+                ConditionName = template.ConditionName; BranchId = template.BranchId; Retain = template.Retain; ClientUserId = template.ClientUserId;
+                Quality = new ConditionVariableModel<StatusCode>(template.Quality); LastSeverity = new ConditionVariableModel<ushort>(template.LastSeverity);
+                Comment = new ConditionVariableModel<LocalizedText>(template.Comment);
                 EnabledState = template.EnabledState != null ? new TwoStateVariableModel(template.EnabledState) : null;
             }
             if (EnabledState == null) EnabledState = new TwoStateVariableModel();
+            if (Quality == null) Quality = new ConditionVariableModel<StatusCode>();
+            if (LastSeverity == null) LastSeverity = new ConditionVariableModel<ushort>();
+            if (Comment == null) Comment = new ConditionVariableModel<LocalizedText>();
+        }
+
+        private int m_transitionDepth;
+
+        /// <summary>Raised when a transition (a group of state changes) of the condition has ended.</summary>
+        public event EventHandler TransitionCompleted;
+
+        /// <summary>Starts a transition: the condition's Time and EventId are new; disposing it updates Retain and tells TransitionCompleted.</summary>
+        protected TransitionRaiser NewTransition()
+        {
+            if (Interlocked.Increment(ref m_transitionDepth) == 1) { Time = DateTime.UtcNow; EventId = Guid.NewGuid().ToByteArray(); }
+            return new TransitionRaiser(this);
+        }
+
+        /// <summary>Ends a transition started with NewTransition.</summary>
+        public sealed class TransitionRaiser : IDisposable
+        {
+            private ConditionModel m_owner;
+            internal TransitionRaiser(ConditionModel owner) { m_owner = owner; }
+            public void Dispose()
+            {
+                var owner = Interlocked.Exchange(ref m_owner, null);
+                if (owner == null) return;
+                if (Interlocked.Decrement(ref owner.m_transitionDepth) == 0)
+                {
+                    owner.UpdateRetain();
+                    owner.TransitionCompleted?.Invoke(owner, EventArgs.Empty);
+                }
+            }
         }
 
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public string ConditionName { get; set; }
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public NodeId BranchId { get; set; }
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public bool Retain { get; set; }
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public TwoStateVariableModel EnabledState { get; set; }
-        [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public StatusCode Quality { get; set; }
-        [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public ushort LastSeverity { get; set; }
-        [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public LocalizedText Comment { get; set; }
+        [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public ConditionVariableModel<StatusCode> Quality { get; set; }
+        [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public ConditionVariableModel<ushort> LastSeverity { get; set; }
+        [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public ConditionVariableModel<LocalizedText> Comment { get; set; }
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public string ClientUserId { get; set; }
         public IConditionMethods ConditionMethods { get; set; }
 
@@ -349,7 +517,7 @@ namespace NormeTra.UaServer
         public void AddComment(byte[] eventId, LocalizedText comment, string clientUserId)
         {
             if (!IsEnabled) throw new StatusException(StatusCodes.BadConditionDisabled);
-            Comment = comment; ClientUserId = clientUserId; Time = DateTime.UtcNow;
+            using (NewTransition()) { Comment.Value = comment; Comment.SourceTimestamp = Time; ClientUserId = clientUserId; }
         }
 
         /// <summary>Writes the condition's fields into the event.</summary>
@@ -360,9 +528,9 @@ namespace NormeTra.UaServer
             e.Set(BrowseNames.Retain, new Variant(Retain));
             e.Set("EnabledState", new Variant(EnabledState?.Value));
             e.Set(e.ToPath("EnabledState", "Id"), new Variant(IsEnabled));
-            e.Set("Quality", new Variant(Quality));
-            e.Set("LastSeverity", new Variant(LastSeverity));
-            e.Set("Comment", new Variant(Comment));
+            e.Set("Quality", new Variant(Quality.Value));
+            e.Set("LastSeverity", new Variant(LastSeverity.Value));
+            e.Set("Comment", new Variant(Comment.Value));
             e.Set("ClientUserId", new Variant(ClientUserId));
         }
 
@@ -400,6 +568,15 @@ namespace NormeTra.UaServer
             var status = DispatchMethod(context, methodHandle, inputArguments, results, outputs);
             return Task.FromResult(new CallMethodResult { StatusCode = status, InputArgumentResults = new StatusCodeCollection(results), OutputArguments = new VariantCollection(outputs) });
         }
+    }
+
+    /// <summary>A variable of a condition with the time its value changed at the source.</summary>
+    [UaTypeDefinition(NodeId = 9002, NamespaceUri = Namespaces.OpcUa)]
+    public class ConditionVariableModel<T> : BaseDataVariableModel<T>
+    {
+        public ConditionVariableModel() : this(null) { }
+        public ConditionVariableModel(ConditionVariableModel<T> template, DummyArgument dummy = null) : base(template) { if (template != null) SourceTimestamp = template.SourceTimestamp; }
+        [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public DateTime SourceTimestamp { get; set; }
     }
 
     public class DialogConditionModel : ConditionModel
@@ -503,5 +680,4 @@ namespace NormeTra.UaServer
     public class UANodeSet { }
     public class UABinaryFileDataType { }
 
-    public class SecurityProvider { }
 }

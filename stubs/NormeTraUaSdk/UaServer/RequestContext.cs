@@ -46,7 +46,7 @@ namespace NormeTra.UaServer
             ClientHandle = requestHeader.RequestHandle;
             DiagnosticsMasks = (DiagnosticsMasks)requestHeader.ReturnDiagnostics;
             AuditEntryId = requestHeader.AuditEntryId;
-            OperationDeadline = requestHeader.TimeoutHint > 0 ? unchecked(Utils.GetTickCount() + (int)requestHeader.TimeoutHint) : int.MaxValue;
+            OperationDeadline = requestHeader.TimeoutHint > 0 ? unchecked((int)Utils.GetTickCount() + (int)requestHeader.TimeoutHint) : int.MaxValue;
         }
 
         public ServerManager Server { get; private set; }
@@ -70,9 +70,9 @@ namespace NormeTra.UaServer
         public NamespaceTable NamespaceUris => Server?.NamespaceUris;
         public StringTable ServerUris => Server?.ServerUris;
         public ITypeTable TypeTable => Server?.TypeManager;
-        public SecurityProvider SecurityProvider => Server?.Application?.SecurityProvider;
-        public IList<NodeId> RoleIds => UserIdentity?.RoleIds ?? (IList<NodeId>)new NodeId[0];
-        public IList<NodeId> ScopeIds => UserIdentity?.ScopeIds ?? (IList<NodeId>)new List<NodeId>();
+        public ISecurityProvider SecurityProvider => Server?.Application?.SecurityProvider;
+        public uint[] RoleIds => UserIdentity?.RoleIds ?? new uint[0];
+        public List<uint> ScopeIds => UserIdentity?.ScopeIds ?? new List<uint>();
         public SynchronizationContext SynchronizationContext { get; set; }
 
         public void Cancel()

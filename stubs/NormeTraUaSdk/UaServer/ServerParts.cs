@@ -57,12 +57,21 @@ namespace NormeTra.UaServer
         public bool IsRefresh { get; set; }
     }
 
-    /// <summary>The browse names of the standard event fields.</summary>
+}
+
+namespace NormeTra.UaBase
+{
+    /// <summary>The browse names of standard nodes (event fields, method arguments).</summary>
     public static class BrowseNames
     {
-        public const string EventId = "EventId", EventType = "EventType", SourceNode = "SourceNode", SourceName = "SourceName", Time = "Time",
+        public const string InputArguments = "InputArguments", OutputArguments = "OutputArguments", NodeVersion = "NodeVersion", EnumStrings = "EnumStrings", EnumValues = "EnumValues",
+            EventId = "EventId", EventType = "EventType", SourceNode = "SourceNode", SourceName = "SourceName", Time = "Time",
             ReceiveTime = "ReceiveTime", Message = "Message", Severity = "Severity", Retain = "Retain", ConditionName = "ConditionName", BranchId = "BranchId";
     }
+}
+
+namespace NormeTra.UaServer
+{
 
     /// <summary>A PubSub data set message as a writer produces it and a reader consumes it.</summary>
     public abstract class DataSetMessage
@@ -97,6 +106,10 @@ namespace NormeTra.UaServer
         public LocalizedText DisplayName { get; set; }
         public ExpandedNodeId TypeDefinition { get; set; }
         public NodeId DataType { get; set; }
+        public NodeId DataTypeId { get => DataType; set => DataType = value; }
+        public NodeId TypeDefinitionId { get; set; }
+        public int ValueRank { get; set; }
+        public uint[] ArrayDimensions { get; set; }
         public StatusCode StatusCode { get; set; }
     }
 
@@ -105,29 +118,13 @@ namespace NormeTra.UaServer
     {
         public uint HandleType { get; set; }
         public object HandleData { get; set; }
+        public Node Node { get; set; }
     }
 
     public class HistoryDataReadRawContinuationPoint : HistoryContinuationPoint { public IHistoryDataEnumerator Reader { get; set; } }
     public class HistoryDataReadProcessedContinuationPoint : HistoryContinuationPoint { public IHistoryDataEnumerator Reader { get; set; } public object Calculator { get; set; } }
     public class HistoryDataReadAtTimeContinuationPoint : HistoryContinuationPoint { public IHistoryDataEnumerator Reader { get; set; } public int Index { get; set; } }
 
-    /// <summary>A group of certificates the server trusts (store locations and certificate types).</summary>
-    public class CertificateGroup
-    {
-        public string Name { get; set; }
-        public NodeId Id { get; set; }
-        public string TrustedStoreLocation { get; set; }
-        public string IssuersStoreLocation { get; set; }
-        public string RejectedStoreLocation { get; set; }
-        public List<CertificateType> CertificateTypes { get; set; } = new List<CertificateType>();
-
-        public class CertificateType
-        {
-            public NodeId Id { get; set; }
-            public string StorePath { get; set; }
-            public string SubjectName { get; set; }
-        }
-    }
 }
 
 namespace NormeTra.UaServer

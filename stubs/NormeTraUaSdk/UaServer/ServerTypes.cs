@@ -195,11 +195,20 @@ namespace NormeTra.UaServer
         public uint RevisedQueueSize { get; set; }
         public ExtensionObject FilterResult { get; set; }
         public bool SdkMustApplyFilter { get; set; }
+        public uint ClientHandle { get; set; }
+        public bool DiscardOldest { get; set; }
+        public MonitoringFilter Filter { get; set; }
+        public object FilterData { get; set; }
     }
 
     public class EventMonitoringResult
     {
         public StatusCode StatusCode { get; set; }
+        public uint ClientHandle { get; set; }
+        public bool DiscardOldest { get; set; }
+        public EventFilter Filter { get; set; }
+        public double RevisedSamplingInterval { get; set; }
+        public bool SdkMustApplyFilter { get; set; }
         public uint RevisedQueueSize { get; set; }
         public ExtensionObject FilterResult { get; set; }
     }

@@ -51,6 +51,19 @@ namespace NormeTra.UaServer
         public int MaxHistoryContinuationPoints { get; set; } = 100;
         public int MaxQueryContinuationPoints { get; set; } = 10;
         public uint MaxHistoryDataValuesPerRead { get; set; } = 1000;
+        public bool DisableNonceLengthCheck { get; set; }
+        public uint MaxMonitoredItemsPerCall { get; set; } = 1000;
+        public uint MaxNodesPerRead { get; set; } = 1000;
+        public uint MaxNodesPerWrite { get; set; } = 1000;
+        public uint MaxNodesPerBrowse { get; set; } = 1000;
+        public uint MaxNodesPerMethodCall { get; set; } = 1000;
+        public uint MaxNodesPerRegisterNodes { get; set; } = 1000;
+        public uint MaxNodesPerTranslateBrowsePathsToNodeIds { get; set; } = 1000;
+        public uint MaxNodesPerNodeManagement { get; set; } = 1000;
+        public uint MaxNodesPerHistoryDataRead { get; set; } = 1000;
+        public uint MaxNodesPerHistoryDataUpdate { get; set; } = 1000;
+        public uint MaxNodesPerHistoryEventRead { get; set; } = 1000;
+        public uint MaxNodesPerHistoryEventUpdate { get; set; } = 1000;
         public uint MaxPubSubConnections { get; set; } = 10;
         public uint MaxPublishedDataSets { get; set; } = 100;
         public uint MaxWriterGroups { get; set; } = 100;
@@ -224,10 +237,33 @@ namespace NormeTra.UaServer
     }
 
     /// <summary>Base of the browse, history and query continuation points a session keeps.</summary>
-    public class ContinuationPoint
+    public class ContinuationPoint : IDisposable
     {
         public ContinuationPoint() { Id = Guid.NewGuid().ToByteArray(); }
         public byte[] Id { get; set; }
         public object UserData { get; set; }
+        public BrowseHandle NodeToBrowse { get; set; }
+        public ViewHandle ViewToBrowse { get; set; }
+        public BrowseDescription Settings { get; set; }
+        public QualifiedName TargetName { get; set; }
+        public INodeManager NodeManager { get; set; }
+        public uint MaxReferencesPerNode { get; set; }
+        public List<ReferenceNode> UnprocessedReferences { get; set; }
+        public int Stage { get; set; }
+
+        public bool IsReferenceSelected(RequestContext context, NodeId referenceTypeId, bool isInverse) => BrowseHandle.IsReferenceSelected(context, referenceTypeId, isInverse, Settings);
+
+        /// <summary>Where the results have reached MaxReferencesPerNode, a continuation point (of type T) to go on from; else null.</summary>
+        public T CheckMaxReferences<T>(System.Collections.ICollection results) where T : ContinuationPoint, new()
+        {
+            if (MaxReferencesPerNode == 0 || results == null || results.Count < MaxReferencesPerNode) return null;
+            return new T
+            {
+                NodeToBrowse = NodeToBrowse, ViewToBrowse = ViewToBrowse, Settings = Settings, TargetName = TargetName, NodeManager = NodeManager,
+                MaxReferencesPerNode = MaxReferencesPerNode, UnprocessedReferences = UnprocessedReferences, Stage = Stage, UserData = UserData
+            };
+        }
+
+        public virtual void Dispose() { UnprocessedReferences = null; }
     }
 }

@@ -60,9 +60,24 @@ namespace NormeTra.UaBase
         }
     }
 
-    public abstract class SessionServerBase : IDisposable
+    public abstract class SessionServerBase : ISessionServer, IDisposable
     {
         public ApplicationInstanceBase Application { get; private set; }
+
+        /// <summary>The namespace and server tables and the encoding limits of the server's messages.</summary>
+        public MessageContext MessageContext { get; } = new MessageContext();
+        public StringTable ServerUris => MessageContext.ServerUris;
+        public SynchronizationContext SynchronizationContext { get; set; }
+
+        /// <summary>Runs the job on the thread pool with the data; a job that throws is traced.</summary>
+        public void RunInThreadPool(Action<object, StatusCode> job, object data)
+        {
+            ThreadPool.QueueUserWorkItem(_ =>
+            {
+                try { job(data, StatusCodes.Good); }
+                catch (Exception e) { TraceBase<TraceStackModuleInfo>.Error(e, "Unexpected error in a dispatched request."); }
+            });
+        }
 
         public virtual void Start(ApplicationInstanceBase application)
         {

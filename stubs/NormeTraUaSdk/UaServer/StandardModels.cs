@@ -272,9 +272,9 @@ namespace NormeTra.UaServer
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)]
         public uint Number { get; set; }
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)]
-        public DateTime TransitionTime { get; set; }
+        public DateTime? TransitionTime { get; set; }
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)]
-        public DateTime EffectiveTransitionTime { get; set; }
+        public DateTime? EffectiveTransitionTime { get; set; }
         public TransitionVariableModel(TransitionVariableModel template, DummyArgument dummy = null) : base(template)
         {
             if (template != null) { Id = template.Id; Name = template.Name; Number = template.Number; TransitionTime = template.TransitionTime; EffectiveTransitionTime = template.EffectiveTransitionTime; }
