@@ -42,6 +42,9 @@ namespace NormeTra.UaBase
         public int MaxByteStringLength { get; set; }
         public int MaxArrayLength { get; set; }
         public int SecurityTokenLifetime { get; set; } = 3600000;
+        public ICertificate Certificate { get; set; }
+        public CertificateValidator CertificateValidator { get; set; }
+        public ICertificateStore TrustedCertificateStore { get; set; }
     }
 
     /// <summary>Checks a peer certificate: trusted when it is in the trusted store, else the application's
@@ -314,7 +317,7 @@ namespace NormeTra.UaBase
         }
     }
 
-    public static class Utils
+    public static partial class Utils
     {
         public static long GetTickCount() => Environment.TickCount64;
         public static int IncrementIdentifier(ref int identifier) => Interlocked.Increment(ref identifier);

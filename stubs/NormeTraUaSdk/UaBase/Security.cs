@@ -29,6 +29,12 @@ namespace NormeTra.UaBase
         DateTime NotBefore { get; }
         DateTime NotAfter { get; }
         X509Certificate2 X509 { get; }
+        string Subject { get; }
+        string CommonName { get; }
+        IList<string> DomainNames { get; }
+        X509Certificate2 InternalCertificate { get; }
+        IList<ICertificate> Issuers { get; set; }
+        string StorePath { get; set; }
     }
 
     /// <summary>An X.509 certificate; the application URI is read from its subject alternative name.</summary>
@@ -45,6 +51,29 @@ namespace NormeTra.UaBase
         public byte[] GetRawData(bool includePrivateKey) => includePrivateKey && X509.HasPrivateKey ? X509.Export(X509ContentType.Pkcs12) : X509.RawData;
         public string Thumbprint => X509.Thumbprint;
         public string SubjectName => X509.Subject;
+        public string Subject => X509.Subject;
+        public string CommonName => X509.GetNameInfo(X509NameType.SimpleName, false);
+        public X509Certificate2 InternalCertificate => X509;
+        public IList<ICertificate> Issuers { get; set; }
+        public string StorePath { get; set; }
+        /// <summary>The DNS names and IP addresses of the subject alternative name.</summary>
+        public IList<string> DomainNames
+        {
+            get
+            {
+                var result = new List<string>();
+                foreach (var ext in X509.Extensions)
+                {
+                    if (ext.Oid?.Value != "2.5.29.17") continue;
+                    foreach (var part in new AsnEncodedData(ext.Oid, ext.RawData).Format(false).Split(','))
+                    {
+                        var p = part.Trim(); int eq = p.IndexOf('=') >= 0 ? p.IndexOf('=') : p.IndexOf(':');
+                        if (eq > 0 && (p.StartsWith("DNS", StringComparison.OrdinalIgnoreCase) || p.StartsWith("IP", StringComparison.OrdinalIgnoreCase))) result.Add(p.Substring(eq + 1).Trim());
+                    }
+                }
+                return result;
+            }
+        }
         public DateTime NotBefore => X509.NotBefore;
         public DateTime NotAfter => X509.NotAfter;
         public string ApplicationUri
@@ -141,7 +170,7 @@ namespace NormeTra.UaBase
         public void Dispose() { }
     }
 
-    public static class SecurityUtils
+    public static partial class SecurityUtils
     {
         public static byte[] GetNonce(int length) { var n = new byte[length]; RandomNumberGenerator.Fill(n); return n; }
 

@@ -19,7 +19,7 @@ namespace NormeTra.UaBase
     public enum DeadbandType { None = 0, Absolute = 1, Percent = 2 }
     public enum FilterOperator { Equals = 0, IsNull = 1, GreaterThan = 2, LessThan = 3, GreaterThanOrEqual = 4, LessThanOrEqual = 5, Like = 6, Not = 7, Between = 8, InList = 9, And = 10, Or = 11, Cast = 12, InView = 13, OfType = 14, RelatedTo = 15, BitwiseAnd = 16, BitwiseOr = 17 }
     public enum StructureType { Structure = 0, StructureWithOptionalFields = 1, Union = 2, StructureWithSubtypedValues = 3, UnionWithSubtypedValues = 4 }
-    [Flags] public enum DiagnosticsMasks { None = 0, ServiceSymbolicId = 1, ServiceLocalizedText = 2, ServiceAdditionalInfo = 4, ServiceInnerStatusCode = 8, ServiceInnerDiagnostics = 16, OperationSymbolicId = 32, OperationLocalizedText = 64, OperationAdditionalInfo = 128, OperationInnerStatusCode = 256, OperationInnerDiagnostics = 512, All = 1023 }
+    [Flags] public enum DiagnosticsMasks { None = 0, ServiceSymbolicId = 1, ServiceLocalizedText = 2, ServiceAdditionalInfo = 4, ServiceInnerStatusCode = 8, ServiceInnerDiagnostics = 16, OperationSymbolicId = 32, OperationLocalizedText = 64, OperationAdditionalInfo = 128, OperationInnerStatusCode = 256, OperationInnerDiagnostics = 512, All = 1023, ServiceAll = 31, OperationAll = 992 }
 
     public class RequestHeader
     {

@@ -28,6 +28,12 @@ namespace NormeTra.UaBase
         public Exception InnerException { get; set; }
         public DiagnosticInfo DiagnosticInfo { get; set; }
 
+        public static readonly StatusCode Good = new StatusCode(StatusCodes.Good);
+        /// <summary>The code without its info bits (the low 16 bits).</summary>
+        public uint CodeBits => Code & 0xFFFF0000;
+        public StatusCode SetCodeBits(uint bits) => new StatusCode((bits & 0xFFFF0000) | (Code & 0x0000FFFF));
+        public StatusCode WithoutAdditionalInfo() => new StatusCode(CodeBits);
+        public DiagnosticInfo Diagnostics => DiagnosticInfo;
         public bool IsGood() => (Code & 0xC0000000) == 0;
         public bool IsBad() => (Code & 0x80000000) != 0;
         public bool IsUncertain() => (Code & 0xC0000000) == 0x40000000;
@@ -173,6 +179,11 @@ namespace NormeTra.UaBase
         public StatusException(uint code, Exception e) : this(new StatusCode(code, e)) { }
         public StatusCode StatusCode { get; }
         public override string Message => StatusCode.ToString();
+        public string SymbolicId { get; set; }
+        public string NamespaceUri { get; set; }
+        public LocalizedText LocalizedText { get; set; }
+        public string AdditionalInfo { get; set; }
+        public StatusCode InnerStatus { get; set; }
     }
 
     public class DiagnosticInfo

@@ -3,7 +3,7 @@
 using System;
 namespace NormeTra.UaBase
 {
-    public static class TypeUtils
+    public static partial class TypeUtils
     {
         public static readonly System.Text.Encoding UTF8 = new System.Text.UTF8Encoding(false);
 

@@ -36,6 +36,20 @@ namespace NormeTra.UaBase
 
         public static readonly TypeInfo Unknown = new TypeInfo(BuiltInType.Null, ValueRanks.Any);
 
+        public static class Arrays
+        {
+            public static readonly TypeInfo Boolean = new TypeInfo(BuiltInType.Boolean, ValueRanks.OneDimension);
+            public static readonly TypeInfo Int32 = new TypeInfo(BuiltInType.Int32, ValueRanks.OneDimension);
+            public static readonly TypeInfo UInt32 = new TypeInfo(BuiltInType.UInt32, ValueRanks.OneDimension);
+            public static readonly TypeInfo Double = new TypeInfo(BuiltInType.Double, ValueRanks.OneDimension);
+            public static readonly TypeInfo String = new TypeInfo(BuiltInType.String, ValueRanks.OneDimension);
+            public static readonly TypeInfo ByteString = new TypeInfo(BuiltInType.ByteString, ValueRanks.OneDimension);
+            public static readonly TypeInfo NodeId = new TypeInfo(BuiltInType.NodeId, ValueRanks.OneDimension);
+            public static readonly TypeInfo LocalizedText = new TypeInfo(BuiltInType.LocalizedText, ValueRanks.OneDimension);
+            public static readonly TypeInfo ExtensionObject = new TypeInfo(BuiltInType.ExtensionObject, ValueRanks.OneDimension);
+            public static readonly TypeInfo Variant = new TypeInfo(BuiltInType.Variant, ValueRanks.OneDimension);
+        }
+
         public static class Scalars
         {
             public static readonly TypeInfo Boolean = new TypeInfo(BuiltInType.Boolean, ValueRanks.Scalar);
@@ -181,6 +195,18 @@ namespace NormeTra.UaBase
         public ushort ToUInt16() => Convert.ToUInt16(Scalar("UInt16"), Inv);
         public int ToInt32() => Convert.ToInt32(Scalar("Int32"), Inv);
         public uint ToUInt32() => Convert.ToUInt32(Scalar("UInt32"), Inv);
+        /// <summary>The number of elements of an array value; -1 for a scalar or null.</summary>
+        public int ArrayLength => m_value is Array a ? a.Length : -1;
+        private T[] ToArray<T>(Func<object, T> convert)
+        {
+            if (m_value == null) return null;
+            if (m_value is T[] typed) return typed;
+            if (m_value is Array a) { var r = new T[a.Length]; for (int i = 0; i < a.Length; i++) r[i] = convert(a.GetValue(i)); return r; }
+            throw new InvalidCastException("The value is not an array.");
+        }
+        public bool[] ToBooleanArray() => ToArray(v => Convert.ToBoolean(v, Inv));
+        public uint[] ToUInt32Array() => ToArray(v => Convert.ToUInt32(v, Inv));
+        public NodeId[] ToNodeIdArray() => ToArray(v => v as NodeId ?? (v is ExpandedNodeId e ? (NodeId)e : null));
         public long ToInt64() => Convert.ToInt64(Scalar("Int64"), Inv);
         public ulong ToUInt64() => Convert.ToUInt64(Scalar("UInt64"), Inv);
         public float ToFloat() => Convert.ToSingle(Scalar("Float"), Inv);

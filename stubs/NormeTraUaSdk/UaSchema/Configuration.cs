@@ -97,6 +97,9 @@ namespace NormeTra.UaSchema
         public ModuleTraceSettings[] ModuleSettings { get; set; }
         public string TraceFile { get; set; }
         public int MaxLogFileBackups { get; set; }
+        public uint MaxEntriesPerLog { get; set; } = 100000;
+        public bool FastTrace { get; set; }
+        public OnlineTraceConfiguration OnlineConfiguration { get; set; }
     }
 
     public class TransportSettings

@@ -7,6 +7,14 @@ using System.Collections.Generic;
 namespace NormeTra.UaSchema
 {
 
+    /// <summary>The bounds a client may set the trace settings to at run time.</summary>
+    public class OnlineTraceConfiguration
+    {
+        public uint MaxEntriesPerLogMinimum { get; set; } = 1000;
+        public uint MaxEntriesPerLogMaximum { get; set; } = 1000000;
+        public byte MaxLogFileBackupsMaximum { get; set; } = 100;
+    }
+
     public class ListOfBaseAddresses : List<string> { }
 
     public class SecurityProfile
@@ -42,6 +50,10 @@ namespace NormeTra.UaSchema
         public bool EnableUserName { get; set; }
         public bool EnableCertificate { get; set; }
         public bool DisableUserCertificateTrustListOnlineConfiguration { get; set; }
+        public CertificateStoreIdentifier UserTrustedCertificateStore { get; set; }
+        public CertificateStoreIdentifier UserIssuerCertificateStore { get; set; }
+        public CertificateStoreIdentifier UserRejectedCertificateStore { get; set; }
+        public CertificateCheckSettings UserCertificateCheckSettings { get; set; }
         public UserManagementSettings UserManagement { get; set; }
     }
 
@@ -101,6 +113,7 @@ namespace NormeTra.UaSchema
         public uint MinPublishingInterval { get; set; } = 50;
         public uint MaxPublishingInterval { get; set; } = 3600000;
         public uint MaxMonitoredItemCount { get; set; }
+        public uint MaxDataValueQueueSize { get; set; }
     }
 
     public class SessionLimitSettings

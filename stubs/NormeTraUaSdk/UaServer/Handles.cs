@@ -9,7 +9,22 @@ using NormeTra.UaBase;
 
 namespace NormeTra.UaServer
 {
-    public enum NodeAttributesType { InMemory = 0, Variable = 1, VariableWrapper = 2, AddressSpaceWrapper = 3, External = 4 }
+    /// <summary>What a node handle's Type says about where the node's attributes live (one numbering for the three views the node manager takes of it).</summary>
+    public static class NodeHandleType
+    {
+        public const uint InMemory = 0, InMemoryNode = 0, Mapped = 1, MappedNode = 1, Model = 2, ExternalNode = 3, Internal = 4;
+    }
+
+    public static class NodeAttributesType
+    {
+        public const uint InMemory = NodeHandleType.InMemory, Variable = NodeHandleType.Mapped, VariableWrapper = NodeHandleType.Model,
+            AddressSpaceWrapper = NodeHandleType.ExternalNode;
+    }
+
+    public static class BrowseHandleType
+    {
+        public const uint ManagerNode = NodeHandleType.InMemory;
+    }
 
     public enum TransactionType
     {
@@ -43,7 +58,7 @@ namespace NormeTra.UaServer
         public IUserAccessManager UserAccessManager { get; set; }
         public object UserData { get; set; }
         public BrowseHandle BrowseHandle { get; set; }
-        public NodeAttributesType Type { get; set; }
+        public uint Type { get; set; }
         public object NodeData { get; set; }
     }
 

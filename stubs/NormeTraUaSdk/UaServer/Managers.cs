@@ -612,23 +612,87 @@ namespace NormeTra.UaServer
 
     public enum HistoryUpdateType { Insert = 1, Replace = 2, Update = 3, Delete = 4 }
 
-    public class GenericDataTypeDefinition { }
+    /// <summary>A data type as the server describes it to itself: its name, id and (for structures and enumerations) fields.</summary>
+    public class GenericDataTypeDefinition
+    {
+        public string Name { get; set; }
+        public NodeId DataTypeId { get; set; }
+        public bool IsAbstract { get; set; }
+    }
+
     public class GenericSimpleDataTypeDefinition : GenericDataTypeDefinition
     {
-        public GenericSimpleDataTypeDefinition(QualifiedName name, NodeId dataTypeId, BuiltInType builtInType) { Name = name; DataTypeId = dataTypeId; BuiltInType = builtInType; }
-        public QualifiedName Name { get; private set; }
-        public NodeId DataTypeId { get; private set; }
+        public GenericSimpleDataTypeDefinition(string name, NodeId dataTypeId, BuiltInType builtInType) { Name = name; DataTypeId = dataTypeId; BuiltInType = builtInType; }
+        public GenericSimpleDataTypeDefinition(QualifiedName name, NodeId dataTypeId, BuiltInType builtInType) : this(name?.Name, dataTypeId, builtInType) { }
         public BuiltInType BuiltInType { get; private set; }
     }
-    public class GenericStructuredDataTypeDefinition : GenericDataTypeDefinition { }
-    public class GenericEnumerationDataTypeDefinition : GenericDataTypeDefinition { }
-    public class GenericOptionSetDataTypeDefinition : GenericDataTypeDefinition
+
+    /// <summary>A field of a structure, with the definition of its type where known.</summary>
+    public class StructureFieldDataSettings : StructureFieldDataType
     {
-        public enum Length { Int32 = 0, UInt16, UInt32, UInt64, OptionSet }
+        public GenericDataTypeDefinition TypeDefinition { get; set; }
+    }
+
+    public class StructureFieldDataSettingsCollection : List<StructureFieldDataSettings>, ICloneable
+    {
+        public object Clone() { var c = new StructureFieldDataSettingsCollection(); c.AddRange(this); return c; }
+    }
+
+    public class GenericStructuredDataTypeDefinition : GenericDataTypeDefinition
+    {
+        public StructureType StructureType { get; set; }
+        public GenericStructuredDataTypeDefinition SuperType { get; set; }
+        public NodeId BinaryEncodingId { get; set; }
+        public NodeId XmlEncodingId { get; set; }
+        public NodeId JsonEncodingId { get; set; }
+        public List<StructureFieldDataSettings> Fields { get; } = new List<StructureFieldDataSettings>();
+
+        public void AddField(StructureFieldDataSettings field) => Fields.Add(field);
+
+        public void AddField(StructureField field, GenericDataTypeDefinition typeDefinition)
+            => Fields.Add(new StructureFieldDataSettings
+            {
+                Name = field.Name, Description = field.Description, DataType = field.DataType, ValueRank = field.ValueRank, ArrayDimensions = field.ArrayDimensions?.ToArray(),
+                MaxStringLength = field.MaxStringLength, IsOptional = field.IsOptional, TypeDefinition = typeDefinition
+            });
+    }
+
+    /// <summary>A value of an enumeration or a bit of an option set.</summary>
+    public class GenericEnumerationField : EnumField { }
+
+    public class GenericEnumerationDataTypeDefinition : GenericDataTypeDefinition
+    {
+        public List<GenericEnumerationField> Fields { get; } = new List<GenericEnumerationField>();
+        public void AddField(GenericEnumerationField field) => Fields.Add(field);
+
+        public bool TryGetName(long value, out string name)
+        {
+            name = Fields.FirstOrDefault(f => f.Value == value)?.Name;
+            return name != null;
+        }
+    }
+
+    public class GenericOptionSetDataTypeDefinition : GenericEnumerationDataTypeDefinition
+    {
+        public enum Length { Byte = 0, Int32, UInt16, UInt32, UInt64, OptionSet }
         public GenericOptionSetDataTypeDefinition(Length length) { OptionSetLength = length; }
         public Length OptionSetLength { get; private set; }
+        public BuiltInType BuiltInType
+        {
+            get
+            {
+                switch (OptionSetLength)
+                {
+                    case Length.Byte: return BuiltInType.Byte;
+                    case Length.UInt16: return BuiltInType.UInt16;
+                    case Length.UInt32: return BuiltInType.UInt32;
+                    case Length.UInt64: return BuiltInType.UInt64;
+                    case Length.Int32: return BuiltInType.Int32;
+                    default: return BuiltInType.ExtensionObject;
+                }
+            }
+        }
     }
-    public class StructureFieldDataSettingsCollection : List<StructureField> { }
 
     public class SchemaBuilder
     {

@@ -80,22 +80,64 @@ namespace NormeTra.UaServer
         public uint SequenceNumber { get; set; }
         public DateTime Timestamp { get; set; }
         public StatusCode Status { get; set; }
-        public ConfigurationVersionDataType MetaDataVersion { get; set; }
+        public ConfigurationVersionDataType Version { get; set; }
+        public DataSetMetaDataType MetaData { get; set; }
 
-        public static uint SequenceNumberToUInt(object sequenceNumber) => sequenceNumber == null ? 0u : Convert.ToUInt32(sequenceNumber);
+        /// <summary>The sequence number as a number; status Bad where it is none.</summary>
+        public static uint SequenceNumberToUInt(object sequenceNumber, out StatusCode status)
+        {
+            try { status = StatusCodes.Good; return sequenceNumber == null ? 0u : Convert.ToUInt32(sequenceNumber); }
+            catch (Exception e) when (e is InvalidCastException || e is OverflowException || e is FormatException) { status = StatusCodes.BadTypeMismatch; return 0u; }
+        }
 
-        public class DataKeyFrame : DataSetMessage { public DataValue[] Fields { get; set; } }
-        public class DataDeltaFrame : DataSetMessage { public Dictionary<int, DataValue> Fields { get; set; } = new Dictionary<int, DataValue>(); public int FieldCount { get; set; } }
-        public class Event : DataSetMessage { public Variant[] Fields { get; set; } }
+        public static ushort SequenceNumberToUInt16(object sequenceNumber, out StatusCode status) => unchecked((ushort)SequenceNumberToUInt(sequenceNumber, out status));
+
+        public class DataKeyFrame : DataSetMessage { public DataValue[] DataSetFields { get; set; } }
+        public class DataDeltaFrame : DataSetMessage { public Dictionary<int, DataValue> DeltaFrameFields { get; set; } = new Dictionary<int, DataValue>(); public int FieldCount { get; set; } }
+        public class Event : DataSetMessage { public List<Variant> EventFields { get; set; } = new List<Variant>(); }
         public class KeepAlive : DataSetMessage { }
     }
 
-    public class PubSubElementDiagnosticsEventArgs : EventArgs { public StatusCode Status { get; set; } public string Message { get; set; } }
-    public class PubSubConnectionDiagnosticsEventArgs : PubSubElementDiagnosticsEventArgs { }
-    public class WriterGroupDiagnosticsEventArgs : PubSubElementDiagnosticsEventArgs { }
-    public class ReaderGroupDiagnosticsEventArgs : PubSubElementDiagnosticsEventArgs { }
-    public class DataSetWriterDiagnosticsEventArgs : PubSubElementDiagnosticsEventArgs { }
-    public class DataSetReaderDiagnosticsEventArgs : PubSubElementDiagnosticsEventArgs { }
+    /// <summary>What a PubSub element reports of itself: its status and counters (increments since the last report).</summary>
+    public class PubSubElementDiagnosticsEventArgs : EventArgs
+    {
+        public StatusCode Status { get; set; }
+        public StatusCode StatusCode { get => Status; set => Status = value; }
+        public string Message { get; set; }
+    }
+    public class PubSubConnectionDiagnosticsEventArgs : PubSubElementDiagnosticsEventArgs { public string ResolvedAddress { get; set; } }
+    public class WriterGroupDiagnosticsEventArgs : PubSubElementDiagnosticsEventArgs
+    {
+        public uint SentNetworkMessagesCounter { get; set; }
+        public uint FailedTransmissionsCounter { get; set; }
+        public uint EncryptionErrorsCounter { get; set; }
+        public uint? SecurityTokenId { get; set; }
+        public double? TimeToNextTokenId { get; set; }
+    }
+    public class ReaderGroupDiagnosticsEventArgs : PubSubElementDiagnosticsEventArgs
+    {
+        public uint ReceivedNetworkMessagesCounter { get; set; }
+        public uint ReceivedInvalidNetworkMessagesCounter { get; set; }
+        public uint DecryptionErrorsCounter { get; set; }
+    }
+    public class DataSetWriterDiagnosticsEventArgs : PubSubElementDiagnosticsEventArgs
+    {
+        public uint FailedDataSetMessagesCounter { get; set; }
+        public object SequenceNumber { get; set; }
+        public ConfigurationVersionDataType Version { get; set; }
+    }
+    public class DataSetReaderDiagnosticsEventArgs : PubSubElementDiagnosticsEventArgs
+    {
+        public uint FailedDataSetMessagesCounter { get; set; }
+        public uint MissedMessagesBySequenceNumberCounter { get; set; }
+        public uint MissedMessagesByTimeoutCounter { get; set; }
+        public uint OutOfOrderMessagesCounter { get; set; }
+        public uint ForcedKeyResetCounter { get; set; }
+        public uint? SecurityTokenId { get; set; }
+        public double? TimeToNextTokenId { get; set; }
+        public object SequenceNumber { get; set; }
+        public ConfigurationVersionDataType Version { get; set; }
+    }
 
     /// <summary>What a node manager is asked about a node (class, names, type, data type).</summary>
     public class NodeMetadata
@@ -121,9 +163,28 @@ namespace NormeTra.UaServer
         public Node Node { get; set; }
     }
 
-    public class HistoryDataReadRawContinuationPoint : HistoryContinuationPoint { public IHistoryDataEnumerator Reader { get; set; } }
-    public class HistoryDataReadProcessedContinuationPoint : HistoryContinuationPoint { public IHistoryDataEnumerator Reader { get; set; } public object Calculator { get; set; } }
-    public class HistoryDataReadAtTimeContinuationPoint : HistoryContinuationPoint { public IHistoryDataEnumerator Reader { get; set; } public int Index { get; set; } }
+    public class HistoryDataReadContinuationPoint : HistoryContinuationPoint
+    {
+        public IHistoryDataEnumerator Reader { get; set; }
+        public string IndexRange { get; set; }
+        public QualifiedName DataEncoding { get; set; }
+        public bool ApplyIndexRangeAndEncoding { get; set; }
+    }
+    public class HistoryDataReadRawContinuationPoint : HistoryDataReadContinuationPoint
+    {
+        public bool IsReadModified { get; set; }
+        public uint NumValuesPerNode { get; set; }
+        public DataValue SavedValue { get; set; }
+    }
+    public class HistoryDataReadProcessedContinuationPoint : HistoryDataReadContinuationPoint { public IAggregateCalculator Calculator { get; set; } }
+    public class HistoryDataReadAtTimeContinuationPoint : HistoryDataReadContinuationPoint
+    {
+        public int Index { get; set; }
+        public DateTime[] ReqTimes { get; set; }
+        public bool Stepped { get; set; }
+        public bool UseSimpleBounds { get; set; }
+        public TimestampsToReturn TimestampsToReturn { get; set; }
+    }
 
 }
 
@@ -137,8 +198,8 @@ namespace NormeTra.UaServer
         public bool CustomConfiguration { get; set; }
         public bool DisableOnlineConfiguration { get; set; }
         public bool IgnorePermissions { get; set; }
-        public bool ApplicationsMode { get; set; }
-        public bool EndpointsMode { get; set; }
+        public NormeTra.UaServer.RoleConfiguration.Mode ApplicationsMode { get; set; }
+        public NormeTra.UaServer.RoleConfiguration.Mode EndpointsMode { get; set; }
         public IdentityMappingRuleType[] Identities { get; set; }
         public string[] Applications { get; set; }
         public EndpointType[] Endpoints { get; set; }
@@ -164,6 +225,9 @@ namespace NormeTra.UaServer
 
 namespace NormeTra.UaServer.RoleConfiguration
 {
+    /// <summary>How a role's application or endpoint list applies: not at all, as the only ones admitted, or as the ones kept out.</summary>
+    public enum Mode { None = 0, Include = 1, Exclude = 2, Fixed = 3, Default = 4 }
+
     /// <summary>Reads and writes the role configuration file (XML).</summary>
     public static class RoleConfigurationHandler
     {

@@ -171,13 +171,6 @@ namespace NormeTra.UaServer
         bool HasAccess(RequestContext context, HistoryEventHandle nodeHandle, UserAccessMask accessMasks);
     }
 
-    public interface ITypeTable
-    {
-        bool IsTypeOf(NodeId subTypeId, NodeId superTypeId);
-        bool IsTypeOf(ExpandedNodeId subTypeId, ExpandedNodeId superTypeId);
-        NodeId FindSuperType(NodeId typeId);
-        bool IsKnown(NodeId typeId);
-    }
 
     public interface IViewManager { }
 

@@ -103,7 +103,11 @@ namespace NormeTra.UaServer
             m_maxBrowseContinuationPoints = maxBrowseContinuationPoints;
             m_maxHistoryContinuationPoints = maxHistoryContinuationPoints;
             m_maxQueryContinuationPoints = maxQueryContinuationPoints;
-            SessionDiagnostics = new SessionDiagnosticsDataType { SessionId = Id, SessionName = sessionName, ClientDescription = clientDescription, EndpointUrl = endpointUrl, ActualSessionTimeout = sessionTimeout };
+            SessionDiagnostics = new SessionDiagnosticsInfo
+            {
+                SessionDiagnostics = new SessionDiagnosticsDataType { SessionId = Id, SessionName = sessionName, ClientDescription = clientDescription, EndpointUrl = endpointUrl, ActualSessionTimeout = sessionTimeout, ClientConnectionTime = DateTime.UtcNow },
+                SessionSecurityDiagnostics = new SessionSecurityDiagnosticsDataType { SessionId = Id, SecurityMode = ChannelContext?.SecurityMode ?? MessageSecurityMode.None, SecurityPolicyUri = ChannelContext?.SecurityPolicyUri, ClientCertificate = clientCertificate?.GetRawData(false) }
+            };
             Context = new object();
         }
 
@@ -121,7 +125,7 @@ namespace NormeTra.UaServer
         public UserIdentity EffectiveIdentity => Identity;
         public UserIdentityToken IdentityToken { get; private set; }
         public string[] PreferredLocales { get; private set; } = new string[0];
-        public SessionDiagnosticsDataType SessionDiagnostics { get; private set; }
+        public SessionDiagnosticsInfo SessionDiagnostics { get; private set; }
         public object DiagnosticsLock { get; } = new object();
         public object Context { get; set; }
         public NodeId SessionScopeId { get; set; }
@@ -234,6 +238,13 @@ namespace NormeTra.UaServer
 
         public void Close() { lock (m_lock) { IsClosed = true; foreach (var r in m_requests) r.Cancel(); m_continuationPoints.Clear(); } }
         public void Dispose() { IsClosed = true; }
+    }
+
+    /// <summary>The diagnostics a session keeps of itself.</summary>
+    public class SessionDiagnosticsInfo
+    {
+        public SessionDiagnosticsDataType SessionDiagnostics { get; set; }
+        public SessionSecurityDiagnosticsDataType SessionSecurityDiagnostics { get; set; }
     }
 
     /// <summary>Base of the browse, history and query continuation points a session keeps.</summary>

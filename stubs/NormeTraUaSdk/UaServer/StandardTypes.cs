@@ -601,3 +601,57 @@ namespace NormeTra.UaBase
         public const uint References = 31, Organizes = 35, HasComponent = 47, HasProperty = 46, HasTypeDefinition = 40, DataSetToWriter = 14936;
     }
 }
+
+namespace NormeTra.UaBase
+{
+    [Flags]
+    public enum NodeAttributesMask : uint
+    {
+        None = 0, AccessLevel = 1, ArrayDimensions = 2, BrowseName = 4, ContainsNoLoops = 8, DataType = 16, Description = 32, DisplayName = 64,
+        EventNotifier = 128, Executable = 256, Historizing = 512, InverseName = 1024, IsAbstract = 2048, MinimumSamplingInterval = 4096,
+        NodeClass = 8192, NodeId = 16384, Symmetric = 32768, UserAccessLevel = 65536, UserExecutable = 131072, UserWriteMask = 262144,
+        ValueRank = 524288, WriteMask = 1048576, Value = 2097152, DataTypeDefinition = 4194304, RolePermissions = 8388608,
+        AccessRestrictions = 16777216, All = 33554431
+    }
+
+    [Flags]
+    public enum ModelChangeStructureVerbMask : byte { NodeAdded = 1, NodeDeleted = 2, ReferenceAdded = 4, ReferenceDeleted = 8, DataTypeChanged = 16 }
+
+    public class ModelChangeStructureDataType
+    {
+        public NodeId Affected { get; set; }
+        public NodeId AffectedType { get; set; }
+        public byte Verb { get; set; }
+    }
+}
+
+namespace NormeTra.UaBase
+{
+    public class StructureFieldDataType
+    {
+        public string Name { get; set; }
+        public LocalizedText Description { get; set; }
+        public NodeId DataType { get; set; }
+        public int ValueRank { get; set; } = ValueRanks.Scalar;
+        public uint[] ArrayDimensions { get; set; }
+        public uint MaxStringLength { get; set; }
+        public bool IsOptional { get; set; }
+    }
+
+    public class StructureFieldDataTypeCollection : List<StructureFieldDataType> { }
+
+    public class StructureDefinitionDataType
+    {
+        public NodeId DefaultEncodingId { get; set; }
+        public NodeId BaseDataType { get; set; }
+        public StructureType StructureType { get; set; }
+        public StructureFieldDataTypeCollection Fields { get; set; } = new StructureFieldDataTypeCollection();
+    }
+
+    public class EnumDefinitionDataType
+    {
+        public EnumFieldCollection Fields { get; set; } = new EnumFieldCollection();
+    }
+
+    public class DataTypeDefinitionDataType { }
+}
