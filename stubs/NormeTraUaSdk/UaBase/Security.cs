@@ -111,12 +111,17 @@ namespace NormeTra.UaBase
     public interface ISecurityProvider
     {
         ICryptoProvider CreateCryptoProvider(CryptoProviderSettings settings);
+        ICertificateFactory CreateCertificateFactory();
+        ICertificateStore CreateCertificateStore(NormeTra.UaSchema.CertificateStoreIdentifier identifier, bool noPrivateKeys, bool throwIfNotFound);
     }
 
     /// <summary>The security provider the engine chooses; here built on System.Security.Cryptography.</summary>
     public class BouncyCastleSecurityProvider : ISecurityProvider
     {
         public ICryptoProvider CreateCryptoProvider(CryptoProviderSettings settings) => new RsaCryptoProvider(settings?.SecurityProfileUri);
+        public ICertificateFactory CreateCertificateFactory() => new CertificateFactory();
+        public ICertificateStore CreateCertificateStore(NormeTra.UaSchema.CertificateStoreIdentifier identifier, bool noPrivateKeys, bool throwIfNotFound)
+            => SecurityUtils.CreateStore(this, identifier?.StorePath, noPrivateKeys, throwIfNotFound);
     }
 
     internal sealed class RsaCryptoProvider : ICryptoProvider

@@ -253,26 +253,288 @@ namespace NormeTra.UaServer
         public object Clone() => MemberwiseClone();
     }
 
+    /// <summary>The aggregates the server offers for processed history reads and aggregate filters: a calculator factory an aggregate.</summary>
     public class AggregateManager : IDisposable
     {
         private readonly ServerManager m_server;
+        private readonly Dictionary<NodeId, AggregatorFactory> m_factories = new Dictionary<NodeId, AggregatorFactory>();
         public AggregateManager(ServerManager server) { m_server = server; }
-        public void Dispose() { }
+
+        public void RegisterFactory(NodeId aggregateId, AggregatorFactory factory) { lock (m_factories) m_factories[aggregateId] = factory; }
+        public bool IsSupported(NodeId aggregateId) { lock (m_factories) return aggregateId != null && m_factories.ContainsKey(aggregateId); }
+        public AggregateConfiguration GetDefaultConfiguration(NodeId variableId) => new AggregateConfiguration { UseServerCapabilitiesDefaults = true };
+
+        public IAggregateCalculator CreateCalculator(NodeId aggregateId, DateTime startTime, DateTime endTime, double processingInterval, bool stepped, AggregateConfiguration configuration)
+        {
+            AggregatorFactory factory;
+            lock (m_factories) if (aggregateId == null || !m_factories.TryGetValue(aggregateId, out factory)) return null;
+            return factory(aggregateId, startTime, endTime, processingInterval, stepped, configuration);
+        }
+
+        public void Dispose() { lock (m_factories) m_factories.Clear(); }
     }
 
+    /// <summary>The standard aggregates over the raw values of each processing interval (Part 13), computed from the good values.</summary>
+    public static class Aggregators
+    {
+        public static IAggregateCalculator CreateStandardCalculator(NodeId aggregateId, DateTime startTime, DateTime endTime, double processingInterval, bool stepped, AggregateConfiguration configuration)
+            => new StandardAggregateCalculator(aggregateId, startTime, endTime, processingInterval);
+
+        private sealed class StandardAggregateCalculator : IAggregateCalculator
+        {
+            private readonly DateTime m_start, m_end;
+            private readonly TimeSpan m_interval;
+            private readonly bool m_forward;
+            private readonly List<DataValue> m_values = new List<DataValue>();
+            private DateTime m_intervalStart;
+
+            public StandardAggregateCalculator(NodeId aggregateId, DateTime startTime, DateTime endTime, double processingInterval)
+            {
+                AggregateId = aggregateId; m_start = startTime; m_end = endTime; m_forward = endTime >= startTime;
+                m_interval = processingInterval > 0 ? TimeSpan.FromMilliseconds(processingInterval) : (m_forward ? endTime - startTime : startTime - endTime);
+                m_intervalStart = startTime;
+            }
+
+            public NodeId AggregateId { get; }
+
+            private DateTime IntervalEnd => m_forward ? m_intervalStart + m_interval : m_intervalStart - m_interval;
+
+            public bool QueueRawValue(DataValue value)
+            {
+                if (value == null) return false;
+                m_values.Add(value);
+                return m_forward ? value.SourceTimestamp >= IntervalEnd : value.SourceTimestamp <= IntervalEnd;
+            }
+
+            public bool HasEndTimePassed(DateTime currentTime) => m_forward ? currentTime >= m_end : currentTime <= m_end;
+
+            /// <summary>The value of the current interval; the interval then moves on. Null where the interval is not complete and no partial value is asked for.</summary>
+            public DataValue GetProcessedValue(bool returnPartial)
+            {
+                var end = IntervalEnd;
+                bool complete = m_values.Any(v => m_forward ? v.SourceTimestamp >= end : v.SourceTimestamp <= end);
+                if (!complete && !returnPartial) return null;
+                var inInterval = m_values.Where(v => m_forward ? v.SourceTimestamp >= m_intervalStart && v.SourceTimestamp < end : v.SourceTimestamp <= m_intervalStart && v.SourceTimestamp > end).ToList();
+                var result = Compute(inInterval);
+                result.SourceTimestamp = m_intervalStart;
+                m_values.RemoveAll(v => inInterval.Contains(v));
+                m_intervalStart = end;
+                return result;
+            }
+
+            private DataValue Compute(List<DataValue> values)
+            {
+                var good = values.Where(v => StatusCode.IsGood(v.StatusCode) && v.Value != null).ToList();
+                var numbers = good.Select(v => { try { return (double?)Convert.ToDouble(v.Value, System.Globalization.CultureInfo.InvariantCulture); } catch { return null; } })
+                    .Where(d => d.HasValue).Select(d => d.Value).ToList();
+                var id = AggregateId;
+                if (id == ObjectIds.AggregateFunction_Count) return new DataValue(new Variant(good.Count));
+                if (id == ObjectIds.AggregateFunction_Start) return good.Count > 0 ? new DataValue(good.First().WrappedValue) : new DataValue(new StatusCode(StatusCodes.BadNoData));
+                if (id == ObjectIds.AggregateFunction_End) return good.Count > 0 ? new DataValue(good.Last().WrappedValue) : new DataValue(new StatusCode(StatusCodes.BadNoData));
+                if (id == ObjectIds.AggregateFunction_PercentGood) return new DataValue(new Variant(values.Count == 0 ? 0d : 100d * good.Count / values.Count));
+                if (id == ObjectIds.AggregateFunction_PercentBad) return new DataValue(new Variant(values.Count == 0 ? 0d : 100d * (values.Count - good.Count) / values.Count));
+                if (numbers.Count == 0) return new DataValue(new StatusCode(StatusCodes.BadNoData));
+                if (id == ObjectIds.AggregateFunction_Average || id == ObjectIds.AggregateFunction_TimeAverage) return new DataValue(new Variant(numbers.Average()));
+                if (id == ObjectIds.AggregateFunction_Minimum) return new DataValue(new Variant(numbers.Min()));
+                if (id == ObjectIds.AggregateFunction_Maximum) return new DataValue(new Variant(numbers.Max()));
+                if (id == ObjectIds.AggregateFunction_Total) return new DataValue(new Variant(numbers.Sum()));
+                if (id == ObjectIds.AggregateFunction_Range) return new DataValue(new Variant(numbers.Max() - numbers.Min()));
+                if (id == ObjectIds.AggregateFunction_Delta) return new DataValue(new Variant(numbers.Last() - numbers.First()));
+                return new DataValue(new StatusCode(StatusCodes.BadAggregateNotSupported));
+            }
+        }
+    }
+
+    /// <summary>The event notifiers of a node manager: their parents (events go up the notifier tree), the node managers
+    /// with sources below them, and the event monitored items that receive the events reported to them.</summary>
     public class NotifierManager
     {
         private readonly ServerManager m_server;
         private readonly INodeManager m_nodeManager;
         private readonly INotifierManagerCallback m_callback;
+        private readonly object m_lock = new object();
+        private readonly Dictionary<NodeId, List<NodeId>> m_parents = new Dictionary<NodeId, List<NodeId>>();
+        private readonly Dictionary<NodeId, List<INodeManager>> m_managers = new Dictionary<NodeId, List<INodeManager>>();
+        private readonly Dictionary<NodeId, List<EventMonitoredItem>> m_items = new Dictionary<NodeId, List<EventMonitoredItem>>();
+
         public NotifierManager(ServerManager server, INodeManager nodeManager, INotifierManagerCallback callback) { m_server = server; m_nodeManager = nodeManager; m_callback = callback; }
+
+        public void AddNotifier(NodeId notifierId, params NodeId[] parents)
+        {
+            lock (m_lock)
+            {
+                if (!m_parents.TryGetValue(notifierId, out var list)) m_parents[notifierId] = list = new List<NodeId>();
+                foreach (var p in parents ?? new NodeId[0]) if (p != null && !list.Contains(p)) list.Add(p);
+            }
+        }
+
+        public void AddNotifier(NodeId notifierId, INodeManager manager)
+        {
+            lock (m_lock)
+            {
+                if (!m_managers.TryGetValue(notifierId, out var list)) m_managers[notifierId] = list = new List<INodeManager>();
+                if (!list.Contains(manager)) list.Add(manager);
+            }
+        }
+
+        public void RemoveNotifier(NodeId notifierId, INodeManager manager)
+        {
+            lock (m_lock) if (m_managers.TryGetValue(notifierId, out var list)) list.Remove(manager);
+        }
+
+        /// <summary>Whether events of the source reach the notifier (the notifier itself, or one of its ancestors in the notifier tree).</summary>
+        public bool IsNotifierForSource(NotifierHandle notifierHandle, NodeId sourceId)
+        {
+            var seen = new HashSet<NodeId>();
+            var pending = new Queue<NodeId>(); pending.Enqueue(sourceId);
+            lock (m_lock)
+            {
+                while (pending.Count > 0)
+                {
+                    var id = pending.Dequeue();
+                    if (id == null || !seen.Add(id)) continue;
+                    if (id == notifierHandle.NodeId) return true;
+                    if (m_parents.TryGetValue(id, out var parents)) foreach (var p in parents) pending.Enqueue(p);
+                }
+            }
+            return false;
+        }
+
+        public EventMonitoredItem AddMonitoredItem(RequestContext context, NodeId notifierId, MonitoredItemHandle itemHandle, MonitoringMode monitoringMode,
+            MonitoringParameters parameters, EventNotificationEventHandler callback)
+        {
+            var item = new EventMonitoredItem
+            {
+                NotifierId = notifierId, ItemHandle = itemHandle, MonitoringMode = monitoringMode, Parameters = parameters, Callback = callback,
+                Filter = ExtensionObject.ToEncodeable(parameters?.Filter) as EventFilter, SyncObject = context?.SynchronizationContext
+            };
+            lock (m_lock)
+            {
+                if (!m_items.TryGetValue(notifierId, out var list)) m_items[notifierId] = list = new List<EventMonitoredItem>();
+                list.Add(item);
+            }
+            m_callback?.OnMonitoringStarted(notifierId, item);
+            return item;
+        }
+
+        private EventMonitoredItem Find(NodeId notifierId, MonitoredItemHandle itemHandle)
+        {
+            lock (m_lock) return m_items.TryGetValue(notifierId, out var list) ? list.FirstOrDefault(i => i.ItemHandle.MonitoredItemId == itemHandle.MonitoredItemId) : null;
+        }
+
+        public void ModifyMonitoredItem(RequestContext context, NodeId notifierId, MonitoredItemHandle itemHandle, MonitoringParameters parameters)
+        {
+            var item = Find(notifierId, itemHandle);
+            if (item == null) return;
+            item.Parameters = parameters; item.Filter = ExtensionObject.ToEncodeable(parameters?.Filter) as EventFilter ?? item.Filter;
+            m_callback?.OnMonitoringModified(notifierId, item);
+        }
+
+        public void RemoveMonitoredItem(RequestContext context, NodeId notifierId, MonitoredItemHandle itemHandle)
+        {
+            var item = Find(notifierId, itemHandle);
+            if (item == null) return;
+            lock (m_lock) m_items[notifierId].Remove(item);
+            m_callback?.OnMonitoringStopped(notifierId, item);
+        }
+
+        public void SetMonitoringMode(RequestContext context, NodeId notifierId, MonitoredItemHandle itemHandle, MonitoringMode monitoringMode)
+        {
+            var item = Find(notifierId, itemHandle);
+            if (item != null) item.MonitoringMode = monitoringMode;
+        }
+
+        public void ConditionRefresh(RequestContext context, NodeId notifierId, MonitoredItemHandle itemHandle, EventNotificationEventHandler callback)
+            => m_callback?.OnConditionRefresh(notifierId, itemHandle, callback);
+
+        /// <summary>Hands the event to the reporting monitored items of the notifier and of its ancestors.</summary>
+        public void ReportEvent(NodeId notifierId, GenericEvent e)
+        {
+            var targets = new List<EventMonitoredItem>();
+            var seen = new HashSet<NodeId>();
+            var pending = new Queue<NodeId>(); pending.Enqueue(notifierId);
+            lock (m_lock)
+            {
+                while (pending.Count > 0)
+                {
+                    var id = pending.Dequeue();
+                    if (id == null || !seen.Add(id)) continue;
+                    if (m_items.TryGetValue(id, out var items)) targets.AddRange(items.Where(i => i.MonitoringMode == MonitoringMode.Reporting));
+                    if (m_parents.TryGetValue(id, out var parents)) foreach (var p in parents) pending.Enqueue(p);
+                }
+            }
+            foreach (var item in targets) item.Callback?.Invoke(m_server?.DefaultRequestContext, item.ItemHandle, e, false);
+        }
     }
 
+    /// <summary>An event monitored item of a notifier.</summary>
+    public class EventMonitoredItem
+    {
+        public NodeId NotifierId { get; set; }
+        public MonitoredItemHandle ItemHandle { get; set; }
+        public MonitoringMode MonitoringMode { get; set; }
+        public MonitoringParameters Parameters { get; set; }
+        public EventFilter Filter { get; set; }
+        public EventNotificationEventHandler Callback { get; set; }
+        public object SyncObject { get; set; }
+        public int ItemType { get; set; }
+        public IIOManager IOManager => ItemHandle?.IOManager;
+        public IEventManager EventManager => ItemHandle?.EventManager;
+    }
+
+    /// <summary>References that other node managers hold to this one's nodes (incoming), and the node managers a node has references into (outgoing).</summary>
     public class CrossReferenceManager
     {
         private readonly ServerManager m_server;
         private readonly INodeManager m_nodeManager;
+        private readonly object m_lock = new object();
+        private readonly Dictionary<NodeId, List<ReferenceNode>> m_incoming = new Dictionary<NodeId, List<ReferenceNode>>();
+        private readonly Dictionary<NodeId, List<INodeManager>> m_outgoing = new Dictionary<NodeId, List<INodeManager>>();
+
         public CrossReferenceManager(ServerManager server, INodeManager nodeManager) { m_server = server; m_nodeManager = nodeManager; }
+
+        public void AddCrossReference(NodeId sourceNodeId, INodeManager manager)
+        {
+            lock (m_lock)
+            {
+                if (!m_outgoing.TryGetValue(sourceNodeId, out var list)) m_outgoing[sourceNodeId] = list = new List<INodeManager>();
+                if (!list.Contains(manager)) list.Add(manager);
+            }
+        }
+
+        public void RemoveCrossReference(NodeId sourceNodeId, INodeManager manager)
+        {
+            lock (m_lock) if (m_outgoing.TryGetValue(sourceNodeId, out var list)) { list.Remove(manager); if (list.Count == 0) m_outgoing.Remove(sourceNodeId); }
+        }
+
+        public List<INodeManager> GetOutgoingReferences(NodeId nodeId)
+        {
+            lock (m_lock) return m_outgoing.TryGetValue(nodeId, out var list) ? new List<INodeManager>(list) : null;
+        }
+
+        public void AddIncomingReferences(NodeId nodeId, IEnumerable<ReferenceNode> references)
+        {
+            lock (m_lock)
+            {
+                if (!m_incoming.TryGetValue(nodeId, out var list)) m_incoming[nodeId] = list = new List<ReferenceNode>();
+                list.AddRange(references);
+            }
+        }
+
+        public void RemoveIncomingReferences(NodeId nodeId, NodeId targetId)
+        {
+            lock (m_lock)
+            {
+                if (!m_incoming.TryGetValue(nodeId, out var list)) return;
+                list.RemoveAll(r => targetId == null || (NodeId)r.TargetId == targetId);
+                if (list.Count == 0) m_incoming.Remove(nodeId);
+            }
+        }
+
+        public List<ReferenceNode> GetIncomingReferences(NodeId nodeId)
+        {
+            lock (m_lock) return m_incoming.TryGetValue(nodeId, out var list) ? new List<ReferenceNode>(list) : null;
+        }
     }
 
     /// <summary>The server's calls to its own address space: each goes to the node manager of the node, as a client's call would.</summary>
@@ -416,9 +678,6 @@ namespace NormeTra.UaServer
 
     public delegate void TranslateCompletedEventHandler(BrowseOperationHandle operationHandle, object callbackData, BrowsePathResult result, bool doNotBlockThread);
 
-    public class EventMonitoredItem
-    {
-    }
 
     /// <summary>An instance of ConditionType: its state, and the event that reports it.</summary>
     [UaTypeDefinition(NodeId = 2782, NamespaceUri = Namespaces.OpcUa)]

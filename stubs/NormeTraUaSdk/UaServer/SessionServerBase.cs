@@ -69,6 +69,14 @@ namespace NormeTra.UaBase
         public StringTable ServerUris => MessageContext.ServerUris;
         public SynchronizationContext SynchronizationContext { get; set; }
 
+        public ISecurityProvider SecurityProvider => Application?.SecurityProvider;
+
+        /// <summary>Rejects a request without a header.</summary>
+        protected void ValidateRequest(RequestHeader requestHeader)
+        {
+            if (requestHeader == null) throw new StatusException(StatusCodes.BadRequestHeaderInvalid);
+        }
+
         /// <summary>Runs the job on the thread pool with the data; a job that throws is traced.</summary>
         public void RunInThreadPool(Action<object, StatusCode> job, object data)
         {
