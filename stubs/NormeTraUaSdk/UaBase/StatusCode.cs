@@ -15,6 +15,8 @@ namespace NormeTra.UaBase
         public StatusCode(StatusCode code, string format, params object[] args) : this(code.Code, format, args) { }
         public StatusCode(Exception e) : this(e is StatusException se ? se.StatusCode.Code : StatusCodes.BadUnexpectedError) { Message = e?.Message; InnerException = e; }
         public StatusCode(uint code, Exception e) : this(code) { Message = e?.Message; InnerException = e; }
+        /// <summary>The exception's status (a StatusException's own code, else the default code), with the message given.</summary>
+        public StatusCode(Exception e, uint defaultCode, string message) : this(e is StatusException se ? se.StatusCode.Code : defaultCode) { Message = message ?? e?.Message; InnerException = e; }
         public StatusCode(StatusCode code, DiagnosticInfo diagnosticInfo, IList<string> stringTable) : this(code.Code)
         {
             DiagnosticInfo = diagnosticInfo; Message = code.Message;

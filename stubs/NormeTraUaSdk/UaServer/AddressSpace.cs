@@ -10,7 +10,6 @@ namespace NormeTra.UaBase
 {
     [Flags] public enum AccessRestrictionType : ushort { None = 0, SigningRequired = 1, EncryptionRequired = 2, SessionRequired = 4, ApplyRestrictionsToBrowse = 8 }
     [Flags] public enum AccessLevelExType : uint { None = 0, CurrentRead = 1, CurrentWrite = 2, HistoryRead = 4, HistoryWrite = 8, SemanticChange = 16, StatusWrite = 32, TimestampWrite = 64, NonatomicRead = 256, NonatomicWrite = 512, WriteFullArrayOnly = 1024, NoSubDataTypes = 2048, NonVolatile = 4096, Constant = 8192 }
-    [Flags] public enum PermissionType : uint { None = 0, Browse = 1, ReadRolePermissions = 2, WriteAttribute = 4, WriteRolePermissions = 8, WriteHistorizing = 16, Read = 32, Write = 64, ReadHistory = 128, InsertHistory = 256, ModifyHistory = 512, DeleteHistory = 1024, ReceiveEvents = 2048, Call = 4096, AddReference = 8192, RemoveReference = 16384, DeleteNode = 32768, AddNode = 65536 }
 
     public static class AccessLevels
     {
@@ -43,9 +42,9 @@ namespace NormeTra.UaBase
         public LocalizedText Description { get; set; }
         public uint WriteMask { get; set; }
         public uint UserWriteMask { get; set; }
-        public RolePermissionType[] RolePermissions { get; set; }
+        public RolePermissionTypeCollection RolePermissions { get; set; }
         public IRolePermissions IRolePermissions { get; set; }
-        public bool IsRolePermissionsSet => RolePermissions != null && RolePermissions.Length > 0;
+        public bool IsRolePermissionsSet => RolePermissions != null && RolePermissions.Count > 0;
         public ushort AccessRestrictions { get; set; }
         public bool IsAccessRestrictionSet { get; private set; }
         public object UserData { get; set; }
@@ -329,7 +328,7 @@ namespace NormeTra.UaBase
     public class NodeAttributes
     {
         public ushort? AccessRestrictions { get; set; }
-        public RolePermissionType[] RolePermissions { get; set; }
+        public RolePermissionTypeCollection RolePermissions { get; set; }
         public uint SpecifiedAttributes { get; set; }
         public LocalizedText DisplayName { get; set; }
         public LocalizedText Description { get; set; }

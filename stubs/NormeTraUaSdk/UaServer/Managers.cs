@@ -960,7 +960,20 @@ namespace NormeTra.UaServer
         public string NamespaceUriForSchema { get; private set; }
     }
 
-    public class PathBuilder { }
+    /// <summary>A browse path built up of names (with their namespace URIs where given), as model child settings name children.</summary>
+    public class PathBuilder : IEnumerable<AbsoluteName>
+    {
+        private readonly List<AbsoluteName> m_names = new List<AbsoluteName>();
+        public void Add(AbsoluteName name) { if (name != null) m_names.Add(name); }
+        public void Add(string name) => m_names.Add(new AbsoluteName(null, name));
+        public void Add(QualifiedName name, NamespaceTable namespaceUris = null) => m_names.Add(new AbsoluteName(namespaceUris?.GetString(name.NamespaceIndex), name.Name));
+        public void Add(IEnumerable<AbsoluteName> names) { if (names != null) m_names.AddRange(names); }
+        public int Count => m_names.Count;
+        public AbsoluteName[] ToArray() => m_names.ToArray();
+        public QualifiedPath ToQualifiedPath(NamespaceTable namespaceUris) => new QualifiedPath(AbsoluteName.ToQualifiedNames(m_names, namespaceUris));
+        public IEnumerator<AbsoluteName> GetEnumerator() => m_names.GetEnumerator();
+        System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() => GetEnumerator();
+    }
 
     /// <summary>A browse name with its namespace as a URI, independent of any namespace table.</summary>
     public class AbsoluteName

@@ -3,6 +3,7 @@
 // session and subscription events) that the server's own classes implement or raise.
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using NormeTra.UaServer;
 
 namespace NormeTra.UaBase
@@ -97,12 +98,17 @@ namespace NormeTra.UaBase
     {
         public RolePermissionTypeCollection() { }
         public RolePermissionTypeCollection(IEnumerable<RolePermissionType> items) : base(items) { }
+        public static implicit operator RolePermissionTypeCollection(RolePermissionType[] items) => items == null ? null : new RolePermissionTypeCollection(items);
+        public static implicit operator RolePermissionType[](RolePermissionTypeCollection items) => items?.ToArray();
+        public RolePermissionTypeCollection Clone() => new RolePermissionTypeCollection(this.Select(p => (RolePermissionType)p.Clone()));
     }
 
     public class KeyValuePairCollection : List<KeyValuePair>
     {
         public KeyValuePairCollection() { }
         public KeyValuePairCollection(IEnumerable<KeyValuePair> items) : base(items) { }
+        public static implicit operator KeyValuePairCollection(KeyValuePair[] items) => items == null ? null : new KeyValuePairCollection(items);
+        public static implicit operator KeyValuePair[](KeyValuePairCollection items) => items?.ToArray();
     }
 
     public class PublishedDataSetDataTypeCollection : List<PublishedDataSetDataType> { }

@@ -92,7 +92,7 @@ namespace NormeTra.UaBase
         public string[] DataSetFolder { get; set; }
         public DataSetMetaDataType DataSetMetaData { get; set; }
         public KeyValuePair[] ExtensionFields { get; set; }
-        public ExtensionObject DataSetSource { get; set; }
+        public PublishedDataSetSourceDataType DataSetSource { get; set; }
         public virtual object Clone() => MemberwiseClone();
     }
     public class PublishedDataSetSourceDataType : ICloneable
@@ -140,7 +140,7 @@ namespace NormeTra.UaBase
     }
     public class DatagramConnectionTransportDataType : ConnectionTransportDataType
     {
-        public ExtensionObject DiscoveryAddress { get; set; }
+        public NetworkAddressDataType DiscoveryAddress { get; set; }
     }
     public class BrokerConnectionTransportDataType : ConnectionTransportDataType
     {
@@ -257,8 +257,8 @@ namespace NormeTra.UaBase
         public uint KeyFrameCount { get; set; }
         public string DataSetName { get; set; }
         public KeyValuePair[] DataSetWriterProperties { get; set; }
-        public ExtensionObject TransportSettings { get; set; }
-        public ExtensionObject MessageSettings { get; set; }
+        public DataSetWriterTransportDataType TransportSettings { get; set; }
+        public DataSetWriterMessageDataType MessageSettings { get; set; }
         public virtual object Clone() => MemberwiseClone();
     }
     public class PubSubGroupDataType : ICloneable
@@ -280,8 +280,8 @@ namespace NormeTra.UaBase
         public byte Priority { get; set; }
         public string[] LocaleIds { get; set; }
         public string HeaderLayoutUri { get; set; }
-        public ExtensionObject TransportSettings { get; set; }
-        public ExtensionObject MessageSettings { get; set; }
+        public WriterGroupTransportDataType TransportSettings { get; set; }
+        public WriterGroupMessageDataType MessageSettings { get; set; }
         public DataSetWriterDataType[] DataSetWriters { get; set; }
     }
     public class SubscribedDataSetDataType : ICloneable
@@ -295,7 +295,7 @@ namespace NormeTra.UaBase
     public class SubscribedDataSetMirrorDataType : SubscribedDataSetDataType
     {
         public string ParentNodeName { get; set; }
-        public RolePermissionType[] RolePermissions { get; set; }
+        public RolePermissionTypeCollection RolePermissions { get; set; }
     }
     public class FieldTargetDataType : ICloneable
     {
@@ -324,15 +324,15 @@ namespace NormeTra.UaBase
         public string SecurityGroupId { get; set; }
         public EndpointDescription[] SecurityKeyServices { get; set; }
         public KeyValuePair[] DataSetReaderProperties { get; set; }
-        public ExtensionObject TransportSettings { get; set; }
-        public ExtensionObject MessageSettings { get; set; }
-        public ExtensionObject SubscribedDataSet { get; set; }
+        public DataSetReaderTransportDataType TransportSettings { get; set; }
+        public DataSetReaderMessageDataType MessageSettings { get; set; }
+        public SubscribedDataSetDataType SubscribedDataSet { get; set; }
         public virtual object Clone() => MemberwiseClone();
     }
     public class ReaderGroupDataType : PubSubGroupDataType
     {
-        public ExtensionObject TransportSettings { get; set; }
-        public ExtensionObject MessageSettings { get; set; }
+        public ReaderGroupTransportDataType TransportSettings { get; set; }
+        public ReaderGroupMessageDataType MessageSettings { get; set; }
         public DataSetReaderDataType[] DataSetReaders { get; set; }
     }
     public class PubSubConnectionDataType : ICloneable
@@ -341,9 +341,9 @@ namespace NormeTra.UaBase
         public bool Enabled { get; set; }
         public Variant PublisherId { get; set; }
         public string TransportProfileUri { get; set; }
-        public ExtensionObject Address { get; set; }
+        public NetworkAddressDataType Address { get; set; }
         public KeyValuePair[] ConnectionProperties { get; set; }
-        public ExtensionObject TransportSettings { get; set; }
+        public ConnectionTransportDataType TransportSettings { get; set; }
         public WriterGroupDataType[] WriterGroups { get; set; }
         public ReaderGroupDataType[] ReaderGroups { get; set; }
         public virtual object Clone() => MemberwiseClone();
@@ -353,7 +353,7 @@ namespace NormeTra.UaBase
         public string Name { get; set; }
         public string[] DataSetFolder { get; set; }
         public DataSetMetaDataType DataSetMetaData { get; set; }
-        public ExtensionObject SubscribedDataSet { get; set; }
+        public SubscribedDataSetDataType SubscribedDataSet { get; set; }
         public virtual object Clone() => MemberwiseClone();
     }
     public class SecurityGroupDataType : ICloneable
@@ -365,7 +365,7 @@ namespace NormeTra.UaBase
         public uint MaxFutureKeyCount { get; set; }
         public uint MaxPastKeyCount { get; set; }
         public string SecurityGroupId { get; set; }
-        public RolePermissionType[] RolePermissions { get; set; }
+        public RolePermissionTypeCollection RolePermissions { get; set; }
         public KeyValuePair[] GroupProperties { get; set; }
         public virtual object Clone() => MemberwiseClone();
     }
@@ -417,7 +417,7 @@ namespace NormeTra.UaBase
     public class RolePermissionType : ICloneable
     {
         public NodeId RoleId { get; set; }
-        public PermissionType Permissions { get; set; }
+        public PermissionTypeDataType Permissions { get; set; }
         public virtual object Clone() => MemberwiseClone();
     }
     public class IdentityMappingRuleType : ICloneable
