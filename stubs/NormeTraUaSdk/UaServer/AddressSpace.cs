@@ -85,12 +85,12 @@ namespace NormeTra.UaBase
         public IList<ReferenceNode> FindAllReferences() { lock (m_references) return m_references.ToList(); }
 
         /// <summary>The references of the type (or its subtypes, through the type table) in the direction.</summary>
-        public IList<ReferenceNode> FindReferences(NodeId referenceTypeId, bool isInverse, bool includeSubtypes, ITypeTable typeTable)
+        public ArrayOf<ReferenceNode> FindReferences(NodeId referenceTypeId, bool isInverse, bool includeSubtypes, ITypeTable typeTable)
         {
             lock (m_references)
             {
-                return m_references.Where(r => r.IsInverse == isInverse && (NodeId.IsNull(referenceTypeId) || r.ReferenceTypeId == referenceTypeId
-                    || (includeSubtypes && typeTable != null && typeTable.IsTypeOf(r.ReferenceTypeId, referenceTypeId)))).ToList();
+                return new ArrayOf<ReferenceNode>(m_references.Where(r => r.IsInverse == isInverse && (NodeId.IsNull(referenceTypeId) || r.ReferenceTypeId == referenceTypeId
+                    || (includeSubtypes && typeTable != null && typeTable.IsTypeOf(r.ReferenceTypeId, referenceTypeId)))));
             }
         }
 

@@ -862,14 +862,6 @@ namespace NormeTra.UaServer
         public AddressSpaceFileModel(AddressSpaceFileModel template, DummyArgument dummy = null) : base(template) { }
     }
 
-    public class ModificationInfo
-    {
-        public DateTime ModificationTime { get; set; }
-        public HistoryUpdateType UpdateType { get; set; }
-        public string UserName { get; set; }
-    }
-
-    public enum HistoryUpdateType { Insert = 1, Replace = 2, Update = 3, Delete = 4 }
 
     /// <summary>A data type as the server describes it to itself: its name, id and (for structures and enumerations) fields.</summary>
     public class GenericDataTypeDefinition
