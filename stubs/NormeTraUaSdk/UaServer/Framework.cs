@@ -221,3 +221,53 @@ namespace NormeTra.UaServer
         }
     }
 }
+
+namespace NormeTra.UaServer
+{
+    /// <summary>The permissions a node grants, by the numeric ids of the roles (RequestContext.RoleIds).</summary>
+    public interface IRolePermissions
+    {
+        bool HasAccess(IEnumerable<uint> roleIds, PermissionTypeDataType permissions);
+        PermissionTypeDataType GetPermissions(IEnumerable<uint> roleIds);
+    }
+
+    public static class RolePermissions
+    {
+        private sealed class Evaluated : IRolePermissions
+        {
+            private readonly Dictionary<uint, PermissionTypeDataType> m_byRole;
+            public Evaluated(Dictionary<uint, PermissionTypeDataType> byRole) { m_byRole = byRole; }
+            public PermissionTypeDataType GetPermissions(IEnumerable<uint> roleIds)
+            {
+                var result = PermissionTypeDataType.None;
+                foreach (var id in roleIds ?? Enumerable.Empty<uint>()) if (m_byRole.TryGetValue(id, out var p)) result |= p;
+                return result;
+            }
+            public bool HasAccess(IEnumerable<uint> roleIds, PermissionTypeDataType permissions) => (GetPermissions(roleIds) & permissions) == permissions;
+        }
+
+        /// <summary>Maps the role permissions (by role node id) onto the roles' numeric ids; roles the server does not have are left out. Null for no permissions.</summary>
+        public static IRolePermissions Evaluate(IEnumerable<RolePermissionType> rolePermissions, Dictionary<NodeId, RoleModel> roles)
+        {
+            if (rolePermissions == null) return null;
+            var byRole = new Dictionary<uint, PermissionTypeDataType>();
+            foreach (var p in rolePermissions)
+            {
+                if (p?.RoleId == null || roles == null || !roles.TryGetValue(p.RoleId, out var role)) continue;
+                byRole[role.Id] = (byRole.TryGetValue(role.Id, out var existing) ? existing : PermissionTypeDataType.None) | p.Permissions;
+            }
+            return new Evaluated(byRole);
+        }
+    }
+
+    /// <summary>Who may access a node by user and group scopes (from NodeSet access information).</summary>
+    public interface INodeAccessInfo
+    {
+        bool HasAccess(PermissionTypeDataType permissions, IEnumerable<uint> scopeIds, MessageSecurityMode securityMode);
+    }
+
+    public static class NodeAccessInfoUtils
+    {
+        public static PermissionTypeDataType PermissionTypeFromPermissionTypeDataType(PermissionTypeDataType type) => type;
+    }
+}

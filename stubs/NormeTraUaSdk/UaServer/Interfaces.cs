@@ -22,11 +22,9 @@ namespace NormeTra.UaServer
     public interface IUserManagementMethods { }
     public interface IUserManagementAsyncMethods { }
     public interface ITrustListMethods { }
-    public interface INodeAccessInfo { }
     public interface INodeAccessInfoFactory { }
     public interface IDefinitionHelper { }
     public interface IModelMapper { }
-    public interface IRolePermissions { }
     public interface IStructureDefinitionSettings { NodeId BinaryEncodingId { get; } NodeId XmlEncodingId { get; } StructureFieldDataSettingsCollection Fields { get; } DataTypeNode DataTypeNode { get; set; } }
     public interface IEnumDefinitionSettings { EnumFieldCollection Fields { get; } }
     public interface IDataTypeDefinitionSettings { }

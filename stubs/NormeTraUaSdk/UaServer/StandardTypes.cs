@@ -416,18 +416,21 @@ namespace NormeTra.UaBase
     }
     public class RolePermissionType : ICloneable
     {
+        public bool IsEqual(object other) => TypeUtils.IsEqual(this, other);
         public NodeId RoleId { get; set; }
         public PermissionTypeDataType Permissions { get; set; }
         public virtual object Clone() => MemberwiseClone();
     }
     public class IdentityMappingRuleType : ICloneable
     {
+        public bool IsEqual(object other) => TypeUtils.IsEqual(this, other);
         public IdentityCriteriaType CriteriaType { get; set; }
         public string Criteria { get; set; }
         public virtual object Clone() => MemberwiseClone();
     }
     public class EndpointType : ICloneable
     {
+        public bool IsEqual(object other) => TypeUtils.IsEqual(this, other);
         public string EndpointUrl { get; set; }
         public MessageSecurityMode SecurityMode { get; set; }
         public string SecurityPolicyUri { get; set; }
