@@ -414,3 +414,13 @@ namespace NormeTra.UaBase
         public const uint UncertainSubstituteValue = 0x40910000;
     }
 }
+
+namespace NormeTra.UaBase
+{
+    public static partial class StatusCodes
+    {
+        public const uint BadTooManySubscriptions = 0x80770000;
+        public const uint BadMessageNotAvailable = 0x807B0000;
+        public const uint BadSequenceNumberUnknown = 0x807A0000;
+    }
+}

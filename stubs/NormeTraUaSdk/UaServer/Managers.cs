@@ -205,19 +205,6 @@ namespace NormeTra.UaServer
         public uint MaxMonitoredItemsPerSubscription { get; set; } = 100000;
     }
 
-    public class SubscriptionManager : IDisposable
-    {
-        private readonly ServerManager m_server;
-        private readonly SubscriptionLimits m_limits;
-        public SubscriptionManager(ServerManager server, SubscriptionLimits limits) { m_server = server; m_limits = limits; }
-        public void Startup() { }
-        public void Shutdown() { }
-        public void Dispose() { }
-    }
-
-    public class Subscription
-    {
-    }
 
     /// <summary>Keeps the event fields (by browse path) that event filters select.</summary>
     public class FilterManager
