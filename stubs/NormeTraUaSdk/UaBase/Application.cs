@@ -54,6 +54,12 @@ namespace NormeTra.UaBase
         private readonly ApplicationInstanceBase m_application;
         public CertificateValidator(ApplicationInstanceBase application) { m_application = application; }
 
+        private readonly HashSet<string> m_accepted = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+        /// <summary>Accepts the certificate (by thumbprint) for this run, though it is not trusted.</summary>
+        public void Accept(ICertificate certificate) { lock (m_accepted) m_accepted.Add(certificate.Thumbprint); }
+        public void RemoveAcceptance(string thumbprint) { lock (m_accepted) m_accepted.Remove(thumbprint); }
+        public bool IsAccepted(ICertificate certificate) { lock (m_accepted) return certificate != null && m_accepted.Contains(certificate.Thumbprint); }
+
         public void Validate(ICertificate certificate, ICertificate[] chain, string applicationUri, string endpointUrl, object context)
         {
             if (certificate == null) throw new StatusException(StatusCodes.BadCertificateInvalid, "No certificate.");
@@ -63,7 +69,7 @@ namespace NormeTra.UaBase
                 error = new StatusCode(StatusCodes.BadCertificateTimeInvalid, "Certificate {0} is not valid now.", certificate.SubjectName);
             else if (!check.DisableApplicationUriCheck && !string.IsNullOrEmpty(applicationUri) && certificate.ApplicationUri != null && certificate.ApplicationUri != applicationUri)
                 error = new StatusCode(StatusCodes.BadCertificateUriInvalid, "Certificate URI {0} does not match {1}.", certificate.ApplicationUri, applicationUri);
-            else if (!m_application.IsTrusted(certificate))
+            else if (!m_application.IsTrusted(certificate) && !IsAccepted(certificate))
                 error = new StatusCode(StatusCodes.BadCertificateUntrusted, "Certificate {0} is not trusted.", certificate.SubjectName);
             if (error.IsGood()) return;
             if (!m_application.RaiseUntrustedCertificate(certificate, error)) throw new StatusException(error);

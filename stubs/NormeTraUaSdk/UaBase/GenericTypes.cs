@@ -10,7 +10,7 @@ using System.Text;
 
 namespace NormeTra.UaBase
 {
-    public enum GenericDataTypeClass { Simple = 0, Enumerated = 1, Structured = 2, OptionSet = 3, Union = 4 }
+    public enum GenericDataTypeClass { Simple = 0, Enumerated = 1, Enumeration = 1, Structured = 2, OptionSet = 3, Union = 4, UnionWithEnumeratedTag = 5 }
 
     public class GenericDataType
     {
@@ -18,6 +18,7 @@ namespace NormeTra.UaBase
         { Name = name; TypeId = typeId; TypeClass = typeClass; BuiltInType = builtInType; }
         public QualifiedName Name { get; }
         public ExpandedNodeId TypeId { get; }
+        public ExpandedNodeId DataTypeId => TypeId;
         public GenericDataTypeClass TypeClass { get; }
         public BuiltInType BuiltInType { get; }
         public override string ToString() => Name?.Name ?? TypeId?.ToString();
@@ -45,6 +46,8 @@ namespace NormeTra.UaBase
 
         public ExpandedNodeId BinaryEncodingId { get; set; }
         public ExpandedNodeId XmlEncodingId { get; set; }
+        public ExpandedNodeId BinaryEncodingNodeId { get => BinaryEncodingId; set => BinaryEncodingId = value; }
+        public ExpandedNodeId XmlEncodingNodeId { get => XmlEncodingId; set => XmlEncodingId = value; }
         public StructureType StructureType { get; set; }
         public int Count => m_fields.Count;
         public GenericStructureDataTypeField this[int index] => m_fields[index];

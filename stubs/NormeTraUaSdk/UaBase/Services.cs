@@ -12,7 +12,7 @@ namespace NormeTra.UaBase
     public enum ApplicationType { Server = 0, Client = 1, ClientAndServer = 2, DiscoveryServer = 3 }
     public enum TimestampsToReturn { Source = 0, Server = 1, Both = 2, Neither = 3, Invalid = 4 }
     [Flags] public enum NodeClass { Unspecified = 0, Object = 1, Variable = 2, Method = 4, ObjectType = 8, VariableType = 16, ReferenceType = 32, DataType = 64, View = 128 }
-    [Flags] public enum BrowseResultMask { None = 0, ReferenceTypeId = 1, IsForward = 2, NodeClass = 4, BrowseName = 8, DisplayName = 16, TypeDefinition = 32, All = 63, ReferenceTypeInfo = 3, TargetInfo = 60 }
+    [Flags] public enum BrowseResultMask { None = 0, ReferenceTypeId = 1, ReferenceType = 1, IsForward = 2, NodeClass = 4, BrowseName = 8, DisplayName = 16, TypeDefinition = 32, All = 63, ReferenceTypeInfo = 3, TargetInfo = 60 }
     public enum ServerState { Running = 0, Failed = 1, NoConfiguration = 2, Suspended = 3, Shutdown = 4, Test = 5, CommunicationFault = 6, Unknown = 7 }
     public enum MonitoringMode { Disabled = 0, Sampling = 1, Reporting = 2 }
     public enum DataChangeTrigger { Status = 0, StatusValue = 1, StatusValueTimestamp = 2 }

@@ -6,7 +6,7 @@ using NormeTra.UaBase;
 
 namespace NormeTra.UaSchema
 {
-    public enum TraceLevel { None = 0, Error = 1, Warning = 2, SystemInfo = 3, Info = 4, InterfaceCall = 5, Data = 6, ProgramFlow = 7, All = 8 }
+    public enum TraceLevel { None = 0, Error = 1, Warning = 2, SystemInfo = 3, System = SystemInfo, Info = 4, InterfaceCall = 5, Data = 6, ProgramFlow = 7, All = 8, Constructor = 9 }
 
     public interface IConfiguration
     {

@@ -5,6 +5,7 @@ using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Threading;
+using System.Threading.Tasks;
 using NormeTra.UaBase;
 
 namespace NormeTra.UaServer
@@ -26,6 +27,13 @@ namespace NormeTra.UaServer
     /// <summary>Disposables kept under a key; disposing the map disposes them all.</summary>
     public class DictionaryDisposable<TKey> : Dictionary<TKey, IDisposable>, IDisposable
     {
+        /// <summary>Keeps the disposable under the key; one kept there before is disposed.</summary>
+        public void Set(TKey key, IDisposable value)
+        {
+            if (TryGetValue(key, out var old) && !ReferenceEquals(old, value)) old?.Dispose();
+            this[key] = value;
+        }
+
         public void Dispose()
         {
             foreach (var item in Values) item?.Dispose();
@@ -62,8 +70,18 @@ namespace NormeTra.UaServer
     }
 
     /// <summary>Posts callbacks to a synchronization context (the caller's, else the thread pool).</summary>
-    public class SynchronizationContextPoster
+    public class SynchronizationContextPoster : IDisposable
     {
+        /// <summary>Runs the function on the context and gives its result.</summary>
+        public Task<T> RunAsync<T>(Func<T> function)
+        {
+            var tcs = new TaskCompletionSource<T>(TaskCreationOptions.RunContinuationsAsynchronously);
+            Post(() => { try { tcs.SetResult(function()); } catch (Exception e) { tcs.SetException(e); } });
+            return tcs.Task;
+        }
+
+        public Task RunAsync(Action action) => RunAsync(() => { action(); return true; });
+        public void Dispose() { }
         private readonly SynchronizationContext m_context;
         public SynchronizationContextPoster(SynchronizationContext context) { m_context = context; }
         public static SynchronizationContextPoster Create() => new SynchronizationContextPoster(SynchronizationContext.Current);
@@ -95,6 +113,8 @@ namespace NormeTra.UaServer
         public MethodCallArgumentException(string argumentName, StatusCode statusCode) : base(statusCode) { ArgumentName = argumentName; }
         public MethodCallArgumentException(string argumentName, StatusCode statusCode, string message) : base(statusCode, message) { ArgumentName = argumentName; }
         public string ArgumentName { get; private set; }
+        public string ParamName => ArgumentName;
+        public StatusCode Error => StatusCode;
     }
 
 
@@ -177,7 +197,7 @@ namespace NormeTra.UaBase
 
 namespace NormeTra.UaServer.Model
 {
-    public enum TraceLevel { None = 0, Error = 1, Warning = 2, SystemInfo = 3, Info = 4, InterfaceCall = 5, Constructor = 6, ProgramFlow = 7, Data = 8 }
+    public enum TraceLevel { None = 0, Error = 1, Warning = 2, SystemInfo = 3, System = SystemInfo, Info = 4, InterfaceCall = 5, Constructor = 6, ProgramFlow = 7, Data = 8 }
 
     /// <summary>The methods of the server's trace configuration object.</summary>
     public interface ITraceObjectMethods
@@ -202,7 +222,7 @@ namespace NormeTra.UaServer.Model
 
 namespace NormeTra.UaServer
 {
-    public enum TraceLevel { None = 0, Error = 1, Warning = 2, SystemInfo = 3, Info = 4, InterfaceCall = 5, Constructor = 6, ProgramFlow = 7, Data = 8 }
+    public enum TraceLevel { None = 0, Error = 1, Warning = 2, SystemInfo = 3, System = SystemInfo, Info = 4, InterfaceCall = 5, Constructor = 6, ProgramFlow = 7, Data = 8 }
 }
 
 namespace NormeTra.UaServer

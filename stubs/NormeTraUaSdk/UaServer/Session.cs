@@ -108,7 +108,7 @@ namespace NormeTra.UaServer
                 SessionDiagnostics = new SessionDiagnosticsDataType { SessionId = Id, SessionName = sessionName, ClientDescription = clientDescription, EndpointUrl = endpointUrl, ActualSessionTimeout = sessionTimeout, ClientConnectionTime = DateTime.UtcNow },
                 SessionSecurityDiagnostics = new SessionSecurityDiagnosticsDataType { SessionId = Id, SecurityMode = ChannelContext?.SecurityMode ?? MessageSecurityMode.None, SecurityPolicyUri = ChannelContext?.SecurityPolicyUri, ClientCertificate = clientCertificate?.GetRawData(false) }
             };
-            Context = new object();
+            Context = context;
         }
 
         public ServerManager Server { get; private set; }
@@ -127,7 +127,8 @@ namespace NormeTra.UaServer
         public string[] PreferredLocales { get; private set; } = new string[0];
         public SessionDiagnosticsInfo SessionDiagnostics { get; private set; }
         public object DiagnosticsLock { get; } = new object();
-        public object Context { get; set; }
+        /// <summary>The context of the request that created or last activated the session.</summary>
+        public RequestContext Context { get; set; }
         public NodeId SessionScopeId { get; set; }
         public bool IsClosed { get; private set; }
         public bool IsActivated => m_activated;
@@ -181,6 +182,7 @@ namespace NormeTra.UaServer
                 IdentityToken = identityToken; Identity = identity; ServerNonce = serverNonce;
                 if (localeIds != null && localeIds.Count > 0) PreferredLocales = localeIds.ToArray();
                 if (context?.ChannelContext != null) ChannelContext = context.ChannelContext;
+                if (context != null) Context = context;
                 m_activated = true; m_lastContact = DateTime.UtcNow;
                 return changed;
             }
@@ -207,16 +209,16 @@ namespace NormeTra.UaServer
                 int count = 0;
                 foreach (var key in m_continuationPoints.Keys) if (key.StartsWith(prefix, StringComparison.Ordinal)) count++;
                 if (max > 0 && count >= max) throw new StatusException(StatusCodes.BadNoContinuationPoints);
-                m_continuationPoints[prefix + Convert.ToBase64String(cp.Id)] = cp;
+                m_continuationPoints[prefix + cp.Id.ToString("N")] = cp;
             }
         }
 
         private T Restore<T>(string prefix, byte[] id) where T : class
         {
-            if (id == null) return null;
+            if (id == null || id.Length != 16) return null;
             lock (m_lock)
             {
-                string key = prefix + Convert.ToBase64String(id);
+                string key = prefix + new Guid(id).ToString("N");
                 if (!m_continuationPoints.TryGetValue(key, out var cp)) return null;
                 m_continuationPoints.Remove(key);
                 return cp as T;
@@ -250,8 +252,8 @@ namespace NormeTra.UaServer
     /// <summary>Base of the browse, history and query continuation points a session keeps.</summary>
     public class ContinuationPoint : IDisposable
     {
-        public ContinuationPoint() { Id = Guid.NewGuid().ToByteArray(); }
-        public byte[] Id { get; set; }
+        public ContinuationPoint() { Id = Guid.NewGuid(); }
+        public Guid Id { get; set; }
         public object UserData { get; set; }
         public BrowseHandle NodeToBrowse { get; set; }
         public ViewHandle ViewToBrowse { get; set; }
