@@ -184,7 +184,12 @@ namespace NormeTra.UaServer
     public class QueryContinuationPoint : ContinuationPoint
     {
         public QueryHandle QueryHandle { get; set; }
-        public ViewHandle View { get; set; }
+        public ViewHandle ViewToQuery { get; set; }
+        public NodeTypeDescriptionCollection NodeTypes { get; set; }
+        public ContentFilter Filter { get; set; }
+        public uint MaxDataSetsToReturn { get; set; }
+        public uint MaxReferencesToReturn { get; set; }
+        public IQueryManager QueryManager { get; set; }
     }
 
     public class DataMonitoringResult
