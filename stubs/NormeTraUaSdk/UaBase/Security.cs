@@ -112,7 +112,7 @@ namespace NormeTra.UaBase
     {
         ICryptoProvider CreateCryptoProvider(CryptoProviderSettings settings);
         ICertificateFactory CreateCertificateFactory();
-        ICertificateStore CreateCertificateStore(NormeTra.UaSchema.CertificateStoreIdentifier identifier, bool noPrivateKeys, bool throwIfNotFound);
+        ICertificateStore CreateCertificateStore(string storePath, bool noPrivateKeys, bool throwIfNotFound);
     }
 
     /// <summary>The security provider the engine chooses; here built on System.Security.Cryptography.</summary>
@@ -120,8 +120,8 @@ namespace NormeTra.UaBase
     {
         public ICryptoProvider CreateCryptoProvider(CryptoProviderSettings settings) => new RsaCryptoProvider(settings?.SecurityProfileUri);
         public ICertificateFactory CreateCertificateFactory() => new CertificateFactory();
-        public ICertificateStore CreateCertificateStore(NormeTra.UaSchema.CertificateStoreIdentifier identifier, bool noPrivateKeys, bool throwIfNotFound)
-            => SecurityUtils.CreateStore(this, identifier?.StorePath, noPrivateKeys, throwIfNotFound);
+        public ICertificateStore CreateCertificateStore(string storePath, bool noPrivateKeys, bool throwIfNotFound)
+            => SecurityUtils.CreateStore(this, storePath, noPrivateKeys, throwIfNotFound);
     }
 
     internal sealed class RsaCryptoProvider : ICryptoProvider

@@ -71,6 +71,10 @@ namespace NormeTra.UaSchema
     public class CertificateCheckSettings
     {
         public SingleCertificateCheckSettings Default { get; set; } = new SingleCertificateCheckSettings();
+        /// <summary>Settings for single certificates, by thumbprint.</summary>
+        public Dictionary<string, SingleCertificateCheckSettings> PerCertificateSettings { get; set; } = new Dictionary<string, SingleCertificateCheckSettings>(StringComparer.OrdinalIgnoreCase);
+        /// <summary>Makes the per-certificate settings ready for lookup (they are kept by thumbprint already).</summary>
+        public void BuildIndex() { }
     }
 
     public class ClientSettings { }

@@ -15,6 +15,50 @@ namespace NormeTra.UaSchema
         public byte MaxLogFileBackupsMaximum { get; set; } = 100;
     }
 
+    /// <summary>How a role's application or endpoint list applies: not at all, as the only ones admitted, or as the ones kept out.</summary>
+    public enum Mode { None = 0, Include = 1, Exclude = 2, Fixed = 3, Default = 4 }
+
+    public class EndpointType
+    {
+        public string EndpointUrl { get; set; }
+        public NormeTra.UaBase.MessageSecurityMode SecurityMode { get; set; }
+        public string SecurityPolicyUri { get; set; }
+        public string TransportProfileUri { get; set; }
+    }
+
+    public class IdentityType
+    {
+        public int CriteriaType { get; set; }
+        public string Criteria { get; set; }
+    }
+
+    /// <summary>A role of the role configuration file: its identities, applications and endpoints.</summary>
+    public class RoleType
+    {
+        public string Name { get; set; }
+        public string NodeId { get; set; }
+        public bool CustomConfiguration { get; set; }
+        public bool DisableOnlineConfiguration { get; set; }
+        public bool IgnorePermissions { get; set; }
+        public Mode ApplicationsMode { get; set; }
+        public Mode EndpointsMode { get; set; }
+        public IdentityType[] Identities { get; set; }
+        public string[] Applications { get; set; }
+        public EndpointType[] Endpoints { get; set; }
+    }
+
+    /// <summary>The role configuration file's content.</summary>
+    public class RoleConfigurations
+    {
+        public string[] NamespaceTable { get; set; }
+        public RoleType[] Roles { get; set; }
+        public bool EnableOnlineConfiguration { get; set; }
+        public uint MaxIdentitiesPerRole { get; set; }
+        public uint MaxApplicationsPerRole { get; set; }
+        public uint MaxEndpointsPerRole { get; set; }
+        [System.Xml.Serialization.XmlIgnore] public string FilePath { get; set; }
+    }
+
     public class ListOfBaseAddresses : List<string> { }
 
     public class SecurityProfile
@@ -50,9 +94,9 @@ namespace NormeTra.UaSchema
         public bool EnableUserName { get; set; }
         public bool EnableCertificate { get; set; }
         public bool DisableUserCertificateTrustListOnlineConfiguration { get; set; }
-        public CertificateStoreIdentifier UserTrustedCertificateStore { get; set; }
-        public CertificateStoreIdentifier UserIssuerCertificateStore { get; set; }
-        public CertificateStoreIdentifier UserRejectedCertificateStore { get; set; }
+        public string UserTrustedCertificateStore { get; set; }
+        public string UserIssuerCertificateStore { get; set; }
+        public string UserRejectedCertificateStore { get; set; }
         public CertificateCheckSettings UserCertificateCheckSettings { get; set; }
         public UserManagementSettings UserManagement { get; set; }
     }

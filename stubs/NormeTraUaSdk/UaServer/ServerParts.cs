@@ -190,61 +190,28 @@ namespace NormeTra.UaServer
 
 namespace NormeTra.UaServer
 {
-    /// <summary>A role of the role configuration file: its identities, applications and endpoints.</summary>
-    public class RoleType
-    {
-        public string Name { get; set; }
-        public string NodeId { get; set; }
-        public bool CustomConfiguration { get; set; }
-        public bool DisableOnlineConfiguration { get; set; }
-        public bool IgnorePermissions { get; set; }
-        public NormeTra.UaServer.RoleConfiguration.Mode ApplicationsMode { get; set; }
-        public NormeTra.UaServer.RoleConfiguration.Mode EndpointsMode { get; set; }
-        public IdentityMappingRuleType[] Identities { get; set; }
-        public string[] Applications { get; set; }
-        public EndpointType[] Endpoints { get; set; }
-        public IdentityMappingRuleType[] GetIdentities() => Identities ?? new IdentityMappingRuleType[0];
-        public EndpointType[] GetEndpoints() => Endpoints ?? new EndpointType[0];
-        public void SetIdentities(IEnumerable<IdentityMappingRuleType> identities) => Identities = identities?.ToArray();
-        public void SetEndpoints(IEnumerable<EndpointType> endpoints) => Endpoints = endpoints?.ToArray();
-    }
-
-    /// <summary>The role configuration file's content.</summary>
-    public class RoleConfigurations
-    {
-        public string[] NamespaceTable { get; set; }
-        public RoleType[] Roles { get; set; }
-        public bool EnableOnlineConfiguration { get; set; }
-        public uint MaxIdentitiesPerRole { get; set; }
-        public uint MaxApplicationsPerRole { get; set; }
-        public uint MaxEndpointsPerRole { get; set; }
-        [XmlIgnore] public string FilePath { get; set; }
-    }
-
 }
 
 namespace NormeTra.UaServer.RoleConfiguration
 {
-    /// <summary>How a role's application or endpoint list applies: not at all, as the only ones admitted, or as the ones kept out.</summary>
-    public enum Mode { None = 0, Include = 1, Exclude = 2, Fixed = 3, Default = 4 }
 
     /// <summary>Reads and writes the role configuration file (XML).</summary>
     public static class RoleConfigurationHandler
     {
-        public static RoleConfigurations Load(string file)
+        public static NormeTra.UaSchema.RoleConfigurations Load(string file)
         {
             using (var stream = File.OpenRead(file))
             {
-                var result = (RoleConfigurations)new XmlSerializer(typeof(RoleConfigurations)).Deserialize(stream);
+                var result = (NormeTra.UaSchema.RoleConfigurations)new XmlSerializer(typeof(NormeTra.UaSchema.RoleConfigurations)).Deserialize(stream);
                 result.FilePath = file;
                 return result;
             }
         }
 
-        public static void Save(RoleConfigurations configurations)
+        public static void Save(NormeTra.UaSchema.RoleConfigurations configurations)
         {
             if (string.IsNullOrEmpty(configurations?.FilePath)) throw new InvalidOperationException("The role configuration has no file.");
-            using (var stream = File.Create(configurations.FilePath)) new XmlSerializer(typeof(RoleConfigurations)).Serialize(stream, configurations);
+            using (var stream = File.Create(configurations.FilePath)) new XmlSerializer(typeof(NormeTra.UaSchema.RoleConfigurations)).Serialize(stream, configurations);
         }
     }
 }
@@ -262,29 +229,10 @@ namespace NormeTra.UaServer.UserManagement
     }
 }
 
-namespace NormeTra.UaBase.Security
-{
-    /// <summary>Raised when a certificate fails validation; Accept lets it pass.</summary>
-    public class CertificateValidationEventArgs : EventArgs
-    {
-        public CertificateValidationEventArgs(ICertificate certificate, StatusCode error) { Certificate = certificate; Error = error; }
-        public ICertificate Certificate { get; private set; }
-        public StatusCode Error { get; private set; }
-        public string Thumbprint => Certificate?.Thumbprint;
-        public bool Accept { get; set; }
-        public bool AcceptAll { get; set; }
-    }
-}
-
 namespace NormeTra.UaBase
 {
     public static class NamespaceUris { public const string OpcUa = Namespaces.OpcUa; }
 
-    public class CertificateValidationEventArgs : Security.CertificateValidationEventArgs
-    {
-        public CertificateValidationEventArgs(ICertificate certificate, StatusCode error) : base(certificate, error) { }
-        public StatusCode StatusCode => Error;
-    }
 
     /// <summary>The limits and tables a message is encoded and decoded with.</summary>
     public class MessageContext
@@ -342,4 +290,23 @@ namespace NormeTra.UaBase
     public class LldpManagementAddressTxPortType { public uint AddressSubtype { get; set; } public string ManAddress { get; set; } public bool TxEnable { get; set; } public uint AddrLen { get; set; } public uint IfSubtype { get; set; } public uint IfId { get; set; } }
     public class LldpManagementAddressType { public uint AddressSubtype { get; set; } public string Address { get; set; } public uint IfSubtype { get; set; } public uint IfId { get; set; } }
     public class LldpTlvType { public uint TlvType { get; set; } public byte[] TlvInfo { get; set; } }
+}
+
+namespace NormeTra.UaServer
+{
+    /// <summary>The role file's endpoints and identities as the server's structures.</summary>
+    public static class RoleTypeExtensions
+    {
+        public static EndpointType[] GetEndpoints(this NormeTra.UaSchema.RoleType role)
+            => (role.Endpoints ?? new NormeTra.UaSchema.EndpointType[0]).Select(e => new EndpointType { EndpointUrl = e.EndpointUrl, SecurityMode = e.SecurityMode, SecurityPolicyUri = e.SecurityPolicyUri, TransportProfileUri = e.TransportProfileUri }).ToArray();
+
+        public static void SetEndpoints(this NormeTra.UaSchema.RoleType role, IEnumerable<EndpointType> endpoints)
+            => role.Endpoints = endpoints?.Select(e => new NormeTra.UaSchema.EndpointType { EndpointUrl = e.EndpointUrl, SecurityMode = e.SecurityMode, SecurityPolicyUri = e.SecurityPolicyUri, TransportProfileUri = e.TransportProfileUri }).ToArray();
+
+        public static IdentityMappingRuleType[] GetIdentities(this NormeTra.UaSchema.RoleType role)
+            => (role.Identities ?? new NormeTra.UaSchema.IdentityType[0]).Select(i => new IdentityMappingRuleType { CriteriaType = (IdentityCriteriaType)i.CriteriaType, Criteria = i.Criteria }).ToArray();
+
+        public static void SetIdentities(this NormeTra.UaSchema.RoleType role, IEnumerable<IdentityMappingRuleType> identities)
+            => role.Identities = identities?.Select(i => new NormeTra.UaSchema.IdentityType { CriteriaType = (int)i.CriteriaType, Criteria = i.Criteria }).ToArray();
+    }
 }
