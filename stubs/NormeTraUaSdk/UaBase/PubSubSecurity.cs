@@ -26,6 +26,18 @@ namespace NormeTra.UaBase
             Buffer.BlockCopy(keyData, signingKeyLength + encryptingKeyLength, KeyNonce, 0, 4);
         }
         public uint SecurityTokenId { get; }
+        /// <summary>The key data as it was given: signing key, encrypting key and key nonce.</summary>
+        public byte[] KeyData
+        {
+            get
+            {
+                var data = new byte[SigningKey.Length + EncryptingKey.Length + KeyNonce.Length];
+                Buffer.BlockCopy(SigningKey, 0, data, 0, SigningKey.Length);
+                Buffer.BlockCopy(EncryptingKey, 0, data, SigningKey.Length, EncryptingKey.Length);
+                Buffer.BlockCopy(KeyNonce, 0, data, SigningKey.Length + EncryptingKey.Length, KeyNonce.Length);
+                return data;
+            }
+        }
         public DateTime ValidFrom { get; }
         public DateTime ValidTo { get; }
         public DateTime? UnplannedKeyExchangeDate { get; }

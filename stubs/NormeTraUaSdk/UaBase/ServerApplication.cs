@@ -225,6 +225,7 @@ namespace NormeTra.UaBase
         }
 
         public event EventHandler<CertificateValidationEventArgs> ValidationError;
+        public CertificateValidatorSettings Settings => m_settings;
 
         public void Accept(ICertificate certificate, StatusCode error) { lock (m_accepted) m_accepted.Add(certificate.Thumbprint); }
         public void RemoveAcceptance(string thumbprint) { lock (m_accepted) m_accepted.Remove(thumbprint); }

@@ -56,6 +56,7 @@ namespace NormeTra.UaBase
 
     public class UserTokenPolicy
     {
+        public object Clone() => MemberwiseClone();
         public UserTokenPolicy() { }
         public UserTokenPolicy(UserTokenType tokenType) { TokenType = tokenType; PolicyId = tokenType.ToString(); }
         public string PolicyId { get; set; }
@@ -67,6 +68,7 @@ namespace NormeTra.UaBase
 
     public class EndpointDescription : ICloneable
     {
+        public object UserData { get; set; }
         public string EndpointUrl { get; set; }
         public ApplicationDescription Server { get; set; } = new ApplicationDescription();
         public byte[] ServerCertificate { get; set; }
@@ -100,6 +102,18 @@ namespace NormeTra.UaBase
         public uint NodeClassMask { get; set; }
         public uint ResultMask { get; set; }
         public object UserData { get; set; }
+
+        /// <summary>Clears the fields of the reference that the result mask does not ask for.</summary>
+        public void ApplyResultMask(ReferenceDescription reference)
+        {
+            if (reference == null) return;
+            var mask = (BrowseResultMask)ResultMask;
+            if ((mask & BrowseResultMask.ReferenceTypeId) == 0) reference.ReferenceTypeId = null;
+            if ((mask & BrowseResultMask.NodeClass) == 0) reference.NodeClass = NodeClass.Unspecified;
+            if ((mask & BrowseResultMask.BrowseName) == 0) reference.BrowseName = null;
+            if ((mask & BrowseResultMask.DisplayName) == 0) reference.DisplayName = null;
+            if ((mask & BrowseResultMask.TypeDefinition) == 0) reference.TypeDefinition = null;
+        }
     }
 
     public class ReferenceDescription
@@ -165,9 +179,25 @@ namespace NormeTra.UaBase
 
     // History
     public class HistoryReadValueId { public NodeId NodeId { get; set; } public string IndexRange { get; set; } public QualifiedName DataEncoding { get; set; } public byte[] ContinuationPoint { get; set; } public object UserData { get; set; } }
-    public class HistoryReadDetails { }
+    public class HistoryReadDetails
+    {
+        /// <summary>The type the details are encoded as.</summary>
+        public virtual ExpandedNodeId TypeId => new ExpandedNodeId(new NodeId(GetType().Name switch { "ReadEventDetails" => 644u, "ReadRawModifiedDetails" => 647u, "ReadProcessedDetails" => 650u, "ReadAtTimeDetails" => 653u, _ => 0u }));
+        /// <summary>Whether the details ask for a range the server can read (a start or end time, or times, given).</summary>
+        public virtual bool IsValid()
+        {
+            switch (this)
+            {
+                case ReadRawModifiedDetails r: return r.StartTime != DateTime.MinValue || r.EndTime != DateTime.MinValue;
+                case ReadProcessedDetails p: return p.StartTime != DateTime.MinValue && p.EndTime != DateTime.MinValue;
+                case ReadAtTimeDetails a: return a.ReqTimes != null && a.ReqTimes.Count > 0;
+                case ReadEventDetails e: return e.StartTime != DateTime.MinValue || e.EndTime != DateTime.MinValue;
+            }
+            return true;
+        }
+    }
     public class ReadRawModifiedDetails : HistoryReadDetails { public bool IsReadModified { get; set; } public DateTime StartTime { get; set; } public DateTime EndTime { get; set; } public uint NumValuesPerNode { get; set; } public bool ReturnBounds { get; set; } }
-    public class ReadProcessedDetails : HistoryReadDetails { public DateTime StartTime { get; set; } public DateTime EndTime { get; set; } public double ProcessingInterval { get; set; } public NodeIdCollection AggregateType { get; set; } = new NodeIdCollection(); }
+    public class ReadProcessedDetails : HistoryReadDetails { public object AggregateConfiguration { get; set; } public DateTime StartTime { get; set; } public DateTime EndTime { get; set; } public double ProcessingInterval { get; set; } public NodeIdCollection AggregateType { get; set; } = new NodeIdCollection(); }
     public class ReadAtTimeDetails : HistoryReadDetails { public DateTimeCollection ReqTimes { get; set; } = new DateTimeCollection(); public bool UseSimpleBounds { get; set; } }
     public class ReadEventDetails : HistoryReadDetails { public uint NumValuesPerNode { get; set; } public DateTime StartTime { get; set; } public DateTime EndTime { get; set; } public EventFilter Filter { get; set; } }
     public class HistoryUpdateDetails { public NodeId NodeId { get; set; } public object UserData { get; set; } }
@@ -191,7 +221,7 @@ namespace NormeTra.UaBase
     public class MonitoringFilter { }
     public class SimpleAttributeOperand { public NodeId TypeDefinitionId { get; set; } = ObjectTypeIds.BaseEventType; public QualifiedNameCollection BrowsePath { get; set; } = new QualifiedNameCollection(); public uint AttributeId { get; set; } = Attributes.Value; public string IndexRange { get; set; } }
     public class ContentFilterElement { public FilterOperator FilterOperator { get; set; } public ExtensionObjectCollection FilterOperands { get; set; } = new ExtensionObjectCollection(); }
-    public class ContentFilter { public ContentFilterElementCollection Elements { get; set; } = new ContentFilterElementCollection(); }
+    public class ContentFilter : ICloneable { public object Clone() => new ContentFilter { Elements = (ContentFilterElementCollection)Elements?.Clone() }; public ContentFilterElementCollection Elements { get; set; } = new ContentFilterElementCollection(); }
     public class EventFilter : MonitoringFilter { public SimpleAttributeOperandCollection SelectClauses { get; set; } = new SimpleAttributeOperandCollection(); public ContentFilter WhereClause { get; set; } = new ContentFilter(); }
     public class MonitoringFilterResult { }
     public class ContentFilterElementResult { public StatusCode StatusCode { get; set; } public StatusCodeCollection OperandStatusCodes { get; set; } = new StatusCodeCollection(); public DiagnosticInfoCollection OperandDiagnosticInfos { get; set; } = new DiagnosticInfoCollection(); }

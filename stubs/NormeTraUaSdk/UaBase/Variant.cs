@@ -309,6 +309,14 @@ namespace NormeTra.UaBase
         { WrappedValue = value; StatusCode = statusCode; SourceTimestamp = sourceTimestamp; ServerTimestamp = serverTimestamp; }
         public DataValue(StatusCode statusCode) { StatusCode = statusCode; }
 
+        /// <summary>Clears the timestamps the client did not ask for.</summary>
+        public DataValue ApplyTimestampFilter(TimestampsToReturn timestampsToReturn)
+        {
+            if (timestampsToReturn != TimestampsToReturn.Source && timestampsToReturn != TimestampsToReturn.Both) { SourceTimestamp = DateTime.MinValue; SourcePicoseconds = 0; }
+            if (timestampsToReturn != TimestampsToReturn.Server && timestampsToReturn != TimestampsToReturn.Both) { ServerTimestamp = DateTime.MinValue; ServerPicoseconds = 0; }
+            return this;
+        }
+
         public Variant WrappedValue { get; set; }
         public object Value { get => WrappedValue.Value; set => WrappedValue = new Variant(value); }
         public StatusCode StatusCode { get; set; }

@@ -148,6 +148,13 @@ namespace NormeTra.UaSchema
         public UserIdentitySettings UserIdentity { get; set; }
         public bool DisableNodeManagementServices { get; set; }
         public bool DisableQueryServices { get; set; }
+        public PubSubSettings PublishSubscribe { get; set; }
+    }
+
+    /// <summary>The server's PubSub: the file its configuration is kept in.</summary>
+    public class PubSubSettings
+    {
+        public string ConfigurationFile { get; set; }
     }
 
     public class SubscriptionSettings

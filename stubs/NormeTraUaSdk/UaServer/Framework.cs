@@ -49,6 +49,8 @@ namespace NormeTra.UaServer
         public JobQueue() { }
         public JobQueue(object threadPool) { }
         public int MaxQueueLength { get; set; } = 10000;
+        public int MaxCount { get => MaxQueueLength; set => MaxQueueLength = value; }
+        public void Clear() { while (m_queue.TryDequeue(out _)) { } }
 
         public StatusCode TryEnqueue(T item, Action<T> job)
         {

@@ -25,7 +25,7 @@ namespace NormeTra.UaServer
     public interface INodeAccessInfoFactory { }
     public interface IDefinitionHelper { }
     public interface IModelMapper { }
-    public interface IStructureDefinitionSettings { NodeId BinaryEncodingId { get; } NodeId XmlEncodingId { get; } StructureFieldDataSettingsCollection Fields { get; } DataTypeNode DataTypeNode { get; set; } }
+    public interface IStructureDefinitionSettings { NodeId SuperTypeId { get; set; } NodeId BinaryEncodingId { get; } NodeId XmlEncodingId { get; } StructureFieldDataSettingsCollection Fields { get; } DataTypeNode DataTypeNode { get; set; } }
     public interface IEnumDefinitionSettings { EnumFieldCollection Fields { get; } }
     public interface IDataTypeDefinitionSettings { }
     [Flags] public enum PubSubDataTypeFlags { None = 0, IncludeChildren = 1, IncludePersistOnlyData = 2, PubSubBackup = 4 }

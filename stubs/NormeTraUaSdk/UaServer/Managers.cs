@@ -190,7 +190,24 @@ namespace NormeTra.UaServer
     /// <summary>The node manager of namespace 0: the server's own standard nodes.</summary>
     public class CoreNodeManager : BaseNodeManager
     {
+        private GetHistoryEventHandleEventHandler m_historyEventHandleOverride;
         public CoreNodeManager(ServerManager server) : base(server, Namespaces.OpcUa) { }
+
+        /// <summary>Lets the application answer the history event handles of the server's notifiers.</summary>
+        public void SetGetHistoryEventHandleOverride(GetHistoryEventHandleEventHandler handler) => m_historyEventHandleOverride = handler;
+
+        public override StatusCode GetHistoryEventHandle(RequestContext context, NodeId notifierId, out HistoryEventHandle handle)
+        {
+            var handler = m_historyEventHandleOverride;
+            if (handler != null) return handler(context, notifierId, out handle);
+            return base.GetHistoryEventHandle(context, notifierId, out handle);
+        }
+
+        /// <summary>Applies the trace settings a client changed to the running trace.</summary>
+        public void UpdateTraceSettings(RequestContext context, NormeTra.UaSchema.TraceSettings traceSettings)
+        {
+            if (traceSettings != null) TraceControl.Level = traceSettings.MasterTraceEnabled ? traceSettings.DefaultTraceLevel : NormeTra.UaSchema.TraceLevel.None;
+        }
     }
 
     public class SubscriptionLimits
@@ -203,6 +220,7 @@ namespace NormeTra.UaServer
         public double MaxPublishingInterval { get; set; } = 3600000;
         public uint MaxNotificationsPerPublish { get; set; } = 10000;
         public uint MaxMonitoredItemsPerSubscription { get; set; } = 100000;
+        public uint MaxDataValueQueueSize { get; set; } = 1000;
     }
 
 
@@ -767,8 +785,9 @@ namespace NormeTra.UaServer
         }
 
         /// <summary>Writes the condition's fields into the event.</summary>
-        public virtual void UpdateEvent(GenericEvent e)
+        public override void UpdateEvent(GenericEvent e)
         {
+            base.UpdateEvent(e);
             e.Set(BrowseNames.ConditionName, new Variant(ConditionName));
             e.Set(BrowseNames.BranchId, new Variant(BranchId));
             e.Set(BrowseNames.Retain, new Variant(Retain));
@@ -781,14 +800,10 @@ namespace NormeTra.UaServer
         }
 
         /// <summary>A new event for the condition's current state (EventId and Time made new where asked).</summary>
-        public GenericEvent CreateEvent(FilterManager manager, bool autoGenerateEventIdAndTime)
+        public override GenericEvent CreateEvent(FilterManager manager, bool autoGenerateEventIdAndTime)
         {
-            if (autoGenerateEventIdAndTime) { EventId = Guid.NewGuid().ToByteArray(); Time = DateTime.UtcNow; }
-            var e = new GenericEvent(manager);
-            e.Initialize(EventId, EventType ?? ObjectTypeIds.ConditionType, SourceNode, SourceName, (EventSeverity)Severity, Message);
-            e.Time = Time;
-            UpdateEvent(e);
-            return e;
+            if (EventType == null) EventType = ObjectTypeIds.ConditionType;
+            return base.CreateEvent(manager, autoGenerateEventIdAndTime);
         }
 
         GenericEvent ICondition.CreateEvent(FilterManager manager, bool autoGenerateEventIdAndTime) => CreateEvent(manager, autoGenerateEventIdAndTime);
@@ -868,6 +883,7 @@ namespace NormeTra.UaServer
     /// <summary>A field of a structure, with the definition of its type where known.</summary>
     public class StructureFieldDataSettings : StructureFieldDataType
     {
+        public bool AllowSubtypes { get; set; }
         public GenericDataTypeDefinition TypeDefinition { get; set; }
     }
 

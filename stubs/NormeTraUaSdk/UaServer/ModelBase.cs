@@ -16,6 +16,8 @@ namespace NormeTra.UaBase
         public uint NodeId { get; set; }
         public string NodeIdString { get; set; }
         public string NamespaceUri { get; set; }
+        /// <summary>The type's id with its namespace URI.</summary>
+        public ExpandedNodeId ExpandedNodeId => new ExpandedNodeId(NodeIdString != null ? UaBase.NodeId.Parse(NodeIdString) : new UaBase.NodeId(NodeId), NamespaceUri);
     }
 
     /// <summary>Marks a model property as an instance declaration of the type (by BrowseName, default the property name), its Value, or one of the node's attributes.</summary>

@@ -17,6 +17,8 @@ namespace NormeTra.UaServer
         private readonly Dictionary<string, Variant> m_fields = new Dictionary<string, Variant>();
         public GenericEvent(FilterManager manager) { Manager = manager; }
         public FilterManager Manager { get; private set; }
+        public ushort? AccessRestriction { get; set; }
+        public RolePermissionTypeCollection RolePermissions { get; set; }
 
         public static string ToPath(params QualifiedName[] browsePath) => string.Join("/", browsePath.Select(b => b?.ToString()));
         public static string ToPath(IEnumerable<QualifiedName> browsePath) => string.Join("/", browsePath.Select(b => b?.ToString()));
@@ -285,7 +287,7 @@ namespace NormeTra.UaBase
     }
 
     public class AnnotationDataType { public string Message { get; set; } public string UserName { get; set; } public DateTime AnnotationTime { get; set; } }
-    public class QuantityDimension { public sbyte MassExponent { get; set; } public sbyte LengthExponent { get; set; } public sbyte TimeExponent { get; set; } public sbyte ElectricCurrentExponent { get; set; } public sbyte AmountOfSubstanceExponent { get; set; } public sbyte LuminousIntensityExponent { get; set; } public sbyte AbsoluteTemperatureExponent { get; set; } public sbyte DimensionlessExponent { get; set; } }
+    public class QuantityDimension : ICloneable { public object Clone() => MemberwiseClone(); public sbyte MassExponent { get; set; } public sbyte LengthExponent { get; set; } public sbyte TimeExponent { get; set; } public sbyte ElectricCurrentExponent { get; set; } public sbyte AmountOfSubstanceExponent { get; set; } public sbyte LuminousIntensityExponent { get; set; } public sbyte AbsoluteTemperatureExponent { get; set; } public sbyte DimensionlessExponent { get; set; } }
     public class PriorityMappingEntryType { public string MappingUri { get; set; } public string PriorityLabel { get; set; } public byte PriorityValue_PCP { get; set; } public uint PriorityValue_DSCP { get; set; } }
     public class LldpManagementAddressTxPortType { public uint AddressSubtype { get; set; } public string ManAddress { get; set; } public bool TxEnable { get; set; } public uint AddrLen { get; set; } public uint IfSubtype { get; set; } public uint IfId { get; set; } }
     public class LldpManagementAddressType { public uint AddressSubtype { get; set; } public string Address { get; set; } public uint IfSubtype { get; set; } public uint IfId { get; set; } }

@@ -141,6 +141,7 @@ namespace NormeTra.UaBase
             return result;
         }
 
+        public int Depth => Count;
         public QualifiedPath Append(QualifiedName name) { var p = new QualifiedPath(this) { name }; return p; }
         public override string ToString() => Count == 0 ? "" : "/" + string.Join("/", this);
         public override bool Equals(object obj) => obj is QualifiedPath p && p.Count == Count && ToString() == p.ToString();

@@ -238,6 +238,9 @@ namespace NormeTra.UaServer
 
         public void SetDisgnosticNodesPermissions(object permissions) { }
 
+        /// <summary>The system clock jumped: the session's last contact is taken as now, so it does not time out for the jump.</summary>
+        public void SystemClockChanged() { m_lastContact = DateTime.UtcNow; }
+
         public void Close() { lock (m_lock) { IsClosed = true; foreach (var r in m_requests) r.Cancel(); m_continuationPoints.Clear(); } }
         public void Dispose() { IsClosed = true; }
     }

@@ -5,6 +5,7 @@
 // as the stack would hand a request read from a socket; the caller waits for its response.
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Threading;
 using NormeTra.UaServer;
 
@@ -70,6 +71,27 @@ namespace NormeTra.UaBase
         public SynchronizationContext SynchronizationContext { get; set; }
 
         public ISecurityProvider SecurityProvider => Application?.SecurityProvider;
+
+        /// <summary>The application description a discovery answer carries for the URL (its discovery URL is the URL asked at).</summary>
+        protected ApplicationDescription GetApplicationDescription(string url, ApplicationDescription server, LocalizedText applicationName)
+        {
+            var description = (ApplicationDescription)(server ?? new ApplicationDescription()).Clone();
+            if (applicationName != null) description.ApplicationName = applicationName;
+            description.DiscoveryUrls = new StringCollection(new[] { url });
+            return description;
+        }
+
+        /// <summary>The endpoints of the application at the URL (all where no base address matches).</summary>
+        protected EndpointDescriptionCollection GetEndpointDescriptions(string url, IList<string> profileUris)
+        {
+            var all = Application?.Endpoints ?? new EndpointDescriptionCollection();
+            var key = LoopbackTransport.Key(url);
+            var matching = all.Where(e => LoopbackTransport.Key(e.EndpointUrl) == key).ToList();
+            var result = new EndpointDescriptionCollection();
+            foreach (var e in matching.Count > 0 ? matching : all.ToList())
+                if (profileUris == null || profileUris.Count == 0 || profileUris.Contains(e.TransportProfileUri)) result.Add(e);
+            return result;
+        }
 
         /// <summary>Rejects a request without a header.</summary>
         protected void ValidateRequest(RequestHeader requestHeader)

@@ -10,6 +10,25 @@ namespace NormeTra.UaServer
     [UaTypeDefinition(NodeId = 2041, NamespaceUri = Namespaces.OpcUa)]
     public class BaseEventModel : BaseObjectModel
     {
+        /// <summary>Writes the event type's own fields into the event; subtypes add theirs.</summary>
+        public virtual void UpdateEvent(GenericEvent e)
+        {
+            e.Set(BrowseNames.ReceiveTime, new Variant(ReceiveTime == DateTime.MinValue ? DateTime.UtcNow : ReceiveTime));
+            if (ConditionClassId != null) e.Set("ConditionClassId", new Variant(ConditionClassId));
+            if (ConditionClassName != null) e.Set("ConditionClassName", new Variant(ConditionClassName));
+        }
+
+        /// <summary>A new event with the model's fields (EventId and Time made new where asked).</summary>
+        public virtual GenericEvent CreateEvent(FilterManager manager, bool autoGenerateEventIdAndTime)
+        {
+            if (autoGenerateEventIdAndTime) { EventId = Guid.NewGuid().ToByteArray(); Time = DateTime.UtcNow; }
+            var e = new GenericEvent(manager);
+            e.Initialize(EventId, EventType, SourceNode, SourceName, (EventSeverity)Severity, Message);
+            e.Time = Time;
+            UpdateEvent(e);
+            return e;
+        }
+
         public BaseEventModel() : this(null) { }
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)]
         public byte[] EventId { get; set; }
@@ -419,7 +438,7 @@ namespace NormeTra.UaServer
 }
 namespace NormeTra.UaBase
 {
-    public class Range { public double Low { get; set; } public double High { get; set; } }
+    public class Range : ICloneable { public double Low { get; set; } public double High { get; set; } public object Clone() => MemberwiseClone(); }
     public class EUInformation { public string NamespaceUri { get; set; } public int UnitId { get; set; } public LocalizedText DisplayName { get; set; } public LocalizedText Description { get; set; } }
     public enum RedundantServerMode { PrimaryWithBackup = 0, PrimaryOnly = 1, BackupReady = 2, BackupNotReady = 3 }
     public class RedundantServerDataType { public string ServerId { get; set; } public byte ServiceLevel { get; set; } public ServerState ServerState { get; set; } }

@@ -447,10 +447,10 @@ namespace NormeTra.UaBase
     public class TrustListDataType : ICloneable
     {
         public uint SpecifiedLists { get; set; }
-        public byte[][] TrustedCertificates { get; set; }
-        public byte[][] TrustedCrls { get; set; }
-        public byte[][] IssuerCertificates { get; set; }
-        public byte[][] IssuerCrls { get; set; }
+        public ByteStringCollection TrustedCertificates { get; set; } = new ByteStringCollection();
+        public ByteStringCollection TrustedCrls { get; set; } = new ByteStringCollection();
+        public ByteStringCollection IssuerCertificates { get; set; } = new ByteStringCollection();
+        public ByteStringCollection IssuerCrls { get; set; } = new ByteStringCollection();
         public virtual object Clone() => MemberwiseClone();
     }
     public class AliasNameDataType : ICloneable
@@ -569,7 +569,7 @@ namespace NormeTra.UaBase
     [Flags] public enum PubSubConfigurationRefMask : uint { None = 0, ElementAdd = 1, ElementMatch = 2, ElementModify = 4, ElementRemove = 8, ReferenceWriter = 16, ReferenceReader = 32, ReferenceWriterGroup = 64, ReferenceReaderGroup = 128, ReferenceConnection = 256, ReferencePubDataset = 512, ReferenceSubDataset = 1024, ReferenceSecurityGroup = 2048, ReferencePushTarget = 4096 }
     public enum PubSubDiagnosticsCounterClassification : int { Information = 0, Error = 1 }
     public enum DiagnosticsLevel : int { Basic = 0, Advanced = 1, Info = 2, Log = 3, Debug = 4 }
-    public enum IdentityCriteriaType : int { UserName = 1, Thumbprint = 2, Role = 3, GroupId = 4, Anonymous = 5, AuthenticatedUser = 6, Application = 7, X509Subject = 8 }
+    public enum IdentityCriteriaType : int { UserName = 1, Thumbprint = 2, Role = 3, GroupId = 4, Anonymous = 5, AuthenticatedUser = 6, Application = 7, X509Subject = 8, TrustedApplication = 9 }
     [Flags] public enum UserConfigurationMask : uint { None = 0, NoDelete = 1, Disabled = 2, NoChangeByUser = 4, MustChangePassword = 8 }
     [Flags] public enum PasswordOptionsMask : uint { None = 0, SupportInitialPasswordChange = 1, SupportDisableUser = 2, SupportDisableDeleteForUser = 4, SupportNoChangeForUser = 8, SupportDescriptionForUser = 16, RequiresUpperCaseCharacters = 32, RequiresLowerCaseCharacters = 64, RequiresDigitCharacters = 128, RequiresSpecialCharacters = 256 }
     [Flags] public enum TrustListMasks : uint { None = 0, TrustedCertificates = 1, TrustedCrls = 2, IssuerCertificates = 4, IssuerCrls = 8, All = 15 }
