@@ -61,12 +61,33 @@ namespace NormeTra.UaBase
         }
     }
 
-    public abstract class SessionServerBase : ISessionServer, IDisposable
+    public abstract class SessionServerBase : ISessionServer, ILoopbackServer, IDisposable
     {
-        public ApplicationInstanceBase Application { get; private set; }
+        public ApplicationInstanceBase Application { get => m_application; private set => m_application = value; }
+        protected ApplicationInstanceBase m_application;
+        protected List<ITransportListener> m_listeners = new List<ITransportListener>();
+        public IList<ITransportListener> TransportListeners => m_listeners;
+
+        /// <summary>The stack's thread pool (requests run on the .NET thread pool here).</summary>
+        protected object ThreadPool => null;
+
+        /// <summary>Opens a listener at each base address of the application: the server registers its URLs with LoopbackTransport.</summary>
+        protected void CreateListener(ApplicationInstanceBase application)
+        {
+            foreach (var url in (application?.Endpoints ?? new EndpointDescriptionCollection()).Select(e => e.EndpointUrl).Distinct())
+                m_listeners.Add(new LoopbackListener(url, this));
+        }
+
+        /// <summary>Sends the response of the request from the thread pool.</summary>
+        protected void ScheduleIncomingRequest(IEndpointIncomingRequest incoming)
+            => System.Threading.ThreadPool.QueueUserWorkItem(_ => incoming.OperationCompleted(incoming.Response, StatusCodes.Good));
+
+        protected ResponseHeader CreateResponse(RequestHeader requestHeader, StatusCode serviceResult)
+            => new ResponseHeader { Timestamp = DateTime.UtcNow, RequestHandle = requestHeader?.RequestHandle ?? 0, ServiceResult = serviceResult };
 
         /// <summary>The namespace and server tables and the encoding limits of the server's messages.</summary>
-        public MessageContext MessageContext { get; } = new MessageContext();
+        public MessageContext MessageContext => m_messageContext;
+        protected MessageContext m_messageContext = new MessageContext();
         public StringTable ServerUris => MessageContext.ServerUris;
         public SynchronizationContext SynchronizationContext { get; set; }
 
@@ -102,24 +123,83 @@ namespace NormeTra.UaBase
         /// <summary>Runs the job on the thread pool with the data; a job that throws is traced.</summary>
         public void RunInThreadPool(Action<object, StatusCode> job, object data)
         {
-            ThreadPool.QueueUserWorkItem(_ =>
+            System.Threading.ThreadPool.QueueUserWorkItem(_ =>
             {
                 try { job(data, StatusCodes.Good); }
                 catch (Exception e) { TraceBase<TraceStackModuleInfo>.Error(e, "Unexpected error in a dispatched request."); }
             });
         }
 
+        /// <summary>Starts the server on the application and opens its listeners.</summary>
         public virtual void Start(ApplicationInstanceBase application)
         {
             Application = application;
             OnServerStarting(application);
+            CreateListener(application);
         }
 
         public virtual void Stop()
         {
+            foreach (var listener in m_listeners) listener.Close();
+            m_listeners.Clear();
             OnServerStopping();
             Application = null;
         }
+
+        // The in-process transport: each call of a client channel becomes the request a network
+        // channel would carry, dispatched as such and answered through OperationCompleted.
+
+        private SecureChannelContext Channel(string endpointUrl)
+        {
+            var endpoint = GetEndpointDescriptions(endpointUrl, null).FirstOrDefault(e => e.SecurityMode == MessageSecurityMode.None)
+                ?? GetEndpointDescriptions(endpointUrl, null).FirstOrDefault();
+            return new SecureChannelContext("loopback", endpoint, RequestEncoding.Binary);
+        }
+
+        private TResponse Call<TResponse>(IServiceRequest request, NodeId authenticationToken) where TResponse : class, IServiceResponse
+        {
+            request.RequestHeader.AuthenticationToken = authenticationToken;
+            request.RequestHeader.Timestamp = DateTime.UtcNow;
+            var incoming = new LoopbackIncomingRequest(request, Channel(null), r => throw new StatusException(StatusCodes.BadServiceUnsupported));
+            DispatchRequest(incoming);
+            return incoming.Wait<TResponse>((int)(request.RequestHeader.TimeoutHint == 0 ? 120000 : request.RequestHeader.TimeoutHint));
+        }
+
+        ApplicationDescription ILoopbackServer.Description => Application?.Endpoints?.FirstOrDefault()?.Server ?? new ApplicationDescription { ApplicationUri = Application?.ApplicationUri, ApplicationName = new LocalizedText(Application?.ApplicationName), ApplicationType = ApplicationType.Server };
+
+        EndpointDescriptionCollection ILoopbackServer.GetEndpoints(string endpointUrl) => GetEndpointDescriptions(endpointUrl, null);
+
+        NodeId ILoopbackServer.CreateSession(ApplicationDescription client, string endpointUrl, string sessionName, byte[] clientNonce, double requestedTimeout,
+            out NodeId authenticationToken, out double revisedTimeout, out byte[] serverNonce)
+        {
+            CreateSession(Channel(endpointUrl), new RequestHeader { Timestamp = DateTime.UtcNow }, client, Application?.ApplicationUri, endpointUrl, sessionName, clientNonce, null,
+                requestedTimeout, 0, out var sessionId, out authenticationToken, out revisedTimeout, out serverNonce, out _, out _, out _, out _, out _);
+            return sessionId;
+        }
+
+        byte[] ILoopbackServer.ActivateSession(NodeId authenticationToken, ExtensionObject userIdentityToken)
+            => Call<ActivateSessionResponse>(new ActivateSessionRequest { UserIdentityToken = userIdentityToken, ClientSignature = new SignatureData(), LocaleIds = new StringCollection() }, authenticationToken).ServerNonce;
+
+        void ILoopbackServer.CloseSession(NodeId authenticationToken, bool deleteSubscriptions)
+            => CloseSession(Channel(null), new RequestHeader { AuthenticationToken = authenticationToken, Timestamp = DateTime.UtcNow }, deleteSubscriptions);
+
+        DataValueCollection ILoopbackServer.Read(NodeId authenticationToken, double maxAge, TimestampsToReturn timestampsToReturn, ReadValueIdCollection nodesToRead)
+            => Call<ReadResponse>(new ReadRequest { MaxAge = maxAge, TimestampsToReturn = timestampsToReturn, NodesToRead = nodesToRead }, authenticationToken).Results;
+
+        StatusCodeCollection ILoopbackServer.Write(NodeId authenticationToken, WriteValueCollection nodesToWrite)
+            => Call<WriteResponse>(new WriteRequest { NodesToWrite = nodesToWrite }, authenticationToken).Results;
+
+        BrowseResultCollection ILoopbackServer.Browse(NodeId authenticationToken, ViewDescription view, uint maxReferencesPerNode, BrowseDescriptionCollection nodesToBrowse)
+            => Call<BrowseResponse>(new BrowseRequest { View = view ?? new ViewDescription(), RequestedMaxReferencesPerNode = maxReferencesPerNode, NodesToBrowse = nodesToBrowse }, authenticationToken).Results;
+
+        BrowseResultCollection ILoopbackServer.BrowseNext(NodeId authenticationToken, bool releaseContinuationPoints, ByteStringCollection continuationPoints)
+            => Call<BrowseNextResponse>(new BrowseNextRequest { ReleaseContinuationPoints = releaseContinuationPoints, ContinuationPoints = continuationPoints }, authenticationToken).Results;
+
+        BrowsePathResultCollection ILoopbackServer.TranslateBrowsePaths(NodeId authenticationToken, BrowsePathCollection browsePaths)
+            => Call<TranslateBrowsePathsToNodeIdsResponse>(new TranslateBrowsePathsToNodeIdsRequest { BrowsePaths = browsePaths }, authenticationToken).Results;
+
+        CallMethodResultCollection ILoopbackServer.Call(NodeId authenticationToken, CallMethodRequestCollection methodsToCall)
+            => Call<CallResponse>(new CallRequest { MethodsToCall = methodsToCall }, authenticationToken).Results;
 
         protected virtual void OnServerStarting(ApplicationInstanceBase application) { }
         protected virtual void OnServerStopping() { }
@@ -141,5 +221,99 @@ namespace NormeTra.UaBase
 
         public void Dispose() { Dispose(true); GC.SuppressFinalize(this); }
         protected virtual void Dispose(bool disposing) { }
+    }
+}
+
+namespace NormeTra.UaBase
+{
+    /// <summary>A listener of the server at one endpoint URL: here an entry of LoopbackTransport, reached by the clients of this process.</summary>
+    public interface ITransportListener
+    {
+        string EndpointUrl { get; }
+        event EventHandler<OpenSecureChannelData> SecureChannelOpened;
+        event EventHandler<CloseSecureChannelData> SecureChannelClosed;
+        void CloseConnectionsWithUntrustedTransportCertificates();
+        void Close();
+    }
+
+    internal sealed class LoopbackListener : ITransportListener
+    {
+        private readonly ILoopbackServer m_server;
+        public LoopbackListener(string endpointUrl, ILoopbackServer server) { EndpointUrl = endpointUrl; m_server = server; LoopbackTransport.Register(endpointUrl, server); }
+        public string EndpointUrl { get; }
+        public event EventHandler<OpenSecureChannelData> SecureChannelOpened;
+        public event EventHandler<CloseSecureChannelData> SecureChannelClosed;
+        internal void RaiseOpened(OpenSecureChannelData e) => SecureChannelOpened?.Invoke(this, e);
+        internal void RaiseClosed(CloseSecureChannelData e) => SecureChannelClosed?.Invoke(this, e);
+        /// <summary>In-process channels carry no transport certificate: there is nothing to close.</summary>
+        public void CloseConnectionsWithUntrustedTransportCertificates() { }
+        public void Close() { if (ReferenceEquals(LoopbackTransport.Find(EndpointUrl), m_server)) LoopbackTransport.Unregister(EndpointUrl); }
+    }
+
+    /// <summary>The security policy URIs of the profiles.</summary>
+    public static class Profiles
+    {
+        public const string SecurityPolicy_None = SecurityPolicyUris.None;
+    }
+
+    public static class TransportProfiles
+    {
+        public const string UaTcp = "http://opcfoundation.org/UA-Profile/Transport/uatcp-uasc-uabinary";
+        public const string HttpsBinary = "http://opcfoundation.org/UA-Profile/Transport/https-uabinary";
+        /// <summary>The transport profile the URL's scheme stands for.</summary>
+        public static string ChooseProfile(string url) => url != null && url.StartsWith("https:", StringComparison.OrdinalIgnoreCase) ? HttpsBinary : UaTcp;
+    }
+
+    public class RegisteredServer
+    {
+        public string ServerUri { get; set; }
+        public string ProductUri { get; set; }
+        public LocalizedTextCollection ServerNames { get; set; }
+        public ApplicationType ServerType { get; set; }
+        public string GatewayServerUri { get; set; }
+        public StringCollection DiscoveryUrls { get; set; }
+        public string SemaphoreFilePath { get; set; }
+        public bool IsOnline { get; set; }
+    }
+
+    public class MdnsDiscoveryConfiguration
+    {
+        public string MdnsServerName { get; set; }
+        public string[] ServerCapabilities { get; set; }
+    }
+
+    /// <summary>The client of a discovery server's RegisterServer services; it reaches discovery servers in this process only (else BadCommunicationError).</summary>
+    public sealed class RegistrationClient : IDisposable
+    {
+        private readonly EndpointDescription m_endpoint;
+        private RegistrationClient(EndpointDescription endpoint) { m_endpoint = endpoint; }
+
+        public static RegistrationClient Create(ApplicationInstanceBase application, EndpointDescription endpoint, EndpointConfiguration configuration, object threadPool)
+            => new RegistrationClient(endpoint);
+
+        private IDiscoveryRegistrar Registrar => LoopbackTransport.Find(m_endpoint?.EndpointUrl) as IDiscoveryRegistrar
+            ?? throw new StatusException(StatusCodes.BadServiceUnsupported, "The server at {0} is no discovery server.", m_endpoint?.EndpointUrl);
+
+        public ResponseHeader RegisterServer(RequestHeader requestHeader, RegisteredServer server)
+        {
+            Registrar.RegisterServer(server, null);
+            return new ResponseHeader { RequestHandle = requestHeader?.RequestHandle ?? 0 };
+        }
+
+        public ResponseHeader RegisterServer2(RequestHeader requestHeader, RegisteredServer server, ExtensionObjectCollection discoveryConfiguration,
+            out StatusCodeCollection configurationResults, out DiagnosticInfoCollection diagnosticInfos)
+        {
+            Registrar.RegisterServer(server, discoveryConfiguration);
+            configurationResults = new StatusCodeCollection(); diagnosticInfos = new DiagnosticInfoCollection();
+            return new ResponseHeader { RequestHandle = requestHeader?.RequestHandle ?? 0 };
+        }
+
+        public void Dispose() { }
+    }
+
+    /// <summary>A discovery server in this process that servers register with.</summary>
+    public interface IDiscoveryRegistrar
+    {
+        void RegisterServer(RegisteredServer server, ExtensionObjectCollection discoveryConfiguration);
     }
 }
