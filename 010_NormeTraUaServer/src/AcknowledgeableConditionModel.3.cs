@@ -35,5 +35,9 @@ public enum ConfirmedStateResetMode
     /// <summary>
     /// Confirmed state is never reset.
     /// </summary>
-    None
+    None,
+    /// <summary>
+    /// Confirmed state is reset when the condition is disabled.
+    /// </summary>
+    OnDisable
 }

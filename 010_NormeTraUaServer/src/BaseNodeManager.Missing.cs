@@ -154,6 +154,10 @@ namespace NormeTra.UaServer
             return result ?? StatusCodes.Good;
         }
 
+        // The value and non-value writes as the model binding calls them (no index range).
+        private StatusCode WriteValue(RequestContext context, NodeAttributeHandle nodeHandle, DataValue value) => WriteValue(context, nodeHandle, value, null);
+        private StatusCode WriteNonValue(RequestContext context, NodeAttributeHandle nodeHandle, uint attributeId, DataValue value) => WriteNonValue(context, nodeHandle, attributeId, value, null);
+
         private Node FindComponent(NodeAttributeHandle nodeHandle, QualifiedName[] browsePath)
         {
             if (nodeHandle == null) throw new ArgumentNullException(nameof(nodeHandle));

@@ -19,6 +19,11 @@ public enum BindMode
     /// <summary>
     /// Bind the node to the property value and update the value or access level of the node when the value of the property changes. However, if a new value is written to the node, the property will also be updated.
     /// </summary>
-    TwoWay
+    TwoWay,
+
+    /// <summary>
+    /// The node takes no updates from the model and the model none from the node (attributes the model may not write).
+    /// </summary>
+    OneWay
 }
 #endregion

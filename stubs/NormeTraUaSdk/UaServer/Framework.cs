@@ -109,14 +109,13 @@ namespace NormeTra.UaServer
     }
 
     /// <summary>Thrown by a method implementation for a bad input argument; the server reports it on that argument.</summary>
-    public class MethodCallArgumentException : StatusException
+    public class MethodCallArgumentException : ArgumentException
     {
-        public MethodCallArgumentException(string argumentName, string message) : base(StatusCodes.BadInvalidArgument, message) { ArgumentName = argumentName; }
-        public MethodCallArgumentException(string argumentName, StatusCode statusCode) : base(statusCode) { ArgumentName = argumentName; }
-        public MethodCallArgumentException(string argumentName, StatusCode statusCode, string message) : base(statusCode, message) { ArgumentName = argumentName; }
-        public string ArgumentName { get; private set; }
-        public string ParamName => ArgumentName;
-        public StatusCode Error => StatusCode;
+        public MethodCallArgumentException(string argumentName, string message) : base(message, argumentName) { Error = StatusCodes.BadInvalidArgument; }
+        public MethodCallArgumentException(string argumentName, StatusCode statusCode) : base(statusCode.ToString(), argumentName) { Error = statusCode; }
+        public MethodCallArgumentException(string argumentName, StatusCode statusCode, string message) : base(message, argumentName) { Error = statusCode; }
+        public string ArgumentName => ParamName;
+        public StatusCode Error { get; private set; }
     }
 
 
@@ -253,20 +252,21 @@ namespace NormeTra.UaServer
         PermissionTypeDataType GetPermissions(IEnumerable<uint> roleIds);
     }
 
-    public static class RolePermissions
+    /// <summary>The permissions of a node evaluated against the server's roles; AttributeValue is the RolePermissions attribute they came from.</summary>
+    public class RolePermissions : IRolePermissions
     {
-        private sealed class Evaluated : IRolePermissions
+        private readonly Dictionary<uint, PermissionTypeDataType> m_byRole;
+        private RolePermissions(Dictionary<uint, PermissionTypeDataType> byRole, RolePermissionTypeCollection attributeValue) { m_byRole = byRole; AttributeValue = attributeValue; }
+        public RolePermissionTypeCollection AttributeValue { get; }
+
+        public PermissionTypeDataType GetPermissions(IEnumerable<uint> roleIds)
         {
-            private readonly Dictionary<uint, PermissionTypeDataType> m_byRole;
-            public Evaluated(Dictionary<uint, PermissionTypeDataType> byRole) { m_byRole = byRole; }
-            public PermissionTypeDataType GetPermissions(IEnumerable<uint> roleIds)
-            {
-                var result = PermissionTypeDataType.None;
-                foreach (var id in roleIds ?? Enumerable.Empty<uint>()) if (m_byRole.TryGetValue(id, out var p)) result |= p;
-                return result;
-            }
-            public bool HasAccess(IEnumerable<uint> roleIds, PermissionTypeDataType permissions) => (GetPermissions(roleIds) & permissions) == permissions;
+            var result = PermissionTypeDataType.None;
+            foreach (var id in roleIds ?? Enumerable.Empty<uint>()) if (m_byRole.TryGetValue(id, out var p)) result |= p;
+            return result;
         }
+
+        public bool HasAccess(IEnumerable<uint> roleIds, PermissionTypeDataType permissions) => (GetPermissions(roleIds) & permissions) == permissions;
 
         /// <summary>Maps the role permissions (by role node id) onto the roles' numeric ids; roles the server does not have are left out. Null for no permissions.</summary>
         public static IRolePermissions Evaluate(IEnumerable<RolePermissionType> rolePermissions, Dictionary<NodeId, RoleModel> roles)
@@ -278,7 +278,7 @@ namespace NormeTra.UaServer
                 if (p?.RoleId == null || roles == null || !roles.TryGetValue(p.RoleId, out var role)) continue;
                 byRole[role.Id] = (byRole.TryGetValue(role.Id, out var existing) ? existing : PermissionTypeDataType.None) | p.Permissions;
             }
-            return new Evaluated(byRole);
+            return new RolePermissions(byRole, new RolePermissionTypeCollection(rolePermissions));
         }
     }
 

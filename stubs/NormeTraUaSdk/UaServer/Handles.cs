@@ -83,8 +83,8 @@ namespace NormeTra.UaServer
         public IMethodManager MethodManager { get; private set; }
         public NodeId MethodId { get; private set; }
         public NodeId MethodDeclarationId { get; set; }
-        public IMethodDispatcher Dispatcher { get; set; }
-        public IAsyncMethodDispatcher AsyncDispatcher { get; set; }
+        public CallMethodEventHandler Dispatcher { get; set; }
+        public CallAsyncMethodEventHandler AsyncDispatcher { get; set; }
         public object MethodData { get; set; }
         public SynchronizationContext SynchronizationContext { get; set; }
     }
@@ -182,7 +182,7 @@ namespace NormeTra.UaServer
         public NodeId ObjectId => MethodHandle?.NodeId;
         public NodeId MethodId => MethodHandle?.MethodId;
         public IMethodManager MethodManager => MethodHandle?.MethodManager;
-        public IAsyncMethodDispatcher AsyncDispatcher => MethodHandle?.AsyncDispatcher;
+        public CallAsyncMethodEventHandler AsyncDispatcher => MethodHandle?.AsyncDispatcher;
         public SynchronizationContext SynchronizationContext => MethodHandle?.SynchronizationContext;
     }
 

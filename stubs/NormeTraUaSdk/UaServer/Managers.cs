@@ -573,6 +573,12 @@ namespace NormeTra.UaServer
             return default(T);
         }
 
+        public T ReadAttribute<T>(RequestContext context, NodeId nodeId, uint attributeId, T defaultValue)
+        {
+            var value = ReadAttribute(context, nodeId, attributeId);
+            return value == null || StatusCode.IsBad(value.StatusCode) || value.Value == null ? defaultValue : ReadAttribute<T>(context, nodeId, attributeId);
+        }
+
         public T ReadValue<T>(RequestContext context, NodeId nodeId, QualifiedName componentName, T defaultValue = default(T))
         {
             try { return Advanced(context, nodeId, Attributes.Value, out var handle).ReadValue(context, handle, componentName, defaultValue); }
