@@ -9,7 +9,7 @@ using NormeTra.UaBase;
 
 namespace NormeTra.UaServer
 {
-    public class DataSamplingManager : IDisposable
+    public class DataSamplingManager : IDataSamplingManager, IDisposable
     {
         private sealed class SampledItem
         {

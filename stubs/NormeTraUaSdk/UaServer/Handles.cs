@@ -40,8 +40,8 @@ namespace NormeTra.UaServer
     public delegate void WriteCompleteEventHandler(NodeAttributeOperationHandle operationHandle, object callbackData, StatusCode result, bool doNotBlockThread);
     public delegate void StartDataMonitoringCompleteEventHandler(NodeAttributeOperationHandle operationHandle, object callbackData, MonitoredItemHandle itemHandle, DataMonitoringResult result, bool doNotBlockThread);
     public delegate void ModifyDataMonitoringCompleteEventHandler(MonitoredItemOperationHandle operationHandle, object callbackData, DataMonitoringResult result, bool doNotBlockThread);
-    public delegate void StopMonitoringCompleteEventHandler(MonitoredItemOperationHandle operationHandle, object callbackData, StatusCode result, bool doNotBlockThread);
-    public delegate void SetMonitoringModeCompleteEventHandler(MonitoredItemOperationHandle operationHandle, object callbackData, StatusCode result, bool doNotBlockThread);
+    public delegate void StopMonitoringCompleteEventHandler(MonitoredItemOperationHandle operationHandle, object callbackData, StatusCode result, bool complete_later);
+    public delegate void SetMonitoringModeCompleteEventHandler(MonitoredItemOperationHandle operationHandle, object callbackData, StatusCode result, bool complete_later);
     public delegate void StartEventMonitoringCompleteEventHandler(NotifierOperationHandle operationHandle, object callbackData, MonitoredItemHandle itemHandle, EventMonitoringResult result, bool complete_later);
     public delegate void ModifyEventMonitoringCompleteEventHandler(MonitoredItemOperationHandle operationHandle, object callbackData, EventMonitoringResult result, bool complete_later);
 

@@ -244,6 +244,17 @@ namespace NormeTra.UaServer
 
         public string GetFieldPath(int handle) { lock (m_handles) return handle > 0 && handle < m_paths.Count ? m_paths[handle] : null; }
 
+        /// <summary>Checks an event filter: it must select at least one field, each by a browse path.</summary>
+        public StatusCode ValidateFilter(RequestContext context, EventFilter filter, out EventFilterResult result)
+        {
+            result = new EventFilterResult();
+            if (filter == null || filter.SelectClauses == null || filter.SelectClauses.Count == 0) return StatusCodes.BadEventFilterInvalid;
+            foreach (var clause in filter.SelectClauses)
+                result.SelectClauseResults.Add(clause.BrowsePath == null || clause.BrowsePath.Count == 0 ? StatusCodes.BadBrowseNameInvalid : StatusCodes.Good);
+            foreach (var clause in filter.SelectClauses) if (clause.BrowsePath != null) CreateFieldHandle(GenericEvent.ToPath(clause.BrowsePath));
+            return StatusCodes.Good;
+        }
+
         /// <summary>Every known field is kept on the events (a filter selects from them when it reads).</summary>
         public bool IsSubscribed(int fieldHandle) => fieldHandle > 0;
     }
@@ -806,10 +817,10 @@ namespace NormeTra.UaServer
         }
 
         /// <summary>A new event for the condition's current state (EventId and Time made new where asked).</summary>
-        public override GenericEvent CreateEvent(FilterManager manager, bool autoGenerateEventIdAndTime)
+        public override GenericEvent CreateEvent(FilterManager manager, bool filter_message)
         {
             if (EventType == null) EventType = ObjectTypeIds.ConditionType;
-            return base.CreateEvent(manager, autoGenerateEventIdAndTime);
+            return base.CreateEvent(manager, filter_message);
         }
 
         GenericEvent ICondition.CreateEvent(FilterManager manager, bool autoGenerateEventIdAndTime) => CreateEvent(manager, autoGenerateEventIdAndTime);

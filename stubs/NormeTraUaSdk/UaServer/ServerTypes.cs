@@ -198,7 +198,7 @@ namespace NormeTra.UaServer
         public StatusCode StatusCode { get; set; }
         public double RevisedSamplingInterval { get; set; }
         public uint RevisedQueueSize { get; set; }
-        public ExtensionObject FilterResult { get; set; }
+        public MonitoringFilterResult FilterResult { get; set; }
         public bool SdkMustApplyFilter { get; set; }
         public uint ClientHandle { get; set; }
         public bool DiscardOldest { get; set; }
@@ -215,6 +215,6 @@ namespace NormeTra.UaServer
         public double RevisedSamplingInterval { get; set; }
         public bool SdkMustApplyFilter { get; set; }
         public uint RevisedQueueSize { get; set; }
-        public ExtensionObject FilterResult { get; set; }
+        public MonitoringFilterResult FilterResult { get; set; }
     }
 }

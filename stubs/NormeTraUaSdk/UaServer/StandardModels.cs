@@ -18,10 +18,10 @@ namespace NormeTra.UaServer
             if (ConditionClassName != null) e.Set("ConditionClassName", new Variant(ConditionClassName));
         }
 
-        /// <summary>A new event with the model's fields (EventId and Time made new where asked).</summary>
-        public virtual GenericEvent CreateEvent(FilterManager manager, bool autoGenerateEventIdAndTime)
+        /// <summary>A new event with the model's fields (EventId and Time made new where filter_message asks for it).</summary>
+        public virtual GenericEvent CreateEvent(FilterManager manager, bool filter_message)
         {
-            if (autoGenerateEventIdAndTime) { EventId = Guid.NewGuid().ToByteArray(); Time = DateTime.UtcNow; }
+            if (filter_message) { EventId = Guid.NewGuid().ToByteArray(); Time = DateTime.UtcNow; }
             var e = new GenericEvent(manager);
             e.Initialize(EventId, EventType, SourceNode, SourceName, (EventSeverity)Severity, Message);
             e.Time = Time;

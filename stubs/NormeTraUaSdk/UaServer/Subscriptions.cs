@@ -349,14 +349,14 @@ namespace NormeTra.UaServer
                 m_items[itemHandle.MonitoredItemId] = item;
                 if (m_pending.TryGetValue(itemHandle.MonitoredItemId, out var first)) { m_pending.Remove(itemHandle.MonitoredItemId); item.LastValue = first; m_dataChanges.Add(new MonitoredItemNotification { ClientHandle = item.ClientHandle, Value = first }); }
             }
-            return new MonitoredItemCreateResult { StatusCode = StatusCodes.Good, MonitoredItemId = itemHandle.MonitoredItemId, RevisedSamplingInterval = result.RevisedSamplingInterval, RevisedQueueSize = result.RevisedQueueSize, FilterResult = result.FilterResult };
+            return new MonitoredItemCreateResult { StatusCode = StatusCodes.Good, MonitoredItemId = itemHandle.MonitoredItemId, RevisedSamplingInterval = result.RevisedSamplingInterval, RevisedQueueSize = result.RevisedQueueSize, FilterResult = result.FilterResult == null ? null : new ExtensionObject(result.FilterResult) };
         }
 
         public MonitoredItemCreateResult CreateEventMonitoredItemComplete(RequestContext context, MonitoredItemHandle itemHandle, EventMonitoringResult result)
         {
             if (result == null || StatusCode.IsBad(result.StatusCode)) return new MonitoredItemCreateResult { StatusCode = result?.StatusCode ?? StatusCodes.BadUnexpectedError };
             lock (m_lock) m_items[itemHandle.MonitoredItemId] = new Item { Handle = itemHandle, ClientHandle = result.ClientHandle, Mode = MonitoringMode.Reporting, IsEvent = true, Filter = result.Filter };
-            return new MonitoredItemCreateResult { StatusCode = StatusCodes.Good, MonitoredItemId = itemHandle.MonitoredItemId, RevisedQueueSize = result.RevisedQueueSize, FilterResult = result.FilterResult };
+            return new MonitoredItemCreateResult { StatusCode = StatusCodes.Good, MonitoredItemId = itemHandle.MonitoredItemId, RevisedQueueSize = result.RevisedQueueSize, FilterResult = result.FilterResult == null ? null : new ExtensionObject(result.FilterResult) };
         }
 
         public StatusCode ModifyDataMonitoredItem(RequestContext context, TimestampsToReturn timestampsToReturn, MonitoredItemOperationHandle operationHandle, MonitoredItemModifyRequest settings)
@@ -368,13 +368,13 @@ namespace NormeTra.UaServer
         public MonitoredItemModifyResult ModifyDataMonitoredItemComplete(RequestContext context, MonitoredItemOperationHandle operationHandle, TimestampsToReturn timestampsToReturn, DataMonitoringResult result)
         {
             if (result != null && !StatusCode.IsBad(result.StatusCode)) lock (m_lock) if (m_items.TryGetValue(operationHandle.MonitoredItemId, out var item)) item.ClientHandle = result.ClientHandle;
-            return new MonitoredItemModifyResult { StatusCode = result?.StatusCode ?? StatusCodes.BadUnexpectedError, RevisedSamplingInterval = result?.RevisedSamplingInterval ?? 0, RevisedQueueSize = result?.RevisedQueueSize ?? 0, FilterResult = result?.FilterResult };
+            return new MonitoredItemModifyResult { StatusCode = result?.StatusCode ?? StatusCodes.BadUnexpectedError, RevisedSamplingInterval = result?.RevisedSamplingInterval ?? 0, RevisedQueueSize = result?.RevisedQueueSize ?? 0, FilterResult = result?.FilterResult == null ? null : new ExtensionObject(result.FilterResult) };
         }
 
         public MonitoredItemModifyResult ModifyEventMonitoredItemComplete(RequestContext context, MonitoredItemOperationHandle operationHandle, EventMonitoringResult result)
         {
             if (result != null && !StatusCode.IsBad(result.StatusCode)) lock (m_lock) if (m_items.TryGetValue(operationHandle.MonitoredItemId, out var item)) { item.ClientHandle = result.ClientHandle; item.Filter = result.Filter ?? item.Filter; }
-            return new MonitoredItemModifyResult { StatusCode = result?.StatusCode ?? StatusCodes.BadUnexpectedError, RevisedQueueSize = result?.RevisedQueueSize ?? 0, FilterResult = result?.FilterResult };
+            return new MonitoredItemModifyResult { StatusCode = result?.StatusCode ?? StatusCodes.BadUnexpectedError, RevisedQueueSize = result?.RevisedQueueSize ?? 0, FilterResult = result?.FilterResult == null ? null : new ExtensionObject(result.FilterResult) };
         }
 
         public StatusCode DeleteMonitoredItem(RequestContext context, MonitoredItemOperationHandle operationHandle)
