@@ -154,6 +154,53 @@ namespace NormeTra.UaServer
             return result ?? StatusCodes.Good;
         }
 
+        /// <summary>The default access restrictions of the namespace (from its NamespaceMetadata), where it has some.</summary>
+        protected bool TryGetDefaultAccessRestrictions(ushort namespaceIndex, out AccessRestrictionType restrictions)
+        {
+            restrictions = AccessRestrictionType.None;
+            return m_defaultAccessRestrictions != null && m_defaultAccessRestrictions.TryGetValue(namespaceIndex, out restrictions);
+        }
+
+        /// <summary>The node's own access restrictions, else those its namespace sets by default.</summary>
+        protected bool TryGetAccessRestriction(Node node, out AccessRestrictionType restrictions)
+        {
+            restrictions = AccessRestrictionType.None;
+            if (node == null) return false;
+            if (node.IsAccessRestrictionSet) { restrictions = (AccessRestrictionType)node.AccessRestrictions; return true; }
+            return TryGetDefaultAccessRestrictions(node.NodeId.NamespaceIndex, out restrictions);
+        }
+
+        /// <summary>Keeps the history continuation point in the session; the client gets its id.</summary>
+        protected byte[] SaveContinuationPoint(RequestContext context, HistoryContinuationPoint continuationPoint)
+        {
+            if (context?.Session == null) throw new StatusException(StatusCodes.BadNoContinuationPoints);
+            context.Session.SaveHistoryContinuationPoint(continuationPoint);
+            return continuationPoint.Id.ToByteArray();
+        }
+
+        /// <summary>Takes the continuation point back from the session; null where it has none under the id.</summary>
+        protected HistoryContinuationPoint LoadContinuationPoint(RequestContext context, byte[] continuationPoint)
+            => context?.Session?.RestoreHistoryContinuationPoint(continuationPoint);
+
+        /// <summary>Clears the timestamps the request did not ask for.</summary>
+        protected static DataValue RemoveTimestampsIfRequired(DataValue value, TimestampsToReturn timestampsToReturn) => value?.ApplyTimestampFilter(timestampsToReturn);
+
+        /// <summary>Deleting raw history: null queues the operation for the transaction's end.</summary>
+        protected virtual HistoryUpdateResult HistoryDeleteRaw(RequestContext context, HistoryDataHandle nodeHandle, DeleteRawModifiedDetails details) => null;
+
+        /// <summary>This node manager keeps no history: each queued delete completes with BadNotSupported.</summary>
+        protected virtual void HistoryDeleteRaw(RequestContext context, HistoryDataTransactionHandle transaction, IList<HistoryDataOperationHandle> operationHandles, IList<DeleteRawModifiedDetails> details)
+        {
+            foreach (var operation in operationHandles)
+                ((HistoryUpdateDataCompleteEventHandler)transaction.Callback)(operation, transaction.CallbackData, new HistoryUpdateResult { StatusCode = StatusCodes.BadNotSupported }, false);
+        }
+
+        protected virtual void HistoryDeleteAtTime(RequestContext context, HistoryDataTransactionHandle transaction, IList<HistoryDataOperationHandle> operationHandles, IList<DeleteAtTimeDetails> details)
+        {
+            foreach (var operation in operationHandles)
+                ((HistoryUpdateDataCompleteEventHandler)transaction.Callback)(operation, transaction.CallbackData, new HistoryUpdateResult { StatusCode = StatusCodes.BadNotSupported }, false);
+        }
+
         // The value and non-value writes as the model binding calls them (no index range).
         private StatusCode WriteValue(RequestContext context, NodeAttributeHandle nodeHandle, DataValue value) => WriteValue(context, nodeHandle, value, null);
         private StatusCode WriteNonValue(RequestContext context, NodeAttributeHandle nodeHandle, uint attributeId, DataValue value) => WriteNonValue(context, nodeHandle, attributeId, value, null);

@@ -1029,3 +1029,28 @@ namespace NormeTra.UaServer
     public class UABinaryFileDataType { }
 
 }
+
+namespace NormeTra.UaServer
+{
+    /// <summary>Interpolation of history values at a time (Part 13): stepped keeps the earlier value, sloped draws a line to the later one.</summary>
+    public static class AggregateCalculator
+    {
+        public static DataValue SteppedInterpolate(DateTime time, DataValue before)
+        {
+            if (before == null) return new DataValue(new StatusCode(StatusCodes.BadNoData)) { SourceTimestamp = time };
+            return new DataValue(before.WrappedValue, new StatusCode(StatusCode.IsGood(before.StatusCode) ? StatusCodes.Good : StatusCodes.UncertainSubNormal)) { SourceTimestamp = time };
+        }
+
+        public static DataValue SlopedInterpolate(DateTime time, DataValue before, DataValue after)
+        {
+            if (before == null || after == null || after.SourceTimestamp <= before.SourceTimestamp) return SteppedInterpolate(time, before);
+            try
+            {
+                double v0 = Convert.ToDouble(before.Value, System.Globalization.CultureInfo.InvariantCulture), v1 = Convert.ToDouble(after.Value, System.Globalization.CultureInfo.InvariantCulture);
+                double f = (time - before.SourceTimestamp).TotalMilliseconds / (after.SourceTimestamp - before.SourceTimestamp).TotalMilliseconds;
+                return new DataValue(new Variant(v0 + (v1 - v0) * f)) { SourceTimestamp = time };
+            }
+            catch (Exception e) when (e is InvalidCastException || e is FormatException) { return SteppedInterpolate(time, before); }
+        }
+    }
+}
