@@ -308,6 +308,7 @@ namespace NormeTra.UaBase
         public DataValue(Variant value, StatusCode statusCode, DateTime sourceTimestamp, DateTime serverTimestamp)
         { WrappedValue = value; StatusCode = statusCode; SourceTimestamp = sourceTimestamp; ServerTimestamp = serverTimestamp; }
         public DataValue(StatusCode statusCode) { StatusCode = statusCode; }
+        public DataValue(uint statusCode) : this(new StatusCode(statusCode)) { }
 
         /// <summary>Clears the timestamps the client did not ask for.</summary>
         public DataValue ApplyTimestampFilter(TimestampsToReturn timestampsToReturn)

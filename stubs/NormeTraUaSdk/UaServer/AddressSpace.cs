@@ -51,17 +51,19 @@ namespace NormeTra.UaBase
         public IList<ReferenceNode> References => m_references;
         public INodeAccessInfo Permissions { get; set; }
 
-        /// <summary>A copy of the node's attributes and references.</summary>
-        public virtual Node Copy()
+        /// <summary>A copy of the node's attributes and references (a variable's value only where copyValue).</summary>
+        public virtual Node Copy(bool copyValue = true)
         {
             var copy = (Node)MemberwiseClone();
+            if (!copyValue && copy is VariableNode v) v.Value = Variant.Null;
             typeof(Node).GetField(nameof(m_references), System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).SetValue(copy, new List<ReferenceNode>(FindAllReferences()));
             return copy;
         }
 
         /// <summary>The target of the one reference of the type and direction; null where there is none.</summary>
-        public ExpandedNodeId FindSingleReference(NodeId referenceTypeId, bool isInverse)
+        public ExpandedNodeId FindSingleReference(NodeId referenceTypeId, bool isInverse, int index = 0)
         {
+            if (index > 0) lock (m_references) return m_references.Where(r => r.ReferenceTypeId == referenceTypeId && r.IsInverse == isInverse).Skip(index).FirstOrDefault()?.TargetId;
             lock (m_references) return m_references.FirstOrDefault(r => r.ReferenceTypeId == referenceTypeId && r.IsInverse == isInverse)?.TargetId;
         }
 
@@ -327,7 +329,7 @@ namespace NormeTra.UaBase
     // The AddNodes service's node attribute structures.
     public class NodeAttributes
     {
-        public ushort? AccessRestrictions { get; set; }
+        public AccessRestrictionType? AccessRestrictions { get; set; }
         public RolePermissionTypeCollection RolePermissions { get; set; }
         public uint SpecifiedAttributes { get; set; }
         public LocalizedText DisplayName { get; set; }

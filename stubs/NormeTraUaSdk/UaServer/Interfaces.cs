@@ -24,9 +24,15 @@ namespace NormeTra.UaServer
     public interface ITrustListMethods { }
     public interface INodeAccessInfoFactory { }
     public interface IDefinitionHelper { }
-    public interface IModelMapper { }
-    public interface IStructureDefinitionSettings { NodeId SuperTypeId { get; set; } NodeId BinaryEncodingId { get; } NodeId XmlEncodingId { get; } StructureFieldDataSettingsCollection Fields { get; } DataTypeNode DataTypeNode { get; set; } }
-    public interface IEnumDefinitionSettings { EnumFieldCollection Fields { get; } }
+    /// <summary>Maps a model object onto nodes: its handle, and the values of its mappings.</summary>
+    public interface IModelMapper
+    {
+        ModelHandle GetModelHandle(StringTable namespaceUris, object instance);
+        DataValue GetValue(IMapperContext context, ModelMapping mapping);
+        bool SetValue(IMapperContext context, ModelMapping mapping, DataValue value);
+    }
+    public interface IStructureDefinitionSettings : IDataTypeDefinitionSettings { NodeId SuperTypeId { get; set; } NodeId BinaryEncodingId { get; } NodeId XmlEncodingId { get; } StructureFieldDataSettingsCollection Fields { get; } DataTypeNode DataTypeNode { get; set; } }
+    public interface IEnumDefinitionSettings : IDataTypeDefinitionSettings { EnumFieldCollection Fields { get; } }
     public interface IDataTypeDefinitionSettings { }
     [Flags] public enum PubSubDataTypeFlags { None = 0, IncludeChildren = 1, IncludePersistOnlyData = 2, PubSubBackup = 4 }
     public enum ReducedPubSubState { Disabled = 0, Paused = 1, Enabled = 2 }

@@ -142,6 +142,11 @@ namespace NormeTra.UaBase
         }
 
         public int Depth => Count;
+        public QualifiedPath SubPath(int start, int count) => new QualifiedPath(this.Skip(start).Take(count));
+        public bool StartsWith(QualifiedPath prefix) => prefix != null && prefix.Count <= Count && this.Take(prefix.Count).SequenceEqual(prefix);
+        public static QualifiedPath operator +(QualifiedPath a, QualifiedPath b) => new QualifiedPath((a ?? Empty).Concat(b ?? Empty));
+        public static bool operator ==(QualifiedPath a, QualifiedPath b) => ReferenceEquals(a, b) || (!ReferenceEquals(a, null) && a.Equals(b));
+        public static bool operator !=(QualifiedPath a, QualifiedPath b) => !(a == b);
         public QualifiedPath Append(QualifiedName name) { var p = new QualifiedPath(this) { name }; return p; }
         public override string ToString() => Count == 0 ? "" : "/" + string.Join("/", this);
         public override bool Equals(object obj) => obj is QualifiedPath p && p.Count == Count && ToString() == p.ToString();

@@ -643,7 +643,7 @@ namespace NormeTra.UaBase
 
     public class StructureFieldDataTypeCollection : List<StructureFieldDataType> { }
 
-    public class StructureDefinitionDataType
+    public class StructureDefinitionDataType : DataTypeDefinitionDataType
     {
         public NodeId DefaultEncodingId { get; set; }
         public NodeId BaseDataType { get; set; }
@@ -651,7 +651,7 @@ namespace NormeTra.UaBase
         public StructureFieldDataTypeCollection Fields { get; set; } = new StructureFieldDataTypeCollection();
     }
 
-    public class EnumDefinitionDataType
+    public class EnumDefinitionDataType : DataTypeDefinitionDataType
     {
         public EnumFieldCollection Fields { get; set; } = new EnumFieldCollection();
     }
