@@ -159,3 +159,77 @@ namespace NormeTra.UaServer
         }
     }
 }
+
+namespace NormeTra.UaServer
+{
+    /// <summary>Maps a model object onto the nodes of its type: each [UaInstanceDeclaration] property becomes a mapping
+    /// (by browse path below the root, or an attribute of the root), read and written through reflection, or through
+    /// the ModelMappingGetValueHandler a model puts into MappingData.</summary>
+    public class ModelMapper : IModelMapper
+    {
+        private sealed class Target
+        {
+            public object Owner;
+            public System.Reflection.PropertyInfo Property;
+        }
+
+        public static ModelHandle GetModelHandle(StringTable namespaceUris, object instance)
+        {
+            var handle = new ModelHandle { Instance = instance };
+            if (instance != null) Collect(namespaceUris, instance, new List<QualifiedName>(), handle.Mappings, 0);
+            return handle;
+        }
+
+        private static void Collect(StringTable namespaceUris, object owner, List<QualifiedName> path, List<ModelMapping> mappings, int depth)
+        {
+            if (depth > 16) return;
+            foreach (var property in owner.GetType().GetProperties(System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.Instance))
+            {
+                if (property.GetIndexParameters().Length > 0) continue;
+                var declaration = (UaInstanceDeclarationAttribute)Attribute.GetCustomAttribute(property, typeof(UaInstanceDeclarationAttribute), true);
+                if (declaration == null) continue;
+                if (declaration.IsAttribute || declaration.IsValue)
+                {
+                    mappings.Add(new ModelMapping { BrowsePath = path.ToArray(), AttributeId = declaration.IsValue ? Attributes.Value : declaration.AttributeId, Instance = owner, MappingData = new Target { Owner = owner, Property = property } });
+                    continue;
+                }
+                int ns = string.IsNullOrEmpty(declaration.NamespaceUri) ? 0 : Math.Max(0, namespaceUris?.IndexOf(declaration.NamespaceUri) ?? 0);
+                var childPath = new List<QualifiedName>(path) { new QualifiedName(declaration.BrowseName ?? property.Name, (ushort)ns) };
+                object value = property.CanRead ? property.GetValue(owner) : null;
+                if (value is ModelControllerBase child) Collect(namespaceUris, child, childPath, mappings, depth + 1);
+                else mappings.Add(new ModelMapping { BrowsePath = childPath.ToArray(), AttributeId = Attributes.Value, Instance = owner, MappingData = new Target { Owner = owner, Property = property } });
+            }
+        }
+
+        public static DataValue GetValue(IMapperContext context, ModelMapping mapping)
+        {
+            if (mapping?.MappingData is ModelMappingGetValueHandler[] handlers && handlers.Length > 0) return handlers[0](context);
+            if (mapping?.MappingData is Target target && target.Property.CanRead)
+            {
+                var value = target.Property.GetValue(target.Owner);
+                return new DataValue(value is Variant v ? v : new Variant(value)) { SourceTimestamp = DateTime.UtcNow, ServerTimestamp = DateTime.UtcNow };
+            }
+            return new DataValue(new StatusCode(StatusCodes.BadNotReadable));
+        }
+
+        public static bool SetValue(IMapperContext context, ModelMapping mapping, DataValue value)
+        {
+            if (!(mapping?.MappingData is Target target) || !target.Property.CanWrite) return false;
+            var raw = value?.Value;
+            var type = Nullable.GetUnderlyingType(target.Property.PropertyType) ?? target.Property.PropertyType;
+            if (raw != null && !type.IsInstanceOfType(raw))
+            {
+                if (type.IsEnum) raw = Enum.ToObject(type, raw);
+                else if (raw is IConvertible && typeof(IConvertible).IsAssignableFrom(type)) raw = Convert.ChangeType(raw, type, System.Globalization.CultureInfo.InvariantCulture);
+                else if (type == typeof(Variant)) raw = value.WrappedValue;
+                else return false;
+            }
+            target.Property.SetValue(target.Owner, raw);
+            return true;
+        }
+
+        ModelHandle IModelMapper.GetModelHandle(StringTable namespaceUris, object instance) => GetModelHandle(namespaceUris, instance);
+        DataValue IModelMapper.GetValue(IMapperContext context, ModelMapping mapping) => GetValue(context, mapping);
+        bool IModelMapper.SetValue(IMapperContext context, ModelMapping mapping, DataValue value) => SetValue(context, mapping, value);
+    }
+}
