@@ -293,3 +293,27 @@ namespace NormeTra.UaServer
         public static PermissionTypeDataType PermissionTypeFromPermissionTypeDataType(PermissionTypeDataType type) => type;
     }
 }
+
+namespace NormeTra.UaServer
+{
+    /// <summary>Node access information of a NodeSet: the access masks of users and groups by their scope ids, and of all others.</summary>
+    public class NodeAccessInfo : INodeAccessInfo
+    {
+        private readonly Dictionary<uint, PermissionTypeDataType> m_byScope = new Dictionary<uint, PermissionTypeDataType>();
+        private readonly PermissionTypeDataType m_others;
+
+        public NodeAccessInfo(NormeTra.UaSchema.NodeAccessInfo info, IScopeMapper scopeMapper)
+        {
+            foreach (var entry in (info?.User ?? new NormeTra.UaSchema.NodeAccessEntry[0]).Concat(info?.Group ?? new NormeTra.UaSchema.NodeAccessEntry[0]))
+                if (entry?.Name != null && scopeMapper != null) m_byScope[scopeMapper.GetScopeId(entry.Name)] = (PermissionTypeDataType)entry.AccessMask;
+            m_others = (PermissionTypeDataType)(info?.Others ?? 0);
+        }
+
+        public bool HasAccess(PermissionTypeDataType permissions, IEnumerable<uint> scopeIds, MessageSecurityMode securityMode)
+        {
+            var granted = m_others;
+            foreach (var id in scopeIds ?? Enumerable.Empty<uint>()) if (m_byScope.TryGetValue(id, out var p)) granted |= p;
+            return (granted & permissions) == permissions;
+        }
+    }
+}

@@ -42,6 +42,24 @@ namespace NormeTra.UaServer
 }
 namespace NormeTra.UaBase
 {
-    public interface IScopeMapper { }
+    /// <summary>Numbers the user and group names of node access information (scopes), so that a user's scope ids can be matched.</summary>
+    public interface IScopeMapper
+    {
+        uint GetScopeId(string name);
+    }
+
+    public class DefaultScopeMapper : IScopeMapper
+    {
+        private readonly Dictionary<string, uint> m_ids = new Dictionary<string, uint>(StringComparer.OrdinalIgnoreCase);
+        public uint GetScopeId(string name)
+        {
+            lock (m_ids)
+            {
+                if (name == null) return 0;
+                if (!m_ids.TryGetValue(name, out var id)) m_ids[name] = id = (uint)m_ids.Count + 1;
+                return id;
+            }
+        }
+    }
     [Flags] public enum PermissionTypeDataType : uint { None = 0, Browse = 1, ReadRolePermissions = 2, WriteAttribute = 4, WriteRolePermissions = 8, WriteHistorizing = 16, Read = 32, Write = 64, ReadHistory = 128, InsertHistory = 256, ModifyHistory = 512, DeleteHistory = 1024, ReceiveEvents = 2048, Call = 4096, AddReference = 8192, RemoveReference = 16384, DeleteNode = 32768, AddNode = 65536 }
 }
