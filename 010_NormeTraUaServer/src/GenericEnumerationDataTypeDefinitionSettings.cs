@@ -15,9 +15,9 @@ public class GenericEnumerationDataTypeDefinitionSettings : GenericEnumerationDa
         {
             var enumFieldCollection = new EnumFieldCollection();
 
-            foreach (var field in Fields)
+            foreach (var @field in Fields)
             {
-                enumFieldCollection.Add(field);
+                enumFieldCollection.Add(@field);
             }
 
             return enumFieldCollection;

@@ -16,9 +16,9 @@ public class GenericOptionSetDataTypeDefinitionSettings(GenericOptionSetDataType
         {
             var enumFieldCollection = new EnumFieldCollection();
 
-            foreach (var field in Fields)
+            foreach (var @field in Fields)
             {
-                enumFieldCollection.Add(field);
+                enumFieldCollection.Add(@field);
             }
 
             return enumFieldCollection;

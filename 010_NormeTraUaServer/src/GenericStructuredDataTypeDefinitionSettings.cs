@@ -79,9 +79,9 @@ public class GenericStructuredDataTypeDefinitionSettings : GenericStructuredData
         get
         {
             var fieldDataSettingsList = new StructureFieldDataSettingsCollection();
-            foreach (var field in Fields)
+            foreach (var @field in Fields)
             {
-                fieldDataSettingsList.Add(field);
+                fieldDataSettingsList.Add(@field);
             }
 
             return fieldDataSettingsList;

@@ -11,7 +11,7 @@ namespace NormeTra.UaBase
         public StringCollection(int capacity) : base(capacity) { }
         public StringCollection(IEnumerable<string> values) : base(values ?? Array.Empty<string>()) { }
         public static implicit operator StringCollection(string[] values) => new StringCollection(values);
-        public static explicit operator string[](StringCollection values) => values?.ToArray();
+        public static implicit operator string[](StringCollection values) => values?.ToArray();
         public object Clone() { var c = new StringCollection(Count); foreach (var v in this) c.Add((string)TypeUtils.Clone(v)); return c; }
     }
     public partial class ByteStringCollection : List<byte[]>, ICloneable
@@ -29,7 +29,7 @@ namespace NormeTra.UaBase
         public VariantCollection(int capacity) : base(capacity) { }
         public VariantCollection(IEnumerable<Variant> values) : base(values ?? Array.Empty<Variant>()) { }
         public static implicit operator VariantCollection(Variant[] values) => new VariantCollection(values);
-        public static explicit operator Variant[](VariantCollection values) => values?.ToArray();
+        public static implicit operator Variant[](VariantCollection values) => values?.ToArray();
         public object Clone() { var c = new VariantCollection(Count); foreach (var v in this) c.Add((Variant)TypeUtils.Clone(v)); return c; }
     }
     public partial class StatusCodeCollection : List<StatusCode>, ICloneable
@@ -38,7 +38,7 @@ namespace NormeTra.UaBase
         public StatusCodeCollection(int capacity) : base(capacity) { }
         public StatusCodeCollection(IEnumerable<StatusCode> values) : base(values ?? Array.Empty<StatusCode>()) { }
         public static implicit operator StatusCodeCollection(StatusCode[] values) => new StatusCodeCollection(values);
-        public static explicit operator StatusCode[](StatusCodeCollection values) => values?.ToArray();
+        public static implicit operator StatusCode[](StatusCodeCollection values) => values?.ToArray();
         public object Clone() { var c = new StatusCodeCollection(Count); foreach (var v in this) c.Add((StatusCode)TypeUtils.Clone(v)); return c; }
     }
     public partial class DiagnosticInfoCollection : List<DiagnosticInfo>, ICloneable
@@ -47,7 +47,7 @@ namespace NormeTra.UaBase
         public DiagnosticInfoCollection(int capacity) : base(capacity) { }
         public DiagnosticInfoCollection(IEnumerable<DiagnosticInfo> values) : base(values ?? Array.Empty<DiagnosticInfo>()) { }
         public static implicit operator DiagnosticInfoCollection(DiagnosticInfo[] values) => new DiagnosticInfoCollection(values);
-        public static explicit operator DiagnosticInfo[](DiagnosticInfoCollection values) => values?.ToArray();
+        public static implicit operator DiagnosticInfo[](DiagnosticInfoCollection values) => values?.ToArray();
         public object Clone() { var c = new DiagnosticInfoCollection(Count); foreach (var v in this) c.Add((DiagnosticInfo)TypeUtils.Clone(v)); return c; }
     }
     public partial class DataValueCollection : List<DataValue>, ICloneable
@@ -56,7 +56,7 @@ namespace NormeTra.UaBase
         public DataValueCollection(int capacity) : base(capacity) { }
         public DataValueCollection(IEnumerable<DataValue> values) : base(values ?? Array.Empty<DataValue>()) { }
         public static implicit operator DataValueCollection(DataValue[] values) => new DataValueCollection(values);
-        public static explicit operator DataValue[](DataValueCollection values) => values?.ToArray();
+        public static implicit operator DataValue[](DataValueCollection values) => values?.ToArray();
         public object Clone() { var c = new DataValueCollection(Count); foreach (var v in this) c.Add((DataValue)TypeUtils.Clone(v)); return c; }
     }
     public partial class NodeIdCollection : List<NodeId>, ICloneable
@@ -65,7 +65,7 @@ namespace NormeTra.UaBase
         public NodeIdCollection(int capacity) : base(capacity) { }
         public NodeIdCollection(IEnumerable<NodeId> values) : base(values ?? Array.Empty<NodeId>()) { }
         public static implicit operator NodeIdCollection(NodeId[] values) => new NodeIdCollection(values);
-        public static explicit operator NodeId[](NodeIdCollection values) => values?.ToArray();
+        public static implicit operator NodeId[](NodeIdCollection values) => values?.ToArray();
         public object Clone() { var c = new NodeIdCollection(Count); foreach (var v in this) c.Add((NodeId)TypeUtils.Clone(v)); return c; }
     }
     public partial class QualifiedNameCollection : List<QualifiedName>, ICloneable
@@ -74,7 +74,7 @@ namespace NormeTra.UaBase
         public QualifiedNameCollection(int capacity) : base(capacity) { }
         public QualifiedNameCollection(IEnumerable<QualifiedName> values) : base(values ?? Array.Empty<QualifiedName>()) { }
         public static implicit operator QualifiedNameCollection(QualifiedName[] values) => new QualifiedNameCollection(values);
-        public static explicit operator QualifiedName[](QualifiedNameCollection values) => values?.ToArray();
+        public static implicit operator QualifiedName[](QualifiedNameCollection values) => values?.ToArray();
         public object Clone() { var c = new QualifiedNameCollection(Count); foreach (var v in this) c.Add((QualifiedName)TypeUtils.Clone(v)); return c; }
     }
     public partial class ExtensionObjectCollection : List<ExtensionObject>, ICloneable
@@ -83,7 +83,7 @@ namespace NormeTra.UaBase
         public ExtensionObjectCollection(int capacity) : base(capacity) { }
         public ExtensionObjectCollection(IEnumerable<ExtensionObject> values) : base(values ?? Array.Empty<ExtensionObject>()) { }
         public static implicit operator ExtensionObjectCollection(ExtensionObject[] values) => new ExtensionObjectCollection(values);
-        public static explicit operator ExtensionObject[](ExtensionObjectCollection values) => values?.ToArray();
+        public static implicit operator ExtensionObject[](ExtensionObjectCollection values) => values?.ToArray();
         public object Clone() { var c = new ExtensionObjectCollection(Count); foreach (var v in this) c.Add((ExtensionObject)TypeUtils.Clone(v)); return c; }
     }
     public partial class UInt32Collection : List<uint>, ICloneable
@@ -101,7 +101,7 @@ namespace NormeTra.UaBase
         public DateTimeCollection(int capacity) : base(capacity) { }
         public DateTimeCollection(IEnumerable<DateTime> values) : base(values ?? Array.Empty<DateTime>()) { }
         public static implicit operator DateTimeCollection(DateTime[] values) => new DateTimeCollection(values);
-        public static explicit operator DateTime[](DateTimeCollection values) => values?.ToArray();
+        public static implicit operator DateTime[](DateTimeCollection values) => values?.ToArray();
         public object Clone() { var c = new DateTimeCollection(Count); foreach (var v in this) c.Add((DateTime)TypeUtils.Clone(v)); return c; }
     }
     public partial class ReadValueIdCollection : List<ReadValueId>, ICloneable
@@ -110,7 +110,7 @@ namespace NormeTra.UaBase
         public ReadValueIdCollection(int capacity) : base(capacity) { }
         public ReadValueIdCollection(IEnumerable<ReadValueId> values) : base(values ?? Array.Empty<ReadValueId>()) { }
         public static implicit operator ReadValueIdCollection(ReadValueId[] values) => new ReadValueIdCollection(values);
-        public static explicit operator ReadValueId[](ReadValueIdCollection values) => values?.ToArray();
+        public static implicit operator ReadValueId[](ReadValueIdCollection values) => values?.ToArray();
         public object Clone() { var c = new ReadValueIdCollection(Count); foreach (var v in this) c.Add((ReadValueId)TypeUtils.Clone(v)); return c; }
     }
     public partial class WriteValueCollection : List<WriteValue>, ICloneable
@@ -119,7 +119,7 @@ namespace NormeTra.UaBase
         public WriteValueCollection(int capacity) : base(capacity) { }
         public WriteValueCollection(IEnumerable<WriteValue> values) : base(values ?? Array.Empty<WriteValue>()) { }
         public static implicit operator WriteValueCollection(WriteValue[] values) => new WriteValueCollection(values);
-        public static explicit operator WriteValue[](WriteValueCollection values) => values?.ToArray();
+        public static implicit operator WriteValue[](WriteValueCollection values) => values?.ToArray();
         public object Clone() { var c = new WriteValueCollection(Count); foreach (var v in this) c.Add((WriteValue)TypeUtils.Clone(v)); return c; }
     }
     public partial class BrowseDescriptionCollection : List<BrowseDescription>, ICloneable
@@ -128,7 +128,7 @@ namespace NormeTra.UaBase
         public BrowseDescriptionCollection(int capacity) : base(capacity) { }
         public BrowseDescriptionCollection(IEnumerable<BrowseDescription> values) : base(values ?? Array.Empty<BrowseDescription>()) { }
         public static implicit operator BrowseDescriptionCollection(BrowseDescription[] values) => new BrowseDescriptionCollection(values);
-        public static explicit operator BrowseDescription[](BrowseDescriptionCollection values) => values?.ToArray();
+        public static implicit operator BrowseDescription[](BrowseDescriptionCollection values) => values?.ToArray();
         public object Clone() { var c = new BrowseDescriptionCollection(Count); foreach (var v in this) c.Add((BrowseDescription)TypeUtils.Clone(v)); return c; }
     }
     public partial class BrowseResultCollection : List<BrowseResult>, ICloneable
@@ -137,7 +137,7 @@ namespace NormeTra.UaBase
         public BrowseResultCollection(int capacity) : base(capacity) { }
         public BrowseResultCollection(IEnumerable<BrowseResult> values) : base(values ?? Array.Empty<BrowseResult>()) { }
         public static implicit operator BrowseResultCollection(BrowseResult[] values) => new BrowseResultCollection(values);
-        public static explicit operator BrowseResult[](BrowseResultCollection values) => values?.ToArray();
+        public static implicit operator BrowseResult[](BrowseResultCollection values) => values?.ToArray();
         public object Clone() { var c = new BrowseResultCollection(Count); foreach (var v in this) c.Add((BrowseResult)TypeUtils.Clone(v)); return c; }
     }
     public partial class ReferenceDescriptionCollection : List<ReferenceDescription>, ICloneable
@@ -146,7 +146,7 @@ namespace NormeTra.UaBase
         public ReferenceDescriptionCollection(int capacity) : base(capacity) { }
         public ReferenceDescriptionCollection(IEnumerable<ReferenceDescription> values) : base(values ?? Array.Empty<ReferenceDescription>()) { }
         public static implicit operator ReferenceDescriptionCollection(ReferenceDescription[] values) => new ReferenceDescriptionCollection(values);
-        public static explicit operator ReferenceDescription[](ReferenceDescriptionCollection values) => values?.ToArray();
+        public static implicit operator ReferenceDescription[](ReferenceDescriptionCollection values) => values?.ToArray();
         public object Clone() { var c = new ReferenceDescriptionCollection(Count); foreach (var v in this) c.Add((ReferenceDescription)TypeUtils.Clone(v)); return c; }
     }
     public partial class BrowsePathCollection : List<BrowsePath>, ICloneable
@@ -155,7 +155,7 @@ namespace NormeTra.UaBase
         public BrowsePathCollection(int capacity) : base(capacity) { }
         public BrowsePathCollection(IEnumerable<BrowsePath> values) : base(values ?? Array.Empty<BrowsePath>()) { }
         public static implicit operator BrowsePathCollection(BrowsePath[] values) => new BrowsePathCollection(values);
-        public static explicit operator BrowsePath[](BrowsePathCollection values) => values?.ToArray();
+        public static implicit operator BrowsePath[](BrowsePathCollection values) => values?.ToArray();
         public object Clone() { var c = new BrowsePathCollection(Count); foreach (var v in this) c.Add((BrowsePath)TypeUtils.Clone(v)); return c; }
     }
     public partial class BrowsePathResultCollection : List<BrowsePathResult>, ICloneable
@@ -164,7 +164,7 @@ namespace NormeTra.UaBase
         public BrowsePathResultCollection(int capacity) : base(capacity) { }
         public BrowsePathResultCollection(IEnumerable<BrowsePathResult> values) : base(values ?? Array.Empty<BrowsePathResult>()) { }
         public static implicit operator BrowsePathResultCollection(BrowsePathResult[] values) => new BrowsePathResultCollection(values);
-        public static explicit operator BrowsePathResult[](BrowsePathResultCollection values) => values?.ToArray();
+        public static implicit operator BrowsePathResult[](BrowsePathResultCollection values) => values?.ToArray();
         public object Clone() { var c = new BrowsePathResultCollection(Count); foreach (var v in this) c.Add((BrowsePathResult)TypeUtils.Clone(v)); return c; }
     }
     public partial class BrowsePathTargetCollection : List<BrowsePathTarget>, ICloneable
@@ -173,7 +173,7 @@ namespace NormeTra.UaBase
         public BrowsePathTargetCollection(int capacity) : base(capacity) { }
         public BrowsePathTargetCollection(IEnumerable<BrowsePathTarget> values) : base(values ?? Array.Empty<BrowsePathTarget>()) { }
         public static implicit operator BrowsePathTargetCollection(BrowsePathTarget[] values) => new BrowsePathTargetCollection(values);
-        public static explicit operator BrowsePathTarget[](BrowsePathTargetCollection values) => values?.ToArray();
+        public static implicit operator BrowsePathTarget[](BrowsePathTargetCollection values) => values?.ToArray();
         public object Clone() { var c = new BrowsePathTargetCollection(Count); foreach (var v in this) c.Add((BrowsePathTarget)TypeUtils.Clone(v)); return c; }
     }
     public partial class RelativePathElementCollection : List<RelativePathElement>, ICloneable
@@ -182,7 +182,7 @@ namespace NormeTra.UaBase
         public RelativePathElementCollection(int capacity) : base(capacity) { }
         public RelativePathElementCollection(IEnumerable<RelativePathElement> values) : base(values ?? Array.Empty<RelativePathElement>()) { }
         public static implicit operator RelativePathElementCollection(RelativePathElement[] values) => new RelativePathElementCollection(values);
-        public static explicit operator RelativePathElement[](RelativePathElementCollection values) => values?.ToArray();
+        public static implicit operator RelativePathElement[](RelativePathElementCollection values) => values?.ToArray();
         public object Clone() { var c = new RelativePathElementCollection(Count); foreach (var v in this) c.Add((RelativePathElement)TypeUtils.Clone(v)); return c; }
     }
     public partial class CallMethodRequestCollection : List<CallMethodRequest>, ICloneable
@@ -191,7 +191,7 @@ namespace NormeTra.UaBase
         public CallMethodRequestCollection(int capacity) : base(capacity) { }
         public CallMethodRequestCollection(IEnumerable<CallMethodRequest> values) : base(values ?? Array.Empty<CallMethodRequest>()) { }
         public static implicit operator CallMethodRequestCollection(CallMethodRequest[] values) => new CallMethodRequestCollection(values);
-        public static explicit operator CallMethodRequest[](CallMethodRequestCollection values) => values?.ToArray();
+        public static implicit operator CallMethodRequest[](CallMethodRequestCollection values) => values?.ToArray();
         public object Clone() { var c = new CallMethodRequestCollection(Count); foreach (var v in this) c.Add((CallMethodRequest)TypeUtils.Clone(v)); return c; }
     }
     public partial class CallMethodResultCollection : List<CallMethodResult>, ICloneable
@@ -200,7 +200,7 @@ namespace NormeTra.UaBase
         public CallMethodResultCollection(int capacity) : base(capacity) { }
         public CallMethodResultCollection(IEnumerable<CallMethodResult> values) : base(values ?? Array.Empty<CallMethodResult>()) { }
         public static implicit operator CallMethodResultCollection(CallMethodResult[] values) => new CallMethodResultCollection(values);
-        public static explicit operator CallMethodResult[](CallMethodResultCollection values) => values?.ToArray();
+        public static implicit operator CallMethodResult[](CallMethodResultCollection values) => values?.ToArray();
         public object Clone() { var c = new CallMethodResultCollection(Count); foreach (var v in this) c.Add((CallMethodResult)TypeUtils.Clone(v)); return c; }
     }
     public partial class EndpointDescriptionCollection : List<EndpointDescription>, ICloneable
@@ -209,7 +209,7 @@ namespace NormeTra.UaBase
         public EndpointDescriptionCollection(int capacity) : base(capacity) { }
         public EndpointDescriptionCollection(IEnumerable<EndpointDescription> values) : base(values ?? Array.Empty<EndpointDescription>()) { }
         public static implicit operator EndpointDescriptionCollection(EndpointDescription[] values) => new EndpointDescriptionCollection(values);
-        public static explicit operator EndpointDescription[](EndpointDescriptionCollection values) => values?.ToArray();
+        public static implicit operator EndpointDescription[](EndpointDescriptionCollection values) => values?.ToArray();
         public object Clone() { var c = new EndpointDescriptionCollection(Count); foreach (var v in this) c.Add((EndpointDescription)TypeUtils.Clone(v)); return c; }
     }
     public partial class ApplicationDescriptionCollection : List<ApplicationDescription>, ICloneable
@@ -218,7 +218,7 @@ namespace NormeTra.UaBase
         public ApplicationDescriptionCollection(int capacity) : base(capacity) { }
         public ApplicationDescriptionCollection(IEnumerable<ApplicationDescription> values) : base(values ?? Array.Empty<ApplicationDescription>()) { }
         public static implicit operator ApplicationDescriptionCollection(ApplicationDescription[] values) => new ApplicationDescriptionCollection(values);
-        public static explicit operator ApplicationDescription[](ApplicationDescriptionCollection values) => values?.ToArray();
+        public static implicit operator ApplicationDescription[](ApplicationDescriptionCollection values) => values?.ToArray();
         public object Clone() { var c = new ApplicationDescriptionCollection(Count); foreach (var v in this) c.Add((ApplicationDescription)TypeUtils.Clone(v)); return c; }
     }
     public partial class UserTokenPolicyCollection : List<UserTokenPolicy>, ICloneable
@@ -227,7 +227,7 @@ namespace NormeTra.UaBase
         public UserTokenPolicyCollection(int capacity) : base(capacity) { }
         public UserTokenPolicyCollection(IEnumerable<UserTokenPolicy> values) : base(values ?? Array.Empty<UserTokenPolicy>()) { }
         public static implicit operator UserTokenPolicyCollection(UserTokenPolicy[] values) => new UserTokenPolicyCollection(values);
-        public static explicit operator UserTokenPolicy[](UserTokenPolicyCollection values) => values?.ToArray();
+        public static implicit operator UserTokenPolicy[](UserTokenPolicyCollection values) => values?.ToArray();
         public object Clone() { var c = new UserTokenPolicyCollection(Count); foreach (var v in this) c.Add((UserTokenPolicy)TypeUtils.Clone(v)); return c; }
     }
     public partial class SignedSoftwareCertificateCollection : List<SignedSoftwareCertificate>, ICloneable
@@ -236,7 +236,7 @@ namespace NormeTra.UaBase
         public SignedSoftwareCertificateCollection(int capacity) : base(capacity) { }
         public SignedSoftwareCertificateCollection(IEnumerable<SignedSoftwareCertificate> values) : base(values ?? Array.Empty<SignedSoftwareCertificate>()) { }
         public static implicit operator SignedSoftwareCertificateCollection(SignedSoftwareCertificate[] values) => new SignedSoftwareCertificateCollection(values);
-        public static explicit operator SignedSoftwareCertificate[](SignedSoftwareCertificateCollection values) => values?.ToArray();
+        public static implicit operator SignedSoftwareCertificate[](SignedSoftwareCertificateCollection values) => values?.ToArray();
         public object Clone() { var c = new SignedSoftwareCertificateCollection(Count); foreach (var v in this) c.Add((SignedSoftwareCertificate)TypeUtils.Clone(v)); return c; }
     }
     public partial class SimpleAttributeOperandCollection : List<SimpleAttributeOperand>, ICloneable
@@ -245,7 +245,7 @@ namespace NormeTra.UaBase
         public SimpleAttributeOperandCollection(int capacity) : base(capacity) { }
         public SimpleAttributeOperandCollection(IEnumerable<SimpleAttributeOperand> values) : base(values ?? Array.Empty<SimpleAttributeOperand>()) { }
         public static implicit operator SimpleAttributeOperandCollection(SimpleAttributeOperand[] values) => new SimpleAttributeOperandCollection(values);
-        public static explicit operator SimpleAttributeOperand[](SimpleAttributeOperandCollection values) => values?.ToArray();
+        public static implicit operator SimpleAttributeOperand[](SimpleAttributeOperandCollection values) => values?.ToArray();
         public object Clone() { var c = new SimpleAttributeOperandCollection(Count); foreach (var v in this) c.Add((SimpleAttributeOperand)TypeUtils.Clone(v)); return c; }
     }
     public partial class ContentFilterElementCollection : List<ContentFilterElement>, ICloneable
@@ -254,7 +254,7 @@ namespace NormeTra.UaBase
         public ContentFilterElementCollection(int capacity) : base(capacity) { }
         public ContentFilterElementCollection(IEnumerable<ContentFilterElement> values) : base(values ?? Array.Empty<ContentFilterElement>()) { }
         public static implicit operator ContentFilterElementCollection(ContentFilterElement[] values) => new ContentFilterElementCollection(values);
-        public static explicit operator ContentFilterElement[](ContentFilterElementCollection values) => values?.ToArray();
+        public static implicit operator ContentFilterElement[](ContentFilterElementCollection values) => values?.ToArray();
         public object Clone() { var c = new ContentFilterElementCollection(Count); foreach (var v in this) c.Add((ContentFilterElement)TypeUtils.Clone(v)); return c; }
     }
     public partial class ContentFilterElementResultCollection : List<ContentFilterElementResult>, ICloneable
@@ -263,7 +263,7 @@ namespace NormeTra.UaBase
         public ContentFilterElementResultCollection(int capacity) : base(capacity) { }
         public ContentFilterElementResultCollection(IEnumerable<ContentFilterElementResult> values) : base(values ?? Array.Empty<ContentFilterElementResult>()) { }
         public static implicit operator ContentFilterElementResultCollection(ContentFilterElementResult[] values) => new ContentFilterElementResultCollection(values);
-        public static explicit operator ContentFilterElementResult[](ContentFilterElementResultCollection values) => values?.ToArray();
+        public static implicit operator ContentFilterElementResult[](ContentFilterElementResultCollection values) => values?.ToArray();
         public object Clone() { var c = new ContentFilterElementResultCollection(Count); foreach (var v in this) c.Add((ContentFilterElementResult)TypeUtils.Clone(v)); return c; }
     }
     public partial class QueryDataSetCollection : List<QueryDataSet>, ICloneable
@@ -272,7 +272,7 @@ namespace NormeTra.UaBase
         public QueryDataSetCollection(int capacity) : base(capacity) { }
         public QueryDataSetCollection(IEnumerable<QueryDataSet> values) : base(values ?? Array.Empty<QueryDataSet>()) { }
         public static implicit operator QueryDataSetCollection(QueryDataSet[] values) => new QueryDataSetCollection(values);
-        public static explicit operator QueryDataSet[](QueryDataSetCollection values) => values?.ToArray();
+        public static implicit operator QueryDataSet[](QueryDataSetCollection values) => values?.ToArray();
         public object Clone() { var c = new QueryDataSetCollection(Count); foreach (var v in this) c.Add((QueryDataSet)TypeUtils.Clone(v)); return c; }
     }
     public partial class ParsingResultCollection : List<ParsingResult>, ICloneable
@@ -281,7 +281,7 @@ namespace NormeTra.UaBase
         public ParsingResultCollection(int capacity) : base(capacity) { }
         public ParsingResultCollection(IEnumerable<ParsingResult> values) : base(values ?? Array.Empty<ParsingResult>()) { }
         public static implicit operator ParsingResultCollection(ParsingResult[] values) => new ParsingResultCollection(values);
-        public static explicit operator ParsingResult[](ParsingResultCollection values) => values?.ToArray();
+        public static implicit operator ParsingResult[](ParsingResultCollection values) => values?.ToArray();
         public object Clone() { var c = new ParsingResultCollection(Count); foreach (var v in this) c.Add((ParsingResult)TypeUtils.Clone(v)); return c; }
     }
     public partial class NodeTypeDescriptionCollection : List<NodeTypeDescription>, ICloneable
@@ -290,7 +290,7 @@ namespace NormeTra.UaBase
         public NodeTypeDescriptionCollection(int capacity) : base(capacity) { }
         public NodeTypeDescriptionCollection(IEnumerable<NodeTypeDescription> values) : base(values ?? Array.Empty<NodeTypeDescription>()) { }
         public static implicit operator NodeTypeDescriptionCollection(NodeTypeDescription[] values) => new NodeTypeDescriptionCollection(values);
-        public static explicit operator NodeTypeDescription[](NodeTypeDescriptionCollection values) => values?.ToArray();
+        public static implicit operator NodeTypeDescription[](NodeTypeDescriptionCollection values) => values?.ToArray();
         public object Clone() { var c = new NodeTypeDescriptionCollection(Count); foreach (var v in this) c.Add((NodeTypeDescription)TypeUtils.Clone(v)); return c; }
     }
     public partial class StructureFieldCollection : List<StructureField>, ICloneable
@@ -299,7 +299,7 @@ namespace NormeTra.UaBase
         public StructureFieldCollection(int capacity) : base(capacity) { }
         public StructureFieldCollection(IEnumerable<StructureField> values) : base(values ?? Array.Empty<StructureField>()) { }
         public static implicit operator StructureFieldCollection(StructureField[] values) => new StructureFieldCollection(values);
-        public static explicit operator StructureField[](StructureFieldCollection values) => values?.ToArray();
+        public static implicit operator StructureField[](StructureFieldCollection values) => values?.ToArray();
         public object Clone() { var c = new StructureFieldCollection(Count); foreach (var v in this) c.Add((StructureField)TypeUtils.Clone(v)); return c; }
     }
 }

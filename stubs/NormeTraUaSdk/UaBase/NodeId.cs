@@ -257,6 +257,9 @@ namespace NormeTra.UaBase
         public LocalizedText() { }
         public LocalizedText(string text) { Text = text; }
         public LocalizedText(string locale, string text) { Locale = locale; Text = text; }
+        /// <summary>A text with the resource key it is translated by.</summary>
+        public LocalizedText(string key, string locale, string text) : this(locale, text) { Key = key; }
+        public string Key { get; set; }
         public string Locale { get; set; }
         public string Text { get; set; }
         public static bool IsNullOrEmpty(LocalizedText value) => ReferenceEquals(value, null) || string.IsNullOrEmpty(value.Text);

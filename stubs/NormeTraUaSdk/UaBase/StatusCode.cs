@@ -190,6 +190,23 @@ namespace NormeTra.UaBase
 
     public class DiagnosticInfo
     {
+        public DiagnosticInfo() { }
+
+        /// <summary>The diagnostics the masks ask for (service- or operation-level) of the code, its strings kept in the table.</summary>
+        public DiagnosticInfo(StatusCode statusCode, DiagnosticsMasks masks, bool serviceLevel, IList<string> stringTable)
+        {
+            var symbolic = serviceLevel ? DiagnosticsMasks.ServiceSymbolicId : DiagnosticsMasks.OperationSymbolicId;
+            var additional = serviceLevel ? DiagnosticsMasks.ServiceAdditionalInfo : DiagnosticsMasks.OperationAdditionalInfo;
+            if ((masks & symbolic) != 0 && stringTable != null)
+            {
+                var name = StatusCodes.GetBrowseName(statusCode.Code) ?? statusCode.Code.ToString("X8", CultureInfo.InvariantCulture);
+                int index = stringTable.IndexOf(name);
+                if (index < 0) { stringTable.Add(name); index = stringTable.Count - 1; }
+                SymbolicId = index;
+            }
+            if ((masks & additional) != 0) AdditionalInfo = statusCode.Message;
+        }
+
         public int SymbolicId { get; set; } = -1;
         public int NamespaceUri { get; set; } = -1;
         public int Locale { get; set; } = -1;

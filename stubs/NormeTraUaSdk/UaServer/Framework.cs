@@ -136,7 +136,13 @@ namespace NormeTra.UaServer
 
         public void Add(uint statusCode, string locale, string text) => Add(StatusCodes.GetBrowseName(statusCode) ?? statusCode.ToString(), locale, text);
 
-        public LocalizedText Translate(string[] preferredLocales, string key, string text, params object[] args)
+        public LocalizedText Translate(IList<string> preferredLocales, StatusCode statusCode)
+        {
+            var name = StatusCodes.GetBrowseName(statusCode.Code) ?? statusCode.Code.ToString("X8");
+            return Translate(preferredLocales, name, statusCode.Message ?? name);
+        }
+
+        public LocalizedText Translate(IList<string> preferredLocales, string key, string text, params object[] args)
         {
             lock (m_texts)
             {
@@ -150,7 +156,9 @@ namespace NormeTra.UaServer
             return text == null ? null : new LocalizedText(Format(text, args));
         }
 
-        public LocalizedText Translate(string[] preferredLocales, LocalizedText text) => text;
+        /// <summary>The text in a preferred locale where its key has one, else as given.</summary>
+        public LocalizedText Translate(IList<string> preferredLocales, LocalizedText text)
+            => text?.Key != null ? Translate(preferredLocales, text.Key, text.Text) : text;
 
         private static string Format(string text, object[] args)
         {
@@ -191,8 +199,9 @@ namespace NormeTra.UaBase
     /// <summary>Translates texts and status codes into the locales a client prefers.</summary>
     public interface ITranslationManager
     {
-        LocalizedText Translate(string[] preferredLocales, LocalizedText text);
-        LocalizedText Translate(string[] preferredLocales, string key, string text, params object[] args);
+        LocalizedText Translate(IList<string> preferredLocales, LocalizedText text);
+        LocalizedText Translate(IList<string> preferredLocales, string key, string text, params object[] args);
+        LocalizedText Translate(IList<string> preferredLocales, StatusCode statusCode);
     }
 }
 

@@ -7,7 +7,7 @@ using NormeTra.UaBase;
 
 namespace NormeTra.UaServer
 {
-    public class RequestContext
+    public class RequestContext : IMapperContext
     {
         private readonly CancellationTokenSource m_cancellation = new CancellationTokenSource();
 
