@@ -367,5 +367,10 @@ namespace NormeTra.UaBase
         public static implicit operator ByteString(byte[] value) => new ByteString(value);
         public static implicit operator byte[](ByteString value) => value.Value;
         public override string ToString() => Value == null ? "(null)" : BitConverter.ToString(Value).Replace("-", "");
+        /// <summary>Byte strings compare by content.</summary>
+        public static bool operator ==(ByteString a, ByteString b) => a.Value == null ? b.Value == null : b.Value != null && a.Value.AsSpan().SequenceEqual(b.Value);
+        public static bool operator !=(ByteString a, ByteString b) => !(a == b);
+        public override bool Equals(object obj) => obj is ByteString b ? this == b : obj is byte[] bytes && this == new ByteString(bytes);
+        public override int GetHashCode() => Value == null ? 0 : Value.Length == 0 ? 1 : Value.Length * 31 + Value[0];
     }
 }

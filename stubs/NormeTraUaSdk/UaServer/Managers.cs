@@ -733,6 +733,9 @@ namespace NormeTra.UaServer
             return new TransitionRaiser(this);
         }
 
+        /// <summary>Starts a transition that the transitions begun inside it join (they are raised together when it ends).</summary>
+        protected TransitionRaiser MergeTransitions() => NewTransition();
+
         /// <summary>Ends a transition started with NewTransition.</summary>
         public sealed class TransitionRaiser : IDisposable
         {
@@ -759,6 +762,7 @@ namespace NormeTra.UaServer
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public ConditionVariableModel<LocalizedText> Comment { get; set; }
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)] public string ClientUserId { get; set; }
         public IConditionMethods ConditionMethods { get; set; }
+        public IConditionAsyncMethods ConditionAsyncMethods { get; set; }
 
         public bool IsEnabled => EnabledState != null && EnabledState.Id;
 
