@@ -43,12 +43,12 @@ namespace NormeTra.UaBase
         public static readonly NodeId AggregateFunction_VarianceSample = new NodeId(900015u);
         public static readonly NodeId AggregateFunction_WorstQuality = new NodeId(2364u);
         public static readonly NodeId AggregateFunction_WorstQuality2 = new NodeId(900016u);
-        public static readonly NodeId DeleteAtTimeDetails_Encoding_DefaultBinary = new NodeId(691u);
-        public static readonly NodeId DeleteAtTimeDetails_Encoding_DefaultXml = new NodeId(900017u);
-        public static readonly NodeId DeleteEventDetails_Encoding_DefaultBinary = new NodeId(694u);
-        public static readonly NodeId DeleteEventDetails_Encoding_DefaultXml = new NodeId(900018u);
-        public static readonly NodeId DeleteRawModifiedDetails_Encoding_DefaultBinary = new NodeId(688u);
-        public static readonly NodeId DeleteRawModifiedDetails_Encoding_DefaultXml = new NodeId(900019u);
+        public const uint DeleteAtTimeDetails_Encoding_DefaultBinary = 691;
+        public const uint DeleteAtTimeDetails_Encoding_DefaultXml = 900017;
+        public const uint DeleteEventDetails_Encoding_DefaultBinary = 694;
+        public const uint DeleteEventDetails_Encoding_DefaultXml = 900018;
+        public const uint DeleteRawModifiedDetails_Encoding_DefaultBinary = 688;
+        public const uint DeleteRawModifiedDetails_Encoding_DefaultXml = 900019;
         public static readonly NodeId FileTransferStateMachineType_ApplyWrite = new NodeId(900020u);
         public static readonly NodeId FileTransferStateMachineType_ApplyWriteToError = new NodeId(900021u);
         public static readonly NodeId FileTransferStateMachineType_ApplyWriteToIdle = new NodeId(900022u);
@@ -88,14 +88,14 @@ namespace NormeTra.UaBase
         public static readonly NodeId PublishSubscribe_KeyPushTargets = new NodeId(25440u);
         public static readonly NodeId PublishSubscribe_SecurityGroups = new NodeId(15443u);
         public static readonly NodeId PublishSubscribe_SubscribedDataSets = new NodeId(23642u);
-        public static readonly NodeId ReadAtTimeDetails_Encoding_DefaultBinary = new NodeId(655u);
-        public static readonly NodeId ReadAtTimeDetails_Encoding_DefaultXml = new NodeId(900047u);
-        public static readonly NodeId ReadEventDetails_Encoding_DefaultBinary = new NodeId(646u);
-        public static readonly NodeId ReadEventDetails_Encoding_DefaultXml = new NodeId(900048u);
-        public static readonly NodeId ReadProcessedDetails_Encoding_DefaultBinary = new NodeId(652u);
-        public static readonly NodeId ReadProcessedDetails_Encoding_DefaultXml = new NodeId(900049u);
-        public static readonly NodeId ReadRawModifiedDetails_Encoding_DefaultBinary = new NodeId(649u);
-        public static readonly NodeId ReadRawModifiedDetails_Encoding_DefaultXml = new NodeId(900050u);
+        public const uint ReadAtTimeDetails_Encoding_DefaultBinary = 655;
+        public const uint ReadAtTimeDetails_Encoding_DefaultXml = 900047;
+        public const uint ReadEventDetails_Encoding_DefaultBinary = 646;
+        public const uint ReadEventDetails_Encoding_DefaultXml = 900048;
+        public const uint ReadProcessedDetails_Encoding_DefaultBinary = 652;
+        public const uint ReadProcessedDetails_Encoding_DefaultXml = 900049;
+        public const uint ReadRawModifiedDetails_Encoding_DefaultBinary = 649;
+        public const uint ReadRawModifiedDetails_Encoding_DefaultXml = 900050;
         public static readonly NodeId ServerConfiguration = new NodeId(12637u);
         public static readonly NodeId ServerConfiguration_CertificateGroups = new NodeId(14053u);
         public static readonly NodeId ServerConfiguration_CertificateGroups_DefaultApplicationGroup = new NodeId(14156u);
@@ -117,12 +117,12 @@ namespace NormeTra.UaBase
         public static readonly NodeId ShelvedStateMachineType_Unshelved = new NodeId(900057u);
         public static readonly NodeId ShelvedStateMachineType_UnshelvedToOneShotShelved = new NodeId(900058u);
         public static readonly NodeId ShelvedStateMachineType_UnshelvedToTimedShelved = new NodeId(900059u);
-        public static readonly NodeId UpdateDataDetails_Encoding_DefaultBinary = new NodeId(682u);
-        public static readonly NodeId UpdateDataDetails_Encoding_DefaultXml = new NodeId(900060u);
-        public static readonly NodeId UpdateEventDetails_Encoding_DefaultBinary = new NodeId(685u);
-        public static readonly NodeId UpdateEventDetails_Encoding_DefaultXml = new NodeId(900061u);
-        public static readonly NodeId UpdateStructureDataDetails_Encoding_DefaultBinary = new NodeId(11300u);
-        public static readonly NodeId UpdateStructureDataDetails_Encoding_DefaultXml = new NodeId(900062u);
+        public const uint UpdateDataDetails_Encoding_DefaultBinary = 682;
+        public const uint UpdateDataDetails_Encoding_DefaultXml = 900060;
+        public const uint UpdateEventDetails_Encoding_DefaultBinary = 685;
+        public const uint UpdateEventDetails_Encoding_DefaultXml = 900061;
+        public const uint UpdateStructureDataDetails_Encoding_DefaultBinary = 11300;
+        public const uint UpdateStructureDataDetails_Encoding_DefaultXml = 900062;
         public static readonly NodeId WellKnownRole_Anonymous = new NodeId(15644u);
         public static readonly NodeId WellKnownRole_AuthenticatedUser = new NodeId(15656u);
         public static readonly NodeId WellKnownRole_ConfigureAdmin = new NodeId(15716u);
@@ -327,15 +327,15 @@ namespace NormeTra.UaBase
     public static partial class DataTypeIds
     {
         public static readonly NodeId Argument = new NodeId(296u);
-        public static readonly NodeId DeleteAtTimeDetails = new NodeId(689u);
-        public static readonly NodeId DeleteEventDetails = new NodeId(692u);
-        public static readonly NodeId DeleteRawModifiedDetails = new NodeId(686u);
+        public const uint DeleteAtTimeDetails = 689;
+        public const uint DeleteEventDetails = 692;
+        public const uint DeleteRawModifiedDetails = 686;
         public static readonly NodeId EnumValueType = new NodeId(7594u);
         public static readonly NodeId OptionSet = new NodeId(12755u);
         public static readonly NodeId StructureDefinition = new NodeId(99u);
-        public static readonly NodeId UpdateDataDetails = new NodeId(680u);
-        public static readonly NodeId UpdateEventDetails = new NodeId(683u);
-        public static readonly NodeId UpdateStructureDataDetails = new NodeId(11295u);
+        public const uint UpdateDataDetails = 680;
+        public const uint UpdateEventDetails = 683;
+        public const uint UpdateStructureDataDetails = 11295;
     }
     public static partial class ReferenceTypeIds
     {

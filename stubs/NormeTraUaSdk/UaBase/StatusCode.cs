@@ -16,6 +16,12 @@ namespace NormeTra.UaBase
         public StatusCode(Exception e) : this(e is StatusException se ? se.StatusCode.Code : StatusCodes.BadUnexpectedError) { Message = e?.Message; InnerException = e; }
         public StatusCode(uint code, Exception e) : this(code) { Message = e?.Message; InnerException = e; }
         /// <summary>The exception's status (a StatusException's own code, else the default code), with the message given.</summary>
+        /// <summary>A code with the diagnostics of a server error: its symbolic id, text, additional info and inner status.</summary>
+        public StatusCode(uint code, string symbolicId, string namespaceUri, LocalizedText localizedText, string additionalInfo, StatusCode innerStatus) : this(code)
+        {
+            Message = localizedText?.Text ?? additionalInfo ?? symbolicId;
+            DiagnosticInfo = new DiagnosticInfo { AdditionalInfo = additionalInfo, InnerStatusCode = innerStatus, Text = localizedText, SymbolicIdText = symbolicId, NamespaceUriText = namespaceUri };
+        }
         public StatusCode(Exception e, uint defaultCode, string message) : this(e is StatusException se ? se.StatusCode.Code : defaultCode) { Message = message ?? e?.Message; InnerException = e; }
         public StatusCode(StatusCode code, DiagnosticInfo diagnosticInfo, IList<string> stringTable) : this(code.Code)
         {
@@ -213,6 +219,10 @@ namespace NormeTra.UaBase
         public int LocalizedText { get; set; } = -1;
         public string AdditionalInfo { get; set; }
         public StatusCode InnerStatusCode { get; set; }
+        /// <summary>The texts before they are put into a response's string table.</summary>
+        public LocalizedText Text { get; set; }
+        public string SymbolicIdText { get; set; }
+        public string NamespaceUriText { get; set; }
         public DiagnosticInfo InnerDiagnosticInfo { get; set; }
     }
 }

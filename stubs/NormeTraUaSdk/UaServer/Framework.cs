@@ -136,10 +136,12 @@ namespace NormeTra.UaServer
 
         public void Add(uint statusCode, string locale, string text) => Add(StatusCodes.GetBrowseName(statusCode) ?? statusCode.ToString(), locale, text);
 
-        public LocalizedText Translate(IList<string> preferredLocales, StatusCode statusCode)
+        /// <summary>The code with its text in a preferred locale (by its symbolic id, or the text it carries).</summary>
+        public StatusCode Translate(IList<string> preferredLocales, StatusCode statusCode)
         {
-            var name = StatusCodes.GetBrowseName(statusCode.Code) ?? statusCode.Code.ToString("X8");
-            return Translate(preferredLocales, name, statusCode.Message ?? name);
+            var symbolic = statusCode.DiagnosticInfo?.SymbolicIdText ?? StatusCodes.GetBrowseName(statusCode.Code) ?? statusCode.Code.ToString("X8");
+            var text = Translate(preferredLocales, symbolic, statusCode.DiagnosticInfo?.Text?.Text ?? statusCode.Message ?? symbolic);
+            return new StatusCode(statusCode.Code, symbolic, statusCode.DiagnosticInfo?.NamespaceUriText, text, statusCode.DiagnosticInfo?.AdditionalInfo ?? statusCode.Message, statusCode.DiagnosticInfo?.InnerStatusCode ?? default(StatusCode));
         }
 
         public LocalizedText Translate(IList<string> preferredLocales, string key, string text, params object[] args)
@@ -201,7 +203,7 @@ namespace NormeTra.UaBase
     {
         LocalizedText Translate(IList<string> preferredLocales, LocalizedText text);
         LocalizedText Translate(IList<string> preferredLocales, string key, string text, params object[] args);
-        LocalizedText Translate(IList<string> preferredLocales, StatusCode statusCode);
+        StatusCode Translate(IList<string> preferredLocales, StatusCode statusCode);
     }
 }
 
