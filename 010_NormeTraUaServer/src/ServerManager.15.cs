@@ -578,7 +578,7 @@ namespace NormeTra.UaServer
 
             bool found = false;
 
-            foreach (EndpointType endpoint in role.Endpoints)
+            foreach (NormeTra.UaBase.EndpointType endpoint in role.Endpoints)
             {
                 // The endpoint URL must match exactly. Security mode Invalid, an empty security
                 // policy URI and an empty transport profile URI each act as wildcards. For
@@ -933,7 +933,7 @@ namespace NormeTra.UaServer
                 result.PasswordRestrictions = new LocalizedText(USERMANAGEMENT_PASSWORDRESTRICTIONS, "", "A textual description of the PasswordOptions");
                 // The password length range is taken from configuration as is: Low from
                 // MinPasswordLength, High from MaxPasswordLength.
-                result.PasswordLength = new Range() { High = this.Settings.UserIdentitySettings.UserManagement.MaxPasswordLength, Low = this.Settings.UserIdentitySettings.UserManagement.MinPasswordLength };
+                result.PasswordLength = new NormeTra.UaBase.Range() { High = this.Settings.UserIdentitySettings.UserManagement.MaxPasswordLength, Low = this.Settings.UserIdentitySettings.UserManagement.MinPasswordLength };
                 result.PasswordOptions = (PasswordOptionsMask)this.Settings.UserIdentitySettings.UserManagement.PasswordOptions;
 
                 return result;

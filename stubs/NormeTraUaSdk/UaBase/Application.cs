@@ -44,7 +44,7 @@ namespace NormeTra.UaBase
         public int SecurityTokenLifetime { get; set; } = 3600000;
         public ICertificate Certificate { get; set; }
         public CertificateValidator CertificateValidator { get; set; }
-        public ICertificateStore TrustedCertificateStore { get; set; }
+        public string TrustedCertificateStore { get; set; }
     }
 
     /// <summary>Checks a peer certificate: trusted when it is in the trusted store, else the application's
@@ -59,6 +59,7 @@ namespace NormeTra.UaBase
         public void Accept(ICertificate certificate) { lock (m_accepted) m_accepted.Add(certificate.Thumbprint); }
         public void RemoveAcceptance(string thumbprint) { lock (m_accepted) m_accepted.Remove(thumbprint); }
         public bool IsAccepted(ICertificate certificate) { lock (m_accepted) return certificate != null && m_accepted.Contains(certificate.Thumbprint); }
+        public void Validate(ICertificate certificate, string applicationUri, object context) => Validate(certificate, null, applicationUri, null, context);
 
         public void Validate(ICertificate certificate, ICertificate[] chain, string applicationUri, string endpointUrl, object context)
         {

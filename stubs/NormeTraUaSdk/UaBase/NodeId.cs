@@ -51,6 +51,17 @@ namespace NormeTra.UaBase
         }
 
         /// <summary>Parses "ns=N;i=…|s=…|g=…|b=…" (the "ns=N;" part optional).</summary>
+        /// <summary>Parses a NodeId whose namespace index refers to the first table, and gives it with the index of the second.</summary>
+        public static NodeId Parse(string text, NamespaceTable fromTable, NamespaceTable toTable)
+        {
+            var id = Parse(text);
+            if (fromTable == null || toTable == null || id.NamespaceIndex == 0) return id;
+            var uri = fromTable.GetString(id.NamespaceIndex);
+            int index = uri == null ? -1 : toTable.GetIndex(uri);
+            if (index < 0) throw new StatusException(StatusCodes.BadNodeIdUnknown, "The namespace {0} is not known.", uri);
+            return new NodeId(id.IdType, id.Identifier, (ushort)index);
+        }
+
         public static NodeId Parse(string text)
         {
             if (!TryParse(text, out var result)) throw new StatusException(StatusCodes.BadNodeIdInvalid, "Cannot parse NodeId '{0}'.", text);

@@ -43,6 +43,8 @@ namespace NormeTra.UaBase
         public Certificate(X509Certificate2 certificate) { X509 = certificate ?? throw new ArgumentNullException(nameof(certificate)); }
         /// <summary>The first certificate of DER data.</summary>
         public Certificate(byte[] data, bool throwOnError) : this(X509CertificateLoader.LoadCertificate(data)) { }
+        /// <summary>A certificate with its private key from PFX data.</summary>
+        public Certificate(byte[] pfxData, string password) : this(X509CertificateLoader.LoadPkcs12(pfxData, password, X509KeyStorageFlags.Exportable)) { }
         /// <summary>A certificate with its private key from a PFX file.</summary>
         public static ICertificate LoadPrivateKey(string pfxFilePath, string password)
             => new Certificate(X509CertificateLoader.LoadPkcs12FromFile(pfxFilePath, password, X509KeyStorageFlags.Exportable));

@@ -247,6 +247,12 @@ namespace NormeTra.UaBase
             return pa.Count == pb.Count && pa.OrderBy(x => x, StringComparer.OrdinalIgnoreCase).SequenceEqual(pb.OrderBy(x => x, StringComparer.OrdinalIgnoreCase), StringComparer.OrdinalIgnoreCase);
         }
 
+        public static bool TryGetCommonName(IList<string> parts, out string commonName)
+        {
+            commonName = parts?.Where(p => p.StartsWith("CN=", StringComparison.OrdinalIgnoreCase)).Select(p => p.Substring(3)).FirstOrDefault();
+            return commonName != null;
+        }
+
         public static bool TryGetCommonName(string subjectName, out string commonName)
         {
             commonName = ParseDistinguishedName(subjectName).Where(p => p.StartsWith("CN=", StringComparison.OrdinalIgnoreCase)).Select(p => p.Substring(3)).FirstOrDefault();
@@ -258,6 +264,15 @@ namespace NormeTra.UaBase
         {
             string Norm(string h) { h = (h ?? "").Trim().ToLowerInvariant(); return h == "127.0.0.1" || h == "::1" || h == Environment.MachineName.ToLowerInvariant() ? "localhost" : h; }
             return Norm(a) == Norm(b);
+        }
+    }
+
+    /// <summary>The settings every trace module follows.</summary>
+    public static class TraceBase
+    {
+        public static void ApplyGlobalSettings(NormeTra.UaSchema.TraceSettings settings)
+        {
+            if (settings != null) TraceControl.Level = settings.MasterTraceEnabled ? settings.DefaultTraceLevel : NormeTra.UaSchema.TraceLevel.None;
         }
     }
 

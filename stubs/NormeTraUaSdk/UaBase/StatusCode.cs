@@ -185,6 +185,8 @@ namespace NormeTra.UaBase
         public StatusException(uint code, string format, params object[] args) : this(new StatusCode(code, format, args)) { }
         public StatusException(StatusCode code, string format, params object[] args) : this(new StatusCode(code.Code, format, args)) { }
         public StatusException(uint code, Exception e) : this(new StatusCode(code, e)) { }
+        /// <summary>The exception's status where it is a StatusException, else the code given.</summary>
+        public StatusException(Exception e, uint defaultCode) : this(new StatusCode(e, defaultCode, e?.Message)) { }
         public StatusCode StatusCode { get; }
         public override string Message => StatusCode.ToString();
         public string SymbolicId { get; set; }

@@ -140,6 +140,15 @@ namespace NormeTra.UaBase
         public static DiscoveryClient Create(ApplicationInstanceBase application, EndpointConfiguration configuration, Uri discoveryUrl, string transportProfileUri, object threadPool, ConnectionGroup connectionGroup, int timeout)
             => new DiscoveryClient(discoveryUrl, configuration ?? application?.DefaultEndpointConfiguration);
 
+        public static DiscoveryClient Create(ApplicationInstanceBase application, EndpointConfiguration configuration, Uri discoveryUrl, string transportProfileUri, object threadPool)
+            => new DiscoveryClient(discoveryUrl, configuration ?? application?.DefaultEndpointConfiguration);
+
+        public ResponseHeader GetEndpoints(RequestHeader requestHeader, string endpointUrl, StringCollection localeIds, StringCollection profileUris, out EndpointDescriptionCollection endpoints)
+        {
+            endpoints = GetEndpoints(endpointUrl);
+            return new ResponseHeader { RequestHandle = requestHeader?.RequestHandle ?? 0 };
+        }
+
         public IAsyncResult BeginGetEndpoints(RequestHeader requestHeader, string endpointUrl, StringCollection localeIds, StringCollection profileUris, AsyncCallback callback, object state)
             => ServiceAsyncResult.Start(requestHeader, callback, state, () => new object[] { LoopbackTransport.Find(m_url?.ToString() ?? endpointUrl).GetEndpoints(endpointUrl) });
 

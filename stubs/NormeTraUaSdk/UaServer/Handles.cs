@@ -226,7 +226,7 @@ namespace NormeTra.UaServer
         public object ItemHandle { get; set; }
         public object UserData { get; set; }
         public uint AttributeId => NodeHandle?.AttributeId ?? Attributes.EventNotifier;
-        public int ItemType { get; set; }
+        public MonitoredItemType ItemType => NotifierHandle != null ? MonitoredItemType.Event : MonitoredItemType.Data;
     }
 
     public class MonitoredItemOperationHandle : OperationHandle

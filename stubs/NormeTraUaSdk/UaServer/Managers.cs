@@ -647,9 +647,9 @@ namespace NormeTra.UaServer
             return Continue(context, handle.NodeManager, new BrowseOperationHandle(handle, view), start, results, out continuationPoint);
         }
 
-        public IList<ReferenceDescription> Browse(RequestContext context, ViewHandle view, BrowseDescription settings)
+        public ReferenceDescriptionCollection Browse(RequestContext context, ViewHandle view, BrowseDescription settings)
         {
-            var results = new List<ReferenceDescription>();
+            var results = new ReferenceDescriptionCollection();
             var error = Browse(context, view, 0, settings, null, results, out var cp);
             while (StatusCode.IsGood(error) && cp != null) error = BrowseNext(context, cp, results, out cp);
             return StatusCode.IsBad(error) ? null : results;

@@ -200,6 +200,8 @@ namespace NormeTra.UaServer.RoleConfiguration
     /// <summary>Reads and writes the role configuration file (XML).</summary>
     public static class RoleConfigurationHandler
     {
+        public static NormeTra.UaSchema.RoleConfigurations Load(FileInfo file) => Load(file?.FullName);
+
         public static NormeTra.UaSchema.RoleConfigurations Load(string file)
         {
             using (var stream = File.OpenRead(file))

@@ -111,6 +111,12 @@ namespace NormeTra.UaBase
         public static implicit operator KeyValuePair[](KeyValuePairCollection items) => items?.ToArray();
     }
 
+    public class AddNodesResultCollection : List<AddNodesResult>
+    {
+        public AddNodesResultCollection() { }
+        public AddNodesResultCollection(int capacity) : base(capacity) { }
+    }
+
     public class PublishedDataSetDataTypeCollection : List<PublishedDataSetDataType> { }
     public class SecurityGroupDataTypeCollection : List<SecurityGroupDataType> { }
     public class EnumFieldCollection : List<EnumField> { }
@@ -171,7 +177,10 @@ namespace NormeTra.UaServer
     public delegate void ServerStateChangedEventHandler(object sender, ServerStateChangedEventArgs e);
     public delegate void UntrustedUserCertificateEventHandler(object sender, UntrustedUserCertificateEventArgs e);
     public delegate void SubscriptionEventHandler(Subscription subscription);
-    public delegate void QueryCompletedEventHandler(QueryHandle queryHandle, object callbackData, List<QueryDataSet> results, StatusCode statusCode, bool doNotBlockThread);
+    public delegate void QueryCompletedEventHandler(QueryHandle operationHandle, object callbackData, QueryDataSetCollection queryDataSets, QueryContinuationPoint continuationPoint,
+        ParsingResultCollection parsingResults, ContentFilterResult filterResult, bool doNotBlockThread);
+
+    public enum MonitoredItemType { Data = 0, Event = 1 }
 
     /// <summary>Decides whether the user of the context may act on a node.</summary>
     public interface IUserAccessManager

@@ -3,6 +3,7 @@
 // RequestContext that every service call carries to the node managers.
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Threading;
 using NormeTra.UaBase;
 
@@ -191,14 +192,14 @@ namespace NormeTra.UaServer
         public void RequestStarted(RequestContext context) { lock (m_lock) m_requests.Add(context); m_lastContact = DateTime.UtcNow; }
         public void RequestComplete(RequestContext context) { lock (m_lock) m_requests.Remove(context); m_lastContact = DateTime.UtcNow; }
 
-        /// <summary>Cancels the running requests with the handle; returns how many.</summary>
-        public uint CancelRequests(uint requestHandle)
+        /// <summary>Cancels the running requests with the handle; returns their contexts.</summary>
+        public List<RequestContext> CancelRequests(uint requestHandle)
         {
             lock (m_lock)
             {
-                uint count = 0;
-                foreach (var r in m_requests) if (r.ClientHandle == requestHandle) { r.Cancel(); count++; }
-                return count;
+                var cancelled = m_requests.Where(r => r.ClientHandle == requestHandle).ToList();
+                foreach (var r in cancelled) r.Cancel();
+                return cancelled;
             }
         }
 
@@ -232,11 +233,27 @@ namespace NormeTra.UaServer
         public void SaveQueryContinuationPoint(QueryContinuationPoint cp) => Save("Q:", m_maxQueryContinuationPoints, cp);
         public QueryContinuationPoint RestoreQueryContinuationPoint(byte[] id) => Restore<QueryContinuationPoint>("Q:", id);
 
-        private readonly Dictionary<NodeId, NodeId> m_registered = new Dictionary<NodeId, NodeId>();
-        public NodeId RegisterNode(NodeId nodeId) { lock (m_lock) m_registered[nodeId] = nodeId; return nodeId; }
+        /// <summary>A node the client registered: the id it uses for it, and the browse handle the server found.</summary>
+        public class RegisteredNode
+        {
+            public NodeId NodeId { get; set; }
+            public NodeId RegisteredNodeId { get; set; }
+            public BrowseHandle BrowseHandle { get; set; }
+        }
+
+        private readonly Dictionary<NodeId, RegisteredNode> m_registered = new Dictionary<NodeId, RegisteredNode>();
+        public RegisteredNode RegisterNode(NodeId nodeId)
+        {
+            lock (m_lock)
+            {
+                if (!m_registered.TryGetValue(nodeId, out var entry)) m_registered[nodeId] = entry = new RegisteredNode { NodeId = nodeId, RegisteredNodeId = nodeId };
+                return entry;
+            }
+        }
         public void UnregisterNode(NodeId nodeId) { lock (m_lock) m_registered.Remove(nodeId); }
 
-        public void SetDisgnosticNodesPermissions(object permissions) { }
+        /// <summary>The diagnostic nodes of a session are readable by the session's own user only; no per-node permissions are kept here.</summary>
+        public void SetDisgnosticNodesPermissions() { }
 
         /// <summary>The system clock jumped: the session's last contact is taken as now, so it does not time out for the jump.</summary>
         public void SystemClockChanged() { m_lastContact = DateTime.UtcNow; }

@@ -94,6 +94,9 @@ namespace NormeTra.UaBase
         public ISecurityProvider SecurityProvider => Application?.SecurityProvider;
 
         /// <summary>The application description a discovery answer carries for the URL (its discovery URL is the URL asked at).</summary>
+        protected ApplicationDescription GetApplicationDescription(Uri url, ApplicationDescription server, LocalizedText applicationName) => GetApplicationDescription(url?.ToString(), server, applicationName);
+        protected EndpointDescriptionCollection GetEndpointDescriptions(Uri url, IList<string> profileUris) => GetEndpointDescriptions(url?.ToString(), profileUris);
+
         protected ApplicationDescription GetApplicationDescription(string url, ApplicationDescription server, LocalizedText applicationName)
         {
             var description = (ApplicationDescription)(server ?? new ApplicationDescription()).Clone();
@@ -227,7 +230,7 @@ namespace NormeTra.UaBase
 namespace NormeTra.UaBase
 {
     /// <summary>A listener of the server at one endpoint URL: here an entry of LoopbackTransport, reached by the clients of this process.</summary>
-    public interface ITransportListener
+    public interface ITransportListener : IDisposable
     {
         string EndpointUrl { get; }
         event EventHandler<OpenSecureChannelData> SecureChannelOpened;
@@ -247,7 +250,12 @@ namespace NormeTra.UaBase
         internal void RaiseClosed(CloseSecureChannelData e) => SecureChannelClosed?.Invoke(this, e);
         /// <summary>In-process channels carry no transport certificate: there is nothing to close.</summary>
         public void CloseConnectionsWithUntrustedTransportCertificates() { }
-        public void Close() { if (ReferenceEquals(LoopbackTransport.Find(EndpointUrl), m_server)) LoopbackTransport.Unregister(EndpointUrl); }
+        public void Close()
+        {
+            try { if (ReferenceEquals(LoopbackTransport.Find(EndpointUrl), m_server)) LoopbackTransport.Unregister(EndpointUrl); }
+            catch (StatusException) { }
+        }
+        public void Dispose() => Close();
     }
 
     /// <summary>The security policy URIs of the profiles.</summary>
