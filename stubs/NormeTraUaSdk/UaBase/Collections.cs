@@ -92,7 +92,7 @@ namespace NormeTra.UaBase
         public UInt32Collection(int capacity) : base(capacity) { }
         public UInt32Collection(IEnumerable<uint> values) : base(values ?? Array.Empty<uint>()) { }
         public static implicit operator UInt32Collection(uint[] values) => new UInt32Collection(values);
-        public static explicit operator uint[](UInt32Collection values) => values?.ToArray();
+        public static implicit operator uint[](UInt32Collection values) => values?.ToArray();
         public object Clone() { var c = new UInt32Collection(Count); foreach (var v in this) c.Add((uint)TypeUtils.Clone(v)); return c; }
     }
     public partial class DateTimeCollection : List<DateTime>, ICloneable

@@ -228,7 +228,7 @@ namespace NormeTra.UaBase
         public static bool operator ==(ExpandedNodeId a, ExpandedNodeId b) => ReferenceEquals(a, null) ? ReferenceEquals(b, null) || b.IsNull : a.Equals(b);
         public static bool operator !=(ExpandedNodeId a, ExpandedNodeId b) => !(a == b);
         public static implicit operator ExpandedNodeId(NodeId nodeId) => nodeId == null ? null : new ExpandedNodeId(nodeId);
-        public static explicit operator NodeId(ExpandedNodeId id) => id?.InnerNodeId;
+        public static implicit operator NodeId(ExpandedNodeId id) => id?.InnerNodeId;
     }
 
     public class QualifiedName : IComparable, ICloneable
