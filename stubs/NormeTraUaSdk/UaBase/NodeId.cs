@@ -169,6 +169,8 @@ namespace NormeTra.UaBase
         {
             InnerNodeId = new NodeId(idType, identifier, namespaceIndex); NamespaceUri = namespaceUri; ServerIndex = serverIndex;
         }
+        public ExpandedNodeId(IdType idType, object identifier, string namespaceUri)
+            : this(idType, identifier, 0, namespaceUri, 0) { }
         public ExpandedNodeId(IdType idType, object identifier, string namespaceUri, ushort namespaceIndex)
             : this(idType, identifier, namespaceIndex, namespaceUri, 0) { }
         public ExpandedNodeId(object identifier, ushort namespaceIndex, string namespaceUri, uint serverIndex)

@@ -117,8 +117,6 @@ namespace NormeTra.UaBase
         public AddNodesResultCollection(int capacity) : base(capacity) { }
     }
 
-    public class PublishedDataSetDataTypeCollection : List<PublishedDataSetDataType> { }
-    public class SecurityGroupDataTypeCollection : List<SecurityGroupDataType> { }
     public class EnumFieldCollection : List<EnumField> { }
 
     /// <summary>A node and one of its attributes, as a dictionary key.</summary>

@@ -269,6 +269,7 @@ namespace NormeTra.UaBase
         public const string UaTcp = "http://opcfoundation.org/UA-Profile/Transport/uatcp-uasc-uabinary";
         public const string HttpsBinary = "http://opcfoundation.org/UA-Profile/Transport/https-uabinary";
         /// <summary>The transport profile the URL's scheme stands for.</summary>
+        public static string ChooseProfile(Uri url) => ChooseProfile(url?.ToString());
         public static string ChooseProfile(string url) => url != null && url.StartsWith("https:", StringComparison.OrdinalIgnoreCase) ? HttpsBinary : UaTcp;
     }
 

@@ -261,7 +261,7 @@ namespace NormeTra.UaServer
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)]
         public QualifiedName Name { get; set; }
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)]
-        public uint Number { get; set; }
+        public uint? Number { get; set; }
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)]
         public LocalizedText EffectiveDisplayName { get; set; }
         public StateVariableModel(StateVariableModel template, DummyArgument dummy = null) : base(template)
@@ -289,7 +289,7 @@ namespace NormeTra.UaServer
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)]
         public QualifiedName Name { get; set; }
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)]
-        public uint Number { get; set; }
+        public uint? Number { get; set; }
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)]
         public DateTime? TransitionTime { get; set; }
         [UaInstanceDeclaration(NamespaceUri = Namespaces.OpcUa)]
@@ -442,8 +442,24 @@ namespace NormeTra.UaBase
     public class EUInformation { public string NamespaceUri { get; set; } public int UnitId { get; set; } public LocalizedText DisplayName { get; set; } public LocalizedText Description { get; set; } }
     public enum RedundantServerMode { PrimaryWithBackup = 0, PrimaryOnly = 1, BackupReady = 2, BackupNotReady = 3 }
     public class RedundantServerDataType { public string ServerId { get; set; } public byte ServiceLevel { get; set; } public ServerState ServerState { get; set; } }
-    public class SessionSecurityDiagnosticsDataType { public NodeId SessionId { get; set; } public string ClientUserIdOfSession { get; set; } public string[] ClientUserIdHistory { get; set; } public string AuthenticationMechanism { get; set; } public string Encoding { get; set; } public string TransportProtocol { get; set; } public MessageSecurityMode SecurityMode { get; set; } public string SecurityPolicyUri { get; set; } public byte[] ClientCertificate { get; set; } }
+    public class SessionSecurityDiagnosticsDataType : ICloneable { public object Clone() => MemberwiseClone(); public NodeId SessionId { get; set; } public string ClientUserIdOfSession { get; set; } public string[] ClientUserIdHistory { get; set; } public string AuthenticationMechanism { get; set; } public string Encoding { get; set; } public string TransportProtocol { get; set; } public MessageSecurityMode SecurityMode { get; set; } public string SecurityPolicyUri { get; set; } public byte[] ClientCertificate { get; set; } }
     public class BuildInfo { public string ProductUri { get; set; } public string ManufacturerName { get; set; } public string ProductName { get; set; } public string SoftwareVersion { get; set; } public string BuildNumber { get; set; } public DateTime BuildDate { get; set; } }
     public class ServerStatusDataType { public DateTime StartTime { get; set; } public DateTime CurrentTime { get; set; } public ServerState State { get; set; } public BuildInfo BuildInfo { get; set; } = new BuildInfo(); public uint SecondsTillShutdown { get; set; } public LocalizedText ShutdownReason { get; set; } }
     public class ProgramDiagnostic2DataType { public NodeId CreateSessionId { get; set; } public string CreateClientName { get; set; } public DateTime InvocationCreationTime { get; set; } public DateTime LastTransitionTime { get; set; } public string LastMethodCall { get; set; } public NodeId LastMethodSessionId { get; set; } public DateTime LastMethodCallTime { get; set; } public StatusCode LastMethodReturnStatus { get; set; } }
+}
+
+namespace NormeTra.UaServer
+{
+    /// <summary>Session diagnostics object: hands out copies of a session's diagnostics records.</summary>
+    public static class SessionDiagnosticsObjectModel
+    {
+        public static SessionDiagnosticsDataType GetSessionDiagnostics(SessionDiagnosticsDataType source) => source == null ? null : (SessionDiagnosticsDataType)source.Clone();
+        public static SessionSecurityDiagnosticsDataType GetSessionSecurityDiagnostics(SessionSecurityDiagnosticsDataType source) => source == null ? null : (SessionSecurityDiagnosticsDataType)source.Clone();
+    }
+
+    /// <summary>Subscription diagnostics: hands out a copy of a subscription's diagnostics record.</summary>
+    public static class SubscriptionDiagnosticsModel
+    {
+        public static SubscriptionDiagnosticsDataType GetSubscriptionDiagnostics(SubscriptionDiagnosticsDataType source) => source == null ? null : (SubscriptionDiagnosticsDataType)source.Clone();
+    }
 }

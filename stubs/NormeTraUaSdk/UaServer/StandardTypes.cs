@@ -113,7 +113,7 @@ namespace NormeTra.UaBase
     }
     public class PublishedDataItemsDataType : PublishedDataSetSourceDataType
     {
-        public PublishedVariableDataType[] PublishedData { get; set; }
+        public PublishedVariableDataTypeCollection PublishedData { get; set; }
     }
     public class PublishedEventsDataType : PublishedDataSetSourceDataType
     {
@@ -282,7 +282,7 @@ namespace NormeTra.UaBase
         public string HeaderLayoutUri { get; set; }
         public WriterGroupTransportDataType TransportSettings { get; set; }
         public WriterGroupMessageDataType MessageSettings { get; set; }
-        public DataSetWriterDataType[] DataSetWriters { get; set; }
+        public DataSetWriterDataTypeCollection DataSetWriters { get; set; }
     }
     public class SubscribedDataSetDataType : ICloneable
     {
@@ -290,7 +290,7 @@ namespace NormeTra.UaBase
     }
     public class TargetVariablesDataType : SubscribedDataSetDataType
     {
-        public FieldTargetDataType[] TargetVariables { get; set; }
+        public FieldTargetDataTypeCollection TargetVariables { get; set; }
     }
     public class SubscribedDataSetMirrorDataType : SubscribedDataSetDataType
     {
@@ -333,7 +333,7 @@ namespace NormeTra.UaBase
     {
         public ReaderGroupTransportDataType TransportSettings { get; set; }
         public ReaderGroupMessageDataType MessageSettings { get; set; }
-        public DataSetReaderDataType[] DataSetReaders { get; set; }
+        public DataSetReaderDataTypeCollection DataSetReaders { get; set; }
     }
     public class PubSubConnectionDataType : ICloneable
     {
@@ -344,8 +344,8 @@ namespace NormeTra.UaBase
         public NetworkAddressDataType Address { get; set; }
         public KeyValuePair[] ConnectionProperties { get; set; }
         public ConnectionTransportDataType TransportSettings { get; set; }
-        public WriterGroupDataType[] WriterGroups { get; set; }
-        public ReaderGroupDataType[] ReaderGroups { get; set; }
+        public WriterGroupDataTypeCollection WriterGroups { get; set; }
+        public ReaderGroupDataTypeCollection ReaderGroups { get; set; }
         public virtual object Clone() => MemberwiseClone();
     }
     public class StandaloneSubscribedDataSetDataType : ICloneable
@@ -384,18 +384,18 @@ namespace NormeTra.UaBase
     }
     public class PubSubConfigurationDataType : ICloneable
     {
-        public PublishedDataSetDataType[] PublishedDataSets { get; set; }
-        public PubSubConnectionDataType[] Connections { get; set; }
+        public PublishedDataSetDataTypeCollection PublishedDataSets { get; set; }
+        public PubSubConnectionDataTypeCollection Connections { get; set; }
         public bool Enabled { get; set; }
         public virtual object Clone() => MemberwiseClone();
     }
     public class PubSubConfiguration2DataType : PubSubConfigurationDataType
     {
-        public StandaloneSubscribedDataSetDataType[] SubscribedDataSets { get; set; }
-        public DataSetMetaDataType[] DataSetClasses { get; set; }
+        public StandaloneSubscribedDataSetDataTypeCollection SubscribedDataSets { get; set; }
+        public DataSetMetaDataTypeCollection DataSetClasses { get; set; }
         public EndpointDescription[] DefaultSecurityKeyServices { get; set; }
-        public SecurityGroupDataType[] SecurityGroups { get; set; }
-        public PubSubKeyPushTargetDataType[] PubSubKeyPushTargets { get; set; }
+        public SecurityGroupDataTypeCollection SecurityGroups { get; set; }
+        public PubSubKeyPushTargetDataTypeCollection PubSubKeyPushTargets { get; set; }
         public uint ConfigurationVersion { get; set; }
         public KeyValuePair[] ConfigurationProperties { get; set; }
     }
@@ -657,4 +657,116 @@ namespace NormeTra.UaBase
     }
 
     public class DataTypeDefinitionDataType { }
+}
+
+namespace NormeTra.UaBase
+{
+    public class PublishedVariableDataTypeCollection : List<PublishedVariableDataType>, ICloneable
+    {
+        public PublishedVariableDataTypeCollection() { }
+        public PublishedVariableDataTypeCollection(int capacity) : base(capacity) { }
+        public PublishedVariableDataTypeCollection(IEnumerable<PublishedVariableDataType> values) : base(values ?? Array.Empty<PublishedVariableDataType>()) { }
+        public static implicit operator PublishedVariableDataTypeCollection(PublishedVariableDataType[] values) => values == null ? null : new PublishedVariableDataTypeCollection(values);
+        public static implicit operator PublishedVariableDataType[](PublishedVariableDataTypeCollection values) => values?.ToArray();
+        public object Clone() { var c = new PublishedVariableDataTypeCollection(Count); foreach (var v in this) c.Add((PublishedVariableDataType)TypeUtils.Clone(v)); return c; }
+    }
+    public class DataSetWriterDataTypeCollection : List<DataSetWriterDataType>, ICloneable
+    {
+        public DataSetWriterDataTypeCollection() { }
+        public DataSetWriterDataTypeCollection(int capacity) : base(capacity) { }
+        public DataSetWriterDataTypeCollection(IEnumerable<DataSetWriterDataType> values) : base(values ?? Array.Empty<DataSetWriterDataType>()) { }
+        public static implicit operator DataSetWriterDataTypeCollection(DataSetWriterDataType[] values) => values == null ? null : new DataSetWriterDataTypeCollection(values);
+        public static implicit operator DataSetWriterDataType[](DataSetWriterDataTypeCollection values) => values?.ToArray();
+        public object Clone() { var c = new DataSetWriterDataTypeCollection(Count); foreach (var v in this) c.Add((DataSetWriterDataType)TypeUtils.Clone(v)); return c; }
+    }
+    public class FieldTargetDataTypeCollection : List<FieldTargetDataType>, ICloneable
+    {
+        public FieldTargetDataTypeCollection() { }
+        public FieldTargetDataTypeCollection(int capacity) : base(capacity) { }
+        public FieldTargetDataTypeCollection(IEnumerable<FieldTargetDataType> values) : base(values ?? Array.Empty<FieldTargetDataType>()) { }
+        public static implicit operator FieldTargetDataTypeCollection(FieldTargetDataType[] values) => values == null ? null : new FieldTargetDataTypeCollection(values);
+        public static implicit operator FieldTargetDataType[](FieldTargetDataTypeCollection values) => values?.ToArray();
+        public object Clone() { var c = new FieldTargetDataTypeCollection(Count); foreach (var v in this) c.Add((FieldTargetDataType)TypeUtils.Clone(v)); return c; }
+    }
+    public class DataSetReaderDataTypeCollection : List<DataSetReaderDataType>, ICloneable
+    {
+        public DataSetReaderDataTypeCollection() { }
+        public DataSetReaderDataTypeCollection(int capacity) : base(capacity) { }
+        public DataSetReaderDataTypeCollection(IEnumerable<DataSetReaderDataType> values) : base(values ?? Array.Empty<DataSetReaderDataType>()) { }
+        public static implicit operator DataSetReaderDataTypeCollection(DataSetReaderDataType[] values) => values == null ? null : new DataSetReaderDataTypeCollection(values);
+        public static implicit operator DataSetReaderDataType[](DataSetReaderDataTypeCollection values) => values?.ToArray();
+        public object Clone() { var c = new DataSetReaderDataTypeCollection(Count); foreach (var v in this) c.Add((DataSetReaderDataType)TypeUtils.Clone(v)); return c; }
+    }
+    public class WriterGroupDataTypeCollection : List<WriterGroupDataType>, ICloneable
+    {
+        public WriterGroupDataTypeCollection() { }
+        public WriterGroupDataTypeCollection(int capacity) : base(capacity) { }
+        public WriterGroupDataTypeCollection(IEnumerable<WriterGroupDataType> values) : base(values ?? Array.Empty<WriterGroupDataType>()) { }
+        public static implicit operator WriterGroupDataTypeCollection(WriterGroupDataType[] values) => values == null ? null : new WriterGroupDataTypeCollection(values);
+        public static implicit operator WriterGroupDataType[](WriterGroupDataTypeCollection values) => values?.ToArray();
+        public object Clone() { var c = new WriterGroupDataTypeCollection(Count); foreach (var v in this) c.Add((WriterGroupDataType)TypeUtils.Clone(v)); return c; }
+    }
+    public class ReaderGroupDataTypeCollection : List<ReaderGroupDataType>, ICloneable
+    {
+        public ReaderGroupDataTypeCollection() { }
+        public ReaderGroupDataTypeCollection(int capacity) : base(capacity) { }
+        public ReaderGroupDataTypeCollection(IEnumerable<ReaderGroupDataType> values) : base(values ?? Array.Empty<ReaderGroupDataType>()) { }
+        public static implicit operator ReaderGroupDataTypeCollection(ReaderGroupDataType[] values) => values == null ? null : new ReaderGroupDataTypeCollection(values);
+        public static implicit operator ReaderGroupDataType[](ReaderGroupDataTypeCollection values) => values?.ToArray();
+        public object Clone() { var c = new ReaderGroupDataTypeCollection(Count); foreach (var v in this) c.Add((ReaderGroupDataType)TypeUtils.Clone(v)); return c; }
+    }
+    public class PublishedDataSetDataTypeCollection : List<PublishedDataSetDataType>, ICloneable
+    {
+        public PublishedDataSetDataTypeCollection() { }
+        public PublishedDataSetDataTypeCollection(int capacity) : base(capacity) { }
+        public PublishedDataSetDataTypeCollection(IEnumerable<PublishedDataSetDataType> values) : base(values ?? Array.Empty<PublishedDataSetDataType>()) { }
+        public static implicit operator PublishedDataSetDataTypeCollection(PublishedDataSetDataType[] values) => values == null ? null : new PublishedDataSetDataTypeCollection(values);
+        public static implicit operator PublishedDataSetDataType[](PublishedDataSetDataTypeCollection values) => values?.ToArray();
+        public object Clone() { var c = new PublishedDataSetDataTypeCollection(Count); foreach (var v in this) c.Add((PublishedDataSetDataType)TypeUtils.Clone(v)); return c; }
+    }
+    public class PubSubConnectionDataTypeCollection : List<PubSubConnectionDataType>, ICloneable
+    {
+        public PubSubConnectionDataTypeCollection() { }
+        public PubSubConnectionDataTypeCollection(int capacity) : base(capacity) { }
+        public PubSubConnectionDataTypeCollection(IEnumerable<PubSubConnectionDataType> values) : base(values ?? Array.Empty<PubSubConnectionDataType>()) { }
+        public static implicit operator PubSubConnectionDataTypeCollection(PubSubConnectionDataType[] values) => values == null ? null : new PubSubConnectionDataTypeCollection(values);
+        public static implicit operator PubSubConnectionDataType[](PubSubConnectionDataTypeCollection values) => values?.ToArray();
+        public object Clone() { var c = new PubSubConnectionDataTypeCollection(Count); foreach (var v in this) c.Add((PubSubConnectionDataType)TypeUtils.Clone(v)); return c; }
+    }
+    public class StandaloneSubscribedDataSetDataTypeCollection : List<StandaloneSubscribedDataSetDataType>, ICloneable
+    {
+        public StandaloneSubscribedDataSetDataTypeCollection() { }
+        public StandaloneSubscribedDataSetDataTypeCollection(int capacity) : base(capacity) { }
+        public StandaloneSubscribedDataSetDataTypeCollection(IEnumerable<StandaloneSubscribedDataSetDataType> values) : base(values ?? Array.Empty<StandaloneSubscribedDataSetDataType>()) { }
+        public static implicit operator StandaloneSubscribedDataSetDataTypeCollection(StandaloneSubscribedDataSetDataType[] values) => values == null ? null : new StandaloneSubscribedDataSetDataTypeCollection(values);
+        public static implicit operator StandaloneSubscribedDataSetDataType[](StandaloneSubscribedDataSetDataTypeCollection values) => values?.ToArray();
+        public object Clone() { var c = new StandaloneSubscribedDataSetDataTypeCollection(Count); foreach (var v in this) c.Add((StandaloneSubscribedDataSetDataType)TypeUtils.Clone(v)); return c; }
+    }
+    public class DataSetMetaDataTypeCollection : List<DataSetMetaDataType>, ICloneable
+    {
+        public DataSetMetaDataTypeCollection() { }
+        public DataSetMetaDataTypeCollection(int capacity) : base(capacity) { }
+        public DataSetMetaDataTypeCollection(IEnumerable<DataSetMetaDataType> values) : base(values ?? Array.Empty<DataSetMetaDataType>()) { }
+        public static implicit operator DataSetMetaDataTypeCollection(DataSetMetaDataType[] values) => values == null ? null : new DataSetMetaDataTypeCollection(values);
+        public static implicit operator DataSetMetaDataType[](DataSetMetaDataTypeCollection values) => values?.ToArray();
+        public object Clone() { var c = new DataSetMetaDataTypeCollection(Count); foreach (var v in this) c.Add((DataSetMetaDataType)TypeUtils.Clone(v)); return c; }
+    }
+    public class SecurityGroupDataTypeCollection : List<SecurityGroupDataType>, ICloneable
+    {
+        public SecurityGroupDataTypeCollection() { }
+        public SecurityGroupDataTypeCollection(int capacity) : base(capacity) { }
+        public SecurityGroupDataTypeCollection(IEnumerable<SecurityGroupDataType> values) : base(values ?? Array.Empty<SecurityGroupDataType>()) { }
+        public static implicit operator SecurityGroupDataTypeCollection(SecurityGroupDataType[] values) => values == null ? null : new SecurityGroupDataTypeCollection(values);
+        public static implicit operator SecurityGroupDataType[](SecurityGroupDataTypeCollection values) => values?.ToArray();
+        public object Clone() { var c = new SecurityGroupDataTypeCollection(Count); foreach (var v in this) c.Add((SecurityGroupDataType)TypeUtils.Clone(v)); return c; }
+    }
+    public class PubSubKeyPushTargetDataTypeCollection : List<PubSubKeyPushTargetDataType>, ICloneable
+    {
+        public PubSubKeyPushTargetDataTypeCollection() { }
+        public PubSubKeyPushTargetDataTypeCollection(int capacity) : base(capacity) { }
+        public PubSubKeyPushTargetDataTypeCollection(IEnumerable<PubSubKeyPushTargetDataType> values) : base(values ?? Array.Empty<PubSubKeyPushTargetDataType>()) { }
+        public static implicit operator PubSubKeyPushTargetDataTypeCollection(PubSubKeyPushTargetDataType[] values) => values == null ? null : new PubSubKeyPushTargetDataTypeCollection(values);
+        public static implicit operator PubSubKeyPushTargetDataType[](PubSubKeyPushTargetDataTypeCollection values) => values?.ToArray();
+        public object Clone() { var c = new PubSubKeyPushTargetDataTypeCollection(Count); foreach (var v in this) c.Add((PubSubKeyPushTargetDataType)TypeUtils.Clone(v)); return c; }
+    }
 }
