@@ -296,7 +296,7 @@ namespace NormeTra.UaServer
                 // reach this instance. Clone on the array is shallow, so both instances share the
                 // same UserManagementDataType elements. PasswordOptions is a value type and is
                 // copied by assignment.
-                this.PasswordLength = (template.PasswordLength == null)?null:template.PasswordLength.Clone() as Range;
+                this.PasswordLength = (template.PasswordLength == null)?null:template.PasswordLength.Clone() as NormeTra.UaBase.Range;
                 this.PasswordOptions = template.PasswordOptions;
                 // A null PasswordRestrictions on the template leaves this field at its default.
                 if (template.PasswordRestrictions != null) {

@@ -16,12 +16,38 @@ namespace NormeTra.UaServer
     public interface IPubSubElement { }
     public interface IDataSetWriter { }
     public interface IDataSetReader { }
-    public interface IWriterGroupMethods { }
-    public interface IWriterGroupAsyncMethods { }
-    public interface IUserManager { }
-    public interface IUserManagementMethods { }
-    public interface IUserManagementAsyncMethods { }
-    public interface ITrustListMethods { }
+    public interface IWriterGroupMethods
+    {
+        StatusCode AddDataSetWriter(RequestContext context, WriterGroupModel model, DataSetWriterDataType configuration, out NodeId dataSetWriterNodeId);
+        StatusCode RemoveDataSetWriter(RequestContext context, WriterGroupModel model, NodeId dataSetWriterNodeId);
+    }
+    public interface IWriterGroupAsyncMethods
+    {
+        System.Threading.Tasks.Task<WriterGroupModel.AddDataSetWriterAsyncResult> AddDataSetWriterAsync(RequestContext context, WriterGroupModel model, DataSetWriterDataType configuration, System.Threading.CancellationToken cancellationToken);
+        System.Threading.Tasks.Task<StatusCode> RemoveDataSetWriterAsync(RequestContext context, WriterGroupModel model, NodeId dataSetWriterNodeId, System.Threading.CancellationToken cancellationToken);
+    }
+
+    public interface IUserManagementMethods
+    {
+        StatusCode AddUser(RequestContext context, UserManagementModel model, string UserName, string Password, UserConfigurationMask UserConfiguration, string Description);
+        StatusCode ChangePassword(RequestContext context, UserManagementModel model, string OldPassword, string NewPassword);
+        StatusCode ModifyUser(RequestContext context, UserManagementModel model, string UserName, bool ModifyPassword, string Password, bool ModifyUserConfiguration, UserConfigurationMask UserConfiguration, bool ModifyDescription, string Description);
+        StatusCode RemoveUser(RequestContext context, UserManagementModel model, string UserName);
+    }
+    public interface IUserManagementAsyncMethods
+    {
+        System.Threading.Tasks.Task<StatusCode> AddUserAsync(RequestContext context, UserManagementModel model, string UserName, string Password, UserConfigurationMask UserConfiguration, string Description, System.Threading.CancellationToken cancellationToken);
+        System.Threading.Tasks.Task<StatusCode> ChangePasswordAsync(RequestContext context, UserManagementModel model, string OldPassword, string NewPassword, System.Threading.CancellationToken cancellationToken);
+        System.Threading.Tasks.Task<StatusCode> ModifyUserAsync(RequestContext context, UserManagementModel model, string UserName, bool ModifyPassword, string Password, bool ModifyUserConfiguration, UserConfigurationMask UserConfiguration, bool ModifyDescription, string Description, System.Threading.CancellationToken cancellationToken);
+        System.Threading.Tasks.Task<StatusCode> RemoveUserAsync(RequestContext context, UserManagementModel model, string UserName, System.Threading.CancellationToken cancellationToken);
+    }
+    public interface ITrustListMethods
+    {
+        StatusCode OpenWithMasks(RequestContext context, TrustListModel model, uint masks, out uint fileHandle);
+        StatusCode CloseAndUpdate(RequestContext context, TrustListModel model, uint fileHandle, out bool restartRequired);
+        StatusCode AddCertificate(RequestContext context, TrustListModel model, byte[] certificate, bool isTrustedCertificate);
+        StatusCode RemoveCertificate(RequestContext context, TrustListModel model, string thumbprint, bool isTrustedCertificate);
+    }
     public interface INodeAccessInfoFactory { }
     public interface IDefinitionHelper { }
     /// <summary>Maps a model object onto nodes: its handle, and the values of its mappings.</summary>
