@@ -1060,7 +1060,7 @@ namespace NormeTra.UaServer
                 }
             }
 
-            Range euRange = null;
+            NormeTra.UaBase.Range euRange = null;
 
             // check that filter is valid
             if (datachangeFilter != null)
@@ -1103,7 +1103,7 @@ namespace NormeTra.UaServer
 
                     // A percent deadband is measured against the node's EURange. Without an
                     // EURange, the filter cannot be evaluated and is reported as unsupported.
-                    euRange = m_internalClient.ReadValue<Range>(context, nodeHandle.NodeId, "EURange", null);
+                    euRange = m_internalClient.ReadValue<NormeTra.UaBase.Range>(context, nodeHandle.NodeId, "EURange", null);
 
                     if (euRange == null)
                     {

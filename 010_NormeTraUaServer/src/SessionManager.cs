@@ -641,9 +641,9 @@ namespace NormeTra.UaServer
                         }
 
                         // call event handlers.
-                        var handler = m_IdentityValidationCompleted;
+                        var completedHandler = m_IdentityValidationCompleted;
 
-                        if (handler != null)
+                        if (completedHandler != null)
                         {
                             var args = new ImpersonateEventArgs(context.ChannelContext, identityToken, policy);
                             args.IdentityValidationError = validationError;
@@ -657,7 +657,7 @@ namespace NormeTra.UaServer
 
                             try
                             {
-                                handler(session, args);
+                                completedHandler(session, args);
                             }
                             catch (Exception exception)
                             {

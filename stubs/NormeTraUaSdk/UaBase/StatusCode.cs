@@ -15,13 +15,16 @@ namespace NormeTra.UaBase
         public StatusCode(StatusCode code, string format, params object[] args) : this(code.Code, format, args) { }
         public StatusCode(Exception e) : this(e is StatusException se ? se.StatusCode.Code : StatusCodes.BadUnexpectedError) { Message = e?.Message; InnerException = e; }
         public StatusCode(uint code, Exception e) : this(code) { Message = e?.Message; InnerException = e; }
-        /// <summary>The exception's status (a StatusException's own code, else the default code), with the message given.</summary>
         /// <summary>A code with the diagnostics of a server error: its symbolic id, text, additional info and inner status.</summary>
         public StatusCode(uint code, string symbolicId, string namespaceUri, LocalizedText localizedText, string additionalInfo, StatusCode innerStatus) : this(code)
         {
             Message = localizedText?.Text ?? additionalInfo ?? symbolicId;
             DiagnosticInfo = new DiagnosticInfo { AdditionalInfo = additionalInfo, InnerStatusCode = innerStatus, Text = localizedText, SymbolicIdText = symbolicId, NamespaceUriText = namespaceUri };
         }
+        /// <summary>A code carrying the diagnostics of another error.</summary>
+        public StatusCode(uint code, Diagnostics diagnostics) : this(code, diagnostics?.SymbolicId, diagnostics?.NamespaceUri, diagnostics?.LocalizedText, diagnostics?.AdditionalInfo, diagnostics?.InnerStatus ?? StatusCodes.Good) { }
+        public StatusCode(Exception e, uint defaultCode, string format, params object[] args) : this(e, defaultCode, args == null || args.Length == 0 ? format : string.Format(format, args)) { }
+        /// <summary>The exception's status (a StatusException's own code, else the default code), with the message given.</summary>
         public StatusCode(Exception e, uint defaultCode, string message) : this(e is StatusException se ? se.StatusCode.Code : defaultCode) { Message = message ?? e?.Message; InnerException = e; }
         public StatusCode(StatusCode code, DiagnosticInfo diagnosticInfo, IList<string> stringTable) : this(code.Code)
         {
@@ -186,6 +189,7 @@ namespace NormeTra.UaBase
         public StatusException(StatusCode code, string format, params object[] args) : this(new StatusCode(code.Code, format, args)) { }
         public StatusException(uint code, Exception e) : this(new StatusCode(code, e)) { }
         /// <summary>The exception's status where it is a StatusException, else the code given.</summary>
+        public StatusException(Exception e, uint defaultCode, string format, params object[] args) : this(new StatusCode(e, defaultCode, format, args)) { }
         public StatusException(Exception e, uint defaultCode) : this(new StatusCode(e, defaultCode, e?.Message)) { }
         public StatusCode StatusCode { get; }
         public override string Message => StatusCode.ToString();
@@ -242,5 +246,22 @@ namespace NormeTra.UaBase
         public const uint BadLicenseExpired = 0x810E0000;
         public const uint BadLicenseLimitsExceeded = 0x810F0000;
         public const uint BadLicenseNotAvailable = 0x81100000;
+    }
+}
+
+namespace NormeTra.UaBase
+{
+    /// <summary>The diagnostics of an error: symbolic id, namespace, text, additional info and inner status.</summary>
+    public class Diagnostics
+    {
+        public Diagnostics(string symbolicId, string namespaceUri, LocalizedText localizedText, string additionalInfo, StatusCode innerStatus)
+        {
+            SymbolicId = symbolicId; NamespaceUri = namespaceUri; LocalizedText = localizedText; AdditionalInfo = additionalInfo; InnerStatus = innerStatus;
+        }
+        public string SymbolicId { get; }
+        public string NamespaceUri { get; }
+        public LocalizedText LocalizedText { get; }
+        public string AdditionalInfo { get; }
+        public StatusCode InnerStatus { get; }
     }
 }

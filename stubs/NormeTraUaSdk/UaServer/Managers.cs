@@ -596,6 +596,23 @@ namespace NormeTra.UaServer
             catch (StatusException) { return defaultValue; }
         }
 
+        /// <summary>Reads the value of the component at the end of a browse path of component names (hierarchical references, forward).</summary>
+        public T ReadValue<T>(RequestContext context, NodeId nodeId, QualifiedName[] componentPath, T defaultValue = default(T))
+        {
+            if (componentPath == null || componentPath.Length == 0) return ReadValue(context, nodeId, (QualifiedName)null, defaultValue);
+            NodeId current = nodeId;
+            for (int i = 0; i < componentPath.Length - 1 && current != null; i++)
+            {
+                var children = Browse(context, null, new BrowseDescription { NodeId = current, BrowseDirection = BrowseDirection.Forward, ReferenceTypeId = ReferenceTypeIds.HierarchicalReferences, IncludeSubtypes = true, ResultMask = (uint)BrowseResultMask.BrowseName });
+                var child = children?.FirstOrDefault(r => r.BrowseName == componentPath[i]);
+                current = child == null ? null : (NodeId)child.NodeId;
+            }
+            return current == null ? defaultValue : ReadValue(context, current, componentPath[componentPath.Length - 1], defaultValue);
+        }
+
+        public NodeMetadata GetNodeMetadata(RequestContext context, NodeAttributeHandle nodeHandle, NodeMetadataMask fieldsToReturn, NodeClass nodeClassFilter)
+            => nodeHandle == null ? null : GetNodeMetadata(context, nodeHandle.NodeId, fieldsToReturn, nodeClassFilter);
+
         public T ReadValue<T>(RequestContext context, NodeId nodeId, string componentName, T defaultValue = default(T)) => ReadValue(context, nodeId, new QualifiedName(componentName), defaultValue);
 
         public List<DataValue> Read(RequestContext context, TimestampsToReturn timestampsToReturn, IList<ReadValueId> nodesToRead)

@@ -178,7 +178,8 @@ namespace NormeTra.UaServer
     public delegate void QueryCompletedEventHandler(QueryHandle operationHandle, object callbackData, QueryDataSetCollection queryDataSets, QueryContinuationPoint continuationPoint,
         ParsingResultCollection parsingResults, ContentFilterResult filterResult, bool doNotBlockThread);
 
-    public enum MonitoredItemType { Data = 0, Event = 1 }
+    public enum MonitoredItemType { Data = 0, DataChange = Data, Event = 1 }
+    public enum NodeManagerHandleTypes : uint { UaNode = 0, ExternalPolled = 1, ExternalPushed = 2 }
 
     /// <summary>Decides whether the user of the context may act on a node.</summary>
     public interface IUserAccessManager

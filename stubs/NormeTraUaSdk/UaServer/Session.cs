@@ -134,6 +134,8 @@ namespace NormeTra.UaServer
         public bool IsClosed { get; private set; }
         public bool IsActivated => m_activated;
 
+        /// <summary>Expired when no contact came within the session timeout, or within the minimum timeout if that is longer.</summary>
+        public bool CheckIfExpired(double minimumTimeout) => !IsClosed && (DateTime.UtcNow - m_lastContact).TotalMilliseconds > Math.Max(SessionTimeout, minimumTimeout);
         public bool CheckIfExpired() => !IsClosed && (DateTime.UtcNow - m_lastContact).TotalMilliseconds > SessionTimeout;
 
         public void ValidateRequest(RequestHeader requestHeader, ServiceType requestType, SecureChannelContext channelContext)
