@@ -7,15 +7,76 @@ using NormeTra.UaBase;
 
 namespace NormeTra.UaServer
 {
-    public interface IDataSetMessageSink { }
-    public interface IDataSetMessageSource { }
-    public interface IPubSubConnection { }
-    public interface IPubSubConnectionProvider { }
-    public interface IWriterGroup { }
-    public interface IReaderGroup { }
-    public interface IPubSubElement { }
-    public interface IDataSetWriter { }
-    public interface IDataSetReader { }
+    /// <summary>Receives the data set messages a reader takes from the network.</summary>
+    public interface IDataSetMessageSink : IDisposable
+    {
+        void OnStart();
+        void OnStop();
+        void OnNext(IList<DataSetMessage> messages);
+        void OnError(StatusCode error);
+    }
+
+    /// <summary>Produces the data set messages a writer sends.</summary>
+    public interface IDataSetMessageSource : IDisposable
+    {
+        uint NextSequenceNumber { get; }
+    }
+
+    /// <summary>A running PubSub element (connection, group, writer or reader) of a transport.</summary>
+    public interface IPubSubElement : IDisposable
+    {
+        event EventHandler<PubSubElementDiagnosticsEventArgs> DiagnosticsUpdated;
+        System.Threading.Tasks.Task StartAsync();
+        void Pause();
+    }
+
+    /// <summary>An additional connection property a transport supports, shown under its parent node.</summary>
+    public class PubSubNormativeProperty
+    {
+        public NodeId NodeId { get; set; }
+        public QualifiedName Key { get; set; }
+        public LocalizedText Description { get; set; }
+        public Variant Value { get; set; }
+    }
+
+    /// <summary>Creates transport connections (UDP, MQTT…); the stand-in registers none.</summary>
+    public interface IPubSubConnectionProvider
+    {
+        bool CanUseSecurityGroups { get; }
+        string[] SupportedTransportProfiles { get; }
+        IEnumerable<PubSubNormativeProperty> SupportedAdditionalProperties { get; }
+        IPubSubConnection CreateConnection(Variant publisherId, string transportProfileUri, NetworkAddressDataType address, KeyValuePair[] connectionProperties, ConnectionTransportDataType transportSettings, IKeyCredentialProvider credentialProvider);
+    }
+
+    public interface IPubSubConnection : IPubSubElement
+    {
+        new event EventHandler<PubSubConnectionDiagnosticsEventArgs> DiagnosticsUpdated;
+        bool CanUseSecurityGroups { get; }
+        IWriterGroup CreateWriterGroup(MessageContext messageContext, MessageSecurityMode securityMode, IPubSubSecurityGroup securityGroup, ushort writerGroupId, string name, double publishingInterval, double keepAliveTime, byte priority, string headerLayoutUri, KeyValuePair[] groupProperties, WriterGroupTransportDataType transportSettings, WriterGroupMessageDataType messageSettings);
+        IReaderGroup CreateReaderGroup(MessageContext messageContext, MessageSecurityMode securityMode, IPubSubSecurityGroup securityGroup);
+    }
+
+    public interface IWriterGroup : IPubSubElement
+    {
+        new event EventHandler<WriterGroupDiagnosticsEventArgs> DiagnosticsUpdated;
+        IDataSetWriter CreateDataSetWriter(ushort dataSetWriterId, string name, DataSetFieldContentMask dataSetFieldContentMask, KeyValuePair[] dataSetWriterProperties, DataSetWriterTransportDataType transportSettings, DataSetWriterMessageDataType messageSettings, IDataSetMessageSource source);
+    }
+
+    public interface IReaderGroup : IPubSubElement
+    {
+        new event EventHandler<ReaderGroupDiagnosticsEventArgs> DiagnosticsUpdated;
+        IDataSetReader CreateDataSetReader(Variant publisherId, ushort writerGroupId, ushort dataSetWriterId, DataSetMetaDataType dataSetMetaData, DataSetFieldContentMask dataSetFieldContentMask, double messageReceiveTimeout, uint keyFrameCount, string headerLayoutUri, MessageSecurityMode securityMode, IPubSubSecurityGroup securityGroup, KeyValuePair[] dataSetReaderProperties, DataSetReaderTransportDataType transportSettings, DataSetReaderMessageDataType messageSettings, IDataSetMessageSink sink);
+    }
+
+    public interface IDataSetWriter : IPubSubElement
+    {
+        new event EventHandler<DataSetWriterDiagnosticsEventArgs> DiagnosticsUpdated;
+    }
+
+    public interface IDataSetReader : IPubSubElement
+    {
+        new event EventHandler<DataSetReaderDiagnosticsEventArgs> DiagnosticsUpdated;
+    }
     public interface IWriterGroupMethods
     {
         StatusCode AddDataSetWriter(RequestContext context, WriterGroupModel model, DataSetWriterDataType configuration, out NodeId dataSetWriterNodeId);
