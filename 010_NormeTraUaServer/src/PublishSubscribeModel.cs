@@ -3484,7 +3484,7 @@ namespace NormeTra.UaServer
                 }
 
                 var dataType = new SecurityGroupDataType {
-                    SecurityGroupFolder = (StringCollection)model.FullPath,
+                    SecurityGroupFolder = (NormeTra.UaBase.StringCollection)model.FullPath,
                     Name = SecurityGroupName,
                     SecurityGroupId = SecurityGroupName,
                     KeyLifetime = KeyLifetime,

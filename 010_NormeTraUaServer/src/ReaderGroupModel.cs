@@ -63,7 +63,7 @@ namespace NormeTra.UaServer
 
             Status.PropertyChanged += (s, e) =>
             {
-                if (e.PropertyName == nameof(PubSubState.ReducedState))
+                if (e.PropertyName == nameof(PubSubStatusModel.ReducedState))
                 {
                     PropagateState();
                 }

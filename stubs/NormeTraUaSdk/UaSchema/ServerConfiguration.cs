@@ -155,6 +155,16 @@ namespace NormeTra.UaSchema
     public class PubSubSettings
     {
         public string ConfigurationFile { get; set; }
+        /// <summary>Publisher id of datagram connections; zero until one has been generated and saved.</summary>
+        public ulong DefaultDatagramPublisherId { get; set; }
+        public uint MaxPubSubConnections { get; set; }
+        public uint MaxWriterGroups { get; set; }
+        public uint MaxReaderGroups { get; set; }
+        public uint MaxDataSetWriters { get; set; }
+        public uint MaxDataSetReaders { get; set; }
+        public uint MaxFieldsPerDataSet { get; set; }
+        public uint MaxSecurityGroups { get; set; }
+        public uint MaxPublishedDataSets { get; set; }
     }
 
     public class SubscriptionSettings

@@ -37,6 +37,44 @@ namespace NormeTra.UaServer
         public QualifiedName Key { get; set; }
         public LocalizedText Description { get; set; }
         public Variant Value { get; set; }
+        /// <summary>The values the property may take (a selection list), or null.</summary>
+        public string[] PossibleValues { get; set; }
+        /// <summary>The transport profiles the property applies to, or null for all.</summary>
+        public string[] SupportedTransportProfiles { get; set; }
+    }
+
+    /// <summary>The PubSub limits of the server's settings; zero in the settings means the default limit.</summary>
+    public class PubSubLimits
+    {
+        public PubSubLimits(NormeTra.UaSchema.PubSubSettings settings)
+        {
+            static uint Or(uint value, uint fallback) => value != 0 ? value : fallback;
+            MaxPubSubConnections = Or(settings?.MaxPubSubConnections ?? 0, 10);
+            MaxWriterGroups = Or(settings?.MaxWriterGroups ?? 0, 100);
+            MaxReaderGroups = Or(settings?.MaxReaderGroups ?? 0, 100);
+            MaxDataSetWriters = Or(settings?.MaxDataSetWriters ?? 0, 1000);
+            MaxDataSetReaders = Or(settings?.MaxDataSetReaders ?? 0, 1000);
+            MaxFieldsPerDataSet = Or(settings?.MaxFieldsPerDataSet ?? 0, 1000);
+            MaxSecurityGroups = Or(settings?.MaxSecurityGroups ?? 0, 100);
+            MaxPublishedDataSets = Or(settings?.MaxPublishedDataSets ?? 0, 1000);
+        }
+        public uint MaxPubSubConnections { get; }
+        public uint MaxWriterGroups { get; }
+        public uint MaxReaderGroups { get; }
+        public uint MaxDataSetWriters { get; }
+        public uint MaxDataSetReaders { get; }
+        public uint MaxFieldsPerDataSet { get; }
+        public uint MaxSecurityGroups { get; }
+        public uint MaxPublishedDataSets { get; }
+    }
+
+    /// <summary>OPC UA VersionTime: seconds since 2000-01-01 UTC.</summary>
+    public static class VersionTime
+    {
+        private static readonly DateTime s_base = new DateTime(2000, 1, 1, 0, 0, 0, DateTimeKind.Utc);
+        public static uint Now => FromDateTime(DateTime.UtcNow);
+        public static uint FromDateTime(DateTime time) => (uint)Math.Max(0, Math.Min(uint.MaxValue, (time.ToUniversalTime() - s_base).TotalSeconds));
+        public static DateTime ToDateTime(uint versionTime) => s_base.AddSeconds(versionTime);
     }
 
     /// <summary>Creates transport connections (UDP, MQTT…); the stand-in registers none.</summary>
@@ -65,7 +103,7 @@ namespace NormeTra.UaServer
     public interface IReaderGroup : IPubSubElement
     {
         new event EventHandler<ReaderGroupDiagnosticsEventArgs> DiagnosticsUpdated;
-        IDataSetReader CreateDataSetReader(Variant publisherId, ushort writerGroupId, ushort dataSetWriterId, DataSetMetaDataType dataSetMetaData, DataSetFieldContentMask dataSetFieldContentMask, double messageReceiveTimeout, uint keyFrameCount, string headerLayoutUri, MessageSecurityMode securityMode, IPubSubSecurityGroup securityGroup, KeyValuePair[] dataSetReaderProperties, DataSetReaderTransportDataType transportSettings, DataSetReaderMessageDataType messageSettings, IDataSetMessageSink sink);
+        IDataSetReader CreateDataSetReader(Variant publisherId, ushort writerGroupId, ushort dataSetWriterId, DataSetMetaDataType dataSetMetaData, DataSetFieldContentMask dataSetFieldContentMask, double messageReceiveTimeout, uint keyFrameCount, string headerLayoutUri, MessageSecurityMode? securityMode, IPubSubSecurityGroup securityGroup, KeyValuePair[] dataSetReaderProperties, DataSetReaderTransportDataType transportSettings, DataSetReaderMessageDataType messageSettings, IDataSetMessageSink sink);
     }
 
     public interface IDataSetWriter : IPubSubElement

@@ -29,7 +29,7 @@ namespace NormeTra.UaBase
         public uint[] ArrayDimensions { get; set; }
         public uint MaxStringLength { get; set; }
         public Guid DataSetFieldId { get; set; }
-        public KeyValuePair[] Properties { get; set; }
+        public KeyValuePairCollection Properties { get; set; }
         public virtual object Clone() => MemberwiseClone();
     }
     public class DataTypeSchemaHeader : ICloneable
@@ -82,7 +82,7 @@ namespace NormeTra.UaBase
     {
         public string Name { get; set; }
         public LocalizedText Description { get; set; }
-        public FieldMetaData[] Fields { get; set; }
+        public FieldMetaDataCollection Fields { get; set; }
         public Guid DataSetClassId { get; set; }
         public ConfigurationVersionDataType ConfigurationVersion { get; set; }
     }
@@ -91,7 +91,7 @@ namespace NormeTra.UaBase
         public string Name { get; set; }
         public string[] DataSetFolder { get; set; }
         public DataSetMetaDataType DataSetMetaData { get; set; }
-        public KeyValuePair[] ExtensionFields { get; set; }
+        public KeyValuePairCollection ExtensionFields { get; set; }
         public PublishedDataSetSourceDataType DataSetSource { get; set; }
         public virtual object Clone() => MemberwiseClone();
     }
@@ -256,7 +256,7 @@ namespace NormeTra.UaBase
         public DataSetFieldContentMask DataSetFieldContentMask { get; set; }
         public uint KeyFrameCount { get; set; }
         public string DataSetName { get; set; }
-        public KeyValuePair[] DataSetWriterProperties { get; set; }
+        public KeyValuePairCollection DataSetWriterProperties { get; set; }
         public DataSetWriterTransportDataType TransportSettings { get; set; }
         public DataSetWriterMessageDataType MessageSettings { get; set; }
         public virtual object Clone() => MemberwiseClone();
@@ -267,9 +267,9 @@ namespace NormeTra.UaBase
         public bool Enabled { get; set; }
         public MessageSecurityMode SecurityMode { get; set; }
         public string SecurityGroupId { get; set; }
-        public EndpointDescription[] SecurityKeyServices { get; set; }
+        public EndpointDescriptionCollection SecurityKeyServices { get; set; }
         public uint MaxNetworkMessageSize { get; set; }
-        public KeyValuePair[] GroupProperties { get; set; }
+        public KeyValuePairCollection GroupProperties { get; set; }
         public virtual object Clone() => MemberwiseClone();
     }
     public class WriterGroupDataType : PubSubGroupDataType
@@ -322,8 +322,8 @@ namespace NormeTra.UaBase
         public string HeaderLayoutUri { get; set; }
         public MessageSecurityMode SecurityMode { get; set; }
         public string SecurityGroupId { get; set; }
-        public EndpointDescription[] SecurityKeyServices { get; set; }
-        public KeyValuePair[] DataSetReaderProperties { get; set; }
+        public EndpointDescriptionCollection SecurityKeyServices { get; set; }
+        public KeyValuePairCollection DataSetReaderProperties { get; set; }
         public DataSetReaderTransportDataType TransportSettings { get; set; }
         public DataSetReaderMessageDataType MessageSettings { get; set; }
         public SubscribedDataSetDataType SubscribedDataSet { get; set; }
@@ -342,7 +342,7 @@ namespace NormeTra.UaBase
         public Variant PublisherId { get; set; }
         public string TransportProfileUri { get; set; }
         public NetworkAddressDataType Address { get; set; }
-        public KeyValuePair[] ConnectionProperties { get; set; }
+        public KeyValuePairCollection ConnectionProperties { get; set; }
         public ConnectionTransportDataType TransportSettings { get; set; }
         public WriterGroupDataTypeCollection WriterGroups { get; set; }
         public ReaderGroupDataTypeCollection ReaderGroups { get; set; }
@@ -359,14 +359,14 @@ namespace NormeTra.UaBase
     public class SecurityGroupDataType : ICloneable
     {
         public string Name { get; set; }
-        public string[] SecurityGroupFolder { get; set; }
+        public StringCollection SecurityGroupFolder { get; set; }
         public double KeyLifetime { get; set; }
         public string SecurityPolicyUri { get; set; }
         public uint MaxFutureKeyCount { get; set; }
         public uint MaxPastKeyCount { get; set; }
         public string SecurityGroupId { get; set; }
         public RolePermissionTypeCollection RolePermissions { get; set; }
-        public KeyValuePair[] GroupProperties { get; set; }
+        public KeyValuePairCollection GroupProperties { get; set; }
         public virtual object Clone() => MemberwiseClone();
     }
     public class PubSubKeyPushTargetDataType : ICloneable
@@ -378,7 +378,7 @@ namespace NormeTra.UaBase
         public UserTokenPolicy UserTokenType { get; set; }
         public ushort RequestedKeyCount { get; set; }
         public double RetryInterval { get; set; }
-        public KeyValuePair[] PushTargetProperties { get; set; }
+        public KeyValuePairCollection PushTargetProperties { get; set; }
         public string[] SecurityGroups { get; set; }
         public virtual object Clone() => MemberwiseClone();
     }
@@ -393,11 +393,11 @@ namespace NormeTra.UaBase
     {
         public StandaloneSubscribedDataSetDataTypeCollection SubscribedDataSets { get; set; }
         public DataSetMetaDataTypeCollection DataSetClasses { get; set; }
-        public EndpointDescription[] DefaultSecurityKeyServices { get; set; }
+        public EndpointDescriptionCollection DefaultSecurityKeyServices { get; set; }
         public SecurityGroupDataTypeCollection SecurityGroups { get; set; }
         public PubSubKeyPushTargetDataTypeCollection PubSubKeyPushTargets { get; set; }
         public uint ConfigurationVersion { get; set; }
-        public KeyValuePair[] ConfigurationProperties { get; set; }
+        public KeyValuePairCollection ConfigurationProperties { get; set; }
     }
     public class PubSubConfigurationRefDataType : ICloneable
     {
@@ -768,5 +768,18 @@ namespace NormeTra.UaBase
         public static implicit operator PubSubKeyPushTargetDataTypeCollection(PubSubKeyPushTargetDataType[] values) => values == null ? null : new PubSubKeyPushTargetDataTypeCollection(values);
         public static implicit operator PubSubKeyPushTargetDataType[](PubSubKeyPushTargetDataTypeCollection values) => values?.ToArray();
         public object Clone() { var c = new PubSubKeyPushTargetDataTypeCollection(Count); foreach (var v in this) c.Add((PubSubKeyPushTargetDataType)TypeUtils.Clone(v)); return c; }
+    }
+}
+
+namespace NormeTra.UaBase
+{
+    public class FieldMetaDataCollection : List<FieldMetaData>, ICloneable
+    {
+        public FieldMetaDataCollection() { }
+        public FieldMetaDataCollection(int capacity) : base(capacity) { }
+        public FieldMetaDataCollection(IEnumerable<FieldMetaData> values) : base(values ?? Array.Empty<FieldMetaData>()) { }
+        public static implicit operator FieldMetaDataCollection(FieldMetaData[] values) => values == null ? null : new FieldMetaDataCollection(values);
+        public static implicit operator FieldMetaData[](FieldMetaDataCollection values) => values?.ToArray();
+        public object Clone() { var c = new FieldMetaDataCollection(Count); foreach (var v in this) c.Add((FieldMetaData)TypeUtils.Clone(v)); return c; }
     }
 }
