@@ -7,6 +7,7 @@ using System.Text;
 
 using NormeTra.UaBase;
 using NormeTra.UaServer;
+using Trace = NormeTra.UaBase.TraceBase<NormeTra.UaServer.TraceServerModuleInfo>;
 
 #endregion
 

@@ -81,7 +81,7 @@ namespace NormeTra.UaServer
 		/// <returns>Task.</returns>
 		internal async Task PopulateFolderAsync()
 		{
-			var items = await m_store.GetItemsAsync().KeepContext();
+			var items = await m_store.GetItemsAsync(CancellationToken.None).KeepContext();
 
 			foreach (var item in items)
 			{

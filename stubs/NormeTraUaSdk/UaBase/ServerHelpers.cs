@@ -70,7 +70,10 @@ namespace NormeTra.UaBase
         }
 
         /// <summary>The default of the data type: an empty array for array ranks, else the built-in type's default.</summary>
-        public static object GetDefaultValue(NodeId dataTypeId, int valueRank, ITypeTable typeTable = null)
+        /// <summary>The default value of a data type and value rank, as a variant.</summary>
+        public static Variant GetDefaultValue(NodeId dataTypeId, int valueRank) => new Variant(GetDefaultValue(dataTypeId, valueRank, null));
+
+        public static object GetDefaultValue(NodeId dataTypeId, int valueRank, ITypeTable typeTable)
         {
             var builtIn = GetBuiltInType(dataTypeId, typeTable);
             if (valueRank >= 0)

@@ -290,6 +290,9 @@ namespace NormeTra.UaBase
         public static implicit operator Variant(DateTime v) => new Variant(v);
         public static implicit operator Variant(Guid v) => new Variant(v);
         public static implicit operator Variant(byte[] v) => new Variant(v);
+        public static implicit operator Variant(string[] v) => new Variant(v);
+        public static implicit operator Variant(NodeId[] v) => new Variant(v);
+        public static implicit operator Variant(LocalizedText[] v) => new Variant(v);
         public static implicit operator Variant(LocalizedText v) => new Variant(v);
         public static implicit operator Variant(QualifiedName v) => new Variant(v);
         public static implicit operator Variant(ExtensionObject v) => new Variant(v);
@@ -327,6 +330,7 @@ namespace NormeTra.UaBase
         public ushort ServerPicoseconds { get; set; }
 
         public T GetValue<T>(T defaultValue) => StatusCode.IsBad() ? defaultValue : WrappedValue.GetValue(defaultValue);
+        public T GetValue<T>() => GetValue(default(T));
         public static bool IsGood(DataValue value) => value != null && value.StatusCode.IsGood();
         public static bool IsBad(DataValue value) => value == null || value.StatusCode.IsBad();
         public object Clone() => MemberwiseClone();

@@ -119,6 +119,9 @@ namespace NormeTra.UaBase
             return StatusCodes.BadAttributeIdInvalid;
         }
 
+        /// <summary>Writes one attribute from a plain value.</summary>
+        public StatusCode Write(uint attributeId, object value) => Write(attributeId, value is Variant v ? v : new Variant(value));
+
         /// <summary>Writes one attribute; BadAttributeIdInvalid where the node class has none, BadTypeMismatch for a wrong type.</summary>
         public virtual StatusCode Write(uint attributeId, Variant value)
         {

@@ -17,8 +17,10 @@ namespace NormeTra.UaServer
         private readonly Dictionary<string, Variant> m_fields = new Dictionary<string, Variant>();
         public GenericEvent(FilterManager manager) { Manager = manager; }
         public FilterManager Manager { get; private set; }
-        public ushort? AccessRestriction { get; set; }
-        public RolePermissionTypeCollection RolePermissions { get; set; }
+        /// <summary>Restriction on the channels the event may be delivered over.</summary>
+        public AccessRestrictionType? AccessRestriction { get; set; }
+        /// <summary>Permissions of the roles that may receive the event; null means every role.</summary>
+        public IRolePermissions RolePermissions { get; set; }
 
         public static string ToPath(params QualifiedName[] browsePath) => string.Join("/", browsePath.Select(b => b?.ToString()));
         public static string ToPath(IEnumerable<QualifiedName> browsePath) => string.Join("/", browsePath.Select(b => b?.ToString()));
