@@ -186,5 +186,7 @@ namespace NormeTra.UaBase
             }
         }
     }
-    [Flags] public enum PermissionTypeDataType : uint { None = 0, Browse = 1, ReadRolePermissions = 2, WriteAttribute = 4, WriteRolePermissions = 8, WriteHistorizing = 16, Read = 32, Write = 64, ReadHistory = 128, InsertHistory = 256, ModifyHistory = 512, DeleteHistory = 1024, ReceiveEvents = 2048, Call = 4096, AddReference = 8192, RemoveReference = 16384, DeleteNode = 32768, AddNode = 65536 }
+    [Flags] public enum PermissionTypeDataType : uint { None = 0, Browse = 1, ReadRolePermissions = 2, WriteAttribute = 4, WriteRolePermissions = 8, WriteHistorizing = 16, Read = 32, Write = 64, ReadHistory = 128, InsertHistory = 256, ModifyHistory = 512, DeleteHistory = 1024, ReceiveEvents = 2048, Call = 4096, AddReference = 8192, RemoveReference = 16384, DeleteNode = 32768, AddNode = 65536,
+        // the names the server uses for the same bits (UserAccessMask)
+        ReadDataHistory = ReadHistory, InsertDataHistory = InsertHistory, UpdateDataHistory = ModifyHistory, DeleteDataHistory = DeleteHistory, ModifyRolePermissions = WriteRolePermissions, WriteMetadata = WriteAttribute }
 }

@@ -167,9 +167,20 @@ namespace NormeTra.UaServer
         public Node Node { get; set; }
     }
 
+    /// <summary>Reads the stored history of one variable, one value at a time, for a history read continuation point.</summary>
+    public interface IHistoryDataReader
+    {
+        /// <summary>Moves to the next stored value; false when there is none.</summary>
+        bool Next();
+        /// <summary>Positions the reader at the given time, searching forwards or backwards; simple bounds take the bounding values as they are.</summary>
+        void Move(DateTime timestamp, bool forward, bool useSimpleBounds);
+        DataValue GetValue();
+        ModificationInfo GetModificationInfo();
+    }
+
     public class HistoryDataReadContinuationPoint : HistoryContinuationPoint
     {
-        public IHistoryDataEnumerator Reader { get; set; }
+        public IHistoryDataReader Reader { get; set; }
         public string IndexRange { get; set; }
         public QualifiedName DataEncoding { get; set; }
         public bool ApplyIndexRangeAndEncoding { get; set; }

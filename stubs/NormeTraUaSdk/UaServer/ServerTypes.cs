@@ -160,12 +160,7 @@ namespace NormeTra.UaBase
 
 namespace NormeTra.UaServer
 {
-    [Flags]
-    public enum UserAccessMask : uint
-    {
-        None = 0, Browse = 1, Read = 2, Write = 4, ReadDataHistory = 8, InsertDataHistory = 16, UpdateDataHistory = 32, DeleteDataHistory = 64,
-        ReadRolePermissions = 128, ModifyRolePermissions = 256, WriteMetadata = 512, Call = 1024, ReceiveEvents = 2048
-    }
+    // UserAccessMask is the server's name for the permission bits: an alias of PermissionTypeDataType (global using in the csproj).
 
     public enum SessionEventReason { Created = 0, Activated = 1, Closing = 2 }
 
