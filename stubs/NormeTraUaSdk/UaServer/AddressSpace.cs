@@ -60,11 +60,10 @@ namespace NormeTra.UaBase
             return copy;
         }
 
-        /// <summary>The target of the one reference of the type and direction; null where there is none.</summary>
-        public ExpandedNodeId FindSingleReference(NodeId referenceTypeId, bool isInverse, int index = 0)
+        /// <summary>The reference of the type and direction at the index among those (0: the first); null where there is none.</summary>
+        public ReferenceNode FindSingleReference(NodeId referenceTypeId, bool isInverse, int index = 0)
         {
-            if (index > 0) lock (m_references) return m_references.Where(r => r.ReferenceTypeId == referenceTypeId && r.IsInverse == isInverse).Skip(index).FirstOrDefault()?.TargetId;
-            lock (m_references) return m_references.FirstOrDefault(r => r.ReferenceTypeId == referenceTypeId && r.IsInverse == isInverse)?.TargetId;
+            lock (m_references) return m_references.Where(r => r.ReferenceTypeId == referenceTypeId && r.IsInverse == isInverse).Skip(Math.Max(0, index)).FirstOrDefault();
         }
 
         public void SetAccessRestriction(ushort restrictions) { AccessRestrictions = restrictions; IsAccessRestrictionSet = true; }
@@ -84,7 +83,7 @@ namespace NormeTra.UaBase
             lock (m_references) return m_references.RemoveAll(r => r.ReferenceTypeId == referenceTypeId && r.IsInverse == isInverse && r.TargetId == targetId) > 0;
         }
 
-        public IList<ReferenceNode> FindAllReferences() { lock (m_references) return m_references.ToList(); }
+        public List<ReferenceNode> FindAllReferences() { lock (m_references) return m_references.ToList(); }
 
         /// <summary>The references of the type (or its subtypes, through the type table) in the direction.</summary>
         public ArrayOf<ReferenceNode> FindReferences(NodeId referenceTypeId, bool isInverse, bool includeSubtypes, ITypeTable typeTable)
