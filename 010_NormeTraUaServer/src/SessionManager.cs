@@ -1030,7 +1030,7 @@ namespace NormeTra.UaServer
 					continue;
 				}
 
-                var endpointConfiguration = session.Context.ChannelContext.EndpointDescription?.UserData as NormeTra.UaSchema.EndpointConfiguration;
+                var endpointConfiguration = session.Context.ChannelContext.EndpointDescription?.UserData as NormeTra.UaBase.EndpointConfiguration;
                 var validator = m_server.Application.CertificateValidator;
 
                 // A validator attached to the session's endpoint configuration takes precedence

@@ -59,6 +59,8 @@ namespace NormeTra.UaBase
         public void Accept(ICertificate certificate) { lock (m_accepted) m_accepted.Add(certificate.Thumbprint); }
         public void RemoveAcceptance(string thumbprint) { lock (m_accepted) m_accepted.Remove(thumbprint); }
         public bool IsAccepted(ICertificate certificate) { lock (m_accepted) return certificate != null && m_accepted.Contains(certificate.Thumbprint); }
+        /// <summary>Validates a certificate without checking its application URI.</summary>
+        public void Validate(ICertificate certificate) => Validate(certificate, null, null, null, null);
         public void Validate(ICertificate certificate, string applicationUri, object context) => Validate(certificate, null, applicationUri, null, context);
 
         public void Validate(ICertificate certificate, ICertificate[] chain, string applicationUri, string endpointUrl, object context)

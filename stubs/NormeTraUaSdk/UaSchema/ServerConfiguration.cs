@@ -77,6 +77,13 @@ namespace NormeTra.UaSchema
         public bool DisableRegisterServer2 { get; set; }
     }
 
+    /// <summary>A text in one locale.</summary>
+    public class LocalizedDescriptionText
+    {
+        public string Locale { get; set; }
+        public string Text { get; set; }
+    }
+
     public class UserManagementSettings
     {
         public string FilePath { get; set; }
@@ -84,7 +91,8 @@ namespace NormeTra.UaSchema
         public uint MinPasswordLength { get; set; }
         public uint MaxPasswordLength { get; set; }
         public uint PasswordOptions { get; set; }
-        public string PasswordRestrictions { get; set; }
+        /// <summary>Free-text password rules shown to clients, one text per locale.</summary>
+        public LocalizedDescriptionText[] PasswordRestrictions { get; set; }
         public bool DisableOnlineConfiguration { get; set; }
     }
 

@@ -82,6 +82,21 @@ namespace NormeTra.UaServer
             return tcs.Task;
         }
 
+        public Task<T> RunAsync<T>(Func<T> function, TaskCreationOptions options)
+        {
+            var tcs = new TaskCompletionSource<T>(options);
+            Post(() => { try { tcs.SetResult(function()); } catch (Exception e) { tcs.SetException(e); } });
+            return tcs.Task;
+        }
+
+        /// <summary>Runs the asynchronous function on the context and gives its result when it completes.</summary>
+        public Task<T> RunAsync<T>(Func<Task<T>> function)
+        {
+            var tcs = new TaskCompletionSource<Task<T>>(TaskCreationOptions.RunContinuationsAsynchronously);
+            Post(() => { try { tcs.SetResult(function()); } catch (Exception e) { tcs.SetException(e); } });
+            return tcs.Task.Unwrap();
+        }
+
         public Task RunAsync(Action action) => RunAsync(() => { action(); return true; });
         public void Dispose() { }
         private readonly SynchronizationContext m_context;

@@ -528,6 +528,8 @@ namespace NormeTra.UaServer
             lock (m_lock) return m_outgoing.TryGetValue(nodeId, out var list) ? new List<INodeManager>(list) : null;
         }
 
+        public void AddIncomingReferences(BrowseHandle handle, IEnumerable<ReferenceNode> references) => AddIncomingReferences(handle?.NodeId, references);
+
         public void AddIncomingReferences(NodeId nodeId, IEnumerable<ReferenceNode> references)
         {
             lock (m_lock)
@@ -1003,6 +1005,7 @@ namespace NormeTra.UaServer
         public void Add(IEnumerable<AbsoluteName> names) { if (names != null) m_names.AddRange(names); }
         public int Count => m_names.Count;
         public AbsoluteName[] ToArray() => m_names.ToArray();
+        public QualifiedPath ToQualifiedPath(IList<string> namespaceUris) => ToQualifiedPath(namespaceUris as NamespaceTable ?? new NamespaceTable(namespaceUris ?? Array.Empty<string>()));
         public QualifiedPath ToQualifiedPath(NamespaceTable namespaceUris) => new QualifiedPath(AbsoluteName.ToQualifiedNames(m_names, namespaceUris));
         public IEnumerator<AbsoluteName> GetEnumerator() => m_names.GetEnumerator();
         System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() => GetEnumerator();

@@ -97,8 +97,8 @@ namespace NormeTra.UaServer
         public static ushort SequenceNumberToUInt16(object sequenceNumber, out StatusCode status) => unchecked((ushort)SequenceNumberToUInt(sequenceNumber, out status));
 
         public class DataKeyFrame : DataSetMessage { public DataValue[] DataSetFields { get; set; } }
-        public class DataDeltaFrame : DataSetMessage { public Dictionary<int, DataValue> DeltaFrameFields { get; set; } = new Dictionary<int, DataValue>(); public int FieldCount { get; set; } }
-        public class Event : DataSetMessage { public List<Variant> EventFields { get; set; } = new List<Variant>(); }
+        public class DataDeltaFrame : DataSetMessage { public KeyValuePair<ushort, DataValue>[] DeltaFrameFields { get; set; } = Array.Empty<KeyValuePair<ushort, DataValue>>(); public int FieldCount { get; set; } }
+        public class Event : DataSetMessage { public Variant[] EventFields { get; set; } = Array.Empty<Variant>(); }
         public class KeepAlive : DataSetMessage { }
     }
 
