@@ -197,7 +197,7 @@ namespace NormeTra.UaBase
         }
     }
     public class ReadRawModifiedDetails : HistoryReadDetails { public bool IsReadModified { get; set; } public DateTime StartTime { get; set; } public DateTime EndTime { get; set; } public uint NumValuesPerNode { get; set; } public bool ReturnBounds { get; set; } }
-    public class ReadProcessedDetails : HistoryReadDetails { public object AggregateConfiguration { get; set; } public DateTime StartTime { get; set; } public DateTime EndTime { get; set; } public double ProcessingInterval { get; set; } public NodeIdCollection AggregateType { get; set; } = new NodeIdCollection(); }
+    public class ReadProcessedDetails : HistoryReadDetails { public ICloneable AggregateConfiguration { get; set; } public DateTime StartTime { get; set; } public DateTime EndTime { get; set; } public double ProcessingInterval { get; set; } public NodeIdCollection AggregateType { get; set; } = new NodeIdCollection(); }
     public class ReadAtTimeDetails : HistoryReadDetails { public DateTimeCollection ReqTimes { get; set; } = new DateTimeCollection(); public bool UseSimpleBounds { get; set; } }
     public class ReadEventDetails : HistoryReadDetails { public uint NumValuesPerNode { get; set; } public DateTime StartTime { get; set; } public DateTime EndTime { get; set; } public EventFilter Filter { get; set; } }
     public class HistoryUpdateDetails { public NodeId NodeId { get; set; } public object UserData { get; set; } }

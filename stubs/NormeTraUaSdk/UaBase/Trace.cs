@@ -55,6 +55,7 @@ namespace NormeTra.UaBase
 
         public static void Error(string format, params object[] args) => Write(TraceLevel.Error, null, format, args);
         public static void Error(Exception e, string format, params object[] args) => Write(TraceLevel.Error, e, format, args);
+        public static void Error(StatusCode statusCode) => Error(statusCode, "{0}", statusCode.Message ?? string.Empty);
         public static void Error(StatusCode statusCode, string format, params object[] args) => Write(TraceLevel.Error, null, "[" + statusCode + "] " + format, args);
         public static void Warning(string format, params object[] args) => Write(TraceLevel.Warning, null, format, args);
         public static void Warning(Exception e, string format, params object[] args) => Write(TraceLevel.Warning, e, format, args);

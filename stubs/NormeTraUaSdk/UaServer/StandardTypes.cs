@@ -783,3 +783,22 @@ namespace NormeTra.UaBase
         public object Clone() { var c = new FieldMetaDataCollection(Count); foreach (var v in this) c.Add((FieldMetaData)TypeUtils.Clone(v)); return c; }
     }
 }
+
+namespace NormeTra.UaServer
+{
+    public static class DataSetMetaDataTypeExtensions
+    {
+        /// <summary>Checks data set metadata before a writer or reader is built from it: every field needs a name,
+        /// and names must be unique. Missing metadata passes (there is nothing to check).</summary>
+        public static void Validate(this DataSetMetaDataType metaData)
+        {
+            if (metaData?.Fields == null) return;
+            var names = new HashSet<string>();
+            foreach (var field in metaData.Fields)
+            {
+                if (field == null || string.IsNullOrEmpty(field.Name)) throw new StatusException(StatusCodes.BadConfigurationError, "A data set field has no name.");
+                if (!names.Add(field.Name)) throw new StatusException(StatusCodes.BadConfigurationError, "The data set field name '{0}' is used twice.", field.Name);
+            }
+        }
+    }
+}
