@@ -802,3 +802,33 @@ namespace NormeTra.UaServer
         }
     }
 }
+
+namespace NormeTra.UaBase
+{
+    public class DatagramConnectionTransport2DataType : DatagramConnectionTransportDataType
+    {
+        public uint DiscoveryAnnounceRate { get; set; }
+        public uint DiscoveryMaxMessageSize { get; set; }
+        public string QosCategory { get; set; }
+        public ExtensionObject[] DatagramQos { get; set; }
+    }
+    public class DatagramWriterGroupTransport2DataType : DatagramWriterGroupTransportDataType
+    {
+        public NetworkAddressDataType Address { get; set; }
+        public string QosCategory { get; set; }
+        public ExtensionObject[] DatagramQos { get; set; }
+        public uint DiscoveryAnnounceRate { get; set; }
+        public string Topic { get; set; }
+    }
+    public class DatagramDataSetReaderTransportDataType : DataSetReaderTransportDataType
+    {
+        public NetworkAddressDataType Address { get; set; }
+        public string QosCategory { get; set; }
+        public ExtensionObject[] DatagramQos { get; set; }
+        public string Topic { get; set; }
+    }
+    public class StandaloneSubscribedDataSetRefDataType : SubscribedDataSetDataType
+    {
+        public string DataSetName { get; set; }
+    }
+}
