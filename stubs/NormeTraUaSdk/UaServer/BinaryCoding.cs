@@ -19,6 +19,17 @@ namespace NormeTra.UaServer
                 .Where(p => p.CanRead && p.CanWrite && p.GetIndexParameters().Length == 0)
                 .OrderBy(p => p.MetadataToken).ToArray();
 
+        /// <summary>Only the SDK's own types, built-in scalars and arrays or lists of those are written or read by type name.</summary>
+        public static void CheckAllowed(Type type)
+        {
+            Type element = ElementType(type);
+            if (element != null && element != type) { CheckAllowed(element); return; }
+            string assembly = type.Assembly.GetName().Name ?? string.Empty;
+            bool sdk = assembly.StartsWith("NormeTra.", StringComparison.Ordinal);
+            bool builtIn = type.IsPrimitive || type.IsEnum && sdk || type == typeof(string) || type == typeof(byte[]) || type == typeof(DateTime) || type == typeof(Guid);
+            if (!sdk && !builtIn) throw new StatusException(StatusCodes.BadDecodingError);
+        }
+
         public static Type ElementType(Type type)
         {
             if (type.IsArray) return type.GetElementType();
@@ -77,12 +88,21 @@ namespace NormeTra.UaServer
                 foreach (var item in list) WriteValue(item, element);
                 return;
             }
-            if (u.IsClass)
-            {
-                WriteStructure(value ?? Activator.CreateInstance(u), u);
-                return;
-            }
+            if (u == typeof(Variant)) { WriteTyped(((Variant)value).Value); return; }
+            if (u.IsClass || u.IsInterface) { WriteTyped(value); return; }
+            if (u.IsValueType && BinaryCodingFields.Of(u).Length > 0) { WriteStructure(value, u); return; }
             throw new StatusException(StatusCodes.BadEncodingError);
+        }
+
+        /// <summary>A value whose type the field does not fix: its type name, then the value (null: no name).</summary>
+        private void WriteTyped(object value)
+        {
+            if (value == null) { WriteBytes(null); return; }
+            Type t = value.GetType();
+            BinaryCodingFields.CheckAllowed(t);
+            WriteBytes(Encoding.UTF8.GetBytes(t.AssemblyQualifiedName));
+            if (t.IsClass && t != typeof(string) && t != typeof(byte[]) && BinaryCodingFields.ElementType(t) == null) WriteStructure(value, t);
+            else WriteValue(value, t);
         }
 
         private void WriteBytes(byte[] bytes)
@@ -148,8 +168,20 @@ namespace NormeTra.UaServer
                 for (int i = 0; i < count; i++) list.Add(ReadValue(element));
                 return list;
             }
-            if (u.IsClass) return ReadStructure(u);
+            if (u == typeof(Variant)) return new Variant(ReadTyped());
+            if (u.IsClass || u.IsInterface) return ReadTyped();
+            if (u.IsValueType && BinaryCodingFields.Of(u).Length > 0) return ReadStructure(u);
             throw new StatusException(StatusCodes.BadDecodingError);
+        }
+
+        private object ReadTyped()
+        {
+            var name = ReadBytes();
+            if (name == null) return null;
+            Type t = Type.GetType(Encoding.UTF8.GetString(name), false) ?? throw new StatusException(StatusCodes.BadDecodingError);
+            BinaryCodingFields.CheckAllowed(t);
+            if (t.IsClass && t != typeof(string) && t != typeof(byte[]) && BinaryCodingFields.ElementType(t) == null) return ReadStructure(t);
+            return ReadValue(t);
         }
 
         private byte[] ReadBytes()
@@ -158,6 +190,57 @@ namespace NormeTra.UaServer
             if (length < 0) return null;
             if (length > m_reader.BaseStream.Length - m_reader.BaseStream.Position) throw new StatusException(StatusCodes.BadDecodingError);
             return m_reader.ReadBytes(length);
+        }
+    }
+
+    /// <summary>A file holding one encoded value (Part 14's UABinaryFileDataType): the namespace table it was
+    /// written with, and the body. The stand-in's encoding carries the type names of values whose type the
+    /// field does not fix, so files are readable by this stand-in only.</summary>
+    public class UABinaryFileDataType
+    {
+        public StringCollection Namespaces { get; set; } = new StringCollection();
+        public StringCollection SchemaLocations { get; set; } = new StringCollection();
+        public KeyValuePairCollection FileHeader { get; set; } = new KeyValuePairCollection();
+        public Variant Body { get; set; }
+
+        public void Write(Stream stream, MessageContext context, bool leaveOpen)
+        {
+            var body = Body.Value is ExtensionObject eo ? eo.Body : Body.Value;
+            var file = new FileContents { Namespaces = Namespaces, Body = body };
+            new BinaryEncoder(stream, context).WriteEncodeable(null, file, typeof(FileContents));
+            if (!leaveOpen) stream.Dispose();
+        }
+
+        /// <summary>Reads a file; the body is given as an extension object, with the namespace table it was written with
+        /// (the standard namespace first).</summary>
+        public static UABinaryFileDataType Read(Stream stream, MessageContext context, out NamespaceTable namespaceUris)
+        {
+            var file = (FileContents)new BinaryDecoder(stream, context).ReadEncodeable(null, typeof(FileContents));
+            namespaceUris = new NamespaceTable();
+            foreach (var uri in file.Namespaces ?? new StringCollection()) namespaceUris.Add(uri);
+            return new UABinaryFileDataType { Namespaces = file.Namespaces, Body = new Variant(file.Body == null ? null : new ExtensionObject(file.Body)) };
+        }
+
+        public static UABinaryFileDataType Load(string filePath, MessageContext context)
+        {
+            using var stream = File.OpenRead(filePath);
+            return Read(stream, context, out _);
+        }
+
+        public static void Save(string filePath, object body, MessageContext context)
+        {
+            var directory = Path.GetDirectoryName(Path.GetFullPath(filePath));
+            if (!string.IsNullOrEmpty(directory)) Directory.CreateDirectory(directory);
+            using var stream = File.Create(filePath);
+            var uris = context?.NamespaceUris?.Skip(1) ?? Enumerable.Empty<string>();
+            new UABinaryFileDataType { Namespaces = new StringCollection(uris), Body = new Variant(body) }.Write(stream, context, true);
+        }
+
+        /// <summary>What is encoded: the namespaces, then the body with its type.</summary>
+        public class FileContents
+        {
+            public StringCollection Namespaces { get; set; }
+            public object Body { get; set; }
         }
     }
 

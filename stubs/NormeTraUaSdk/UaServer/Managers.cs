@@ -1050,7 +1050,6 @@ namespace NormeTra.UaServer
     }
 
     public class UANodeSet { }
-    public class UABinaryFileDataType { }
 
 }
 
