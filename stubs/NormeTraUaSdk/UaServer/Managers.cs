@@ -178,6 +178,7 @@ namespace NormeTra.UaServer
         {
             var manager = (notifierId == null ? CoreNodeManager : GetNodeManager(notifierId) as BaseNodeManager) ?? CoreNodeManager;
             manager?.ReportEvent(notifierId ?? ObjectIds.Server, e);
+            m_server?.InternalClient?.DeliverEvent(notifierId ?? ObjectIds.Server, e);
         }
 
         public void Dispose()
@@ -556,7 +557,7 @@ namespace NormeTra.UaServer
     }
 
     /// <summary>The server's calls to its own address space: each goes to the node manager of the node, as a client's call would.</summary>
-    public class ServerInternalClient
+    public partial class ServerInternalClient
     {
         private readonly ServerManager m_server;
         public ServerInternalClient(ServerManager server) { m_server = server; }
