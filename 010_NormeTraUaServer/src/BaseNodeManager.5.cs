@@ -502,13 +502,13 @@ public partial class BaseNodeManager : IDisposable, IObjectMappingManager, IUser
 				// The callback runs outside that lock.
 				lock (item2.SyncObject)
 				{
-					e = item2.Condition.CreateEvent(Server.FilterManager, filter_message: false);
+					e = item2.Condition.CreateEvent(Server.FilterManager, false);
 				}
 				if (e != null)
 				{
 					// Refresh events are delivered with the server's default context, not the
 					// context of the client that asked for the refresh.
-					callback(Server.DefaultRequestContext, itemHandle, e, complete_later: false);
+					callback(Server.DefaultRequestContext, itemHandle, e, false);
 				}
 			}
 		}
@@ -527,8 +527,8 @@ public partial class BaseNodeManager : IDisposable, IObjectMappingManager, IUser
 				{
 					foreach (ICondition item3 in conditions2)
 					{
-						GenericEvent e2 = item3.CreateEvent(Server.FilterManager, filter_message: false);
-						callback(Server.DefaultRequestContext, itemHandle, e2, complete_later: false);
+						GenericEvent e2 = item3.CreateEvent(Server.FilterManager, false);
+						callback(Server.DefaultRequestContext, itemHandle, e2, false);
 					}
 				}, null);
 			}

@@ -395,14 +395,14 @@ namespace NormeTra.UaServer
                         TraceBase<TraceStackModuleInfo>.Info("Update PubSub configuration:");
                     }
 
-                    var conf2 = new PubSubConfiguration2DataType {
+                    var upgraded = new PubSubConfiguration2DataType {
                         PublishedDataSets = conf1.PublishedDataSets,
                         Connections = conf1.Connections,
                         ConfigurationVersion = VersionTime.Now,
                     };
 
                     return UpdateConfiguration(
-                        conf2,
+                        upgraded,
                         requireCompleteUpdate,
                         configurationReferences,
                         roles);

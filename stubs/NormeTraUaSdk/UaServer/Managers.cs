@@ -394,6 +394,25 @@ namespace NormeTra.UaServer
             }
         }
 
+        private readonly Dictionary<NodeId, List<IEventManager>> m_eventManagers = new Dictionary<NodeId, List<IEventManager>>();
+
+        /// <summary>Registers an event manager (not a node manager) as a source of the notifier's events.</summary>
+        public void AddNotifier(NodeId notifierId, IEventManager manager)
+        {
+            if (manager is INodeManager nodeManager) { AddNotifier(notifierId, nodeManager); return; }
+            lock (m_lock)
+            {
+                if (!m_eventManagers.TryGetValue(notifierId, out var list)) m_eventManagers[notifierId] = list = new List<IEventManager>();
+                if (!list.Contains(manager)) list.Add(manager);
+            }
+        }
+
+        public void RemoveNotifier(NodeId notifierId, IEventManager manager)
+        {
+            if (manager is INodeManager nodeManager) { RemoveNotifier(notifierId, nodeManager); return; }
+            lock (m_lock) if (m_eventManagers.TryGetValue(notifierId, out var list)) list.Remove(manager);
+        }
+
         public void RemoveNotifier(NodeId notifierId, INodeManager manager)
         {
             lock (m_lock) if (m_managers.TryGetValue(notifierId, out var list)) list.Remove(manager);

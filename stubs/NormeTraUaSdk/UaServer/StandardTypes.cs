@@ -832,3 +832,38 @@ namespace NormeTra.UaBase
         public string DataSetName { get; set; }
     }
 }
+
+namespace NormeTra.UaServer
+{
+    public static class PubSubConfigurationExtensions
+    {
+        /// <summary>References to every element of the configuration (Part 14 CloseAndUpdate), each with the given operation mask
+        /// and the reference kind of the element: published data sets, connections, their writer and reader groups, writers and
+        /// readers, subscribed data sets, security groups and push targets.</summary>
+        public static IEnumerable<PubSubConfigurationRefDataType> GetReferences(this PubSubConfiguration2DataType configuration, PubSubConfigurationRefMask mask)
+        {
+            if (configuration == null) yield break;
+            PubSubConfigurationRefDataType Ref(PubSubConfigurationRefMask kind, int element = 0, int connection = 0, int group = 0)
+                => new PubSubConfigurationRefDataType { ConfigurationMask = mask | kind, ElementIndex = (ushort)element, ConnectionIndex = (ushort)connection, GroupIndex = (ushort)group };
+            for (int i = 0; i < (configuration.PublishedDataSets?.Count ?? 0); i++) yield return Ref(PubSubConfigurationRefMask.ReferencePubDataset, i);
+            for (int c = 0; c < (configuration.Connections?.Count ?? 0); c++)
+            {
+                var connection = configuration.Connections[c];
+                yield return Ref(PubSubConfigurationRefMask.ReferenceConnection, 0, c);
+                for (int g = 0; g < (connection?.WriterGroups?.Count ?? 0); g++)
+                {
+                    yield return Ref(PubSubConfigurationRefMask.ReferenceWriterGroup, 0, c, g);
+                    for (int w = 0; w < (connection.WriterGroups[g]?.DataSetWriters?.Count ?? 0); w++) yield return Ref(PubSubConfigurationRefMask.ReferenceWriter, w, c, g);
+                }
+                for (int g = 0; g < (connection?.ReaderGroups?.Count ?? 0); g++)
+                {
+                    yield return Ref(PubSubConfigurationRefMask.ReferenceReaderGroup, 0, c, g);
+                    for (int r = 0; r < (connection.ReaderGroups[g]?.DataSetReaders?.Count ?? 0); r++) yield return Ref(PubSubConfigurationRefMask.ReferenceReader, r, c, g);
+                }
+            }
+            for (int i = 0; i < (configuration.SubscribedDataSets?.Count ?? 0); i++) yield return Ref(PubSubConfigurationRefMask.ReferenceSubDataset, i);
+            for (int i = 0; i < (configuration.SecurityGroups?.Count ?? 0); i++) yield return Ref(PubSubConfigurationRefMask.ReferenceSecurityGroup, i);
+            for (int i = 0; i < (configuration.PubSubKeyPushTargets?.Count ?? 0); i++) yield return Ref(PubSubConfigurationRefMask.ReferencePushTarget, i);
+        }
+    }
+}
