@@ -348,7 +348,7 @@ namespace NormeTra.UaServer
 						// find method.
 						foreach (ReferenceNode reference in references)
 						{
-							if (reference.TargetId == methodId)
+							if (reference.TargetId == (ExpandedNodeId)methodId)
 							{
 								// The component reference can match even when the method node is
 								// not in m_nodes. In that case typeDefinitionId stays null.

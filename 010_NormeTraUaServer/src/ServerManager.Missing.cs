@@ -1,9 +1,16 @@
 // The ServerManager members of IServerConfigurationMethods that none of the ServerManager files
-// holds (CancelChanges, GetCertificates, ResetToServerDefaults), written for this build.
+// holds (CancelChanges, GetCertificates, ResetToServerDefaults), and the licence lookup StartPubSub
+// calls, written for this build.
 namespace NormeTra.UaServer
 {
     public partial class ServerManager
     {
+        private ProductLicense m_license;
+
+        /// <summary>The product licence StartPubSub checks. No licence is installed in this build, so it is
+        /// ProductLicense.None: PubSub is not enabled and StartPubSub refuses to start it.</summary>
+        private ProductLicense GetProductLicense() => m_license ??= ProductLicense.None;
+
         /// <summary>Drops a certificate that UpdateCertificate staged and ApplyChanges has not yet applied.</summary>
         public virtual StatusCode CancelChanges(RequestContext context, ServerConfigurationModel model)
         {

@@ -327,3 +327,17 @@ namespace NormeTra.UaServer
             => role.Identities = identities?.Select(i => new NormeTra.UaSchema.IdentityType { CriteriaType = (int)i.CriteriaType, Criteria = i.Criteria }).ToArray();
     }
 }
+
+namespace NormeTra.UaServer
+{
+    /// <summary>The product licence the SDK reads. The stand-in holds no licences and can make none: the only
+    /// licence is <see cref="None"/>, which enables nothing, so licence checks stay in force and refuse.</summary>
+    public sealed class ProductLicense
+    {
+        private ProductLicense() { }
+        /// <summary>No licence installed: no PubSub SDK.</summary>
+        public static ProductLicense None { get; } = new ProductLicense();
+        public bool PubSubSDK => false;
+        public string ProductExecutablePubSub => null;
+    }
+}
