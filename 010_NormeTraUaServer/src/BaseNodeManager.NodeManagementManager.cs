@@ -235,7 +235,7 @@ public partial class BaseNodeManager {
 
                 // This merges the child type's structure below the child's path. For example, a
                 // member "Pump" of PumpType receives PumpType's members under Pump/...
-                fit.IntegrateChild(mandatoryObjectOrVariable.Key, childFit);
+                fit.IntegrateChild(mandatoryObjectOrVariable.Key, childFit, false);
             }
         }
 
