@@ -395,14 +395,14 @@ namespace NormeTra.UaServer
                         TraceBase<TraceStackModuleInfo>.Info("Update PubSub configuration:");
                     }
 
-                    var conf2 = new PubSubConfiguration2DataType {
+                    var upgraded = new PubSubConfiguration2DataType {
                         PublishedDataSets = conf1.PublishedDataSets,
                         Connections = conf1.Connections,
                         ConfigurationVersion = VersionTime.Now,
                     };
 
                     return UpdateConfiguration(
-                        conf2,
+                        upgraded,
                         requireCompleteUpdate,
                         configurationReferences,
                         roles);
@@ -3484,7 +3484,7 @@ namespace NormeTra.UaServer
                 }
 
                 var dataType = new SecurityGroupDataType {
-                    SecurityGroupFolder = (StringCollection)model.FullPath,
+                    SecurityGroupFolder = (NormeTra.UaBase.StringCollection)model.FullPath,
                     Name = SecurityGroupName,
                     SecurityGroupId = SecurityGroupName,
                     KeyLifetime = KeyLifetime,

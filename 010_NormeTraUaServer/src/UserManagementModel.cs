@@ -296,7 +296,7 @@ namespace NormeTra.UaServer
                 // reach this instance. Clone on the array is shallow, so both instances share the
                 // same UserManagementDataType elements. PasswordOptions is a value type and is
                 // copied by assignment.
-                this.PasswordLength = (template.PasswordLength == null)?null:template.PasswordLength.Clone() as Range;
+                this.PasswordLength = (template.PasswordLength == null)?null:template.PasswordLength.Clone() as NormeTra.UaBase.Range;
                 this.PasswordOptions = template.PasswordOptions;
                 // A null PasswordRestrictions on the template leaves this field at its default.
                 if (template.PasswordRestrictions != null) {
@@ -308,10 +308,10 @@ namespace NormeTra.UaServer
         }
         #endregion
         #region Public Properties
-        private Range m_PasswordLength;
+        private NormeTra.UaBase.Range m_PasswordLength;
 
         [UaInstanceDeclaration(NamespaceUri= "http://opcfoundation.org/UA/")]
-        public Range PasswordLength {
+        public NormeTra.UaBase.Range PasswordLength {
             get { return m_PasswordLength; }
             set { this.SetField(ref m_PasswordLength, value, nameof(this.PasswordLength)); }
         }

@@ -51,6 +51,17 @@ namespace NormeTra.UaBase
         }
 
         /// <summary>Parses "ns=N;i=…|s=…|g=…|b=…" (the "ns=N;" part optional).</summary>
+        /// <summary>Parses a NodeId whose namespace index refers to the first table, and gives it with the index of the second.</summary>
+        public static NodeId Parse(string text, NamespaceTable fromTable, NamespaceTable toTable)
+        {
+            var id = Parse(text);
+            if (fromTable == null || toTable == null || id.NamespaceIndex == 0) return id;
+            var uri = fromTable.GetString(id.NamespaceIndex);
+            int index = uri == null ? -1 : toTable.GetIndex(uri);
+            if (index < 0) throw new StatusException(StatusCodes.BadNodeIdUnknown, "The namespace {0} is not known.", uri);
+            return new NodeId(id.IdType, id.Identifier, (ushort)index);
+        }
+
         public static NodeId Parse(string text)
         {
             if (!TryParse(text, out var result)) throw new StatusException(StatusCodes.BadNodeIdInvalid, "Cannot parse NodeId '{0}'.", text);
@@ -158,6 +169,8 @@ namespace NormeTra.UaBase
         {
             InnerNodeId = new NodeId(idType, identifier, namespaceIndex); NamespaceUri = namespaceUri; ServerIndex = serverIndex;
         }
+        public ExpandedNodeId(IdType idType, object identifier, string namespaceUri)
+            : this(idType, identifier, 0, namespaceUri, 0) { }
         public ExpandedNodeId(IdType idType, object identifier, string namespaceUri, ushort namespaceIndex)
             : this(idType, identifier, namespaceIndex, namespaceUri, 0) { }
         public ExpandedNodeId(object identifier, ushort namespaceIndex, string namespaceUri, uint serverIndex)
@@ -217,7 +230,7 @@ namespace NormeTra.UaBase
         public static bool operator ==(ExpandedNodeId a, ExpandedNodeId b) => ReferenceEquals(a, null) ? ReferenceEquals(b, null) || b.IsNull : a.Equals(b);
         public static bool operator !=(ExpandedNodeId a, ExpandedNodeId b) => !(a == b);
         public static implicit operator ExpandedNodeId(NodeId nodeId) => nodeId == null ? null : new ExpandedNodeId(nodeId);
-        public static explicit operator NodeId(ExpandedNodeId id) => id?.InnerNodeId;
+        public static implicit operator NodeId(ExpandedNodeId id) => id?.InnerNodeId;
     }
 
     public class QualifiedName : IComparable, ICloneable
@@ -257,6 +270,9 @@ namespace NormeTra.UaBase
         public LocalizedText() { }
         public LocalizedText(string text) { Text = text; }
         public LocalizedText(string locale, string text) { Locale = locale; Text = text; }
+        /// <summary>A text with the resource key it is translated by.</summary>
+        public LocalizedText(string key, string locale, string text) : this(locale, text) { Key = key; }
+        public string Key { get; set; }
         public string Locale { get; set; }
         public string Text { get; set; }
         public static bool IsNullOrEmpty(LocalizedText value) => ReferenceEquals(value, null) || string.IsNullOrEmpty(value.Text);

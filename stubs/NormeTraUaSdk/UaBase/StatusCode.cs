@@ -15,6 +15,17 @@ namespace NormeTra.UaBase
         public StatusCode(StatusCode code, string format, params object[] args) : this(code.Code, format, args) { }
         public StatusCode(Exception e) : this(e is StatusException se ? se.StatusCode.Code : StatusCodes.BadUnexpectedError) { Message = e?.Message; InnerException = e; }
         public StatusCode(uint code, Exception e) : this(code) { Message = e?.Message; InnerException = e; }
+        /// <summary>A code with the diagnostics of a server error: its symbolic id, text, additional info and inner status.</summary>
+        public StatusCode(uint code, string symbolicId, string namespaceUri, LocalizedText localizedText, string additionalInfo, StatusCode innerStatus) : this(code)
+        {
+            Message = localizedText?.Text ?? additionalInfo ?? symbolicId;
+            DiagnosticInfo = new DiagnosticInfo { AdditionalInfo = additionalInfo, InnerStatusCode = innerStatus, Text = localizedText, SymbolicIdText = symbolicId, NamespaceUriText = namespaceUri };
+        }
+        /// <summary>A code carrying the diagnostics of another error.</summary>
+        public StatusCode(uint code, Diagnostics diagnostics) : this(code, diagnostics?.SymbolicId, diagnostics?.NamespaceUri, diagnostics?.LocalizedText, diagnostics?.AdditionalInfo, diagnostics?.InnerStatus ?? StatusCodes.Good) { }
+        public StatusCode(Exception e, uint defaultCode, string format, params object[] args) : this(e, defaultCode, args == null || args.Length == 0 ? format : string.Format(format, args)) { }
+        /// <summary>The exception's status (a StatusException's own code, else the default code), with the message given.</summary>
+        public StatusCode(Exception e, uint defaultCode, string message) : this(e is StatusException se ? se.StatusCode.Code : defaultCode) { Message = message ?? e?.Message; InnerException = e; }
         public StatusCode(StatusCode code, DiagnosticInfo diagnosticInfo, IList<string> stringTable) : this(code.Code)
         {
             DiagnosticInfo = diagnosticInfo; Message = code.Message;
@@ -28,6 +39,12 @@ namespace NormeTra.UaBase
         public Exception InnerException { get; set; }
         public DiagnosticInfo DiagnosticInfo { get; set; }
 
+        public static readonly StatusCode Good = new StatusCode(StatusCodes.Good);
+        /// <summary>The code without its info bits (the low 16 bits).</summary>
+        public uint CodeBits => Code & 0xFFFF0000;
+        public StatusCode SetCodeBits(uint bits) => new StatusCode((bits & 0xFFFF0000) | (Code & 0x0000FFFF));
+        public StatusCode WithoutAdditionalInfo() => new StatusCode(CodeBits);
+        public DiagnosticInfo Diagnostics => DiagnosticInfo;
         public bool IsGood() => (Code & 0xC0000000) == 0;
         public bool IsBad() => (Code & 0x80000000) != 0;
         public bool IsUncertain() => (Code & 0xC0000000) == 0x40000000;
@@ -171,18 +188,47 @@ namespace NormeTra.UaBase
         public StatusException(uint code, string format, params object[] args) : this(new StatusCode(code, format, args)) { }
         public StatusException(StatusCode code, string format, params object[] args) : this(new StatusCode(code.Code, format, args)) { }
         public StatusException(uint code, Exception e) : this(new StatusCode(code, e)) { }
+        /// <summary>The exception's status where it is a StatusException, else the code given.</summary>
+        public StatusException(Exception e, uint defaultCode, string format, params object[] args) : this(new StatusCode(e, defaultCode, format, args)) { }
+        public StatusException(Exception e, uint defaultCode) : this(new StatusCode(e, defaultCode, e?.Message)) { }
         public StatusCode StatusCode { get; }
         public override string Message => StatusCode.ToString();
+        public string SymbolicId { get; set; }
+        public string NamespaceUri { get; set; }
+        public LocalizedText LocalizedText { get; set; }
+        public string AdditionalInfo { get; set; }
+        public StatusCode InnerStatus { get; set; }
     }
 
     public class DiagnosticInfo
     {
+        public DiagnosticInfo() { }
+
+        /// <summary>The diagnostics the masks ask for (service- or operation-level) of the code, its strings kept in the table.</summary>
+        public DiagnosticInfo(StatusCode statusCode, DiagnosticsMasks masks, bool serviceLevel, IList<string> stringTable)
+        {
+            var symbolic = serviceLevel ? DiagnosticsMasks.ServiceSymbolicId : DiagnosticsMasks.OperationSymbolicId;
+            var additional = serviceLevel ? DiagnosticsMasks.ServiceAdditionalInfo : DiagnosticsMasks.OperationAdditionalInfo;
+            if ((masks & symbolic) != 0 && stringTable != null)
+            {
+                var name = StatusCodes.GetBrowseName(statusCode.Code) ?? statusCode.Code.ToString("X8", CultureInfo.InvariantCulture);
+                int index = stringTable.IndexOf(name);
+                if (index < 0) { stringTable.Add(name); index = stringTable.Count - 1; }
+                SymbolicId = index;
+            }
+            if ((masks & additional) != 0) AdditionalInfo = statusCode.Message;
+        }
+
         public int SymbolicId { get; set; } = -1;
         public int NamespaceUri { get; set; } = -1;
         public int Locale { get; set; } = -1;
         public int LocalizedText { get; set; } = -1;
         public string AdditionalInfo { get; set; }
         public StatusCode InnerStatusCode { get; set; }
+        /// <summary>The texts before they are put into a response's string table.</summary>
+        public LocalizedText Text { get; set; }
+        public string SymbolicIdText { get; set; }
+        public string NamespaceUriText { get; set; }
         public DiagnosticInfo InnerDiagnosticInfo { get; set; }
     }
 }
@@ -200,5 +246,22 @@ namespace NormeTra.UaBase
         public const uint BadLicenseExpired = 0x810E0000;
         public const uint BadLicenseLimitsExceeded = 0x810F0000;
         public const uint BadLicenseNotAvailable = 0x81100000;
+    }
+}
+
+namespace NormeTra.UaBase
+{
+    /// <summary>The diagnostics of an error: symbolic id, namespace, text, additional info and inner status.</summary>
+    public class Diagnostics
+    {
+        public Diagnostics(string symbolicId, string namespaceUri, LocalizedText localizedText, string additionalInfo, StatusCode innerStatus)
+        {
+            SymbolicId = symbolicId; NamespaceUri = namespaceUri; LocalizedText = localizedText; AdditionalInfo = additionalInfo; InnerStatus = innerStatus;
+        }
+        public string SymbolicId { get; }
+        public string NamespaceUri { get; }
+        public LocalizedText LocalizedText { get; }
+        public string AdditionalInfo { get; }
+        public StatusCode InnerStatus { get; }
     }
 }

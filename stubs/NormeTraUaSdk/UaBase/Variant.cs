@@ -3,6 +3,7 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.Linq;
 using System.Globalization;
 using System.Xml;
 
@@ -34,6 +35,20 @@ namespace NormeTra.UaBase
         public bool IsArray => ValueRank >= 0;
 
         public static readonly TypeInfo Unknown = new TypeInfo(BuiltInType.Null, ValueRanks.Any);
+
+        public static class Arrays
+        {
+            public static readonly TypeInfo Boolean = new TypeInfo(BuiltInType.Boolean, ValueRanks.OneDimension);
+            public static readonly TypeInfo Int32 = new TypeInfo(BuiltInType.Int32, ValueRanks.OneDimension);
+            public static readonly TypeInfo UInt32 = new TypeInfo(BuiltInType.UInt32, ValueRanks.OneDimension);
+            public static readonly TypeInfo Double = new TypeInfo(BuiltInType.Double, ValueRanks.OneDimension);
+            public static readonly TypeInfo String = new TypeInfo(BuiltInType.String, ValueRanks.OneDimension);
+            public static readonly TypeInfo ByteString = new TypeInfo(BuiltInType.ByteString, ValueRanks.OneDimension);
+            public static readonly TypeInfo NodeId = new TypeInfo(BuiltInType.NodeId, ValueRanks.OneDimension);
+            public static readonly TypeInfo LocalizedText = new TypeInfo(BuiltInType.LocalizedText, ValueRanks.OneDimension);
+            public static readonly TypeInfo ExtensionObject = new TypeInfo(BuiltInType.ExtensionObject, ValueRanks.OneDimension);
+            public static readonly TypeInfo Variant = new TypeInfo(BuiltInType.Variant, ValueRanks.OneDimension);
+        }
 
         public static class Scalars
         {
@@ -180,6 +195,18 @@ namespace NormeTra.UaBase
         public ushort ToUInt16() => Convert.ToUInt16(Scalar("UInt16"), Inv);
         public int ToInt32() => Convert.ToInt32(Scalar("Int32"), Inv);
         public uint ToUInt32() => Convert.ToUInt32(Scalar("UInt32"), Inv);
+        /// <summary>The number of elements of an array value; -1 for a scalar or null.</summary>
+        public int ArrayLength => m_value is Array a ? a.Length : -1;
+        private T[] ToArray<T>(Func<object, T> convert)
+        {
+            if (m_value == null) return null;
+            if (m_value is T[] typed) return typed;
+            if (m_value is Array a) { var r = new T[a.Length]; for (int i = 0; i < a.Length; i++) r[i] = convert(a.GetValue(i)); return r; }
+            throw new InvalidCastException("The value is not an array.");
+        }
+        public bool[] ToBooleanArray() => ToArray(v => Convert.ToBoolean(v, Inv));
+        public uint[] ToUInt32Array() => ToArray(v => Convert.ToUInt32(v, Inv));
+        public NodeId[] ToNodeIdArray() => ToArray(v => v as NodeId ?? (v is ExpandedNodeId e ? (NodeId)e : null));
         public long ToInt64() => Convert.ToInt64(Scalar("Int64"), Inv);
         public ulong ToUInt64() => Convert.ToUInt64(Scalar("UInt64"), Inv);
         public float ToFloat() => Convert.ToSingle(Scalar("Float"), Inv);
@@ -263,6 +290,9 @@ namespace NormeTra.UaBase
         public static implicit operator Variant(DateTime v) => new Variant(v);
         public static implicit operator Variant(Guid v) => new Variant(v);
         public static implicit operator Variant(byte[] v) => new Variant(v);
+        public static implicit operator Variant(string[] v) => new Variant(v);
+        public static implicit operator Variant(NodeId[] v) => new Variant(v);
+        public static implicit operator Variant(LocalizedText[] v) => new Variant(v);
         public static implicit operator Variant(LocalizedText v) => new Variant(v);
         public static implicit operator Variant(QualifiedName v) => new Variant(v);
         public static implicit operator Variant(ExtensionObject v) => new Variant(v);
@@ -281,6 +311,15 @@ namespace NormeTra.UaBase
         public DataValue(Variant value, StatusCode statusCode, DateTime sourceTimestamp, DateTime serverTimestamp)
         { WrappedValue = value; StatusCode = statusCode; SourceTimestamp = sourceTimestamp; ServerTimestamp = serverTimestamp; }
         public DataValue(StatusCode statusCode) { StatusCode = statusCode; }
+        public DataValue(uint statusCode) : this(new StatusCode(statusCode)) { }
+
+        /// <summary>Clears the timestamps the client did not ask for.</summary>
+        public DataValue ApplyTimestampFilter(TimestampsToReturn timestampsToReturn)
+        {
+            if (timestampsToReturn != TimestampsToReturn.Source && timestampsToReturn != TimestampsToReturn.Both) { SourceTimestamp = DateTime.MinValue; SourcePicoseconds = 0; }
+            if (timestampsToReturn != TimestampsToReturn.Server && timestampsToReturn != TimestampsToReturn.Both) { ServerTimestamp = DateTime.MinValue; ServerPicoseconds = 0; }
+            return this;
+        }
 
         public Variant WrappedValue { get; set; }
         public object Value { get => WrappedValue.Value; set => WrappedValue = new Variant(value); }
@@ -291,6 +330,7 @@ namespace NormeTra.UaBase
         public ushort ServerPicoseconds { get; set; }
 
         public T GetValue<T>(T defaultValue) => StatusCode.IsBad() ? defaultValue : WrappedValue.GetValue(defaultValue);
+        public T GetValue<T>() => GetValue(default(T));
         public static bool IsGood(DataValue value) => value != null && value.StatusCode.IsGood();
         public static bool IsBad(DataValue value) => value == null || value.StatusCode.IsBad();
         public object Clone() => MemberwiseClone();
@@ -307,6 +347,9 @@ namespace NormeTra.UaBase
         public object Body { get; set; }
         public static bool IsNull(ExtensionObject value) => value == null || value.Body == null;
         public static object ToEncodeable(ExtensionObject value) => value?.Body;
+        /// <summary>The bodies of type T of the extension objects (null for a null array).</summary>
+        public static T[] GetArray<T>(IEnumerable<ExtensionObject> values) where T : class => values?.Select(v => v?.Body as T).ToArray();
+        public static T GetObject<T>(ExtensionObject value) where T : class => value?.Body as T;
         public object Clone() => new ExtensionObject(TypeId, TypeUtils.Clone(Body));
         public override string ToString() => Body?.ToString() ?? "";
     }
@@ -328,5 +371,10 @@ namespace NormeTra.UaBase
         public static implicit operator ByteString(byte[] value) => new ByteString(value);
         public static implicit operator byte[](ByteString value) => value.Value;
         public override string ToString() => Value == null ? "(null)" : BitConverter.ToString(Value).Replace("-", "");
+        /// <summary>Byte strings compare by content.</summary>
+        public static bool operator ==(ByteString a, ByteString b) => a.Value == null ? b.Value == null : b.Value != null && a.Value.AsSpan().SequenceEqual(b.Value);
+        public static bool operator !=(ByteString a, ByteString b) => !(a == b);
+        public override bool Equals(object obj) => obj is ByteString b ? this == b : obj is byte[] bytes && this == new ByteString(bytes);
+        public override int GetHashCode() => Value == null ? 0 : Value.Length == 0 ? 1 : Value.Length * 31 + Value[0];
     }
 }

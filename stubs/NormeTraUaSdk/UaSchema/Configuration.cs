@@ -6,7 +6,7 @@ using NormeTra.UaBase;
 
 namespace NormeTra.UaSchema
 {
-    public enum TraceLevel { None = 0, Error = 1, Warning = 2, SystemInfo = 3, Info = 4, InterfaceCall = 5, Data = 6, ProgramFlow = 7, All = 8 }
+    public enum TraceLevel { None = 0, Error = 1, Warning = 2, SystemInfo = 3, System = SystemInfo, Info = 4, InterfaceCall = 5, Data = 6, ProgramFlow = 7, All = 8, Constructor = 9 }
 
     public interface IConfiguration
     {
@@ -14,7 +14,7 @@ namespace NormeTra.UaSchema
         string ApplicationUri { get; }
         string ProductName { get; }
         string ProductUri { get; }
-        ApplicationType ApplicationType { get; }
+        NormeTra.UaBase.ApplicationType ApplicationType { get; }
         CertificateIdentifier ApplicationCertificate { get; }
         CertificateStoreIdentifier TrustedCertificateStore { get; }
         CertificateStoreIdentifier IssuerCertificateStore { get; }
@@ -27,13 +27,13 @@ namespace NormeTra.UaSchema
         SessionSettings SessionSettings { get; }
     }
 
-    public class ConfigurationInMemory : IConfiguration
+    public partial class ConfigurationInMemory : IConfiguration
     {
         public string ApplicationName { get; set; }
         public string ApplicationUri { get; set; }
         public string ProductName { get; set; }
         public string ProductUri { get; set; }
-        public ApplicationType ApplicationType { get; set; }
+        public NormeTra.UaBase.ApplicationType ApplicationType { get; set; }
         public CertificateIdentifier ApplicationCertificate { get; set; }
         public CertificateStoreIdentifier TrustedCertificateStore { get; set; }
         public CertificateStoreIdentifier IssuerCertificateStore { get; set; }
@@ -71,6 +71,10 @@ namespace NormeTra.UaSchema
     public class CertificateCheckSettings
     {
         public SingleCertificateCheckSettings Default { get; set; } = new SingleCertificateCheckSettings();
+        /// <summary>Settings for single certificates, by thumbprint.</summary>
+        public Dictionary<string, SingleCertificateCheckSettings> PerCertificateSettings { get; set; } = new Dictionary<string, SingleCertificateCheckSettings>(StringComparer.OrdinalIgnoreCase);
+        /// <summary>Makes the per-certificate settings ready for lookup (they are kept by thumbprint already).</summary>
+        public void BuildIndex() { }
     }
 
     public class ClientSettings { }
@@ -97,6 +101,9 @@ namespace NormeTra.UaSchema
         public ModuleTraceSettings[] ModuleSettings { get; set; }
         public string TraceFile { get; set; }
         public int MaxLogFileBackups { get; set; }
+        public uint MaxEntriesPerLog { get; set; } = 100000;
+        public bool FastTrace { get; set; }
+        public OnlineTraceConfiguration OnlineConfiguration { get; set; }
     }
 
     public class TransportSettings
