@@ -205,6 +205,42 @@ namespace NormeTra.UaServer
         private StatusCode WriteValue(RequestContext context, NodeAttributeHandle nodeHandle, DataValue value) => WriteValue(context, nodeHandle, value, null);
         private StatusCode WriteNonValue(RequestContext context, NodeAttributeHandle nodeHandle, uint attributeId, DataValue value) => WriteNonValue(context, nodeHandle, attributeId, value, null);
 
+        /// <summary>BaseModelChangeEventType: the address space changed without details of what.</summary>
+        private static readonly NodeId s_baseModelChangeEventType = new NodeId(2132u);
+
+        /// <summary>
+        /// Writes the new version of a bound collection into its NodeVersion property and reports a
+        /// GeneralModelChangeEvent for the node that owns the property, with the given verb.
+        /// </summary>
+        private void NotifyModelChange(NodeAttributeHandle nodeVersionHandle, int version, ModelChangeStructureVerbMask verb)
+        {
+            if (nodeVersionHandle == null) return;
+            var context = Server.DefaultRequestContext;
+            Write(context, nodeVersionHandle, null, new DataValue { Value = version.ToString() });
+
+            var owner = FindInMemoryNode(nodeVersionHandle.NodeId)?.References
+                .FirstOrDefault(r => r.IsInverse && r.ReferenceTypeId == ReferenceTypeIds.HasProperty)?.TargetId;
+            var affected = owner != null ? owner.ToNodeId(Server.NamespaceUris) : nodeVersionHandle.NodeId;
+            var evt = new GenericEvent(Server.FilterManager);
+            evt.Initialize(null, ObjectTypeIds.GeneralModelChangeEventType, ObjectIds.Server, "Server", EventSeverity.Low, "The address space has changed.");
+            evt.Set("Changes", new Variant(new[]
+            {
+                new ModelChangeStructureDataType { Affected = affected, AffectedType = (FindInMemoryNode(affected) as InstanceNode)?.TypeDefinitionId, Verb = (byte)verb }
+            }));
+            Server.ReportEvent(evt);
+        }
+
+        /// <summary>
+        /// Reports that a bound collection was reset: a BaseModelChangeEvent at the Server object,
+        /// which tells clients to browse again without naming the nodes that changed.
+        /// </summary>
+        private void NotifyCollectionChanged()
+        {
+            var evt = new GenericEvent(Server.FilterManager);
+            evt.Initialize(null, s_baseModelChangeEventType, ObjectIds.Server, "Server", EventSeverity.Low, "The address space has changed.");
+            Server.ReportEvent(evt);
+        }
+
         private Node FindComponent(NodeAttributeHandle nodeHandle, QualifiedName[] browsePath)
         {
             if (nodeHandle == null) throw new ArgumentNullException(nameof(nodeHandle));

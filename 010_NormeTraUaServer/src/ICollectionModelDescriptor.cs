@@ -13,6 +13,16 @@ internal interface ICollectionModelDescriptor : IObjectModelDescriptor, IModelDe
     /// The items.
     /// </value>
     System.Collections.IEnumerable Items { get; }
+
+    /// <summary>
+    /// Gets a value indicating whether items added to the collection get nodes.
+    /// </summary>
+    bool CreateNodeOnCollectionChanged { get; }
+
+    /// <summary>
+    /// Gets a value indicating whether the nodes of items removed from the collection are removed.
+    /// </summary>
+    bool RemoveNodeOnCollectionChanged { get; }
     #endregion
 
     #region Abstract Methods
