@@ -14,11 +14,15 @@ namespace NormeTra.UaBase
 
     public class GenericDataType
     {
-        public GenericDataType(QualifiedName name, ExpandedNodeId typeId, GenericDataTypeClass typeClass, BuiltInType builtInType)
+        public GenericDataType(System.Xml.XmlQualifiedName name, ExpandedNodeId typeId, GenericDataTypeClass typeClass, BuiltInType builtInType)
         { Name = name; TypeId = typeId; TypeClass = typeClass; BuiltInType = builtInType; }
-        public QualifiedName Name { get; }
-        public ExpandedNodeId TypeId { get; }
-        public ExpandedNodeId DataTypeId => TypeId;
+        /// <summary>A name given as a browse name takes the namespace URI of the type id.</summary>
+        public GenericDataType(QualifiedName name, ExpandedNodeId typeId, GenericDataTypeClass typeClass, BuiltInType builtInType)
+            : this(name == null ? null : new System.Xml.XmlQualifiedName(name.Name, typeId?.NamespaceUri ?? string.Empty), typeId, typeClass, builtInType) { }
+        /// <summary>The type's name, in the namespace of the dictionary that describes it.</summary>
+        public System.Xml.XmlQualifiedName Name { get; }
+        public ExpandedNodeId TypeId { get; set; }
+        public ExpandedNodeId DataTypeId { get => TypeId; set => TypeId = value; }
         public GenericDataTypeClass TypeClass { get; }
         public BuiltInType BuiltInType { get; }
         public override string ToString() => Name?.Name ?? TypeId?.ToString();
@@ -42,6 +46,8 @@ namespace NormeTra.UaBase
         private readonly List<GenericStructureDataTypeField> m_fields = new List<GenericStructureDataTypeField>();
 
         public GenericStructureDataType(QualifiedName name, ExpandedNodeId typeId, ExpandedNodeId binaryEncodingId)
+            : base(name, typeId, GenericDataTypeClass.Structured, BuiltInType.ExtensionObject) { BinaryEncodingId = binaryEncodingId; }
+        public GenericStructureDataType(System.Xml.XmlQualifiedName name, ExpandedNodeId typeId, ExpandedNodeId binaryEncodingId)
             : base(name, typeId, GenericDataTypeClass.Structured, BuiltInType.ExtensionObject) { BinaryEncodingId = binaryEncodingId; }
 
         public ExpandedNodeId BinaryEncodingId { get; set; }

@@ -2,7 +2,8 @@
 // RootNodeManager (routes every node operation to the node manager of the node's namespace),
 // SubscriptionManager and the server Subscription, FilterManager (event filters), AggregateManager,
 // NotifierManager, CrossReferenceManager and the ServerInternalClient (the server's calls to its
-// own address space), with the condition model base and the generic data type definitions.
+// own address space), with the condition model base, the generic data type definitions and the
+// SchemaBuilder that writes a namespace's binary and XML type dictionaries.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -963,10 +964,10 @@ namespace NormeTra.UaServer
 
         public void AddField(StructureFieldDataSettings field) => Fields.Add(field);
 
-        public void AddField(StructureField field, GenericDataTypeDefinition typeDefinition)
+        public void AddField(StructureFieldDataType field, GenericDataTypeDefinition typeDefinition)
             => Fields.Add(new StructureFieldDataSettings
             {
-                Name = field.Name, Description = field.Description, DataType = field.DataType, ValueRank = field.ValueRank, ArrayDimensions = field.ArrayDimensions?.ToArray(),
+                Name = field.Name, Description = field.Description, DataType = field.DataType, ValueRank = field.ValueRank, ArrayDimensions = field.ArrayDimensions,
                 MaxStringLength = field.MaxStringLength, IsOptional = field.IsOptional, TypeDefinition = typeDefinition
             });
     }
@@ -974,11 +975,17 @@ namespace NormeTra.UaServer
     /// <summary>A value of an enumeration or a bit of an option set.</summary>
     public class GenericEnumerationField : EnumField { }
 
-    public class GenericEnumerationDataTypeDefinition : GenericDataTypeDefinition
+    /// <summary>A type whose values are named numbers: an enumeration or an option set.</summary>
+    public class GenericNumberDescriptionDataTypeDefinition : GenericDataTypeDefinition
     {
         public List<GenericEnumerationField> Fields { get; } = new List<GenericEnumerationField>();
         public void AddField(GenericEnumerationField field) => Fields.Add(field);
+        public void AddField(EnumField field)
+            => Fields.Add(field as GenericEnumerationField ?? new GenericEnumerationField { Name = field.Name, Value = field.Value, DisplayName = field.DisplayName, Description = field.Description });
+    }
 
+    public class GenericEnumerationDataTypeDefinition : GenericNumberDescriptionDataTypeDefinition
+    {
         public bool TryGetName(long value, out string name)
         {
             name = Fields.FirstOrDefault(f => f.Value == value)?.Name;
@@ -1008,11 +1015,142 @@ namespace NormeTra.UaServer
         }
     }
 
+    /// <summary>
+    /// Builds the two type dictionaries of a namespace (Part 5, 5.3.4): the OPC binary schema and
+    /// the XML schema of the structures and enumerations added, each as the bytes of its document.
+    /// </summary>
     public class SchemaBuilder
     {
+        private const string BinarySchemaUri = "http://opcfoundation.org/BinarySchema/";
+        private const string XmlSchemaUri = "http://www.w3.org/2001/XMLSchema";
+        private readonly List<GenericDataType> m_types = new List<GenericDataType>();
+
         public SchemaBuilder(string namespaceUri, string namespaceUriForSchema) { NamespaceUri = namespaceUri; NamespaceUriForSchema = namespaceUriForSchema; }
         public string NamespaceUri { get; private set; }
         public string NamespaceUriForSchema { get; private set; }
+        /// <summary>The node holding the binary dictionary.</summary>
+        public NodeId BinaryDictionaryId { get; set; }
+        /// <summary>The node holding the XML dictionary.</summary>
+        public NodeId XmlDictionaryId { get; set; }
+
+        /// <summary>Adds a type; one of the same name replaces it.</summary>
+        public void Add(GenericDataType dataType)
+        {
+            if (dataType == null) throw new ArgumentNullException(nameof(dataType));
+            m_types.RemoveAll(t => t.Name?.Name == dataType.Name?.Name);
+            m_types.Add(dataType);
+        }
+
+        /// <summary>The schema name of a field's type: built-in types by their schema's names, types of this dictionary with tns:, others with ua:.</summary>
+        private string TypeName(GenericDataType type, bool binary)
+        {
+            if (type == null) return "ua:Variant";
+            if (type.TypeClass != GenericDataTypeClass.Simple)
+                return (type.Name?.Namespace == NamespaceUriForSchema ? "tns:" : "ua:") + type.Name?.Name;
+            switch (type.BuiltInType)
+            {
+                case BuiltInType.Boolean: return binary ? "opc:Boolean" : "xs:boolean";
+                case BuiltInType.SByte: return binary ? "opc:SByte" : "xs:byte";
+                case BuiltInType.Byte: return binary ? "opc:Byte" : "xs:unsignedByte";
+                case BuiltInType.Int16: return binary ? "opc:Int16" : "xs:short";
+                case BuiltInType.UInt16: return binary ? "opc:UInt16" : "xs:unsignedShort";
+                case BuiltInType.Int32: return binary ? "opc:Int32" : "xs:int";
+                case BuiltInType.UInt32: return binary ? "opc:UInt32" : "xs:unsignedInt";
+                case BuiltInType.Int64: return binary ? "opc:Int64" : "xs:long";
+                case BuiltInType.UInt64: return binary ? "opc:UInt64" : "xs:unsignedLong";
+                case BuiltInType.Float: return binary ? "opc:Float" : "xs:float";
+                case BuiltInType.Double: return binary ? "opc:Double" : "xs:double";
+                case BuiltInType.String: return binary ? "opc:CharArray" : "xs:string";
+                case BuiltInType.DateTime: return binary ? "opc:DateTime" : "xs:dateTime";
+                case BuiltInType.ByteString: return binary ? "opc:ByteString" : "xs:base64Binary";
+                case BuiltInType.Guid: return binary ? "opc:Guid" : "ua:Guid";
+                default: return "ua:" + type.BuiltInType;
+            }
+        }
+
+        /// <summary>The OPC binary type dictionary of the types added so far, UTF-8 encoded.</summary>
+        public byte[] GetBinaryDictionary()
+        {
+            System.Xml.Linq.XNamespace opc = BinarySchemaUri;
+            var root = new System.Xml.Linq.XElement(opc + "TypeDictionary",
+                new System.Xml.Linq.XAttribute(System.Xml.Linq.XNamespace.Xmlns + "opc", BinarySchemaUri),
+                new System.Xml.Linq.XAttribute(System.Xml.Linq.XNamespace.Xmlns + "ua", Namespaces.OpcUa),
+                new System.Xml.Linq.XAttribute(System.Xml.Linq.XNamespace.Xmlns + "tns", NamespaceUriForSchema),
+                new System.Xml.Linq.XAttribute("DefaultByteOrder", "LittleEndian"),
+                new System.Xml.Linq.XAttribute("TargetNamespace", NamespaceUriForSchema),
+                new System.Xml.Linq.XElement(opc + "Import", new System.Xml.Linq.XAttribute("Namespace", Namespaces.OpcUa)));
+            foreach (var type in m_types)
+            {
+                if (type is GenericStructureDataType s)
+                {
+                    var element = new System.Xml.Linq.XElement(opc + "StructuredType", new System.Xml.Linq.XAttribute("Name", s.Name.Name), new System.Xml.Linq.XAttribute("BaseType", "ua:ExtensionObject"));
+                    var optional = Enumerable.Range(0, s.Count).Select(i => s[i]).Where(f => f.IsOptional).ToList();
+                    foreach (var f in optional)
+                        element.Add(new System.Xml.Linq.XElement(opc + "Field", new System.Xml.Linq.XAttribute("Name", f.Name + "Specified"), new System.Xml.Linq.XAttribute("TypeName", "opc:Bit")));
+                    if (optional.Count > 0 && optional.Count % 32 != 0)
+                        element.Add(new System.Xml.Linq.XElement(opc + "Field", new System.Xml.Linq.XAttribute("Name", "Reserved1"), new System.Xml.Linq.XAttribute("TypeName", "opc:Bit"), new System.Xml.Linq.XAttribute("Length", 32 - optional.Count % 32)));
+                    for (int ii = 0; ii < s.Count; ii++)
+                    {
+                        var f = s[ii];
+                        if (f.ValueRank >= 0)
+                            element.Add(new System.Xml.Linq.XElement(opc + "Field", new System.Xml.Linq.XAttribute("Name", "NoOf" + f.Name), new System.Xml.Linq.XAttribute("TypeName", "opc:Int32")));
+                        var field = new System.Xml.Linq.XElement(opc + "Field", new System.Xml.Linq.XAttribute("Name", f.Name), new System.Xml.Linq.XAttribute("TypeName", TypeName(f.TypeDescription, true)));
+                        if (f.ValueRank >= 0) field.Add(new System.Xml.Linq.XAttribute("LengthField", "NoOf" + f.Name));
+                        if (f.IsOptional) field.Add(new System.Xml.Linq.XAttribute("SwitchField", f.Name + "Specified"));
+                        element.Add(field);
+                    }
+                    root.Add(element);
+                }
+                else if (type is GenericEnumeratedDataType e)
+                {
+                    var element = new System.Xml.Linq.XElement(opc + "EnumeratedType", new System.Xml.Linq.XAttribute("Name", e.Name.Name), new System.Xml.Linq.XAttribute("LengthInBits", 32));
+                    foreach (var entry in e)
+                        element.Add(new System.Xml.Linq.XElement(opc + "EnumeratedValue", new System.Xml.Linq.XAttribute("Name", entry.Name), new System.Xml.Linq.XAttribute("Value", entry.Value)));
+                    root.Add(element);
+                }
+            }
+            return System.Text.Encoding.UTF8.GetBytes(new System.Xml.Linq.XDocument(root).ToString());
+        }
+
+        /// <summary>The XML schema of the types added so far, UTF-8 encoded.</summary>
+        public byte[] GetXmlDictionary()
+        {
+            System.Xml.Linq.XNamespace xs = XmlSchemaUri;
+            var root = new System.Xml.Linq.XElement(xs + "schema",
+                new System.Xml.Linq.XAttribute(System.Xml.Linq.XNamespace.Xmlns + "xs", XmlSchemaUri),
+                new System.Xml.Linq.XAttribute(System.Xml.Linq.XNamespace.Xmlns + "ua", Namespaces.OpcUaXsd),
+                new System.Xml.Linq.XAttribute(System.Xml.Linq.XNamespace.Xmlns + "tns", NamespaceUriForSchema),
+                new System.Xml.Linq.XAttribute("targetNamespace", NamespaceUriForSchema),
+                new System.Xml.Linq.XAttribute("elementFormDefault", "qualified"),
+                new System.Xml.Linq.XElement(xs + "import", new System.Xml.Linq.XAttribute("namespace", Namespaces.OpcUaXsd)));
+            foreach (var type in m_types)
+            {
+                if (type is GenericStructureDataType s)
+                {
+                    var sequence = new System.Xml.Linq.XElement(xs + "sequence");
+                    for (int ii = 0; ii < s.Count; ii++)
+                    {
+                        var f = s[ii];
+                        string typeName = TypeName(f.TypeDescription, false);
+                        if (f.ValueRank >= 0) typeName = typeName.StartsWith("xs:") ? "ua:ListOf" + typeName.Substring(3, 1).ToUpperInvariant() + typeName.Substring(4) : typeName.Insert(typeName.IndexOf(':') + 1, "ListOf");
+                        var element = new System.Xml.Linq.XElement(xs + "element", new System.Xml.Linq.XAttribute("name", f.Name), new System.Xml.Linq.XAttribute("type", typeName), new System.Xml.Linq.XAttribute("minOccurs", 0));
+                        if (f.ValueRank >= 0 || typeName == "xs:string" || typeName.StartsWith("ua:") || typeName.StartsWith("tns:")) element.Add(new System.Xml.Linq.XAttribute("nillable", "true"));
+                        sequence.Add(element);
+                    }
+                    root.Add(new System.Xml.Linq.XElement(xs + "complexType", new System.Xml.Linq.XAttribute("name", s.Name.Name), sequence));
+                    root.Add(new System.Xml.Linq.XElement(xs + "element", new System.Xml.Linq.XAttribute("name", s.Name.Name), new System.Xml.Linq.XAttribute("type", "tns:" + s.Name.Name)));
+                }
+                else if (type is GenericEnumeratedDataType e)
+                {
+                    var restriction = new System.Xml.Linq.XElement(xs + "restriction", new System.Xml.Linq.XAttribute("base", "xs:string"));
+                    foreach (var entry in e)
+                        restriction.Add(new System.Xml.Linq.XElement(xs + "enumeration", new System.Xml.Linq.XAttribute("value", entry.Name + "_" + entry.Value)));
+                    root.Add(new System.Xml.Linq.XElement(xs + "simpleType", new System.Xml.Linq.XAttribute("name", e.Name.Name), restriction));
+                    root.Add(new System.Xml.Linq.XElement(xs + "element", new System.Xml.Linq.XAttribute("name", e.Name.Name), new System.Xml.Linq.XAttribute("type", "tns:" + e.Name.Name)));
+                }
+            }
+            return System.Text.Encoding.UTF8.GetBytes(new System.Xml.Linq.XDocument(root).ToString());
+        }
     }
 
     /// <summary>A browse path built up of names (with their namespace URIs where given), as model child settings name children.</summary>
@@ -1069,7 +1207,6 @@ namespace NormeTra.UaServer
         public TTransition Transition { get; private set; }
     }
 
-    public class UANodeSet { }
 
 }
 

@@ -260,7 +260,10 @@ namespace NormeTra.UaBase
             if (template == null) return;
             NamespaceUris = template.NamespaceUris; ServerUris = template.ServerUris; MaxArrayLength = template.MaxArrayLength;
             MaxStringLength = template.MaxStringLength; MaxByteStringLength = template.MaxByteStringLength; MaxMessageSize = template.MaxMessageSize;
+            Factory = template.Factory;
         }
+        /// <summary>The structures known by their encoding ids.</summary>
+        public EncodeableFactory Factory { get; set; } = new EncodeableFactory();
         public NamespaceTable NamespaceUris { get; set; } = new NamespaceTable();
         public StringTable ServerUris { get; set; } = new StringTable();
         public int MaxArrayLength { get; set; } = 65535;

@@ -67,8 +67,11 @@ namespace NormeTra.UaBase
     {
         public string Name { get; set; }
     }
-    public class EnumValueType : ICloneable
+    public class EnumValueType : ICloneable, IEncodeable
     {
+        public ExpandedNodeId TypeId => new ExpandedNodeId(7594u);
+        public ExpandedNodeId BinaryEncodingId => new ExpandedNodeId(8251u);
+        public ExpandedNodeId XmlEncodingId => new ExpandedNodeId(7616u);
         public long Value { get; set; }
         public LocalizedText DisplayName { get; set; }
         public LocalizedText Description { get; set; }
