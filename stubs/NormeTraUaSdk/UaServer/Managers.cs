@@ -1134,7 +1134,7 @@ namespace NormeTra.UaServer
                         string typeName = TypeName(f.TypeDescription, false);
                         if (f.ValueRank >= 0) typeName = typeName.StartsWith("xs:") ? "ua:ListOf" + typeName.Substring(3, 1).ToUpperInvariant() + typeName.Substring(4) : typeName.Insert(typeName.IndexOf(':') + 1, "ListOf");
                         var element = new System.Xml.Linq.XElement(xs + "element", new System.Xml.Linq.XAttribute("name", f.Name), new System.Xml.Linq.XAttribute("type", typeName), new System.Xml.Linq.XAttribute("minOccurs", 0));
-                        if (f.ValueRank >= 0 || typeName == "xs:string" || typeName.StartsWith("ua:") || typeName.StartsWith("tns:")) element.Add(new System.Xml.Linq.XAttribute("nillable", "true"));
+                        if (f.ValueRank >= 0 || typeName == "xs:string" || f.TypeDescription?.TypeClass == GenericDataTypeClass.Structured || typeName.StartsWith("ua:") && f.TypeDescription?.TypeClass != GenericDataTypeClass.Enumeration) element.Add(new System.Xml.Linq.XAttribute("nillable", "true"));
                         sequence.Add(element);
                     }
                     root.Add(new System.Xml.Linq.XElement(xs + "complexType", new System.Xml.Linq.XAttribute("name", s.Name.Name), sequence));

@@ -47,7 +47,7 @@ namespace NormeTra.UaServer
         public void Import(MessageContext context, List<Node> nodes, INodeAccessInfoFactory accessInfoFactory, IDefinitionHelper definitionHelper, out INodeAccessInfo defaultPermissions)
         {
             if (context == null) throw new ArgumentNullException(nameof(context));
-            if (nodes == null) throw new ArgumentNullException(nodes == null ? nameof(nodes) : nameof(context));
+            if (nodes == null) throw new ArgumentNullException(nameof(nodes));
             defaultPermissions = null;
 
             // Index i of the nodeset → index in the server's table.
@@ -60,7 +60,7 @@ namespace NormeTra.UaServer
             }
 
             foreach (var item in Items)
-                nodes.Add(ToNode(item, map));
+                nodes.Add(ToNode(item, map, definitionHelper));
         }
 
         private ushort MapIndex(ushort index, List<ushort> map)
@@ -99,7 +99,7 @@ namespace NormeTra.UaServer
             return string.IsNullOrWhiteSpace(text) ? null : text.Split(',').Select(s => uint.Parse(s.Trim(), CultureInfo.InvariantCulture)).ToArray();
         }
 
-        private Node ToNode(XElement e, List<ushort> map)
+        private Node ToNode(XElement e, List<ushort> map, IDefinitionHelper definitionHelper)
         {
             Node node;
             switch (e.Name.LocalName)
@@ -169,12 +169,12 @@ namespace NormeTra.UaServer
             }
 
             if (node is DataTypeNode dataType)
-                ReadDefinition(dataType, e.Element(Ns + "Definition"), map);
+                ReadDefinition(dataType, e.Element(Ns + "Definition"), map, definitionHelper);
             return node;
         }
 
         /// <summary>The Definition of a data type: an enumeration's fields (with Value) or a structure's fields.</summary>
-        private void ReadDefinition(DataTypeNode node, XElement definition, List<ushort> map)
+        private void ReadDefinition(DataTypeNode node, XElement definition, List<ushort> map, IDefinitionHelper definitionHelper)
         {
             if (definition == null) return;
             var fields = definition.Elements(Ns + "Field").ToList();
@@ -200,7 +200,7 @@ namespace NormeTra.UaServer
             {
                 DataTypeNode = node,
                 SuperTypeId = node.SuperTypeId,
-                DefinitionHelper = null,
+                DefinitionHelper = definitionHelper,
                 Type = isUnion ? StructureType.Union : hasOptional ? StructureType.StructureWithOptionalFields : StructureType.Structure
             };
             var structure = new StructureDefinition { BaseDataType = node.SuperTypeId, StructureType = settings.Type };
