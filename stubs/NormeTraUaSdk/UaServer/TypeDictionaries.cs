@@ -1,8 +1,8 @@
 // Stand-in for the OPC UA SDK's run-time data type pieces the server's type dictionaries use:
 // the generic enumerated type (GenericEnumeratedDataType), the encodeable factory of a message
 // context that maps encoding ids to generic structures, the DataEncoding of a read value
-// (EncodeableObject.ApplyDataEncoding, Part 4 7.22) and the StructureDefinitionSettings a
-// structured data type node carries.
+// (EncodeableObject.ApplyDataEncoding, Part 4 7.22), the StructureDefinitionSettings a
+// structured data type node carries and the definition settings a generic type's node is made with.
 using System;
 using System.Collections;
 using System.Collections.Generic;
