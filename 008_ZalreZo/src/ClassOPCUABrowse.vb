@@ -590,7 +590,7 @@ Public Class ClassOPCUABrowse
 
                                 If reference.NodeId.IsAbsolute = False Then ' Ignore Absolutes - (Server.ServerArray Only)
                                     ResultProgressId = 1
-                                    If Not (reference.TypeDefinition = VariableTypeIds.PropertyType) Then
+                                    If Not (reference.TypeDefinition = CType(VariableTypeIds.PropertyType, ExpandedNodeId)) Then
                                         ResultProgressId = 2
                                         If (Not (reference.NodeClass = NodeClass.Variable) And (firstPass = False)) Or (ModuleCommon.OPCUABrowseVariables = True) Then
                                             ResultProgressId = 3
@@ -613,7 +613,7 @@ Public Class ClassOPCUABrowse
 
                                             ResultProgressId = 4
                                             ' Test for Element Members of Structures - Not Singles, Doubles, Etc.
-                                            If (reference.TypeDefinition <> VariableTypeIds.BaseDataVariableType And reference.TypeDefinition <> VariableTypeIds.PropertyType) Then
+                                            If (reference.TypeDefinition <> CType(VariableTypeIds.BaseDataVariableType, ExpandedNodeId) And reference.TypeDefinition <> CType(VariableTypeIds.PropertyType, ExpandedNodeId)) Then
                                                 ResultProgressId = 5
                                                 ' Filter for Structure Members - Will not have TypeDefinition as BaseDataVariableType
 
@@ -721,11 +721,11 @@ Public Class ClassOPCUABrowse
                                     resultBuilder.Append("Error: " + ex.Message)
                                 End Try : resultBuilder.Append(CSVDelimiter)
                                 Try
-                                    If reference.TypeDefinition = ObjectTypeIds.FolderType Then
+                                    If reference.TypeDefinition = CType(ObjectTypeIds.FolderType, ExpandedNodeId) Then
                                         resultBuilder.Append("ObjectTypeIds.FolderType")
-                                    ElseIf reference.TypeDefinition = VariableTypeIds.BaseDataVariableType Then
+                                    ElseIf reference.TypeDefinition = CType(VariableTypeIds.BaseDataVariableType, ExpandedNodeId) Then
                                         resultBuilder.Append("VariableTypeIds.BaseDataVariableType")
-                                    ElseIf reference.TypeDefinition = VariableTypeIds.PropertyType Then
+                                    ElseIf reference.TypeDefinition = CType(VariableTypeIds.PropertyType, ExpandedNodeId) Then
                                         resultBuilder.Append("VariableTypeIds.PropertyType")
                                     Else
                                         resultBuilder.Append("Other")
@@ -887,7 +887,7 @@ Public Class ClassOPCUABrowse
 
                                 If reference.NodeId.IsAbsolute = False Then ' Ignore Absolutes - (Server.ServerArray Only)
                                     ResultProgressId = 1
-                                    If Not (reference.TypeDefinition = VariableTypeIds.PropertyType) Then
+                                    If Not (reference.TypeDefinition = CType(VariableTypeIds.PropertyType, ExpandedNodeId)) Then
                                         ResultProgressId = 2
                                         If (Not (reference.NodeClass = NodeClass.Variable) And (firstPass = False)) Or (ModuleCommon.OPCUABrowseVariables = True) Then
                                             ResultProgressId = 3
@@ -910,7 +910,7 @@ Public Class ClassOPCUABrowse
 
                                             ResultProgressId = 4
                                             ' Test for Element Members of Structures - Not Singles, Doubles, Etc.
-                                            If (reference.TypeDefinition <> VariableTypeIds.BaseDataVariableType And reference.TypeDefinition <> VariableTypeIds.PropertyType) Then
+                                            If (reference.TypeDefinition <> CType(VariableTypeIds.BaseDataVariableType, ExpandedNodeId) And reference.TypeDefinition <> CType(VariableTypeIds.PropertyType, ExpandedNodeId)) Then
                                                 ResultProgressId = 5
                                                 ' Filter for Structure Members - Will not have TypeDefinition as BaseDataVariableType
 
@@ -1018,9 +1018,9 @@ Public Class ClassOPCUABrowse
                                     resultBuilder.Append("Error: " + ex.Message)
                                 End Try : resultBuilder.Append(CSVDelimiter)
                                 Try
-                                    If reference.TypeDefinition = ObjectTypeIds.FolderType Then
+                                    If reference.TypeDefinition = CType(ObjectTypeIds.FolderType, ExpandedNodeId) Then
                                         resultBuilder.Append("Folder")
-                                    ElseIf reference.TypeDefinition = VariableTypeIds.PropertyType Then
+                                    ElseIf reference.TypeDefinition = CType(VariableTypeIds.PropertyType, ExpandedNodeId) Then
                                         resultBuilder.Append("Property")
                                     Else
                                         resultBuilder.Append("Other")

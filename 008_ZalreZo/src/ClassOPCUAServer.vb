@@ -85,7 +85,7 @@ Public Class ClassOPCUAServer
         Dim configuration As New ConfigurationInMemory
         configuration.ApplicationName = OEMSettings.OEM_OPC_UA_Application_Name
         configuration.ApplicationUri = OEMSettings.OEM_OPC_UA_Application_Uri
-        configuration.ApplicationType = NormeTra.UaSchema.ApplicationType.Server
+        configuration.ApplicationType = NormeTra.UaBase.ApplicationType.Server
         configuration.ProductName = "urn:SolbeTix"
 
         ' setup certificate stores

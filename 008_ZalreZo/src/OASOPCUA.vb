@@ -26,7 +26,7 @@ Public Class OASOPCUA
 			End If
 			Dim applicationConfiguration As IConfiguration = CreateConfiguration(OEM_Short_Product_Name)
 			If applicationConfiguration Is Nothing Then
-				FENREVELLogs.LogSystemErrorWithStack(0, True, "System Restart Required", "Service", "OPCUA", 1, "OPC UA Application was not created and required for connections to OPC UA Servers.", False, False, "", New Diagnostics.StackFrame(0, True))
+				FENREVELLogs.LogSystemErrorWithStack(0, True, "System Restart Required", "Service", "OPCUA", 1, "OPC UA Application was not created and required for connections to OPC UA Servers.", False, False, "", New System.Diagnostics.StackFrame(0, True))
 			Else
 				' create the application instance and assign the configuration object
 				opcua_application = New ApplicationInstanceBase()
@@ -42,7 +42,7 @@ Public Class OASOPCUA
 				opcua_application.Start()
 			End If
 		Catch ex As Exception
-			FENREVELLogs.LogSystemErrorWithStack(0, True, "System Restart Required", "Service", "OPCUA", 1, "OPC UA Application was not created and required for connections to OPC UA Servers.  Exception: " & ex.Message, False, False, "", New Diagnostics.StackFrame(0, True))
+			FENREVELLogs.LogSystemErrorWithStack(0, True, "System Restart Required", "Service", "OPCUA", 1, "OPC UA Application was not created and required for connections to OPC UA Servers.  Exception: " & ex.Message, False, False, "", New System.Diagnostics.StackFrame(0, True))
 		End Try
 	End Sub
 
@@ -157,7 +157,7 @@ Public Class OASOPCUA
 
 			Return retval
 		Catch ex As Exception
-			FENREVELLogs.LogSystemErrorWithStack(0, True, "System Restart Required", "Service", "OPCUA", 2, "Creation of OPC UA Application failed which is required for connections to OPC UA Servers.  Exception: " & ex.Message, False, False, "", New Diagnostics.StackFrame(0, True))
+			FENREVELLogs.LogSystemErrorWithStack(0, True, "System Restart Required", "Service", "OPCUA", 2, "Creation of OPC UA Application failed which is required for connections to OPC UA Servers.  Exception: " & ex.Message, False, False, "", New System.Diagnostics.StackFrame(0, True))
 			Return Nothing
 		End Try
 	End Function
@@ -183,13 +183,13 @@ Public Class OASOPCUA
 			Else
 				If Not OPCUA_Error11 Then
 					OPCUA_Error11 = True
-					FENREVELLogs.LogSystemErrorWithStack(0, True, "OPCUA", "Server", "Security", 1, "Untrusted certificate from the OPC UA server (Subject: " & e.Certificate.SubjectName & ") — the server's certificate is not in the trusted store, so the connection is refused. To trust it, add the server's certificate (or its issuing CA) to the trusted store, or enable Allow Invalid Certificate on the driver.", False, False, "", New Diagnostics.StackFrame(0, True))
+					FENREVELLogs.LogSystemErrorWithStack(0, True, "OPCUA", "Server", "Security", 1, "Untrusted certificate from the OPC UA server (Subject: " & e.Certificate.SubjectName & ") — the server's certificate is not in the trusted store, so the connection is refused. To trust it, add the server's certificate (or its issuing CA) to the trusted store, or enable Allow Invalid Certificate on the driver.", False, False, "", New System.Diagnostics.StackFrame(0, True))
 				End If
 			End If
 		Catch ex As Exception
 			If Not OPCUA_Error11 Then
 				OPCUA_Error11 = True
-				FENREVELLogs.LogSystemErrorWithStack(0, True, "OPCUA", "Server", "Security", 1, "Untrusted certificate from the OPC UA server — Exception: " & ex.Message, False, False, "", New Diagnostics.StackFrame(0, True))
+				FENREVELLogs.LogSystemErrorWithStack(0, True, "OPCUA", "Server", "Security", 1, "Untrusted certificate from the OPC UA server — Exception: " & ex.Message, False, False, "", New System.Diagnostics.StackFrame(0, True))
 			End If
 		End Try
 	End Sub
