@@ -246,7 +246,18 @@ namespace NormeTra.UaServer
     {
         public TransactionHandle(RequestContext context, TransactionType transactionType, Delegate callback, object callbackData)
         {
-            Context = context; TransactionType = transactionType; Callback = callback; CallbackData = callbackData;
+            Context = context; TransactionType = transactionType; Callback = Named(callback); CallbackData = callbackData;
+        }
+
+        // A method group passed as Delegate arrives as a System.Action; the node managers cast the
+        // callback to the *CompleteEventHandler of the same signature.
+        private static Delegate Named(Delegate callback)
+        {
+            if (callback == null || callback.GetType().Namespace != "System") return callback;
+            var parameters = callback.Method.GetParameters().Select(p => p.ParameterType);
+            var type = typeof(TransactionHandle).Assembly.GetTypes().FirstOrDefault(t => t.IsSubclassOf(typeof(MulticastDelegate)) && t.Name.EndsWith("CompleteEventHandler")
+                && t.GetMethod("Invoke").GetParameters().Select(p => p.ParameterType).SequenceEqual(parameters));
+            return type == null ? callback : Delegate.CreateDelegate(type, callback.Target, callback.Method);
         }
         public RequestContext Context { get; private set; }
         public TransactionType TransactionType { get; private set; }

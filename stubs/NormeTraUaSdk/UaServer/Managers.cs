@@ -195,6 +195,42 @@ namespace NormeTra.UaServer
         private GetHistoryEventHandleEventHandler m_historyEventHandleOverride;
         public CoreNodeManager(ServerManager server) : base(server, Namespaces.OpcUa) { }
 
+        /// <summary>Loads the few standard nodes the server's start and its node managers rest on.</summary>
+        public override void Startup()
+        {
+            base.Startup();
+            ImportUaNodeset(new System.IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(StandardNodes)));
+        }
+
+        // Root, Objects, Server with its RoleSet, and the base reference, object, variable and data types.
+        private const string StandardNodes = @"<UANodeSet xmlns=""http://opcfoundation.org/UA/2011/03/UANodeSet.xsd"">
+<UAObject NodeId=""i=84"" BrowseName=""Root""><References><Reference ReferenceType=""i=35"">i=85</Reference><Reference ReferenceType=""i=40"">i=61</Reference></References></UAObject>
+<UAObject NodeId=""i=85"" BrowseName=""Objects""><References><Reference ReferenceType=""i=35"" IsForward=""false"">i=84</Reference><Reference ReferenceType=""i=35"">i=2253</Reference><Reference ReferenceType=""i=40"">i=61</Reference></References></UAObject>
+<UAObject NodeId=""i=2253"" BrowseName=""Server""><References><Reference ReferenceType=""i=35"" IsForward=""false"">i=85</Reference><Reference ReferenceType=""i=47"">i=2268</Reference><Reference ReferenceType=""i=47"">i=11715</Reference><Reference ReferenceType=""i=47"">i=2274</Reference><Reference ReferenceType=""i=40"">i=58</Reference></References></UAObject>
+<UAObject NodeId=""i=11715"" BrowseName=""Namespaces""><References><Reference ReferenceType=""i=47"" IsForward=""false"">i=2253</Reference><Reference ReferenceType=""i=40"">i=58</Reference></References></UAObject>
+<UAObject NodeId=""i=2274"" BrowseName=""ServerDiagnostics""><References><Reference ReferenceType=""i=47"" IsForward=""false"">i=2253</Reference><Reference ReferenceType=""i=40"">i=58</Reference></References></UAObject>
+<UAObject NodeId=""i=2268"" BrowseName=""ServerCapabilities""><References><Reference ReferenceType=""i=47"" IsForward=""false"">i=2253</Reference><Reference ReferenceType=""i=47"">i=15606</Reference><Reference ReferenceType=""i=40"">i=58</Reference></References></UAObject>
+<UAObject NodeId=""i=15606"" BrowseName=""RoleSet""><References><Reference ReferenceType=""i=47"" IsForward=""false"">i=2268</Reference><Reference ReferenceType=""i=40"">i=58</Reference></References></UAObject>
+<UAReferenceType NodeId=""i=31"" BrowseName=""References"" IsAbstract=""true"" Symmetric=""true""><References><Reference ReferenceType=""i=45"">i=33</Reference><Reference ReferenceType=""i=45"">i=32</Reference></References></UAReferenceType>
+<UAReferenceType NodeId=""i=32"" BrowseName=""NonHierarchicalReferences"" IsAbstract=""true""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=31</Reference><Reference ReferenceType=""i=45"">i=40</Reference></References></UAReferenceType>
+<UAReferenceType NodeId=""i=40"" BrowseName=""HasTypeDefinition""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=32</Reference></References></UAReferenceType>
+<UAReferenceType NodeId=""i=33"" BrowseName=""HierarchicalReferences"" IsAbstract=""true""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=31</Reference><Reference ReferenceType=""i=45"">i=34</Reference><Reference ReferenceType=""i=45"">i=35</Reference></References></UAReferenceType>
+<UAReferenceType NodeId=""i=35"" BrowseName=""Organizes""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=33</Reference></References></UAReferenceType>
+<UAReferenceType NodeId=""i=34"" BrowseName=""HasChild"" IsAbstract=""true""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=33</Reference><Reference ReferenceType=""i=45"">i=44</Reference><Reference ReferenceType=""i=45"">i=45</Reference></References></UAReferenceType>
+<UAReferenceType NodeId=""i=45"" BrowseName=""HasSubtype""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=34</Reference></References></UAReferenceType>
+<UAReferenceType NodeId=""i=44"" BrowseName=""Aggregates"" IsAbstract=""true""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=34</Reference><Reference ReferenceType=""i=45"">i=46</Reference><Reference ReferenceType=""i=45"">i=47</Reference></References></UAReferenceType>
+<UAReferenceType NodeId=""i=46"" BrowseName=""HasProperty""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=44</Reference></References></UAReferenceType>
+<UAReferenceType NodeId=""i=47"" BrowseName=""HasComponent""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=44</Reference></References></UAReferenceType>
+<UAObjectType NodeId=""i=58"" BrowseName=""BaseObjectType""><References><Reference ReferenceType=""i=45"">i=61</Reference></References></UAObjectType>
+<UAObjectType NodeId=""i=61"" BrowseName=""FolderType""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=58</Reference></References></UAObjectType>
+<UAVariableType NodeId=""i=62"" BrowseName=""BaseVariableType"" IsAbstract=""true"" ValueRank=""-2""><References><Reference ReferenceType=""i=45"">i=63</Reference><Reference ReferenceType=""i=45"">i=68</Reference></References></UAVariableType>
+<UAVariableType NodeId=""i=63"" BrowseName=""BaseDataVariableType"" ValueRank=""-2""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=62</Reference></References></UAVariableType>
+<UAVariableType NodeId=""i=68"" BrowseName=""PropertyType"" ValueRank=""-2""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=62</Reference></References></UAVariableType>
+<UADataType NodeId=""i=24"" BrowseName=""BaseDataType"" IsAbstract=""true""><References><Reference ReferenceType=""i=45"">i=26</Reference></References></UADataType>
+<UADataType NodeId=""i=26"" BrowseName=""Number"" IsAbstract=""true""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=24</Reference><Reference ReferenceType=""i=45"">i=11</Reference></References></UADataType>
+<UADataType NodeId=""i=11"" BrowseName=""Double""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=26</Reference></References></UADataType>
+</UANodeSet>";
+
         /// <summary>Lets the application answer the history event handles of the server's notifiers.</summary>
         public void SetGetHistoryEventHandleOverride(GetHistoryEventHandleEventHandler handler) => m_historyEventHandleOverride = handler;
 

@@ -131,27 +131,27 @@ namespace NormeTra.UaBase
     }
 
     /// <summary>A relative path of browse names ("/1:Folder/1:Variable"), as the model layer names children.</summary>
-    public class QualifiedPath : List<QualifiedName>
+    /// <summary>A path of browse names; default(QualifiedPath) is the empty path.</summary>
+    public struct QualifiedPath : IReadOnlyList<QualifiedName>
     {
-        public static readonly QualifiedPath Empty = new QualifiedPath();
-        public QualifiedPath() { }
-        public QualifiedPath(IEnumerable<QualifiedName> names) : base(names) { }
+        private readonly QualifiedName[] m_names;
+        public static readonly QualifiedPath Empty = default(QualifiedPath);
+        public QualifiedPath(IEnumerable<QualifiedName> names) { m_names = names?.ToArray(); }
 
         public static QualifiedPath Parse(string path)
-        {
-            var result = new QualifiedPath();
-            if (string.IsNullOrEmpty(path)) return result;
-            foreach (var part in path.Split(new[] { '/', '.' }, StringSplitOptions.RemoveEmptyEntries)) result.Add(QualifiedName.Parse(part));
-            return result;
-        }
+            => string.IsNullOrEmpty(path) ? Empty : new QualifiedPath(path.Split(new[] { '/', '.' }, StringSplitOptions.RemoveEmptyEntries).Select(QualifiedName.Parse));
 
+        public int Count => m_names?.Length ?? 0;
+        public QualifiedName this[int index] => m_names[index];
+        public IEnumerator<QualifiedName> GetEnumerator() => ((IEnumerable<QualifiedName>)(m_names ?? Array.Empty<QualifiedName>())).GetEnumerator();
+        System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() => GetEnumerator();
         public int Depth => Count;
         public QualifiedPath SubPath(int start, int count) => new QualifiedPath(this.Skip(start).Take(count));
-        public bool StartsWith(QualifiedPath prefix) => prefix != null && prefix.Count <= Count && this.Take(prefix.Count).SequenceEqual(prefix);
-        public static QualifiedPath operator +(QualifiedPath a, QualifiedPath b) => new QualifiedPath((a ?? Empty).Concat(b ?? Empty));
-        public static bool operator ==(QualifiedPath a, QualifiedPath b) => ReferenceEquals(a, b) || (!ReferenceEquals(a, null) && a.Equals(b));
+        public bool StartsWith(QualifiedPath prefix) => prefix.Count <= Count && this.Take(prefix.Count).SequenceEqual(prefix);
+        public static QualifiedPath operator +(QualifiedPath a, QualifiedPath b) => new QualifiedPath(a.Concat(b));
+        public static bool operator ==(QualifiedPath a, QualifiedPath b) => a.Equals(b);
         public static bool operator !=(QualifiedPath a, QualifiedPath b) => !(a == b);
-        public QualifiedPath Append(QualifiedName name) { var p = new QualifiedPath(this) { name }; return p; }
+        public QualifiedPath Append(QualifiedName name) => new QualifiedPath(this.Append<QualifiedName>(name));
         public override string ToString() => Count == 0 ? "" : "/" + string.Join("/", this);
         public override bool Equals(object obj) => obj is QualifiedPath p && p.Count == Count && ToString() == p.ToString();
         public override int GetHashCode() => ToString().GetHashCode();

@@ -329,6 +329,7 @@ namespace NormeTra.UaServer
         public ServerStatusModel(ServerStatusModel template, DummyArgument dummy = null) : base(template)
         {
             if (template != null) { StartTime = template.StartTime; CurrentTime = template.CurrentTime; State = template.State; BuildInfo = template.BuildInfo; SecondsTillShutdown = template.SecondsTillShutdown; ShutdownReason = template.ShutdownReason; }
+            if (BuildInfo == null) BuildInfo = new BuildInfo();
         }
     }
     [UaTypeDefinition(NodeId = 2150, NamespaceUri = Namespaces.OpcUa)]

@@ -1,0 +1,72 @@
+using System;
+using System.Collections.Generic;
+using NormeTra.UaBase;
+using NormeTra.UaClient;
+using NormeTra.UaSchema;
+using Xunit;
+
+namespace NormeTra.UaServer.Tests
+{
+    public class ServerReadTests
+    {
+        /// <summary>The engine's way: a ServerManager that adds its namespace's node manager once the root node manager has started.</summary>
+        private sealed class PlantServer : ServerManager
+        {
+            public BaseNodeManager Plant;
+            public ushort Namespace;
+
+            protected override void OnRootNodeManagerStarted(RootNodeManager nodeManager)
+            {
+                Plant = new BaseNodeManager(this);
+                Namespace = Plant.AddNamespaceUri("urn:test:plant");
+            }
+        }
+
+        [Fact]
+        public void AVariableAddedByTheNodeManagerReadsBackThroughASession()
+        {
+            const string url = "opc.tcp://localhost:48411";
+            var server = new PlantServer();
+            var application = new ApplicationInstanceBase();
+            var configuration = new ConfigurationInMemory { ApplicationName = "Plant Server", ApplicationUri = "urn:test:plantserver", ProductName = "Plant", ApplicationType = ApplicationType.Server };
+            configuration.BaseAddresses = new ListOfBaseAddresses { url };
+            configuration.SecurityProfiles = new ListOfSecurityProfiles { new SecurityProfile { ProfileUri = SecurityPolicyUris.None, Enabled = true } };
+            configuration.ServerSettings = new NormeTra.UaSchema.ServerSettings { ProductName = "Plant", UserIdentity = new UserIdentitySettings { EnableAnonymous = true } };
+            application.SetApplicationSettings(configuration);
+            application.Start(server, null, server, false);
+            try
+            {
+                var level = new NodeId("Tank.Level", server.Namespace);
+                var variable = server.Plant.CreateVariable(server.DefaultRequestContext, new CreateVariableSettings
+                {
+                    ParentNodeId = ObjectIds.ObjectsFolder,
+                    ReferenceTypeId = ReferenceTypeIds.Organizes,
+                    RequestedNodeId = level,
+                    BrowseName = new QualifiedName("Tank.Level", server.Namespace),
+                    TypeDefinitionId = VariableTypeIds.BaseDataVariableType,
+                    DataType = DataTypeIds.Double,
+                    ValueRank = ValueRanks.Scalar,
+                    Value = new Variant(12.5)
+                });
+                Assert.Equal(level, variable.NodeId);
+
+                var client = new ApplicationInstanceBase();
+                client.SetApplicationSettings(new ConfigurationInMemory { ApplicationName = "Engine", ApplicationUri = "urn:test:engine", ProductName = "Engine", ApplicationType = ApplicationType.Client });
+                client.Start();
+                using (var session = new NormeTra.UaClient.Session(client))
+                {
+                    session.Connect(url, SecuritySelection.None);
+                    var results = ServiceClient.Read(session, new List<ReadValueId> { new ReadValueId { NodeId = level, AttributeId = Attributes.Value } },
+                        0, TimestampsToReturn.Both, new RequestSettings { OperationTimeout = 10000 });
+                    Assert.True(StatusCode.IsGood(results[0].StatusCode));
+                    Assert.Equal(12.5, results[0].WrappedValue.ToDouble());
+                    session.Disconnect();
+                }
+            }
+            finally
+            {
+                server.Stop();
+            }
+        }
+    }
+}
