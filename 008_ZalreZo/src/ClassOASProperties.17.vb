@@ -1056,6 +1056,14 @@ Partial Public Class ClassOASProperties
         V1_0
     End Enum
 
+    ''' <summary>
+    ''' Kind of a driver-interface write item (element 6 of an OPC UA write item): Write sends
+    ''' the value to the device; ClassDriverInterfaceOPCUA skips any other kind.
+    ''' </summary>
+    Public Enum DriverWriteType
+        Write
+    End Enum
+
     Public Enum oBIXWriteMethods
         Auto
         WritePoint

@@ -25,7 +25,7 @@ Partial Public Class ClassRecipe
     Public RecipeConn_RecoverySecs As Integer       'Store the Group Recovery time 
     Public RecipeConn_LastExecutionDateTime As DateTime
     Public RecipeConn_ConnectionState As ConnectionStateTypes = ConnectionStateTypes.Closed
-    Public RecipeConnection As ClassDBConnection
+    Friend RecipeConnection As ClassRecipeConn
     Public RecipeConnInstanceGUID As String
 
     Private m_colTags As New Dictionary(Of String, Object)

@@ -16,7 +16,11 @@ Public Class OneClickABCore
         ' Only when both networknode and ldc are blank does the call stay local. Setting either
         ' one sends the request through GetLDCData.
         If String.IsNullOrWhiteSpace(networknode) And String.IsNullOrWhiteSpace(ldc) Then
+#If TARGET_OS_WINDOWS = 1 Then
             result = OASAB.SecureABBrowse(session.Username, session.CryptPassword, browsedevice, False, False)
+#Else
+            result = New Object() {"Error", "AB browsing is available on Windows only."}
+#End If
         Else
             Dim params As Object() = {1, session.Username, session.CryptPassword, browsedevice}
 
@@ -65,7 +69,11 @@ Public Class OneClickABCore
         Dim browsedevice As Object() = ({1, drivername, True, program})
         Dim result As Object()
         If String.IsNullOrWhiteSpace(networknode) And String.IsNullOrWhiteSpace(ldc) Then
+#If TARGET_OS_WINDOWS = 1 Then
             result = OASAB.SecureABBrowse(session.Username, session.CryptPassword, browsedevice, False, False)
+#Else
+            result = New Object() {"Error", "AB browsing is available on Windows only."}
+#End If
         Else
             Dim params As Object() = {1, session.Username, session.CryptPassword, browsedevice}
             result = RESTServiceModule.GetLDCData("ABBrowse", params, networknode, ldc)
