@@ -10,12 +10,13 @@ Partial Class ClassParameter
     ''' index and guid), so those elements are carried on the item as well as on the payload.
     ''' The payload carries 0 driver type name, 11 UseGuid, 12 OPC UA write data, 13 quality
     ''' delegate, 14 to 16 write-tags result, 17 and 18 the disabled-update delegate and its value,
-    ''' plus the driver's own fields. Only Modbus payloads are built; writes to other driver types
-    ''' are logged and not queued.
+    ''' plus the driver's own fields. Only Modbus and MQTT payloads are built; writes to other
+    ''' driver types are logged and not queued.
     ''' </summary>
+    ''' <param name="Quality">False when there is no value to write (Value is Nothing).</param>
     ''' <param name="InitialWrite">True when the value is written to a Modbus slave's memory at
     ''' start or from the retain file rather than by a client; such a write owes no completion.</param>
-    Friend Sub WriteDriverInterfaceValue(ByVal Value As Object, ByVal TimeStamp As Date, ByVal WriteFlag As Boolean, ByVal LockDriverInterfaceWriteQueue As Boolean, ByVal UseGuid As Boolean, ByVal OPCUAWriteData As ClassOPCUAWriteData, ByVal UseWriteTagsResult As Boolean, ByVal writeTagsIndex As Integer, ByVal writeTagsGuid As String, ByVal InitialWrite As Boolean)
+    Friend Sub WriteDriverInterfaceValue(ByVal Value As Object, ByVal TimeStamp As Date, ByVal Quality As Boolean, ByVal LockDriverInterfaceWriteQueue As Boolean, ByVal UseGuid As Boolean, ByVal OPCUAWriteData As ClassOPCUAWriteData, ByVal UseWriteTagsResult As Boolean, ByVal writeTagsIndex As Integer, ByVal writeTagsGuid As String, ByVal InitialWrite As Boolean)
         Try
             Dim DriverTypeName As String = ""
             If DriverInterfaceManager.Instance.m_DriverInterfaces.ContainsKey(m_DriverInterface) Then
@@ -35,6 +36,14 @@ Partial Class ClassParameter
 
             If DriverTypeName = DriverTypes.Modbus.ToString Then
                 FillModbusWritePayload(Payload, Value)
+            ElseIf DriverTypeName = DriverTypes.MQTT.ToString Then
+                ' Read by ClassMQTTChannel_45.PublishRow.
+                Payload(2) = MQTTTopic
+                Payload(4) = MQTTIncludeTimeStamp
+                Payload(5) = MQTTIncludeQuality
+                Payload(6) = Value
+                Payload(7) = TimeStamp
+                Payload(8) = Quality
             Else
                 If m_LogErrors Then LogError("ClassParameter: WriteDriverInterfaceValue: Tag: " & m_FullTagPathWithParameter & " Driver Interface " & m_DriverInterface & " (" & DriverTypeName & "): writes to this driver type are not queued.")
                 Exit Sub
