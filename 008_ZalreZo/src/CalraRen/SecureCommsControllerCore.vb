@@ -727,7 +727,7 @@ Public Class SecureCommsControllerCore
         Dim flipValues As Object() = New Object() {True, True, True, True, True}
         ' The affected counts above must be taken before this call. Once plaintext closes, those
         ' connections are gone and would count as 0.
-        Dim r As String() = OASOptions.SecureSetOptions(session.Username, session.CryptPassword, flipKeys, flipValues, OptionsForm.ACTIONS.DO_UPDATE_OPTIONS, False)
+        Dim r As String() = OASOptions.SecureSetOptions(session.Username, session.CryptPassword, flipKeys, flipValues, 2, False)
         ' Only a first element equal to "Error" aborts. A null or empty result is treated as
         ' success.
         If r IsNot Nothing AndAlso r.Length > 0 AndAlso String.Equals(r(0), "Error", StringComparison.OrdinalIgnoreCase) Then
@@ -784,7 +784,7 @@ Public Class SecureCommsControllerCore
         ' it.
         Dim flipKeys As String() = New String() {"RequireSecureBinary", "RequireSecureMCP", "RequireSecureREST"}
         Dim flipValues As Object() = New Object() {False, False, False}
-        Dim r As String() = OASOptions.SecureSetOptions(session.Username, session.CryptPassword, flipKeys, flipValues, OptionsForm.ACTIONS.DO_UPDATE_OPTIONS, False)
+        Dim r As String() = OASOptions.SecureSetOptions(session.Username, session.CryptPassword, flipKeys, flipValues, 2, False)
         If r IsNot Nothing AndAlso r.Length > 0 AndAlso String.Equals(r(0), "Error", StringComparison.OrdinalIgnoreCase) Then
             Return New ObjectResult(New With {.status = "Error", .message = "Could not re-open plaintext: " & If(r.Length > 1, r(1), "")}) With {.StatusCode = 500}
         End If
