@@ -104,12 +104,13 @@ Namespace Lextm.SharpSnmpLib.Security
         End Function
     End Class
 
-    Public NotInheritable Class MD5AuthenticationProvider
+    ''' <summary>The USM HMAC authentication providers: each names its hash and digest length.</summary>
+    Public MustInherit Class UsmAuthenticationProvider
         Implements IAuthenticationProvider
         Private ReadOnly m_Auth As UsmAuth
 
-        Public Sub New(phrase As OctetString)
-            m_Auth = New UsmAuth(HashAlgorithmName.MD5, 12, phrase)
+        Friend Sub New(hash As HashAlgorithmName, digestLength As Integer, phrase As OctetString)
+            m_Auth = New UsmAuth(hash, digestLength, phrase)
         End Sub
         Public ReadOnly Property CleanDigest As OctetString Implements IAuthenticationProvider.CleanDigest
             Get
@@ -122,86 +123,41 @@ Namespace Lextm.SharpSnmpLib.Security
         Public Function ComputeHash(message As Byte(), engineId As Byte()) As Byte() Implements IAuthenticationProvider.ComputeHash
             Return m_Auth.ComputeHash(message, engineId)
         End Function
+    End Class
+
+    Public NotInheritable Class MD5AuthenticationProvider
+        Inherits UsmAuthenticationProvider
+        Public Sub New(phrase As OctetString)
+            MyBase.New(HashAlgorithmName.MD5, 12, phrase)
+        End Sub
     End Class
 
     Public NotInheritable Class SHA1AuthenticationProvider
-        Implements IAuthenticationProvider
-        Private ReadOnly m_Auth As UsmAuth
-
+        Inherits UsmAuthenticationProvider
         Public Sub New(phrase As OctetString)
-            m_Auth = New UsmAuth(HashAlgorithmName.SHA1, 12, phrase)
+            MyBase.New(HashAlgorithmName.SHA1, 12, phrase)
         End Sub
-        Public ReadOnly Property CleanDigest As OctetString Implements IAuthenticationProvider.CleanDigest
-            Get
-                Return m_Auth.CleanDigest
-            End Get
-        End Property
-        Public Function PasswordToKey(password As Byte(), engineId As Byte()) As Byte() Implements IAuthenticationProvider.PasswordToKey
-            Return m_Auth.PasswordToKey(password, engineId)
-        End Function
-        Public Function ComputeHash(message As Byte(), engineId As Byte()) As Byte() Implements IAuthenticationProvider.ComputeHash
-            Return m_Auth.ComputeHash(message, engineId)
-        End Function
     End Class
 
     Public NotInheritable Class SHA256AuthenticationProvider
-        Implements IAuthenticationProvider
-        Private ReadOnly m_Auth As UsmAuth
-
+        Inherits UsmAuthenticationProvider
         Public Sub New(phrase As OctetString)
-            m_Auth = New UsmAuth(HashAlgorithmName.SHA256, 24, phrase)
+            MyBase.New(HashAlgorithmName.SHA256, 24, phrase)
         End Sub
-        Public ReadOnly Property CleanDigest As OctetString Implements IAuthenticationProvider.CleanDigest
-            Get
-                Return m_Auth.CleanDigest
-            End Get
-        End Property
-        Public Function PasswordToKey(password As Byte(), engineId As Byte()) As Byte() Implements IAuthenticationProvider.PasswordToKey
-            Return m_Auth.PasswordToKey(password, engineId)
-        End Function
-        Public Function ComputeHash(message As Byte(), engineId As Byte()) As Byte() Implements IAuthenticationProvider.ComputeHash
-            Return m_Auth.ComputeHash(message, engineId)
-        End Function
     End Class
 
     Public NotInheritable Class SHA384AuthenticationProvider
-        Implements IAuthenticationProvider
-        Private ReadOnly m_Auth As UsmAuth
-
+        Inherits UsmAuthenticationProvider
         Public Sub New(phrase As OctetString)
-            m_Auth = New UsmAuth(HashAlgorithmName.SHA384, 32, phrase)
+            MyBase.New(HashAlgorithmName.SHA384, 32, phrase)
         End Sub
-        Public ReadOnly Property CleanDigest As OctetString Implements IAuthenticationProvider.CleanDigest
-            Get
-                Return m_Auth.CleanDigest
-            End Get
-        End Property
-        Public Function PasswordToKey(password As Byte(), engineId As Byte()) As Byte() Implements IAuthenticationProvider.PasswordToKey
-            Return m_Auth.PasswordToKey(password, engineId)
-        End Function
-        Public Function ComputeHash(message As Byte(), engineId As Byte()) As Byte() Implements IAuthenticationProvider.ComputeHash
-            Return m_Auth.ComputeHash(message, engineId)
-        End Function
     End Class
 
     Public NotInheritable Class SHA512AuthenticationProvider
-        Implements IAuthenticationProvider
-        Private ReadOnly m_Auth As UsmAuth
-
+        Inherits UsmAuthenticationProvider
         Public Sub New(phrase As OctetString)
-            m_Auth = New UsmAuth(HashAlgorithmName.SHA512, 48, phrase)
+            MyBase.New(HashAlgorithmName.SHA512, 48, phrase)
         End Sub
-        Public ReadOnly Property CleanDigest As OctetString Implements IAuthenticationProvider.CleanDigest
-            Get
-                Return m_Auth.CleanDigest
-            End Get
-        End Property
-        Public Function PasswordToKey(password As Byte(), engineId As Byte()) As Byte() Implements IAuthenticationProvider.PasswordToKey
-            Return m_Auth.PasswordToKey(password, engineId)
-        End Function
-        Public Function ComputeHash(message As Byte(), engineId As Byte()) As Byte() Implements IAuthenticationProvider.ComputeHash
-            Return m_Auth.ComputeHash(message, engineId)
-        End Function
     End Class
 
     ''' <summary>No privacy: the scoped PDU goes in clear.</summary>
