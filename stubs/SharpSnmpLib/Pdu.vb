@@ -18,7 +18,7 @@ Namespace Lextm.SharpSnmpLib
     End Interface
 
     ''' <summary>Every PDU but the v1 trap: request-id, two integers, variable bindings.</summary>
-    Friend NotInheritable Class GenericPdu
+    Public Class GenericPdu
         Implements ISnmpPdu
 
         Friend Sub New(type As SnmpType, requestId As Integer, field2 As Integer, field3 As Integer, variables As IList(Of Variable))
@@ -48,79 +48,19 @@ Namespace Lextm.SharpSnmpLib
     End Class
 
     Public NotInheritable Class ResponsePdu
-        Implements ISnmpPdu
-        Private ReadOnly m_Core As GenericPdu
+        Inherits GenericPdu
 
         Public Sub New(requestId As Integer, errorStatus As ErrorCode, errorIndex As Integer, variables As IList(Of Variable))
-            m_Core = New GenericPdu(SnmpType.ResponsePdu, requestId, errorStatus, errorIndex, variables)
+            MyBase.New(SnmpType.ResponsePdu, requestId, errorStatus, errorIndex, variables)
         End Sub
-
-        Public ReadOnly Property TypeCode As SnmpType Implements ISnmpPdu.TypeCode
-            Get
-                Return m_Core.TypeCode
-            End Get
-        End Property
-        Public ReadOnly Property RequestId As Integer32 Implements ISnmpPdu.RequestId
-            Get
-                Return m_Core.RequestId
-            End Get
-        End Property
-        Public ReadOnly Property ErrorStatus As Integer32 Implements ISnmpPdu.ErrorStatus
-            Get
-                Return m_Core.ErrorStatus
-            End Get
-        End Property
-        Public ReadOnly Property ErrorIndex As Integer32 Implements ISnmpPdu.ErrorIndex
-            Get
-                Return m_Core.ErrorIndex
-            End Get
-        End Property
-        Public ReadOnly Property Variables As IList(Of Variable) Implements ISnmpPdu.Variables
-            Get
-                Return m_Core.Variables
-            End Get
-        End Property
-        Public Function ToBytes() As Byte() Implements ISnmpPdu.ToBytes
-            Return m_Core.ToBytes()
-        End Function
     End Class
 
     Public NotInheritable Class ReportPdu
-        Implements ISnmpPdu
-        Private ReadOnly m_Core As GenericPdu
+        Inherits GenericPdu
 
         Public Sub New(requestId As Integer, errorStatus As ErrorCode, errorIndex As Integer, variables As IList(Of Variable))
-            m_Core = New GenericPdu(SnmpType.ReportPdu, requestId, errorStatus, errorIndex, variables)
+            MyBase.New(SnmpType.ReportPdu, requestId, errorStatus, errorIndex, variables)
         End Sub
-
-        Public ReadOnly Property TypeCode As SnmpType Implements ISnmpPdu.TypeCode
-            Get
-                Return m_Core.TypeCode
-            End Get
-        End Property
-        Public ReadOnly Property RequestId As Integer32 Implements ISnmpPdu.RequestId
-            Get
-                Return m_Core.RequestId
-            End Get
-        End Property
-        Public ReadOnly Property ErrorStatus As Integer32 Implements ISnmpPdu.ErrorStatus
-            Get
-                Return m_Core.ErrorStatus
-            End Get
-        End Property
-        Public ReadOnly Property ErrorIndex As Integer32 Implements ISnmpPdu.ErrorIndex
-            Get
-                Return m_Core.ErrorIndex
-            End Get
-        End Property
-        Public ReadOnly Property Variables As IList(Of Variable) Implements ISnmpPdu.Variables
-            Get
-                Return m_Core.Variables
-            End Get
-        End Property
-        Public Function ToBytes() As Byte() Implements ISnmpPdu.ToBytes
-            Return m_Core.ToBytes()
-        End Function
     End Class
 
     ''' <summary>The SNMPv1 Trap-PDU: enterprise, agent-addr, generic-trap, specific-trap,
