@@ -24,7 +24,7 @@ Friend Class OASSNMP
 
     Friend Const DefaultMaxResults As Integer = 2000
     Friend Const MaxMaxResults As Integer = 20000
-    Private Const WalkBudgetSeconds As Integer = 60
+    Friend Const WalkBudgetSeconds As Integer = 60
 
     ''' <summary>Secure wrapper. Returns Object() {Result, Flat rows, Flat object data, Truncated, Message}.</summary>
     Friend Shared Function SecureSNMPBrowse(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal Values() As Object, ByVal CallDirectly As Boolean, ByVal UseProtobuf As Boolean) As Object

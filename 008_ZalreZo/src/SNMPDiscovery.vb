@@ -46,6 +46,108 @@ Friend Class SNMPDiscovery
         End Try
     End Function
 
+    ''' <summary>
+    ''' Secure wrapper. Values(0)=action, (1)=driver name. Walks the driver's agent from
+    ''' 1.3.6.1 (MIB-2 and the enterprise objects) and plans one tag per value found. Returns
+    ''' Object() {Result, flat planned tags, message}, or {"Error", text}.
+    ''' </summary>
+    Friend Shared Function SecureSNMPTagPlan(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal Values() As Object, ByVal CallDirectly As Boolean, ByVal UseProtobuf As Boolean) As Object
+        Try
+            Dim tempstring As String = ""
+            If OASUsers.ValidUserID(SecUserName, SecPasswordEncrypted, "BrowseOPCServers", tempstring, False) = False Then
+                Return New Object() {"Error", "Invalid Security Access for browsing SNMP agents" & vbCrLf & vbCrLf & tempstring}
+            End If
+            Return localSNMPTagPlan(Text(Values, 1))
+        Catch ex As Exception
+            If OASLogs.m_LogErrors Then OASLogs.LogError("SNMPDiscovery: SecureSNMPTagPlan: Main Exception: " & ex.Message)
+            Return New Object() {"Error", "Error planning SNMP tags"}
+        End Try
+    End Function
+
+    ' Wire shape of one planned tag: Path, Oid, SnmpType, DataType, WriteType, Description,
+    ' Units, Category, Value, Access.
+    Friend Const PlannedTagFields As Integer = 10
+    Private Const TagPlanRoot As String = "1.3.6.1"
+
+    Private Shared Function localSNMPTagPlan(ByVal driverName As String) As Object()
+        Dim ps As DriverPropertySet = Nothing
+        Dim perr As String = OASSNMP.DriverSettings(driverName, ps)
+        If perr <> "" Then Return New Object() {"Error", perr}
+        Dim client As SNMPAgentClient
+        Try
+            client = OASSNMP.ClientFor(ps)
+        Catch ex As Exception
+            Return New Object() {"Error", "Cannot use the driver's agent settings: " & ex.Message}
+        End Try
+
+        Dim found As New List(Of Variable)()
+        Dim message As String = ""
+        Dim truncated As Boolean = False
+        Dim walkErr As String = OASSNMP.WalkSubtree(client, New ObjectIdentifier(TagPlanRoot), OASSNMP.DefaultMaxResults, ps.SNMP_MaxRepetitions, OASSNMP.WalkBudgetSeconds, found, message, truncated)
+        If walkErr <> "" Then Return New Object() {"Error", walkErr}
+
+        Dim flat As New List(Of String)(found.Count * PlannedTagFields)
+        For Each v As Variable In found
+            Dim row As String() = PlanTag(v.Id.ToString(), v.Data)
+            If row IsNot Nothing Then flat.AddRange(row)
+        Next
+        Dim count As Integer = flat.Count \ PlannedTagFields
+        message = (count.ToString(CultureInfo.InvariantCulture) & " tag" & If(count = 1, "", "s") & " planned. " & message).Trim()
+        If SNMPMibDictionary.LoadError <> "" Then message = message & " " & SNMPMibDictionary.LoadError
+        Return New Object() {"Success", flat.ToArray(), message}
+    End Function
+
+    ''' <summary>
+    ''' One planned tag for a walked value; Nothing for an exception value. The path is the
+    ''' object's MIB name, with the instance (dots as "_") as the tag under it for a table cell;
+    ''' the category is its MIB module. An OID no MIB object covers gets its dotted number.
+    ''' </summary>
+    Friend Shared Function PlanTag(ByVal oid As String, ByVal data As ISnmpData) As String()
+        Select Case data.TypeCode
+            Case SnmpType.NoSuchObject, SnmpType.NoSuchInstance, SnmpType.EndOfMibView, SnmpType.Null
+                Return Nothing
+        End Select
+        Dim instance As String = ""
+        Dim entry As SNMPMibDictionary.Entry = SNMPMibDictionary.Resolve(oid, instance)
+        ' Only a scalar or column entry describes the value itself; a node above it only names it.
+        Dim obj As SNMPMibDictionary.Entry = If(entry IsNot Nothing AndAlso (entry.Kind = "scalar" OrElse entry.Kind = "column"), entry, Nothing)
+        Dim path As String
+        If entry Is Nothing OrElse entry.Name = "" Then
+            path = oid.Replace("."c, "_"c)
+        ElseIf instance = "" OrElse (instance = "0" AndAlso obj IsNot Nothing AndAlso obj.Kind = "scalar") Then
+            path = entry.Name
+        Else
+            path = entry.Name & "." & instance.Replace("."c, "_"c)
+        End If
+        Return New String() {
+            path,
+            oid,
+            data.TypeCode.ToString(),
+            TagDataType(data.TypeCode).ToString().Replace("_x_", " "),
+            TagWriteType(data.TypeCode).ToString(),
+            If(obj Is Nothing, "", obj.Description),
+            If(obj Is Nothing, "", obj.Units),
+            If(entry Is Nothing, "", entry.ModuleName),
+            OASSNMP.FormatValue(data, entry),
+            If(obj Is Nothing, "", obj.Access)}
+    End Function
+
+    ''' <summary>The tag data type that holds what ClassSNMPChannel.ToOASValue reads for the type.</summary>
+    Friend Shared Function TagDataType(ByVal code As SnmpType) As ClassOASProperties.DataType
+        Select Case code
+            Case SnmpType.Integer32 : Return ClassOASProperties.DataType.Integer
+            Case SnmpType.Counter32, SnmpType.Gauge32, SnmpType.TimeTicks : Return ClassOASProperties.DataType.Long_x_Integer
+            Case SnmpType.Counter64 : Return ClassOASProperties.DataType.Unsigned_x_Long_x_Integer
+            Case Else : Return ClassOASProperties.DataType.String
+        End Select
+    End Function
+
+    ''' <summary>The SNMP write type of the same name as the type; Auto for one it has no member for.</summary>
+    Friend Shared Function TagWriteType(ByVal code As SnmpType) As ClassOASProperties.SNMPValueTypes
+        If code = SnmpType.IPAddress Then Return ClassOASProperties.SNMPValueTypes.IpAddress
+        Return OASSNMP.ParseEnum(code.ToString(), ClassOASProperties.SNMPValueTypes.Auto)
+    End Function
+
     Private Shared Function Text(ByVal Values() As Object, ByVal index As Integer) As String
         If Values Is Nothing OrElse Values.Length <= index OrElse Values(index) Is Nothing Then Return ""
         Return CStr(Values(index)).Trim()
