@@ -46,7 +46,7 @@ Friend Class DashUpdateQueue
                     Try
                         ' The update runs inside the lock, so Add calls wait until the current job
                         ' finishes.
-                        j.result = DashboardControllerCore.UpdateDashboard(j.session, j.data, j.action)
+                        j.result = DashboardControllerCore.UpdateDashboard(j.session, j.data, j.action).Result
                     Catch ex As Exception
                         j.result = New ObjectResult(ex)
                         ThreadPool.UnsafeQueueUserWorkItem(AddressOf ProcessJobs, Nothing)
