@@ -3144,6 +3144,9 @@ Friend Class OASRuntime
                 ' same pass sets it back to True, so it is cleared again before the start runs.
                 m_Stopped = False
                 StartActualRuntime()
+                ' The start stamps the clock read after this pass's time; the checks below compare
+                ' with this pass's time, so the stamps take it.
+                m_TimeRuntimeStarted = currentUTCTime : m_LastTimeDevloperLicenseChecked = currentUTCTime
             End If
         End If
 
