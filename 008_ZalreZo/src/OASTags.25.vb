@@ -108,8 +108,8 @@ Partial Friend Class OASTags
             End If
 
             If ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/") Then
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-                ConfigurationFilePath = configFilesDir & ConfigurationFilePath
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+                ConfigurationFilePath = configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
 
             If ConfigurationFilePath.StartsWith("\") Then
@@ -322,11 +322,11 @@ Partial Friend Class OASTags
             End If
 
             If ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/") Then
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-                ConfigurationFilePath = configFilesDir & ConfigurationFilePath
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+                ConfigurationFilePath = configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
 
-            If ConfigurationFilePath.LastIndexOf(System.IO.Path.DirectorySeparatorChar) < 0 Then
+            If ConfigurationFilePath.LastIndexOf(System.IO.Path.DirectorySeparatorChar) < 0 AndAlso Not ConfigurationFilePath.StartsWith("\") Then
                 ConfigurationFilePath = configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
 
