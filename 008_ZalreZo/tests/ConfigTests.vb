@@ -152,6 +152,12 @@ Public Class ConfigTests
                        For Each form In {"cfgpath", "ConfigFiles\cfgpath", "ConfigFiles/cfgpath.Tags", "\cfgbase"}
                            Assert.Equal(form & ": Success", form & ": " & String.Join("|", OASTags.SecureLoadConfiguration("", "", form, True, True)))
                        Next
+                       ' The shipped default file, by the path the engine loads at start.
+                       Directory.CreateDirectory(dir & "DemoFiles")
+                       File.Copy(Path.Combine(AppContext.BaseDirectory, "DemoFiles", "DemoTags.Tags"), Path.Combine(dir, "DemoFiles", "DemoTags.Tags"))
+                       Assert.Equal("Success", OASTags.SecureLoadConfiguration("", "", OASTags.m_TagConfigurationFilePath, True, True)(0))
+                       Assert.Equal(42.0, CDbl(TagValue("Static")))
+                       Assert.Equal(ClassParameter.ParameterSourceType.Simulation, CType(OASTags.m_Tags("Ramp"), ClassTag).Value.ParameterSource)
                        Assert.Equal("Cannot Load Tag Configuration, File Name is Blank", OASTags.SecureLoadConfiguration("", "", "", True, True)(1))
                        Assert.Equal("Cannot Save Tag Configuration, File Name is not specified", OASTags.SecureSaveConfiguration("", "", "ConfigFiles", False, True)(1))
                        WithSecurity(True, Sub() Assert.Equal("Success", OASTags.SecureSaveConfiguration("cfgadmin", "", "ConfigFiles\cfgsaved.Tags", False, True)(0)))
