@@ -11,12 +11,13 @@ Public Class ConfigTests
 
     ' The shared lists and containers that OASProcess.Init makes before it loads any configuration.
     Private Shared Sub EngineState()
-        OASSystem.WinOS = OperatingSystem.IsWindows()
-        OASSystem.LinuxOS = OperatingSystem.IsLinux()
-        OASLists.SetupLists()
-        OASTags.SetupCSVParameterLists()
-        OASTags.SetParameterStrings()
-        If OASTags.BaseGroup Is Nothing Then OASTags.BaseGroup = New ClassGroup("Base", Nothing)
+        If OASTags.BaseGroup Is Nothing Then
+            OASSystem.WinOS = OperatingSystem.IsWindows()
+            OASSystem.LinuxOS = OperatingSystem.IsLinux()
+            OASLists.SetupLists()
+            OASTags.SetParameterStrings()
+            OASTags.BaseGroup = New ClassGroup("Base", Nothing)
+        End If
         If OASUDI.m_UDIDriverSDK Is Nothing Then OASUDI.m_UDIDriverSDK = New ClassDriverInterfaceSDK
         If OASDataLog.DBs Is Nothing Then OASDataLog.DBs = New ClassDBs
     End Sub
