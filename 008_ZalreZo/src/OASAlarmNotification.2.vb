@@ -207,6 +207,17 @@ Partial Friend Class OASAlarmNotification
                             ' value stays Nothing, and no trimming or validation is applied here.
                             AlarmNotification.TagForActivateNotification = CType(Value, String)
 
+                        Case "WebhookAlarms" : AlarmNotification.WebhookAlarms = CType(Value, Boolean)
+                        Case "WebhookTitle" : AlarmNotification.WebhookTitle = CType(Value, String)
+                        Case "WebhookEndpoints" : AlarmNotification.WebhookEndpoints = CType(Value, String)
+                        Case "WebhookDisableSendingMultiple" : AlarmNotification.WebhookDisableSendingMultiple = CType(Value, Boolean)
+                        Case "WebhookDisableSendingTimePeriodMinutes" : AlarmNotification.WebhookDisableSendingTimePeriodMinutes = CType(Value, Integer)
+                        Case "WebhookResend" : AlarmNotification.WebhookResend = CType(Value, Boolean)
+                        Case "WebhookResendContinuously" : AlarmNotification.WebhookResendContinuously = CType(Value, Boolean)
+                        Case "WebhookResendTimeDelay" : AlarmNotification.WebhookResendTimeDelay = CType(Value, Double)
+                        Case "WebhookEnableAcknowledge" : AlarmNotification.WebhookEnableAcknowledge = CType(Value, Boolean)
+                        Case "WebhookAckBaseUrl" : AlarmNotification.WebhookAckBaseUrl = CType(Value, String)
+
                         Case "EMailAlarms"
 
                             AlarmNotification.EMailAlarms = CType(Value, Boolean)

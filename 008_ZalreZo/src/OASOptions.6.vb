@@ -79,6 +79,18 @@ Public Class ClassBufferListForDisk
         m_ListOfGUIDs = New Dictionary(Of String, Object)
     End Sub
 
+    ''' <summary>
+    ''' The index as written to disk: a Hashtable of instance GUID to that queue's entries, oldest
+    ''' first (ConcurrentQueue itself cannot be serialized). Called under the dictionary's lock.
+    ''' </summary>
+    Private Function IndexForDisk() As Hashtable
+        Dim index As New Hashtable
+        For Each Entry As KeyValuePair(Of String, Object) In m_ListOfGUIDs
+            index.Add(Entry.Key, CType(Entry.Value, ConcurrentQueue(Of Object)).ToArray())
+        Next
+        Return index
+    End Function
+
     Sub AddDataQueue(ByVal InstanceGUID As String, ByVal FileName As String)
         Try
             Dim Queue As ConcurrentQueue(Of Object)
@@ -101,7 +113,7 @@ Public Class ClassBufferListForDisk
                     aFormatter.Binder = TypeOnlyBinder.Default
                     Dim VersionNumber As Integer = 1
                     aFormatter.Serialize(aStream, VersionNumber)
-                    aFormatter.Serialize(aStream, m_ListOfGUIDs)
+                    aFormatter.Serialize(aStream, IndexForDisk())
                     aStream.Close()
                 Catch ex As Exception
                     If m_LogErrors Then LogError("SaveDiskBufferFile: Exception")
@@ -136,7 +148,7 @@ Public Class ClassBufferListForDisk
                             aFormatter.Binder = TypeOnlyBinder.Default
                             Dim VersionNumber As Integer = 1
                             aFormatter.Serialize(aStream, VersionNumber)
-                            aFormatter.Serialize(aStream, m_ListOfGUIDs)
+                            aFormatter.Serialize(aStream, IndexForDisk())
                             aStream.Close()
                         Catch ex As Exception
                             If m_LogErrors Then LogError("SaveDiskBufferFile: Exception")
@@ -199,7 +211,7 @@ Public Class ClassBufferListForDisk
                             aFormatter.Binder = TypeOnlyBinder.Default
                             Dim VersionNumber As Integer = 1
                             aFormatter.Serialize(aStream, VersionNumber)
-                            aFormatter.Serialize(aStream, m_ListOfGUIDs)
+                            aFormatter.Serialize(aStream, IndexForDisk())
                             aStream.Close()
                         Catch ex As Exception
                             If m_LogErrors Then LogError("SaveDiskBufferFile: Exception")
@@ -274,7 +286,7 @@ Public Class ClassBufferListForDisk
                         aFormatter.Binder = TypeOnlyBinder.Default
                         Dim VersionNumber As Integer = 1
                         aFormatter.Serialize(aStream, VersionNumber)
-                        aFormatter.Serialize(aStream, m_ListOfGUIDs)
+                        aFormatter.Serialize(aStream, IndexForDisk())
                         aStream.Close()
                     Catch ex As Exception
                         If m_LogErrors Then LogError("SaveDiskBufferFile: Exception")
@@ -310,9 +322,9 @@ Public Class ClassBufferListForDisk
                         If listOfGUIDs IsNot Nothing Then
                             For Each Entry As Object In listOfGUIDs
                                 Dim htEntry As DictionaryEntry = CType(Entry, DictionaryEntry)
-                                ' Keys are stored as strings via ToString. The values are kept as
-                                ' loaded and later cast to ConcurrentQueue(Of Object).
-                                m_ListOfGUIDs.Add(htEntry.Key.ToString, htEntry.Value)
+                                ' Keys are stored as strings via ToString. Each value is the queue's
+                                ' entries, oldest first, and is queued again in that order.
+                                m_ListOfGUIDs.Add(htEntry.Key.ToString, New ConcurrentQueue(Of Object)(CType(htEntry.Value, Object())))
                             Next
                         End If
                     End If
@@ -355,7 +367,7 @@ Public Class ClassBufferListForDisk
                     aFormatter.Binder = TypeOnlyBinder.Default
                     Dim VersionNumber As Integer = 1
                     aFormatter.Serialize(aStream, VersionNumber)
-                    aFormatter.Serialize(aStream, m_ListOfGUIDs)
+                    aFormatter.Serialize(aStream, IndexForDisk())
                     aStream.Close()
                 Catch ex As Exception
                     If m_LogErrors Then LogError("SaveDiskBufferFile: Exception")

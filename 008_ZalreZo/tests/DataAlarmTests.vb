@@ -1,0 +1,130 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports Xunit
+Imports ZalreZo
+
+''' <summary>
+''' Data, alarms and the rest (jobs 35-40, 42, 43, 45, 46), in process through the engine's own
+''' Shared classes. Containers that OASProcess.Init creates are created the same way when no
+''' earlier test has done so.
+''' </summary>
+<Collection("Engine")>
+Public Class DataAlarmTests
+
+    Private Shared Function AddNotificationGroup(prefix As String, types As String(), values As Object()) As String
+        If OASAlarmNotification.AlarmNotifications Is Nothing Then OASAlarmNotification.AlarmNotifications = New ClassAlarmNotifications
+        Dim name = prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Assert.Equal("Success", OASAlarmNotification.SecureAddAlarmNotification("", "", name, True, True)(0))
+        ' The engine's own CSV import sets a group's parameters the same way (CallDirectly, master override).
+        Assert.Equal("Success", OASAlarmNotification.SecureSetAlarmNotification_Parameter_Values("", "", types, values, name, 2, True, True)(0))
+        Return name
+    End Function
+
+    ' Job 43: the webhook test of a notification group posts a sample alarm to each enabled endpoint.
+    <Fact>
+    Public Sub AlarmNotificationWebhookPostsToEndpoint()
+        Dim port = FreePort()
+        Using listener As New HttpListener()
+            listener.Prefixes.Add($"http://127.0.0.1:{port}/hook/")
+            listener.Start()
+            Dim received = Task.Run(Function()
+                                        Dim ctx = listener.GetContext()
+                                        Dim body = New StreamReader(ctx.Request.InputStream).ReadToEnd()
+                                        ctx.Response.StatusCode = 200
+                                        ctx.Response.Close()
+                                        Return body
+                                    End Function)
+            Dim endpoints = $"[{{""Label"":""ops"",""Url"":""http://127.0.0.1:{port}/hook/"",""Format"":3,""Enabled"":true}}]"
+            Dim name = AddNotificationGroup("DAT_Hook_", {"WebhookAlarms", "WebhookEndpoints"}, {True, endpoints})
+            Try
+                Dim result = OASAlarmNotification.localTestWebhookAlarmNotification(name, True)
+                Assert.True(received.Wait(10000))
+                Assert.Equal("Success", result(0))
+                Assert.Contains("1 of 1 endpoint(s) succeeded.", result(1))
+                Assert.Contains(name & " (test)", received.Result)
+            Finally
+                OASAlarmNotification.localRemoveAlarmNotificationProcess(name)
+            End Try
+        End Using
+    End Sub
+
+    ' Job 43: the e-mail test of a notification group goes out through the Limilabs client to the configured SMTP server.
+    <Fact>
+    Public Sub AlarmNotificationEmailReachesSmtpServer()
+        Dim server As New TcpListener(IPAddress.Loopback, 0)
+        server.Start()
+        Dim port = CType(server.LocalEndpoint, IPEndPoint).Port
+        Dim dialog = Task.Run(Function() SmtpSession(server))
+        Dim name = AddNotificationGroup("DAT_Mail_", {"EMailAlarms", "EMailFromAddress", "EMailToAddress", "EMailOutgoingMailServer", "EMailOutgoingPortNumber", "AlternateMailConnection"},
+                                        {True, "engine@example.test", "ops@example.test", "127.0.0.1", port, True})
+        Try
+            Assert.Equal("Success", OASAlarmNotification.localTestEMailAlarmNotification(name, True)(0))
+            Assert.True(dialog.Wait(15000))
+            Assert.Contains("RCPT TO:<ops@example.test>", dialog.Result)
+            Assert.Contains("Notification Group: " & name, dialog.Result)
+        Finally
+            server.Stop()
+            OASAlarmNotification.localRemoveAlarmNotificationProcess(name)
+        End Try
+    End Sub
+
+    ' Job 36: the index of data log files buffered to disk outlives a restart: what was queued is
+    ' loaded again at start-up (OASProcess.Init) and handed out oldest first.
+    <Fact>
+    Public Sub StoreAndForwardIndexSurvivesRestart()
+        Dim dir = Path.Combine(Path.GetTempPath(), "dat_sf_" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(dir)
+        Dim saved = FENREVELStoreAndForward.StoreDataLogBufferPathToUse
+        FENREVELStoreAndForward.StoreDataLogBufferPathToUse = dir
+        Try
+            Dim before As New ClassBufferListForDisk()
+            before.AddDataQueue("node1", "DataSrc_a.dlb")
+            before.AddDataQueue("node1", "DataSrc_b.dlb")
+            Dim after As New ClassBufferListForDisk()
+            after.LoadDiskBufferFile()
+            Assert.Equal("DataSrc_a.dlb", after.GetDataQueueFileName("node1", True))
+            Assert.Equal("DataSrc_b.dlb", after.GetDataQueueFileName("node1", True))
+            Assert.Equal("", after.GetDataQueueFileName("node1", True))
+        Finally
+            FENREVELStoreAndForward.StoreDataLogBufferPathToUse = saved
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    ''' <summary>A loopback SMTP server for one session; returns what the client sent.</summary>
+    Private Shared Function SmtpSession(server As TcpListener) As String
+        Dim log As New StringBuilder()
+        Using client = server.AcceptTcpClient(), stream = client.GetStream(),
+              reader As New StreamReader(stream, Encoding.ASCII), writer As New StreamWriter(stream, Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
+            writer.WriteLine("220 localhost")
+            Dim inData = False
+            Do
+                Dim line = reader.ReadLine()
+                If line Is Nothing Then Exit Do
+                log.AppendLine(line)
+                If inData Then
+                    If line = "." Then inData = False : writer.WriteLine("250 queued")
+                    Continue Do
+                End If
+                Dim verb = line.Split(" "c)(0).ToUpperInvariant()
+                Select Case verb
+                    Case "EHLO", "HELO" : writer.WriteLine("250 localhost")
+                    Case "DATA" : inData = True : writer.WriteLine("354 end with .")
+                    Case "QUIT" : writer.WriteLine("221 bye") : Exit Do
+                    Case Else : writer.WriteLine("250 OK")
+                End Select
+            Loop
+        End Using
+        Return log.ToString()
+    End Function
+End Class
