@@ -93,6 +93,45 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 35: a data logging group set up for SQLite connects to its database file and checks its
+    ' table against the group's field map (the configuration's connection test and table check).
+    <Fact>
+    Public Sub DataLogGroupChecksSqliteTable()
+        If OASDataLog.DBs Is Nothing Then OASDataLog.DBs = New ClassDBs
+        Dim name = "DAT_Log_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim file = Path.Combine(Path.GetTempPath(), name & ".db")
+        Assert.Equal("Success", OASDataLog.SecureAddDB("", "", name, True, True)(0))
+        Try
+            Assert.Equal("Success", OASDataLog.SecureSetDB_Parameter_Values("", "", {"LogToDB", "DBProvider", "DatabaseName", "TableName", "UseDateAndTimeField", "DateTimeFieldName", "CreateAndVerifyTable"},
+                                                                            {True, "SQLite", file, "Readings", True, "Stamp", True}, name, 2, False, True, True)(0))
+            Assert.Equal("Success", OASDataLog.localAddDataLoggingField("Flow", "Plant.Flow.Value", "Double", 0, name, True)(0))
+            Dim db = OASDataLog.DBs.GetDB(name)
+            Assert.Equal("ok", db.TestConnection()(0))
+
+            Dim verify = db.VerifyTable()
+            Assert.Equal("warning", CStr(Prop(verify, "status")))
+            Assert.Equal({"Stamp", "ms", "Flow"}, CType(Prop(verify, "missing"), String()))
+
+            Using conn As New System.Data.SQLite.SQLiteConnection("Data Source=" & file & ";")
+                conn.Open()
+                Using cmd = conn.CreateCommand()
+                    cmd.CommandText = "CREATE TABLE Readings (Stamp TEXT, ms INTEGER, flow REAL)"
+                    cmd.ExecuteNonQuery()
+                End Using
+            End Using
+            verify = db.VerifyTable()
+            Assert.Equal("ok", CStr(Prop(verify, "status")))
+        Finally
+            OASDataLog.DBs.RemoveDB(name)
+            System.Data.SQLite.SQLiteConnection.ClearAllPools()
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    Private Shared Function Prop(o As Object, name As String) As Object
+        Return o.GetType().GetProperty(name).GetValue(o)
+    End Function
+
     Private Shared Function FreePort() As Integer
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()
