@@ -128,6 +128,48 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 46: the engine reads how the updater (part 001) ended from the UpdateStatus.txt it writes in
+    ' the engine's folder; a status line after a failure replaces it. The update itself needs a user
+    ' allowed to update the version.
+    <Fact>
+    Public Sub VersionUpdateStatusAndAccess()
+        Dim status = OASSystem.baseDir & "UpdateStatus.txt"
+        Try
+            File.WriteAllLines(status, {"2026-12-15 10:00:00.000 Starting update.", "Failure: Update Failed - View System Status for cause of failure."})
+            JalbeRaVersion.ReadUpdateStatus()
+            Assert.True(JalbeRaVersion.VersionUpdateFailure)
+            Assert.False(JalbeRaVersion.VersionUpdateSuccess)
+            Assert.Equal(2, JalbeRaVersion.VersionUpdateList.Count)
+
+            File.AppendAllLines(status, {"Success:"})
+            JalbeRaVersion.ReadUpdateStatus()
+            Assert.True(JalbeRaVersion.VersionUpdateSuccess)
+            Assert.False(JalbeRaVersion.VersionUpdateFailure)
+        Finally
+            File.Delete(status)
+            JalbeRaVersion.ReadUpdateStatus()
+        End Try
+
+        Dim refused = JalbeRaVersion.SecureUpdateOASVersion("nobody", "", {1, New Byte() {1}, New Byte() {2}, "oas-linux", "oas-update-linux"})
+        Assert.Equal("Error", CStr(refused(0)))
+        Assert.StartsWith("Invalid Security Access for updating version", CStr(refused(1)))
+        Assert.False(JalbeRaVersion.StartUpdate)
+    End Sub
+
+    ' Job 45: without a licence file the licence is not loaded (features stay off), and until an
+    ' administrator exists a caller without rights is refused.
+    <Fact>
+    Public Sub LicenceAndSecurityRefuse()
+        Dim demo As Boolean
+        Assert.False(OASLicense.LoadLicenseFile(demo))
+        Assert.StartsWith("No license file", CStr(OASLicense.LoadErrors(0)))
+        Assert.False(OASLicense.DataLog_License OrElse OASLicense.Recipe_License OrElse OASLicense.Report_License)
+
+        Dim answer = OASDataLog.SecureTestDBConnection("nobody", "", "Any")
+        Assert.Equal("error", answer(0))
+        Assert.StartsWith("Invalid Security Access", answer(1))
+    End Sub
+
     Private Shared Function Prop(o As Object, name As String) As Object
         Return o.GetType().GetProperty(name).GetValue(o)
     End Function
