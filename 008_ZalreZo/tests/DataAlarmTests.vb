@@ -128,6 +128,24 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 40: a report set to take its output folder from a tag gets the tag's value through the
+    ' event-tag update the client tags hand each report.
+    <Fact>
+    Public Sub ReportTakesOutputPathFromTag()
+        If OASReports.Reports Is Nothing Then OASReports.Reports = New ClassReports
+        Dim name = "DAT_Rep_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Assert.Equal("Success", OASReports.SecureAddReport("", "", name, ModuleCommon.NewStartInstanceGUID, True)(0))
+        Try
+            Assert.Equal("Success", OASReports.SecureSetReport_Parameter_Values("", "", {"OutputPath", "UseTagValueForOutputPath", "TagForOutputPath"},
+                                                                               {"/srv/reports", True, "Plant.ReportDir.Value"}, name, 2, True, ModuleCommon.NewStartInstanceGUID)(0))
+            Dim report = OASReports.Reports.GetReport(name)
+            report.DBEventTagUpdate("OPCSystemsClassReport_TagForOutputPathXX_" & name, "/srv/night", True, Date.Now)
+            Assert.Equal("/srv/night", report.OutputPath)
+        Finally
+            OASReports.Reports.RemoveReport(name)
+        End Try
+    End Sub
+
     ' Job 46: the engine reads how the updater (part 001) ended from the UpdateStatus.txt it writes in
     ' the engine's folder; a status line after a failure replaces it. The update itself needs a user
     ' allowed to update the version.
