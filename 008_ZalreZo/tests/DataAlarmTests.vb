@@ -128,6 +128,24 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 37: data route is behind the licence: with a route group configured and no licence, a
+    ' routing pass leaves the source values queued instead of routing them.
+    <Fact>
+    Public Sub DataRouteRefusedWithoutLicence()
+        If OASDataRoute.DataRoutes Is Nothing Then OASDataRoute.DataRoutes = New ClassDataRoutes
+        Dim name = "DAT_Route_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Assert.Equal("Success", OASDataRoute.SecureAddDataRoute("", "", name, True, True)(0))
+        Dim raw As Object() = {"DAT.Route.Source", 1.5, True, Date.Now, 0}
+        FENREVELClientTags.DataRouteRawValuesQueue.Enqueue(raw)
+        Try
+            OASDataRoute.DataRoutes.ProcessValues(True)
+            Assert.Contains(raw, FENREVELClientTags.DataRouteRawValuesQueue)
+        Finally
+            OASDataRoute.DataRoutes.RemoveDataRoute(name)
+            OASDataRoute.DataRoutes.ProcessValues(True)
+        End Try
+    End Sub
+
     ' Job 40: a report set to take its output folder from a tag gets the tag's value through the
     ' event-tag update the client tags hand each report.
     <Fact>
