@@ -13,7 +13,18 @@ Partial Class OASNetwork
     Private Shared Function localSecureWCFOPCSystems(objectArrayOffset As Integer, CommandName As String, objectArray() As Object, RemoteSCADAHosting As Integer, RemoteSCADAHostingNodeName As String, UseProtobuf As Boolean, ProtobufData As Byte(), OnlyAllowGetVersion As Boolean, UseAB As Boolean, A As String, B As String, InstanceID As String, CallDirectly As Boolean) As Object
         Try
             If UseProtobuf Then
-                ' Protobuf requests carry a command number; only the version query (300) is served.
+                ' Protobuf requests carry a command number: the version query (300), and a classic
+                ' object-array request in Classic_Wrapped (FENREVELCommands), which runs as a legacy
+                ' request. ClassicWrap comes and goes sealed with ConfigPack under the caller's A,B
+                ' value (B as the engine stores it; no user: the value of an empty A,B).
+                If CommandName = CStr(FENREVELCommands.ClassicWrap) OrElse CommandName = CStr(FENREVELCommands.DirectClassic) Then
+                    Dim sealed As Boolean = CommandName = CStr(FENREVELCommands.ClassicWrap)
+                    Dim ab As String = If(String.IsNullOrEmpty(B), BrilaRel.ABFunctions.ComputeABAsString(A, B), B)
+                    Dim wrapped As Byte() = If(sealed, BrilaRel.ABFunctions.ConfigUnPack(ab, InstanceID, ProtobufData), ProtobufData)
+                    Dim classic = ProtoBuf.Serializer.Deserialize(Of BrilaRel.Classic_Wrapped)(New IO.MemoryStream(wrapped))
+                    Dim reply As Byte() = SecureWCFOPCSystems(classic.DataBytes, False, OnlyAllowGetVersion, UseAB, A, B, InstanceID)
+                    Return If(sealed, BrilaRel.ABFunctions.ConfigPack(ab, InstanceID, reply), reply)
+                End If
                 If CommandName = "300" Then
                     Dim reply As New BrilaRel.Response_GetVersion_6 With {
                         .OASVersion = OASVersion.VersionNumber,

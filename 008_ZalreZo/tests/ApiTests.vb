@@ -1,0 +1,162 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Http
+Imports System.Net.Sockets
+Imports System.Text
+Imports BrilaRel.OASTCP
+Imports MQTTnet
+Imports Newtonsoft.Json
+Imports Xunit
+Imports ZalreZo
+
+''' <summary>
+''' The engine's APIs, run in this process by EngineFixture_e: the binary TCP API through the
+''' engine's own remote-node client (OASNetwork.SecureDirectWCFOPCSystems over part 003's
+''' OASTCPClient), the REST API, the MQTT broker, oBIX and OPC UA servers.
+''' </summary>
+<Collection("Engine")>
+Public Class ApiTests
+    Implements IClassFixture(Of EngineFixture_e)
+
+    Private Shared ReadOnly Node As String = "127.0.0.1:" & EngineFixture_e.TcpPort
+    Private Shared ReadOnly Rest As String = "http://127.0.0.1:" & EngineFixture_e.RestPort & "/ZALTAREN/v2/"
+
+    ''' <summary>A user of the Admin group and the credential the engine stores for it, which a binary API caller presents.</summary>
+    Private Shared Function AdminCredential() As String
+        OASSecurity.Securities.SetAdminUser("apitcp", "ApiTcp1")
+        Return OASSecurity.Securities.GetEncryptedPasswordForUser("apitcp")
+    End Function
+
+    Private Shared Function Tcp(command As String, ParamArray args() As Object) As Object()
+        Return ClassByteConvert.FromByte(OASNetwork.SecureDirectWCFOPCSystems(Node, "", ClassByteConvert.ToByte(New Object() {1, command, args})))
+    End Function
+
+    Private Shared Function AddTag(name As String) As String
+        Return OASTags.localProcessCSVImport("", "", {"Tag,Value - Source,Value - Value", name & ",Value,5"}, Nothing, False, False, True, "")(0)
+    End Function
+
+    Private Shared Function EngineLog() As String
+        Dim sb As New StringBuilder()
+        For Each f In Directory.GetFiles(Path.Combine(AppContext.BaseDirectory, "Log"), "OASErrors-*.txt")
+            sb.Append(File.ReadAllText(f))
+        Next
+        Return sb.ToString()
+    End Function
+
+    <Fact>
+    Public Sub TcpApiWritesAndReadsTagValuesAndProperties()
+        Assert.True(EngineFixture_e.WaitFor(Function() OASRuntime.m_InRuntime, 60))
+        Dim pw = AdminCredential()
+        Assert.Equal("Success", AddTag("ApiTcp1"))
+        Assert.Equal(New Object() {"Success"}, Tcp("SecureWriteTagValues", 1, "apitcp", pw, New String() {"ApiTcp1.Value"}, New Object() {42.5}, False))
+        Dim read As Object() = Nothing
+        Assert.True(EngineFixture_e.WaitFor(Function()
+                                                read = Tcp("SyncReadTags", 1, "apitcp", pw, New String() {"ApiTcp1.Value"}, False)
+                                                Return read(0).Equals("Success") AndAlso Equals(CType(read(1), Object())(0), 42.5)
+                                            End Function, 10), JsonConvert.SerializeObject(read))
+        Assert.Equal("Success", CStr(Tcp("SecureSetTag_Parameter_Values", 1, "apitcp", pw, New String() {"Value"}, New String() {"Description"}, New Object() {"set over tcp"}, "ApiTcp1", "", 1)(0)))
+        Assert.Contains("set over tcp", JsonConvert.SerializeObject(Tcp("SecureGetTag_Parameter_Values", 1, "apitcp", pw, "Value", "ApiTcp1", "", 1)))
+    End Sub
+
+    <Fact>
+    Public Sub TcpApiRefusesBadCredentialsUnknownCommandsAndWrongSeal()
+        Dim pw = AdminCredential()
+        Assert.Equal("Success", AddTag("ApiTcp2"))
+        Assert.Contains("Invalid Security Access", CStr(Tcp("SyncReadTags", 1, "", "", New String() {"ApiTcp2.Value"}, False)(1)))
+        Assert.Contains("Invalid Security Access", CStr(Tcp("SyncReadTags", 1, "apitcp", pw & "0", New String() {"ApiTcp2.Value"}, False)(1)))
+        Assert.Equal(New Object() {"Error", "Unknown command NoSuchCommand"}, Tcp("NoSuchCommand", 1))
+
+        ' A classic request sealed under another value than the connection's A,B is not run.
+        Dim client As New OASTCPClient()
+        client.Connect("127.0.0.1", EngineFixture_e.TcpPort)
+        Try
+            Dim ver As New MemoryStream()
+            ProtoBuf.Serializer.Serialize(ver, 6)
+            client.SecureBrilaRel(Packet(300, ver.ToArray()), "", "", False)
+            Dim classic As New MemoryStream()
+            ProtoBuf.Serializer.Serialize(classic, New BrilaRel.Classic_Wrapped With {.Version = 1, .DataBytes = ClassByteConvert.ToByte(New Object() {1, "SecureWriteTagValues", New Object() {1, "apitcp", pw, New String() {"ApiTcp2.Value"}, New Object() {99}, False}})})
+            Dim sealedWrong = BrilaRel.ABFunctions.ConfigPack(BrilaRel.ABFunctions.ComputeABAsString("other", "x"), client.BaseInstanceID(), classic.ToArray())
+            Assert.Empty(client.SecureBrilaRel(Packet(FENREVELCommands.ClassicWrap, sealedWrong), "", "", False))
+        Finally
+            client.Close()
+        End Try
+        Threading.Thread.Sleep(1500)
+        Assert.Equal(CObj(5.0), CType(Tcp("SyncReadTags", 1, "apitcp", pw, New String() {"ApiTcp2.Value"}, False)(1), Object())(0))
+    End Sub
+
+    Private Shared Function Packet(command As Integer, data As Byte()) As Byte()
+        Dim ms As New MemoryStream()
+        ProtoBuf.Serializer.Serialize(ms, New BrilaRel.OASPacket With {.Version = 1, .CommandNumber = command, .DataAsBytes = data})
+        Return ms.ToArray()
+    End Function
+
+    ''' <summary>
+    ''' The default (anonymous) REST session has a blank user name: refused (401, empty body) unless
+    ''' the Default security group allows it, which an admin sets through the TCP API.
+    ''' </summary>
+    <Fact>
+    Public Async Function RestTagEndpointsFollowTheDefaultGroup() As Task
+        Dim pw = AdminCredential()
+        Using http As New HttpClient()
+            Dim a = Await http.PostAsync(Rest & "authenticate", New StringContent("{""username"":"""",""password"":""""}", Encoding.UTF8, "application/json"))
+            Dim j = Newtonsoft.Json.Linq.JObject.Parse(Await a.Content.ReadAsStringAsync())
+            http.DefaultRequestHeaders.Add("clientid", CStr(j("data")("clientid")))
+            http.DefaultRequestHeaders.Add("token", CStr(j("data")("token")))
+            Dim body = New StringContent("{""Value"":{""Source"":""Value""}}", Encoding.UTF8, "application/json")
+            Dim refused = Await http.PostAsync(Rest & "tag/ApiRest", body)
+            Assert.Equal(HttpStatusCode.Unauthorized, refused.StatusCode)
+            Assert.Equal("", Await refused.Content.ReadAsStringAsync())
+
+            Assert.Equal("Success", CStr(Tcp("SecureSetSecurity_Parameter_Values", 1, "apitcp", pw, New String() {"EnableAll"}, New Object() {True}, "Default")(0)))
+            Try
+                Dim created = Await http.PostAsync(Rest & "tag/ApiRest", New StringContent("{""Value"":{""Source"":""Value""}}", Encoding.UTF8, "application/json"))
+                Assert.Contains("CREATE COMPLETE", Await created.Content.ReadAsStringAsync())
+                ' The same endpoint on a network node goes through the binary TCP API.
+                Dim remote = Await http.GetAsync(Rest & "tag/ApiRest?networknode=" & Node)
+                Dim remoteBody = Await remote.Content.ReadAsStringAsync()
+                Assert.True(remote.StatusCode = HttpStatusCode.OK, remoteBody)
+                Assert.Contains("ApiRest", remoteBody)
+            Finally
+                Assert.Equal("Success", CStr(Tcp("SecureSetSecurity_Parameter_Values", 1, "apitcp", pw, New String() {"EnableAll"}, New Object() {False}, "Default")(0)))
+            End Try
+        End Using
+    End Function
+
+    ''' <summary>The broker takes a client's connection; tag reads and writes through it are behind the MQTT licence.</summary>
+    <Fact>
+    Public Async Function MqttBrokerRefusesTagTrafficWithoutLicence() As Task
+        Assert.Equal("Success", AddTag("ApiMqtt1"))
+        Dim mq = New MqttClientFactory().CreateMqttClient()
+        Dim connected = Await mq.ConnectAsync(New MqttClientOptionsBuilder().WithTcpServer("127.0.0.1", ModuleCommon.OASMQTTBrokerPortNumber).WithClientId("apitest").Build())
+        Assert.Equal(MQTTnet.MqttClientConnectResultCode.Success, connected.ResultCode)
+        Await mq.SubscribeAsync("ApiMqtt1")
+        Await mq.PublishStringAsync("ApiMqtt1", "7")
+        Assert.True(EngineFixture_e.WaitFor(Function() EngineLog().Contains("MQTT License Disabled, cannot write to Tags without a license."), 10))
+        Assert.Equal(CObj(5.0), OASTags.localGetTag_Parameter_Value("Value", "Value", "ApiMqtt1", "", True)(1))
+        Await mq.DisconnectAsync()
+    End Function
+
+    ''' <summary>oBIX server, once enabled, answers on its port; without the oBIX licence with a permission error. OPC UA server: refused at start-up by the SDK licence.</summary>
+    <Fact>
+    Public Async Function ObixAndOpcUaServersShowTheirLicenceRefusal() As Task
+        Dim port = 58840
+        ModuleCommon.oBIXServerEnable = True
+        ModuleCommon.oBIXServerPortNumber = port
+        ModuleCommon.oBIXServerSSLPortNumber = 0
+        oBIXServer.ObixServerHost.Start()
+        Try
+            Using http As New HttpClient()
+                Dim body = Await http.GetStringAsync("http://127.0.0.1:" & port & "/obix/")
+                Assert.Contains("obix:PermissionErr", body)
+                Assert.Contains("oBIX is not licensed", body)
+            End Using
+        Finally
+            oBIXServer.ObixServerHost.Stop()
+            ModuleCommon.oBIXServerEnable = False
+        End Try
+        Assert.Contains("The licence 'License.lic' is not embedded", EngineLog())
+        Using c As New TcpClient()
+            Assert.ThrowsAny(Of SocketException)(Sub() c.Connect(IPAddress.Loopback, 58728))
+        End Using
+    End Function
+End Class
