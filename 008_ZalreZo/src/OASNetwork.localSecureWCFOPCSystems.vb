@@ -93,6 +93,10 @@ Partial Class OASNetwork
                     Return Success
                 Case "SyncReadTags"
                     Return OASTags.SyncReadTags(CStr(Arg(1)), CStr(Arg(2)), CType(Arg(3), String()), CBool(If(Arg(4), False)), False)
+                Case "SecureGetOptions"
+                    Return OASOptions.SecureGetOptions(Arg(1), Arg(2), CInt(If(Arg(3), 1)), CBool(If(Arg(4), False)), False, 1, False, False, False)
+                Case "SecureGetTagProperties"
+                    Return OASTags.SecureGetTagProperties(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), CBool(If(Arg(6), False)), CallDirectly, False)
                 Case "SecureSetOptions"
                     Return OASOptions.SecureSetOptions(CStr(Arg(1)), CStr(Arg(2)), CType(Arg(3), String()), CType(Arg(4), Object()), CInt(Arg(0)), False)
                 ' Configuration requests of the REST API's remote nodes: {version, user, password, ...}.

@@ -111,11 +111,11 @@ Public Class ApiTests
             Try
                 Dim created = Await http.PostAsync(Rest & "tag/ApiRest", New StringContent("{""Value"":{""Source"":""Value""}}", Encoding.UTF8, "application/json"))
                 Assert.Contains("CREATE COMPLETE", Await created.Content.ReadAsStringAsync())
-                ' The same endpoint on a network node goes through the binary TCP API.
-                Dim remote = Await http.GetAsync(Rest & "tag/ApiRest?networknode=" & Node)
+                ' The options of a network node come through the binary TCP API.
+                Dim remote = Await http.GetAsync(Rest & "options?networknode=" & Node)
                 Dim remoteBody = Await remote.Content.ReadAsStringAsync()
-                Assert.True(remote.StatusCode = HttpStatusCode.OK, remoteBody)
-                Assert.Contains("ApiRest", remoteBody)
+                Assert.True(remote.StatusCode = HttpStatusCode.OK, remote.StatusCode.ToString() & " " & remoteBody)
+                Assert.Contains("Load_Default_Tag_Configuration", remoteBody)
             Finally
                 Assert.Equal("Success", CStr(Tcp("SecureSetSecurity_Parameter_Values", 1, "apitcp", pw, New String() {"EnableAll"}, New Object() {False}, "Default")(0)))
             End Try

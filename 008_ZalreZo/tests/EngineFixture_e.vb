@@ -18,19 +18,25 @@ Public Class EngineFixture_e
     End Sub
 
     Private Shared Function StartEngine() As Boolean
+        If Not PortOpen(TcpPort) Then
+            OASNetwork.TCPPortNumber = TcpPort
+            OASNetwork.BackupPortNumber = 58837
+            ModuleCommon.RESTWebPortNumber = RestPort
+            ModuleCommon.MCPPortNumber = 58830
+            ModuleHostInterface.HostInit()
+        End If
+        Return WaitFor(Function() PortOpen(TcpPort) AndAlso PortOpen(RestPort), 90)
+    End Function
+
+    Public Shared Function PortOpen(port As Integer) As Boolean
         Try
             Using c As New TcpClient()
-                c.Connect(IPAddress.Loopback, TcpPort)
+                c.Connect(IPAddress.Loopback, port)
                 Return True
             End Using
         Catch
+            Return False
         End Try
-        OASNetwork.TCPPortNumber = TcpPort
-        OASNetwork.BackupPortNumber = 58837
-        ModuleCommon.RESTWebPortNumber = RestPort
-        ModuleCommon.MCPPortNumber = 58830
-        ModuleHostInterface.HostInit()
-        Return True
     End Function
 
     ''' <summary>Waits up to the given seconds for a condition that the engine's timers bring about.</summary>
