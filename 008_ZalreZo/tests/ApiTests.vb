@@ -18,8 +18,16 @@ Imports ZalreZo
 Public Class ApiTests
     Implements IClassFixture(Of EngineFixture_e)
 
-    Private Shared ReadOnly Node As String = "127.0.0.1:" & EngineFixture_e.TcpPort
-    Private Shared ReadOnly Rest As String = "http://127.0.0.1:" & EngineFixture_e.RestPort & "/ZALTAREN/v2/"
+    Private Shared ReadOnly Property Node As String
+        Get
+            Return "127.0.0.1:" & OASNetwork.TCPPortNumber
+        End Get
+    End Property
+    Private Shared ReadOnly Property Rest As String
+        Get
+            Return "http://127.0.0.1:" & ModuleCommon.RESTWebPortNumber & "/ZALTAREN/v2/"
+        End Get
+    End Property
 
     ''' <summary>A user of the Admin group and the credential the engine stores for it, which a binary API caller presents.</summary>
     Private Shared Function AdminCredential() As String
@@ -68,7 +76,7 @@ Public Class ApiTests
 
         ' A classic request sealed under another value than the connection's A,B is not run.
         Dim client As New OASTCPClient()
-        client.Connect("127.0.0.1", EngineFixture_e.TcpPort)
+        client.Connect("127.0.0.1", OASNetwork.TCPPortNumber)
         Try
             Dim ver As New MemoryStream()
             ProtoBuf.Serializer.Serialize(ver, 6)
@@ -139,7 +147,7 @@ Public Class ApiTests
     ''' <summary>oBIX server, once enabled, answers on its port; without the oBIX licence with a permission error. OPC UA server: refused at start-up by the SDK licence.</summary>
     <Fact>
     Public Async Function ObixAndOpcUaServersShowTheirLicenceRefusal() As Task
-        Dim port = 58840
+        Dim port = 58940
         ModuleCommon.oBIXServerEnable = True
         ModuleCommon.oBIXServerPortNumber = port
         ModuleCommon.oBIXServerSSLPortNumber = 0

@@ -4,28 +4,28 @@ Imports ZalreZo
 
 ''' <summary>
 ''' The engine started in this test process once, through its own start-up
-''' (ModuleHostInterface.HostInit), on ports above the fixed ones so that StartTests can still run
-''' the start program on the fixed ports in the same collection. Another fixture that already
-''' started the engine on these ports is reused (its TCP port answers).
+''' (ModuleHostInterface.HostInit), on ports of its own (589xx) so that StartTests can still run the
+''' start program on the fixed ports in the same collection. An engine another fixture already
+''' started in this process is reused; tests read the ports from the engine's settings.
 ''' </summary>
 Public Class EngineFixture_e
     Private Shared ReadOnly Started As New Lazy(Of Boolean)(AddressOf StartEngine)
-    Public Const TcpPort As Integer = 58827
-    Public Const RestPort As Integer = 58825
 
     Public Sub New()
         Dim unused = Started.Value
     End Sub
 
     Private Shared Function StartEngine() As Boolean
-        If Not PortOpen(TcpPort) Then
-            OASNetwork.TCPPortNumber = TcpPort
-            OASNetwork.BackupPortNumber = 58837
-            ModuleCommon.RESTWebPortNumber = RestPort
-            ModuleCommon.MCPPortNumber = 58830
+        If OASSecurity.Securities Is Nothing Then
+            OASNetwork.TCPPortNumber = 58927
+            OASNetwork.BackupPortNumber = 58937
+            ModuleCommon.RESTWebPortNumber = 58925
+            ModuleCommon.RESTWebConfigSecurePort = 58935
+            ModuleCommon.MCPPortNumber = 58930
+            ModuleCommon.OASMQTTBrokerPortNumber = 58983
             ModuleHostInterface.HostInit()
         End If
-        Return WaitFor(Function() PortOpen(TcpPort) AndAlso PortOpen(RestPort), 90)
+        Return WaitFor(Function() PortOpen(OASNetwork.TCPPortNumber) AndAlso PortOpen(ModuleCommon.RESTWebPortNumber), 90)
     End Function
 
     Public Shared Function PortOpen(port As Integer) As Boolean
