@@ -167,4 +167,23 @@ Public Class ApiTests
             Assert.ThrowsAny(Of SocketException)(Sub() c.Connect(IPAddress.Loopback, 58728))
         End Using
     End Function
+    ''' <summary>UDP broadcast, set up by an admin through the TCP API, sends a tag's value to a client's loopback port (a framed datagram: header version 1, 32+ byte header).</summary>
+    <Fact>
+    Public Sub UdpBroadcastSendsTagValuesToItsClients()
+        Dim pw = AdminCredential()
+        Assert.Equal("Success", AddTag("ApiUdp1"))
+        Using client As New UdpClient(New IPEndPoint(IPAddress.Loopback, 58951))
+            client.Client.ReceiveTimeout = 10000
+            Assert.Equal("Success", CStr(Tcp("SecureSetUDPBroadcastProperties", 1, "apitcp", pw, New String() {"UDPSendAllTags", "UDPTagsToSend", "ClientIPsAndPorts", "UDPBroadcastRate", "EnableUDPBroadcast"}, New Object() {False, New String() {"ApiUdp1.Value"}, New Object() {New String() {"127.0.0.1"}, New Integer() {58951}}, 0.5, True})(0)))
+            Try
+                Tcp("SecureWriteTagValues", 1, "apitcp", pw, New String() {"ApiUdp1.Value"}, New Object() {77.0}, False)
+                Dim from As IPEndPoint = Nothing
+                Dim datagram = client.Receive(from)
+                Assert.Equal(1, BitConverter.ToInt32(datagram, 0))
+                Assert.True(BitConverter.ToInt32(datagram, 4) >= 32)
+            Finally
+                Tcp("SecureSetUDPBroadcastProperties", 1, "apitcp", pw, New String() {"EnableUDPBroadcast", "ClientIPsAndPorts"}, New Object() {False, New Object() {New String() {}, New Integer() {}}})
+            End Try
+        End Using
+    End Sub
 End Class
