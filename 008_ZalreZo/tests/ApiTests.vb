@@ -64,6 +64,7 @@ Public Class ApiTests
                                             End Function, 10), JsonConvert.SerializeObject(read))
         Assert.Equal("Success", CStr(Tcp("SecureSetTag_Parameter_Values", 1, "apitcp", pw, New String() {"Value"}, New String() {"Description"}, New Object() {"set over tcp"}, "ApiTcp1", "", 1)(0)))
         Assert.Contains("set over tcp", JsonConvert.SerializeObject(Tcp("SecureGetTag_Parameter_Values", 1, "apitcp", pw, "Value", "ApiTcp1", "", 1)))
+        Assert.Contains("set over tcp", JsonConvert.SerializeObject(Tcp("SecureGetTagProperties", 1, "apitcp", pw, Nothing, Nothing, New String() {"ApiTcp1"}, True)))
     End Sub
 
     <Fact>
