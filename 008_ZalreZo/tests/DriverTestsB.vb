@@ -1,0 +1,197 @@
+Imports System.Collections.Concurrent
+Imports System.Data.SQLite
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports Lextm.SharpSnmpLib
+Imports Lextm.SharpSnmpLib.Messaging
+Imports Lextm.SharpSnmpLib.Security
+Imports Xunit
+Imports ZalreZo
+
+''' <summary>
+''' Drivers (jobs 27-34): each driver interface is built as the engine's config code builds it
+''' (property names and values into ClassDriverInterfaceRuntime), a tag is given to it through
+''' UpdateTagConfigs, and the runtime's own pass (EnableToRun) drives it.
+''' </summary>
+<Collection("Engine")>
+Public Class DriverTestsB
+
+    ''' <summary>A tag as the engine hands it to a runtime, whose value updates land in a queue.</summary>
+    Private Shared Function Tag(source As ClassParameter.ParameterSourceType, path As String, driver As String, rate As Double, data As Object(), got As ConcurrentQueue(Of Object())) As Dictionary(Of String, Object)
+        Dim t As New ClassDriverInterfaceTagAndDelegate(source, path, driver, rate, data)
+        t.DelegateForValueUpdate = Sub(raw, ts, q, tsOnly) got.Enqueue({If(raw Is Nothing, Nothing, raw.Clone()), q})
+        Return New Dictionary(Of String, Object) From {{path, t}}
+    End Function
+
+    ''' <summary>Runs the runtime's passes until the condition holds or the time is up.</summary>
+    Private Shared Function RunUntil(rt As ClassDriverInterfaceRuntime, cond As Func(Of Boolean), Optional seconds As Integer = 10) As Boolean
+        Dim sw = Diagnostics.Stopwatch.StartNew()
+        Do
+            rt.EnableToRun()
+            If cond() Then Return True
+            Threading.Thread.Sleep(50)
+        Loop While sw.Elapsed.TotalSeconds < seconds
+        Return False
+    End Function
+
+    <Fact>
+    Public Sub DatabaseDriverReadsAFieldFromSQLite()
+        Dim file = Path.Combine(Path.GetTempPath(), "drvB_" & Guid.NewGuid().ToString("N") & ".db")
+        Try
+            Using c As New SQLiteConnection("Data Source=" & file)
+                c.Open()
+                Using cmd = c.CreateCommand()
+                    cmd.CommandText = "CREATE TABLE Tank (ID INTEGER, Level REAL); INSERT INTO Tank VALUES (1, 42.5);"
+                    cmd.ExecuteNonQuery()
+                End Using
+            End Using
+            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "DBProvider", "DatabaseName", "DBServerName"}, New Object() {"DrvB_DB", "Database", True, "SQLite", file, ""})
+            Dim got As New ConcurrentQueue(Of Object())
+            rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.Database, "DrvB_DBTag.Value", "DrvB_DB", 0.1, {"Database", 0.1, "Tank", "Level", ClassOASProperties.DBFieldTypes.Double, "ID=1", "", 0}, got), False)
+            Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)))), rt.GetUIStatus())
+            Dim good = got.First(Function(v) CBool(v(1)))
+            Assert.Equal(42.5, CDbl(DirectCast(good(0), Object())(3)))
+            rt.Shutdown("test")
+        Finally
+            SQLiteConnection.ClearAllPools()
+            If IO.File.Exists(file) Then IO.File.Delete(file)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' SNMP v2c polling against a loopback agent that answers each GET with INTEGER 77 for the
+    ''' asked OID: the tag's value arrives through the runtime's SNMP channel.
+    ''' </summary>
+    <Fact>
+    Public Sub SnmpDriverPollsAnAgentOnLoopback()
+        Using agent As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            Dim asked As New ConcurrentQueue(Of String)
+            Dim stopAgent As New Threading.CancellationTokenSource()
+            Dim responder = Task.Run(
+                Async Function()
+                    Do Until stopAgent.IsCancellationRequested
+                        Dim r = Await agent.ReceiveAsync(stopAgent.Token)
+                        For Each m In MessageFactory.ParseMessages(r.Buffer, New UserRegistry())
+                            Dim vars = m.Pdu().Variables.Select(Function(v) New Variable(v.Id, New Integer32(77))).ToList()
+                            For Each v In vars
+                                asked.Enqueue(v.Id.ToString())
+                            Next
+                            Dim reply = New ResponseMessage(m.RequestId(), VersionCode.V2, New OctetString("public"), ErrorCode.NoError, 0, vars).ToBytes()
+                            Await agent.SendAsync(reply, reply.Length, r.RemoteEndPoint)
+                        Next
+                    Loop
+                End Function)
+            Dim port = CType(agent.Client.LocalEndPoint, IPEndPoint).Port
+            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "IPAddress", "SNMP_Port"}, New Object() {"DrvB_SNMP", "SNMP", True, "127.0.0.1", port})
+            Dim got As New ConcurrentQueue(Of Object())
+            rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.SNMP, "DrvB_SNMPTag.Value", "DrvB_SNMP", 0.1, {"SNMP", "1.3.6.1.2.1.1.7.0", ClassOASProperties.SNMPValueTypes.Auto, 0.1}, got), False)
+            Try
+                If Not OASLicense.SNMP_License AndAlso OASLicense.LicenseScanned Then
+                    ' The licence has been read and holds no SNMP: nothing reaches the agent.
+                    RunUntil(rt, Function() False, 2)
+                    Assert.Empty(asked)
+                Else
+                    Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)))), rt.GetUIStatus())
+                    Assert.Contains("1.3.6.1.2.1.1.7.0", asked)
+                    Assert.Equal(77, CInt(DirectCast(got.First(Function(v) CBool(v(1)))(0), Object())(2)))
+                End If
+            Finally
+                rt.Shutdown("test")
+                stopAgent.Cancel()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' BACnet/IP stays behind its licence: with no BACnet licence the driver opens no endpoint
+    ''' (it sends nothing) and says why; no good value reaches the tag.
+    ''' </summary>
+    <Fact>
+    Public Sub BACnetDriverIsRefusedWithoutItsLicence()
+        Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "BACnet_LocalAddress", "BACnet_LocalPort"}, New Object() {"DrvB_BACnet", "BACnet", True, "127.0.0.1", 47809})
+        Dim got As New ConcurrentQueue(Of Object())
+        rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.BACnet, "DrvB_BACnetTag.Value", "DrvB_BACnet", 0.5, {"BACnet", 1234, 0, 1, 85, -1, 16, False, 0.5, 0}, got), False)
+        Try
+            Assert.False(OASLicense.BACnet_License)
+            Assert.True(RunUntil(rt, Function() rt.BACnetDriver IsNot Nothing AndAlso rt.GetUIStatus() = "error", 5), rt.GetUIStatus())
+            Assert.Null(rt.BACnetDriver.Client)
+            Assert.DoesNotContain(got, Function(v) CBool(v(1)))
+        Finally
+            rt.Shutdown("test")
+        End Try
+    End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    ''' <summary>An HTTP server on loopback answering each request with answer(method, path, body).</summary>
+    Private Shared Function Serve(port As Integer, answer As Func(Of String, String, String, String), token As Threading.CancellationToken) As HttpListener
+        Dim http As New HttpListener()
+        http.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        http.Start()
+        Task.Run(Async Function()
+                     Do Until token.IsCancellationRequested
+                         Dim ctx As HttpListenerContext
+                         Try
+                             ctx = Await http.GetContextAsync()
+                         Catch
+                             Exit Do
+                         End Try
+                         Dim body As String
+                         Using rd As New StreamReader(ctx.Request.InputStream)
+                             body = rd.ReadToEnd()
+                         End Using
+                         Dim reply = Text.Encoding.UTF8.GetBytes(answer(ctx.Request.HttpMethod, ctx.Request.Url.PathAndQuery, body))
+                         ctx.Response.ContentType = "text/xml"
+                         ctx.Response.OutputStream.Write(reply)
+                         ctx.Response.Close()
+                     Loop
+                 End Function)
+        Return http
+    End Function
+
+    Private Const MTProbe As String =
+        "<?xml version=""1.0""?><MTConnectDevices xmlns=""urn:mtconnect.org:MTConnectDevices:2.0""><Header nextSequence=""1""/><Devices>" &
+        "<Device id=""d1"" name=""M1"" uuid=""m1""><Components><Axes id=""ax"" name=""Axes""><DataItems><DataItem category=""SAMPLE"" id=""xp"" type=""POSITION"" units=""MILLIMETER""/></DataItems></Axes></Components>" &
+        "</Device></Devices></MTConnectDevices>"
+    Private Const MTCurrent As String =
+        "<?xml version=""1.0""?><MTConnectStreams xmlns=""urn:mtconnect.org:MTConnectStreams:2.0""><Header nextSequence=""42""/><Streams>" &
+        "<DeviceStream name=""M1"" uuid=""m1""><ComponentStream component=""Axes"" componentId=""ax""><Samples><Position dataItemId=""xp"" timestamp=""2026-01-02T03:04:06Z"" sequence=""41"">12.5</Position></Samples></ComponentStream>" &
+        "</DeviceStream></Streams></MTConnectStreams>"
+
+    ''' <summary>
+    ''' MTConnect: the runtime's driver reads probe and current from a loopback agent and hands
+    ''' the data item's value to the tag (or, once a licence without MTConnect has been read,
+    ''' holds it at bad quality).
+    ''' </summary>
+    <Fact>
+    Public Sub MTConnectDriverReadsADataItemFromAnAgent()
+        Dim port = FreePort()
+        Using stopAgent As New Threading.CancellationTokenSource()
+            Dim http = Serve(port, Function(m, p, b) If(p.EndsWith("/probe"), MTProbe, MTCurrent), stopAgent.Token)
+            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "MTConnect_LiveDataUrl", "MTConnect_AddTagsAutomatically", "Interval"}, New Object() {"DrvB_MT", "MTConnect", True, "http://127.0.0.1:" & port, False, 0.2})
+            Dim got As New ConcurrentQueue(Of Object())
+            rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.MTConnect, "DrvB_MTTag.Value", "DrvB_MT", 0.2, {"MTConnect", 0.2, "xp"}, got), False)
+            Try
+                If Not OASLicense.MTConnect_License AndAlso OASLicense.LicenseScanned Then
+                    RunUntil(rt, Function() False, 3)
+                    Assert.DoesNotContain(got, Function(v) CBool(v(1)))
+                Else
+                    Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)))), rt.GetUIStatus())
+                    Assert.Equal("12.5", CStr(DirectCast(got.First(Function(v) CBool(v(1)))(0), Object())(2)))
+                End If
+            Finally
+                rt.Shutdown("test")
+                stopAgent.Cancel()
+                http.Close()
+            End Try
+        End Using
+    End Sub
+
+End Class
