@@ -194,4 +194,69 @@ Public Class DriverTestsB
         End Using
     End Sub
 
+    ''' <summary>
+    ''' oBIX client stays behind its licence: with no oBIX licence the runtime does not connect
+    ''' to the (loopback) lobby, asks it nothing, and hands its tag a bad-quality update.
+    ''' </summary>
+    <Fact>
+    Public Sub OBIXDriverIsRefusedWithoutItsLicence()
+        Dim port = FreePort()
+        Dim asked As New ConcurrentQueue(Of String)
+        Using stopServer As New Threading.CancellationTokenSource()
+            Dim http = Serve(port, Function(m, p, b)
+                                       asked.Enqueue(p)
+                                       Return "<obj href=""/obix/""/>"
+                                   End Function, stopServer.Token)
+            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "oBIX_LobbyUrl"}, New Object() {"DrvB_oBIX", "oBIX", True, "http://127.0.0.1:" & port & "/obix/"})
+            Dim got As New ConcurrentQueue(Of Object())
+            rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.oBIX, "DrvB_oBIXTag.Value", "DrvB_oBIX", 0.5, {"oBIX", "/obix/points/temp/"}, got), False)
+            Try
+                Assert.False(OASLicense.oBIX_License)
+                Assert.True(RunUntil(rt, Function() got.Any(), 5))
+                RunUntil(rt, Function() False, 1)
+                Assert.DoesNotContain(got, Function(v) CBool(v(1)))
+                Assert.Empty(asked)
+                Assert.NotEqual("ok", rt.GetUIStatus())
+            Finally
+                rt.Shutdown("test")
+                stopServer.Cancel()
+                http.Close()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' CAN bus comes in over a serial adapter, and none is here: the runtime tries the named
+    ''' port, cannot open it, and holds the tag at bad quality.
+    ''' </summary>
+    <Fact>
+    Public Sub CanBusWithoutItsSerialAdapterHoldsTheTagBad()
+        Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "SerialPortName"}, New Object() {"DrvB_CAN", "CANBus", True, "/dev/ttyDrvBNone"})
+        Dim got As New ConcurrentQueue(Of Object())
+        rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.CANBus, "DrvB_CANTag.Value", "DrvB_CAN", 0.5, {"CANBus", 5, 0, ClassParameterCANBusTag.CANBusBlockTypes.Analog}, got), False)
+        Try
+            Assert.True(RunUntil(rt, Function() got.Any(), 5))
+            Assert.DoesNotContain(got, Function(v) CBool(v(1)))
+        Finally
+            rt.Shutdown("test")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' GPIO needs the board's GPIO chip, and none is here: the driver's controller cannot be
+    ''' made, so the tag gets a bad-quality update and no pin is touched.
+    ''' </summary>
+    <Fact>
+    Public Sub GpioWithoutPinsGivesTheTagBadQuality()
+        Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable"}, New Object() {"DrvB_GPIO", "GPIO", True})
+        Dim got As New ConcurrentQueue(Of Object())
+        rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.GPIO, "DrvB_GPIOTag.Value", "DrvB_GPIO", 0.5, {"GPIO", 17, 0, 0.5}, got), False)
+        Try
+            Assert.True(RunUntil(rt, Function() got.Any(), 5))
+            Assert.DoesNotContain(got, Function(v) CBool(v(1)))
+        Finally
+            rt.Shutdown("test")
+        End Try
+    End Sub
+
 End Class
