@@ -259,4 +259,57 @@ Public Class DriverTestsB
         End Try
     End Sub
 
+    ''' <summary>A custom driver written on part 005's driver contract, with one driver and one tag property.</summary>
+    Private Class DrvBUdiDriver
+        Inherits BrateRa.BaseClass
+        Public Overrides Property DriverName As String = "DrvBUdi"
+        Public Overrides Property DriverConfig As New List(Of BrateRa.ClassProperty)
+        Public Overrides Function GetDefaultDriverConfig() As List(Of BrateRa.ClassProperty)
+            Return New List(Of BrateRa.ClassProperty) From {New BrateRa.ClassProperty("Host", "Host", "The device's address", GetType(String), "127.0.0.1", BrateRa.ClassProperty.ePropInputType.Manual)}
+        End Function
+        Public Overrides Function GetDefaultTagConfig() As List(Of BrateRa.ClassProperty)
+            Return New List(Of BrateRa.ClassProperty) From {New BrateRa.ClassProperty("Register", "Register", "The register read", GetType(Integer), 7, BrateRa.ClassProperty.ePropInputType.Manual)}
+        End Function
+        Public Overrides Sub AddTags(Tags() As List(Of BrateRa.ClassProperty))
+        End Sub
+        Public Overrides Sub RemoveTags(Tags() As String)
+        End Sub
+        Public Overrides Sub Connect()
+        End Sub
+        Public Overrides Function Disconnect() As Boolean
+            Return True
+        End Function
+        Public Overrides Function SyncRead(Tags() As List(Of BrateRa.ClassProperty)) As BrateRa.ClassTagValue()
+            Return {}
+        End Function
+        Public Overrides Sub WriteValues(TagIDs() As String, Values() As Object, TagProperties() As List(Of BrateRa.ClassProperty))
+        End Sub
+    End Class
+
+    ''' <summary>The ten slots a UDI driver sends its default properties in (names, enum flags, texts, values, types...).</summary>
+    Private Shared Function Slots(props As List(Of BrateRa.ClassProperty)) As Object()
+        Return {props.Select(Function(p) p.PropName).ToArray(), props.Select(Function(p) False).ToArray(), props.Select(Function(p) p.PropDescription).ToArray(),
+                props.Select(Function(p) p.PropHelp).ToArray(), props.Select(Function(p) p.PropValue).ToArray(), props.Select(Function(p) p.PropType).ToArray(),
+                props.Select(Function(p) p.PropUnits).ToArray(), props.Select(Function(p) CInt(p.PropInputType)).ToArray(), props.Select(Function(p) p.PropBinding).ToArray(),
+                props.Select(Function(p) p.PropValue).ToArray()}
+    End Function
+
+    ''' <summary>
+    ''' Custom driver SDK / UDI: a driver on part 005's contract announces its default driver and
+    ''' tag properties as the engine's driver channel receives them; the SDK merges them and the
+    ''' driver type and its properties become configurable.
+    ''' </summary>
+    <Fact>
+    Public Sub UdiDriverOnPart005BecomesAConfigurableDriverType()
+        If OASUDI.m_UDIDriverSDK Is Nothing Then OASUDI.m_UDIDriverSDK = New ClassDriverInterfaceSDK
+        Dim drv As New DrvBUdiDriver()
+        OASDrivers.ReturnValuesForOASDriver({"Version", 1, "DriverName", drv.DriverName, "MachineName", "localhost",
+                                             "DriverDefaultConfig", Slots(drv.GetDefaultDriverConfig()), "TagDefaultConfig", Slots(drv.GetDefaultTagConfig())}, Nothing, False)
+        OASUDI.m_UDIDriverSDK.CheckForNewDefaults()
+        Dim sdk = OASUDI.m_UDIDriverSDK
+        Assert.Contains("UDI DrvBUdi", sdk.GetDriverTypes())
+        Assert.Contains("Host", sdk.AllDriverUDIPropertyNamesList)
+        Assert.Contains("Register", sdk.AllTagUDIPropertyOriginalNamesList)
+    End Sub
+
 End Class
