@@ -60,23 +60,26 @@ Public Class DriverTestsB
     End Sub
 
     ''' <summary>
-    ''' SNMP v2c polling against a loopback agent that answers each GET with INTEGER 77 for the
-    ''' asked OID: the tag's value arrives through the runtime's SNMP channel.
+    ''' SNMP v2c against a loopback agent holding one INTEGER (77): the tag's value arrives through
+    ''' the runtime's SNMP channel, and a write sets it on the agent and reads it back.
     ''' </summary>
     <Fact>
     Public Sub SnmpDriverPollsAnAgentOnLoopback()
         Using agent As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
             Dim asked As New ConcurrentQueue(Of String)
+            Dim held As Integer = 77
             Dim stopAgent As New Threading.CancellationTokenSource()
             Dim responder = Task.Run(
                 Async Function()
                     Do Until stopAgent.IsCancellationRequested
                         Dim r = Await agent.ReceiveAsync(stopAgent.Token)
                         For Each m In MessageFactory.ParseMessages(r.Buffer, New UserRegistry())
-                            Dim vars = m.Pdu().Variables.Select(Function(v) New Variable(v.Id, New Integer32(77))).ToList()
-                            For Each v In vars
-                                asked.Enqueue(v.Id.ToString())
+                            Dim isSet = m.Pdu().TypeCode = SnmpType.SetRequestPdu
+                            For Each v In m.Pdu().Variables
+                                asked.Enqueue(If(isSet, "set " & v.Id.ToString() & "=" & v.Data.ToString(), v.Id.ToString()))
                             Next
+                            If isSet Then held = CType(m.Pdu().Variables(0).Data, Integer32).ToInt32()
+                            Dim vars = m.Pdu().Variables.Select(Function(v) New Variable(v.Id, New Integer32(held))).ToList()
                             Dim reply = New ResponseMessage(m.RequestId(), VersionCode.V2, New OctetString("public"), ErrorCode.NoError, 0, vars).ToBytes()
                             Await agent.SendAsync(reply, reply.Length, r.RemoteEndPoint)
                         Next
@@ -95,6 +98,18 @@ Public Class DriverTestsB
                     Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)))), rt.GetUIStatus())
                     Assert.Contains("1.3.6.1.2.1.1.7.0", asked)
                     Assert.Equal(77, CInt(DirectCast(got.First(Function(v) CBool(v(1)))(0), Object())(2)))
+                    ' A write as the engine queues it: driver type in slot 0, OID, write type and value in slots 2-4, the
+                    ' quality delegate in slot 13.
+                    Dim written As New TaskCompletionSource(Of Boolean)()
+                    Dim item(18) As Object
+                    item(0) = "SNMP" : item(2) = "1.3.6.1.2.1.1.7.0" : item(3) = ClassOASProperties.SNMPValueTypes.Integer32 : item(4) = 55
+                    item(11) = False : item(14) = False
+                    item(13) = New ModuleCommon.DelegateQualityUpdate(Sub(ok) written.TrySetResult(ok))
+                    rt.UpdateWriteValues(New Object() {item})
+                    Assert.True(RunUntil(rt, Function() written.Task.IsCompleted))
+                    Assert.True(written.Task.Result, String.Join(";", asked))
+                    Assert.Contains("set 1.3.6.1.2.1.1.7.0=55", asked)
+                    Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)) AndAlso CInt(DirectCast(v(0), Object())(2)) = 55)))
                 End If
             Finally
                 rt.Shutdown("test")
