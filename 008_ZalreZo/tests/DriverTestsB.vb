@@ -61,7 +61,8 @@ Public Class DriverTestsB
 
     ''' <summary>
     ''' SNMP v2c against a loopback agent holding one INTEGER (77): the tag's value arrives through
-    ''' the runtime's SNMP channel, and a write sets it on the agent and reads it back.
+    ''' the runtime's SNMP channel, a write sets it on the agent and reads it back, and a trap
+    ''' from the agent updates the tag.
     ''' </summary>
     <Fact>
     Public Sub SnmpDriverPollsAnAgentOnLoopback()
@@ -86,7 +87,8 @@ Public Class DriverTestsB
                     Loop
                 End Function)
             Dim port = CType(agent.Client.LocalEndPoint, IPEndPoint).Port
-            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "IPAddress", "SNMP_Port"}, New Object() {"DrvB_SNMP", "SNMP", True, "127.0.0.1", port})
+            Dim trapPort = FreePort()
+            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "IPAddress", "SNMP_Port", "SNMP_ReceiveTraps", "SNMP_TrapPort"}, New Object() {"DrvB_SNMP", "SNMP", True, "127.0.0.1", port, True, trapPort})
             Dim got As New ConcurrentQueue(Of Object())
             rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.SNMP, "DrvB_SNMPTag.Value", "DrvB_SNMP", 0.1, {"SNMP", "1.3.6.1.2.1.1.7.0", ClassOASProperties.SNMPValueTypes.Auto, 0.1}, got), False)
             Try
@@ -110,6 +112,17 @@ Public Class DriverTestsB
                     Assert.True(written.Task.Result, String.Join(";", asked))
                     Assert.Contains("set 1.3.6.1.2.1.1.7.0=55", asked)
                     Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)) AndAlso CInt(DirectCast(v(0), Object())(2)) = 55)))
+                    ' A v2c trap from the agent's address carrying the tag's OID (a GET PDU with its
+                    ' tag turned into SNMPv2-Trap) updates the tag as a poll does.
+                    Dim trap = New GetRequestMessage(9, VersionCode.V2, New OctetString("public"), New List(Of Variable) From {
+                        New Variable(New ObjectIdentifier("1.3.6.1.2.1.1.3.0"), New TimeTicks(5)),
+                        New Variable(New ObjectIdentifier("1.3.6.1.6.3.1.1.4.1.0"), New ObjectIdentifier("1.3.6.1.4.1.99999.0.1")),
+                        New Variable(New ObjectIdentifier("1.3.6.1.2.1.1.7.0"), New Integer32(99))}).ToBytes()
+                    trap(Array.IndexOf(trap, CByte(SnmpType.GetRequestPdu))) = CByte(SnmpType.TrapV2Pdu)
+                    Using sender As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+                        sender.Send(trap, trap.Length, New IPEndPoint(IPAddress.Loopback, trapPort))
+                    End Using
+                    Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)) AndAlso CInt(DirectCast(v(0), Object())(2)) = 99)))
                 End If
             Finally
                 rt.Shutdown("test")
