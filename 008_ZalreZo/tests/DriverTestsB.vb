@@ -35,8 +35,12 @@ Public Class DriverTestsB
         Return False
     End Function
 
+    ''' <summary>
+    ''' Database as a tag source: the runtime's database driver reads a field of a SQLite table
+    ''' into the tag, and a write to the tag updates the row (read back on the next poll).
+    ''' </summary>
     <Fact>
-    Public Sub DatabaseDriverReadsAFieldFromSQLite()
+    Public Sub DatabaseDriverReadsAndWritesAFieldInSQLite()
         Dim file = Path.Combine(Path.GetTempPath(), "drvB_" & Guid.NewGuid().ToString("N") & ".db")
         Try
             Using c As New SQLiteConnection("Data Source=" & file)
@@ -46,12 +50,21 @@ Public Class DriverTestsB
                     cmd.ExecuteNonQuery()
                 End Using
             End Using
-            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "DBProvider", "DatabaseName", "DBServerName"}, New Object() {"DrvB_DB", "Database", True, "SQLite", file, ""})
+            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "DBProvider", "DatabaseName", "DBServerName", "AllowWrites"}, New Object() {"DrvB_DB", "Database", True, "SQLite", file, "", True})
             Dim got As New ConcurrentQueue(Of Object())
             rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.Database, "DrvB_DBTag.Value", "DrvB_DB", 0.1, {"Database", 0.1, "Tank", "Level", ClassOASProperties.DBFieldTypes.Double, "ID=1", "", 0}, got), False)
             Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)))), rt.GetUIStatus())
             Dim good = got.First(Function(v) CBool(v(1)))
             Assert.Equal(42.5, CDbl(DirectCast(good(0), Object())(3)))
+            ' A write as the engine queues it: table, field, type, where, order by and value in slots 2-7.
+            Dim item(18) As Object
+            item(0) = "Database" : item(2) = "Tank" : item(3) = "Level" : item(4) = ClassOASProperties.DBFieldTypes.Double : item(5) = "ID=1" : item(6) = "" : item(7) = 17.25
+            item(11) = False : item(14) = False
+            item(13) = New ModuleCommon.DelegateQualityUpdate(Sub(ok) Return)
+            rt.UpdateWriteValues(New Object() {item})
+            Dim written = RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)) AndAlso CDbl(DirectCast(v(0), Object())(3)) = 17.25), If(OASLicense.LicenseScanned AndAlso Not OASLicense.DataLog_License, 2, 10))
+            ' Writes rest on the Data Log licence once the licence has been read.
+            Assert.Equal(OASLicense.DataLog_License OrElse Not OASLicense.LicenseScanned, written)
             rt.Shutdown("test")
         Finally
             SQLiteConnection.ClearAllPools()
