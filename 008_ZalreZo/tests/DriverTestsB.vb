@@ -127,15 +127,23 @@ Public Class DriverTestsB
                     Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)) AndAlso CInt(DirectCast(v(0), Object())(2)) = 55)))
                     ' A v2c trap from the agent's address carrying the tag's OID (a GET PDU with its
                     ' tag turned into SNMPv2-Trap) updates the tag as a poll does.
-                    Dim trap = New GetRequestMessage(9, VersionCode.V2, New OctetString("public"), New List(Of Variable) From {
-                        New Variable(New ObjectIdentifier("1.3.6.1.2.1.1.3.0"), New TimeTicks(5)),
-                        New Variable(New ObjectIdentifier("1.3.6.1.6.3.1.1.4.1.0"), New ObjectIdentifier("1.3.6.1.4.1.99999.0.1")),
-                        New Variable(New ObjectIdentifier("1.3.6.1.2.1.1.7.0"), New Integer32(99))}).ToBytes()
-                    trap(Array.IndexOf(trap, CByte(SnmpType.GetRequestPdu))) = CByte(SnmpType.TrapV2Pdu)
-                    Using sender As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
-                        sender.Send(trap, trap.Length, New IPEndPoint(IPAddress.Loopback, trapPort))
-                    End Using
+                    ' Traps with another community, or from another address than the agent's, are
+                    ' dropped; they are sent first, so once the good one has arrived they were handled.
+                    Dim sendTrap = Sub(from As String, community As String, value As Integer)
+                                       Dim trap = New GetRequestMessage(9, VersionCode.V2, New OctetString(community), New List(Of Variable) From {
+                                           New Variable(New ObjectIdentifier("1.3.6.1.2.1.1.3.0"), New TimeTicks(5)),
+                                           New Variable(New ObjectIdentifier("1.3.6.1.6.3.1.1.4.1.0"), New ObjectIdentifier("1.3.6.1.4.1.99999.0.1")),
+                                           New Variable(New ObjectIdentifier("1.3.6.1.2.1.1.7.0"), New Integer32(value))}).ToBytes()
+                                       trap(Array.IndexOf(trap, CByte(SnmpType.GetRequestPdu))) = CByte(SnmpType.TrapV2Pdu)
+                                       Using sender As New UdpClient(New IPEndPoint(IPAddress.Parse(from), 0))
+                                           sender.Send(trap, trap.Length, New IPEndPoint(IPAddress.Loopback, trapPort))
+                                       End Using
+                                   End Sub
+                    sendTrap("127.0.0.1", "private", 98)
+                    sendTrap("127.0.0.2", "public", 97)
+                    sendTrap("127.0.0.1", "public", 99)
                     Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)) AndAlso CInt(DirectCast(v(0), Object())(2)) = 99)))
+                    Assert.DoesNotContain(got, Function(v) CBool(v(1)) AndAlso CInt(DirectCast(v(0), Object())(2)) < 99 AndAlso CInt(DirectCast(v(0), Object())(2)) > 90)
                 End If
             Finally
                 rt.Shutdown("test")
