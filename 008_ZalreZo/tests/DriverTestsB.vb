@@ -154,7 +154,7 @@ Public Class DriverTestsB
 
     ''' <summary>
     ''' BACnet/IP stays behind its licence: with no BACnet licence the driver opens no endpoint
-    ''' (it sends nothing) and says why; no good value reaches the tag.
+    ''' (it sends nothing), no good value reaches the tag and a write is refused.
     ''' </summary>
     <Fact>
     Public Sub BACnetDriverIsRefusedWithoutItsLicence()
@@ -166,6 +166,16 @@ Public Class DriverTestsB
             Assert.True(RunUntil(rt, Function() rt.BACnetDriver IsNot Nothing AndAlso rt.GetUIStatus() = "error", 5), rt.GetUIStatus())
             Assert.Null(rt.BACnetDriver.Client)
             Assert.DoesNotContain(got, Function(v) CBool(v(1)))
+            ' A write as the engine queues it (device, object type, instance, property, array index,
+            ' priority in slots 2-7, value in 18) is refused.
+            Dim written As New TaskCompletionSource(Of Boolean)()
+            Dim item(18) As Object
+            item(0) = "BACnet" : item(1) = "DrvB_BACnetTag.Value" : item(2) = 1234 : item(3) = 0 : item(4) = 1 : item(5) = 85 : item(6) = -1 : item(7) = 16 : item(18) = 5.5
+            item(11) = False : item(14) = False
+            item(13) = New ModuleCommon.DelegateQualityUpdate(Sub(ok) written.TrySetResult(ok))
+            rt.UpdateWriteValues(New Object() {item})
+            Assert.True(RunUntil(rt, Function() written.Task.IsCompleted, 5))
+            Assert.False(written.Task.Result)
         Finally
             rt.Shutdown("test")
         End Try
