@@ -1,0 +1,374 @@
+Imports System.Collections.Concurrent
+Imports System.Data.SQLite
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports Lextm.SharpSnmpLib
+Imports Lextm.SharpSnmpLib.Messaging
+Imports Lextm.SharpSnmpLib.Security
+Imports Xunit
+Imports ZalreZo
+
+''' <summary>
+''' Drivers (jobs 27-34): each driver interface is built as the engine's config code builds it
+''' (property names and values into ClassDriverInterfaceRuntime), a tag is given to it through
+''' UpdateTagConfigs, and the runtime's own pass (EnableToRun) drives it.
+''' </summary>
+<Collection("Engine")>
+Public Class DriverTestsB
+
+    ''' <summary>A tag as the engine hands it to a runtime, whose value updates land in a queue.</summary>
+    Private Shared Function Tag(source As ClassParameter.ParameterSourceType, path As String, driver As String, rate As Double, data As Object(), got As ConcurrentQueue(Of Object())) As Dictionary(Of String, Object)
+        Dim t As New ClassDriverInterfaceTagAndDelegate(source, path, driver, rate, data)
+        t.DelegateForValueUpdate = Sub(raw, ts, q, tsOnly) got.Enqueue({If(raw Is Nothing, Nothing, raw.Clone()), q})
+        Return New Dictionary(Of String, Object) From {{path, t}}
+    End Function
+
+    ''' <summary>Runs the runtime's passes until the condition holds or the time is up.</summary>
+    Private Shared Function RunUntil(rt As ClassDriverInterfaceRuntime, cond As Func(Of Boolean), Optional seconds As Integer = 10) As Boolean
+        Dim sw = Diagnostics.Stopwatch.StartNew()
+        Do
+            rt.EnableToRun()
+            If cond() Then Return True
+            Threading.Thread.Sleep(50)
+        Loop While sw.Elapsed.TotalSeconds < seconds
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Database as a tag source: the runtime's database driver reads a field of a SQLite table
+    ''' into the tag, and a write to the tag updates the row (read back on the next poll).
+    ''' </summary>
+    <Fact>
+    Public Sub DatabaseDriverReadsAndWritesAFieldInSQLite()
+        Dim file = Path.Combine(Path.GetTempPath(), "drvB_" & Guid.NewGuid().ToString("N") & ".db")
+        Try
+            Using c As New SQLiteConnection("Data Source=" & file)
+                c.Open()
+                Using cmd = c.CreateCommand()
+                    cmd.CommandText = "CREATE TABLE Tank (ID INTEGER, Level REAL); INSERT INTO Tank VALUES (1, 42.5);"
+                    cmd.ExecuteNonQuery()
+                End Using
+            End Using
+            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "DBProvider", "DatabaseName", "DBServerName", "AllowWrites"}, New Object() {"DrvB_DB", "Database", True, "SQLite", file, "", True})
+            Dim got As New ConcurrentQueue(Of Object())
+            rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.Database, "DrvB_DBTag.Value", "DrvB_DB", 0.1, {"Database", 0.1, "Tank", "Level", ClassOASProperties.DBFieldTypes.Double, "ID=1", "", 0}, got), False)
+            Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)))), rt.GetUIStatus())
+            Dim good = got.First(Function(v) CBool(v(1)))
+            Assert.Equal(42.5, CDbl(DirectCast(good(0), Object())(3)))
+            ' A write as the engine queues it: table, field, type, where, order by and value in slots 2-7.
+            Dim item(18) As Object
+            item(0) = "Database" : item(2) = "Tank" : item(3) = "Level" : item(4) = ClassOASProperties.DBFieldTypes.Double : item(5) = "ID=1" : item(6) = "" : item(7) = 17.25
+            item(11) = False : item(14) = False
+            item(13) = New ModuleCommon.DelegateQualityUpdate(Sub(ok) Return)
+            rt.UpdateWriteValues(New Object() {item})
+            Dim written = RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)) AndAlso CDbl(DirectCast(v(0), Object())(3)) = 17.25), If(OASLicense.LicenseScanned AndAlso Not OASLicense.DataLog_License, 2, 10))
+            ' Writes rest on the Data Log licence once the licence has been read.
+            Assert.Equal(OASLicense.DataLog_License OrElse Not OASLicense.LicenseScanned, written)
+            rt.Shutdown("test")
+        Finally
+            SQLiteConnection.ClearAllPools()
+            If IO.File.Exists(file) Then IO.File.Delete(file)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' SNMP v2c against a loopback agent holding one INTEGER (77): the tag's value arrives through
+    ''' the runtime's SNMP channel, a write sets it on the agent and reads it back, and a trap
+    ''' from the agent updates the tag.
+    ''' </summary>
+    <Fact>
+    Public Sub SnmpDriverPollsAnAgentOnLoopback()
+        Using agent As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            Dim asked As New ConcurrentQueue(Of String)
+            Dim held As Integer = 77
+            Dim stopAgent As New Threading.CancellationTokenSource()
+            Dim responder = Task.Run(
+                Async Function()
+                    Do Until stopAgent.IsCancellationRequested
+                        Dim r = Await agent.ReceiveAsync(stopAgent.Token)
+                        For Each m In MessageFactory.ParseMessages(r.Buffer, New UserRegistry())
+                            Dim isSet = m.Pdu().TypeCode = SnmpType.SetRequestPdu
+                            For Each v In m.Pdu().Variables
+                                asked.Enqueue(If(isSet, "set " & v.Id.ToString() & "=" & v.Data.ToString(), v.Id.ToString()))
+                            Next
+                            If isSet Then held = CType(m.Pdu().Variables(0).Data, Integer32).ToInt32()
+                            Dim vars = m.Pdu().Variables.Select(Function(v) New Variable(v.Id, New Integer32(held))).ToList()
+                            Dim reply = New ResponseMessage(m.RequestId(), VersionCode.V2, New OctetString("public"), ErrorCode.NoError, 0, vars).ToBytes()
+                            Await agent.SendAsync(reply, reply.Length, r.RemoteEndPoint)
+                        Next
+                    Loop
+                End Function)
+            Dim port = CType(agent.Client.LocalEndPoint, IPEndPoint).Port
+            Dim trapPort = FreePort()
+            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "IPAddress", "SNMP_Port", "SNMP_ReceiveTraps", "SNMP_TrapPort"}, New Object() {"DrvB_SNMP", "SNMP", True, "127.0.0.1", port, True, trapPort})
+            Dim got As New ConcurrentQueue(Of Object())
+            rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.SNMP, "DrvB_SNMPTag.Value", "DrvB_SNMP", 0.1, {"SNMP", "1.3.6.1.2.1.1.7.0", ClassOASProperties.SNMPValueTypes.Auto, 0.1}, got), False)
+            Try
+                If Not OASLicense.SNMP_License AndAlso OASLicense.LicenseScanned Then
+                    ' The licence has been read and holds no SNMP: nothing reaches the agent.
+                    RunUntil(rt, Function() False, 2)
+                    Assert.Empty(asked)
+                Else
+                    Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)))), rt.GetUIStatus())
+                    Assert.Contains("1.3.6.1.2.1.1.7.0", asked)
+                    Assert.Equal(77, CInt(DirectCast(got.First(Function(v) CBool(v(1)))(0), Object())(2)))
+                    ' A write as the engine queues it: driver type in slot 0, OID, write type and value in slots 2-4, the
+                    ' quality delegate in slot 13.
+                    Dim written As New TaskCompletionSource(Of Boolean)()
+                    Dim item(18) As Object
+                    item(0) = "SNMP" : item(2) = "1.3.6.1.2.1.1.7.0" : item(3) = ClassOASProperties.SNMPValueTypes.Integer32 : item(4) = 55
+                    item(11) = False : item(14) = False
+                    item(13) = New ModuleCommon.DelegateQualityUpdate(Sub(ok) written.TrySetResult(ok))
+                    rt.UpdateWriteValues(New Object() {item})
+                    Assert.True(RunUntil(rt, Function() written.Task.IsCompleted))
+                    Assert.True(written.Task.Result, String.Join(";", asked))
+                    Assert.Contains("set 1.3.6.1.2.1.1.7.0=55", asked)
+                    Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)) AndAlso CInt(DirectCast(v(0), Object())(2)) = 55)))
+                    ' A v2c trap from the agent's address carrying the tag's OID (a GET PDU with its
+                    ' tag turned into SNMPv2-Trap) updates the tag as a poll does.
+                    ' Traps with another community, or from another address than the agent's, are
+                    ' dropped; they are sent first, so once the good one has arrived they were handled.
+                    Dim sendTrap = Sub(from As String, community As String, value As Integer)
+                                       Dim trap = New GetRequestMessage(9, VersionCode.V2, New OctetString(community), New List(Of Variable) From {
+                                           New Variable(New ObjectIdentifier("1.3.6.1.2.1.1.3.0"), New TimeTicks(5)),
+                                           New Variable(New ObjectIdentifier("1.3.6.1.6.3.1.1.4.1.0"), New ObjectIdentifier("1.3.6.1.4.1.99999.0.1")),
+                                           New Variable(New ObjectIdentifier("1.3.6.1.2.1.1.7.0"), New Integer32(value))}).ToBytes()
+                                       trap(Array.IndexOf(trap, CByte(SnmpType.GetRequestPdu))) = CByte(SnmpType.TrapV2Pdu)
+                                       Using sender As New UdpClient(New IPEndPoint(IPAddress.Parse(from), 0))
+                                           sender.Send(trap, trap.Length, New IPEndPoint(IPAddress.Loopback, trapPort))
+                                       End Using
+                                   End Sub
+                    sendTrap("127.0.0.1", "private", 98)
+                    sendTrap("127.0.0.2", "public", 97)
+                    sendTrap("127.0.0.1", "public", 99)
+                    Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)) AndAlso CInt(DirectCast(v(0), Object())(2)) = 99)))
+                    Assert.DoesNotContain(got, Function(v) CBool(v(1)) AndAlso CInt(DirectCast(v(0), Object())(2)) < 99 AndAlso CInt(DirectCast(v(0), Object())(2)) > 90)
+                End If
+            Finally
+                rt.Shutdown("test")
+                stopAgent.Cancel()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' BACnet/IP stays behind its licence: with no BACnet licence the driver opens no endpoint
+    ''' (it sends nothing), no good value reaches the tag and a write is refused.
+    ''' </summary>
+    <Fact>
+    Public Sub BACnetDriverIsRefusedWithoutItsLicence()
+        Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "BACnet_LocalAddress", "BACnet_LocalPort"}, New Object() {"DrvB_BACnet", "BACnet", True, "127.0.0.1", 47809})
+        Dim got As New ConcurrentQueue(Of Object())
+        rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.BACnet, "DrvB_BACnetTag.Value", "DrvB_BACnet", 0.5, {"BACnet", 1234, 0, 1, 85, -1, 16, False, 0.5, 0}, got), False)
+        Try
+            Assert.False(OASLicense.BACnet_License)
+            Assert.True(RunUntil(rt, Function() rt.BACnetDriver IsNot Nothing AndAlso rt.GetUIStatus() = "error", 5), rt.GetUIStatus())
+            Assert.Null(rt.BACnetDriver.Client)
+            Assert.DoesNotContain(got, Function(v) CBool(v(1)))
+            ' A write as the engine queues it (device, object type, instance, property, array index,
+            ' priority in slots 2-7, value in 18) is refused.
+            Dim written As New TaskCompletionSource(Of Boolean)()
+            Dim item(18) As Object
+            item(0) = "BACnet" : item(1) = "DrvB_BACnetTag.Value" : item(2) = 1234 : item(3) = 0 : item(4) = 1 : item(5) = 85 : item(6) = -1 : item(7) = 16 : item(18) = 5.5
+            item(11) = False : item(14) = False
+            item(13) = New ModuleCommon.DelegateQualityUpdate(Sub(ok) written.TrySetResult(ok))
+            rt.UpdateWriteValues(New Object() {item})
+            Assert.True(RunUntil(rt, Function() written.Task.IsCompleted, 5))
+            Assert.False(written.Task.Result)
+        Finally
+            rt.Shutdown("test")
+        End Try
+    End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    ''' <summary>An HTTP server on loopback answering each request with answer(method, path, body).</summary>
+    Private Shared Function Serve(port As Integer, answer As Func(Of String, String, String, String), token As Threading.CancellationToken) As HttpListener
+        Dim http As New HttpListener()
+        http.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        http.Start()
+        Task.Run(Async Function()
+                     Do Until token.IsCancellationRequested
+                         Dim ctx As HttpListenerContext
+                         Try
+                             ctx = Await http.GetContextAsync()
+                         Catch
+                             Exit Do
+                         End Try
+                         Dim body As String
+                         Using rd As New StreamReader(ctx.Request.InputStream)
+                             body = rd.ReadToEnd()
+                         End Using
+                         Dim reply = Text.Encoding.UTF8.GetBytes(answer(ctx.Request.HttpMethod, ctx.Request.Url.PathAndQuery, body))
+                         ctx.Response.ContentType = "text/xml"
+                         ctx.Response.OutputStream.Write(reply)
+                         ctx.Response.Close()
+                     Loop
+                 End Function)
+        Return http
+    End Function
+
+    Private Const MTProbe As String =
+        "<?xml version=""1.0""?><MTConnectDevices xmlns=""urn:mtconnect.org:MTConnectDevices:2.0""><Header nextSequence=""1""/><Devices>" &
+        "<Device id=""d1"" name=""M1"" uuid=""m1""><Components><Axes id=""ax"" name=""Axes""><DataItems><DataItem category=""SAMPLE"" id=""xp"" type=""POSITION"" units=""MILLIMETER""/></DataItems></Axes></Components>" &
+        "</Device></Devices></MTConnectDevices>"
+    Private Const MTCurrent As String =
+        "<?xml version=""1.0""?><MTConnectStreams xmlns=""urn:mtconnect.org:MTConnectStreams:2.0""><Header nextSequence=""42""/><Streams>" &
+        "<DeviceStream name=""M1"" uuid=""m1""><ComponentStream component=""Axes"" componentId=""ax""><Samples><Position dataItemId=""xp"" timestamp=""2026-01-02T03:04:06Z"" sequence=""41"">12.5</Position></Samples></ComponentStream>" &
+        "</DeviceStream></Streams></MTConnectStreams>"
+
+    ''' <summary>
+    ''' MTConnect: the runtime's driver reads probe and current from a loopback agent and hands
+    ''' the data item's value to the tag (or, once a licence without MTConnect has been read,
+    ''' holds it at bad quality).
+    ''' </summary>
+    <Fact>
+    Public Sub MTConnectDriverReadsADataItemFromAnAgent()
+        Dim port = FreePort()
+        Using stopAgent As New Threading.CancellationTokenSource()
+            Dim http = Serve(port, Function(m, p, b) If(p.EndsWith("/probe"), MTProbe, MTCurrent), stopAgent.Token)
+            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "MTConnect_LiveDataUrl", "MTConnect_AddTagsAutomatically", "Interval"}, New Object() {"DrvB_MT", "MTConnect", True, "http://127.0.0.1:" & port, False, 0.2})
+            Dim got As New ConcurrentQueue(Of Object())
+            rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.MTConnect, "DrvB_MTTag.Value", "DrvB_MT", 0.2, {"MTConnect", 0.2, "xp"}, got), False)
+            Try
+                If Not OASLicense.MTConnect_License AndAlso OASLicense.LicenseScanned Then
+                    RunUntil(rt, Function() False, 3)
+                    Assert.DoesNotContain(got, Function(v) CBool(v(1)))
+                Else
+                    Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)))), rt.GetUIStatus())
+                    Assert.Equal("12.5", CStr(DirectCast(got.First(Function(v) CBool(v(1)))(0), Object())(2)))
+                End If
+            Finally
+                rt.Shutdown("test")
+                stopAgent.Cancel()
+                http.Close()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' oBIX client stays behind its licence: with no oBIX licence the runtime does not connect
+    ''' to the (loopback) lobby, asks it nothing, and hands its tag a bad-quality update.
+    ''' </summary>
+    <Fact>
+    Public Sub OBIXDriverIsRefusedWithoutItsLicence()
+        Dim port = FreePort()
+        Dim asked As New ConcurrentQueue(Of String)
+        Using stopServer As New Threading.CancellationTokenSource()
+            Dim http = Serve(port, Function(m, p, b)
+                                       asked.Enqueue(p)
+                                       Return "<obj href=""/obix/""/>"
+                                   End Function, stopServer.Token)
+            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "oBIX_LobbyUrl"}, New Object() {"DrvB_oBIX", "oBIX", True, "http://127.0.0.1:" & port & "/obix/"})
+            Dim got As New ConcurrentQueue(Of Object())
+            rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.oBIX, "DrvB_oBIXTag.Value", "DrvB_oBIX", 0.5, {"oBIX", "/obix/points/temp/"}, got), False)
+            Try
+                Assert.False(OASLicense.oBIX_License)
+                Assert.True(RunUntil(rt, Function() got.Any(), 5))
+                RunUntil(rt, Function() False, 1)
+                Assert.DoesNotContain(got, Function(v) CBool(v(1)))
+                Assert.Empty(asked)
+                Assert.NotEqual("ok", rt.GetUIStatus())
+            Finally
+                rt.Shutdown("test")
+                stopServer.Cancel()
+                http.Close()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' CAN bus comes in over a serial adapter, and none is here: the runtime tries the named
+    ''' port, cannot open it, and holds the tag at bad quality.
+    ''' </summary>
+    <Fact>
+    Public Sub CanBusWithoutItsSerialAdapterHoldsTheTagBad()
+        Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "SerialPortName"}, New Object() {"DrvB_CAN", "CANBus", True, "/dev/ttyDrvBNone"})
+        Dim got As New ConcurrentQueue(Of Object())
+        rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.CANBus, "DrvB_CANTag.Value", "DrvB_CAN", 0.5, {"CANBus", 5, 0, ClassParameterCANBusTag.CANBusBlockTypes.Analog}, got), False)
+        Try
+            Assert.True(RunUntil(rt, Function() got.Any(), 5))
+            Assert.DoesNotContain(got, Function(v) CBool(v(1)))
+        Finally
+            rt.Shutdown("test")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' GPIO needs the board's GPIO chip, and none is here: the driver's controller cannot be
+    ''' made, so the tag gets a bad-quality update and no pin is touched.
+    ''' </summary>
+    <Fact>
+    Public Sub GpioWithoutPinsGivesTheTagBadQuality()
+        Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable"}, New Object() {"DrvB_GPIO", "GPIO", True})
+        Dim got As New ConcurrentQueue(Of Object())
+        rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.GPIO, "DrvB_GPIOTag.Value", "DrvB_GPIO", 0.5, {"GPIO", 17, 0, 0.5}, got), False)
+        Try
+            Assert.True(RunUntil(rt, Function() got.Any(), 5))
+            Assert.DoesNotContain(got, Function(v) CBool(v(1)))
+        Finally
+            rt.Shutdown("test")
+        End Try
+    End Sub
+
+    ''' <summary>A custom driver written on part 005's driver contract, with one driver and one tag property.</summary>
+    Private Class DrvBUdiDriver
+        Inherits BrateRa.BaseClass
+        Public Overrides Property DriverName As String = "DrvBUdi"
+        Public Overrides Property DriverConfig As New List(Of BrateRa.ClassProperty)
+        Public Overrides Function GetDefaultDriverConfig() As List(Of BrateRa.ClassProperty)
+            Return New List(Of BrateRa.ClassProperty) From {New BrateRa.ClassProperty("Host", "Host", "The device's address", GetType(String), "127.0.0.1", BrateRa.ClassProperty.ePropInputType.Manual)}
+        End Function
+        Public Overrides Function GetDefaultTagConfig() As List(Of BrateRa.ClassProperty)
+            Return New List(Of BrateRa.ClassProperty) From {New BrateRa.ClassProperty("Register", "Register", "The register read", GetType(Integer), 7, BrateRa.ClassProperty.ePropInputType.Manual)}
+        End Function
+        Public Overrides Sub AddTags(Tags() As List(Of BrateRa.ClassProperty))
+        End Sub
+        Public Overrides Sub RemoveTags(Tags() As String)
+        End Sub
+        Public Overrides Sub Connect()
+        End Sub
+        Public Overrides Function Disconnect() As Boolean
+            Return True
+        End Function
+        Public Overrides Function SyncRead(Tags() As List(Of BrateRa.ClassProperty)) As BrateRa.ClassTagValue()
+            Return {}
+        End Function
+        Public Overrides Sub WriteValues(TagIDs() As String, Values() As Object, TagProperties() As List(Of BrateRa.ClassProperty))
+        End Sub
+    End Class
+
+    ''' <summary>The ten slots a UDI driver sends its default properties in (names, enum flags, texts, values, types...).</summary>
+    Private Shared Function Slots(props As List(Of BrateRa.ClassProperty)) As Object()
+        Return {props.Select(Function(p) p.PropName).ToArray(), props.Select(Function(p) False).ToArray(), props.Select(Function(p) p.PropDescription).ToArray(),
+                props.Select(Function(p) p.PropHelp).ToArray(), props.Select(Function(p) p.PropValue).ToArray(), props.Select(Function(p) p.PropType).ToArray(),
+                props.Select(Function(p) p.PropUnits).ToArray(), props.Select(Function(p) CInt(p.PropInputType)).ToArray(), props.Select(Function(p) p.PropBinding).ToArray(),
+                props.Select(Function(p) p.PropValue).ToArray()}
+    End Function
+
+    ''' <summary>
+    ''' Custom driver SDK / UDI: a driver on part 005's contract announces its default driver and
+    ''' tag properties as the engine's driver channel receives them; the SDK merges them and the
+    ''' driver type and its properties become configurable.
+    ''' </summary>
+    <Fact>
+    Public Sub UdiDriverOnPart005BecomesAConfigurableDriverType()
+        If OASUDI.m_UDIDriverSDK Is Nothing Then OASUDI.m_UDIDriverSDK = New ClassDriverInterfaceSDK
+        Dim drv As New DrvBUdiDriver()
+        OASDrivers.ReturnValuesForOASDriver({"Version", 1, "DriverName", drv.DriverName, "MachineName", "localhost",
+                                             "DriverDefaultConfig", Slots(drv.GetDefaultDriverConfig()), "TagDefaultConfig", Slots(drv.GetDefaultTagConfig())}, Nothing, False)
+        OASUDI.m_UDIDriverSDK.CheckForNewDefaults()
+        Dim sdk = OASUDI.m_UDIDriverSDK
+        Assert.Contains("UDI DrvBUdi", sdk.GetDriverTypes())
+        Assert.Contains("Host", sdk.AllDriverUDIPropertyNamesList)
+        Assert.Contains("Register", sdk.AllTagUDIPropertyOriginalNamesList)
+    End Sub
+
+End Class
