@@ -1,0 +1,98 @@
+Imports System.Collections.Concurrent
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+Imports NModbus
+Imports Xunit
+Imports ZalreZo
+
+''' <summary>
+''' Drivers (jobs 17-26) as the engine joins them: a driver interface set through the config
+''' queue that OASDrivers.localSetDriverInterfaceProperties fills and OASDrivers.ProcessDriverInterfaces
+''' drains, a tag handed to ClassDriverInterfacesAll the way OASDrivers.AddDriverInterfaceTags hands it,
+''' and the runtime that ClassDriverInterfacesAll builds and polls once runtime is on.
+''' </summary>
+<Collection("Engine")>
+Public Class DriverTestsA
+
+    ''' <summary>Values the runtime hands to a tag's update delegate.</summary>
+    Private Class TagSink
+        Friend ReadOnly Values As New BlockingCollection(Of Object())
+        Friend Sub Update(raw As Object(), ts As Date, quality As Boolean, tsOnly As Boolean)
+            Values.Add({If(raw Is Nothing, Nothing, raw(0)), quality, raw})
+        End Sub
+    End Class
+
+    ''' <summary>Adds a driver interface through the engine's config queue, draining it as the value loop does.</summary>
+    Private Shared Function AddDriver(name As String, names As String(), values As Object()) As String()
+        Dim done As Boolean = False
+        Dim pump = Task.Run(Sub()
+                                Do Until Volatile.Read(done)
+                                    OASDrivers.ProcessDriverInterfaces()
+                                    Thread.Sleep(20)
+                                Loop
+                            End Sub)
+        Try
+            Dim result = OASDrivers.localSetDriverInterfaceProperties({True, names, values}, 2, name)
+            ' The copy into the runtime list follows on the pump's next pass.
+            Dim sw = Stopwatch.StartNew()
+            Do Until DriverInterfaceManager.Instance.DriverInterfaceConfigsForRuntime.ContainsKey(name) OrElse sw.Elapsed.TotalSeconds > 10
+                Thread.Sleep(20)
+            Loop
+            Return result
+        Finally
+            Volatile.Write(done, True)
+            pump.Wait()
+        End Try
+    End Function
+
+    Private Shared Sub AddTag(tag As ClassDriverInterfaceTagAndDelegate, sink As TagSink)
+        tag.DelegateForValueUpdate = AddressOf sink.Update
+        SyncLock DriverInterfaceManager.Instance.DriverInterfaceTagsToAddToRuntimeAll_Hashtable
+            DriverInterfaceManager.Instance.DriverInterfaceTagsToAddToRuntimeAll_Hashtable(tag.FullTagPath) = tag
+        End SyncLock
+        DriverInterfaceManager.Instance.ADriverInterfaceTagChanged = True
+    End Sub
+
+    Private Shared Function NextValue(sink As TagSink, want As Func(Of Object(), Boolean)) As Object()
+        Dim item As Object() = Nothing
+        Dim sw = Stopwatch.StartNew()
+        Do While sw.Elapsed.TotalSeconds < 20
+            If sink.Values.TryTake(item, 500) AndAlso want(item) Then Return item
+        Loop
+        Return item
+    End Function
+
+    <Fact>
+    Public Sub ModbusMasterPollsAHoldingRegisterOfTheLoopbackSlave()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim factory As New ModbusFactory()
+        Dim slave = factory.CreateSlave(3, New NModbus.Data.SlaveDataStore)
+        Dim network = factory.CreateSlaveNetwork(listener)
+        network.AddSlave(slave)
+        network.ListenAsync()
+        slave.DataStore.HoldingRegisters.WritePoints(10, {4321US})
+        Dim all = OASDrivers.m_DriverInterfacesRuntimeAll
+        Try
+            Dim r = AddDriver("DrvA_Modbus", {"Driver", "Connection", "ModbusType", "ModbusEthernetType", "IPAddress", "TCPPortNumber", "Enable"},
+                              {"Modbus", "Ethernet", "Master", "TCP", "127.0.0.1", port, True})
+            Assert.Equal("Success", r(0))
+            all.Runtime = True
+            Dim sink As New TagSink
+            ' Modbus tag details as AddDriverInterfaceTags builds them: source, device, memory, address (the tag's, one-based), type, string words, max words, rate, zero-based device, word swap, byte swap.
+            AddTag(New ClassDriverInterfaceTagAndDelegate(ClassParameter.ParameterSourceType.Modbus, "DrvA.Reg.Value", "DrvA_Modbus", 0.1,
+                   {ClassParameter.ParameterSourceType.Modbus, 3, ClassParameterModbusTag.ModbusMemoryTypes.HoldingRegister, 11, ClassParameterModbusTag.ModbusDataTypes.SignedInteger16Bit, 2, 125, 0.1, True, False, False}), sink)
+            Dim v = NextValue(sink, Function(x) CBool(x(1)) AndAlso TypeOf CType(x(2), Object())(6) Is UShort() AndAlso CType(CType(x(2), Object())(6), UShort())(0) = 4321US)
+            Assert.NotNull(v)
+            ' The block the tag decodes: driver, device, memory, protocol address, type, zero based, registers read, ...
+            Dim raw = CType(v(2), Object())
+            Assert.Equal("DrvA_Modbus", CStr(raw(0)))
+            Assert.Equal(10, CInt(raw(3)))
+        Finally
+            all.Runtime = False
+            network.Dispose()
+        End Try
+    End Sub
+End Class
