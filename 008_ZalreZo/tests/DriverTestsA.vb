@@ -95,4 +95,33 @@ Public Class DriverTestsA
             network.Dispose()
         End Try
     End Sub
+    <Fact>
+    Public Async Function ABSmartReadsALogixTagOfTheStandInController() As Task
+        ' The controller (stubs/plctag) knows a tag once it is written: part 004's write engine puts it there.
+        Dim cfg As New EvviRen.PlcConnectionConfig With {.IpAddress = "127.0.0.1", .ProcessorType = EvviRen.ProcessorType.LGX, .Backplane = 1, .CpuSlot = 0}
+        Dim channel As New EvviRen.PlcChannel(cfg)
+        Using writer As New EvviRen.PlcWriteEngine(cfg, channel)
+            Assert.True((Await writer.WriteTag("DrvA_Count", 4711, EvviRen.PlcDataType.DINT)).Success)
+        End Using
+        channel.Dispose()
+        Dim all = OASDrivers.m_DriverInterfacesRuntimeAll
+        Try
+            Dim r = AddDriver("DrvA_ABSmart", {"Driver", "Connection", "IPAddress", "ABLogixProcessorType", "Enable"},
+                              {"ABSmart", "Ethernet", "127.0.0.1", "ControlLogix", True})
+            Assert.Equal("Success", r(0))
+            all.Runtime = True
+            Dim sink As New TagSink
+            ' AB tag details as AddDriverInterfaceTags builds them: source, AB data type, address, rate, array length, tag data type.
+            AddTag(New ClassDriverInterfaceTagAndDelegate(ClassParameter.ParameterSourceType.ABSmart, "DrvA.Count.Value", "DrvA_ABSmart", 0.1,
+                   {ClassParameter.ParameterSourceType.ABSmart, ClassOASProperties.ABLogixDataTypes.DINT, "DrvA_Count", 0.1, 1, ClassOASProperties.DataTypeTypes.IntegerNumber}), sink)
+            Dim v = NextValue(sink, Function(x) CBool(x(1)))
+            Assert.NotNull(v)
+            ' The block the tag decodes: driver, address, data type, value, ...
+            Dim raw = CType(v(2), Object())
+            Assert.Equal("DrvA_Count", CStr(raw(1)))
+            Assert.Equal(4711, CInt(raw(3)))
+        Finally
+            all.Runtime = False
+        End Try
+    End Function
 End Class
