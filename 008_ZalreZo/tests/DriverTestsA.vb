@@ -124,4 +124,31 @@ Public Class DriverTestsA
             all.Runtime = False
         End Try
     End Function
+    <Fact>
+    Public Sub ABLogixThroughASCommReadsATagOfTheStandInController()
+        ' The stand-in controller holds what was written under its route path (IP, backplane, slot).
+        Dim device As New AutomatedSolutions.ASCommStd.AB.Logix.Device("127.0.0.1,1,0")
+        Dim group As New AutomatedSolutions.ASCommStd.AB.Logix.Group(False, 1000)
+        Dim item As New AutomatedSolutions.ASCommStd.AB.Logix.Item("Level", "DrvA_Level")
+        device.Groups.Add(group)
+        group.Items.Add(item)
+        item.Write(77)
+        Dim all = OASDrivers.m_DriverInterfacesRuntimeAll
+        Try
+            Dim r = AddDriver("DrvA_ABLogix", {"Driver", "Connection", "IPAddress", "ABLogixProcessorType", "Enable"},
+                              {"ABLogix", "Ethernet", "127.0.0.1,1,0", "ControlLogix", True})
+            Assert.Equal("Success", r(0))
+            all.Runtime = True
+            Dim sink As New TagSink
+            AddTag(New ClassDriverInterfaceTagAndDelegate(ClassParameter.ParameterSourceType.ABLogix, "DrvA.Level.Value", "DrvA_ABLogix", 0.1,
+                   {ClassParameter.ParameterSourceType.ABLogix, ClassOASProperties.ABLogixDataTypes.DINT, "DrvA_Level", 0.1, 1, ClassOASProperties.DataTypeTypes.IntegerNumber}), sink)
+            Dim v = NextValue(sink, Function(x) CBool(x(1)))
+            Assert.NotNull(v)
+            Dim raw = CType(v(2), Object())
+            Assert.Equal("DrvA_Level", CStr(raw(1)))
+            Assert.Equal(77, CInt(raw(3)))
+        Finally
+            all.Runtime = False
+        End Try
+    End Sub
 End Class
