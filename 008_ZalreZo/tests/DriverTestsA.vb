@@ -54,10 +54,10 @@ Public Class DriverTestsA
         DriverInterfaceManager.Instance.ADriverInterfaceTagChanged = True
     End Sub
 
-    Private Shared Function NextValue(sink As TagSink, want As Func(Of Object(), Boolean)) As Object()
+    Private Shared Function NextValue(sink As TagSink, want As Func(Of Object(), Boolean), Optional seconds As Integer = 20) As Object()
         Dim item As Object() = Nothing
         Dim sw = Stopwatch.StartNew()
-        Do While sw.Elapsed.TotalSeconds < 20
+        Do While sw.Elapsed.TotalSeconds < seconds
             If sink.Values.TryTake(item, 500) AndAlso want(item) Then Return item
         Loop
         Return item
@@ -151,4 +151,41 @@ Public Class DriverTestsA
             all.Runtime = False
         End Try
     End Sub
+    <Fact>
+    Public Async Function MqttClientSubscribesAtTheLoopbackBrokerButUnlicensedDropsTheValues() As Task
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim broker = New MQTTnet.Server.MqttServerFactory().CreateMqttServer(New MQTTnet.Server.MqttServerOptionsBuilder().WithDefaultEndpoint().WithDefaultEndpointPort(port).Build())
+        Dim subscribed As New TaskCompletionSource(Of String)
+        AddHandler broker.ClientSubscribedTopicAsync, Function(e)
+                                                          subscribed.TrySetResult(e.ClientId & " " & e.TopicFilter.Topic)
+                                                          Return Task.CompletedTask
+                                                      End Function
+        Await broker.StartAsync()
+        Await broker.InjectApplicationMessage(New MQTTnet.Server.InjectedMqttApplicationMessage(
+            New MQTTnet.MqttApplicationMessageBuilder().WithTopic("drva/line1/temp").WithPayload("21.5").WithRetainFlag().Build()))
+        Dim all = OASDrivers.m_DriverInterfacesRuntimeAll
+        Try
+            Dim r = AddDriver("DrvA_MQTT", {"Driver", "Connection", "IPAddress", "MQTTPort", "ClientID", "Enable"},
+                              {"MQTT", "Ethernet", "127.0.0.1", port, "DrvA_MQTT_Client", True})
+            Assert.Equal("Success", r(0))
+            all.Runtime = True
+            Dim sink As New TagSink
+            ' MQTT tag details as AddDriverInterfaceTags builds them: source, QoS, topic, rate, read only, topic timeout, time stamp, quality, write only.
+            AddTag(New ClassDriverInterfaceTagAndDelegate(ClassParameter.ParameterSourceType.MQTT, "DrvA.Temp.Value", "DrvA_MQTT", 0.1,
+                   {ClassParameter.ParameterSourceType.MQTT, 0, "drva/line1/temp", 0.1, True, 0, False, False, False}), sink)
+            ' The driver connects under its client ID and subscribes the tag's topic ...
+            Assert.Same(subscribed.Task, Await Task.WhenAny(subscribed.Task, Task.Delay(20000)))
+            Assert.Equal("DrvA_MQTT_Client drva/line1/temp", subscribed.Task.Result)
+            ' ... but without the MQTT licence the channel drops what it receives: the retained value never reaches the tag.
+            Assert.False(OASLicense.MQTT_License)
+            Dim good = NextValue(sink, Function(x) CBool(x(1)), 3)
+            Assert.True(good Is Nothing OrElse Not CBool(good(1)))
+        Finally
+            all.Runtime = False
+            broker.Dispose()
+        End Try
+    End Function
 End Class
