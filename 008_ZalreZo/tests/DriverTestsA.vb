@@ -33,7 +33,8 @@ Public Class DriverTestsA
                                 Loop
                             End Sub)
         Try
-            Dim result = OASDrivers.localSetDriverInterfaceProperties({True, names, values}, 2, name)
+            ' The configuration screens send the driver's Name among its properties.
+            Dim result = OASDrivers.localSetDriverInterfaceProperties({True, {"Name"}.Concat(names).ToArray(), {CObj(name)}.Concat(values).ToArray()}, 2, name)
             ' The copy into the runtime list follows on the pump's next pass.
             Dim sw = Stopwatch.StartNew()
             Do Until DriverInterfaceManager.Instance.DriverInterfaceConfigsForRuntime.ContainsKey(name) OrElse sw.Elapsed.TotalSeconds > 10
@@ -188,4 +189,29 @@ Public Class DriverTestsA
             broker.Dispose()
         End Try
     End Function
+    <Fact>
+    Public Sub KafkaAndAwsIoTReportAnErrorStatusWithoutAReachableBroker()
+        ' Cloud ends are not to be had here: Kafka's bootstrap server is a closed loopback port, and the AWS IoT
+        ' gateway, pointed at the same, has no device certificate and refuses to connect.
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim closed = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim all = OASDrivers.m_DriverInterfacesRuntimeAll
+        Try
+            Assert.Equal("Success", AddDriver("DrvA_Kafka", {"Driver", "Kafka_BootstrapServers", "Enable"}, {"Kafka", "127.0.0.1:" & closed, True})(0))
+            Assert.Equal("Success", AddDriver("DrvA_AWS", {"Driver", "IoTEndPoint", "AWSBrokerPort", "ClientID", "Enable"}, {"AWSIoTGateway", "127.0.0.1", closed, "DrvA_AWS_Client", True})(0))
+            all.Runtime = True
+            ' The status the configuration screens show for each driver (GetUIStatus), once the client has tried its broker.
+            For Each name In {"DrvA_Kafka", "DrvA_AWS"}
+                Dim sw = Stopwatch.StartNew()
+                Do Until (all.GetDriverRuntime(name) IsNot Nothing AndAlso all.GetDriverRuntime(name).GetUIStatus() = "error") OrElse sw.Elapsed.TotalSeconds > 20
+                    Thread.Sleep(200)
+                Loop
+                Assert.Equal("error", all.GetDriverRuntime(name).GetUIStatus())
+            Next
+        Finally
+            all.Runtime = False
+        End Try
+    End Sub
 End Class
