@@ -25,6 +25,13 @@ Public Class DriverTestsA
 
     ''' <summary>Adds a driver interface through the engine's config queue, draining it as the value loop does.</summary>
     Private Shared Function AddDriver(name As String, names As String(), values As Object()) As String()
+        ' The configuration screens send the driver's Name among its properties.
+        Return Configure(Function() OASDrivers.localSetDriverInterfaceProperties({True, {"Name"}.Concat(names).ToArray(), {CObj(name)}.Concat(values).ToArray()}, 2, name),
+                         Function() DriverInterfaceManager.Instance.DriverInterfaceConfigsForRuntime.ContainsKey(name))
+    End Function
+
+    ''' <summary>Runs a config request while draining the engine's config queue as the value loop does, until the runtime list shows it.</summary>
+    Private Shared Function Configure(request As Func(Of String()), applied As Func(Of Boolean)) As String()
         Dim done As Boolean = False
         Dim pump = Task.Run(Sub()
                                 Do Until Volatile.Read(done)
@@ -33,11 +40,9 @@ Public Class DriverTestsA
                                 Loop
                             End Sub)
         Try
-            ' The configuration screens send the driver's Name among its properties.
-            Dim result = OASDrivers.localSetDriverInterfaceProperties({True, {"Name"}.Concat(names).ToArray(), {CObj(name)}.Concat(values).ToArray()}, 2, name)
-            ' The copy into the runtime list follows on the pump's next pass.
+            Dim result = request()
             Dim sw = Stopwatch.StartNew()
-            Do Until DriverInterfaceManager.Instance.DriverInterfaceConfigsForRuntime.ContainsKey(name) OrElse sw.Elapsed.TotalSeconds > 10
+            Do Until applied() OrElse sw.Elapsed.TotalSeconds > 10
                 Thread.Sleep(20)
             Loop
             Return result
@@ -45,6 +50,14 @@ Public Class DriverTestsA
             Volatile.Write(done, True)
             pump.Wait()
         End Try
+    End Function
+
+    Private Shared Function WaitFor(condition As Func(Of Boolean)) As Boolean
+        Dim sw = Stopwatch.StartNew()
+        Do Until condition() OrElse sw.Elapsed.TotalSeconds > 10
+            Thread.Sleep(50)
+        Loop
+        Return condition()
     End Function
 
     Private Shared Sub AddTag(tag As ClassDriverInterfaceTagAndDelegate, sink As TagSink)
@@ -210,6 +223,37 @@ Public Class DriverTestsA
                 Loop
                 Assert.Equal("error", all.GetDriverRuntime(name).GetUIStatus())
             Next
+        Finally
+            all.Runtime = False
+        End Try
+    End Sub
+    <Fact>
+    Public Sub RuntimesFollowTheDriverConfigOnlyWhileRuntimeIsOn()
+        Dim all = OASDrivers.m_DriverInterfacesRuntimeAll
+        all.Runtime = False
+        Thread.Sleep(200)
+        Try
+            ' A driver added while runtime is off gets its runtime on the first active pass, not before.
+            Assert.Equal("Success", AddDriver("DrvA_Later", {"Driver", "Connection", "ModbusType", "IPAddress", "Enable"}, {"Modbus", "Ethernet", "Master", "127.0.0.1", False})(0))
+            Thread.Sleep(300)
+            Assert.Null(all.GetDriverRuntime("DrvA_Later"))
+            all.Runtime = True
+            Assert.True(WaitFor(Function() all.GetDriverRuntime("DrvA_Later") IsNot Nothing))
+            Assert.Equal("disabled", all.GetDriverRuntime("DrvA_Later").GetUIStatus())
+
+            ' A tag whose driver has no runtime is not left waiting: it gets a bad value at once.
+            Dim sink As New TagSink
+            AddTag(New ClassDriverInterfaceTagAndDelegate(ClassParameter.ParameterSourceType.Modbus, "DrvA.Orphan.Value", "DrvA_NoSuchDriver", 1,
+                   {ClassParameter.ParameterSourceType.Modbus, 1, ClassParameterModbusTag.ModbusMemoryTypes.HoldingRegister, 1, ClassParameterModbusTag.ModbusDataTypes.SignedInteger16Bit, 2, 125, 1, True, False, False}), sink)
+            Dim v = NextValue(sink, Function(x) True, 10)
+            Assert.NotNull(v)
+            Assert.Null(v(2))
+            Assert.False(CBool(v(1)))
+
+            ' A removed driver's runtime is shut down and dropped.
+            Assert.Equal("Success", Configure(Function() OASDrivers.localRemoveDriverInterface("DrvA_Later"),
+                                               Function() Not DriverInterfaceManager.Instance.DriverInterfaceConfigsForRuntime.ContainsKey("DrvA_Later"))(0))
+            Assert.True(WaitFor(Function() all.GetDriverRuntime("DrvA_Later") Is Nothing))
         Finally
             all.Runtime = False
         End Try
