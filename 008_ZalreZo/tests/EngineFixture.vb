@@ -1,0 +1,38 @@
+Imports System.Diagnostics
+Imports Xunit
+Imports ZalreZo
+
+''' <summary>
+''' The engine started in this test process, once, through ModuleHostInterface.HostInit (its own
+''' start-up). Its servers listen on ports of their own (first free block above the fixed ones), so
+''' StartTests can still run the start program on the fixed ports in the same collection. A test
+''' class uses it with Implements IClassFixture(Of EngineFixture); HostInit runs on the first use only.
+''' </summary>
+Public Class EngineFixture
+    Private Shared ReadOnly Started As New Lazy(Of Boolean)(AddressOf StartEngine)
+
+    Public Sub New()
+        Dim unused = Started.Value
+    End Sub
+
+    Private Shared Function StartEngine() As Boolean
+        OASNetwork.TCPPortNumber = 58827
+        OASNetwork.BackupPortNumber = 58837
+        ModuleCommon.ClientTCPPortNumber = 58827
+        ModuleCommon.ClientBackupPortNumber = 58837
+        ModuleCommon.RESTWebPortNumber = 58825
+        ModuleCommon.MCPPortNumber = 58830
+        ModuleHostInterface.HostInit()
+        Return True
+    End Function
+
+    ''' <summary>Waits up to the given seconds for a condition that the engine's timers bring about.</summary>
+    Public Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 30) As Boolean
+        Dim sw = Stopwatch.StartNew()
+        Do
+            If condition() Then Return True
+            Threading.Thread.Sleep(100)
+        Loop While sw.Elapsed.TotalSeconds < seconds
+        Return condition()
+    End Function
+End Class

@@ -1,0 +1,85 @@
+Imports System.IO
+Imports Xunit
+Imports ZalreZo
+
+''' <summary>
+''' Runtime start/stop, the value engine, tag writes, alarm limits and retained values, on the engine
+''' started in this process (EngineFixture). The tags come in through the CSV import and take effect
+''' at the next runtime start, as the program does with tags added while it runs.
+''' </summary>
+<Collection("Engine")>
+Public Class RuntimeTests
+    Implements IClassFixture(Of EngineFixture)
+
+    Private Shared ReadOnly TagsReady As New Lazy(Of Boolean)(AddressOf AddTagsAndRestart)
+
+    Public Sub New()
+        Assert.True(TagsReady.Value)
+    End Sub
+
+    Private Shared Function AddTagsAndRestart() As Boolean
+        Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_InRuntime AndAlso Not OASRuntime.m_FullyStopped, 60))
+        Dim result = OASTags.localProcessCSVImport("", "", {
+            "Tag,Value - Source,Value - Value,Value - Calculation,HighAlarmLimit - Value,HighAlarmLimit - Alarm Enable",
+            "RtJobA,Value,5,,,",
+            "RtJobCalc,Calc,0,[RtJobA.Value]*2,,",
+            "RtJobSim,Simulation,0,,,",
+            "RtJobSec,Second,0,,,",
+            "RtJobHi,Value,0,,50,True"}, Nothing, False, False, True, "")
+        Assert.Equal("Success", CStr(result(0)))
+        ' A stop and a start requested together: the next pass stops, then starts with the new tags.
+        OASRuntime.localStopRuntime()
+        Assert.Equal({"Success"}, OASRuntime.localStartRuntime())
+        Return WaitRunning()
+    End Function
+
+    Private Shared Function WaitRunning() As Boolean
+        Return EngineFixture.WaitFor(Function() Not OASRuntime.m_FullyStopped AndAlso OASRuntime.StartDelayCount > OASRuntime.StartDelayTarget, 60)
+    End Function
+
+    Private Shared Function Read(tag As String, Optional parameter As String = "Value", Optional prop As String = "Value") As Object
+        Dim r = OASTags.localGetTag_Parameter_Value(parameter, prop, tag, "", True)
+        Assert.Equal("Success", CStr(r(0)))
+        Return r(1)
+    End Function
+
+    Private Shared Function Write(tag As String, value As Object) As Boolean
+        FENREVELWriteTagValues.WriteTagValues({tag & ".Value"}, {value}, True)
+        Return EngineFixture.WaitFor(Function() Equals(CStr(Read(tag)), CStr(value)), 10)
+    End Function
+
+    <Fact>
+    Public Sub RuntimeStopsAndStartsOnRequest()
+        Assert.Equal({"Success"}, OASRuntime.localStopRuntime())
+        Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_FullyStopped AndAlso OASRuntime.m_Stopped))
+        ' A write while stopped is dropped.
+        FENREVELWriteTagValues.WriteTagValues({"RtJobA.Value"}, {11}, True)
+
+        Assert.Equal({"Success"}, OASRuntime.localStartRuntime())
+        Dim again = OASRuntime.localStartRuntime()
+        Assert.Equal("Error", CStr(again(0)))
+        Assert.Contains("already in Runtime Mode", again(1))
+        Assert.True(WaitRunning())
+        Assert.NotEqual("11", CStr(Read("RtJobA")))
+    End Sub
+
+    <Fact>
+    Public Sub ValueEngineSimulatesAndStampsTheSecond()
+        Dim first = CDbl(Read("RtJobSim"))
+        Assert.True(EngineFixture.WaitFor(Function() CDbl(Read("RtJobSim")) <> first, 10))
+        Assert.True(EngineFixture.WaitFor(Function() Math.Abs(CInt(Read("RtJobSec")) - Date.Now.Second) Mod 58 <= 2, 10))
+    End Sub
+
+    <Fact>
+    Public Sub WrittenValueReadsBack()
+        Assert.True(Write("RtJobA", 7))
+    End Sub
+
+    <Fact>
+    Public Sub HighAlarmTripsAndClears()
+        Assert.True(Write("RtJobHi", 60))
+        Assert.True(EngineFixture.WaitFor(Function() CBool(Read("RtJobHi", "HighAlarmLimit", "AlarmActive")), 15))
+        Assert.True(Write("RtJobHi", 10))
+        Assert.True(EngineFixture.WaitFor(Function() Not CBool(Read("RtJobHi", "HighAlarmLimit", "AlarmActive")), 15))
+    End Sub
+End Class
