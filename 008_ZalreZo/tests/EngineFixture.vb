@@ -22,6 +22,7 @@ Public Class EngineFixture
         ModuleCommon.ClientBackupPortNumber = 58837
         ModuleCommon.RESTWebPortNumber = 58825
         ModuleCommon.MCPPortNumber = 58830
+        ModuleCommon.RESTWebConfigSecurePort = 58835
         ModuleHostInterface.HostInit()
         Return True
     End Function

@@ -82,4 +82,49 @@ Public Class RuntimeTests
         Assert.True(Write("RtJobHi", 10))
         Assert.True(EngineFixture.WaitFor(Function() Not CBool(Read("RtJobHi", "HighAlarmLimit", "AlarmActive")), 15))
     End Sub
+
+    <Fact>
+    Public Sub RetainedValuesAreStoredAtStopAndLoaded()
+        Dim folder = Path.Combine(Path.GetTempPath(), "rtjob-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim oldPath = OASRetainValues.RetainValuesFilePath
+        OASRetainValues.EnableRetainValuesFile = True
+        OASRetainValues.RetainValuesFilePath = Path.Combine(folder, "values")
+        Try
+            Assert.True(Write("RtJobA", 42))
+            OASRuntime.localStopRuntime()
+            Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_FullyStopped))
+            Assert.True(File.Exists(OASRetainValues.RetainValuesFilePath))
+            OASRuntime.localStartRuntime()
+            Assert.True(WaitRunning())
+            Assert.True(Write("RtJobA", 43))
+            OASRetainValues.LoadRealTimeValues()
+            Assert.Equal("42", CStr(Read("RtJobA")))
+        Finally
+            OASRetainValues.EnableRetainValuesFile = False
+            OASRetainValues.RetainValuesFilePath = oldPath
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    ''' <summary>The developer licence stops runtime when its hours are spent or the clock goes back.</summary>
+    <Fact>
+    Public Sub DeveloperLicenceStopsRuntimeWhenItsTimeIsSpentOrTheClockGoesBack()
+        Assert.True(OASLicense.DeveloperLicense)
+        Try
+            OASRuntime.ProcessDemoCheckAndStartRuntime(Date.UtcNow.AddHours(OASLicense.DeveloperLicenseLimit + 1))
+            Assert.False(OASRuntime.m_InRuntime)
+            Assert.True(OASRuntime.m_FullyStopped)
+            Assert.Equal("Developer License Time Exceeded, Runtime Stopped", OASLicense.LicenseString)
+
+            OASRuntime.localStartRuntime()
+            Assert.True(WaitRunning())
+            OASRuntime.ProcessDemoCheckAndStartRuntime(Date.UtcNow.AddHours(-1))
+            Assert.False(OASRuntime.m_InRuntime)
+            Assert.True(OASRuntime.m_FullyStopped)
+        Finally
+            If Not OASRuntime.m_InRuntime Then OASRuntime.localStartRuntime()
+            Assert.True(WaitRunning())
+        End Try
+    End Sub
 End Class
