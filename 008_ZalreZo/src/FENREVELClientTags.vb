@@ -2294,6 +2294,12 @@ Friend Class FENREVELClientTags
     Private Shared Function localSyncGetClientTagData(ClientIDAsNumber As Integer, NetworkNode_OPCSystemsInstanceGUID As String, ClientVersion As Integer, UseProtobuf As Boolean) As Object
 
         Try
+            ' A client that asks by its number (command "A") is found under its GUID.
+            If NetworkNode_OPCSystemsInstanceGUID = "" AndAlso ClientIDAsNumber > 0 Then
+                SyncLock ClientIDsRequested
+                    If ClientIDsRequestedKeyAsNumber.ContainsKey(ClientIDAsNumber) Then NetworkNode_OPCSystemsInstanceGUID = CStr(ClientIDsRequestedKeyAsNumber(ClientIDAsNumber))
+                End SyncLock
+            End If
 
             Dim tmpobject(2) As Object
             tmpobject(0) = 1

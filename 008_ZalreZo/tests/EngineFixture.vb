@@ -4,9 +4,10 @@ Imports ZalreZo
 
 ''' <summary>
 ''' The engine started in this test process, once, through ModuleHostInterface.HostInit (its own
-''' start-up). Its servers listen on ports of their own (first free block above the fixed ones), so
+''' start-up). Its servers listen on ports of their own (588xx), so
 ''' StartTests can still run the start program on the fixed ports in the same collection. A test
-''' class uses it with Implements IClassFixture(Of EngineFixture); HostInit runs on the first use only.
+''' class uses it with Implements IClassFixture(Of EngineFixture); HostInit runs on the first use only,
+''' and not at all when another fixture has already started the engine in this process.
 ''' </summary>
 Public Class EngineFixture
     Private Shared ReadOnly Started As New Lazy(Of Boolean)(AddressOf StartEngine)
@@ -16,14 +17,18 @@ Public Class EngineFixture
     End Sub
 
     Private Shared Function StartEngine() As Boolean
-        OASNetwork.TCPPortNumber = 58827
-        OASNetwork.BackupPortNumber = 58837
-        ModuleCommon.ClientTCPPortNumber = 58827
-        ModuleCommon.ClientBackupPortNumber = 58837
-        ModuleCommon.RESTWebPortNumber = 58825
-        ModuleCommon.MCPPortNumber = 58830
-        ModuleCommon.RESTWebConfigSecurePort = 58835
-        ModuleHostInterface.HostInit()
+        ' An engine another fixture already started in this process is reused.
+        If OASSecurity.Securities Is Nothing Then
+            OASNetwork.TCPPortNumber = 58827
+            OASNetwork.BackupPortNumber = 58837
+            ModuleCommon.ClientTCPPortNumber = 58827
+            ModuleCommon.ClientBackupPortNumber = 58837
+            ModuleCommon.RESTWebPortNumber = 58825
+            ModuleCommon.RESTWebConfigSecurePort = 58835
+            ModuleCommon.MCPPortNumber = 58830
+            ModuleCommon.OASMQTTBrokerPortNumber = 58883
+            ModuleHostInterface.HostInit()
+        End If
         Return True
     End Function
 

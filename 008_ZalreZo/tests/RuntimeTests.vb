@@ -27,8 +27,13 @@ Public Class RuntimeTests
             "RtJobSec,Second,0,,,",
             "RtJobHi,Value,0,,50,True"}, Nothing, False, False, True, "")
         Assert.Equal("Success", CStr(result(0)))
-        ' A stop and a start requested together: the next pass stops, then starts with the new tags.
+        Return Restart()
+    End Function
+
+    ''' <summary>Stops runtime and starts it again, as a user does to take new tags or settings in.</summary>
+    Private Shared Function Restart() As Boolean
         OASRuntime.localStopRuntime()
+        Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_FullyStopped))
         Assert.Equal({"Success"}, OASRuntime.localStartRuntime())
         Return WaitRunning()
     End Function
@@ -68,6 +73,25 @@ Public Class RuntimeTests
         Dim first = CDbl(Read("RtJobSim"))
         Assert.True(EngineFixture.WaitFor(Function() CDbl(Read("RtJobSim")) <> first, 10))
         Assert.True(EngineFixture.WaitFor(Function() Math.Abs(CInt(Read("RtJobSec")) - Date.Now.Second) Mod 58 <= 2, 10))
+    End Sub
+
+    ''' <summary>
+    ''' The engine's own subscription of a calculation's source tags passes the read security, which
+    ''' lets nothing through until an admin exists; with one, the calculation follows its source.
+    ''' </summary>
+    <Fact>
+    Public Sub CalculationFollowsItsSourceTag()
+        Dim oldSecurities = OASSecurity.Securities
+        OASSecurity.Securities = New ClassSecurities
+        Try
+            OASSecurity.Securities.SetAdminUser("rtadmin", "Rt-Admin-1")
+            Assert.True(OASSecurity.Securities.Ready())
+            Assert.True(Restart())
+            Assert.True(Write("RtJobA", 21))
+            Assert.True(EngineFixture.WaitFor(Function() CStr(Read("RtJobCalc")) = "42", 15))
+        Finally
+            OASSecurity.Securities = oldSecurities
+        End Try
     End Sub
 
     <Fact>
