@@ -75,23 +75,11 @@ Public Class RuntimeTests
         Assert.True(EngineFixture.WaitFor(Function() Math.Abs(CInt(Read("RtJobSec")) - Date.Now.Second) Mod 58 <= 2, 10))
     End Sub
 
-    ''' <summary>
-    ''' The engine's own subscription of a calculation's source tags passes the read security, which
-    ''' lets nothing through until an admin exists; with one, the calculation follows its source.
-    ''' </summary>
+    ''' <summary>The engine's own client-tag node brings a calculation its source's value.</summary>
     <Fact>
     Public Sub CalculationFollowsItsSourceTag()
-        Dim oldSecurities = OASSecurity.Securities
-        OASSecurity.Securities = New ClassSecurities
-        Try
-            OASSecurity.Securities.SetAdminUser("rtadmin", "Rt-Admin-1")
-            Assert.True(OASSecurity.Securities.Ready())
-            Assert.True(Restart())
-            Assert.True(Write("RtJobA", 21))
-            Assert.True(EngineFixture.WaitFor(Function() CStr(Read("RtJobCalc")) = "42", 15))
-        Finally
-            OASSecurity.Securities = oldSecurities
-        End Try
+        Assert.True(Write("RtJobA", 21))
+        Assert.True(EngineFixture.WaitFor(Function() CStr(Read("RtJobCalc")) = "42", 15))
     End Sub
 
     <Fact>
