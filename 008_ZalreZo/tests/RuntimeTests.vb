@@ -20,12 +20,13 @@ Public Class RuntimeTests
     Private Shared Function AddTagsAndRestart() As Boolean
         Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_InRuntime AndAlso Not OASRuntime.m_FullyStopped, 60))
         Dim result = OASTags.localProcessCSVImport("", "", {
-            "Tag,Value - Source,Value - Value,Value - Calculation,HighAlarmLimit - Value,HighAlarmLimit - Alarm Enable",
-            "RtJobA,Value,5,,,",
-            "RtJobCalc,Calc,0,[RtJobA.Value]*2,,",
-            "RtJobSim,Simulation,0,,,",
-            "RtJobSec,Second,0,,,",
-            "RtJobHi,Value,0,,50,True"}, Nothing, False, False, True, "")
+            "Tag,Value - Source,Value - Value,Value - Calculation,HighAlarmLimit - Value,HighAlarmLimit - Alarm Enable,Value - Time On And Count Enable",
+            "RtJobA,Value,5,,,,",
+            "RtJobCalc,Calc,0,[RtJobA.Value]*2,,,",
+            "RtJobSim,Simulation,0,,,,",
+            "RtJobSec,Second,0,,,,",
+            "RtJobHi,Value,0,,50,True,",
+            "RtJobOn,Value,0,,,,True"}, Nothing, False, False, True, "")
         Assert.Equal("Success", CStr(result(0)))
         Return Restart()
     End Function
@@ -93,6 +94,16 @@ Public Class RuntimeTests
         Assert.True(EngineFixture.WaitFor(Function() CBool(Read("RtJobHi", "HighAlarmLimit", "AlarmActive")), 15))
         Assert.True(Write("RtJobHi", 10))
         Assert.True(EngineFixture.WaitFor(Function() Not CBool(Read("RtJobHi", "HighAlarmLimit", "AlarmActive")), 15))
+    End Sub
+
+    <Fact>
+    Public Sub TimeOnAndCountFollowTheValue()
+        Assert.True(Write("RtJobOn", 1))
+        Assert.True(EngineFixture.WaitFor(Function() CDbl(Read("RtJobOn", "Value", "CountTotal")) >= 1 AndAlso CDbl(Read("RtJobOn", "Value", "TimeOnTotal")) > 0, 15))
+        Assert.True(Write("RtJobOn", 0))
+        Dim count = CDbl(Read("RtJobOn", "Value", "CountTotal"))
+        Assert.True(Write("RtJobOn", 1))
+        Assert.True(EngineFixture.WaitFor(Function() CDbl(Read("RtJobOn", "Value", "CountTotal")) = count + 1, 15))
     End Sub
 
     <Fact>
