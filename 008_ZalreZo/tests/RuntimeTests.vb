@@ -1,0 +1,153 @@
+Imports System.IO
+Imports Xunit
+Imports ZalreZo
+
+''' <summary>
+''' Runtime start/stop, the value engine, tag writes, alarm limits and retained values, on the engine
+''' started in this process (EngineFixture). The tags come in through the CSV import and take effect
+''' at the next runtime start, as the program does with tags added while it runs.
+''' </summary>
+<Collection("Engine")>
+Public Class RuntimeTests
+    Implements IClassFixture(Of EngineFixture)
+
+    Private Shared ReadOnly TagsReady As New Lazy(Of Boolean)(AddressOf AddTagsAndRestart)
+
+    Public Sub New()
+        Assert.True(TagsReady.Value)
+    End Sub
+
+    Private Shared Function AddTagsAndRestart() As Boolean
+        Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_InRuntime AndAlso Not OASRuntime.m_FullyStopped, 60))
+        Dim result = OASTags.localProcessCSVImport("", "", {
+            "Tag,Value - Source,Value - Value,Value - Calculation,HighAlarmLimit - Value,HighAlarmLimit - Alarm Enable,Value - Time On And Count Enable",
+            "RtJobA,Value,5,,,,",
+            "RtJobCalc,Calc,0,[RtJobA.Value]*2,,,",
+            "RtJobSim,Simulation,0,,,,",
+            "RtJobSec,Second,0,,,,",
+            "RtJobHi,Value,0,,50,True,",
+            "RtJobOn,Value,0,,,,True"}, Nothing, False, False, True, "")
+        Assert.Equal("Success", CStr(result(0)))
+        Return Restart()
+    End Function
+
+    ''' <summary>Stops runtime and starts it again, as a user does to take new tags or settings in.</summary>
+    Private Shared Function Restart() As Boolean
+        OASRuntime.localStopRuntime()
+        Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_FullyStopped))
+        Assert.Equal({"Success"}, OASRuntime.localStartRuntime())
+        Return WaitRunning()
+    End Function
+
+    Private Shared Function WaitRunning() As Boolean
+        Return EngineFixture.WaitFor(Function() Not OASRuntime.m_FullyStopped AndAlso OASRuntime.StartDelayCount > OASRuntime.StartDelayTarget, 60)
+    End Function
+
+    Private Shared Function Read(tag As String, Optional parameter As String = "Value", Optional prop As String = "Value") As Object
+        Dim r = OASTags.localGetTag_Parameter_Value(parameter, prop, tag, "", True)
+        Assert.Equal("Success", CStr(r(0)))
+        Return r(1)
+    End Function
+
+    Private Shared Function Write(tag As String, value As Object) As Boolean
+        FENREVELWriteTagValues.WriteTagValues({tag & ".Value"}, {value}, True)
+        Return EngineFixture.WaitFor(Function() Equals(CStr(Read(tag)), CStr(value)), 10)
+    End Function
+
+    <Fact>
+    Public Sub RuntimeStopsAndStartsOnRequest()
+        Assert.Equal({"Success"}, OASRuntime.localStopRuntime())
+        Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_FullyStopped AndAlso OASRuntime.m_Stopped))
+        ' A write while stopped is dropped.
+        FENREVELWriteTagValues.WriteTagValues({"RtJobA.Value"}, {11}, True)
+
+        Assert.Equal({"Success"}, OASRuntime.localStartRuntime())
+        Dim again = OASRuntime.localStartRuntime()
+        Assert.Equal("Error", CStr(again(0)))
+        Assert.Contains("already in Runtime Mode", again(1))
+        Assert.True(WaitRunning())
+        Assert.NotEqual("11", CStr(Read("RtJobA")))
+    End Sub
+
+    <Fact>
+    Public Sub ValueEngineSimulatesAndStampsTheSecond()
+        Dim first = CDbl(Read("RtJobSim"))
+        Assert.True(EngineFixture.WaitFor(Function() CDbl(Read("RtJobSim")) <> first, 10))
+        Assert.True(EngineFixture.WaitFor(Function() Math.Abs(CInt(Read("RtJobSec")) - Date.Now.Second) Mod 58 <= 2, 10))
+    End Sub
+
+    ''' <summary>The engine's own client-tag node brings a calculation its source's value.</summary>
+    <Fact>
+    Public Sub CalculationFollowsItsSourceTag()
+        Assert.True(Write("RtJobA", 21))
+        Assert.True(EngineFixture.WaitFor(Function() CStr(Read("RtJobCalc")) = "42", 15))
+    End Sub
+
+    <Fact>
+    Public Sub WrittenValueReadsBack()
+        Assert.True(Write("RtJobA", 7))
+    End Sub
+
+    <Fact>
+    Public Sub HighAlarmTripsAndClears()
+        Assert.True(Write("RtJobHi", 60))
+        Assert.True(EngineFixture.WaitFor(Function() CBool(Read("RtJobHi", "HighAlarmLimit", "AlarmActive")), 15))
+        Assert.True(Write("RtJobHi", 10))
+        Assert.True(EngineFixture.WaitFor(Function() Not CBool(Read("RtJobHi", "HighAlarmLimit", "AlarmActive")), 15))
+    End Sub
+
+    <Fact>
+    Public Sub TimeOnAndCountFollowTheValue()
+        Assert.True(Write("RtJobOn", 1))
+        Assert.True(EngineFixture.WaitFor(Function() CDbl(Read("RtJobOn", "Value", "CountTotal")) >= 1 AndAlso CDbl(Read("RtJobOn", "Value", "TimeOnTotal")) > 0, 15))
+        Assert.True(Write("RtJobOn", 0))
+        Dim count = CDbl(Read("RtJobOn", "Value", "CountTotal"))
+        Assert.True(Write("RtJobOn", 1))
+        Assert.True(EngineFixture.WaitFor(Function() CDbl(Read("RtJobOn", "Value", "CountTotal")) = count + 1, 15))
+    End Sub
+
+    <Fact>
+    Public Sub RetainedValuesAreStoredAtStopAndLoaded()
+        Dim folder = Path.Combine(Path.GetTempPath(), "rtjob-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim oldPath = OASRetainValues.RetainValuesFilePath
+        OASRetainValues.EnableRetainValuesFile = True
+        OASRetainValues.RetainValuesFilePath = Path.Combine(folder, "values")
+        Try
+            Assert.True(Write("RtJobA", 42))
+            OASRuntime.localStopRuntime()
+            Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_FullyStopped))
+            Assert.True(File.Exists(OASRetainValues.RetainValuesFilePath))
+            OASRuntime.localStartRuntime()
+            Assert.True(WaitRunning())
+            Assert.True(Write("RtJobA", 43))
+            OASRetainValues.LoadRealTimeValues()
+            Assert.Equal("42", CStr(Read("RtJobA")))
+        Finally
+            OASRetainValues.EnableRetainValuesFile = False
+            OASRetainValues.RetainValuesFilePath = oldPath
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    ''' <summary>The developer licence stops runtime when its hours are spent or the clock goes back.</summary>
+    <Fact>
+    Public Sub DeveloperLicenceStopsRuntimeWhenItsTimeIsSpentOrTheClockGoesBack()
+        Assert.True(OASLicense.DeveloperLicense)
+        Try
+            OASRuntime.ProcessDemoCheckAndStartRuntime(Date.UtcNow.AddHours(OASLicense.DeveloperLicenseLimit + 1))
+            Assert.False(OASRuntime.m_InRuntime)
+            Assert.True(OASRuntime.m_FullyStopped)
+            Assert.Equal("Developer License Time Exceeded, Runtime Stopped", OASLicense.LicenseString)
+
+            OASRuntime.localStartRuntime()
+            Assert.True(WaitRunning())
+            OASRuntime.ProcessDemoCheckAndStartRuntime(Date.UtcNow.AddHours(-1))
+            Assert.False(OASRuntime.m_InRuntime)
+            Assert.True(OASRuntime.m_FullyStopped)
+        Finally
+            If Not OASRuntime.m_InRuntime Then OASRuntime.localStartRuntime()
+            Assert.True(WaitRunning())
+        End Try
+    End Sub
+End Class
