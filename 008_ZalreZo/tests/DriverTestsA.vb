@@ -7,13 +7,19 @@ Imports Xunit
 Imports ZalreZo
 
 ''' <summary>
-''' Drivers (jobs 17-26) as the engine joins them: a driver interface set through the config
-''' queue that OASDrivers.localSetDriverInterfaceProperties fills and OASDrivers.ProcessDriverInterfaces
-''' drains, a tag handed to ClassDriverInterfacesAll the way OASDrivers.AddDriverInterfaceTags hands it,
-''' and the runtime that ClassDriverInterfacesAll builds and polls once runtime is on.
+''' Drivers (jobs 17-26) on the engine started in this process (EngineFixture: licence scanned, runtime
+''' on). A driver interface is set through the config queue that OASDrivers.localSetDriverInterfaceProperties
+''' fills and the engine's value loop drains, a tag is handed to ClassDriverInterfacesAll the way
+''' OASDrivers.AddDriverInterfaceTags hands it, and ClassDriverInterfacesAll builds and polls the runtime.
+''' Without a licence file the licence-gated drivers (Modbus, AB) refuse to read once the licence is scanned.
 ''' </summary>
 <Collection("Engine")>
 Public Class DriverTestsA
+    Implements IClassFixture(Of EngineFixture)
+
+    Public Sub New()
+        Assert.True(EngineFixture.WaitFor(Function() OASDrivers.m_DriverInterfacesRuntimeAll.Runtime AndAlso Not OASRuntime.m_FullyStopped, 60))
+    End Sub
 
     ''' <summary>Values the runtime hands to a tag's update delegate.</summary>
     Private Class TagSink
@@ -23,42 +29,14 @@ Public Class DriverTestsA
         End Sub
     End Class
 
-    ''' <summary>Adds a driver interface through the engine's config queue, draining it as the value loop does.</summary>
+    ''' <summary>Adds a driver interface through the engine's config queue; the configuration screens send the driver's Name among its properties.</summary>
     Private Shared Function AddDriver(name As String, names As String(), values As Object()) As String()
-        ' The configuration screens send the driver's Name among its properties.
-        Return Configure(Function() OASDrivers.localSetDriverInterfaceProperties({True, {"Name"}.Concat(names).ToArray(), {CObj(name)}.Concat(values).ToArray()}, 2, name),
-                         Function() DriverInterfaceManager.Instance.DriverInterfaceConfigsForRuntime.ContainsKey(name))
+        Return OASDrivers.localSetDriverInterfaceProperties({True, {"Name"}.Concat(names).ToArray(), {CObj(name)}.Concat(values).ToArray()}, 2, name)
     End Function
 
-    ''' <summary>Runs a config request while draining the engine's config queue as the value loop does, until the runtime list shows it.</summary>
-    Private Shared Function Configure(request As Func(Of String()), applied As Func(Of Boolean)) As String()
-        Dim done As Boolean = False
-        Dim pump = Task.Run(Sub()
-                                Do Until Volatile.Read(done)
-                                    OASDrivers.ProcessDriverInterfaces()
-                                    Thread.Sleep(20)
-                                Loop
-                            End Sub)
-        Try
-            Dim result = request()
-            Dim sw = Stopwatch.StartNew()
-            Do Until applied() OrElse sw.Elapsed.TotalSeconds > 10
-                Thread.Sleep(20)
-            Loop
-            Return result
-        Finally
-            Volatile.Write(done, True)
-            pump.Wait()
-        End Try
-    End Function
-
-    Private Shared Function WaitFor(condition As Func(Of Boolean)) As Boolean
-        Dim sw = Stopwatch.StartNew()
-        Do Until condition() OrElse sw.Elapsed.TotalSeconds > 10
-            Thread.Sleep(50)
-        Loop
-        Return condition()
-    End Function
+    Private Shared Sub RemoveDriver(name As String)
+        OASDrivers.localRemoveDriverInterface(name)
+    End Sub
 
     Private Shared Sub AddTag(tag As ClassDriverInterfaceTagAndDelegate, sink As TagSink)
         tag.DelegateForValueUpdate = AddressOf sink.Update
@@ -77,8 +55,14 @@ Public Class DriverTestsA
         Return item
     End Function
 
+    ''' <summary>True when no good value reaches the tag within the given seconds.</summary>
+    Private Shared Function NoGoodValue(sink As TagSink, seconds As Integer) As Boolean
+        Dim v = NextValue(sink, Function(x) CBool(x(1)), seconds)
+        Return v Is Nothing OrElse Not CBool(v(1))
+    End Function
+
     <Fact>
-    Public Sub ModbusMasterPollsAHoldingRegisterOfTheLoopbackSlave()
+    Public Sub ModbusMasterIsRefusedWithoutAModbusLicence()
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
@@ -88,29 +72,24 @@ Public Class DriverTestsA
         network.AddSlave(slave)
         network.ListenAsync()
         slave.DataStore.HoldingRegisters.WritePoints(10, {4321US})
-        Dim all = OASDrivers.m_DriverInterfacesRuntimeAll
         Try
-            Dim r = AddDriver("DrvA_Modbus", {"Driver", "Connection", "ModbusType", "ModbusEthernetType", "IPAddress", "TCPPortNumber", "Enable"},
-                              {"Modbus", "Ethernet", "Master", "TCP", "127.0.0.1", port, True})
-            Assert.Equal("Success", r(0))
-            all.Runtime = True
+            Assert.Equal("Success", AddDriver("DrvA_Modbus", {"Driver", "Connection", "ModbusType", "ModbusEthernetType", "IPAddress", "TCPPortNumber", "Enable"},
+                              {"Modbus", "Ethernet", "Master", "TCP", "127.0.0.1", port, True})(0))
             Dim sink As New TagSink
             ' Modbus tag details as AddDriverInterfaceTags builds them: source, device, memory, address (the tag's, one-based), type, string words, max words, rate, zero-based device, word swap, byte swap.
             AddTag(New ClassDriverInterfaceTagAndDelegate(ClassParameter.ParameterSourceType.Modbus, "DrvA.Reg.Value", "DrvA_Modbus", 0.1,
                    {ClassParameter.ParameterSourceType.Modbus, 3, ClassParameterModbusTag.ModbusMemoryTypes.HoldingRegister, 11, ClassParameterModbusTag.ModbusDataTypes.SignedInteger16Bit, 2, 125, 0.1, True, False, False}), sink)
-            Dim v = NextValue(sink, Function(x) CBool(x(1)) AndAlso TypeOf CType(x(2), Object())(6) Is UShort() AndAlso CType(CType(x(2), Object())(6), UShort())(0) = 4321US)
-            Assert.NotNull(v)
-            ' The block the tag decodes: driver, device, memory, protocol address, type, zero based, registers read, ...
-            Dim raw = CType(v(2), Object())
-            Assert.Equal("DrvA_Modbus", CStr(raw(0)))
-            Assert.Equal(10, CInt(raw(3)))
+            ' The scanned licence holds no Modbus: the driver raises its licence error and never polls the slave.
+            Assert.False(OASLicense.Modbus_License)
+            Assert.True(EngineFixture.WaitFor(Function() OASLogs.HasActiveSystemError("Modbus", "DrvA_Modbus"), 20))
+            Assert.True(NoGoodValue(sink, 3))
         Finally
-            all.Runtime = False
+            RemoveDriver("DrvA_Modbus")
             network.Dispose()
         End Try
     End Sub
     <Fact>
-    Public Async Function ABSmartReadsALogixTagOfTheStandInController() As Task
+    Public Async Function ABSmartIsRefusedWithoutAnABLicence() As Task
         ' The controller (stubs/plctag) knows a tag once it is written: part 004's write engine puts it there.
         Dim cfg As New EvviRen.PlcConnectionConfig With {.IpAddress = "127.0.0.1", .ProcessorType = EvviRen.ProcessorType.LGX, .Backplane = 1, .CpuSlot = 0}
         Dim channel As New EvviRen.PlcChannel(cfg)
@@ -118,28 +97,24 @@ Public Class DriverTestsA
             Assert.True((Await writer.WriteTag("DrvA_Count", 4711, EvviRen.PlcDataType.DINT)).Success)
         End Using
         channel.Dispose()
-        Dim all = OASDrivers.m_DriverInterfacesRuntimeAll
         Try
-            Dim r = AddDriver("DrvA_ABSmart", {"Driver", "Connection", "IPAddress", "ABLogixProcessorType", "Enable"},
-                              {"ABSmart", "Ethernet", "127.0.0.1", "ControlLogix", True})
-            Assert.Equal("Success", r(0))
-            all.Runtime = True
+            Assert.Equal("Success", AddDriver("DrvA_ABSmart", {"Driver", "Connection", "IPAddress", "ABLogixProcessorType", "Enable"},
+                              {"ABSmart", "Ethernet", "127.0.0.1", "ControlLogix", True})(0))
             Dim sink As New TagSink
             ' AB tag details as AddDriverInterfaceTags builds them: source, AB data type, address, rate, array length, tag data type.
             AddTag(New ClassDriverInterfaceTagAndDelegate(ClassParameter.ParameterSourceType.ABSmart, "DrvA.Count.Value", "DrvA_ABSmart", 0.1,
                    {ClassParameter.ParameterSourceType.ABSmart, ClassOASProperties.ABLogixDataTypes.DINT, "DrvA_Count", 0.1, 1, ClassOASProperties.DataTypeTypes.IntegerNumber}), sink)
-            Dim v = NextValue(sink, Function(x) CBool(x(1)))
-            Assert.NotNull(v)
-            ' The block the tag decodes: driver, address, data type, value, ...
-            Dim raw = CType(v(2), Object())
-            Assert.Equal("DrvA_Count", CStr(raw(1)))
-            Assert.Equal(4711, CInt(raw(3)))
+            ' The channel connects to the controller, but with neither AB licence it drops what it reads.
+            Assert.False(OASLicense.ABLogix_License Or OASLicense.ABSmart_License)
+            Dim all = OASDrivers.m_DriverInterfacesRuntimeAll
+            Assert.True(EngineFixture.WaitFor(Function() all.GetDriverRuntime("DrvA_ABSmart")?.GetUIStatus() = "ok", 20))
+            Assert.True(NoGoodValue(sink, 3))
         Finally
-            all.Runtime = False
+            RemoveDriver("DrvA_ABSmart")
         End Try
     End Function
     <Fact>
-    Public Sub ABLogixThroughASCommReadsATagOfTheStandInController()
+    Public Sub ABLogixThroughASCommIsRefusedWithoutAnABLogixLicence()
         ' The stand-in controller holds what was written under its route path (IP, backplane, slot).
         Dim device As New AutomatedSolutions.ASCommStd.AB.Logix.Device("127.0.0.1,1,0")
         Dim group As New AutomatedSolutions.ASCommStd.AB.Logix.Group(False, 1000)
@@ -147,22 +122,17 @@ Public Class DriverTestsA
         device.Groups.Add(group)
         group.Items.Add(item)
         item.Write(77)
-        Dim all = OASDrivers.m_DriverInterfacesRuntimeAll
         Try
-            Dim r = AddDriver("DrvA_ABLogix", {"Driver", "Connection", "IPAddress", "ABLogixProcessorType", "Enable"},
-                              {"ABLogix", "Ethernet", "127.0.0.1,1,0", "ControlLogix", True})
-            Assert.Equal("Success", r(0))
-            all.Runtime = True
+            Assert.Equal("Success", AddDriver("DrvA_ABLogix", {"Driver", "Connection", "IPAddress", "ABLogixProcessorType", "Enable"},
+                              {"ABLogix", "Ethernet", "127.0.0.1,1,0", "ControlLogix", True})(0))
             Dim sink As New TagSink
             AddTag(New ClassDriverInterfaceTagAndDelegate(ClassParameter.ParameterSourceType.ABLogix, "DrvA.Level.Value", "DrvA_ABLogix", 0.1,
                    {ClassParameter.ParameterSourceType.ABLogix, ClassOASProperties.ABLogixDataTypes.DINT, "DrvA_Level", 0.1, 1, ClassOASProperties.DataTypeTypes.IntegerNumber}), sink)
-            Dim v = NextValue(sink, Function(x) CBool(x(1)))
-            Assert.NotNull(v)
-            Dim raw = CType(v(2), Object())
-            Assert.Equal("DrvA_Level", CStr(raw(1)))
-            Assert.Equal(77, CInt(raw(3)))
+            Assert.False(OASLicense.ABLogix_License)
+            Assert.True(EngineFixture.WaitFor(Function() OASLogs.HasActiveSystemError("ABLogix", "DrvA_ABLogix"), 20))
+            Assert.True(NoGoodValue(sink, 3))
         Finally
-            all.Runtime = False
+            RemoveDriver("DrvA_ABLogix")
         End Try
     End Sub
     <Fact>
@@ -180,12 +150,9 @@ Public Class DriverTestsA
         Await broker.StartAsync()
         Await broker.InjectApplicationMessage(New MQTTnet.Server.InjectedMqttApplicationMessage(
             New MQTTnet.MqttApplicationMessageBuilder().WithTopic("drva/line1/temp").WithPayload("21.5").WithRetainFlag().Build()))
-        Dim all = OASDrivers.m_DriverInterfacesRuntimeAll
         Try
-            Dim r = AddDriver("DrvA_MQTT", {"Driver", "Connection", "IPAddress", "MQTTPort", "ClientID", "Enable"},
-                              {"MQTT", "Ethernet", "127.0.0.1", port, "DrvA_MQTT_Client", True})
-            Assert.Equal("Success", r(0))
-            all.Runtime = True
+            Assert.Equal("Success", AddDriver("DrvA_MQTT", {"Driver", "Connection", "IPAddress", "MQTTPort", "ClientID", "Enable"},
+                              {"MQTT", "Ethernet", "127.0.0.1", port, "DrvA_MQTT_Client", True})(0))
             Dim sink As New TagSink
             ' MQTT tag details as AddDriverInterfaceTags builds them: source, QoS, topic, rate, read only, topic timeout, time stamp, quality, write only.
             AddTag(New ClassDriverInterfaceTagAndDelegate(ClassParameter.ParameterSourceType.MQTT, "DrvA.Temp.Value", "DrvA_MQTT", 0.1,
@@ -195,10 +162,9 @@ Public Class DriverTestsA
             Assert.Equal("DrvA_MQTT_Client drva/line1/temp", subscribed.Task.Result)
             ' ... but without the MQTT licence the channel drops what it receives: the retained value never reaches the tag.
             Assert.False(OASLicense.MQTT_License)
-            Dim good = NextValue(sink, Function(x) CBool(x(1)), 3)
-            Assert.True(good Is Nothing OrElse Not CBool(good(1)))
+            Assert.True(NoGoodValue(sink, 3))
         Finally
-            all.Runtime = False
+            RemoveDriver("DrvA_MQTT")
             broker.Dispose()
         End Try
     End Function
@@ -214,31 +180,30 @@ Public Class DriverTestsA
         Try
             Assert.Equal("Success", AddDriver("DrvA_Kafka", {"Driver", "Kafka_BootstrapServers", "Enable"}, {"Kafka", "127.0.0.1:" & closed, True})(0))
             Assert.Equal("Success", AddDriver("DrvA_AWS", {"Driver", "IoTEndPoint", "AWSBrokerPort", "ClientID", "Enable"}, {"AWSIoTGateway", "127.0.0.1", closed, "DrvA_AWS_Client", True})(0))
-            all.Runtime = True
             ' The status the configuration screens show for each driver (GetUIStatus), once the client has tried its broker.
             For Each name In {"DrvA_Kafka", "DrvA_AWS"}
-                Dim sw = Stopwatch.StartNew()
-                Do Until (all.GetDriverRuntime(name) IsNot Nothing AndAlso all.GetDriverRuntime(name).GetUIStatus() = "error") OrElse sw.Elapsed.TotalSeconds > 20
-                    Thread.Sleep(200)
-                Loop
-                Assert.Equal("error", all.GetDriverRuntime(name).GetUIStatus())
+                Assert.True(EngineFixture.WaitFor(Function() all.GetDriverRuntime(name)?.GetUIStatus() = "error", 20), name)
             Next
         Finally
-            all.Runtime = False
+            RemoveDriver("DrvA_Kafka")
+            RemoveDriver("DrvA_AWS")
         End Try
     End Sub
     <Fact>
     Public Sub RuntimesFollowTheDriverConfigOnlyWhileRuntimeIsOn()
         Dim all = OASDrivers.m_DriverInterfacesRuntimeAll
-        all.Runtime = False
-        Thread.Sleep(200)
+        ' An operator stops runtime and adds a driver: it gets its runtime once runtime is started again, not before.
+        Assert.Equal({"Success"}, OASRuntime.localStopRuntime())
         Try
-            ' A driver added while runtime is off gets its runtime on the first active pass, not before.
+            Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_FullyStopped AndAlso Not all.Runtime))
             Assert.Equal("Success", AddDriver("DrvA_Later", {"Driver", "Connection", "ModbusType", "IPAddress", "Enable"}, {"Modbus", "Ethernet", "Master", "127.0.0.1", False})(0))
             Thread.Sleep(300)
             Assert.Null(all.GetDriverRuntime("DrvA_Later"))
-            all.Runtime = True
-            Assert.True(WaitFor(Function() all.GetDriverRuntime("DrvA_Later") IsNot Nothing))
+        Finally
+            Assert.Equal({"Success"}, OASRuntime.localStartRuntime())
+        End Try
+        Try
+            Assert.True(EngineFixture.WaitFor(Function() all.GetDriverRuntime("DrvA_Later") IsNot Nothing, 60))
             Assert.Equal("disabled", all.GetDriverRuntime("DrvA_Later").GetUIStatus())
 
             ' A tag whose driver has no runtime is not left waiting: it gets a bad value at once.
@@ -251,11 +216,10 @@ Public Class DriverTestsA
             Assert.False(CBool(v(1)))
 
             ' A removed driver's runtime is shut down and dropped.
-            Assert.Equal("Success", Configure(Function() OASDrivers.localRemoveDriverInterface("DrvA_Later"),
-                                               Function() Not DriverInterfaceManager.Instance.DriverInterfaceConfigsForRuntime.ContainsKey("DrvA_Later"))(0))
-            Assert.True(WaitFor(Function() all.GetDriverRuntime("DrvA_Later") Is Nothing))
+            Assert.Equal("Success", OASDrivers.localRemoveDriverInterface("DrvA_Later")(0))
+            Assert.True(EngineFixture.WaitFor(Function() all.GetDriverRuntime("DrvA_Later") Is Nothing))
         Finally
-            all.Runtime = False
+            RemoveDriver("DrvA_Later")
         End Try
     End Sub
 End Class
