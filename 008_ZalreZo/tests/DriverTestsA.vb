@@ -18,8 +18,13 @@ Public Class DriverTestsA
     Implements IClassFixture(Of EngineFixture)
 
     Public Sub New()
-        Assert.True(EngineFixture.WaitFor(Function() OASDrivers.m_DriverInterfacesRuntimeAll.Runtime AndAlso Not OASRuntime.m_FullyStopped, 60))
+        Assert.True(Running())
     End Sub
+
+    ''' <summary>Waits until runtime is on and past its start delay.</summary>
+    Private Shared Function Running() As Boolean
+        Return EngineFixture.WaitFor(Function() OASDrivers.m_DriverInterfacesRuntimeAll.Runtime AndAlso Not OASRuntime.m_FullyStopped AndAlso OASRuntime.StartDelayCount > OASRuntime.StartDelayTarget, 60)
+    End Function
 
     ''' <summary>Values the runtime hands to a tag's update delegate.</summary>
     Private Class TagSink
@@ -201,9 +206,10 @@ Public Class DriverTestsA
             Assert.Null(all.GetDriverRuntime("DrvA_Later"))
         Finally
             Assert.Equal({"Success"}, OASRuntime.localStartRuntime())
+            Assert.True(Running())
         End Try
         Try
-            Assert.True(EngineFixture.WaitFor(Function() all.GetDriverRuntime("DrvA_Later") IsNot Nothing, 60))
+            Assert.True(EngineFixture.WaitFor(Function() all.GetDriverRuntime("DrvA_Later") IsNot Nothing))
             Assert.Equal("disabled", all.GetDriverRuntime("DrvA_Later").GetUIStatus())
 
             ' A tag whose driver has no runtime is not left waiting: it gets a bad value at once.
