@@ -3,9 +3,6 @@ Imports System.Data.SQLite
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
-Imports Lextm.SharpSnmpLib
-Imports Lextm.SharpSnmpLib.Messaging
-Imports Lextm.SharpSnmpLib.Security
 Imports Xunit
 Imports ZalreZo
 
@@ -16,6 +13,12 @@ Imports ZalreZo
 ''' </summary>
 <Collection("Engine")>
 Public Class DriverTestsB
+    Implements IClassFixture(Of EngineFixture)
+
+    ''' <summary>The started engine reads its licence on its first runtime pass: each test begins behind it.</summary>
+    Public Sub New()
+        Assert.True(EngineFixture.WaitFor(Function() OASLicense.LicenseScanned))
+    End Sub
 
     ''' <summary>A tag as the engine hands it to a runtime, whose value updates land in a queue.</summary>
     Private Shared Function Tag(source As ClassParameter.ParameterSourceType, path As String, driver As String, rate As Double, data As Object(), got As ConcurrentQueue(Of Object())) As Dictionary(Of String, Object)
@@ -36,12 +39,15 @@ Public Class DriverTestsB
     End Function
 
     ''' <summary>
-    ''' Database as a tag source: the runtime's database driver reads a field of a SQLite table
-    ''' into the tag, and a write to the tag updates the row (read back on the next poll).
+    ''' Database as a tag source stays behind its licences once the licence has been read: the
+    ''' runtime's database driver connects to the SQLite file, but reading a field needs the Recipe
+    ''' licence and writing one the Data Log licence, so the tag gets a bad-quality update only and a
+    ''' write (with Allow Writes on) is refused and leaves the row as it was.
     ''' </summary>
     <Fact>
-    Public Sub DatabaseDriverReadsAndWritesAFieldInSQLite()
+    Public Sub DatabaseDriverIsRefusedWithoutItsLicences()
         Dim file = Path.Combine(Path.GetTempPath(), "drvB_" & Guid.NewGuid().ToString("N") & ".db")
+        Dim rt As ClassDriverInterfaceRuntime = Nothing
         Try
             Using c As New SQLiteConnection("Data Source=" & file)
                 c.Open()
@@ -50,101 +56,70 @@ Public Class DriverTestsB
                     cmd.ExecuteNonQuery()
                 End Using
             End Using
-            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "DBProvider", "DatabaseName", "DBServerName", "AllowWrites"}, New Object() {"DrvB_DB", "Database", True, "SQLite", file, "", True})
+            Assert.False(OASLicense.Recipe_License OrElse OASLicense.DataLog_License)
+            rt = New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "DBProvider", "DatabaseName", "DBServerName", "AllowWrites"}, New Object() {"DrvB_DB", "Database", True, "SQLite", file, "", True})
             Dim got As New ConcurrentQueue(Of Object())
             rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.Database, "DrvB_DBTag.Value", "DrvB_DB", 0.1, {"Database", 0.1, "Tank", "Level", ClassOASProperties.DBFieldTypes.Double, "ID=1", "", 0}, got), False)
-            Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)))), rt.GetUIStatus())
-            Dim good = got.First(Function(v) CBool(v(1)))
-            Assert.Equal(42.5, CDbl(DirectCast(good(0), Object())(3)))
+            Assert.True(RunUntil(rt, Function() got.Any() AndAlso rt.GetUIStatus() = "connected", 5), rt.GetUIStatus())
             ' A write as the engine queues it: table, field, type, where, order by and value in slots 2-7.
+            Dim written As New TaskCompletionSource(Of Boolean)()
             Dim item(18) As Object
             item(0) = "Database" : item(2) = "Tank" : item(3) = "Level" : item(4) = ClassOASProperties.DBFieldTypes.Double : item(5) = "ID=1" : item(6) = "" : item(7) = 17.25
             item(11) = False : item(14) = False
-            item(13) = New ModuleCommon.DelegateQualityUpdate(Sub(ok) Return)
+            item(13) = New ModuleCommon.DelegateQualityUpdate(Sub(ok) written.TrySetResult(ok))
             rt.UpdateWriteValues(New Object() {item})
-            Dim written = RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)) AndAlso CDbl(DirectCast(v(0), Object())(3)) = 17.25), If(OASLicense.LicenseScanned AndAlso Not OASLicense.DataLog_License, 2, 10))
-            ' Writes rest on the Data Log licence once the licence has been read.
-            Assert.Equal(OASLicense.DataLog_License OrElse Not OASLicense.LicenseScanned, written)
+            Assert.True(RunUntil(rt, Function() written.Task.IsCompleted, 5))
+            Assert.False(written.Task.Result)
+            Assert.DoesNotContain(got, Function(v) CBool(v(1)))
             rt.Shutdown("test")
+            rt = Nothing
+            Using c As New SQLiteConnection("Data Source=" & file)
+                c.Open()
+                Using cmd = c.CreateCommand()
+                    cmd.CommandText = "SELECT Level FROM Tank WHERE ID=1"
+                    Assert.Equal(42.5, CDbl(cmd.ExecuteScalar()))
+                End Using
+            End Using
         Finally
+            rt?.Shutdown("test")
             SQLiteConnection.ClearAllPools()
             If IO.File.Exists(file) Then IO.File.Delete(file)
         End Try
     End Sub
 
     ''' <summary>
-    ''' SNMP v2c against a loopback agent holding one INTEGER (77): the tag's value arrives through
-    ''' the runtime's SNMP channel, a write sets it on the agent and reads it back, and a trap
-    ''' from the agent updates the tag.
+    ''' SNMP stays behind its licence: with no SNMP licence the channel sends nothing to the
+    ''' (loopback) agent, no good value reaches its tag and a queued write fails.
     ''' </summary>
     <Fact>
-    Public Sub SnmpDriverPollsAnAgentOnLoopback()
+    Public Sub SnmpDriverIsRefusedWithoutItsLicence()
         Using agent As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
-            Dim asked As New ConcurrentQueue(Of String)
-            Dim held As Integer = 77
+            Dim asked As New ConcurrentQueue(Of Byte())
             Dim stopAgent As New Threading.CancellationTokenSource()
-            Dim responder = Task.Run(
+            Dim listening = Task.Run(
                 Async Function()
                     Do Until stopAgent.IsCancellationRequested
-                        Dim r = Await agent.ReceiveAsync(stopAgent.Token)
-                        For Each m In MessageFactory.ParseMessages(r.Buffer, New UserRegistry())
-                            Dim isSet = m.Pdu().TypeCode = SnmpType.SetRequestPdu
-                            For Each v In m.Pdu().Variables
-                                asked.Enqueue(If(isSet, "set " & v.Id.ToString() & "=" & v.Data.ToString(), v.Id.ToString()))
-                            Next
-                            If isSet Then held = CType(m.Pdu().Variables(0).Data, Integer32).ToInt32()
-                            Dim vars = m.Pdu().Variables.Select(Function(v) New Variable(v.Id, New Integer32(held))).ToList()
-                            Dim reply = New ResponseMessage(m.RequestId(), VersionCode.V2, New OctetString("public"), ErrorCode.NoError, 0, vars).ToBytes()
-                            Await agent.SendAsync(reply, reply.Length, r.RemoteEndPoint)
-                        Next
+                        asked.Enqueue((Await agent.ReceiveAsync(stopAgent.Token)).Buffer)
                     Loop
                 End Function)
             Dim port = CType(agent.Client.LocalEndPoint, IPEndPoint).Port
-            Dim trapPort = FreePort()
-            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "IPAddress", "SNMP_Port", "SNMP_ReceiveTraps", "SNMP_TrapPort"}, New Object() {"DrvB_SNMP", "SNMP", True, "127.0.0.1", port, True, trapPort})
+            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "IPAddress", "SNMP_Port"}, New Object() {"DrvB_SNMP", "SNMP", True, "127.0.0.1", port})
             Dim got As New ConcurrentQueue(Of Object())
             rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.SNMP, "DrvB_SNMPTag.Value", "DrvB_SNMP", 0.1, {"SNMP", "1.3.6.1.2.1.1.7.0", ClassOASProperties.SNMPValueTypes.Auto, 0.1}, got), False)
             Try
-                If Not OASLicense.SNMP_License AndAlso OASLicense.LicenseScanned Then
-                    ' The licence has been read and holds no SNMP: nothing reaches the agent.
-                    RunUntil(rt, Function() False, 2)
-                    Assert.Empty(asked)
-                Else
-                    Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)))), rt.GetUIStatus())
-                    Assert.Contains("1.3.6.1.2.1.1.7.0", asked)
-                    Assert.Equal(77, CInt(DirectCast(got.First(Function(v) CBool(v(1)))(0), Object())(2)))
-                    ' A write as the engine queues it: driver type in slot 0, OID, write type and value in slots 2-4, the
-                    ' quality delegate in slot 13.
-                    Dim written As New TaskCompletionSource(Of Boolean)()
-                    Dim item(18) As Object
-                    item(0) = "SNMP" : item(2) = "1.3.6.1.2.1.1.7.0" : item(3) = ClassOASProperties.SNMPValueTypes.Integer32 : item(4) = 55
-                    item(11) = False : item(14) = False
-                    item(13) = New ModuleCommon.DelegateQualityUpdate(Sub(ok) written.TrySetResult(ok))
-                    rt.UpdateWriteValues(New Object() {item})
-                    Assert.True(RunUntil(rt, Function() written.Task.IsCompleted))
-                    Assert.True(written.Task.Result, String.Join(";", asked))
-                    Assert.Contains("set 1.3.6.1.2.1.1.7.0=55", asked)
-                    Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)) AndAlso CInt(DirectCast(v(0), Object())(2)) = 55)))
-                    ' A v2c trap from the agent's address carrying the tag's OID (a GET PDU with its
-                    ' tag turned into SNMPv2-Trap) updates the tag as a poll does.
-                    ' Traps with another community, or from another address than the agent's, are
-                    ' dropped; they are sent first, so once the good one has arrived they were handled.
-                    Dim sendTrap = Sub(from As String, community As String, value As Integer)
-                                       Dim trap = New GetRequestMessage(9, VersionCode.V2, New OctetString(community), New List(Of Variable) From {
-                                           New Variable(New ObjectIdentifier("1.3.6.1.2.1.1.3.0"), New TimeTicks(5)),
-                                           New Variable(New ObjectIdentifier("1.3.6.1.6.3.1.1.4.1.0"), New ObjectIdentifier("1.3.6.1.4.1.99999.0.1")),
-                                           New Variable(New ObjectIdentifier("1.3.6.1.2.1.1.7.0"), New Integer32(value))}).ToBytes()
-                                       trap(Array.IndexOf(trap, CByte(SnmpType.GetRequestPdu))) = CByte(SnmpType.TrapV2Pdu)
-                                       Using sender As New UdpClient(New IPEndPoint(IPAddress.Parse(from), 0))
-                                           sender.Send(trap, trap.Length, New IPEndPoint(IPAddress.Loopback, trapPort))
-                                       End Using
-                                   End Sub
-                    sendTrap("127.0.0.1", "private", 98)
-                    sendTrap("127.0.0.2", "public", 97)
-                    sendTrap("127.0.0.1", "public", 99)
-                    Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)) AndAlso CInt(DirectCast(v(0), Object())(2)) = 99)))
-                    Assert.DoesNotContain(got, Function(v) CBool(v(1)) AndAlso CInt(DirectCast(v(0), Object())(2)) < 99 AndAlso CInt(DirectCast(v(0), Object())(2)) > 90)
-                End If
+                Assert.False(OASLicense.SNMP_License)
+                ' A write as the engine queues it: driver type in slot 0, OID, write type and value in
+                ' slots 2-4, the quality delegate in slot 13.
+                Dim written As New TaskCompletionSource(Of Boolean)()
+                Dim item(18) As Object
+                item(0) = "SNMP" : item(2) = "1.3.6.1.2.1.1.7.0" : item(3) = ClassOASProperties.SNMPValueTypes.Integer32 : item(4) = 55
+                item(11) = False : item(14) = False
+                item(13) = New ModuleCommon.DelegateQualityUpdate(Sub(ok) written.TrySetResult(ok))
+                rt.UpdateWriteValues(New Object() {item})
+                Assert.True(RunUntil(rt, Function() written.Task.IsCompleted, 5))
+                Assert.False(written.Task.Result)
+                Assert.DoesNotContain(got, Function(v) CBool(v(1)))
+                Assert.Empty(asked)
             Finally
                 rt.Shutdown("test")
                 stopAgent.Cancel()
@@ -225,26 +200,26 @@ Public Class DriverTestsB
         "</DeviceStream></Streams></MTConnectStreams>"
 
     ''' <summary>
-    ''' MTConnect: the runtime's driver reads probe and current from a loopback agent and hands
-    ''' the data item's value to the tag (or, once a licence without MTConnect has been read,
-    ''' holds it at bad quality).
+    ''' MTConnect stays behind its licence: the runtime's driver still reads probe and current
+    ''' from a loopback agent (and goes on to sample), but with no MTConnect licence the data
+    ''' item's value never reaches the tag.
     ''' </summary>
     <Fact>
-    Public Sub MTConnectDriverReadsADataItemFromAnAgent()
+    Public Sub MTConnectDriverHoldsTheValueWithoutItsLicence()
         Dim port = FreePort()
+        Dim asked As New ConcurrentQueue(Of String)
         Using stopAgent As New Threading.CancellationTokenSource()
-            Dim http = Serve(port, Function(m, p, b) If(p.EndsWith("/probe"), MTProbe, MTCurrent), stopAgent.Token)
+            Dim http = Serve(port, Function(m, p, b)
+                                       asked.Enqueue(p)
+                                       Return If(p.EndsWith("/probe"), MTProbe, MTCurrent)
+                                   End Function, stopAgent.Token)
             Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "MTConnect_LiveDataUrl", "MTConnect_AddTagsAutomatically", "Interval"}, New Object() {"DrvB_MT", "MTConnect", True, "http://127.0.0.1:" & port, False, 0.2})
             Dim got As New ConcurrentQueue(Of Object())
             rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.MTConnect, "DrvB_MTTag.Value", "DrvB_MT", 0.2, {"MTConnect", 0.2, "xp"}, got), False)
             Try
-                If Not OASLicense.MTConnect_License AndAlso OASLicense.LicenseScanned Then
-                    RunUntil(rt, Function() False, 3)
-                    Assert.DoesNotContain(got, Function(v) CBool(v(1)))
-                Else
-                    Assert.True(RunUntil(rt, Function() got.Any(Function(v) CBool(v(1)))), rt.GetUIStatus())
-                    Assert.Equal("12.5", CStr(DirectCast(got.First(Function(v) CBool(v(1)))(0), Object())(2)))
-                End If
+                Assert.False(OASLicense.MTConnect_License)
+                Assert.True(RunUntil(rt, Function() asked.Any(Function(p) p.Contains("/sample"))), String.Join(" ", asked))
+                Assert.DoesNotContain(got, Function(v) CBool(v(1)))
             Finally
                 rt.Shutdown("test")
                 stopAgent.Cancel()
