@@ -3,56 +3,66 @@ Imports Xunit
 Imports ZalreZo
 
 ''' <summary>
-''' The engine's configuration jobs in-process: options, tag configuration and its CSV form, the data
-''' logging configuration, each saved and loaded by the engine's own code in a temporary folder.
+''' The engine's configuration jobs on the engine started in this process (EngineFixture): options, tag
+''' configuration and its CSV form, the data logging configuration, each saved and loaded by the
+''' engine's own code in its own ConfigFiles folder under names of their own, deleted after each test.
+''' A tag configuration is loaded as an operator does: runtime stopped through its request, then
+''' started again; the configuration saved first is loaded last, so the engine keeps its tags.
 ''' </summary>
 <Collection("Engine")>
 Public Class ConfigTests
+    Implements IClassFixture(Of EngineFixture), IDisposable
 
-    ' The shared lists and containers that OASProcess.Init makes before it loads any configuration.
-    Private Shared Sub EngineState()
-        If OASTags.BaseGroup Is Nothing Then
-            OASSystem.WinOS = OperatingSystem.IsWindows()
-            OASSystem.LinuxOS = OperatingSystem.IsLinux()
-            OASLists.SetupLists()
-            OASTags.SetParameterStrings()
-            OASTags.BaseGroup = New ClassGroup("Base", Nothing)
-        End If
-        If OASUDI.m_UDIDriverSDK Is Nothing Then OASUDI.m_UDIDriverSDK = New ClassDriverInterfaceSDK
-        If OASDataLog.DBs Is Nothing Then OASDataLog.DBs = New ClassDBs
+    Private ReadOnly Id As String = Guid.NewGuid().ToString("N").Substring(0, 8)
+    Private ReadOnly Written As New List(Of String)
+
+    ' A file in the engine's ConfigFiles folder, named for this test and deleted after it, with its backup.
+    Private Function ConfigFile(name As String) As String
+        Written.Add(OASSystem.configFilesDir & Path.DirectorySeparatorChar & name)
+        Return Written.Last()
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each f In Written
+            File.Delete(f)
+            File.Delete(f & "_Backup") ' the copy a tag configuration save keeps
+        Next
     End Sub
 
-    ' Runs the action with baseDir and configFilesDir in a new temporary folder, as Init lays them out.
-    Private Shared Sub InTempDirs(action As Action(Of String))
-        EngineState()
-        Dim oldBase = OASSystem.baseDir, oldConfig = OASSystem.configFilesDir
-        Dim dir = Path.Combine(Path.GetTempPath(), "cfg008-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
-        OASSystem.baseDir = dir
-        OASSystem.configFilesDir = dir & "ConfigFiles"
-        Directory.CreateDirectory(OASSystem.configFilesDir)
+    ' Stops runtime through its request, runs the action once it is fully stopped, then starts
+    ' runtime again and waits until it runs.
+    Private Shared Sub WhileStopped(action As Action)
+        Assert.True(Running())
+        Assert.Equal({"Success"}, OASRuntime.localStopRuntime())
+        Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_FullyStopped))
         Try
-            action(dir)
+            action()
         Finally
-            OASSystem.baseDir = oldBase
-            OASSystem.configFilesDir = oldConfig
-            Directory.Delete(dir, True)
+            OASRuntime.localStartRuntime()
+            Assert.True(Running())
         End Try
     End Sub
 
-    ' Runs the action under a security configuration with an admin and the Default group's EnableAll
-    ' (blank = no admin yet), then puts the process's own back.
+    Private Shared Function Running() As Boolean
+        Return EngineFixture.WaitFor(Function() OASRuntime.m_InRuntime AndAlso Not OASRuntime.m_FullyStopped AndAlso OASRuntime.StartDelayCount > OASRuntime.StartDelayTarget, 60)
+    End Function
+
+    ' The credential a caller presents for the admin "cfgadmin" of WithSecurity.
+    Private Shared AdminPassword As String
+
+    ' Runs the action under a security configuration of its own, with the admin "cfgadmin" or (blank)
+    ' no admin yet, then puts the engine's own back.
     Private Shared Sub WithSecurity(admin As Boolean, action As Action)
-        Dim oldSecurities = OASSecurity.Securities, oldEnableAll = ModuleCommon.SecurityEnableAll
+        Dim oldSecurities = OASSecurity.Securities
         OASSecurity.Securities = New ClassSecurities
         Try
             If admin Then
                 OASSecurity.Securities.SetAdminUser("cfgadmin", "Cfg-Admin-1")
-                OASSecurity.Securities.GetSecurity("Default").EnableAll = True
+                AdminPassword = OASSecurity.Securities.GetEncryptedPasswordForUser("cfgadmin")
             End If
             action()
         Finally
             OASSecurity.Securities = oldSecurities
-            ModuleCommon.SecurityEnableAll = oldEnableAll
         End Try
     End Sub
 
@@ -73,107 +83,110 @@ Public Class ConfigTests
 
     <Fact>
     Public Sub OptionsSaveAndLoadKeepAChangedOption()
-        InTempDirs(Sub(dir)
-                       Dim before = OASRuntime.m_StartRuntimeDelay
-                       Dim file = Path.Combine(OASSystem.configFilesDir, OEMSettings.OEM_OptionsFile)
-                       Try
-                           OASRuntime.m_StartRuntimeDelay = before + 7
-                           OASOptions.localSaveOptions()
-                           Dim saved = IO.File.ReadAllBytes(file)
-                           OASRuntime.m_StartRuntimeDelay = before
-                           Assert.Equal("Success", OASOptions.localLoadOptions()(0))
-                           Assert.Equal(before + 7, OASRuntime.m_StartRuntimeDelay)
-                           ' Saved again, the file is the same: every option was read back into its own place.
-                           OASOptions.localSaveOptions()
-                           Assert.Equal(saved, IO.File.ReadAllBytes(file))
-                       Finally
-                           OASRuntime.m_StartRuntimeDelay = before
-                       End Try
-                   End Sub)
+        Dim before = OASRuntime.m_StartRuntimeDelay
+        Dim file = Path.Combine(OASSystem.configFilesDir, OEMSettings.OEM_OptionsFile)
+        Dim kept = If(IO.File.Exists(file), IO.File.ReadAllBytes(file), Nothing)
+        Try
+            OASRuntime.m_StartRuntimeDelay = before + 7
+            OASOptions.localSaveOptions()
+            Dim saved = IO.File.ReadAllBytes(file)
+            OASRuntime.m_StartRuntimeDelay = before
+            Assert.Equal("Success", OASOptions.localLoadOptions()(0))
+            Assert.Equal(before + 7, OASRuntime.m_StartRuntimeDelay)
+            ' Saved again, the file is the same: every option was read back into its own place.
+            OASOptions.localSaveOptions()
+            Assert.Equal(saved, IO.File.ReadAllBytes(file))
+        Finally
+            OASRuntime.m_StartRuntimeDelay = before
+            If kept Is Nothing Then IO.File.Delete(file) Else IO.File.WriteAllBytes(file, kept)
+        End Try
     End Sub
 
+    ' The saved configuration holds every tag of the engine, so loading it back brings back the removed
+    ' tag and leaves the others as they were. While runtime runs the load is refused.
     <Fact>
     Public Sub TagConfigurationSaveAndLoadBringBackARemovedTag()
-        InTempDirs(Sub(dir)
-                       Dim name = NewTag("CfgSave")
-                       Assert.Equal("Success", OASTags.localSaveConfiguration("cfgsave", False, False, True)(0))
-                       Assert.Equal("Success", OASTags.SecureRemoveTag("", "", name, "", True, True)(0))
-                       Assert.Null(TagValue(name))
-                       Assert.Equal("Success", OASTags.SecureLoadConfiguration("", "", "cfgsave", True, True)(0))
-                       Assert.Equal(42.0, CDbl(TagValue(name)))
-                   End Sub)
+        Dim name = NewTag("CfgSave")
+        ConfigFile("cfgsave" & Id & ".Tags")
+        Assert.Equal("Success", OASTags.localSaveConfiguration("cfgsave" & Id, False, False, False)(0))
+        Assert.Equal("Success", OASTags.SecureRemoveTag("", "", name, "", True, True)(0))
+        Assert.Null(TagValue(name))
+        Assert.True(Running())
+        Assert.Equal("Cannot Load Tag Configuration while in Runtime Mode", OASTags.SecureLoadConfiguration("", "", "cfgsave" & Id, True, True)(1))
+        WhileStopped(Sub()
+                         Assert.Equal("Success", OASTags.SecureLoadConfiguration("", "", "cfgsave" & Id, False, True)(0))
+                         Assert.Equal(42.0, CDbl(TagValue(name)))
+                     End Sub)
     End Sub
 
     <Fact>
     Public Sub TagsExportedAsCsvImportBack()
-        InTempDirs(Sub(dir)
-                       Dim name = NewTag("CfgCsv")
-                       WithSecurity(True, Sub()
-                                              Dim rows = OASTags.SecureGetCSVTagStrings("cfgadmin", "", Nothing, True)
-                                              Assert.Equal("Success", rows(0))
-                                              ' The CSV file as the REST export writes it: the header, then the rows.
-                                              Dim lines = rows.Skip(1).Prepend(CStr(OASTags.CSVHeaderString()(0))).ToArray()
-                                              Assert.Equal("Success", OASTags.SecureRemoveTag("", "", name, "", True, True)(0))
-                                              ' The import adds the tag back; it reports three exported columns it can't read back
-                                              ' (System Counter, Siemens Data Type, OPCUA IdType: ClassParameter's text for them).
-                                              Assert.Contains("1 Tags Added", OASTags.localProcessCSVImport("", "", lines, Nothing, False, False, True, "")(1))
-                                          End Sub)
-                       Assert.Equal(42.0, CDbl(TagValue(name)))
-                   End Sub)
+        Dim name = NewTag("CfgCsv")
+        WithSecurity(True, Sub()
+                               Dim rows = OASTags.SecureGetCSVTagStrings("cfgadmin", AdminPassword, Nothing, True)
+                               Assert.Equal("Success", rows(0))
+                               ' The CSV file as the REST export writes it: the header, then the tag's row.
+                               Dim lines = {CStr(OASTags.CSVHeaderString()(0)), rows.Single(Function(r) r.StartsWith(name & ","))}
+                               Assert.Equal("Success", OASTags.SecureRemoveTag("", "", name, "", True, True)(0))
+                               ' The import adds the tag back; it reports three exported columns it can't read back
+                               ' (System Counter, Siemens Data Type, OPCUA IdType: ClassParameter's text for them).
+                               Assert.Contains("1 Tags Added", OASTags.localProcessCSVImport("", "", lines, Nothing, False, False, True, "")(1))
+                           End Sub)
+        Assert.Equal(42.0, CDbl(TagValue(name)))
     End Sub
 
     <Fact>
     Public Sub DataLoggingConfigurationSaveAndLoad()
-        InTempDirs(Sub(dir)
-                       Dim before = OASDataLog.DBs
-                       Try
-                           OASDataLog.DBs = New ClassDBs
-                           Assert.True(OASDataLog.DBs.AddDB(New ClassDB("CfgLog")))
-                           WithSecurity(True, Sub()
-                                                  Dim file = OASSystem.configFilesDir & Path.DirectorySeparatorChar & "cfglog.DataLog"
-                                                  Assert.Equal("Success", OASDataLog.SecureSaveDBConfiguration("cfgadmin", "", file, True)(0))
-                                                  OASDataLog.DBs = New ClassDBs
-                                                  Assert.Equal("Success", OASDataLog.SecureLoadDBConfiguration("cfgadmin", "", "cfglog", True, False)(0))
-                                              End Sub)
-                           Assert.Equal({"CfgLog"}, OASDataLog.DBs.GetDBNames())
-                       Finally
-                           OASDataLog.DBs = before
-                       End Try
-                   End Sub)
+        Dim before = OASDataLog.DBs, lastUsed = OASDataLog.m_LastUsedDBConfigurationFilePath
+        Try
+            OASDataLog.DBs = New ClassDBs
+            Assert.True(OASDataLog.DBs.AddDB(New ClassDB("CfgLog")))
+            WithSecurity(True, Sub()
+                                   Assert.Equal("Success", OASDataLog.SecureSaveDBConfiguration("cfgadmin", AdminPassword, ConfigFile("cfglog" & Id & ".DataLog"), True)(0))
+                                   OASDataLog.DBs = New ClassDBs
+                                   Assert.Equal("Success", OASDataLog.SecureLoadDBConfiguration("cfgadmin", AdminPassword, "cfglog" & Id, True, False)(0))
+                               End Sub)
+            Assert.Equal({"CfgLog"}, OASDataLog.DBs.GetDBNames())
+        Finally
+            OASDataLog.DBs = before
+            OASDataLog.m_LastUsedDBConfigurationFilePath = lastUsed
+        End Try
     End Sub
 
     ' The file name forms a tag configuration load takes: "\name" under baseDir, "ConfigFiles\name"
     ' and a plain name under configFilesDir; a blank name or the bare folder name is refused.
     <Fact>
     Public Sub TagConfigurationFileNameForms()
-        InTempDirs(Sub(dir)
-                       NewTag("CfgPath")
-                       Assert.Equal("Success", OASTags.localSaveConfiguration("cfgpath", False, False, True)(0))
-                       File.Copy(OASSystem.configFilesDir & Path.DirectorySeparatorChar & "cfgpath.Tags", dir & "cfgbase.Tags")
-                       For Each form In {"cfgpath", "ConfigFiles\cfgpath", "ConfigFiles/cfgpath.Tags", "\cfgbase"}
-                           Assert.Equal(form & ": Success", form & ": " & String.Join("|", OASTags.SecureLoadConfiguration("", "", form, True, True)))
-                       Next
-                       ' The shipped default file, by the path the engine loads at start.
-                       Directory.CreateDirectory(dir & "DemoFiles")
-                       File.Copy(Path.Combine(AppContext.BaseDirectory, "DemoFiles", "DemoTags.Tags"), Path.Combine(dir, "DemoFiles", "DemoTags.Tags"))
-                       Assert.Equal("Success", OASTags.SecureLoadConfiguration("", "", OASTags.m_TagConfigurationFilePath, True, True)(0))
-                       Assert.Equal(42.0, CDbl(TagValue("Static")))
-                       Assert.Equal(ClassParameter.ParameterSourceType.Simulation, CType(OASTags.m_Tags("Ramp"), ClassTag).Value.ParameterSource)
-                       Assert.Equal("Cannot Load Tag Configuration, File Name is Blank", OASTags.SecureLoadConfiguration("", "", "", True, True)(1))
-                       Assert.Equal("Cannot Save Tag Configuration, File Name is not specified", OASTags.SecureSaveConfiguration("", "", "ConfigFiles", False, True)(1))
-                       WithSecurity(True, Sub() Assert.Equal("Success", OASTags.SecureSaveConfiguration("cfgadmin", "", "ConfigFiles\cfgsaved.Tags", False, True)(0)))
-                   End Sub)
+        NewTag("CfgPath")
+        Dim cfg = "cfgpath" & Id, inBase = OASSystem.baseDir & "cfgbase" & Id & ".Tags"
+        Assert.Equal("Success", OASTags.localSaveConfiguration(cfg, False, False, False)(0))
+        File.Copy(ConfigFile(cfg & ".Tags"), inBase)
+        Written.Add(inBase)
+        ConfigFile("cfgsaved" & Id & ".Tags")
+        WhileStopped(Sub()
+                         For Each form In {cfg, "ConfigFiles\" & cfg, "ConfigFiles/" & cfg & ".Tags", "\cfgbase" & Id}
+                             Assert.Equal(form & ": Success", form & ": " & String.Join("|", OASTags.SecureLoadConfiguration("", "", form, True, True)))
+                         Next
+                         ' The shipped default file, by the path the engine loads at start.
+                         Assert.Equal("Success", OASTags.SecureLoadConfiguration("", "", OASTags.m_TagConfigurationFilePath, True, True)(0))
+                         Assert.Equal(42.0, CDbl(TagValue("Static")))
+                         Assert.Equal(ClassParameter.ParameterSourceType.Simulation, CType(OASTags.m_Tags("Ramp"), ClassTag).Value.ParameterSource)
+                         Assert.Equal("Cannot Load Tag Configuration, File Name is Blank", OASTags.SecureLoadConfiguration("", "", "", True, True)(1))
+                         Assert.Equal("Cannot Save Tag Configuration, File Name is not specified", OASTags.SecureSaveConfiguration("", "", "ConfigFiles", False, True)(1))
+                         WithSecurity(True, Sub() Assert.Equal("Success", OASTags.SecureSaveConfiguration("cfgadmin", AdminPassword, "ConfigFiles\cfgsaved" & Id & ".Tags", False, True)(0)))
+                         ' The engine's own tags back.
+                         Assert.Equal("Success", OASTags.SecureLoadConfiguration("", "", cfg, True, True)(0))
+                     End Sub)
     End Sub
 
     ' Until an admin exists, saving the tag configuration and the CSV export are refused.
     <Fact>
     Public Sub WithoutSecurityAccessSaveAndExportAreRefused()
-        InTempDirs(Sub(dir)
-                       WithSecurity(False, Sub()
-                                               Assert.StartsWith("Invalid Security Access", OASTags.SecureSaveConfiguration("", "", OASSystem.configFilesDir & Path.DirectorySeparatorChar & "cfgno.Tags", False, True)(1))
-                                               Assert.StartsWith("Invalid Security Access", OASTags.SecureGetCSVTagStrings("", "", Nothing, True)(1))
-                                           End Sub)
-                       Assert.False(File.Exists(OASSystem.configFilesDir & Path.DirectorySeparatorChar & "cfgno.Tags"))
-                   End Sub)
+        Dim file = ConfigFile("cfgno" & Id & ".Tags")
+        WithSecurity(False, Sub()
+                                Assert.StartsWith("Invalid Security Access", OASTags.SecureSaveConfiguration("", "", file, False, True)(1))
+                                Assert.StartsWith("Invalid Security Access", OASTags.SecureGetCSVTagStrings("", "", Nothing, True)(1))
+                            End Sub)
+        Assert.False(IO.File.Exists(file))
     End Sub
 End Class
