@@ -10,13 +10,30 @@ Imports Xunit
 Imports ZalreZo
 
 ''' <summary>
-''' The engine's APIs, run in this process by EngineFixture_e: the binary TCP API through the
+''' The engine's APIs, run in this process by EngineFixture: the binary TCP API through the
 ''' engine's own remote-node client (OASNetwork.SecureDirectWCFOPCSystems over part 003's
 ''' OASTCPClient), the REST API, the MQTT broker, oBIX and OPC UA servers.
 ''' </summary>
 <Collection("Engine")>
 Public Class ApiTests
-    Implements IClassFixture(Of EngineFixture_e)
+    Implements IClassFixture(Of EngineFixture)
+
+    Public Sub New()
+        ' The ports must be this engine's own, not another process's (another test run on this machine).
+        Assert.False(OASNetwork.SystemErrorPrimaryServerStart, OASNetwork.SystemErrorPrimaryServerStartMsg)
+        Assert.True(EngineFixture.WaitFor(Function() PortOpen(OASNetwork.TCPPortNumber) AndAlso PortOpen(ModuleCommon.RESTWebPortNumber), 90))
+    End Sub
+
+    Private Shared Function PortOpen(port As Integer) As Boolean
+        Try
+            Using c As New TcpClient()
+                c.Connect(IPAddress.Loopback, port)
+                Return True
+            End Using
+        Catch
+            Return False
+        End Try
+    End Function
 
     Private Shared ReadOnly Property Node As String
         Get
@@ -53,12 +70,12 @@ Public Class ApiTests
 
     <Fact>
     Public Sub TcpApiWritesAndReadsTagValuesAndProperties()
-        Assert.True(EngineFixture_e.WaitFor(Function() OASRuntime.m_InRuntime, 60))
+        Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_InRuntime, 60))
         Dim pw = AdminCredential()
         Assert.Equal("Success", AddTag("ApiTcp1"))
         Assert.Equal(New Object() {"Success"}, Tcp("SecureWriteTagValues", 1, "apitcp", pw, New String() {"ApiTcp1.Value"}, New Object() {42.5}, False))
         Dim read As Object() = Nothing
-        Assert.True(EngineFixture_e.WaitFor(Function()
+        Assert.True(EngineFixture.WaitFor(Function()
                                                 read = Tcp("SyncReadTags", 1, "apitcp", pw, New String() {"ApiTcp1.Value"}, False)
                                                 Return read(0).Equals("Success") AndAlso Equals(CType(read(1), Object())(0), 42.5)
                                             End Function, 10), JsonConvert.SerializeObject(read))
@@ -106,7 +123,9 @@ Public Class ApiTests
     <Fact>
     Public Async Function RestTagEndpointsFollowTheDefaultGroup() As Task
         Dim pw = AdminCredential()
-        Using http As New HttpClient()
+        ' Whatever another test left, the Default group starts closed.
+        Assert.Equal("Success", CStr(Tcp("SecureSetSecurity_Parameter_Values", 1, "apitcp", pw, New String() {"EnableAll"}, New Object() {False}, "Default")(0)))
+        Using http As New HttpClient() With {.Timeout = TimeSpan.FromSeconds(30)}
             Dim a = Await http.PostAsync(Rest & "authenticate", New StringContent("{""username"":"""",""password"":""""}", Encoding.UTF8, "application/json"))
             Dim j = Newtonsoft.Json.Linq.JObject.Parse(Await a.Content.ReadAsStringAsync())
             http.DefaultRequestHeaders.Add("clientid", CStr(j("data")("clientid")))
@@ -140,7 +159,7 @@ Public Class ApiTests
         Assert.Equal(MQTTnet.MqttClientConnectResultCode.Success, connected.ResultCode)
         Await mq.SubscribeAsync("ApiMqtt1")
         Await mq.PublishStringAsync("ApiMqtt1", "7")
-        Assert.True(EngineFixture_e.WaitFor(Function() EngineLog().Contains("MQTT License Disabled, cannot write to Tags without a license."), 10))
+        Assert.True(EngineFixture.WaitFor(Function() EngineLog().Contains("MQTT License Disabled, cannot write to Tags without a license."), 10))
         Assert.Equal(CObj(5.0), OASTags.localGetTag_Parameter_Value("Value", "Value", "ApiMqtt1", "", True)(1))
         Await mq.DisconnectAsync()
     End Function
@@ -148,7 +167,7 @@ Public Class ApiTests
     ''' <summary>oBIX server, once enabled, answers on its port; without the oBIX licence with a permission error. OPC UA server: refused at start-up by the SDK licence.</summary>
     <Fact>
     Public Async Function ObixAndOpcUaServersShowTheirLicenceRefusal() As Task
-        Dim port = 58940
+        Dim port = 58840
         ModuleCommon.oBIXServerEnable = True
         ModuleCommon.oBIXServerPortNumber = port
         ModuleCommon.oBIXServerSSLPortNumber = 0
@@ -173,9 +192,9 @@ Public Class ApiTests
     Public Sub UdpBroadcastSendsTagValuesToItsClients()
         Dim pw = AdminCredential()
         Assert.Equal("Success", AddTag("ApiUdp1"))
-        Using client As New UdpClient(New IPEndPoint(IPAddress.Loopback, 58951))
+        Using client As New UdpClient(New IPEndPoint(IPAddress.Loopback, 58851))
             client.Client.ReceiveTimeout = 10000
-            Assert.Equal("Success", CStr(Tcp("SecureSetUDPBroadcastProperties", 1, "apitcp", pw, New String() {"UDPSendAllTags", "UDPTagsToSend", "ClientIPsAndPorts", "UDPBroadcastRate", "EnableUDPBroadcast"}, New Object() {False, New String() {"ApiUdp1.Value"}, New Object() {New String() {"127.0.0.1"}, New Integer() {58951}}, 0.5, True})(0)))
+            Assert.Equal("Success", CStr(Tcp("SecureSetUDPBroadcastProperties", 1, "apitcp", pw, New String() {"UDPSendAllTags", "UDPTagsToSend", "ClientIPsAndPorts", "UDPBroadcastRate", "EnableUDPBroadcast"}, New Object() {False, New String() {"ApiUdp1.Value"}, New Object() {New String() {"127.0.0.1"}, New Integer() {58851}}, 0.5, True})(0)))
             Try
                 Tcp("SecureWriteTagValues", 1, "apitcp", pw, New String() {"ApiUdp1.Value"}, New Object() {77.0}, False)
                 Dim from As IPEndPoint = Nothing
