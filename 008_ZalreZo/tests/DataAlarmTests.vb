@@ -7,14 +7,13 @@ Imports ZalreZo
 
 ''' <summary>
 ''' Data, alarms and the rest (jobs 35-40, 42, 43, 45, 46), in process through the engine's own
-''' Shared classes. Containers that OASProcess.Init creates are created the same way when no
-''' earlier test has done so.
+''' Shared classes, behind the program's own start (EngineFixture: licence scanned, runtime on).
 ''' </summary>
 <Collection("Engine")>
 Public Class DataAlarmTests
+    Implements IClassFixture(Of EngineFixture)
 
     Private Shared Function AddNotificationGroup(prefix As String, types As String(), values As Object()) As String
-        If OASAlarmNotification.AlarmNotifications Is Nothing Then OASAlarmNotification.AlarmNotifications = New ClassAlarmNotifications
         Dim name = prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
         Assert.Equal("Success", OASAlarmNotification.SecureAddAlarmNotification("", "", name, True, True)(0))
         ' The engine's own CSV import sets a group's parameters the same way (CallDirectly, master override).
@@ -93,11 +92,37 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 35: with the engine started and runtime on, an active logging group for SQLite and CSV
+    ' is refused by the scanned licence (no data logging licence): the group's send logs
+    ' "Not Licensed"; no row reaches the table and no CSV file is written.
+    <Fact>
+    Public Sub DataLoggingRefusedWithoutLicence()
+        Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_InRuntime AndAlso Not OASRuntime.m_FullyStopped, 60))
+        Dim name = "DAT_Run_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim dir = Path.Combine(Path.GetTempPath(), name)
+        Dim file = Path.Combine(dir, "log.db")
+        Directory.CreateDirectory(dir)
+        Sqlite(file, "CREATE TABLE Readings (DateAndTime TEXT, ms INTEGER, Flow REAL)")
+        Assert.Equal("Success", OASDataLog.SecureAddDB("", "", name, True, True)(0))
+        Try
+            Assert.Equal("Success", OASDataLog.SecureSetDB_Parameter_Values("", "", {"LogToDB", "DBProvider", "DatabaseName", "TableName", "CreateAndVerifyTable", "LogToCSV", "PathForCSVFileName", "CSVFileName", "LoggingRate", "LoggingActive"},
+                                                                            {True, "SQLite", file, "Readings", False, True, dir, "log", 1.0, True}, name, 2, False, True, True)(0))
+            Assert.Equal("Success", OASDataLog.localAddDataLoggingField("Flow", "DAT.Run.Value", "Double", 0, name, True)(0))
+
+            Assert.True(EngineFixture.WaitFor(Function() SystemError("DataLog", name, "License - 001").StartsWith("ClassDBRuntime: SendLogData: Not Licensed")))
+            Assert.Equal(0L, CLng(Sqlite(file, "SELECT COUNT(*) FROM Readings")))
+            Assert.Empty(Directory.GetFiles(dir, "*.csv"))
+        Finally
+            OASDataLog.DBs.RemoveDB(name)
+            System.Data.SQLite.SQLiteConnection.ClearAllPools()
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
     ' Job 35: a data logging group set up for SQLite connects to its database file and checks its
     ' table against the group's field map (the configuration's connection test and table check).
     <Fact>
     Public Sub DataLogGroupChecksSqliteTable()
-        If OASDataLog.DBs Is Nothing Then OASDataLog.DBs = New ClassDBs
         Dim name = "DAT_Log_" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim file = Path.Combine(Path.GetTempPath(), name & ".db")
         Assert.Equal("Success", OASDataLog.SecureAddDB("", "", name, True, True)(0))
@@ -112,13 +137,7 @@ Public Class DataAlarmTests
             Assert.Equal("warning", CStr(Prop(verify, "status")))
             Assert.Equal({"Stamp", "ms", "Flow"}, CType(Prop(verify, "missing"), String()))
 
-            Using conn As New System.Data.SQLite.SQLiteConnection("Data Source=" & file & ";")
-                conn.Open()
-                Using cmd = conn.CreateCommand()
-                    cmd.CommandText = "CREATE TABLE Readings (Stamp TEXT, ms INTEGER, flow REAL)"
-                    cmd.ExecuteNonQuery()
-                End Using
-            End Using
+            Sqlite(file, "CREATE TABLE Readings (Stamp TEXT, ms INTEGER, flow REAL)")
             verify = db.VerifyTable()
             Assert.Equal("ok", CStr(Prop(verify, "status")))
         Finally
@@ -128,16 +147,16 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
-    ' Job 37: data route is behind the licence: with a route group configured and no licence, a
-    ' routing pass leaves the source values queued instead of routing them.
+    ' Job 37: data route is behind the licence: once a route group is configured, the engine's
+    ' routing pass reports it is not licensed and leaves the source values queued.
     <Fact>
     Public Sub DataRouteRefusedWithoutLicence()
-        If OASDataRoute.DataRoutes Is Nothing Then OASDataRoute.DataRoutes = New ClassDataRoutes
         Dim name = "DAT_Route_" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Assert.Equal("Success", OASDataRoute.SecureAddDataRoute("", "", name, True, True)(0))
         Dim raw As Object() = {"DAT.Route.Source", 1.5, True, Date.Now, 0}
-        FENREVELClientTags.DataRouteRawValuesQueue.Enqueue(raw)
         Try
+            Assert.True(EngineFixture.WaitFor(Function() SystemError("Data Route", "License", "Error").StartsWith("Data Route is not licensed")))
+            FENREVELClientTags.DataRouteRawValuesQueue.Enqueue(raw)
             OASDataRoute.DataRoutes.ProcessValues(True)
             Assert.Contains(raw, FENREVELClientTags.DataRouteRawValuesQueue)
         Finally
@@ -150,7 +169,6 @@ Public Class DataAlarmTests
     ' event-tag update the client tags hand each report.
     <Fact>
     Public Sub ReportTakesOutputPathFromTag()
-        If OASReports.Reports Is Nothing Then OASReports.Reports = New ClassReports
         Dim name = "DAT_Rep_" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Assert.Equal("Success", OASReports.SecureAddReport("", "", name, ModuleCommon.NewStartInstanceGUID, True)(0))
         Try
@@ -186,24 +204,64 @@ Public Class DataAlarmTests
             JalbeRaVersion.ReadUpdateStatus()
         End Try
 
-        Dim refused = JalbeRaVersion.SecureUpdateOASVersion("nobody", "", {1, New Byte() {1}, New Byte() {2}, "oas-linux", "oas-update-linux"})
-        Assert.Equal("Error", CStr(refused(0)))
-        Assert.StartsWith("Invalid Security Access for updating version", CStr(refused(1)))
+        BeforeAnAdministrator(Sub()
+                                  Dim refused = JalbeRaVersion.SecureUpdateOASVersion("nobody", "", {1, New Byte() {1}, New Byte() {2}, "oas-linux", "oas-update-linux"})
+                                  Assert.Equal("Error", CStr(refused(0)))
+                                  Assert.StartsWith("Invalid Security Access for updating version", CStr(refused(1)))
+                              End Sub)
         Assert.False(JalbeRaVersion.StartUpdate)
     End Sub
 
-    ' Job 45: without a licence file the licence is not loaded (features stay off), and until an
-    ' administrator exists a caller without rights is refused.
+    ' Job 45: without a licence file the licence is not loaded; the start-up scan leaves the engine in
+    ' its time-limited developer mode with the features off. Until an administrator exists a
+    ' caller without rights is refused.
     <Fact>
     Public Sub LicenceAndSecurityRefuse()
         Dim demo As Boolean
         Assert.False(OASLicense.LoadLicenseFile(demo))
         Assert.StartsWith("No license file", CStr(OASLicense.LoadErrors(0)))
+        Assert.True(OASLicense.LicenseScanned AndAlso OASLicense.DeveloperLicense)
         Assert.False(OASLicense.DataLog_License OrElse OASLicense.Recipe_License OrElse OASLicense.Report_License)
 
-        Dim answer = OASDataLog.SecureTestDBConnection("nobody", "", "Any")
-        Assert.Equal("error", answer(0))
-        Assert.StartsWith("Invalid Security Access", answer(1))
+        BeforeAnAdministrator(Sub()
+                                  Dim answer = OASDataLog.SecureTestDBConnection("nobody", "", "Any")
+                                  Assert.Equal("error", answer(0))
+                                  Assert.StartsWith("Invalid Security Access", answer(1))
+                              End Sub)
+    End Sub
+
+    ''' <summary>The message of the engine's active system error of that type, group and category, or "".</summary>
+    Private Shared Function SystemError(type As String, group As String, category As String) As String
+        SyncLock OASLogs.m_SystemErrors
+            Dim groups As Dictionary(Of String, Dictionary(Of String, ClassSystemError)) = Nothing
+            Dim categories As Dictionary(Of String, ClassSystemError) = Nothing
+            Dim found As ClassSystemError = Nothing
+            If OASLogs.m_SystemErrors.TryGetValue(type, groups) AndAlso groups.TryGetValue(group, categories) AndAlso
+               categories.TryGetValue(category, found) AndAlso found.IsError Then Return found.Message
+        End SyncLock
+        Return ""
+    End Function
+
+    Private Shared Function Sqlite(file As String, sql As String) As Object
+        Using conn As New System.Data.SQLite.SQLiteConnection("Data Source=" & file & ";")
+            conn.Open()
+            Using cmd = conn.CreateCommand()
+                cmd.CommandText = sql
+                Return cmd.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>Runs the action under a new security configuration without an administrator (as
+    ''' before set-up), then puts the engine's own back.</summary>
+    Private Shared Sub BeforeAnAdministrator(action As Action)
+        Dim old = OASSecurity.Securities
+        OASSecurity.Securities = New ClassSecurities
+        Try
+            action()
+        Finally
+            OASSecurity.Securities = old
+        End Try
     End Sub
 
     Private Shared Function Prop(o As Object, name As String) As Object
