@@ -29,7 +29,8 @@ Public Class EngineFixture
             ModuleCommon.OASMQTTBrokerPortNumber = 58883
             ModuleHostInterface.HostInit()
         End If
-        Return True
+        ' Tests begin behind the licence: the runtime timer scans it shortly after the start.
+        Return WaitFor(Function() OASLicense.LicenseScanned, 90)
     End Function
 
     ''' <summary>Waits up to the given seconds for a condition that the engine's timers bring about.</summary>
