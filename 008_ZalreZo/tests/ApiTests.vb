@@ -21,19 +21,8 @@ Public Class ApiTests
     Public Sub New()
         ' The ports must be this engine's own, not another process's (another test run on this machine).
         Assert.False(OASNetwork.SystemErrorPrimaryServerStart, OASNetwork.SystemErrorPrimaryServerStartMsg)
-        Assert.True(EngineFixture.WaitFor(Function() PortOpen(OASNetwork.TCPPortNumber) AndAlso PortOpen(ModuleCommon.RESTWebPortNumber), 90))
+        Assert.True(EngineFixture.WaitFor(Function() EngineFixture.PortOpen(OASNetwork.TCPPortNumber) AndAlso EngineFixture.PortOpen(ModuleCommon.RESTWebPortNumber), 90))
     End Sub
-
-    Private Shared Function PortOpen(port As Integer) As Boolean
-        Try
-            Using c As New TcpClient()
-                c.Connect(IPAddress.Loopback, port)
-                Return True
-            End Using
-        Catch
-            Return False
-        End Try
-    End Function
 
     Private Shared ReadOnly Property Node As String
         Get

@@ -24,7 +24,7 @@ Public Class DataAlarmTests
     ' Job 43: the webhook test of a notification group posts a sample alarm to each enabled endpoint.
     <Fact>
     Public Sub AlarmNotificationWebhookPostsToEndpoint()
-        Dim port = FreePort()
+        Dim port = EngineFixture.FreePort()
         Using listener As New HttpListener()
             listener.Prefixes.Add($"http://127.0.0.1:{port}/hook/")
             listener.Start()
@@ -266,14 +266,6 @@ Public Class DataAlarmTests
 
     Private Shared Function Prop(o As Object, name As String) As Object
         Return o.GetType().GetProperty(name).GetValue(o)
-    End Function
-
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
     End Function
 
     ''' <summary>A loopback SMTP server for one session; returns what the client sent.</summary>

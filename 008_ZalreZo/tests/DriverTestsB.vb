@@ -156,14 +156,6 @@ Public Class DriverTestsB
         End Try
     End Sub
 
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
-
     ''' <summary>An HTTP server on loopback answering each request with answer(method, path, body).</summary>
     Private Shared Function Serve(port As Integer, answer As Func(Of String, String, String, String), token As Threading.CancellationToken) As HttpListener
         Dim http As New HttpListener()
@@ -206,7 +198,7 @@ Public Class DriverTestsB
     ''' </summary>
     <Fact>
     Public Sub MTConnectDriverHoldsTheValueWithoutItsLicence()
-        Dim port = FreePort()
+        Dim port = EngineFixture.FreePort()
         Dim asked As New ConcurrentQueue(Of String)
         Using stopAgent As New Threading.CancellationTokenSource()
             Dim http = Serve(port, Function(m, p, b)
@@ -234,7 +226,7 @@ Public Class DriverTestsB
     ''' </summary>
     <Fact>
     Public Sub OBIXDriverIsRefusedWithoutItsLicence()
-        Dim port = FreePort()
+        Dim port = EngineFixture.FreePort()
         Dim asked As New ConcurrentQueue(Of String)
         Using stopServer As New Threading.CancellationTokenSource()
             Dim http = Serve(port, Function(m, p, b)

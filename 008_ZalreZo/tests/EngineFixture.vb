@@ -1,4 +1,6 @@
 Imports System.Diagnostics
+Imports System.Net
+Imports System.Net.Sockets
 Imports Xunit
 Imports ZalreZo
 
@@ -41,5 +43,26 @@ Public Class EngineFixture
             Threading.Thread.Sleep(100)
         Loop While sw.Elapsed.TotalSeconds < seconds
         Return condition()
+    End Function
+
+    ''' <summary>True when something accepts a connection on this loopback port.</summary>
+    Public Shared Function PortOpen(port As Integer) As Boolean
+        Try
+            Using c As New TcpClient()
+                c.Connect(IPAddress.Loopback, port)
+                Return True
+            End Using
+        Catch
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>A loopback port that no one listens on now.</summary>
+    Public Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
     End Function
 End Class

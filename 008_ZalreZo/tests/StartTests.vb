@@ -13,17 +13,6 @@ Imports Xunit
 ''' </summary>
 <Collection("Engine")>
 Public Class StartTests
-    Private Shared Function PortOpen(port As Integer) As Boolean
-        Try
-            Using c As New TcpClient()
-                c.Connect(IPAddress.Loopback, port)
-                Return True
-            End Using
-        Catch
-            Return False
-        End Try
-    End Function
-
     <Fact>
     Public Async Function EngineAnswersOnTcpRestAndMcpThenStops() As Task
         Dim psi As New ProcessStartInfo("dotnet") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True, .WorkingDirectory = AppContext.BaseDirectory}
@@ -33,7 +22,7 @@ Public Class StartTests
             engine.BeginErrorReadLine()
             Try
                 Dim started = Stopwatch.StartNew()
-                Do Until (PortOpen(58727) AndAlso PortOpen(58725) AndAlso PortOpen(58730)) OrElse started.Elapsed.TotalSeconds > 90
+                Do Until (EngineFixture.PortOpen(58727) AndAlso EngineFixture.PortOpen(58725) AndAlso EngineFixture.PortOpen(58730)) OrElse started.Elapsed.TotalSeconds > 90
                     Assert.False(engine.HasExited)
                     Await Task.Delay(500)
                 Loop
@@ -78,6 +67,6 @@ Public Class StartTests
             End Try
             Assert.True(engine.WaitForExit(60000))
         End Using
-        Assert.False(PortOpen(58727) OrElse PortOpen(58725) OrElse PortOpen(58730))
+        Assert.False(EngineFixture.PortOpen(58727) OrElse EngineFixture.PortOpen(58725) OrElse EngineFixture.PortOpen(58730))
     End Function
 End Class
