@@ -24,7 +24,7 @@ Friend Class OASSNMP
 
     Friend Const DefaultMaxResults As Integer = 2000
     Friend Const MaxMaxResults As Integer = 20000
-    Friend Const WalkBudgetSeconds As Integer = 60
+    Private Const WalkBudgetSeconds As Integer = 60
 
     ''' <summary>Secure wrapper. Returns Object() {Result, Flat rows, Flat object data, Truncated, Message}.</summary>
     Friend Shared Function SecureSNMPBrowse(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal Values() As Object, ByVal CallDirectly As Boolean, ByVal UseProtobuf As Boolean) As Object
@@ -64,21 +64,10 @@ Friend Class OASSNMP
             Return New Object() {"Error", """" & rootText & """ is not a numeric OID."}
         End Try
 
-        Dim ps As DriverPropertySet = Nothing
-        Dim perr As String = DriverSettings(driverName, ps)
-        If perr <> "" Then Return New Object() {"Error", perr}
-
-        Dim client As SNMPAgentClient
-        Try
-            client = ClientFor(ps)
-        Catch ex2 As Exception
-            Return New Object() {"Error", "Cannot use the driver's agent settings: " & ex2.Message}
-        End Try
-
         Dim found As New List(Of Variable)()
         Dim message As String = ""
         Dim truncated As Boolean = False
-        Dim walkErr As String = WalkSubtree(client, rootOid, maxResults, ps.SNMP_MaxRepetitions, WalkBudgetSeconds, found, message, truncated)
+        Dim walkErr As String = WalkDriverAgent(driverName, rootOid, maxResults, found, message, truncated)
         If walkErr <> "" Then Return New Object() {"Error", walkErr}
 
         ' Flatten to wire arrays. Per row: dotted OID, the dictionary resolution
@@ -122,6 +111,21 @@ Friend Class OASSNMP
     End Function
 
     ''' <summary>Resolve the driver's agent settings into a DriverPropertySet.</summary>
+    ''' <summary>Walks the named SNMP driver's agent from root into found with the driver's settings; "" or the error text.</summary>
+    Friend Shared Function WalkDriverAgent(ByVal driverName As String, ByVal root As ObjectIdentifier, ByVal maxResults As Integer, ByVal found As List(Of Variable), ByRef message As String, ByRef truncated As Boolean) As String
+        Dim ps As DriverPropertySet = Nothing
+        Dim perr As String = DriverSettings(driverName, ps)
+        If perr <> "" Then Return perr
+
+        Dim client As SNMPAgentClient
+        Try
+            client = ClientFor(ps)
+        Catch ex2 As Exception
+            Return "Cannot use the driver's agent settings: " & ex2.Message
+        End Try
+        Return WalkSubtree(client, root, maxResults, ps.SNMP_MaxRepetitions, WalkBudgetSeconds, found, message, truncated)
+    End Function
+
     Friend Shared Function DriverSettings(ByVal driverName As String, ByRef ps As DriverPropertySet) As String
         ' Returning from inside SyncLock still releases the lock. The property set is read
         ' while the collection is locked.

@@ -70,20 +70,10 @@ Friend Class SNMPDiscovery
     Private Const TagPlanRoot As String = "1.3.6.1"
 
     Private Shared Function localSNMPTagPlan(ByVal driverName As String) As Object()
-        Dim ps As DriverPropertySet = Nothing
-        Dim perr As String = OASSNMP.DriverSettings(driverName, ps)
-        If perr <> "" Then Return New Object() {"Error", perr}
-        Dim client As SNMPAgentClient
-        Try
-            client = OASSNMP.ClientFor(ps)
-        Catch ex As Exception
-            Return New Object() {"Error", "Cannot use the driver's agent settings: " & ex.Message}
-        End Try
-
         Dim found As New List(Of Variable)()
         Dim message As String = ""
         Dim truncated As Boolean = False
-        Dim walkErr As String = OASSNMP.WalkSubtree(client, New ObjectIdentifier(TagPlanRoot), OASSNMP.DefaultMaxResults, ps.SNMP_MaxRepetitions, OASSNMP.WalkBudgetSeconds, found, message, truncated)
+        Dim walkErr As String = OASSNMP.WalkDriverAgent(driverName, New ObjectIdentifier(TagPlanRoot), OASSNMP.DefaultMaxResults, found, message, truncated)
         If walkErr <> "" Then Return New Object() {"Error", walkErr}
 
         Dim flat As New List(Of String)(found.Count * PlannedTagFields)
