@@ -113,7 +113,7 @@ Partial Friend Class OASOptions
                             StatusArray(i) = "Success"
                         Case "FENREVELFramework45ServiceCommRate"
                             StatusArray(i) = "Success"
-                        Case "FENREVELDataServiceCommRate"
+                        Case "FENREVELDataServiceCommRate", "OASDataServiceCommRate"
                             Dim updateRate As Integer = Values(i)
                             ' The rate is held to the range 10 to 1000. For example, 5 becomes 10.
                             If updateRate < 10 Then updateRate = 10
@@ -123,7 +123,7 @@ Partial Friend Class OASOptions
                             ' clamped rate did not change.
                             NeedOASDataServiceCommRateUpdate = True
                             StatusArray(i) = "Success"
-                        Case "FENREVELDatabaseServiceCommRate"
+                        Case "FENREVELDatabaseServiceCommRate", "OASDatabaseServiceCommRate"
                             Dim updateRate As Integer = Values(i)
                             If updateRate < 10 Then updateRate = 10
                             If updateRate > 1000 Then updateRate = 1000
@@ -404,31 +404,39 @@ Partial Friend Class OASOptions
                                 MQTTBrokerRestartNeeded = True
                             End If
                             OASMQTTBrokerPortNumber = Values(i)
+                            StatusArray(i) = "Success"
                         Case "OASMQTTBrokerSSLPortNumber"
                             If OASMQTTBrokerSSLPortNumber <> CType(Values(i), Double) Then
                                 MQTTBrokerRestartNeeded = True
                             End If
                             OASMQTTBrokerSSLPortNumber = Values(i)
+                            StatusArray(i) = "Success"
                         Case "OASMQTTBrokerEnableSSL"
                             If OASMQTTBrokerEnableSSL <> CType(Values(i), Boolean) Then
                                 MQTTBrokerRestartNeeded = True
                             End If
                             OASMQTTBrokerEnableSSL = Values(i)
+                            StatusArray(i) = "Success"
                         Case "OASMQTTBrokerRetain"
                             OASMQTTBrokerRetain = Values(i)
+                            StatusArray(i) = "Success"
                         Case "OASMQTTBrokerDisableRetain"
                             OASMQTTBrokerDisableRetain = Values(i)
+                            StatusArray(i) = "Success"
                         Case "OASMQTTBrokerMaxPendingMessages"
                             OASMQTTBrokerMaxPendingMessages = CInt(Values(i))
                             ' The running broker is told about the new limit right away. The ?.
                             ' skips the call when no broker instance exists.
                             OASMQTT.m_Server?.ApplyPendingLimit()
+                            StatusArray(i) = "Success"
                         Case "OASMQTTBrokerAutoSizePendingMessages"
                             OASMQTTBrokerAutoSizePendingMessages = CType(Values(i), Boolean)
                             OASMQTT.m_Server?.ApplyPendingLimit()
+                            StatusArray(i) = "Success"
                         Case "OASMQTTBrokerGroupMaxTagsPerMessage"
                             ' Negative values are stored as 0.
                             OASMQTTBrokerGroupMaxTagsPerMessage = Math.Max(0, CInt(Values(i)))
+                            StatusArray(i) = "Success"
                         Case "RESTWebUseSSL"
                             If RESTWebUseSSL <> CType(Values(i), Boolean) Then
                                 NeedsRESTWebRestart = True

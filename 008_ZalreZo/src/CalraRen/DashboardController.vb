@@ -165,7 +165,7 @@ Namespace CalraRen
                 If session Is Nothing Then Return New UnauthorizedResult()
                 ' Group properties are read with the session's stored credentials while holding
                 ' the shared read lock.
-                Return UsersControllerCore.GetGroupProperties(session.Username, session.CryptPassword, True, "", networknode, ldc)
+                Return SecurityControllerCore.GetGroupProperties(session.Username, session.CryptPassword, True, "", networknode, ldc)
             Finally
                 _configLock.ExitReadLock()
             End Try
