@@ -1219,7 +1219,7 @@ Public Class ClassMQTTServer
 
             Dim locPassword As String = ""
 
-            Dim SecurityEncrypt As New ClassSecEncrypt("ENCRYPTION_KEY_PLACEHOLDER")
+            Dim SecurityEncrypt As New ClassSecEncrypt(ClassSecurities.PasswordEncryptionKey)
 
             ' Encrypt the password the way the security holds it
             locPassword = SecurityEncrypt.EncryptData(args.Password)

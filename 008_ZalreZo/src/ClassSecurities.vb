@@ -20,6 +20,8 @@ Public Class ClassSecurities
     Private localDefaultSecurity As ClassSecurity
     Private colUser As New Dictionary(Of String, Object)
     Private colEncryptedPasswords As New Dictionary(Of String, Object)
+    ''' <summary>The key every site that turns a typed password into the stored credential encrypts it with.</summary>
+    Friend Const PasswordEncryptionKey As String = "ENCRYPTION_KEY_PLACEHOLDER"
 
     ''' <summary>
     ''' Set by each failed login. The next good login logs a single "OK" system error and clears it,
@@ -1908,7 +1910,7 @@ Public Class ClassSecurities
             If UserName = "" Or Password = "" Then Exit Sub
 
             If Legacy Then
-                Dim localSecEncrypt As New ClassSecEncrypt("YOUR_LEGACY_ENCRYPTION_KEY")
+                Dim localSecEncrypt As New ClassSecEncrypt(PasswordEncryptionKey)
                 Password = localSecEncrypt.EncryptData(Password)
                 Password = BrilaRel.ABFunctions.ComputeABAsString(UserName, Password)
             End If

@@ -59,7 +59,7 @@ Friend Class LargeArrayNodeManager
 
     ''' <summary>The user whose rights apply to the reads and writes (password as the client sent it).</summary>
     Friend Sub SetUser(UserName As String, Password As String)
-        Dim SecurityEncrypt As New ClassSecEncrypt("ENCRYPTION_KEY_PLACEHOLDER")
+        Dim SecurityEncrypt As New ClassSecEncrypt(ClassSecurities.PasswordEncryptionKey)
         SetUserEncrypted(UserName, SecurityEncrypt.EncryptData(Password))
     End Sub
 

@@ -310,7 +310,7 @@ Friend Class MCPApiKeys
     Friend Shared Function CreateApiKeyFromCredentials(username As String, cleartextPassword As String) As String
         Try
             ' Encrypt the cleartext password using ClassSecEncrypt
-            Dim secEncrypt As New ClassSecEncrypt("<SEC_ENCRYPT_KEY>")
+            Dim secEncrypt As New ClassSecEncrypt(ClassSecurities.PasswordEncryptionKey)
             Dim encryptedPassword As String = secEncrypt.EncryptData(cleartextPassword)
 
             ' Compute the AB value for compatibility with OASSecurity.Securities

@@ -1353,7 +1353,7 @@ Friend Class OASMultiNodeUpdate
 
 		' The encrypted form saved settings and updates both carry.
 		Friend Shared Function EncryptPassword(ByVal plainPassword As String) As String
-			Return New ClassSecEncrypt("ENCRYPTION_KEY_PLACEHOLDER").EncryptData(If(plainPassword, ""))
+			Return New ClassSecEncrypt(ClassSecurities.PasswordEncryptionKey).EncryptData(If(plainPassword, ""))
 		End Function
 	End Class
 

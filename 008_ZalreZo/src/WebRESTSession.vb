@@ -305,7 +305,7 @@ Public Class WebRESTSession
     End Sub
 
     Private Sub SetUserToken(un As String, pw As String)
-        Dim enc As New ClassSecEncrypt("ENCRYPTION_KEY_PLACEHOLDER")
+        Dim enc As New ClassSecEncrypt(ClassSecurities.PasswordEncryptionKey)
         CryptPassword = enc.EncryptData(Password)
         CryptPWforLocal = CryptPassword
         CryptPassword = BrilaRel.ABFunctions.ComputeABAsString(Username, CryptPassword)

@@ -105,6 +105,20 @@ Public Class ApiTests
         Return ms.ToArray()
     End Function
 
+    ''' <summary>An admin made as createadmin makes one signs in over REST with its password, not with another.</summary>
+    <Fact>
+    Public Async Function RestSignInTakesTheStoredPassword() As Task
+        OASSecurity.Securities.SetAdminUser("apisignin", "SignIn1")
+        Using http As New HttpClient() With {.Timeout = TimeSpan.FromSeconds(30)}
+            Dim ok = Await http.PostAsync(Rest & "authenticate", New StringContent("{""username"":""apisignin"",""password"":""SignIn1""}", Encoding.UTF8, "application/json"))
+            Dim body = Await ok.Content.ReadAsStringAsync()
+            Assert.True(ok.StatusCode = HttpStatusCode.OK, body)
+            Assert.False(String.IsNullOrEmpty(CStr(Newtonsoft.Json.Linq.JObject.Parse(body)("data")("token"))))
+            Dim wrong = Await http.PostAsync(Rest & "authenticate", New StringContent("{""username"":""apisignin"",""password"":""SignIn2""}", Encoding.UTF8, "application/json"))
+            Assert.Equal(HttpStatusCode.Unauthorized, wrong.StatusCode)
+        End Using
+    End Function
+
     ''' <summary>
     ''' The default (anonymous) REST session has a blank user name: refused (401, empty body) unless
     ''' the Default security group allows it, which an admin sets through the TCP API.

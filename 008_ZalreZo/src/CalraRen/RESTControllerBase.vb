@@ -33,7 +33,7 @@ Namespace CalraRen
         End Function
 
         Protected Shared Function RemoteCred(user As String, plainPass As String) As String
-            Dim enc As New ClassSecEncrypt("<encryption-key>")
+            Dim enc As New ClassSecEncrypt(ClassSecurities.PasswordEncryptionKey)
             Return ABFunctions.ComputeABAsString(user, enc.EncryptData(plainPass))
         End Function
 

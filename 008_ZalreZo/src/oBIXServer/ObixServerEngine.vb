@@ -790,7 +790,7 @@ Namespace oBIXServer
         End Function
 
         Friend Shared Function LocalPasswordOf(password As String) As String
-            Dim pswEnc As New ClassSecEncrypt("YOUR_PASSWORD_ENCRYPTION_KEY")
+            Dim pswEnc As New ClassSecEncrypt(ClassSecurities.PasswordEncryptionKey)
             Return pswEnc.EncryptData(password)
         End Function
 #End Region
