@@ -1,0 +1,64 @@
+Imports System.IO
+Imports System.Net.Http
+Imports System.Text
+Imports Newtonsoft.Json.Linq
+Imports Xunit
+Imports ZalreZo
+
+''' <summary>
+''' Options set through the REST API by a signed-in admin, on the engine started in this process
+''' (EngineFixture): applied, saved to the engine's options file and loaded back as at its start.
+''' </summary>
+<Collection("Engine")>
+Public Class OptionsTests
+    Implements IClassFixture(Of EngineFixture)
+
+    Private Shared ReadOnly Property Rest As String
+        Get
+            Return "http://127.0.0.1:" & ModuleCommon.RESTWebPortNumber & "/ZALTAREN/v2/"
+        End Get
+    End Property
+
+    Private Shared Async Function Put(http As HttpClient, json As String) As Task(Of JObject)
+        Dim answer = Await http.PutAsync(Rest & "options", New StringContent(json, Encoding.UTF8, "application/json"))
+        Return JObject.Parse(Await answer.Content.ReadAsStringAsync())
+    End Function
+
+    <Fact>
+    Public Async Function OptionsSetOverRestAreAppliedAndSaved() As Task
+        Assert.True(EngineFixture.WaitFor(Function() EngineFixture.PortOpen(ModuleCommon.RESTWebPortNumber), 90))
+        Dim auto = OASRuntime.m_AutoRuntime, delay = OASRuntime.m_StartRuntimeDelay
+        Dim file = Path.Combine(OASSystem.configFilesDir, OEMSettings.OEM_OptionsFile)
+        Dim kept = If(IO.File.Exists(file), IO.File.ReadAllBytes(file), Nothing)
+        OASSecurity.Securities.SetAdminUser("optadmin", "OptAdmin1")
+        Try
+            Using http As New HttpClient() With {.Timeout = TimeSpan.FromSeconds(30)}
+                Dim a = Await http.PostAsync(Rest & "authenticate", New StringContent("{""username"":""optadmin"",""password"":""OptAdmin1""}", Encoding.UTF8, "application/json"))
+                Dim j = JObject.Parse(Await a.Content.ReadAsStringAsync())
+                http.DefaultRequestHeaders.Add("clientid", CStr(j("data")("clientid")))
+                http.DefaultRequestHeaders.Add("token", CStr(j("data")("token")))
+
+                Dim r = Await Put(http, "{""Auto_Runtime"":" & (Not auto).ToString().ToLower() & ",""Start_Runtime_Delay_Seconds"":" & (delay + 7) & "}")
+                Assert.Equal("OK", CStr(r("status")))
+                Assert.Equal(Not auto, OASRuntime.m_AutoRuntime)
+                Assert.Equal(delay + 7, OASRuntime.m_StartRuntimeDelay)
+
+                ' The engine's start loads the options file that the update saved.
+                OASRuntime.m_AutoRuntime = auto
+                OASRuntime.m_StartRuntimeDelay = delay
+                Assert.Equal("Success", OASOptions.localLoadOptions()(0))
+                Assert.Equal(Not auto, OASRuntime.m_AutoRuntime)
+                Assert.Equal(delay + 7, OASRuntime.m_StartRuntimeDelay)
+
+                ' An option of the message that no setter of the engine knows is answered with its name.
+                r = Await Put(http, "{""Statistic_Calculations_Frequency"":2}")
+                Assert.Equal("ERROR", CStr(r("status")))
+                Assert.Contains("StatisticCalculationsFrequency", CStr(r("messages")(0)))
+            End Using
+        Finally
+            OASRuntime.m_AutoRuntime = auto
+            OASRuntime.m_StartRuntimeDelay = delay
+            If kept Is Nothing Then IO.File.Delete(file) Else IO.File.WriteAllBytes(file, kept)
+        End Try
+    End Function
+End Class
