@@ -27,11 +27,11 @@ Partial Friend Class OASAlarmNotification
                 Return ReturnStrings
             End If
             If ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/") Then
-                ' "ConfigFiles" is 11 characters, so the separator is kept. For example,
+                ' "ConfigFiles" and its separator are 12 characters. For example,
                 ' "ConfigFiles\Plant.AlarmNotification" becomes configFilesDir followed by
-                ' "\Plant.AlarmNotification".
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-                ConfigurationFilePath = FENREVELSystem.configFilesDir & ConfigurationFilePath
+                ' the system's separator and "Plant.AlarmNotification".
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+                ConfigurationFilePath = FENREVELSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
             ' A single leading backslash means relative to baseDir. A "\\" prefix is a UNC path
             ' and is left as given.
@@ -174,8 +174,8 @@ Partial Friend Class OASAlarmNotification
                 Return ReturnStrings
             End If
             If ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/") Then
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-                ConfigurationFilePath = FENREVELSystem.configFilesDir & ConfigurationFilePath
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+                ConfigurationFilePath = FENREVELSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
             If ConfigurationFilePath.StartsWith("\") Then
                 If Not ConfigurationFilePath.StartsWith("\\") Then

@@ -620,8 +620,8 @@ Partial Class OASRecipes
 
             'Check Passed In Directory
             If ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/") Then
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-                ConfigurationFilePath = FENREVELSystem.configFilesDir & ConfigurationFilePath
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+                ConfigurationFilePath = FENREVELSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
             ' A single leading backslash means relative to baseDir. For example, "\X\A.Recipes"
             ' becomes baseDir & "X\A.Recipes". A path starting with "\\" is left untouched.

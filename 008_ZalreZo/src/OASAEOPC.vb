@@ -533,7 +533,7 @@ Friend Class OASAEOPC
     ''' </summary>
     Private Shared Function ResolveConfigurationFilePath(ByVal ConfigurationFilePath As String) As String
         If ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/") Then
-            ConfigurationFilePath = OASSystem.configFilesDir & ConfigurationFilePath.Remove(0, 11)
+            ConfigurationFilePath = OASSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath.Remove(0, 12)
         End If
         If ConfigurationFilePath.StartsWith("\") AndAlso Not ConfigurationFilePath.StartsWith("\\") Then
             ConfigurationFilePath = OASSystem.baseDir & ConfigurationFilePath.Remove(0, 1)

@@ -341,8 +341,8 @@ Partial Friend Class OASAlarmLog
             End If
             'New Code to Handle UNC Paths and Paths specified with Base Directory
             If ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/") Then
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-                ConfigurationFilePath = OASSystem.configFilesDir & ConfigurationFilePath
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+                ConfigurationFilePath = OASSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
             'This would only be with an absolute local path and the primary service partition letter
             'Needs to handle a remote system with a UNC path and Not a Partition Letter
@@ -466,8 +466,8 @@ Partial Friend Class OASAlarmLog
             End If
             'New Code to Handle UNC Paths and Paths specified with Base Directory
             If ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/") Then
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-                ConfigurationFilePath = OASSystem.configFilesDir & ConfigurationFilePath
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+                ConfigurationFilePath = OASSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
             'This would only be with an absolute local path and the primary service partition letter
             'Needs to handle a remote system with a UNC path and Not a Partition Letter

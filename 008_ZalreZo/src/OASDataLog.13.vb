@@ -688,12 +688,12 @@ Partial Class OASDataLog
 
 
             ' The prefix test is case-sensitive, so only the exact spelling "ConfigFiles" followed
-            ' by either slash is rewritten. Remove(0, 11) drops just the 11 letters of
-            ' "ConfigFiles" and keeps the separator. For example, "ConfigFiles\Plant.DataLog"
-            ' becomes "\Plant.DataLog" before configFilesDir is put in front.
+            ' by either slash is rewritten. Remove(0, 12) drops "ConfigFiles" and its separator.
+            ' For example, "ConfigFiles\Plant.DataLog" becomes "Plant.DataLog" before configFilesDir
+            ' and the system's separator are put in front.
             If ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/") Then
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-                ConfigurationFilePath = OASSystem.configFilesDir & ConfigurationFilePath
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+                ConfigurationFilePath = OASSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
 
             ' A single leading backslash is taken as relative to baseDir, and that backslash is

@@ -109,8 +109,8 @@ Partial Friend Class OASDataLog
             End If
 
             If ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/") Then
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-                ConfigurationFilePath = OASSystem.configFilesDir & ConfigurationFilePath
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+                ConfigurationFilePath = OASSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
 
             If ConfigurationFilePath.StartsWith("\") AndAlso Not ConfigurationFilePath.StartsWith("\\") Then

@@ -31,11 +31,11 @@ Partial Friend Class OASDataRoute
 
             'Verify the Configuration File Path is in the Proper Config Files Directory
             If (ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/")) Then
-                ' "ConfigFiles" is 11 characters, so the separator stays.
-                ' "ConfigFiles\Plant.DataRoute" becomes "\Plant.DataRoute" and is then appended to
-                ' configFilesDir.
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-                ConfigurationFilePath = OASSystem.configFilesDir & ConfigurationFilePath
+                ' "ConfigFiles" and its separator are 12 characters.
+                ' "ConfigFiles\Plant.DataRoute" becomes "Plant.DataRoute" and is then appended to
+                ' configFilesDir and the system's separator.
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+                ConfigurationFilePath = OASSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
             'Fix the path if it was brought over from other file formats where it may reference the root of the drive
             If ConfigurationFilePath.StartsWith("\") AndAlso ConfigurationFilePath.StartsWith("\\") = False Then
@@ -209,8 +209,8 @@ Partial Friend Class OASDataRoute
 
             'Verify the Configuration File Path is in the Proper Config Files Directory
             If (ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/")) Then
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-                ConfigurationFilePath = OASSystem.configFilesDir & ConfigurationFilePath
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+                ConfigurationFilePath = OASSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
             'Fix the path if it was brought over from other file formats where it may reference the root of the drive
             If ConfigurationFilePath.StartsWith("\") AndAlso ConfigurationFilePath.StartsWith("\\") = False Then

@@ -603,11 +603,11 @@ Friend Class OASLDC
                 Return ReturnObjects
             End If
 
-            ' Example: "ConfigFiles\Plant.RemoteSCADAHosting" loses its first 11 characters,
-            ' leaving "\Plant.RemoteSCADAHosting", which is appended to configFilesDir.
+            ' Example: "ConfigFiles\Plant.RemoteSCADAHosting" loses its first 12 characters,
+            ' leaving "Plant.RemoteSCADAHosting", which is appended to configFilesDir and the separator.
             If ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/") Then
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-                ConfigurationFilePath = OASSystem.configFilesDir & ConfigurationFilePath
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+                ConfigurationFilePath = OASSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
             ' A single leading backslash means relative to baseDir. A path starting with "\\" is a
             ' UNC path and is left alone.
@@ -695,8 +695,8 @@ Friend Class OASLDC
             End If
 
             If ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/") Then
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-                ConfigurationFilePath = OASSystem.configFilesDir & ConfigurationFilePath
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+                ConfigurationFilePath = OASSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
             If ConfigurationFilePath.StartsWith("\") AndAlso ConfigurationFilePath.StartsWith("\\") = False Then
                 ConfigurationFilePath = OASSystem.baseDir & ConfigurationFilePath.Remove(0, 1)

@@ -574,8 +574,8 @@ Partial Class OASReports
                 Return ReturnValues
             End If
             If ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/") Then
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)  'remove the first 11 characters.
-                ConfigurationFilePath = OASSystem.configFilesDir & ConfigurationFilePath
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)  'remove the first 12 characters.
+                ConfigurationFilePath = OASSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
             If ConfigurationFilePath.StartsWith("\") Then
                 If Not ConfigurationFilePath.StartsWith("\\") Then  'remove the first character \ if followed  by some other character besides another \.

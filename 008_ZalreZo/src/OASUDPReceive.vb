@@ -175,8 +175,8 @@ Friend Class OASUDPReceive
 				Return ReturnValue
 			End If
 			If ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/") Then
-				ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-				ConfigurationFilePath = OASSystem.configFilesDir & ConfigurationFilePath
+				ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+				ConfigurationFilePath = OASSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
 			End If
 			If ConfigurationFilePath.StartsWith("\") Then
 				If ConfigurationFilePath.StartsWith("\\") = False Then
@@ -239,8 +239,8 @@ Friend Class OASUDPReceive
 				Return ReturnValue
 			End If
 			If ConfigurationFilePath.StartsWith("ConfigFiles\") Or ConfigurationFilePath.StartsWith("ConfigFiles/") Then
-				ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-				ConfigurationFilePath = OASSystem.configFilesDir & ConfigurationFilePath
+				ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+				ConfigurationFilePath = OASSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
 			End If
 			If ConfigurationFilePath.StartsWith("\") Then
 				If ConfigurationFilePath.StartsWith("\\") = False Then

@@ -307,12 +307,12 @@ Friend Class OASUDPBroadcast
                 ReturnVal(1) = "Cannot Save UDP Broadcast Configuration, File Name is not specified"
                 Return ReturnVal
             End If
-            ' Remove(0, 11) drops just the 11-character folder name and keeps the separator.
+            ' Remove(0, 12) drops the folder name and its separator.
             ' For example "ConfigFiles\A.UDPBroadcast" becomes configFilesDir &
-            ' "\A.UDPBroadcast".
+            ' the system's separator & "A.UDPBroadcast".
             If ConfigurationFilePath.StartsWith("ConfigFiles\") = True Or ConfigurationFilePath.StartsWith("ConfigFiles/") = True Then
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-                ConfigurationFilePath = FENREVELSystem.configFilesDir & ConfigurationFilePath
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+                ConfigurationFilePath = FENREVELSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
 
 
@@ -387,8 +387,8 @@ Friend Class OASUDPBroadcast
             End If
 
             If ConfigurationFilePath.StartsWith("ConfigFiles\") = True Or ConfigurationFilePath.StartsWith("ConfigFiles/") = True Then
-                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 11)
-                ConfigurationFilePath = FENREVELSystem.configFilesDir & ConfigurationFilePath
+                ConfigurationFilePath = ConfigurationFilePath.Remove(0, 12)
+                ConfigurationFilePath = FENREVELSystem.configFilesDir & System.IO.Path.DirectorySeparatorChar & ConfigurationFilePath
             End If
 
             If ConfigurationFilePath.StartsWith("\") = True AndAlso ConfigurationFilePath.StartsWith("\\") = False Then
