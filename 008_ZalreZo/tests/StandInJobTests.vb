@@ -1,0 +1,45 @@
+Imports System.Collections.Concurrent
+Imports MQTTnet
+Imports Xunit
+Imports ZalreZo
+
+''' <summary>
+''' Jobs that only the stand-ins' own tests showed, on the engine started in this process
+''' (EngineFixture: licence scanned, runtime on): a driver is set through the engine's config queue
+''' as DriverTestsA does.
+''' </summary>
+<Collection("Engine")>
+Public Class StandInJobTests
+    Implements IClassFixture(Of EngineFixture)
+
+    ' Job 22: a Sparkplug B driver (host application, version 3.0, the defaults) connects through the
+    ' managed MQTT client, subscribes its STATE topic and namespace, and announces itself online with a
+    ' retained STATE message. What it receives then meets the channel's MQTT licence check (DriverTestsA).
+    <Fact>
+    Public Async Function SparkplugBHostAnnouncesItselfOnlineAtTheLoopbackBroker() As Task
+        Dim port = EngineFixture.FreePort()
+        Dim broker = New MQTTnet.Server.MqttServerFactory().CreateMqttServer(New MQTTnet.Server.MqttServerOptionsBuilder().WithDefaultEndpoint().WithDefaultEndpointPort(port).Build())
+        Dim subscribed As New ConcurrentQueue(Of String)
+        Dim online As New TaskCompletionSource(Of MqttApplicationMessage)
+        AddHandler broker.ClientSubscribedTopicAsync, Function(e)
+                                                          subscribed.Enqueue(e.TopicFilter.Topic)
+                                                          Return Task.CompletedTask
+                                                      End Function
+        AddHandler broker.InterceptingPublishAsync, Function(e)
+                                                        If e.ApplicationMessage.Topic = "spBv1.0/STATE/SJ_Host" Then online.TrySetResult(e.ApplicationMessage)
+                                                        Return Task.CompletedTask
+                                                    End Function
+        Await broker.StartAsync()
+        Try
+            Assert.Equal("Success", OASDrivers.localSetDriverInterfaceProperties(New Object() {True, New String() {"Name", "Driver", "Connection", "IPAddress", "MQTTPort", "ClientID", "SpBSCADAHostID", "Enable"},
+                                                                                  New Object() {"SJ_SpB", "SparkplugB", "Ethernet", "127.0.0.1", port, "SJ_SpB_Client", "SJ_Host", True}}, 2, "SJ_SpB")(0))
+            Assert.Same(online.Task, Await Task.WhenAny(online.Task, Task.Delay(20000)))
+            Assert.True(online.Task.Result.Retain)
+            Assert.True(CBool(Newtonsoft.Json.Linq.JObject.Parse(online.Task.Result.ConvertPayloadToString())("online")))
+            Assert.Equal({"spBv1.0/#", "spBv1.0/STATE/SJ_Host"}, subscribed.Order())
+        Finally
+            OASDrivers.localRemoveDriverInterface("SJ_SpB")
+            broker.Dispose()
+        End Try
+    End Function
+End Class
