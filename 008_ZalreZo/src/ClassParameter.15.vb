@@ -421,54 +421,7 @@ Partial Friend Class ClassParameter
                                 If ParameterSource = ParameterSourceType.UDI Then
                                     ReDim ParameterSourceDetails(1)
                                     ParameterSourceDetails(0) = ParameterSource
-                                    'Add the FullTagPathWithParameter and the UDI properties 
-                                    Dim FullTagPath As New BrilaRel.UDI_Property
-                                    ' The first property is always TagName, carrying the full tag
-                                    ' path with parameter, ahead of the driver-specific
-                                    ' properties.
-                                    FullTagPath.Name = "TagName"
-                                    FullTagPath.Description = ""
-                                    FullTagPath.Help = ""
-                                    FullTagPath.PropertyType = ConvertTypeToString(GetType(String))
-                                    FullTagPath.OASValue = New BrilaRel.OAS_Value(m_FullTagPathWithParameter)
-                                    FullTagPath.InputType = BrilaRel.UDI_PropertyInputType.String
-                                    Dim AllPropertiesList As New List(Of BrilaRel.UDI_Property)
-                                    AllPropertiesList.Add(FullTagPath)
-
-                                    ' The UDI property lists are parallel and indexed together, so
-                                    ' they are read under the lock on m_AllDriversConfig to keep
-                                    ' them consistent while iterating.
-                                    SyncLock m_UDIDriverSDK.m_AllDriversConfig
-                                        For PropertyIndex As Integer = 0 To m_UDIDriverSDK.AllTagUDIPropertyNamesList.Count - 1
-                                            ' Only properties belonging to this parameter's UDI
-                                            ' type are added. Each takes the configured value from
-                                            ' UDIProperties when the key is present, otherwise the
-                                            ' driver default.
-                                            If CStr(m_UDIDriverSDK.AllTagUDIDriverNamesWithSpacesList(PropertyIndex)) = m_UDIType Then
-                                                Dim NewValue As Object
-                                                If UDIProperties Is Nothing Then
-                                                    NewValue = m_UDIDriverSDK.AllTagUDIPropertyDefaultRawValuesList(PropertyIndex)
-                                                Else
-                                                    If UDIProperties.ContainsKey(CStr(m_UDIDriverSDK.AllTagUDIPropertyNamesList(PropertyIndex))) Then
-                                                        NewValue = UDIProperties(CStr(m_UDIDriverSDK.AllTagUDIPropertyNamesList(PropertyIndex)))
-                                                    Else
-                                                        NewValue = m_UDIDriverSDK.AllTagUDIPropertyDefaultRawValuesList(PropertyIndex)
-                                                    End If
-                                                End If
-                                                Dim NewProperty As New BrilaRel.UDI_Property
-                                                NewProperty.Name = CStr(m_UDIDriverSDK.AllTagUDIPropertyOriginalNamesList(PropertyIndex))
-                                                NewProperty.Description = CStr(m_UDIDriverSDK.AllTagUDIPropertyDescList(PropertyIndex))
-                                                NewProperty.Help = CStr(m_UDIDriverSDK.AllTagUDIPropertyHelpList(PropertyIndex))
-                                                NewProperty.PropertyType = ConvertTypeToString(CType(m_UDIDriverSDK.AllTagUDIPropertyTypeList(PropertyIndex), Type))
-                                                NewProperty.OASValue = New BrilaRel.OAS_Value(NewValue)
-                                                NewProperty.InputType = Convert.ToInt32(m_UDIDriverSDK.AllTagUDIPropertyInputTypeList(PropertyIndex))
-                                                AllPropertiesList.Add(NewProperty)
-                                            End If
-                                        Next
-                                    End SyncLock
-                                    ' UDI details are two elements: the source type and the
-                                    ' property array.
-                                    ParameterSourceDetails(1) = AllPropertiesList.ToArray
+                                    ParameterSourceDetails(1) = UDIPropertyList()
                                 End If
                                 If ParameterSource = ParameterSourceType.Modbus Then
                                     ' Modbus details are 11 elements at fixed positions, so each
@@ -584,6 +537,57 @@ Partial Friend Class ClassParameter
 
     End Sub
 
+    ''' <summary>
+    ''' The UDI properties of this parameter as its custom driver gets them: TagName (the full tag
+    ''' path with parameter) first, then the tag properties of its UDI type.
+    ''' </summary>
+    Friend Function UDIPropertyList() As BrilaRel.UDI_Property()
+        'Add the FullTagPathWithParameter and the UDI properties 
+        Dim FullTagPath As New BrilaRel.UDI_Property
+        ' The first property is always TagName, carrying the full tag
+        ' path with parameter, ahead of the driver-specific
+        ' properties.
+        FullTagPath.Name = "TagName"
+        FullTagPath.Description = ""
+        FullTagPath.Help = ""
+        FullTagPath.PropertyType = ConvertTypeToString(GetType(String))
+        FullTagPath.OASValue = New BrilaRel.OAS_Value(m_FullTagPathWithParameter)
+        FullTagPath.InputType = BrilaRel.UDI_PropertyInputType.String
+        Dim AllPropertiesList As New List(Of BrilaRel.UDI_Property)
+        AllPropertiesList.Add(FullTagPath)
+        ' The UDI property lists are parallel and indexed together, so
+        ' they are read under the lock on m_AllDriversConfig to keep
+        ' them consistent while iterating.
+        SyncLock m_UDIDriverSDK.m_AllDriversConfig
+            For PropertyIndex As Integer = 0 To m_UDIDriverSDK.AllTagUDIPropertyNamesList.Count - 1
+                ' Only properties belonging to this parameter's UDI
+                ' type are added. Each takes the configured value from
+                ' UDIProperties when the key is present, otherwise the
+                ' driver default.
+                If CStr(m_UDIDriverSDK.AllTagUDIDriverNamesWithSpacesList(PropertyIndex)) = m_UDIType Then
+                    Dim NewValue As Object
+                    If UDIProperties Is Nothing Then
+                        NewValue = m_UDIDriverSDK.AllTagUDIPropertyDefaultRawValuesList(PropertyIndex)
+                    Else
+                        If UDIProperties.ContainsKey(CStr(m_UDIDriverSDK.AllTagUDIPropertyNamesList(PropertyIndex))) Then
+                            NewValue = UDIProperties(CStr(m_UDIDriverSDK.AllTagUDIPropertyNamesList(PropertyIndex)))
+                        Else
+                            NewValue = m_UDIDriverSDK.AllTagUDIPropertyDefaultRawValuesList(PropertyIndex)
+                        End If
+                    End If
+                    Dim NewProperty As New BrilaRel.UDI_Property
+                    NewProperty.Name = CStr(m_UDIDriverSDK.AllTagUDIPropertyOriginalNamesList(PropertyIndex))
+                    NewProperty.Description = CStr(m_UDIDriverSDK.AllTagUDIPropertyDescList(PropertyIndex))
+                    NewProperty.Help = CStr(m_UDIDriverSDK.AllTagUDIPropertyHelpList(PropertyIndex))
+                    NewProperty.PropertyType = ConvertTypeToString(CType(m_UDIDriverSDK.AllTagUDIPropertyTypeList(PropertyIndex), Type))
+                    NewProperty.OASValue = New BrilaRel.OAS_Value(NewValue)
+                    NewProperty.InputType = Convert.ToInt32(m_UDIDriverSDK.AllTagUDIPropertyInputTypeList(PropertyIndex))
+                    AllPropertiesList.Add(NewProperty)
+                End If
+            Next
+        End SyncLock
+        Return AllPropertiesList.ToArray
+    End Function
 
 #End Region
 

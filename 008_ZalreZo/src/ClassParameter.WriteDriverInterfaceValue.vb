@@ -10,8 +10,8 @@ Partial Class ClassParameter
     ''' index and guid), so those elements are carried on the item as well as on the payload.
     ''' The payload carries 0 driver type name, 11 UseGuid, 12 OPC UA write data, 13 quality
     ''' delegate, 14 to 16 write-tags result, 17 and 18 the disabled-update delegate and its value,
-    ''' plus the driver's own fields. Only Modbus and MQTT payloads are built; writes to other
-    ''' driver types are logged and not queued.
+    ''' plus the driver's own fields, in the slots the driver type's reader takes them from. Driver
+    ''' types whose runtime writes nothing (MTConnect) are logged and not queued.
     ''' </summary>
     ''' <param name="Quality">False when there is no value to write (Value is Nothing).</param>
     ''' <param name="InitialWrite">True when the value is written to a Modbus slave's memory at
@@ -19,8 +19,15 @@ Partial Class ClassParameter
     Friend Sub WriteDriverInterfaceValue(ByVal Value As Object, ByVal TimeStamp As Date, ByVal Quality As Boolean, ByVal LockDriverInterfaceWriteQueue As Boolean, ByVal UseGuid As Boolean, ByVal OPCUAWriteData As ClassOPCUAWriteData, ByVal UseWriteTagsResult As Boolean, ByVal writeTagsIndex As Integer, ByVal writeTagsGuid As String, ByVal InitialWrite As Boolean)
         Try
             Dim DriverTypeName As String = ""
-            If DriverInterfaceManager.Instance.m_DriverInterfaces.ContainsKey(m_DriverInterface) Then
+            Dim RuntimeName As String = m_DriverInterface
+            If m_ParameterSource = ParameterSourceType.GPIO Then
+                ' GPIO tags are all served by the one runtime the engine makes for them.
+                RuntimeName = "GPIO_Driver_X"
+                DriverTypeName = DriverTypes.GPIO.ToString
+            ElseIf DriverInterfaceManager.Instance.m_DriverInterfaces.ContainsKey(m_DriverInterface) Then
                 DriverTypeName = DirectCast(DriverInterfaceManager.Instance.m_DriverInterfaces(m_DriverInterface), ClassDriverInterface).DriverTypeAsString
+                ' A custom driver's interface type is "UDI <driver name>"; its runtime's type is UDI.
+                If DriverTypeName.StartsWith("UDI") Then DriverTypeName = DriverTypes.UDI.ToString
             End If
 
             Dim Payload(24) As Object
@@ -34,23 +41,102 @@ Partial Class ClassParameter
             Payload(17) = m_DelUpdateValueDriverDisabled
             Payload(18) = Value
 
-            If DriverTypeName = DriverTypes.Modbus.ToString Then
-                FillModbusWritePayload(Payload, Value)
-            ElseIf DriverTypeName = DriverTypes.MQTT.ToString Then
-                ' Read by ClassMQTTChannel_45.PublishRow.
-                Payload(2) = MQTTTopic
-                Payload(4) = MQTTIncludeTimeStamp
-                Payload(5) = MQTTIncludeQuality
-                Payload(6) = Value
-                Payload(7) = TimeStamp
-                Payload(8) = Quality
-            Else
-                If m_LogErrors Then LogError("ClassParameter: WriteDriverInterfaceValue: Tag: " & m_FullTagPathWithParameter & " Driver Interface " & m_DriverInterface & " (" & DriverTypeName & "): writes to this driver type are not queued.")
-                Exit Sub
-            End If
+            Select Case DriverTypeName
+                Case DriverTypes.Modbus.ToString
+                    FillModbusWritePayload(Payload, Value)
+                Case DriverTypes.ABLogix.ToString, DriverTypes.ABClassic.ToString, DriverTypes.Siemens.ToString
+                    ' Read by ClassAutomatedSolutionsChannel's timer routine.
+                    Payload(2) = If(DriverTypeName = DriverTypes.Siemens.ToString, SiemensAddress, ABLogixAddress)
+                    Payload(4) = Value
+                Case DriverTypes.ABSmart.ToString
+                    ' Read by ClassABSmartChannel's timer routine; no data type means AUTO.
+                    Payload(2) = ABLogixAddress
+                    Payload(4) = Value
+                    If ABLogixDataType <> ClassOASProperties.ABLogixDataTypes.AUTO Then Payload(5) = DataType
+                Case DriverTypes.SNMP.ToString
+                    ' Read by ClassSNMPChannel.ProcessWrites.
+                    Payload(2) = SNMPOid
+                    Payload(3) = SNMPWriteType
+                    Payload(4) = Value
+                Case DriverTypes.Database.ToString
+                    ' Read by ClassDatabaseDriver's timer routine.
+                    Payload(2) = TableNameToUse(False)
+                    Payload(3) = FieldName
+                    Payload(4) = FieldDataType
+                    Payload(5) = WhereStringToUse(False)
+                    Payload(6) = OrderByStringToUse(False)
+                    Payload(7) = Value
+                Case DriverTypes.BACnet.ToString
+                    ' Read by BACnetDriver.DriverInterface.WriteValue: the tag's device, object type and
+                    ' instance, property, array index and priority one slot up from its read details.
+                    Array.Copy(BACnetDriverInterfaceTagDetails(False), 1, Payload, 2, 6)
+                    Payload(1) = m_FullTagPathWithParameter
+                    Payload(8) = BACnet_ReleaseAfter
+                Case DriverTypes.CANBus.ToString
+                    Payload(1) = CANBusBlockNumber
+                    Payload(2) = CANBusIndex
+                    Payload(3) = CBool(Value)
+                Case DriverTypes.GPIO.ToString
+                    ' Read by PiInterface's timer routine.
+                    Payload(2) = BCMPin
+                    Payload(3) = PinMode
+                    Payload(4) = Value
+                Case DriverTypes.OPCUA.ToString
+                    ' Read by ClassDriverInterfaceOPCUAMaster and ClassDriverInterfaceOPCUA.
+                    Payload(1) = m_DriverInterface
+                    Payload(2) = OPCUANodeID
+                    Payload(3) = OPCUANamespace
+                    Payload(4) = OPCUAIdType
+                    Payload(5) = Value
+                    Payload(6) = ClassOASProperties.DriverWriteType.Write
+                Case DriverTypes.MQTT.ToString
+                    ' Read by ClassMQTTChannel_45.PublishRow, in the row ClassParameter's target
+                    ' writes queue.
+                    FillPublishPayload(Payload, MQTTTopic, MQTTIncludeTimeStamp, MQTTIncludeQuality, Value, TimeStamp, Quality)
+                    Payload(3) = CInt(MQTTQoS)
+                Case DriverTypes.AWSIoTGateway.ToString
+                    ' Read by ClassAWSIoTGatewayChannel_45's timer routine.
+                    FillPublishPayload(Payload, AWSIoTGatewayTopic, AWSIoTGatewayIncludeTimeStamp, AWSIoTGatewayIncludeQuality, Value, TimeStamp, Quality)
+                Case DriverTypes.SparkplugB.ToString
+                    ' A command (NCMD, or DCMD for a device) to the edge node the tag reads from; the
+                    ' alias is looked up under its group/edge node[/device] key.
+                    Dim Device As String = If(SpBClientDeviceID = "", "", "/" & SpBClientDeviceID)
+                    Payload(2) = "spBv1.0/" & SpBClientGroupID & If(Device = "", "/NCMD/", "/DCMD/") & SpBClientEdgeNodeID & Device
+                    Payload(3) = SpBClientMetricName
+                    Payload(5) = Value
+                    Payload(6) = TimeStamp
+                    Payload(7) = Quality
+                    Payload(8) = GetSpBDataType()
+                    Payload(9) = SpBClientGroupID & "/" & SpBClientEdgeNodeID & Device
+                Case DriverTypes.Kafka.ToString
+                    ' Read by ClassKafkaChannel_45's timer routine.
+                    Payload(1) = m_DriverInterface
+                    Payload(2) = KafkaTopic
+                    Payload(3) = Value
+                Case DriverTypes.AzureIoT.ToString
+                    ' Read by ClassAzureIoT_45's timer routine, in the row OASTarget queues.
+                    Payload(1) = m_DriverInterface
+                    Payload(2) = Value
+                    Payload(3) = Quality
+                    Payload(4) = DataType.ToString
+                    Payload(5) = TimeStamp
+                    Payload(6) = False
+                    Payload(7) = m_FullTagPath
+                Case DriverTypes.UDI.ToString
+                    ' Sent on to the custom driver's WriteValues through its ClassUDIHolder.
+                    Payload(2) = m_FullTagPathWithParameter
+                    Payload(3) = Value
+                    Payload(4) = UDIPropertyList()
+                Case DriverTypes.oBIX.ToString
+                    Payload(2) = m_FullTagPathWithParameter
+                    Payload(3) = oBIXDriver.ObixTagDetails.ForWrite(Me, Value)
+                Case Else
+                    If m_LogErrors Then LogError("ClassParameter: WriteDriverInterfaceValue: Tag: " & m_FullTagPathWithParameter & " Driver Interface " & m_DriverInterface & " (" & DriverTypeName & "): writes to this driver type are not queued.")
+                    Exit Sub
+            End Select
 
             Dim QueueItem(16) As Object
-            QueueItem(0) = m_DriverInterface
+            QueueItem(0) = RuntimeName
             QueueItem(1) = Payload
             QueueItem(11) = UseGuid
             QueueItem(12) = OPCUAWriteData
@@ -167,6 +253,17 @@ Partial Class ClassParameter
         End If
         Payload(4) = Words.Length
         Payload(5) = Words
+    End Sub
+
+    ''' <summary>MQTT and AWS IoT rows: 1 driver interface, 2 topic, 4 and 5 include time stamp and quality, 6 value, 7 time, 8 quality.</summary>
+    Private Sub FillPublishPayload(ByVal Payload As Object(), ByVal Topic As String, ByVal IncludeTimeStamp As Boolean, ByVal IncludeQuality As Boolean, ByVal Value As Object, ByVal TimeStamp As Date, ByVal Quality As Boolean)
+        Payload(1) = m_DriverInterface
+        Payload(2) = Topic
+        Payload(4) = IncludeTimeStamp
+        Payload(5) = IncludeQuality
+        Payload(6) = Value
+        Payload(7) = TimeStamp
+        Payload(8) = Quality
     End Sub
 
     ''' <summary>Host (little-endian) bytes to Modbus words, most significant word first.</summary>

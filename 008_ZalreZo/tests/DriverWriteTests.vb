@@ -1,0 +1,126 @@
+Imports System.Collections.Concurrent
+Imports Xunit
+Imports ZalreZo
+
+''' <summary>
+''' Tag values written over the binary TCP API reach the driver of the tag's driver interface: the
+''' engine queues the write (ClassParameter.WriteDriverInterfaceValue) in the slots that driver's
+''' runtime reads, and the runtime hands it on.
+''' </summary>
+<Collection("Engine")>
+Public Class DriverWriteTests
+    Implements IClassFixture(Of EngineFixture)
+
+    Public Sub New()
+        Assert.True(EngineFixture.WaitFor(Function() OASDrivers.m_DriverInterfacesRuntimeAll.Runtime AndAlso Not OASRuntime.m_FullyStopped AndAlso OASRuntime.StartDelayCount > OASRuntime.StartDelayTarget, 60))
+    End Sub
+
+    Private Shared Function Tcp(command As String, ParamArray args() As Object) As Object()
+        Return ClassByteConvert.FromByte(OASNetwork.SecureDirectWCFOPCSystems("127.0.0.1:" & OASNetwork.TCPPortNumber, "", ClassByteConvert.ToByte(New Object() {1, command, args})))
+    End Function
+
+    ''' <summary>An Admin user and the credential the engine stores for it, which a TCP API caller presents.</summary>
+    Private Shared Function Credential() As String
+        OASSecurity.Securities.SetAdminUser("drvwrite", "DrvWrite1")
+        Return OASSecurity.Securities.GetEncryptedPasswordForUser("drvwrite")
+    End Function
+
+    Private Shared Function AddDriver(name As String, names As String(), values As Object()) As String
+        Return OASDrivers.localSetDriverInterfaceProperties({True, {"Name"}.Concat(names).ToArray(), {CObj(name)}.Concat(values).ToArray()}, 2, name)(0)
+    End Function
+
+    ''' <summary>A custom driver on part 005's contract that keeps what its write call gets.</summary>
+    Private Class DrvWUdiDriver
+        Inherits BrateRa.BaseClass
+        Friend ReadOnly Written As New ConcurrentQueue(Of String)
+        Public Overrides Property DriverName As String = "DrvWUdi"
+        Public Overrides Property DriverConfig As New List(Of BrateRa.ClassProperty)
+        Public Overrides Function GetDefaultDriverConfig() As List(Of BrateRa.ClassProperty)
+            Return New List(Of BrateRa.ClassProperty) From {New BrateRa.ClassProperty("Host", "Host", "The device's address", GetType(String), "127.0.0.1", BrateRa.ClassProperty.ePropInputType.Manual)}
+        End Function
+        Public Overrides Function GetDefaultTagConfig() As List(Of BrateRa.ClassProperty)
+            Return New List(Of BrateRa.ClassProperty) From {New BrateRa.ClassProperty("Register", "Register", "The register written", GetType(Integer), 7, BrateRa.ClassProperty.ePropInputType.Manual)}
+        End Function
+        Public Overrides Sub AddTags(Tags() As List(Of BrateRa.ClassProperty))
+        End Sub
+        Public Overrides Sub RemoveTags(Tags() As String)
+        End Sub
+        Public Overrides Sub Connect()
+        End Sub
+        Public Overrides Function Disconnect() As Boolean
+            Return True
+        End Function
+        Public Overrides Function SyncRead(Tags() As List(Of BrateRa.ClassProperty)) As BrateRa.ClassTagValue()
+            Return {}
+        End Function
+        Public Overrides Sub WriteValues(TagIDs() As String, Values() As Object, TagProperties() As List(Of BrateRa.ClassProperty))
+            For i = 0 To TagIDs.Length - 1
+                Written.Enqueue(TagIDs(i) & "=" & CStr(Values(i)) & " Register=" & CStr(BrateRa.BaseClass.GetPropValue(TagProperties(i), "Register")))
+            Next
+        End Sub
+    End Class
+
+    ''' <summary>The ten slots a custom driver announces its default properties in.</summary>
+    Private Shared Function Slots(props As List(Of BrateRa.ClassProperty)) As Object()
+        Return {props.Select(Function(p) p.PropName).ToArray(), props.Select(Function(p) False).ToArray(), props.Select(Function(p) p.PropDescription).ToArray(),
+                props.Select(Function(p) p.PropHelp).ToArray(), props.Select(Function(p) p.PropValue).ToArray(), props.Select(Function(p) p.PropType).ToArray(),
+                props.Select(Function(p) p.PropUnits).ToArray(), props.Select(Function(p) CInt(p.PropInputType)).ToArray(), props.Select(Function(p) p.PropBinding).ToArray(),
+                props.Select(Function(p) p.PropValue).ToArray()}
+    End Function
+
+    ''' <summary>
+    ''' One exchange of the custom driver with the engine: it calls in, and hands each write the
+    ''' engine answers with to its own WriteValues (tag names, values, property rows).
+    ''' </summary>
+    Private Shared Sub Exchange(drv As DrvWUdiDriver, hello As Object())
+        Dim reply = CType(OASDrivers.ReturnValuesForOASDriver(hello, Nothing, False), Object())
+        For i = 0 To reply.Length - 2
+            If Not Equals(reply(i), "WriteValues") Then Continue For
+            For Each w As Object() In CType(reply(i + 1), Object())
+                Dim props = CType(w(2), Object()).Select(Function(rows) CType(rows, Object()).Select(Function(r) New BrateRa.ClassProperty With {.PropName = CStr(CType(r, Object())(0)), .PropValue = CType(r, Object())(4)}).ToList()).ToArray()
+                drv.WriteValues(CType(w(0), String()), CType(w(1), Object()), props)
+            Next
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub TcpApiWriteReachesACustomDriver()
+        Dim drv As New DrvWUdiDriver()
+        Dim hello = New Object() {"Version", 1, "DriverName", drv.DriverName, "MachineName", "drvw", "GUID", "drvw-1", "CommCount", 1L}
+        Dim pw = Credential()
+        OASDrivers.ReturnValuesForOASDriver(hello.Concat({"DriverDefaultConfig", Slots(drv.GetDefaultDriverConfig()), "TagDefaultConfig", Slots(drv.GetDefaultTagConfig())}).ToArray(), Nothing, False)
+        Assert.True(EngineFixture.WaitFor(Function() OASUDI.m_UDIDriverSDK.GetDriverTypes().Contains("UDI DrvWUdi")))
+        Try
+            Assert.Equal("Success", AddDriver("DrvW_Udi", {"Driver", "MachineName", "Enable"}, {"UDI DrvWUdi", "drvw", True}))
+            Assert.Equal("Success", OASTags.localProcessCSVImport("", "", {"Tag,Value - Source", "DrvWUdi1,Value"}, Nothing, False, False, True, "")(0))
+            Assert.Equal("Success", CStr(Tcp("SecureSetTag_Parameter_Values", 1, "drvwrite", pw, New String() {"Value", "Value", "Value"}, New String() {"ParameterSource", "UDIType", "DriverInterface"}, New Object() {"UDI", "UDI DrvWUdi", "DrvW_Udi"}, "DrvWUdi1", "", 1)(0)))
+            Assert.True(EngineFixture.WaitFor(Function() OASDrivers.m_DriverInterfacesRuntimeAll.GetDriverRuntime("DrvW_Udi") IsNot Nothing))
+
+            Assert.Equal(New Object() {"Success"}, Tcp("SecureWriteTagValues", 1, "drvwrite", pw, New String() {"DrvWUdi1.Value"}, New Object() {42.5}, False))
+            Assert.True(EngineFixture.WaitFor(Function()
+                                                  Exchange(drv, hello)
+                                                  Return Not drv.Written.IsEmpty
+                                              End Function, 20))
+            Assert.Equal("DrvWUdi1.Value=42.5 Register=7", drv.Written.Single())
+        Finally
+            OASDrivers.localRemoveDriverInterface("DrvW_Udi")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TcpApiWriteToALogixTagEndsInTheABSmartLicenceRefusal()
+        Dim pw = Credential()
+        Try
+            Assert.Equal("Success", AddDriver("DrvW_ABSmart", {"Driver", "Connection", "IPAddress", "ABLogixProcessorType", "Enable"}, {"ABSmart", "Ethernet", "127.0.0.1", "ControlLogix", True}))
+            Assert.Equal("Success", OASTags.localProcessCSVImport("", "", {"Tag,Value - Source,Value - Driver Interface,Value - AB Address,Value - AB Logix Data Type", "DrvWAB1,ABSmart,DrvW_ABSmart,DrvW_Count,DINT"}, Nothing, False, False, True, "")(0))
+            Assert.True(EngineFixture.WaitFor(Function() OASDrivers.m_DriverInterfacesRuntimeAll.GetDriverRuntime("DrvW_ABSmart") IsNot Nothing))
+            Assert.False(OASLicense.ABLogix_License Or OASLicense.ABSmart_License)
+
+            Assert.Equal(New Object() {"Success"}, Tcp("SecureWriteTagValues", 1, "drvwrite", pw, New String() {"DrvWAB1.Value"}, New Object() {7}, False))
+            Assert.True(EngineFixture.WaitFor(Function() OASLogs.HasActiveSystemError("ABSmart", "DrvW_ABSmart"), 20))
+        Finally
+            OASDrivers.localRemoveDriverInterface("DrvW_ABSmart")
+        End Try
+    End Sub
+
+End Class
