@@ -15,7 +15,7 @@ Public Class AuthController
         ' For the UI engine app id, the user's group must exist and have DashboardAccess before
         ' any credential check. A missing group, missing security entry or disabled access each
         ' returns 401 with no body.
-        If appId = "fenrevel-uiengine" Then
+        If appId = RESTConstants.UIENGINEID Then
             Dim groupName As String = Securities.GetGroupFromUser(credential.username)
             If String.IsNullOrEmpty(groupName) Then Return New UnauthorizedResult()
             Dim sec As ClassSecurity = Securities.GetSecurity(groupName)
@@ -24,7 +24,7 @@ Public Class AuthController
             If Not sec.CheckIfEnabled("DashboardAccess", message) Then Return New UnauthorizedResult()
         End If
         ' The third argument is True only for the webconfig app id.
-        resp = AuthControllerCore.Authenticate(session, credential, appId = "fenrevel-webconfig")
+        resp = AuthControllerCore.Authenticate(session, credential, appId = RESTConstants.WEBCONFIGID)
         ' Only a status of exactly "OK" gives 200. Anything else gives 401 and still carries the
         ' response body.
         Return New ObjectResult(resp) With {.StatusCode = CInt(IIf(resp.status = "OK", HttpStatusCode.OK, HttpStatusCode.Unauthorized))}
