@@ -41,12 +41,14 @@ Partial Friend Class OASTags
 
             If Target Is Nothing Then Return "Tag " & FullName & ": Cannot Set Tag Parameter, Parameter does not exist: " & Parameter & vbCrLf
 
+            Dim WasDriverSourced As Boolean = Target.ParameterSourceIsDriverInterface
             Dim Errors As New StringBuilder
             For PropertyIndex As Integer = 0 To Properties.Length - 1
                 Dim PropertyValue As Object = If(Values IsNot Nothing AndAlso PropertyIndex < Values.Length, Values(PropertyIndex), Nothing)
                 Dim Result As String = Target.WriteValueForProperty(Properties(PropertyIndex), PropertyValue, CommonTime)
                 If Result <> "" Then Errors.Append("Tag ").Append(FullName).Append(": ").Append(Parameter).Append(" ").Append(Result).Append(vbCrLf)
             Next
+            If FromCSVImport AndAlso OASRuntime.m_InRuntime Then QueueImportedParameter(Tag, Parameter, Target, WasDriverSourced)
             Return Errors.ToString
 
         Catch ex As Exception
@@ -55,6 +57,59 @@ Partial Friend Class OASTags
         End Try
 
     End Function
+
+    ''' <summary>
+    ''' Hands a parameter that a CSV import (REST create and update among them) set while runtime
+    ''' runs on, as ActivateRuntimeTags does at the start of runtime: it goes into the
+    ''' ListFromCSVImport lists that localProcessCSVImport commits once the import is done. A
+    ''' parameter read from a driver that keeps it on scan goes into the driver add lists, one that
+    ''' no longer does into the remove list; each tag its properties take values from goes with it
+    ''' into the lists of that link.
+    ''' </summary>
+    Private Shared Sub QueueImportedParameter(ByVal Tag As ClassTag, ByVal Parameter As String, ByVal P As ClassParameter, ByVal WasDriverSourced As Boolean)
+        If P.ParameterSourceIsDriverInterface AndAlso P.EnableDriverInterfaceComm AndAlso P.NeedToKeepOnScanDriverInterface Then
+            m_AddDriverInterfaceTags_SendTagNames_ListFromCSVImport.Add(Tag.Name)
+            m_AddDriverInterfaceTags_ReferenceGroups_ListFromCSVImport.Add(Tag.ReferencePath)
+            m_AddDriverInterfaceTags_ParameterTypeStrings_ListFromCSVImport.Add(Parameter)
+        ElseIf WasDriverSourced Then
+            m_RemoveDriverInterfaceTags_ListFromCSVImport.Add(P.FullTagPathWithParameter)
+        End If
+        If P.ParameterSource = ClassParameter.ParameterSourceType.Tag Then QueueLink({m_AddClientTags_TagClientItemAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_TagClientItemAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_TagClientItemAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_TagClientItemAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.TagClientItem, Tag, Parameter)
+        If P.ParameterSource = ClassParameter.ParameterSourceType.UDPClientTag Then QueueLink({m_AddUDPClientTags_ClientTagSourceTags_ListFromCSVImport, m_AddUDPClientTags_ClientTagTargetTags_ListFromCSVImport, m_AddUDPClientTags_ClientTagReferenceGroups_ListFromCSVImport, m_AddUDPClientTags_ClientTagParameterTypeStrings_ListFromCSVImport}, P.UDPClientItem, Tag, Parameter)
+        If P.ParameterSource = ClassParameter.ParameterSourceType.Calc OrElse (Parameter = "Value" AndAlso P.ParameterSource = ClassParameter.ParameterSourceType.JSON) Then
+            For Each SourceTag As String In P.GetCalcSourceTags
+                QueueLink({m_AddClientTags_CalcTagClientItemAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_CalcTagClientItemAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_CalcTagClientItemAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_CalcTagClientItemAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, SourceTag, Tag, Parameter)
+            Next
+        End If
+        If P.SetAlarmText = ClassParameter.SetAlarmTextTypes.Calculation Then
+            For Each SourceTag As String In P.GetSetAlarmTextCalcSourceTags
+                QueueLink({m_AddClientTags_SetAlarmCalcTagClientItemAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_SetAlarmCalcTagClientItemAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_SetAlarmCalcTagClientItemAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_SetAlarmCalcTagClientItemAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, SourceTag, Tag, Parameter)
+            Next
+        ElseIf P.SetAlarmText = ClassParameter.SetAlarmTextTypes.Append OrElse P.SetAlarmText = ClassParameter.SetAlarmTextTypes.Overwrite OrElse P.SetAlarmText = ClassParameter.SetAlarmTextTypes.Preset Then
+            QueueLink({m_AddClientTags_TagClientAlarmTextItemAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_TagClientAlarmTextItemAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_TagClientAlarmTextItemAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_TagClientAlarmTextItemAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.SetAlarmTextTag, Tag, Parameter)
+        End If
+        If P.HasTagTarget Then QueueLink({m_AddClientTags_TargetTagAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_TargetTagAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_TargetTagAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_TargetTagAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.TargetTag, Tag, Parameter)
+        If P.ResetTimeOnAndCount Then QueueLink({m_AddClientTags_TagClientResetTimeOnAndCountItemAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_TagClientResetTimeOnAndCountItemAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_TagClientResetTimeOnAndCountItemAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_TagClientResetTimeOnAndCountItemAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.ResetTimeOnAndCountTag, Tag, Parameter)
+        If P.Total_Active_By_Tag Then QueueLink({m_AddClientTags_TagClientTotal_Active_Tag_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_TagClientTotal_Active_Tag_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_TagClientTotal_Active_Tag_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_TagClientTotal_Active_Tag_ClientTagParameterTypeStrings_ListFromCSVImport}, P.Total_Active_Tag, Tag, Parameter)
+        If P.Total_Gain_By_Tag Then QueueLink({m_AddClientTags_TagClientTotal_Gain_Tag_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_TagClientTotal_Gain_Tag_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_TagClientTotal_Gain_Tag_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_TagClientTotal_Gain_Tag_ClientTagParameterTypeStrings_ListFromCSVImport}, P.Total_Gain_Tag, Tag, Parameter)
+        If P.Total_Reset_By_Tag Then QueueLink({m_AddClientTags_TagClientTotal_Reset_Tag_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_TagClientTotal_Reset_Tag_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_TagClientTotal_Reset_Tag_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_TagClientTotal_Reset_Tag_ClientTagParameterTypeStrings_ListFromCSVImport}, P.Total_Reset_Tag, Tag, Parameter)
+        If P.UseTagValueForTableName Then QueueLink({m_AddClientTags_TagClientTableNameItemAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_TagClientTableNameItemAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_TagClientTableNameItemAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_TagClientTableNameItemAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.TagForTableName, Tag, Parameter)
+        If P.UseTagValueForWhereString Then QueueLink({m_AddClientTags_TagClientWhereStringItemAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_TagClientWhereStringItemAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_TagClientWhereStringItemAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_TagClientWhereStringItemAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.TagForWhereString, Tag, Parameter)
+        If P.UseTagValueForOrderByString Then QueueLink({m_AddClientTags_TagClientOrderByStringItemAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_TagClientOrderByStringItemAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_TagClientOrderByStringItemAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_TagClientOrderByStringItemAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.TagForOrderByString, Tag, Parameter)
+        If P.OPCEnableComm Then QueueLink({m_AddClientTags_TagClientOPCEnableCommAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_TagClientOPCEnableCommAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_TagClientOPCEnableCommAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_TagClientOPCEnableCommAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.OPCEnableCommTag, Tag, Parameter)
+        If P.DriverInterfaceEnableComm Then QueueLink({m_AddClientTags_TagClientDriverInterfaceEnableCommAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_TagClientDriverInterfaceEnableCommAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_TagClientDriverInterfaceEnableCommAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_TagClientDriverInterfaceEnableCommAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.DriverInterfaceEnableCommTag, Tag, Parameter)
+        If P.QualityStatsResetByTag Then QueueLink({m_AddClientTags_TagClientQualityStatsResetByTagAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_TagClientQualityStatsResetByTagAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_TagClientQualityStatsResetByTagAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_TagClientQualityStatsResetByTagAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.QualityStatsResetTag, Tag, Parameter)
+        If P.AlarmEnableWithTag Then QueueLink({m_AddClientTags_AlarmEnableWithTagAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_AlarmEnableWithTagAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_AlarmEnableWithTagAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_AlarmEnableWithTagAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.AlarmEnableTag, Tag, Parameter)
+        If P.EnableDeviceRead Then QueueLink({m_AddClientTags_TagClientExecuteDeviceReadItemAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_TagClientExecuteDeviceReadItemAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_TagClientExecuteDeviceReadItemAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_TagClientExecuteDeviceReadItemAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.DeviceReadTag, Tag, Parameter)
+        If P.DriverInterfaceEnableDeviceRead Then QueueLink({m_AddClientTags_DriverInterfaceTagClientExecuteDeviceReadItemAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_DriverInterfaceTagClientExecuteDeviceReadItemAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_DriverInterfaceTagClientExecuteDeviceReadItemAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_DriverInterfaceTagClientExecuteDeviceReadItemAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.DriverInterfaceDeviceReadTag, Tag, Parameter)
+        If P.SourceValuesOnBadQuality = ClassParameter.ValuesOnBadQualityTypes.SetToTagValue Then QueueLink({m_AddClientTags_SourceTagValueForBadQualityAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_SourceTagValueForBadQualityAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_SourceTagValueForBadQualityAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_SourceTagValueForBadQualityAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.TagForSourceOnBadQuality, Tag, Parameter)
+    End Sub
+
+    ''' <summary>One row of a link: the source tag, this tag, its group and the parameter, into the four parallel lists of the link.</summary>
+    Private Shared Sub QueueLink(ByVal Lists As List(Of String)(), ByVal SourceTag As String, ByVal Tag As ClassTag, ByVal Parameter As String)
+        If SourceTag = "" Then Return
+        Lists(0).Add(SourceTag) : Lists(1).Add(Tag.Name) : Lists(2).Add(Tag.ReferencePath) : Lists(3).Add(Parameter)
+    End Sub
 
     Private Shared Function EnablesAlarm(ByVal Properties() As String, ByVal Values() As Object) As Boolean
         For PropertyIndex As Integer = 0 To Properties.Length - 1
