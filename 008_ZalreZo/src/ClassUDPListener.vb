@@ -77,6 +77,8 @@ Public Class ClassUDPListener
             ' The buffer was passed as the async state, so this is the same array that was posted.
             Dim buffer() As Byte = DirectCast(ar.AsyncState, Byte())
             If buffer IsNot Nothing Then
+                ' Only the bytes of the datagram are queued.
+                ReDim Preserve buffer(mListener.EndReceive(ar) - 1)
 
                 If mCallBack IsNot Nothing Then mCallBack.Invoke(buffer)
 
@@ -112,6 +114,9 @@ Public Class ClassUDPListener
                     If decryptedBytes Is Nothing Then Continue For
                     messageBytes = decryptedBytes
                 End If
+                ' ClassUDPReceiveMessage takes each datagram as one receive buffer of 60241 bytes,
+                ' the message and its zero filler.
+                ReDim Preserve messageBytes(60240)
                 ' Bytes are fed in the order they were dequeued.
                 m_UDPReceiveMessage.AddBytes(messageBytes)
             Next

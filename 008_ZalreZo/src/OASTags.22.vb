@@ -1155,7 +1155,7 @@ Partial Friend Class OASTags
 
             End If
 
-            If m_AddClientTags_TargetTagAdd_ClientTagSourceTags_ListFromCSVImport.Count > 0 Then
+            If m_AddUDPClientTags_ClientTagSourceTags_ListFromCSVImport.Count > 0 Then
                 OASUDPReceive.AddUDPClientTags(m_AddUDPClientTags_ClientTagTargetTags_ListFromCSVImport.ToArray, m_AddUDPClientTags_ClientTagReferenceGroups_ListFromCSVImport.ToArray, m_AddUDPClientTags_ClientTagParameterTypeStrings_ListFromCSVImport.ToArray, m_AddUDPClientTags_ClientTagSourceTags_ListFromCSVImport.ToArray, True)
                 m_AddUDPClientTags_ClientTagSourceTags_ListFromCSVImport.Clear()
                 m_AddUDPClientTags_ClientTagTargetTags_ListFromCSVImport.Clear()
