@@ -64,7 +64,8 @@ Partial Friend Class OASTags
     ''' ListFromCSVImport lists that localProcessCSVImport commits once the import is done. A
     ''' parameter read from a driver that keeps it on scan goes into the driver add lists, one that
     ''' no longer does into the remove list; each tag its properties take values from goes with it
-    ''' into the lists of that link.
+    ''' into the lists of that link; and when client tag links already take this parameter as their
+    ''' source (made before the parameter was), it goes into the refresh list, so they get its value.
     ''' </summary>
     Private Shared Sub QueueImportedParameter(ByVal Tag As ClassTag, ByVal Parameter As String, ByVal P As ClassParameter, ByVal WasDriverSourced As Boolean)
         If P.ParameterSourceIsDriverInterface AndAlso P.EnableDriverInterfaceComm AndAlso P.NeedToKeepOnScanDriverInterface Then
@@ -103,6 +104,9 @@ Partial Friend Class OASTags
         If P.EnableDeviceRead Then QueueLink({m_AddClientTags_TagClientExecuteDeviceReadItemAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_TagClientExecuteDeviceReadItemAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_TagClientExecuteDeviceReadItemAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_TagClientExecuteDeviceReadItemAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.DeviceReadTag, Tag, Parameter)
         If P.DriverInterfaceEnableDeviceRead Then QueueLink({m_AddClientTags_DriverInterfaceTagClientExecuteDeviceReadItemAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_DriverInterfaceTagClientExecuteDeviceReadItemAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_DriverInterfaceTagClientExecuteDeviceReadItemAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_DriverInterfaceTagClientExecuteDeviceReadItemAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.DriverInterfaceDeviceReadTag, Tag, Parameter)
         If P.SourceValuesOnBadQuality = ClassParameter.ValuesOnBadQualityTypes.SetToTagValue Then QueueLink({m_AddClientTags_SourceTagValueForBadQualityAdd_ClientTagSourceTags_ListFromCSVImport, m_AddClientTags_SourceTagValueForBadQualityAdd_ClientTagTargetTags_ListFromCSVImport, m_AddClientTags_SourceTagValueForBadQualityAdd_ClientTagReferenceGroups_ListFromCSVImport, m_AddClientTags_SourceTagValueForBadQualityAdd_ClientTagParameterTypeStrings_ListFromCSVImport}, P.TagForSourceOnBadQuality, Tag, Parameter)
+        SyncLock ModuleCommon.colTagClientValues
+            If ModuleCommon.colTagClientValues.ContainsKey(P.FullTagPathWithParameter) Then m_AllClientTags_RefreshAllClientTagData_ListFromCSVImport.Add(P.FullTagPathWithParameter)
+        End SyncLock
     End Sub
 
     ''' <summary>One row of a link: the source tag, this tag, its group and the parameter, into the four parallel lists of the link.</summary>
