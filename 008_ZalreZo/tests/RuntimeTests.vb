@@ -4,8 +4,8 @@ Imports ZalreZo
 
 ''' <summary>
 ''' Runtime start/stop, the value engine, tag writes, alarm limits and retained values, on the engine
-''' started in this process (EngineFixture). The tags come in through the CSV import and take effect
-''' at the next runtime start, as the program does with tags added while it runs.
+''' started in this process (EngineFixture). The tags come in through the CSV import; runtime is
+''' then stopped and started once, as a user does to take new tags or settings in.
 ''' </summary>
 <Collection("Engine")>
 Public Class RuntimeTests
