@@ -685,7 +685,7 @@ namespace NormeTra.UaServer
 			BrowseOperationHandle nodeToBrowse,
 			ContinuationPoint continuationPoint,
 			bool releaseContinuationPoint,
-			Delegate callback,
+			BrowseCompletedEventHandler callback,
 			object callbackData)
 		{
 			// check the delegate.
@@ -791,7 +791,7 @@ namespace NormeTra.UaServer
 			BrowseOperationHandle nodeToBrowse,
 			RelativePath relativePath,
 			uint index,
-			Delegate callback,
+			TranslateCompletedEventHandler callback,
 			object callbackData)
 		{
 			// check arguments.

@@ -223,7 +223,7 @@ namespace NormeTra.UaServer
 			BrowseOperationHandle nodeToBrowse,
 			ContinuationPoint continuationPoint,
 			bool releaseContinuationPoint,
-			Delegate callback,
+			BrowseCompletedEventHandler callback,
 			object callbackData);
 		
 		/// <summary>
@@ -241,7 +241,7 @@ namespace NormeTra.UaServer
 			BrowseOperationHandle nodeToBrowse,
 			RelativePath relativePath,
 			uint index,
-			Delegate callback,
+			TranslateCompletedEventHandler callback,
 			object callbackData);
 		#endregion
 	}

@@ -69,11 +69,12 @@ namespace NormeTra.UaBase
         public void SetAccessRestriction(ushort restrictions) { AccessRestrictions = restrictions; IsAccessRestrictionSet = true; }
         public void UnsetAccessRestriction() { AccessRestrictions = 0; IsAccessRestrictionSet = false; }
 
+        /// <summary>Adds the reference once: a NodeSet gives both ends of a reference, and the node manager adds the reverse of each again.</summary>
         public void AddReference(NodeId referenceTypeId, bool isInverse, ExpandedNodeId targetId, bool checkDuplicates)
         {
             lock (m_references)
             {
-                if (checkDuplicates && m_references.Any(r => r.ReferenceTypeId == referenceTypeId && r.IsInverse == isInverse && r.TargetId == targetId)) return;
+                if (m_references.Any(r => r.ReferenceTypeId == referenceTypeId && r.IsInverse == isInverse && r.TargetId == targetId)) return;
                 m_references.Add(new ReferenceNode { ReferenceTypeId = referenceTypeId, IsInverse = isInverse, TargetId = targetId });
             }
         }
