@@ -57,5 +57,7 @@ namespace NormeTra.UaClient.Tests
         public BrowseResultCollection BrowseNext(NodeId authenticationToken, bool releaseContinuationPoints, ByteStringCollection continuationPoints) => throw new NotSupportedException();
         public BrowsePathResultCollection TranslateBrowsePaths(NodeId authenticationToken, BrowsePathCollection browsePaths) => throw new NotSupportedException();
         public CallMethodResultCollection Call(NodeId authenticationToken, CallMethodRequestCollection methodsToCall) => throw new NotSupportedException();
+        public uint CreateEventMonitoredItem(NodeId authenticationToken, NodeId notifierId, EventFilter filter, Action<VariantCollection> onEvent) => throw new NotSupportedException();
+        public void DeleteEventMonitoredItem(NodeId authenticationToken, uint monitoredItemId) => throw new NotSupportedException();
     }
 }

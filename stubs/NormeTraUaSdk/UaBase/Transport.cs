@@ -2,7 +2,8 @@
 // service calls on a secure channel), ClientBase's response checks and the connection groups.
 // There is no network OPC UA stack here: a channel reaches a server that runs in this process
 // and registered its endpoint URL with LoopbackTransport (ILoopbackServer); any other URL fails
-// with BadCommunicationError, as an unreachable server does.
+// with BadCommunicationError, as an unreachable server does. Events reach a client's event items
+// through a callback the server calls (the server's subscriptions and Publish stay on its side).
 using System;
 using System.Collections;
 using System.Collections.Concurrent;
@@ -27,6 +28,11 @@ namespace NormeTra.UaBase
         BrowseResultCollection BrowseNext(NodeId authenticationToken, bool releaseContinuationPoints, ByteStringCollection continuationPoints);
         BrowsePathResultCollection TranslateBrowsePaths(NodeId authenticationToken, BrowsePathCollection browsePaths);
         CallMethodResultCollection Call(NodeId authenticationToken, CallMethodRequestCollection methodsToCall);
+
+        /// <summary>Starts an event monitored item on the notifier: the server hands the fields the filter selects of
+        /// each event reported there to onEvent, until the item (the id returned) is deleted or the session closes.</summary>
+        uint CreateEventMonitoredItem(NodeId authenticationToken, NodeId notifierId, EventFilter filter, Action<VariantCollection> onEvent);
+        void DeleteEventMonitoredItem(NodeId authenticationToken, uint monitoredItemId);
     }
 
     /// <summary>The endpoint URLs of the servers running in this process.</summary>
@@ -267,6 +273,11 @@ namespace NormeTra.UaBase
             results = (CallMethodResultCollection)ar.Outputs[0]; diagnosticInfos = new DiagnosticInfoCollection();
             return ar.Response;
         }
+
+        public uint CreateEventMonitoredItem(RequestHeader requestHeader, NodeId notifierId, EventFilter filter, Action<VariantCollection> onEvent)
+            => Server.CreateEventMonitoredItem(requestHeader.AuthenticationToken, notifierId, filter, onEvent);
+
+        public void DeleteEventMonitoredItem(RequestHeader requestHeader, uint monitoredItemId) => Server.DeleteEventMonitoredItem(requestHeader.AuthenticationToken, monitoredItemId);
 
         /// <summary>The Query service set; the loopback servers offer none.</summary>
         public IAsyncResult BeginQueryFirst(RequestHeader requestHeader, ViewDescription view, NodeTypeDescriptionCollection nodeTypes, ContentFilter filter, uint maxDataSetsToReturn, uint maxReferencesToReturn, AsyncCallback callback, object state)

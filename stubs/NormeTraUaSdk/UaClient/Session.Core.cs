@@ -655,6 +655,13 @@ namespace NormeTra.UaClient
 
         public List<CallMethodResult> EndCallList(IAsyncResult result) => EndOperation<List<CallMethodResult>>(result);
 
+        /// <summary>An event item of a subscription on the server: onEvent receives the selected fields of each event (see ILoopbackServer).</summary>
+        internal uint CreateEventMonitoredItem(NodeId notifierId, EventFilter filter, Action<VariantCollection> onEvent, RequestSettings settings)
+            => EndOperation<uint>(BeginOperation(settings, null, null, (channel, header) => channel.CreateEventMonitoredItem(header, notifierId, filter, onEvent)));
+
+        internal void DeleteEventMonitoredItem(uint monitoredItemId, RequestSettings settings)
+            => EndOperation<bool>(BeginOperation(settings, null, null, (channel, header) => { channel.DeleteEventMonitoredItem(header, monitoredItemId); return true; }));
+
         /// <summary>Registered nodes: the loopback servers optimise nothing, so each node is its own alias.</summary>
         public List<NodeId> RegisterNodes(IList<NodeId> nodesToRegister, RequestSettings settings) => EndRegisterNodes(BeginRegisterNodes(nodesToRegister, settings, null, null));
         public IAsyncResult BeginRegisterNodes(IList<NodeId> nodesToRegister, RequestSettings settings, AsyncCallback callback, object userData)

@@ -2,10 +2,12 @@
 // DataMonitoredItem, EventMonitoredItem) with their notifications. Without a network stack
 // there is no Publish service: a created subscription samples its data items through the
 // session's Read at the publishing interval and reports the values that changed (status,
-// value, timestamp per DataChangeTrigger; absolute deadband). Event items receive what the
-// server pushes with Subscription.DeliverEvents (the loopback servers push none).
+// value, timestamp per DataChangeTrigger; absolute deadband). Event items are started on the
+// server once the subscription is created (again on a new session); the server hands their
+// events back, and Subscription.DeliverEvents raises NewEvents with them.
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Threading;
 using NormeTra.UaBase;
 
@@ -74,6 +76,10 @@ namespace NormeTra.UaClient
         /// <summary>The field the filter selected under that browse path (none: the ConditionId), or the default.</summary>
         public T Get<T>(T defaultValue, params QualifiedName[] browsePath)
             => MonitoredItem?.Filter == null ? defaultValue : MonitoredItem.Filter.GetValue(Event, defaultValue, browsePath);
+
+        /// <summary>The field the filter selected under that name or browse path, or T's default.</summary>
+        public T Get<T>(string browseName) => Get(default(T), new QualifiedName(browseName));
+        public T Get<T>(params QualifiedName[] browsePath) => Get(default(T), browsePath);
     }
 
     public class DataChangedEventArgs : EventArgs { public List<DataChange> DataChanges { get; } = new List<DataChange>(); }
@@ -86,6 +92,8 @@ namespace NormeTra.UaClient
         private static int s_nextId;
         private readonly object m_lock = new object();
         private readonly List<MonitoredItem> m_items = new List<MonitoredItem>();
+        private readonly Dictionary<EventMonitoredItem, uint> m_serverEventItems = new Dictionary<EventMonitoredItem, uint>();
+        private NodeId m_eventSessionId;
         private Timer m_timer;
         private int m_sampling;
 
@@ -127,19 +135,24 @@ namespace NormeTra.UaClient
             }
             // Outside the subscription's lock: the session takes its own lock first when it updates subscriptions.
             Session.AddSubscription(this);
+            StartEventItems();
         }
 
         public void Delete() => Delete(null);
 
         public void Delete(RequestSettings settings)
         {
+            List<uint> eventItems;
             lock (m_lock)
             {
                 m_timer?.Dispose(); m_timer = null;
                 if (ConnectionStatus == SubscriptionConnectionStatus.Deleted) return;
                 ConnectionStatus = SubscriptionConnectionStatus.Deleted;
+                eventItems = m_serverEventItems.Values.ToList();
+                m_serverEventItems.Clear();
             }
             Session.RemoveSubscription(this);
+            StopEventItems(eventItems, settings);
         }
 
         public List<StatusCode> CreateMonitoredItems(IList<MonitoredItem> monitoredItems) => CreateMonitoredItems(monitoredItems, null);
@@ -174,6 +187,7 @@ namespace NormeTra.UaClient
                     results.Add(status);
                 }
             }
+            StartEventItems();
             return results;
         }
 
@@ -182,15 +196,18 @@ namespace NormeTra.UaClient
         public List<StatusCode> DeleteMonitoredItems(IList<MonitoredItem> monitoredItems, RequestSettings settings)
         {
             var results = new List<StatusCode>();
+            var eventItems = new List<uint>();
             lock (m_lock)
             {
                 foreach (var item in monitoredItems)
                 {
                     bool removed = m_items.Remove(item);
                     if (removed) item.Subscription = null;
+                    if (item is EventMonitoredItem e && m_serverEventItems.TryGetValue(e, out var id)) { m_serverEventItems.Remove(e); eventItems.Add(id); }
                     results.Add(removed ? StatusCodes.Good : StatusCodes.BadMonitoredItemIdInvalid);
                 }
             }
+            StopEventItems(eventItems, settings);
             return results;
         }
 
@@ -202,6 +219,48 @@ namespace NormeTra.UaClient
                 if (ConnectionStatus == SubscriptionConnectionStatus.Deleted) return;
                 ConnectionStatus = status; LastError = error;
                 if (status == SubscriptionConnectionStatus.Created) StartTimer();
+            }
+            // Called under the session's lock: the event items are started again (on a new session) from the thread pool.
+            if (status == SubscriptionConnectionStatus.Created) ThreadPool.QueueUserWorkItem(_ => StartEventItems());
+        }
+
+        /// <summary>Starts the event items on the server that it does not run for this session yet; their events come back through DeliverEvents.</summary>
+        private void StartEventItems()
+        {
+            List<EventMonitoredItem> items;
+            lock (m_lock)
+            {
+                if (ConnectionStatus != SubscriptionConnectionStatus.Created || !Session.IsConnected) return;
+                // Items started on an earlier session ended with it.
+                if (m_eventSessionId != Session.SessionId) { m_serverEventItems.Clear(); m_eventSessionId = Session.SessionId; }
+                items = m_items.OfType<EventMonitoredItem>().Where(i => !m_serverEventItems.ContainsKey(i)).ToList();
+                foreach (var item in items) m_serverEventItems[item] = 0;
+            }
+            foreach (var item in items)
+            {
+                var filter = new EventFilter { SelectClauses = new SimpleAttributeOperandCollection(item.Filter?.SelectClauses), WhereClause = item.Filter?.WhereClause ?? new ContentFilter() };
+                try
+                {
+                    uint id = Session.CreateEventMonitoredItem(item.NodeId, filter, fields => DeliverEvents(item, new[] { new List<Variant>(fields) }), DefaultRequestSettings);
+                    bool kept;
+                    lock (m_lock) { kept = m_serverEventItems.ContainsKey(item); if (kept) m_serverEventItems[item] = id; }
+                    // Deleted while it was being started.
+                    if (!kept) StopEventItems(new List<uint> { id }, null);
+                }
+                catch (StatusException e)
+                {
+                    item.LastError = e.StatusCode;
+                    lock (m_lock) m_serverEventItems.Remove(item);
+                }
+            }
+        }
+
+        private void StopEventItems(List<uint> ids, RequestSettings settings)
+        {
+            foreach (var id in ids.Where(i => i != 0))
+            {
+                try { Session.DeleteEventMonitoredItem(id, settings ?? DefaultRequestSettings); }
+                catch (Exception) { }
             }
         }
 

@@ -202,11 +202,12 @@ namespace NormeTra.UaServer
             ImportUaNodeset(new System.IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(StandardNodes)));
         }
 
-        // Root, Objects, Server with its RoleSet, and the base reference, object, variable and data types.
+        // Root, Objects, Server with its NamespaceArray and RoleSet, and the base reference, object, variable and data types.
         private const string StandardNodes = @"<UANodeSet xmlns=""http://opcfoundation.org/UA/2011/03/UANodeSet.xsd"">
 <UAObject NodeId=""i=84"" BrowseName=""Root""><References><Reference ReferenceType=""i=35"">i=85</Reference><Reference ReferenceType=""i=40"">i=61</Reference></References></UAObject>
 <UAObject NodeId=""i=85"" BrowseName=""Objects""><References><Reference ReferenceType=""i=35"" IsForward=""false"">i=84</Reference><Reference ReferenceType=""i=35"">i=2253</Reference><Reference ReferenceType=""i=40"">i=61</Reference></References></UAObject>
-<UAObject NodeId=""i=2253"" BrowseName=""Server""><References><Reference ReferenceType=""i=35"" IsForward=""false"">i=85</Reference><Reference ReferenceType=""i=47"">i=2268</Reference><Reference ReferenceType=""i=47"">i=11715</Reference><Reference ReferenceType=""i=47"">i=2274</Reference><Reference ReferenceType=""i=40"">i=58</Reference></References></UAObject>
+<UAObject NodeId=""i=2253"" BrowseName=""Server"" EventNotifier=""1""><References><Reference ReferenceType=""i=35"" IsForward=""false"">i=85</Reference><Reference ReferenceType=""i=47"">i=2268</Reference><Reference ReferenceType=""i=47"">i=11715</Reference><Reference ReferenceType=""i=47"">i=2274</Reference><Reference ReferenceType=""i=46"">i=2255</Reference><Reference ReferenceType=""i=40"">i=58</Reference></References></UAObject>
+<UAVariable NodeId=""i=2255"" BrowseName=""NamespaceArray"" ParentNodeId=""i=2253"" DataType=""i=12"" ValueRank=""1""><References><Reference ReferenceType=""i=46"" IsForward=""false"">i=2253</Reference><Reference ReferenceType=""i=40"">i=68</Reference></References></UAVariable>
 <UAObject NodeId=""i=11715"" BrowseName=""Namespaces""><References><Reference ReferenceType=""i=47"" IsForward=""false"">i=2253</Reference><Reference ReferenceType=""i=40"">i=58</Reference></References></UAObject>
 <UAObject NodeId=""i=2274"" BrowseName=""ServerDiagnostics""><References><Reference ReferenceType=""i=47"" IsForward=""false"">i=2253</Reference><Reference ReferenceType=""i=40"">i=58</Reference></References></UAObject>
 <UAObject NodeId=""i=2268"" BrowseName=""ServerCapabilities""><References><Reference ReferenceType=""i=47"" IsForward=""false"">i=2253</Reference><Reference ReferenceType=""i=47"">i=15606</Reference><Reference ReferenceType=""i=40"">i=58</Reference></References></UAObject>
@@ -226,7 +227,8 @@ namespace NormeTra.UaServer
 <UAVariableType NodeId=""i=62"" BrowseName=""BaseVariableType"" IsAbstract=""true"" ValueRank=""-2""><References><Reference ReferenceType=""i=45"">i=63</Reference><Reference ReferenceType=""i=45"">i=68</Reference></References></UAVariableType>
 <UAVariableType NodeId=""i=63"" BrowseName=""BaseDataVariableType"" ValueRank=""-2""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=62</Reference></References></UAVariableType>
 <UAVariableType NodeId=""i=68"" BrowseName=""PropertyType"" ValueRank=""-2""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=62</Reference></References></UAVariableType>
-<UADataType NodeId=""i=24"" BrowseName=""BaseDataType"" IsAbstract=""true""><References><Reference ReferenceType=""i=45"">i=26</Reference></References></UADataType>
+<UADataType NodeId=""i=24"" BrowseName=""BaseDataType"" IsAbstract=""true""><References><Reference ReferenceType=""i=45"">i=26</Reference><Reference ReferenceType=""i=45"">i=12</Reference></References></UADataType>
+<UADataType NodeId=""i=12"" BrowseName=""String""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=24</Reference></References></UADataType>
 <UADataType NodeId=""i=26"" BrowseName=""Number"" IsAbstract=""true""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=24</Reference><Reference ReferenceType=""i=45"">i=11</Reference></References></UADataType>
 <UADataType NodeId=""i=11"" BrowseName=""Double""><References><Reference ReferenceType=""i=45"" IsForward=""false"">i=26</Reference></References></UADataType>
 </UANodeSet>";
@@ -555,7 +557,8 @@ namespace NormeTra.UaServer
         public IEventManager EventManager => ItemHandle?.EventManager;
     }
 
-    /// <summary>References that other node managers hold to this one's nodes (incoming), and the node managers a node has references into (outgoing).</summary>
+    /// <summary>The references this node manager's nodes hold to nodes of other node managers (read back, reversed, as the
+    /// incoming references of those nodes), and the node managers a node of this one has references from (outgoing).</summary>
     public class CrossReferenceManager
     {
         private readonly ServerManager m_server;
@@ -585,15 +588,19 @@ namespace NormeTra.UaServer
             lock (m_lock) return m_outgoing.TryGetValue(nodeId, out var list) ? new List<INodeManager>(list) : null;
         }
 
+        /// <summary>Keeps the references of the node to nodes of other node managers; each target's node manager learns that this one holds references to it.</summary>
         public void AddIncomingReferences(BrowseHandle handle, IEnumerable<ReferenceNode> references) => AddIncomingReferences(handle?.NodeId, references);
 
         public void AddIncomingReferences(NodeId nodeId, IEnumerable<ReferenceNode> references)
         {
+            var list = references.ToList();
             lock (m_lock)
             {
-                if (!m_incoming.TryGetValue(nodeId, out var list)) m_incoming[nodeId] = list = new List<ReferenceNode>();
-                list.AddRange(references);
+                if (!m_incoming.TryGetValue(nodeId, out var kept)) m_incoming[nodeId] = kept = new List<ReferenceNode>();
+                kept.AddRange(list);
             }
+            foreach (var reference in list.Where(r => !r.TargetId.IsAbsolute))
+                (m_server?.RootNodeManager?.GetNodeManager((NodeId)reference.TargetId) as INodeManagerEx)?.AddCrossReference((NodeId)reference.TargetId, m_nodeManager);
         }
 
         public void RemoveIncomingReferences(NodeId nodeId, NodeId targetId)
@@ -606,9 +613,15 @@ namespace NormeTra.UaServer
             }
         }
 
+        /// <summary>The references to the node (of another node manager) that this one's nodes hold, seen from the node.</summary>
         public List<ReferenceNode> GetIncomingReferences(NodeId nodeId)
         {
-            lock (m_lock) return m_incoming.TryGetValue(nodeId, out var list) ? new List<ReferenceNode>(list) : null;
+            lock (m_lock)
+            {
+                var found = m_incoming.SelectMany(p => p.Value.Where(r => !r.TargetId.IsAbsolute && (NodeId)r.TargetId == nodeId)
+                    .Select(r => new ReferenceNode { ReferenceTypeId = r.ReferenceTypeId, IsInverse = !r.IsInverse, TargetId = p.Key })).ToList();
+                return found.Count > 0 ? found : null;
+            }
         }
     }
 
@@ -712,15 +725,17 @@ namespace NormeTra.UaServer
             return (handle.NodeManager as IAdvancedNodeManager)?.GetNodeMetadata(context, handle, fieldsToReturn, nodeClassFilter);
         }
 
-        /// <summary>Browses one node through its node manager (or the one given); the references are added to results.</summary>
+        /// <summary>Browses one node through its node manager, or through the one given (that manager's references to the node, as
+        /// a node manager asks for the cross references another holds); the references are added to results.</summary>
         public StatusCode Browse(RequestContext context, ViewHandle view, uint maxReferencesPerNode, BrowseDescription settings, INodeManager nodeManager,
             IList<ReferenceDescription> results, out ContinuationPoint continuationPoint)
         {
             continuationPoint = null;
-            var handle = GetBrowseHandle(context, view, settings.NodeId, nodeManager, out var error);
+            var handle = GetBrowseHandle(context, view, settings.NodeId, null, out var error);
             if (StatusCode.IsBad(error)) return error;
-            var start = new ContinuationPoint { NodeToBrowse = handle, ViewToBrowse = view, Settings = settings, MaxReferencesPerNode = maxReferencesPerNode, NodeManager = handle.NodeManager };
-            return Continue(context, handle.NodeManager, new BrowseOperationHandle(handle, view), start, results, out continuationPoint);
+            var manager = nodeManager ?? handle.NodeManager;
+            var start = new ContinuationPoint { NodeToBrowse = handle, ViewToBrowse = view, Settings = settings, MaxReferencesPerNode = maxReferencesPerNode, NodeManager = manager };
+            return Continue(context, manager, new BrowseOperationHandle(handle, view), start, results, out continuationPoint);
         }
 
         public ReferenceDescriptionCollection Browse(RequestContext context, ViewHandle view, BrowseDescription settings)

@@ -2,8 +2,11 @@
 // ServerManager derives from) and the incoming request it dispatches. There is no network
 // listener: Start registers the server's endpoint URLs with LoopbackTransport, and each call of a
 // client channel in this process becomes an IEndpointIncomingRequest handed to DispatchRequest,
-// as the stack would hand a request read from a socket; the caller waits for its response.
+// as the stack would hand a request read from a socket; the caller waits for its response. A
+// client's event item becomes a subscription of its session with one event monitored item, and
+// the server sends itself that session's Publish requests, handing each event to the client.
 using System;
+using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading;
@@ -26,16 +29,17 @@ namespace NormeTra.UaBase
     {
         private readonly ManualResetEventSlim m_done = new ManualResetEventSlim();
         private readonly Func<IServiceRequest, IServiceResponse> m_synchronous;
-        public LoopbackIncomingRequest(IServiceRequest request, SecureChannelContext channel, Func<IServiceRequest, IServiceResponse> synchronous)
+        private readonly Action<IServiceResponse> m_completed;
+        public LoopbackIncomingRequest(IServiceRequest request, SecureChannelContext channel, Func<IServiceRequest, IServiceResponse> synchronous, Action<IServiceResponse> completed = null)
         {
-            Request = request; SecureChannelContext = channel; m_synchronous = synchronous;
+            Request = request; SecureChannelContext = channel; m_synchronous = synchronous; m_completed = completed;
         }
         public IServiceRequest Request { get; }
         public IServiceResponse Response { get; set; }
         public SecureChannelContext SecureChannelContext { get; }
         public object Calldata { get; set; }
         public StatusCode Error { get; private set; }
-        public void OperationCompleted(IServiceResponse response, StatusCode error) { Response = response; Error = error; m_done.Set(); }
+        public void OperationCompleted(IServiceResponse response, StatusCode error) { Response = response; Error = error; Done(); }
         public void CallSynchronously()
         {
             if (Response == null)
@@ -44,8 +48,10 @@ namespace NormeTra.UaBase
                 catch (StatusException e) { Error = e.StatusCode; }
             }
             if (Response == null && Error == StatusCodes.Good) Error = StatusCodes.BadServiceUnsupported;
-            m_done.Set();
+            Done();
         }
+
+        private void Done() { m_done.Set(); m_completed?.Invoke(Response); }
 
         /// <summary>Waits for the response; a fault or a bad status becomes a StatusException.</summary>
         public T Wait<T>(int timeout) where T : class, IServiceResponse
@@ -203,6 +209,62 @@ namespace NormeTra.UaBase
 
         CallMethodResultCollection ILoopbackServer.Call(NodeId authenticationToken, CallMethodRequestCollection methodsToCall)
             => Call<CallResponse>(new CallRequest { MethodsToCall = methodsToCall }, authenticationToken).Results;
+
+        // The client's event items by the id of the subscription that holds each.
+        private readonly ConcurrentDictionary<uint, Action<VariantCollection>> m_eventItems = new ConcurrentDictionary<uint, Action<VariantCollection>>();
+
+        uint ILoopbackServer.CreateEventMonitoredItem(NodeId authenticationToken, NodeId notifierId, EventFilter filter, Action<VariantCollection> onEvent)
+        {
+            uint subscriptionId = Call<CreateSubscriptionResponse>(new CreateSubscriptionRequest { RequestedMaxKeepAliveCount = 100, PublishingEnabled = true }, authenticationToken).SubscriptionId;
+            var created = Call<CreateMonitoredItemsResponse>(new CreateMonitoredItemsRequest
+            {
+                SubscriptionId = subscriptionId, TimestampsToReturn = TimestampsToReturn.Both,
+                ItemsToCreate = new List<MonitoredItemCreateRequest> { new MonitoredItemCreateRequest
+                {
+                    ItemToMonitor = new ReadValueId { NodeId = notifierId, AttributeId = Attributes.EventNotifier },
+                    RequestedParameters = new MonitoringParameters { Filter = new ExtensionObject(filter), QueueSize = 1000 }
+                } }
+            }, authenticationToken).Results[0];
+            if (StatusCode.IsBad(created.StatusCode))
+            {
+                ((ILoopbackServer)this).DeleteEventMonitoredItem(authenticationToken, subscriptionId);
+                throw new StatusException(created.StatusCode);
+            }
+            m_eventItems[subscriptionId] = onEvent;
+            Publish(authenticationToken, null);
+            return subscriptionId;
+        }
+
+        void ILoopbackServer.DeleteEventMonitoredItem(NodeId authenticationToken, uint monitoredItemId)
+        {
+            m_eventItems.TryRemove(monitoredItemId, out _);
+            Call<DeleteSubscriptionsResponse>(new DeleteSubscriptionsRequest { SubscriptionIds = new UInt32Collection { monitoredItemId } }, authenticationToken);
+        }
+
+        /// <summary>A Publish request of the session, answered when one of its subscriptions has notifications (or a keep-alive is due).</summary>
+        private void Publish(NodeId authenticationToken, SubscriptionAcknowledgement acknowledgement)
+        {
+            var request = new PublishRequest { SubscriptionAcknowledgements = new List<SubscriptionAcknowledgement>() };
+            if (acknowledgement != null) request.SubscriptionAcknowledgements.Add(acknowledgement);
+            request.RequestHeader.AuthenticationToken = authenticationToken;
+            request.RequestHeader.Timestamp = DateTime.UtcNow;
+            DispatchRequest(new LoopbackIncomingRequest(request, Channel(null), r => throw new StatusException(StatusCodes.BadServiceUnsupported),
+                response => OnPublished(authenticationToken, response as PublishResponse)));
+        }
+
+        /// <summary>Hands the events of the answer to the client and sends the next request; a fault (no subscription left, session closed) ends the round.</summary>
+        private void OnPublished(NodeId authenticationToken, PublishResponse response)
+        {
+            if (response == null || StatusCode.IsBad(response.ResponseHeader.ServiceResult)) return;
+            var message = response.NotificationMessage;
+            if (m_eventItems.TryGetValue(response.SubscriptionId, out var onEvent))
+            {
+                foreach (var events in message.NotificationData.Select(d => d.Body).OfType<EventNotificationList>())
+                    foreach (var fields in events.Events) onEvent(fields.EventFields);
+            }
+            var acknowledgement = message.NotificationData.Count > 0 ? new SubscriptionAcknowledgement { SubscriptionId = response.SubscriptionId, SequenceNumber = message.SequenceNumber } : null;
+            System.Threading.ThreadPool.QueueUserWorkItem(_ => Publish(authenticationToken, acknowledgement));
+        }
 
         protected virtual void OnServerStarting(ApplicationInstanceBase application) { }
         protected virtual void OnServerStopping() { }
