@@ -247,9 +247,9 @@ namespace NormeTra.UaClient
                     // Deleted while it was being started.
                     if (!kept) StopEventItems(new List<uint> { id }, null);
                 }
-                catch (StatusException e)
+                catch (Exception e)
                 {
-                    item.LastError = e.StatusCode;
+                    item.LastError = new StatusCode(e);
                     lock (m_lock) m_serverEventItems.Remove(item);
                 }
             }
