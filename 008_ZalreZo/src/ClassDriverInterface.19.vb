@@ -50,10 +50,17 @@ Public Partial Class ClassDriverInterface
             Return Current
         End If
         Dim Parsed As T
-        ' Hyphens become "_y_" and spaces "_x_" before a case-insensitive parse, so "A-B C" is
-        ' tried as "A_Y_B_X_C". IsDefined rejects numeric text that TryParse would accept but that
-        ' names no member.
-        If [Enum].TryParse(Of T)(CStr(Value).Trim().Replace("-", "_y_").Replace(" ", "_x_"), True, Parsed) AndAlso [Enum].IsDefined(GetType(T), Parsed) Then Return Parsed
+        ' The parse is case-insensitive. IsDefined rejects numeric text that TryParse would accept
+        ' but that names no member.
+        If [Enum].TryParse(Of T)(EnumMemberName(CStr(Value)), True, Parsed) AndAlso [Enum].IsDefined(GetType(T), Parsed) Then Return Parsed
         Return Current
+    End Function
+
+    ''' <summary>
+    ''' The enum member name a display text stands for: hyphens become "_y_" and spaces "_x_", so
+    ''' "A-B C" is "A_y_B_x_C".
+    ''' </summary>
+    Friend Shared Function EnumMemberName(Text As String) As String
+        Return Text.Trim().Replace("-", "_y_").Replace(" ", "_x_")
     End Function
 End Class

@@ -31,13 +31,21 @@ Partial Friend Class ClassParameter
 
     Private Shared ReadOnly s_AlarmPrefixes As String() = {"HighHighAlarm", "HighAlarm", "LowLowAlarm", "LowAlarm", "DigitalAlarm", "ROCAlarm"}
 
-    ''' <summary>The texts the getter gives for data types and sources that are not the member's name.</summary>
+    ''' <summary>
+    ''' The texts the getter gives for data types and sources that are not the member's name. "System"
+    ''' is any system counter: the counter (ParameterSourceSystem) that follows it picks which.
+    ''' </summary>
     Private Shared ReadOnly s_EnumTexts As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase) From {
         {"Float", DataTypeTypes.DoubleFloat}, {"Integer", DataTypeTypes.IntegerNumber}, {"Discrete", DataTypeTypes.LogicalDiscrete},
         {"Text", DataTypeTypes.TextString}, {"Single", DataTypeTypes.SingleFloat}, {"SByte", DataTypeTypes.SByteInteger},
         {"Byte", DataTypeTypes.ByteInteger}, {"Short", DataTypeTypes.ShortInteger}, {"UShort", DataTypeTypes.UShortInteger},
         {"UInteger", DataTypeTypes.UIntegerNumber}, {"Long", DataTypeTypes.LongInteger}, {"ULong", DataTypeTypes.ULongInteger},
-        {"Calculation", ParameterSourceType.Calc}, {"PostiveOnly", ROCAlarmTypes.PositiveOnly}}
+        {"String", DataTypeTypes.TextString}, {"Calculation", ParameterSourceType.Calc}, {"PostiveOnly", ROCAlarmTypes.PositiveOnly},
+        {"System", ParameterSourceType.SysCPUPercent}}
+
+    ''' <summary>The prefix of the members whose name the getter gives without it ("Int32", "String").</summary>
+    Private Shared ReadOnly s_EnumPrefixes As New Dictionary(Of Type, String) From {
+        {GetType(ClassParameterSiemensTag.SiemensDataTypes), "SiemensDataType_"}, {GetType(ClassParameterOPCUATag.IdTypes), "IdType"}}
 
     Private Shared ReadOnly s_Properties As New ConcurrentDictionary(Of String, PropertyInfo)
 
@@ -122,7 +130,8 @@ Partial Friend Class ClassParameter
     End Function
 
     ''' <summary>
-    ''' Value as the property's type: enums by member name, getter text or number, Booleans from
+    ''' Value as the property's type: enums by member name (spaces for "_x_", prefix left out as the
+    ''' getter gives it), getter text or number, Booleans from
     ''' True/False or numbers, numbers and dates from invariant text first. Object properties take
     ''' the value as given; Nothing gives "" for text and leaves other types to fail.
     ''' </summary>
@@ -145,6 +154,9 @@ Partial Friend Class ClassParameter
                 If s_EnumTexts.TryGetValue(Text, Known) AndAlso Known.GetType Is TargetType Then Return Known
                 Dim Number As Long
                 If Long.TryParse(Text, NumberStyles.Integer, CultureInfo.InvariantCulture, Number) Then Return [Enum].ToObject(TargetType, Number)
+                Text = ClassDriverInterface.EnumMemberName(Text)
+                Dim Prefix As String = Nothing
+                If s_EnumPrefixes.TryGetValue(TargetType, Prefix) AndAlso Not Text.StartsWith(Prefix, StringComparison.OrdinalIgnoreCase) Then Text = Prefix & Text
                 Return [Enum].Parse(TargetType, Text, True)
             End If
             Return [Enum].ToObject(TargetType, Convert.ToInt64(Value, CultureInfo.InvariantCulture))
