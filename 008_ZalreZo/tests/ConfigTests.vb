@@ -128,8 +128,7 @@ Public Class ConfigTests
                                ' The CSV file as the REST export writes it: the header, then the tag's row.
                                Dim lines = {CStr(OASTags.CSVHeaderString()(0)), rows.Single(Function(r) r.StartsWith(name & ","))}
                                Assert.Equal("Success", OASTags.SecureRemoveTag("", "", name, "", True, True)(0))
-                               ' The import adds the tag back; it reports three exported columns it can't read back
-                               ' (System Counter, Siemens Data Type, OPCUA IdType: ClassParameter's text for them).
+                               ' The import adds the tag back.
                                Assert.Contains("1 Tags Added", OASTags.localProcessCSVImport("", "", lines, Nothing, False, False, True, "")(1))
                            End Sub)
         Assert.Equal(42.0, CDbl(TagValue(name)))
