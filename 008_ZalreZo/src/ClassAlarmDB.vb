@@ -94,7 +94,7 @@ Partial Public Class ClassAlarmDB
     Private m_AlarmGUIDHashTable As Dictionary(Of String, Object)
     Friend SendAllParameters As Boolean
     Private m_DBConnParametersSent As Boolean
-    Friend WriteValuesQueue As Queue ' Stores alarm objects waiting to write to database.
+    Friend WriteValuesQueue As New Queue ' Stores alarm objects waiting to write to database.
     Private m_SystemErrorLinux01 As Boolean
 
     Private m_OPCSystemsClassAlarmDB_TagForActivateLog_Added As Boolean
@@ -350,7 +350,7 @@ Partial Public Class ClassAlarmDB
         Return False
     End Function
     Private m_PreviousDBConnActive As Boolean
-    Private m_NetworkNodesAsRemoteSCADAHost As Dictionary(Of String, Object)
+    Private m_NetworkNodesAsRemoteSCADAHost As New Dictionary(Of String, Object)
     Friend NeedsCheckOnNewNetworkNodes As Boolean
 
     ' Access to options for which types of alarms to add to the this logging group's recordset.
@@ -542,7 +542,7 @@ Partial Public Class ClassAlarmDB
     End Property
 
     Private m_AlarmGroups() As String
-    Private m_colAlarmGroups As Dictionary(Of String, Object)
+    Private m_colAlarmGroups As New Dictionary(Of String, Object)
     Public Property AlarmGroups() As String()
         Get
             Return m_AlarmGroups
