@@ -209,7 +209,7 @@ Partial Friend Class OASAlarmNotification
 
                         Case "WebhookAlarms" : AlarmNotification.WebhookAlarms = CType(Value, Boolean)
                         Case "WebhookTitle" : AlarmNotification.WebhookTitle = CType(Value, String)
-                        Case "WebhookEndpoints" : AlarmNotification.WebhookEndpoints = CType(Value, String)
+                        Case "WebhookEndpoints" : AlarmNotification.WebhookEndpoints = If(TypeOf Value Is Newtonsoft.Json.Linq.JToken, CType(Value, Newtonsoft.Json.Linq.JToken).ToString(Newtonsoft.Json.Formatting.None), CType(Value, String))
                         Case "WebhookDisableSendingMultiple" : AlarmNotification.WebhookDisableSendingMultiple = CType(Value, Boolean)
                         Case "WebhookDisableSendingTimePeriodMinutes" : AlarmNotification.WebhookDisableSendingTimePeriodMinutes = CType(Value, Integer)
                         Case "WebhookResend" : AlarmNotification.WebhookResend = CType(Value, Boolean)
