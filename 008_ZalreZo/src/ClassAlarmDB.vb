@@ -541,7 +541,7 @@ Partial Public Class ClassAlarmDB
         End Set
     End Property
 
-    Private m_AlarmGroups() As String
+    Private m_AlarmGroups() As String = {}
     Private m_colAlarmGroups As New Dictionary(Of String, Object)
     Public Property AlarmGroups() As String()
         Get

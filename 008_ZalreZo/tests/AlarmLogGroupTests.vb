@@ -11,7 +11,7 @@ Public Class AlarmLogGroupTests
     Implements IClassFixture(Of EngineFixture)
 
     ' Two alarm logging groups, one logging to SQLite, are made and set up, read back and saved with
-    ' the engine's alarm logging configuration save.
+    ' the engine's alarm logging configuration save, which loads back.
     <Fact>
     Public Sub TwoAlarmLoggingGroupsAreMadeReadBackAndSaved()
         Dim id = Guid.NewGuid().ToString("N").Substring(0, 8)
@@ -32,18 +32,21 @@ Public Class AlarmLogGroupTests
             Assert.Equal("Success", OASAlarmLog.SecureSetAlarmDB_Parameter_Values("algadmin", pw, {"LogToCSV", "AlarmGroups", "LoggingActive"},
                                                                                  {True, New Object() {"Plant"}, True}, names(1), 2, False, False)(0))
 
-            Dim read = OASAlarmLog.SecureGetAlarmLogProperties("algadmin", pw, "", 1, False, 1, True)
-            Assert.Equal("Success", CStr(read(0)))
-            Dim props = CType(read(1), String())
-            Dim groups = CType(read(2), Object()).Select(Function(g) CType(CType(g, Object())(1), Object())).ToList()
-            Dim sql = groups.Single(Function(g) CStr(g(Array.IndexOf(props, "Name"))) = names(0))
-            Assert.Equal(db, CStr(sql(Array.IndexOf(props, "DatabaseName"))))
-            Assert.Contains(groups, Function(g) CStr(g(Array.IndexOf(props, "Name"))) = names(1))
+            ' Read back as the REST read does, the SQLite group's database file.
+            Dim readBack = Function()
+                               Dim read = OASAlarmLog.SecureGetAlarmLogProperties("algadmin", pw, "", 1, False, 1, True)
+                               Assert.Equal("Success", CStr(read(0)))
+                               Dim props = CType(read(1), String())
+                               Dim groups = CType(read(2), Object()).Select(Function(g) CType(CType(g, Object())(1), Object())).ToList()
+                               Assert.Contains(groups, Function(g) CStr(g(Array.IndexOf(props, "Name"))) = names(1))
+                               Return CStr(groups.Single(Function(g) CStr(g(Array.IndexOf(props, "Name"))) = names(0))(Array.IndexOf(props, "DatabaseName")))
+                           End Function
+            Assert.Equal(db, readBack())
 
             Assert.Equal("Success", OASAlarmLog.SecureSaveAlarmDBConfiguration("algadmin", pw, file, False)(0))
-            Dim saved = IO.File.ReadAllText(file)
-            Assert.Contains(names(0), saved)
-            Assert.Contains(names(1), saved)
+            OASAlarmLog.AlarmDBs.RemoveDBs(names)
+            Assert.Equal("Success", OASAlarmLog.SecureLoadAlarmDBConfiguration("algadmin", pw, file, False, False)(0))
+            Assert.Equal(db, readBack())
         Finally
             OASSecurity.Securities = oldSecurities
             OASAlarmLog.AlarmDBs.RemoveDBs(names)
