@@ -270,6 +270,9 @@ Partial Class OASNetwork
                     Return Success
                 Case "SyncGetAlarmData"
                     Return OASAlarms.SyncGetAlarmData(Arg(1), False)
+                Case "SecureSyncRefreshAlarmLogDataWithUser"
+                    OASAlarmLog.SecureSyncRefreshAlarmLogDataWithUser(Arg(1), Arg(2), Arg(3), Arg(4), CInt(Arg(0)), False, CBool(If(Arg(5), False)))
+                    Return Success
                 Case "SyncGetAlarmLogData"
                     Return OASAlarmLog.SyncGetAlarmLogData(Arg(1), Arg(2), False)
                 Case "CSVDriverInterfaceHeaderString"

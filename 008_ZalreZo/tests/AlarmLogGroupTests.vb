@@ -10,28 +10,40 @@ Imports ZalreZo
 Public Class AlarmLogGroupTests
     Implements IClassFixture(Of EngineFixture)
 
-    ' Two alarm logging groups, one logging to SQLite, are made and set up, read back and saved with
-    ' the engine's alarm logging configuration save, which loads back.
+    ' Two alarm logging groups, one logging to SQLite, are made and set up; an alarm reaches the SQLite
+    ' group and is refused by the licence; both are read back and saved with the engine's alarm logging
+    ' configuration save, which loads back.
     <Fact>
     Public Sub TwoAlarmLoggingGroupsAreMadeReadBackAndSaved()
         Dim id = Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim names = {"ALG_Sql_" & id, "ALG_Csv_" & id}
         Dim db = Path.Combine(Path.GetTempPath(), names(0) & ".db")
         Dim file = Path.Combine(OASSystem.configFilesDir, "alg" & id & ".AlarmLog")
-        ' An administrator of a security configuration of its own signs the calls, as a REST session does.
         Dim oldSecurities = OASSecurity.Securities
-        OASSecurity.Securities = New ClassSecurities
-        OASSecurity.Securities.SetAdminUser("algadmin", "Alg-Admin-1")
-        Dim pw = OASSecurity.Securities.GetEncryptedPasswordForUser("algadmin")
         Try
+            ' Made and set up as the engine's own CSV import does (master override).
             For Each name In names
-                Assert.Equal("Success", OASAlarmLog.SecureAddAlarmDB("algadmin", pw, name, False, False)(0))
+                Assert.Equal("Success", OASAlarmLog.SecureAddAlarmDB("", "", name, False, True)(0))
             Next
-            Assert.Equal("Success", OASAlarmLog.SecureSetAlarmDB_Parameter_Values("algadmin", pw, {"LogToDB", "DBProvider", "DatabaseName", "TableName", "LoggingActive"},
-                                                                                 {True, "SQLite", db, "Alarms", True}, names(0), 2, False, False)(0))
-            Assert.Equal("Success", OASAlarmLog.SecureSetAlarmDB_Parameter_Values("algadmin", pw, {"LogToCSV", "AlarmGroups", "LoggingActive"},
-                                                                                 {True, New Object() {"Plant"}, True}, names(1), 2, False, False)(0))
+            Assert.Equal("Success", OASAlarmLog.SecureSetAlarmDB_Parameter_Values("", "", {"LogToDB", "DBProvider", "DatabaseName", "TableName", "LoggingActive", "IncludeSystemAlarm", "IncludeActiveAlarm", "MaxPriority"},
+                                                                                 {True, "SQLite", db, "Alarms", True, True, True, 1000}, names(0), 2, False, True)(0))
+            Assert.Equal("Success", OASAlarmLog.SecureSetAlarmDB_Parameter_Values("", "", {"LogToCSV", "AlarmGroups", "LoggingActive"},
+                                                                                 {True, New Object() {"Plant"}, True}, names(1), 2, False, True)(0))
 
+            ' Once runtime has started, an alarm reaches the SQLite group, which the licence refuses (no
+            ' alarm logging licence).
+            Assert.True(EngineFixture.WaitFor(Function() OASRuntime.StartDelayCount > OASRuntime.StartDelayTarget, 60))
+            OASAlarms.PostAlarm("ALG_Alarm_" & id, "System", "System", 1, "alarm to log", True, 0)
+            Assert.True(EngineFixture.WaitFor(Function()
+                                                  SyncLock OASAlarms.colAlarms
+                                                      Return OASAlarms.colAlarms.ContainsKey(names(0) & "_AlarmLogDB_NotLicensed")
+                                                  End SyncLock
+                                              End Function, 60))
+
+            ' An administrator of a security configuration of its own reads and saves, as a REST session does.
+            OASSecurity.Securities = New ClassSecurities
+            OASSecurity.Securities.SetAdminUser("algadmin", "Alg-Admin-1")
+            Dim pw = OASSecurity.Securities.GetEncryptedPasswordForUser("algadmin")
             ' Read back as the REST read does, the SQLite group's database file.
             Dim readBack = Function()
                                Dim read = OASAlarmLog.SecureGetAlarmLogProperties("algadmin", pw, "", 1, False, 1, True)
@@ -49,6 +61,7 @@ Public Class AlarmLogGroupTests
             Assert.Equal(db, readBack())
         Finally
             OASSecurity.Securities = oldSecurities
+            OASAlarms.PostAlarm("ALG_Alarm_" & id, "System", "System", 1, "alarm to log", False, 0)
             OASAlarmLog.AlarmDBs.RemoveDBs(names)
             IO.File.Delete(file)
         End Try
