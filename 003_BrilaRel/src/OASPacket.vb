@@ -14,6 +14,8 @@ Friend Class OASPacket
         NotUsed = 0
         SubNode = 1
         ReturnPath = 2
+        GetHostingData = 4
+        SetHostingData = 5
     End Enum
 
     <ProtoMember(1)> Friend Property Version As Short

@@ -489,6 +489,34 @@ Friend Class OASLDC
 
     End Sub
     ''' <summary>
+    ''' A live data cloud node's fetch (LDCMode 4): gets or makes the node under its hosting name,
+    ''' marks it accessed and hands over the requests queued for it. Nothing when hosting is
+    ''' restricted (DisableRemoteSCADAHosting) and the name is not in AllowedRemoteSCADAHostingNames.
+    ''' </summary>
+    Friend Shared Function GetRemoteSCADAHostingData(ByVal HostingName As String, ByVal InstanceGUID As String) As ClassRemoteSCADASend()
+        If DisableRemoteSCADAHosting Then
+            SyncLock AllowedRemoteSCADAHostingNames
+                If Not AllowedRemoteSCADAHostingNames.ContainsKey(HostingName.ToUpper) Then Return Nothing
+            End SyncLock
+        End If
+        SyncLock RemoteSCADAHostingNodesConnected
+            Dim Node As ClassRemoteSCADAHostingNode
+            If RemoteSCADAHostingNodesConnected.ContainsKey(HostingName) Then
+                Node = DirectCast(RemoteSCADAHostingNodesConnected(HostingName), ClassRemoteSCADAHostingNode)
+            Else
+                Node = New ClassRemoteSCADAHostingNode(HostingName, InstanceGUID)
+                RemoteSCADAHostingNodesConnected.Add(HostingName, Node)
+            End If
+            Node.LastTimeAccessed = DateTime.UtcNow
+            Dim Sends As New List(Of ClassRemoteSCADASend)
+            Dim Send As Object = Nothing
+            While Node.SendQueue.TryDequeue(Send)
+                Sends.Add(DirectCast(Send, ClassRemoteSCADASend))
+            End While
+            Return Sends.ToArray()
+        End SyncLock
+    End Function
+    ''' <summary>
     ''' localArray layout: (0) a version that must be 1 or more, (1) EnableHosting, (2) server node
     ''' name, (3) hosting name. A version below 1 adds nothing and still returns Success.
     ''' </summary>

@@ -19,7 +19,7 @@ Partial Class OASNetwork
                 ' value (B as the engine stores it; no user: the value of an empty A,B).
                 If CommandName = CStr(FENREVELCommands.ClassicWrap) OrElse CommandName = CStr(FENREVELCommands.DirectClassic) Then
                     Dim sealed As Boolean = CommandName = CStr(FENREVELCommands.ClassicWrap)
-                    Dim ab As String = If(String.IsNullOrEmpty(B), BrilaRel.ABFunctions.ComputeABAsString(A, B), B)
+                    Dim ab As String = SealKey(A, B)
                     Dim wrapped As Byte() = If(sealed, BrilaRel.ABFunctions.ConfigUnPack(ab, InstanceID, ProtobufData), ProtobufData)
                     Dim classic = ProtoBuf.Serializer.Deserialize(Of BrilaRel.Classic_Wrapped)(New IO.MemoryStream(wrapped))
                     Dim reply As Byte() = SecureWCFOPCSystems(classic.DataBytes, False, OnlyAllowGetVersion, UseAB, A, B, InstanceID)
@@ -36,7 +36,7 @@ Partial Class OASNetwork
                     ProtoBuf.Serializer.Serialize(ms, reply)
                     Return ms.ToArray()
                 End If
-                Return Nothing
+                Return localProtobufCommand(CInt(CommandName), ProtobufData, RemoteSCADAHosting, RemoteSCADAHostingNodeName, A, B, InstanceID)
             End If
 
             If OnlyAllowGetVersion AndAlso CommandName <> "GetVersion" Then
@@ -283,6 +283,59 @@ Partial Class OASNetwork
                 Case "UpdateWebAlarmData"
                     ' The request carries the network node before the request type.
                     Return OASWebComm.UpdateWebAlarmData(CStr(Arg(1)), CStr(Arg(2)), CStr(Arg(4)), CStr(Arg(3)), CStr(Arg(5)), CStr(Arg(6)), False)
+                Case "GetVersionAndClientPacketRate"
+                    Return New Object() {OASVersion.VersionNumber, ClientPacketRate, If(CInt(Arg(0)) >= 2, FENREVELClientTags.GetClientIDNumber(CStr(Arg(1))), 0)}
+                Case "InRuntime"
+                    Return New Object() {OASRuntime.m_InRuntime}
+                Case "SecureGetTagsAndProperties"
+                    Return OASTags.SecureGetTagsAndProperties(Arg(1), Arg(2), Arg(3), CBool(If(Arg(4), False)), CInt(If(Arg(5), 1)), False, CallDirectly, False, False)
+                Case "GetRemoteSCADAHostingData"
+                    Dim sends = OASLDC.GetRemoteSCADAHostingData(RemoteSCADAHostingNodeName, CStr(Arg(1)))
+                    If sends Is Nothing Then Return Nothing
+                    Return New Object() {1, 0, sends.SelectMany(Function(x) New Object() {x.GUIDFromClientNode, x.SendBytes}).ToArray()}
+                Case "SetRemoteSCADAHostingData"
+                    Dim pairs() As Object = CType(Arg(1), Object())
+                    For i As Integer = 0 To If(pairs, {}).Length - 2 Step 2
+                        SetRemoteSCADAHostingData(CStr(pairs(i)), CType(pairs(i + 1), Byte()))
+                    Next
+                    Return Success
+                ' REST operations sent to a network node: each to the handler its controller calls
+                ' when no node is given.
+                Case "SecureSetAlarmDB_Parameter_Values"
+                    Return OASAlarmLog.SecureSetAlarmDB_Parameter_Values(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), 2, CallDirectly, False)
+                Case "SecureGetServiceErrors"
+                    Return OASLogs.GetServiceErrors(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), CInt(If(Arg(6), 1)), False)
+                Case "SecureConfigValues"
+                    Return OASConfig.SecureConfigValues(Arg(1), Arg(2), Arg(3), Arg(4), CInt(If(Arg(5), 1)), False, False)
+                Case "ABBrowse"
+#If TARGET_OS_WINDOWS = 1 Then
+                    Return OASAB.SecureABBrowse(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+#Else
+                    Return New Object() {"Error", "AB browsing is available on Windows only."}
+#End If
+                Case "SystemExportBundle"
+                    Return CalraRen.SystemTransferControllerCore.HandleRemoteExport(Arg(1), Arg(2), CBool(If(Arg(3), False)), CStr(If(Arg(4), "")))
+                Case "SecureSaveReportConfiguration"
+                    Return OASReports.SecureSaveReportConfiguration(Arg(1), Arg(2), Arg(3), "")
+                Case "SecureLoadReportConfiguration"
+                    Return OASReports.SecureLoadReportConfiguration(Arg(1), Arg(2), Arg(3), False, "")
+                Case "SecureGetTrendPointTagNames"
+                    Return OASTags.SecureGetTrendPointTagNames(Arg(1), Arg(2), Arg(3), False, True, CallDirectly, False)
+                Case "SecureGetAEOPCServersProperties"
+                    Return OASAEOPC.SecureGetAEOPCServersProperties(Arg(1), Arg(2), Arg(3), CInt(If(Arg(4), 1)), CallDirectly, 1, CBool(If(Arg(5), False)))
+                Case "SNMPBrowse"
+                    Return OASSNMP.SecureSNMPBrowse(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+                Case "SNMPDiscover"
+                    Return SNMPDiscovery.SecureSNMPDiscover(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+                Case "SNMPMibs"
+                    Return SNMPMibImport.SecureSNMPMibs(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+                Case "SNMPTagPlan"
+                    Return SNMPDiscovery.SecureSNMPTagPlan(Arg(1), Arg(2), Arg(3), CallDirectly, False)
+                Case "CSVHeaderString"
+                    ' {1}, or {3, True} for the group columns.
+                    Return OASTags.CSVHeaderString(CInt(Arg(0)) >= 3 AndAlso CBool(Arg(1)))
+                Case "RESTSecureSaveConfiguration"
+                    Return OASTags.SecureSaveConfiguration(Arg(1), Arg(2), OASTags.m_TagConfigurationFilePath, False, CallDirectly)
                 Case Else
                     Return New String() {"Error", "Unknown command " & CommandName}
             End Select
@@ -291,5 +344,116 @@ Partial Class OASNetwork
             Return New String() {"Error", CommandName & ": " & ex.Message}
         End Try
     End Function
+
+    ''' <summary>
+    ''' The numbered protobuf requests that engines send to each other: each decodes its request
+    ''' message of part 003, calls the engine's handler and answers with the message the sender
+    ''' reads. A live data cloud node's own fetch (LDCMode 4) and replies (LDCMode 5) come here too.
+    ''' A command without a handler here answers Nothing.
+    ''' </summary>
+    Private Shared Function localProtobufCommand(Command As Integer, Data As Byte(), RemoteSCADAHosting As Integer, RemoteSCADAHostingNodeName As String, A As String, B As String, InstanceID As String) As Byte()
+        Select Case RemoteSCADAHosting
+            Case BrilaRel.OASPacket._LDCMode.GetHostingData
+                Dim sends = OASLDC.GetRemoteSCADAHostingData(RemoteSCADAHostingNodeName, Proto(Of BrilaRel.Request_GetRemoteSCADAHostingData)(Data).InstanceGUID)
+                If sends Is Nothing Then Return Nothing
+                Return Bytes(New BrilaRel.Response_GetRemoteSCADAHostingData With {.Version = 1, .GUIDBytesForceOld = sends.Select(Function(x) New BrilaRel.GUID_And_Bytes_Force_Old With {.GUID = x.GUIDFromClientNode, .DataAsBytes = x.SendBytes, .ForceOld = x.ForceOld}).ToArray()})
+            Case BrilaRel.OASPacket._LDCMode.SetHostingData
+                For Each reply In If(Proto(Of BrilaRel.Request_SetRemoteSCADAHostingData)(Data).GUIDAndBytes, {})
+                    SetRemoteSCADAHostingData(reply.GUID, reply.DataAsBytes)
+                Next
+                Return {}
+        End Select
+
+        Dim c As ABHashed
+        Select Case Command
+            ' Client tags of a network node (ClassClientNetworkNode).
+            Case 317
+                Dim req = Proto(Of BrilaRel.Get_Version_And_Client_Packet_Rate)(Data)
+                Return Bytes(New BrilaRel.Response_GetVersionAndClientPacketRate With {.OASVersion = OASVersion.VersionNumber, .ClientPacketRate = ClientPacketRate, .ClientID = If(req.ClientIDGUID = "", 0, FENREVELClientTags.GetClientIDNumber(req.ClientIDGUID))})
+            Case 316
+                Dim req = Proto(Of BrilaRel.Refresh_Client_Tag_Data)(Data)
+                c = Cred(req.UEP, A, B)
+                FENREVELClientTags.SecureSyncRefreshSpecificClientTagDataWithWatchDogRate(c.A, c.B, req.InstanceGUID, If(req.Tags, {}), req.WatchDogRate, req.RefreshAll, req.ClientVersion, True)
+            Case 365
+                Dim req = Proto(Of BrilaRel.Version_GUID_Version)(Data)
+                Return FENREVELClientTags.SyncGetClientTagDataWithClientVersion(0, req.InstanceGUID, req.ClientVersion, True)
+            Case 366
+                Dim req = Proto(Of BrilaRel.Version_Int_Version)(Data)
+                Return FENREVELClientTags.SyncGetClientTagDataWithClientVersion(req.IntVal, "", req.ClientVersion, True)
+            Case 41
+                Dim req = Proto(Of BrilaRel.Version_GUID_Bool)(Data)
+                FENREVELClientTags.RemoveClientTagBroadcasts(req.GUID, req.BoolVal)
+            Case 361
+                Dim req = Proto(Of BrilaRel.Write_Tag_Values)(Data)
+                c = Cred(req.UEP, A, B)
+                FENREVELWriteTagValues.SecureWriteTagValues(c.A, c.B, "", If(req.TagNames, {}), If(req.OASValues, {}).Select(Function(v) v.GetValue()).ToArray(), False)
+            Case 310
+                Return Bytes(RuntimeStarted)
+            Case 375
+                Return Bytes(OASRuntime.m_InRuntime)
+            ' Browse of a network node (ClassNetworkNodeBrowse).
+            Case 27
+                Dim req = Proto(Of BrilaRel.Ver_User_Pass)(Data)
+                c = Cred(req.UEP, A, B)
+                Dim nodes = SecureGetOPCSystemsObject(c.A, c.B, "RemoteSCADAHostingNodesConnected", 1)
+                Return Bytes(New BrilaRel.Connected_Nodes With {.Result = CStr(nodes(0)), .Nodes = If(nodes.Length > 1, TryCast(nodes(1), String()), Nothing)})
+            Case 76
+                Dim req = Proto(Of BrilaRel.Get_Group_Names)(Data)
+                c = Cred(req.UEP, A, B)
+                Return Bytes(FENREVELTagGroups.SecureGetGroupNames(c.A, c.B, req.ReferenceGroup, False, False))
+            Case 48
+                Dim req = Proto(Of BrilaRel.Get_Tag_Names)(Data)
+                c = Cred(req.UEP, A, B)
+                Return Bytes(OASTags.SecureGetTagNames(c.A, c.B, req.ReferenceGroup, req.GetAllTagNames, False, False))
+            Case 49
+                ' Sealed with ConfigPack as a classic wrap is, unless it came through a live data cloud node.
+                Dim req = Proto(Of BrilaRel.Get_Tags_And_Properties)(Data)
+                c = Cred(req.UEP, A, B)
+                Dim reply = Bytes(CType(OASTags.SecureGetTagsAndProperties(c.A, c.B, req.ReferenceGroup, req.GetAllTagNames, 1, False, False, True, False), BrilaRel.Tags_And_Properties))
+                Return If(RemoteSCADAHosting = 0, BrilaRel.ABFunctions.ConfigPack(SealKey(A, B), InstanceID, reply), reply)
+            Case Else
+                Return Nothing
+        End Select
+        Return {}
+    End Function
+
+    ''' <summary>The key of a sealed (ConfigPack) request and reply: B as the engine stores it; no user: the value of an empty A,B.</summary>
+    Private Shared Function SealKey(A As String, B As String) As String
+        Return If(String.IsNullOrEmpty(B), BrilaRel.ABFunctions.ComputeABAsString(A, B), B)
+    End Function
+
+    ''' <summary>
+    ''' The user and password a request runs under: from version 311 a sender leaves the request's
+    ''' own blank and the connection's A,B stand for them; through a live data cloud node the user
+    ''' is blank and the password is the value the engine stores (GetAB).
+    ''' </summary>
+    Private Shared Function Cred(UEP As BrilaRel.U_EP, A As String, B As String) As ABHashed
+        If UEP Is Nothing OrElse (UEP.UserName = "" AndAlso UEP.EncryptedPassword = "") Then Return New ABHashed(A, B)
+        If UEP.UserName = "" Then Return OASSecurity.Securities.GetAB(UEP.EncryptedPassword)
+        Return New ABHashed(UEP.UserName, UEP.EncryptedPassword)
+    End Function
+
+    Private Shared Function Proto(Of T)(Data As Byte()) As T
+        Return ProtoBuf.Serializer.Deserialize(Of T)(New IO.MemoryStream(If(Data, {})))
+    End Function
+
+    Private Shared Function Bytes(Of T)(Value As T) As Byte()
+        Dim ms As New IO.MemoryStream
+        ProtoBuf.Serializer.Serialize(Of T)(ms, Value)
+        Return ms.ToArray()
+    End Function
+
+    ''' <summary>
+    ''' A live data cloud node's reply to a request relayed to it (SecureWCFOPCSystems): stored under
+    ''' the request's GUID, and the waiting call woken.
+    ''' </summary>
+    Private Shared Sub SetRemoteSCADAHostingData(GUID As String, Data As Byte())
+        SyncLock OASLDC.RemoteSCADAHostingResponseHashtable
+            OASLDC.RemoteSCADAHostingResponseHashtable(GUID) = Data
+        End SyncLock
+        SyncLock m_RemoteSCADAMREs
+            If m_RemoteSCADAMREs.ContainsKey(GUID) Then m_RemoteSCADAMREs(GUID).Set()
+        End SyncLock
+    End Sub
 
 End Class

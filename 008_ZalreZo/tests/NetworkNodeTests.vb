@@ -1,0 +1,50 @@
+Imports Xunit
+Imports ZalreZo
+
+''' <summary>
+''' Engine-to-engine requests over the binary TCP API, on the engine started in this process
+''' (EngineFixture), which asks itself through 127.0.0.1 on its own TCP port: a client tag of a
+''' network node, and a live data cloud (remote SCADA hosting) node that relays requests to it.
+''' </summary>
+<Collection("Engine")>
+Public Class NetworkNodeTests
+    Implements IClassFixture(Of EngineFixture)
+
+    Private Shared Function Read(tag As String) As Object
+        Dim r = OASTags.localGetTag_Parameter_Value("Value", "Value", tag, "", True)
+        Assert.Equal("Success", CStr(r(0)))
+        Return r(1)
+    End Function
+
+    <Fact>
+    Public Sub ClientTagOfANetworkNodeReadsItsRamp()
+        Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_InRuntime AndAlso Not OASRuntime.m_FullyStopped, 60))
+        Assert.Equal("Success", CStr(OASTags.localProcessCSVImport("", "", {"Tag,Value - Source,Value - Tag Client Item", "NodeRamp,Tag,\\127.0.0.1\Ramp.Value"}, Nothing, False, False, True, "")(0)))
+        ' A tag added while runtime runs takes effect at the next start.
+        OASRuntime.localStopRuntime()
+        Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_FullyStopped))
+        Assert.Equal({"Success"}, OASRuntime.localStartRuntime())
+        ' The ramp moves: the client tag follows it through the node.
+        Dim first As Double = 0
+        Assert.True(EngineFixture.WaitFor(Function()
+                                              first = CDbl(If(Read("NodeRamp"), 0))
+                                              Return first <> 0
+                                          End Function, 60))
+        Assert.True(EngineFixture.WaitFor(Function() CDbl(If(Read("NodeRamp"), 0)) <> first, 20))
+    End Sub
+
+    <Fact>
+    Public Sub LiveDataCloudNodeRelaysAVersionRequest()
+        OASSecurity.Securities.SetAdminUser("nodeadmin", "NodeAdmin1")
+        Dim pw = OASSecurity.Securities.GetEncryptedPasswordForUser("nodeadmin")
+        ' This engine hosts itself as node "NodeRelay": it fetches the requests relayed to that name.
+        Assert.Equal("Success", OASLDC.localAddRemoteSCADAHostServer("nodeadmin", pw, {1, True, "127.0.0.1", "NodeRelay"})(0))
+        Try
+            Assert.True(EngineFixture.WaitFor(Function() OASLDC.RemoteSCADAHostingNodesConnected.ContainsKey("NodeRelay"), 30))
+            Dim browse As New ClassNetworkNodeBrowse("", "127.0.0.1", "NodeRelay")
+            Assert.Equal(OASVersion.VersionNumber, browse.VersionNumber)
+        Finally
+            OASLDC.localDeleteRemoteSCADAHostServer("nodeadmin", pw, "Server: 127.0.0.1 Hosting Name: NodeRelay")
+        End Try
+    End Sub
+End Class
