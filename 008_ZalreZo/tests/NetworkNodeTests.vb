@@ -34,7 +34,7 @@ Public Class NetworkNodeTests
     End Sub
 
     <Fact>
-    Public Sub LiveDataCloudNodeRelaysAVersionRequest()
+    Public Sub LiveDataCloudNodeRelaysRequestsToItsEngine()
         OASSecurity.Securities.SetAdminUser("nodeadmin", "NodeAdmin1")
         Dim pw = OASSecurity.Securities.GetEncryptedPasswordForUser("nodeadmin")
         ' This engine hosts itself as node "NodeRelay": it fetches the requests relayed to that name.
@@ -43,6 +43,7 @@ Public Class NetworkNodeTests
             Assert.True(EngineFixture.WaitFor(Function() OASLDC.RemoteSCADAHostingNodesConnected.ContainsKey("NodeRelay"), 30))
             Dim browse As New ClassNetworkNodeBrowse("", "127.0.0.1", "NodeRelay")
             Assert.Equal(OASVersion.VersionNumber, browse.VersionNumber)
+            Assert.Contains("Ramp", browse.GetTagNames("", "nodeadmin", New ClassSecEncrypt(ClassSecurities.PasswordEncryptionKey).EncryptData("NodeAdmin1")))
         Finally
             OASLDC.localDeleteRemoteSCADAHostServer("nodeadmin", pw, "Server: 127.0.0.1 Hosting Name: NodeRelay")
         End Try
