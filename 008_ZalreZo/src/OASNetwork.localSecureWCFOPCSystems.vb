@@ -289,6 +289,18 @@ Partial Class OASNetwork
                     Return New Object() {OASRuntime.m_InRuntime}
                 Case "SecureGetTagsAndProperties"
                     Return OASTags.SecureGetTagsAndProperties(Arg(1), Arg(2), Arg(3), CBool(If(Arg(4), False)), CInt(If(Arg(5), 1)), False, CallDirectly, False, False)
+                Case "SecureSyncRefreshAlarmLogDataWithUser"
+                    OASAlarmLog.SecureSyncRefreshAlarmLogDataWithUser(Arg(1), Arg(2), Arg(3), Arg(4), CInt(Arg(0)), False, CBool(If(Arg(5), False)))
+                    Return Success
+                Case "SecureSyncRefreshAlarmDataWithUserAndFilter"
+                    OASAlarms.SecureSyncRefreshAlarmDataWithUserAndFilter(Arg(1), Arg(2), Arg(3), Arg(4), CInt(Arg(5)), CInt(Arg(6)), Arg(7), CBool(Arg(8)), CBool(Arg(9)), CBool(Arg(10)), CBool(Arg(11)), CInt(If(Arg(12), 1)), False, CBool(If(Arg(13), False)), False)
+                    Return Success
+                Case "GetWebTrendData"
+                    Return OASWebComm.GetWebTrendData(Arg(1), Arg(2), Arg(3), Arg(4), CDbl(If(Arg(5), 0)), CDbl(If(Arg(6), 0)), Arg(7), Arg(10), CDate(If(Arg(8), Date.MinValue)), CDate(If(Arg(9), Date.MinValue)), CBool(If(Arg(11), False)), Arg(12), False, False, True)
+                Case "GetWebAlarmData"
+                    Return OASWebComm.GetWebAlarmData(Arg(1), Arg(2), Arg(3), Arg(4), Arg(5), Arg(6), CInt(Arg(7)), CInt(Arg(8)), Arg(9), CBool(Arg(10)), CBool(Arg(11)), CBool(Arg(12)), CBool(Arg(13)), CDate(Arg(14)), CDate(Arg(15)), CBool(If(Arg(16), False)), CBool(If(Arg(17), False)))
+                Case "GetWebTagsAndProperties"
+                    Return OASWebComm.GetWebTagsAndProperties(Arg(1), Arg(2), "localhost", "", Arg(3), CBool(If(Arg(4), False)), CInt(If(Arg(5), 1)), False, False)
                 Case "GetRemoteSCADAHostingData"
                     Dim sends = OASLDC.GetRemoteSCADAHostingData(RemoteSCADAHostingNodeName, CStr(Arg(1)))
                     If sends Is Nothing Then Return Nothing
@@ -398,8 +410,10 @@ Partial Class OASNetwork
                 Dim nodes = SecureGetOPCSystemsObject(c.A, c.B, "RemoteSCADAHostingNodesConnected", 1)
                 Return Bytes(New BrilaRel.Connected_Nodes With {.Result = CStr(nodes(0)), .Nodes = If(nodes.Length > 1, TryCast(nodes(1), String()), Nothing)})
             Case 76
+                ' Version 3 (multi-node update) asks for the groups with their tag qualities.
                 Dim req = Proto(Of BrilaRel.Get_Group_Names)(Data)
                 c = Cred(req.UEP, A, B)
+                If req.Version >= 3 Then Return Bytes(FENREVELTagGroups.SecureGetGroupNamesAndQualities(c.A, c.B, req.ReferenceGroup, False, "", True, req.GetAllGroupNames))
                 Return Bytes(FENREVELTagGroups.SecureGetGroupNames(c.A, c.B, req.ReferenceGroup, False, False))
             Case 48
                 Dim req = Proto(Of BrilaRel.Get_Tag_Names)(Data)
@@ -409,8 +423,92 @@ Partial Class OASNetwork
                 ' Sealed with ConfigPack as a classic wrap is, unless it came through a live data cloud node.
                 Dim req = Proto(Of BrilaRel.Get_Tags_And_Properties)(Data)
                 c = Cred(req.UEP, A, B)
-                Dim reply = Bytes(CType(OASTags.SecureGetTagsAndProperties(c.A, c.B, req.ReferenceGroup, req.GetAllTagNames, 1, False, False, True, False), BrilaRel.Tags_And_Properties))
-                Return If(RemoteSCADAHosting = 0, BrilaRel.ABFunctions.ConfigPack(SealKey(A, B), InstanceID, reply), reply)
+                Dim reply = Bytes(OASTags.SecureGetTagsAndProperties(c.A, c.B, req.ReferenceGroup, req.GetAllTagNames, 1, False, False, True, False))
+                Return If(RemoteSCADAHosting = 0, BrilaRel.ABFunctions.ConfigPack(SealKey(c.A, c.B), InstanceID, reply), reply)
+            Case 68
+                ' Sealed under the user's stored value: with the connection's instance, or through a
+                ' live data cloud node with the stored value itself.
+                Dim req = Proto(Of BrilaRel.Ver_User_Pass_String)(Data)
+                c = Cred(req.UEP, A, B)
+                Dim key = SealKey(c.A, c.B)
+                Return BrilaRel.ABFunctions.ConfigPack(key, If(RemoteSCADAHosting = 0, InstanceID, key), Bytes(OASTags.SecureGetTagNamesAndDataTypesByGroup(c.A, c.B, req.StringValue, False)))
+            ' Trends of a network node (ClassTrendNetworkNode, OASWebComm).
+            Case 171
+                Dim req = Proto(Of BrilaRel.Ver_User_Pass_String_String)(Data)
+                Return Bytes(OASTrends.GetHistoryTagNames_FromTagPath(req.StringValue1, req.StringValue2, False))
+            Case 295
+                Dim req = Proto(Of BrilaRel.Get_History_Sample_Rate)(Data)
+                Return Bytes(OASTrends.GetHistorySampleRate(req.HistoryTags, req.HistoryTimeFrame))
+            Case 292
+                Dim req = Proto(Of BrilaRel.Refresh_Chart_Data)(Data)
+                c = Cred(req.UEP, A, B)
+                OASTrends.SecureSyncRefreshChartData(c.A, c.B, req.InstanceGUID, req.UpdateRate, req.TimeFrame, req.TrendTags, req.VersionForData)
+            Case 293, 294
+                Dim req = Proto(Of BrilaRel.Sync_History_Chart_Data_ReturnAllData)(Data)
+                c = Cred(req.UEP, A, B)
+                If Command = 293 Then
+                    OASTrends.SecureSyncHistoryChartDataWithStrings(c.A, c.B, req.InstanceGUID, req.HistoryTags, req.FullTagPaths, req.StatProcessing, req.StartDateAsString, req.EndDateAsString, req.TimeFrame, req.SampleRate, req.HistoryMatchingIndex, req.XAxis_DateAndTimeAsLocal, False)
+                Else
+                    OASTrends.SecureSyncHistoryChartDataReturnAllData(c.A, c.B, req.InstanceGUID, req.HistoryTags, req.FullTagPaths, req.StatProcessing, req.StartDateAsString, req.EndDateAsString, req.TimeFrame, req.SampleRate, req.HistoryMatchingIndex, False, req.XAxis_DateAndTimeAsLocal)
+                End If
+            Case 296
+                Dim req = Proto(Of BrilaRel.History_Chart_Data_With_Custom_Fields)(Data)
+                c = Cred(req.UEP, A, B)
+                OASTrends.HistoryChartDataWithCustomFields(c.A, c.B, New Object() {req.Version, req.InstanceGUID, req.HistoryTags, req.FullTagPaths, req.StatProcessing, req.HistoryCustomQuery, req.MinSampleRate, req.HistoryMatchingIndex, req.ReturnFullHistory, req.XAxis_DateAndTimeAsLocal}, False)
+            Case 37
+                Dim req = Proto(Of BrilaRel.Remove_Trend_Broadcasts)(Data)
+                OASTrends.RemoveTrendBroadcasts(req.NetworkNodeGUIDToRemove, req.ChartInstanceGUIDToRemove, req.RefreshConnections)
+            Case 368
+                Dim req = Proto(Of BrilaRel.Get_Chart_Data)(Data)
+                Return Bytes(OASTrends.SyncGetChartData(req.ChartInstanceGUID, req.SampleRate, req.TimeFrame, req.FromGetWebTrendData, True))
+            Case 31
+                Dim req = Proto(Of BrilaRel.Get_Web_Trend_Data)(Data)
+                c = Cred(req.UEP, A, B)
+                Return Bytes(OASWebComm.GetWebTrendData(c.A, c.B, req.RequestType, req.ChartInstanceGUID, req.SampleRate, req.TimeFrame, req.TagNames, req.HistoryTagNames, req.HistoryStartDate, req.HistoryEndDate, req.ReturnAllDataWithTimes, req.HistoryStatProcessing, True, False, True))
+            Case 33
+                Dim req = Proto(Of BrilaRel.Get_Web_Tags_And_Properties)(Data)
+                c = Cred(req.UEP, A, B)
+                Return Bytes(OASWebComm.GetWebTagsAndProperties(c.A, c.B, "localhost", "", req.ReferenceGroup, req.GetAllTagNames, req.VersionForCall, True, False))
+            ' Alarms and alarm logs of a network node (ClassAlarmNotificationNetworkNode,
+            ' ClassAlarmDBNetworkNode, OASAlarms, OASWebComm).
+            Case 299
+                Dim req = Proto(Of BrilaRel.Refresh_Alarm_Log_With_User_And_Filter)(Data)
+                c = Cred(req.UEP, A, B)
+                OASAlarms.SecureSyncRefreshAlarmDataWithUserAndFilter(c.A, c.B, req.InstanceGUID, req.Groups, req.MinPriority, req.MaxPriority, req.AlarmTypes, req.IncludeActive, req.IncludeActiveAcked, req.IncludeNotActive, req.IncludeNotActiveAcked, req.VersionForAlarmData, True, False, False)
+            Case 367
+                Return Bytes(OASAlarms.SyncGetAlarmData(Proto(Of BrilaRel.Version_String)(Data).TheString, True))
+            Case 38
+                Dim req = Proto(Of BrilaRel.Remove_Alarm_Broadcasts)(Data)
+                OASAlarms.RemoveAlarmBroadcasts(req.NetworkNodeInstanceGUID, req.AlarmInstanceGUID)
+            Case 332
+                Dim req = Proto(Of BrilaRel.Refresh_Alarm_Log_With_User)(Data)
+                c = Cred(req.UEP, A, B)
+                OASAlarmLog.SecureSyncRefreshAlarmLogDataWithUser(c.A, c.B, req.InstanceGUID, req.LoggingGroup, req.Version, True, False)
+            Case 369
+                Dim req = Proto(Of BrilaRel.Get_Alarm_Log_Data)(Data)
+                Return Bytes(OASAlarmLog.SyncGetAlarmLogData(req.InstanceGUID, req.LoggingGroup, True))
+            Case 40
+                Dim req = Proto(Of BrilaRel.Remove_Alarm_Log_Broadcasts)(Data)
+                OASAlarmLog.RemoveAlarmLogBroadcasts(req.InstanceGUID, req.CallRefresh)
+            Case 342
+                Dim req = Proto(Of BrilaRel.Ver_User_Pass_String_Strings_Bool)(Data)
+                c = Cred(req.UEP, A, B)
+                Return Bytes(OASAlarms.SecureAckAlarmsWithUser(c.A, c.B, req.StringValues, req.StringValue, req.BoolValue, False))
+            Case 343
+                OASAlarms.SecureLatchResets(If(Proto(Of BrilaRel.Strings_Array())(Data), {}).Select(Function(x) CObj(x.theStrings)).ToArray())
+            Case 36
+                Dim req = Proto(Of BrilaRel.Update_Web_Alarm_Data)(Data)
+                c = Cred(req.UEP, A, B)
+                OASWebComm.UpdateWebAlarmData(c.A, c.B, req.RequestType, req.NetworkNode, req.AlarmID, req.Comment, False)
+            ' Multi-node update (OASMultiNodeUpdate).
+            Case 26
+                c = Cred(Proto(Of BrilaRel.Ver_User_Pass_String)(Data).UEP, A, B)
+                Return Bytes(New BrilaRel.String_Bool With {.StringValue = "Success", .BoolValue = CStr(OASSecurity.Securities.CheckIfUserExists(c.A, c.B)(0)) = "Success"})
+            Case 18
+                Dim req = Proto(Of BrilaRel.Update_Version)(Data)
+                c = Cred(req.UEP, A, B)
+                Dim r = JalbeRaVersion.SecureUpdateOASVersion(c.A, c.B, {req.Version, req.OASBytes, req.UpdateBytes, req.EngineZipSubDirectory, req.UpdateZipSubDirectory})
+                Return Bytes(New BrilaRel.Result_And_ErrorString With {.Success = CStr(r(0)) = "Success", .ErrorString = If(r.Length > 1, CStr(r(1)), "")})
             Case Else
                 Return Nothing
         End Select
@@ -437,9 +535,14 @@ Partial Class OASNetwork
         Return ProtoBuf.Serializer.Deserialize(Of T)(New IO.MemoryStream(If(Data, {})))
     End Function
 
+    ''' <summary>A handler's reply as Object is written as the message it holds.</summary>
     Private Shared Function Bytes(Of T)(Value As T) As Byte()
         Dim ms As New IO.MemoryStream
-        ProtoBuf.Serializer.Serialize(Of T)(ms, Value)
+        If GetType(T) Is GetType(Object) Then
+            ProtoBuf.Serializer.NonGeneric.Serialize(ms, Value)
+        Else
+            ProtoBuf.Serializer.Serialize(Of T)(ms, Value)
+        End If
         Return ms.ToArray()
     End Function
 
