@@ -16,21 +16,31 @@ Public Class NetworkNodeTests
         Return r(1)
     End Function
 
+    ''' <summary>Stops runtime and starts it again, as a user does to take new tags in.</summary>
+    Private Shared Sub Restart()
+        OASRuntime.localStopRuntime()
+        Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_FullyStopped))
+        Assert.Equal({"Success"}, OASRuntime.localStartRuntime())
+        Assert.True(EngineFixture.WaitFor(Function() Not OASRuntime.m_FullyStopped AndAlso OASRuntime.StartDelayCount > OASRuntime.StartDelayTarget, 60))
+    End Sub
+
     <Fact>
     Public Sub ClientTagOfANetworkNodeReadsItsRamp()
         Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_InRuntime AndAlso Not OASRuntime.m_FullyStopped, 60))
         Assert.Equal("Success", CStr(OASTags.localProcessCSVImport("", "", {"Tag,Value - Source,Value - Tag Client Item", "NodeRamp,Tag,\\127.0.0.1\Ramp.Value"}, Nothing, False, False, True, "")(0)))
-        ' A tag added while runtime runs takes effect at the next start.
-        OASRuntime.localStopRuntime()
-        Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_FullyStopped))
-        Assert.Equal({"Success"}, OASRuntime.localStartRuntime())
-        ' The ramp moves: the client tag follows it through the node.
-        Dim first As Double = 0
-        Assert.True(EngineFixture.WaitFor(Function()
-                                              first = CDbl(If(Read("NodeRamp"), 0))
-                                              Return first <> 0
-                                          End Function, 60))
-        Assert.True(EngineFixture.WaitFor(Function() CDbl(If(Read("NodeRamp"), 0)) <> first, 20))
+        Restart()
+        Try
+            ' The ramp moves: the client tag follows it through the node.
+            Dim first As Double = 0
+            Assert.True(EngineFixture.WaitFor(Function()
+                                                  first = CDbl(If(Read("NodeRamp"), 0))
+                                                  Return first <> 0
+                                              End Function, 60))
+            Assert.True(EngineFixture.WaitFor(Function() CDbl(If(Read("NodeRamp"), 0)) <> first, 20))
+        Finally
+            OASTags.SecureRemoveTag("", "", "NodeRamp", "", True, False)
+            Restart()
+        End Try
     End Sub
 
     <Fact>
