@@ -26,11 +26,13 @@ Public Class NetworkNodeTests
 
     <Fact>
     Public Sub ClientTagOfANetworkNodeReadsItsRamp()
+        ' The node serves tag reads only once security is set up (an admin exists).
+        OASSecurity.Securities.SetAdminUser("nodeadmin", "NodeAdmin1")
         Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_InRuntime AndAlso Not OASRuntime.m_FullyStopped, 60))
-        Assert.Equal("Success", CStr(OASTags.localProcessCSVImport("", "", {"Tag,Value - Source,Value - Tag Client Item", "NodeRamp,Tag,\\127.0.0.1\Ramp.Value"}, Nothing, False, False, True, "")(0)))
+        Assert.Equal("Success", CStr(OASTags.localProcessCSVImport("", "", {"Tag,Value - Source,Value - Tag Client Item", "NodeSrc,Simulation,", "NodeRamp,Tag,\\127.0.0.1\NodeSrc.Value"}, Nothing, False, False, True, "")(0)))
         Restart()
         Try
-            ' The ramp moves: the client tag follows it through the node.
+            ' The simulated ramp moves: the client tag follows it through the node.
             Dim first As Double = 0
             Assert.True(EngineFixture.WaitFor(Function()
                                                   first = CDbl(If(Read("NodeRamp"), 0))
@@ -38,7 +40,9 @@ Public Class NetworkNodeTests
                                               End Function, 60))
             Assert.True(EngineFixture.WaitFor(Function() CDbl(If(Read("NodeRamp"), 0)) <> first, 20))
         Finally
-            OASTags.SecureRemoveTag("", "", "NodeRamp", "", True, False)
+            ' Both removed as they were imported (master override): no client of the node, and no
+            ' moving tag that clients once watched, stays behind.
+            Assert.Equal("Success", OASTags.SecureRemoveTags("", "", {"NodeRamp", "NodeSrc"}, {"", ""}, True, True)(0))
             Restart()
         End Try
     End Sub
