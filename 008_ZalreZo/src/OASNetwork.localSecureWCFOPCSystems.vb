@@ -292,9 +292,6 @@ Partial Class OASNetwork
                     Return New Object() {OASRuntime.m_InRuntime}
                 Case "SecureGetTagsAndProperties"
                     Return OASTags.SecureGetTagsAndProperties(Arg(1), Arg(2), Arg(3), CBool(If(Arg(4), False)), CInt(If(Arg(5), 1)), False, CallDirectly, False, False)
-                Case "SecureSyncRefreshAlarmLogDataWithUser"
-                    OASAlarmLog.SecureSyncRefreshAlarmLogDataWithUser(Arg(1), Arg(2), Arg(3), Arg(4), CInt(Arg(0)), False, CBool(If(Arg(5), False)))
-                    Return Success
                 Case "SecureSyncRefreshAlarmDataWithUserAndFilter"
                     OASAlarms.SecureSyncRefreshAlarmDataWithUserAndFilter(Arg(1), Arg(2), Arg(3), Arg(4), CInt(Arg(5)), CInt(Arg(6)), Arg(7), CBool(Arg(8)), CBool(Arg(9)), CBool(Arg(10)), CBool(Arg(11)), CInt(If(Arg(12), 1)), False, CBool(If(Arg(13), False)), False)
                     Return Success
