@@ -47,6 +47,13 @@ Partial Class OASNetwork
             If objectArray IsNot Nothing AndAlso objectArray.Length > 2 + objectArrayOffset Then
                 p = TryCast(objectArray(2 + objectArrayOffset), Object())
             End If
+            ' A secure request with no user and the value the engine stores for one (as REST's
+            ' remote calls send it) runs as that user, as OASNetwork.3's handlers take it.
+            If CommandName.StartsWith("Secure") AndAlso p IsNot Nothing AndAlso p.Length > 2 AndAlso TypeOf p(1) Is String AndAlso CStr(p(1)) = "" AndAlso TypeOf p(2) Is String AndAlso CStr(p(2)) <> "" Then
+                Dim ab As ABHashed = OASSecurity.Securities.GetAB(CStr(p(2)))
+                p(1) = ab.A
+                p(2) = ab.B
+            End If
             Dim Arg = Function(i As Integer) As Object
                           If p Is Nothing OrElse i >= p.Length Then Return Nothing
                           Return p(i)

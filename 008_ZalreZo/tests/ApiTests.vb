@@ -105,7 +105,7 @@ Public Class ApiTests
         Return ms.ToArray()
     End Function
 
-    ''' <summary>An admin made as createadmin makes one signs in over REST with its password, not with another.</summary>
+    ''' <summary>An admin made as createadmin makes one signs in over REST with its password, not with another, and browses a network node as itself.</summary>
     <Fact>
     Public Async Function RestSignInTakesTheStoredPassword() As Task
         OASSecurity.Securities.SetAdminUser("apisignin", "SignIn1")
@@ -113,7 +113,12 @@ Public Class ApiTests
             Dim ok = Await http.PostAsync(Rest & "authenticate", New StringContent("{""username"":""apisignin"",""password"":""SignIn1""}", Encoding.UTF8, "application/json"))
             Dim body = Await ok.Content.ReadAsStringAsync()
             Assert.True(ok.StatusCode = HttpStatusCode.OK, body)
-            Assert.False(String.IsNullOrEmpty(CStr(Newtonsoft.Json.Linq.JObject.Parse(body)("data")("token"))))
+            Dim data = Newtonsoft.Json.Linq.JObject.Parse(body)("data")
+            Assert.False(String.IsNullOrEmpty(CStr(data("token"))))
+            ' A network node's call runs as the signed-in user (sent as the value the engine stores for it).
+            http.DefaultRequestHeaders.Add("clientid", CStr(data("clientid")))
+            http.DefaultRequestHeaders.Add("token", CStr(data("token")))
+            Assert.Contains("""Ramp""", Await http.GetStringAsync(Rest & "tagbrowse?networknode=" & Node))
             Dim wrong = Await http.PostAsync(Rest & "authenticate", New StringContent("{""username"":""apisignin"",""password"":""SignIn2""}", Encoding.UTF8, "application/json"))
             Assert.Equal(HttpStatusCode.Unauthorized, wrong.StatusCode)
         End Using
