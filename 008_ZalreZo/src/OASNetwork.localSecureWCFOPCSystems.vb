@@ -353,6 +353,9 @@ Partial Class OASNetwork
                 Case "CSVHeaderString"
                     ' {1}, or {3, True} for the group columns.
                     Return OASTags.CSVHeaderString(CInt(Arg(0)) >= 3 AndAlso CBool(Arg(1)))
+                Case "ReturnValuesForOASDriver"
+                    ' A custom driver program's exchange: {1, name, its key/value array}.
+                    Return OASDrivers.ReturnValuesForOASDriver(p, Nothing, False)
                 Case "RESTSecureSaveConfiguration"
                     Return OASTags.SecureSaveConfiguration(Arg(1), Arg(2), OASTags.m_TagConfigurationFilePath, False, CallDirectly)
                 Case Else

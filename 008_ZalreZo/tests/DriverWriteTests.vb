@@ -60,20 +60,20 @@ Public Class DriverWriteTests
         End Sub
     End Class
 
-    ''' <summary>The ten slots a custom driver announces its default properties in.</summary>
+    ''' <summary>The ten slots a custom driver announces its default properties in (version 2: type names).</summary>
     Private Shared Function Slots(props As List(Of BrateRa.ClassProperty)) As Object()
         Return {props.Select(Function(p) p.PropName).ToArray(), props.Select(Function(p) False).ToArray(), props.Select(Function(p) p.PropDescription).ToArray(),
-                props.Select(Function(p) p.PropHelp).ToArray(), props.Select(Function(p) p.PropValue).ToArray(), props.Select(Function(p) p.PropType).ToArray(),
+                props.Select(Function(p) p.PropHelp).ToArray(), props.Select(Function(p) p.PropValue).ToArray(), props.Select(Function(p) p.PropType.ToString()).ToArray(),
                 props.Select(Function(p) p.PropUnits).ToArray(), props.Select(Function(p) CInt(p.PropInputType)).ToArray(), props.Select(Function(p) p.PropBinding).ToArray(),
                 props.Select(Function(p) p.PropValue).ToArray()}
     End Function
 
     ''' <summary>
-    ''' One exchange of the custom driver with the engine: it calls in, and hands each write the
-    ''' engine answers with to its own WriteValues (tag names, values, property rows).
+    ''' One exchange of the custom driver with the engine over the TCP API: it calls in, and hands
+    ''' each write the engine answers with to its own WriteValues (tag names, values, property rows).
     ''' </summary>
     Private Shared Sub Exchange(drv As DrvWUdiDriver, hello As Object())
-        Dim reply = CType(OASDrivers.ReturnValuesForOASDriver(hello, Nothing, False), Object())
+        Dim reply = Tcp("ReturnValuesForOASDriver", hello)
         For i = 0 To reply.Length - 2
             If Not Equals(reply(i), "WriteValues") Then Continue For
             For Each w As Object() In CType(reply(i + 1), Object())
@@ -86,9 +86,9 @@ Public Class DriverWriteTests
     <Fact>
     Public Sub TcpApiWriteReachesACustomDriver()
         Dim drv As New DrvWUdiDriver()
-        Dim hello = New Object() {"Version", 1, "DriverName", drv.DriverName, "MachineName", "drvw", "GUID", "drvw-1", "CommCount", 1L}
+        Dim hello = New Object() {"Version", 2, "DriverName", drv.DriverName, "MachineName", "drvw", "GUID", "drvw-1", "CommCount", 1L}
         Dim pw = Credential()
-        OASDrivers.ReturnValuesForOASDriver(hello.Concat({"DriverDefaultConfig", Slots(drv.GetDefaultDriverConfig()), "TagDefaultConfig", Slots(drv.GetDefaultTagConfig())}).ToArray(), Nothing, False)
+        Tcp("ReturnValuesForOASDriver", hello.Concat({"DriverDefaultConfig", Slots(drv.GetDefaultDriverConfig()), "TagDefaultConfig", Slots(drv.GetDefaultTagConfig())}).ToArray())
         Assert.True(EngineFixture.WaitFor(Function() OASUDI.m_UDIDriverSDK.GetDriverTypes().Contains("UDI DrvWUdi")))
         Try
             Assert.Equal("Success", AddDriver("DrvW_Udi", {"Driver", "MachineName", "Enable"}, {"UDI DrvWUdi", "drvw", True}))
