@@ -87,6 +87,11 @@ Partial Friend Class ClassParameter
 
             Dim Mapped As String = Nothing
             If s_ClientPropertyNames.TryGetValue(Name, Mapped) Then Name = Mapped
+            ' A UDI source is named by its driver type ("UDI HandDrv"), as the CSV export writes it.
+            If Name = "ParameterSource" AndAlso TypeOf Value Is String AndAlso CStr(Value).StartsWith("UDI ", StringComparison.Ordinal) Then
+                UDIType = CStr(Value)
+                Value = ParameterSourceType.UDI
+            End If
 
             Dim Target As PropertyInfo = s_Properties.GetOrAdd(Name, Function(Key) GetType(ClassParameter).GetProperty(Key, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic))
             If Target Is Nothing OrElse Not Target.CanWrite OrElse Target.GetIndexParameters.Length > 0 Then

@@ -48,7 +48,16 @@ Partial Friend Class OASTags
                 Dim Result As String = Target.WriteValueForProperty(Properties(PropertyIndex), PropertyValue, CommonTime)
                 If Result <> "" Then Errors.Append("Tag ").Append(FullName).Append(": ").Append(Parameter).Append(" ").Append(Result).Append(vbCrLf)
             Next
-            If FromCSVImport AndAlso OASRuntime.m_InRuntime Then QueueImportedParameter(Tag, Parameter, Target, WasDriverSourced)
+            If FromCSVImport AndAlso OASRuntime.m_InRuntime Then
+                QueueImportedParameter(Tag, Parameter, Target, WasDriverSourced)
+            ElseIf OASRuntime.m_InRuntime Then
+                ' Any other change goes to the drivers at once, as an import commits its lists.
+                If KeepsDriverScan(Target) Then
+                    OASDrivers.AddDriverInterfaceTags({Tag.Name}, {Tag.ReferencePath}, {Parameter}, False, "", False)
+                ElseIf WasDriverSourced Then
+                    OASDrivers.RemoveDriverInterfaceTags({Target.FullTagPathWithParameter})
+                End If
+            End If
             Return Errors.ToString
 
         Catch ex As Exception
@@ -68,7 +77,7 @@ Partial Friend Class OASTags
     ''' source (made before the parameter was), it goes into the refresh list, so they get its value.
     ''' </summary>
     Private Shared Sub QueueImportedParameter(ByVal Tag As ClassTag, ByVal Parameter As String, ByVal P As ClassParameter, ByVal WasDriverSourced As Boolean)
-        If P.ParameterSourceIsDriverInterface AndAlso P.EnableDriverInterfaceComm AndAlso P.NeedToKeepOnScanDriverInterface Then
+        If KeepsDriverScan(P) Then
             m_AddDriverInterfaceTags_SendTagNames_ListFromCSVImport.Add(Tag.Name)
             m_AddDriverInterfaceTags_ReferenceGroups_ListFromCSVImport.Add(Tag.ReferencePath)
             m_AddDriverInterfaceTags_ParameterTypeStrings_ListFromCSVImport.Add(Parameter)
@@ -108,6 +117,11 @@ Partial Friend Class OASTags
             If ModuleCommon.colTagClientValues.ContainsKey(P.FullTagPathWithParameter) Then m_AllClientTags_RefreshAllClientTagData_ListFromCSVImport.Add(P.FullTagPathWithParameter)
         End SyncLock
     End Sub
+
+    ''' <summary>A parameter read from a driver that keeps it on scan.</summary>
+    Private Shared Function KeepsDriverScan(ByVal P As ClassParameter) As Boolean
+        Return P.ParameterSourceIsDriverInterface AndAlso P.EnableDriverInterfaceComm AndAlso P.NeedToKeepOnScanDriverInterface
+    End Function
 
     ''' <summary>One row of a link: the source tag, this tag, its group and the parameter, into the four parallel lists of the link.</summary>
     Private Shared Sub QueueLink(ByVal Lists As List(Of String)(), ByVal SourceTag As String, ByVal Tag As ClassTag, ByVal Parameter As String)

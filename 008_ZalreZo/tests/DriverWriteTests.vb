@@ -33,6 +33,7 @@ Public Class DriverWriteTests
     Private Class DrvWUdiDriver
         Inherits BrateRa.BaseClass
         Friend ReadOnly Written As New ConcurrentQueue(Of String)
+        Friend ReadOnly Added As New ConcurrentQueue(Of String)
         Public Overrides Property DriverName As String = "DrvWUdi"
         Public Overrides Property DriverConfig As New List(Of BrateRa.ClassProperty)
         Public Overrides Function GetDefaultDriverConfig() As List(Of BrateRa.ClassProperty)
@@ -42,6 +43,9 @@ Public Class DriverWriteTests
             Return New List(Of BrateRa.ClassProperty) From {New BrateRa.ClassProperty("Register", "Register", "The register written", GetType(Integer), 7, BrateRa.ClassProperty.ePropInputType.Manual)}
         End Function
         Public Overrides Sub AddTags(Tags() As List(Of BrateRa.ClassProperty))
+            For Each t In Tags
+                Added.Enqueue(CStr(BrateRa.BaseClass.GetPropValue(t, "TagName")) & " Register=" & CStr(BrateRa.BaseClass.GetPropValue(t, "Register")))
+            Next
         End Sub
         Public Overrides Sub RemoveTags(Tags() As String)
         End Sub
@@ -70,15 +74,17 @@ Public Class DriverWriteTests
 
     ''' <summary>
     ''' One exchange of the custom driver with the engine over the TCP API: it calls in, and hands
-    ''' each write the engine answers with to its own WriteValues (tag names, values, property rows).
+    ''' each write the engine answers with to its own WriteValues (tag names, values, property rows)
+    ''' and each tag it adds to its own AddTags.
     ''' </summary>
     Private Shared Sub Exchange(drv As DrvWUdiDriver, hello As Object())
         Dim reply = Tcp("ReturnValuesForOASDriver", hello)
+        Dim Props = Function(tags As Object()) tags.Select(Function(rows) CType(rows, Object()).Select(Function(r) New BrateRa.ClassProperty With {.PropName = CStr(CType(r, Object())(0)), .PropValue = CType(r, Object())(4)}).ToList()).ToArray()
         For i = 0 To reply.Length - 2
+            If Equals(reply(i), "AddTags") Then drv.AddTags(Props(CType(reply(i + 1), Object())))
             If Not Equals(reply(i), "WriteValues") Then Continue For
             For Each w As Object() In CType(reply(i + 1), Object())
-                Dim props = CType(w(2), Object()).Select(Function(rows) CType(rows, Object()).Select(Function(r) New BrateRa.ClassProperty With {.PropName = CStr(CType(r, Object())(0)), .PropValue = CType(r, Object())(4)}).ToList()).ToArray()
-                drv.WriteValues(CType(w(0), String()), CType(w(1), Object()), props)
+                drv.WriteValues(CType(w(0), String()), CType(w(1), Object()), Props(CType(w(2), Object())))
             Next
         Next
     End Sub
@@ -92,9 +98,19 @@ Public Class DriverWriteTests
         Assert.True(EngineFixture.WaitFor(Function() OASUDI.m_UDIDriverSDK.GetDriverTypes().Contains("UDI DrvWUdi")))
         Try
             Assert.Equal("Success", AddDriver("DrvW_Udi", {"Driver", "MachineName", "Enable"}, {"UDI DrvWUdi", "drvw", True}))
-            Assert.Equal("Success", OASTags.localProcessCSVImport("", "", {"Tag,Value - Source", "DrvWUdi1,Value"}, Nothing, False, False, True, "")(0))
+            Assert.Equal("Success", OASTags.localProcessCSVImport("", "", {"Tag,Value - Source,Value - Driver Interface", "DrvWUdi1,Value,", "DrvWUdi2,UDI DrvWUdi,DrvW_Udi"}, Nothing, False, False, True, "")(0))
             Assert.Equal("Success", CStr(Tcp("SecureSetTag_Parameter_Values", 1, "drvwrite", pw, New String() {"Value", "Value", "Value"}, New String() {"ParameterSource", "UDIType", "DriverInterface"}, New Object() {"UDI", "UDI DrvWUdi", "DrvW_Udi"}, "DrvWUdi1", "", 1)(0)))
             Assert.True(EngineFixture.WaitFor(Function() OASDrivers.m_DriverInterfacesRuntimeAll.GetDriverRuntime("DrvW_Udi") IsNot Nothing))
+            Assert.True(EngineFixture.WaitFor(Function()
+                                                  Exchange(drv, hello)
+                                                  Return drv.Added.Distinct().Count() = 2
+                                              End Function, 20))
+            Assert.Equal({"DrvWUdi1.Value Register=7", "DrvWUdi2.Value Register=7"}, drv.Added.Distinct().Order())
+            Dim sent = hello.Concat({"TagValues", New Object() {New Object() {"DrvWUdi2.Value", New Object() {17.25}, Date.Now, True}}}).ToArray()
+            Assert.True(EngineFixture.WaitFor(Function()
+                                                  Tcp("ReturnValuesForOASDriver", sent)
+                                                  Return Equals(OASTags.Tags_GetTag("DrvWUdi2").Value.Value, 17.25)
+                                              End Function, 20))
 
             Assert.Equal(New Object() {"Success"}, Tcp("SecureWriteTagValues", 1, "drvwrite", pw, New String() {"DrvWUdi1.Value"}, New Object() {42.5}, False))
             Assert.True(EngineFixture.WaitFor(Function()
