@@ -427,8 +427,8 @@ namespace NormeTra.UaClient
                     throw new ArgumentNullException(nameof(dataTypeId));
                 }
 
-                // The fast path reads the dictionary without taking m_dictionaryLock.
-                if (m_dataTypes.TryGetValue(dataTypeId, out GenericDataTypeDefinition structure))
+                // The fast path reads the dictionary under m_dictionaryLock without waiting for the semaphore.
+                if (TryGetDataType(dataTypeId, out GenericDataTypeDefinition structure))
                 {
                     if (TraceBase.IncludeData)
                     {
@@ -465,7 +465,7 @@ namespace NormeTra.UaClient
         /// </summary>
         private async Task<GenericStructuredDataTypeDefinition> GetStructureDefinitionFromDataTypeIdInternalAsync(NodeId dataTypeId)
         {
-            if (m_dataTypes.TryGetValue(dataTypeId, out GenericDataTypeDefinition structure))
+            if (TryGetDataType(dataTypeId, out GenericDataTypeDefinition structure))
             {
                 if (TraceBase.IncludeData)
                 {
@@ -2265,6 +2265,23 @@ namespace NormeTra.UaClient
                             else
                             {
                                 newDictionary.Add(data.DataTypeId, data);
+                                if (data is GenericStructuredDataTypeDefinition unchangedStructure)
+                                {
+                                    if (!NodeId.IsNull(unchangedStructure.BinaryEncodingId))
+                                    {
+                                        newDictionary.Add(unchangedStructure.BinaryEncodingId, unchangedStructure);
+                                    }
+
+                                    if (!NodeId.IsNull(unchangedStructure.XmlEncodingId))
+                                    {
+                                        newDictionary.Add(unchangedStructure.XmlEncodingId, unchangedStructure);
+                                    }
+
+                                    if (!NodeId.IsNull(unchangedStructure.JsonEncodingId))
+                                    {
+                                        newDictionary.Add(unchangedStructure.JsonEncodingId, unchangedStructure);
+                                    }
+                                }
                             }
                         } // foreach
 
