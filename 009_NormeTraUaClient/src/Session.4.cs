@@ -681,7 +681,7 @@ namespace NormeTra.UaClient
         {
             return Task.Factory.FromAsync(
                 (AsyncCallback callback, object asyncState) => BeginReverseConnect(endpoint, retryInitialConnect, validateEndpoints, receivedEndpoints, settings, callback, asyncState),
-                EndConnect,
+                EndReverseConnect,
                 null);
         }
 
