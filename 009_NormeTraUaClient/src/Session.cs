@@ -303,11 +303,11 @@ namespace NormeTra.UaClient
 				SignatureData userTokenSignature = null;
 
 				// The certificate check runs only on an endpoint with no message security, and
-				// only when the session's current identity is a user name. That is the case where
+				// only when the requested identity is a user name. That is the case where
 				// a password token would travel without channel protection.
 				if (EndpointDescription.SecurityMode == MessageSecurityMode.None
-					&& UserIdentity != null
-					&& UserIdentity.IdentityType == UserIdentityType.UserName)
+					&& userIdentity != null
+					&& userIdentity.IdentityType == UserIdentityType.UserName)
 				{
 					// Validate server certificate.
 					ICertificate serverCertificate = SecurityUtils.LoadCertificate(EndpointDescription.ServerCertificate, false);
