@@ -141,9 +141,9 @@ namespace NormeTra.UaClient
         /// </summary>
         public System.Threading.Tasks.Task<List<HistoryDataReadResult>> HistoryReadRawAsync(IList<UaBase.HistoryReadValueId> nodesToRead, UaBase.ReadRawModifiedDetails details)
         {
-            // Neither asks the server to return no timestamps, and null settings are passed
-            // through, so callers who need timestamps must use the longer overload.
-            return HistoryReadRawAsync(nodesToRead, details, UaBase.TimestampsToReturn.Neither, null);
+            // Source asks the server to return the source timestamps, and null settings are passed
+            // through, so callers who need other timestamps must use the longer overload.
+            return HistoryReadRawAsync(nodesToRead, details, UaBase.TimestampsToReturn.Source, null);
         }
 
         /// <summary>
@@ -162,8 +162,8 @@ namespace NormeTra.UaClient
         /// </summary>
         public System.Threading.Tasks.Task<List<HistoryDataReadResult>> HistoryReadModifiedAsync(IList<UaBase.HistoryReadValueId> nodesToRead, UaBase.ReadRawModifiedDetails details)
         {
-            // Defaults to no timestamps and null settings, like the raw read overload.
-            return HistoryReadModifiedAsync(nodesToRead, details, UaBase.TimestampsToReturn.Neither, null);
+            // Defaults to source timestamps and null settings, like the raw read overload.
+            return HistoryReadModifiedAsync(nodesToRead, details, UaBase.TimestampsToReturn.Source, null);
         }
 
         /// <summary>
@@ -182,8 +182,8 @@ namespace NormeTra.UaClient
         /// </summary>
         public System.Threading.Tasks.Task<List<HistoryDataReadResult>> HistoryReadProcessedAsync(IList<UaBase.HistoryReadValueId> nodesToRead, UaBase.ReadProcessedDetails details)
         {
-            // Defaults to no timestamps and null settings.
-            return HistoryReadProcessedAsync(nodesToRead, details, UaBase.TimestampsToReturn.Neither, null);
+            // Defaults to source timestamps and null settings.
+            return HistoryReadProcessedAsync(nodesToRead, details, UaBase.TimestampsToReturn.Source, null);
         }
 
         /// <summary>
@@ -202,8 +202,8 @@ namespace NormeTra.UaClient
         /// </summary>
         public System.Threading.Tasks.Task<List<HistoryDataReadResult>> HistoryReadAtTimeAsync(IList<UaBase.HistoryReadValueId> nodesToRead, UaBase.ReadAtTimeDetails details)
         {
-            // Defaults to no timestamps and null settings.
-            return HistoryReadAtTimeAsync(nodesToRead, details, UaBase.TimestampsToReturn.Neither, null);
+            // Defaults to source timestamps and null settings.
+            return HistoryReadAtTimeAsync(nodesToRead, details, UaBase.TimestampsToReturn.Source, null);
         }
 
         /// <summary>
