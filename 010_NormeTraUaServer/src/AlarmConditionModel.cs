@@ -507,13 +507,18 @@ namespace NormeTra.UaServer
 		/// <returns>The result of the operation.</returns>
 		public override StatusCode Acknowledge(byte[] eventId, LocalizedText comment, string clientUserId)
 		{
+			// The caller's eventId is checked here, because MergeTransitions gives the condition
+			// a new EventId before the base call could check it.
+			if ((ByteString)EventId != eventId)
+			{
+				return StatusCodes.BadEventIdUnknown;
+			}
+
 			// MergeTransitions lets the acknowledge and the following Silence be raised together
 			// rather than as two separate transitions; Silence opens its own NewTransition inside
 			// this scope.
 			using (TransitionRaiser transitionRaiser = MergeTransitions())
 			{
-				// The eventId parameter is not passed on: the base call always receives
-				// this.EventId, so a caller's eventId never reaches the base check.
 				StatusCode statusCode = base.Acknowledge(EventId, comment, clientUserId);
 				if (statusCode.IsGood())
 				{

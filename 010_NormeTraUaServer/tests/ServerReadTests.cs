@@ -68,5 +68,15 @@ namespace NormeTra.UaServer.Tests
                 server.Stop();
             }
         }
+
+        [Fact]
+        public void AnAcknowledgeWithTheEventIdOfAnOlderOccurrenceIsRefused()
+        {
+            var alarm = new AlarmConditionModel { EventId = new byte[] { 2 }, AckedState = new TwoStateVariableModel { Id = false } };
+            Assert.Equal(StatusCodes.BadEventIdUnknown, alarm.Acknowledge(new byte[] { 1 }, null, "operator").Code);
+            Assert.False(alarm.AckedState.Id);
+            Assert.True(alarm.Acknowledge(alarm.EventId, null, "operator").IsGood());
+            Assert.True(alarm.AckedState.Id);
+        }
     }
 }
