@@ -48,7 +48,7 @@ namespace NormeTra.UaServer
 
             NodeAttributes attributes = settings.Attributes;
             // Attributes of an unknown class give Unspecified. No case in the switch below matches
-            // it, so nodesToAdd stays null.
+            // it, so the switch refuses it.
             NodeClass nodeClass = NodeClassFromAttributes(attributes);
 
             // Type nodes (object, variable, reference and data types) must sit under a supertype
@@ -250,6 +250,11 @@ namespace NormeTra.UaServer
                         nodesToAdd = CreateReferenceTypeNode(context, parent, nodeId, settings.BrowseName, (ReferenceTypeAttributes)attributes);
                         break;
                     }
+
+                default:
+                    {
+                        return StatusCodes.BadNodeClassInvalid;
+                    }
             }
 
             // The hook sees the full list, the new node and any children from its type, before any
@@ -332,7 +337,7 @@ namespace NormeTra.UaServer
 
             // The permission comes from the parent's namespace, not from the new node's namespace.
             // A namespace without default role permissions refuses every non-default context.
-            if (TryGetDefaultRolePermissions(parent.NodeId.NamespaceIndex, out IRolePermissions rolePermissions))
+            if (parent != null && TryGetDefaultRolePermissions(parent.NodeId.NamespaceIndex, out IRolePermissions rolePermissions))
             {
                 return rolePermissions.HasAccess(context.RoleIds, PermissionTypeDataType.AddNode);
             }

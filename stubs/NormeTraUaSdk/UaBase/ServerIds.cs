@@ -390,6 +390,7 @@ namespace NormeTra.UaBase
         public const uint BadNoDataAvailable = 0x809B0000;
         public const uint BadNoMatch = 0x806F0000;
         public const uint BadNoValidCertificates = 0x80590000;
+        public const uint BadNodeClassInvalid = 0x805F0000;
         public const uint BadNodeIdExists = 0x805E0000;
         public const uint BadNotExecutable = 0x81110000;
         public const uint BadParentNodeIdInvalid = 0x805B0000;
