@@ -45,14 +45,14 @@ namespace NormeTra.UaServer
             }
 
             // Changing ValueRank can invalidate the stored ArrayDimensions, so they are checked
-            // against the new rank here; when ValidateArrayDimensions returns true they are
+            // against the new rank here; when ValidateArrayDimensions returns false they are
             // cleared. ValueRank is set first so a later ArrayDimensions value in the same request
             // is validated against the new rank.
             if ((attributes.SpecifiedAttributes & (uint)AttributesToSet.ValueRank) != 0)
             {
                 node.ValueRank = attributes.ValueRank;
 
-                if (TypeUtils.ValidateArrayDimensions(node.ValueRank, node.ArrayDimensions))
+                if (!TypeUtils.ValidateArrayDimensions(node.ValueRank, node.ArrayDimensions))
                 {
                     node.ArrayDimensions = null;
                 }
@@ -107,7 +107,7 @@ namespace NormeTra.UaServer
         /// childrenSettings, from the type definition. A null type defaults to BaseObjectType. The
         /// order matters: settings must be applied before RemoveOptionals, and the NodeId must be
         /// known before copying so string child ids can be derived from it. A null childrenSettings
-        /// reaches CopyNodesFromHierarchy, which calls TryGetValue on it.
+        /// reaches CopyNodesFromHierarchy, which treats it as having no settings.
         /// </summary>
         private List<Node> CreateObjectNode(
             RequestContext context,
@@ -473,8 +473,7 @@ namespace NormeTra.UaServer
         /// visited by ascending path depth so a parent is always in nodeMap before its children
         /// look it up for their ParentNodeId. The root (empty path) gets rootId; children take, in
         /// order of preference, a requested NodeId from childrenSettings, a string id derived from
-        /// rootId, or a generated id. childrenSettings must not be null here, because TryGetValue
-        /// is called on it directly.
+        /// rootId, or a generated id. A null childrenSettings means no child has settings.
         /// </summary>
         private List<Node> CopyNodesFromHierarchy(
             out InstanceNode root, FullyInstantiatedType type, NodeId rootId,
@@ -495,7 +494,8 @@ namespace NormeTra.UaServer
                 }
 
                 var instance = property.CreateNode();
-                childrenSettings.TryGetValue(path, out var settings);
+                ChildInstanceSettings settings = null;
+                childrenSettings?.TryGetValue(path, out settings);
 
                 ushort nsIndex = rootId.NamespaceIndex;
 
@@ -519,6 +519,8 @@ namespace NormeTra.UaServer
                         {
                             isAvailable = !m_nodes.ContainsKey(requestedNodeId) && NamespaceIndexes.Contains(requestedNodeId.NamespaceIndex);
                         }
+
+                        instance.NodeId = null;
 
                         if (isAvailable)
                         {
