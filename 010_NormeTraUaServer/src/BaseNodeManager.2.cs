@@ -306,10 +306,7 @@ namespace NormeTra.UaServer
 
                 if (this.RolePermissionsEvaluated)
                 {
-                    if (node.IRolePermissions == null || evaluatedRolePermissions == null)
-                    {
-                        node.IRolePermissions = evaluatedRolePermissions;
-                    }
+                    node.IRolePermissions = evaluatedRolePermissions;
                 }
 
                 if (recursive)
@@ -325,10 +322,7 @@ namespace NormeTra.UaServer
                         child.RolePermissions = permissions;
                         if (RolePermissionsEvaluated)
                         {
-                            if (child.IRolePermissions == null || evaluatedRolePermissions == null)
-                            {
-                                child.IRolePermissions = evaluatedRolePermissions;
-                            }
+                            child.IRolePermissions = evaluatedRolePermissions;
                         }
                     }
                 }
