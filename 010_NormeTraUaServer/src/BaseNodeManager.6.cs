@@ -987,6 +987,9 @@ namespace NormeTra.UaServer
                             }
                         }
 
+                        // remove timestamps.
+                        processedValue = RemoveTimestampsIfRequired(processedValue, timestampsToReturn);
+
                         // save to results.
                         data.DataValues.Add(processedValue);
 
@@ -1003,10 +1006,10 @@ namespace NormeTra.UaServer
                         processedValue = cp.Calculator.GetProcessedValue(false);
                     }
                 }
-                while (true);
+                while (continuationPoint == null);
 
                 // force last aggregate to be returned.
-                processedValue = cp.Calculator.GetProcessedValue(true);
+                processedValue = continuationPoint == null ? cp.Calculator.GetProcessedValue(true) : null;
 
                 // After the raw data ends, GetProcessedValue(true) is asked for the values that
                 // are still pending, including the last interval. The loop runs until it returns
