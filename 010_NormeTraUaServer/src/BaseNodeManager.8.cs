@@ -1022,7 +1022,7 @@ namespace NormeTra.UaServer
         {
             if (dv.WrappedValue.DataType == BuiltInType.LocalizedText)
             {
-                if (dv.WrappedValue.ValueRank < ValueRanks.Scalar)
+                if (dv.WrappedValue.ValueRank == ValueRanks.Scalar)
                 {
                     // A single text is translated into the caller's preferred locales and replaces
                     // the wrapped value.
