@@ -318,10 +318,10 @@ namespace NormeTra.UaServer
                     if (nodeHandle.AttributeId == Attributes.Value)
                     {
                         // AccessLevel bits 0x02 CurrentWrite, 0x40 TimestampWrite and 0x20
-                        // StatusWrite are tested below. Nodes without a Node object are read
+                        // StatusWrite are tested below. Nodes without a VariableNode object are read
                         // through the internal client with the default context, so the caller's
                         // permissions don't limit these lookups.
-                        byte accessLevel = (node != null) ? (node as VariableNode).AccessLevel : Server.InternalClient.ReadAttribute<byte>(Server.DefaultRequestContext, nodeHandle.NodeId, Attributes.AccessLevel, (byte)0);
+                        byte accessLevel = (node is VariableNode) ? (node as VariableNode).AccessLevel : Server.InternalClient.ReadAttribute<byte>(Server.DefaultRequestContext, nodeHandle.NodeId, Attributes.AccessLevel, (byte)0);
 
                         // check write access.
                         if ((accessLevel & 0x02) == 0)

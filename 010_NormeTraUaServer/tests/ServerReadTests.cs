@@ -60,6 +60,11 @@ namespace NormeTra.UaServer.Tests
                         0, TimestampsToReturn.Both, new RequestSettings { OperationTimeout = 10000 });
                     Assert.True(StatusCode.IsGood(results[0].StatusCode));
                     Assert.Equal(12.5, results[0].WrappedValue.ToDouble());
+
+                    // A variable type has no AccessLevel: a write of its Value is refused, not failed with an exception.
+                    var written = ServiceClient.Write(session, new List<WriteValue> { new WriteValue { NodeId = VariableTypeIds.BaseDataVariableType, AttributeId = Attributes.Value, Value = new DataValue { WrappedValue = new Variant(1.0) } } },
+                        new RequestSettings { OperationTimeout = 10000 });
+                    Assert.Equal(StatusCodes.BadNotWritable, written[0].Code);
                     session.Disconnect();
                 }
             }
