@@ -135,14 +135,16 @@ public partial class BaseNodeManager {
                         NodeClassMask = (uint)NodeClass.Unspecified
                     };
 
-                    var result = Server.InternalClient.Browse(
-                        context,
-                        null,
-                        0,
-                        browseDescription,
-                        null,
-                        references,
-                        out continuationPoint);
+                    var result = continuationPoint == null
+                        ? Server.InternalClient.Browse(
+                            context,
+                            null,
+                            0,
+                            browseDescription,
+                            null,
+                            references,
+                            out continuationPoint)
+                        : Server.InternalClient.BrowseNext(context, continuationPoint, references, out continuationPoint);
 
                     // A failed browse skips the rest of this node but does not stop the other
                     // nodes. The method still returns Good.
@@ -540,6 +542,9 @@ public partial class BaseNodeManager {
             dataTypeNode.UserData = settings.NodeData;
         }
 
+        if (dataTypeNode == null)
+            return null;
+
         var dataTypeDefinitionSettings = settings.DataTypeDefinition;
 
         // If no definition is given make a guess
@@ -744,7 +749,7 @@ public partial class BaseNodeManager {
 
         if ((attributes.SpecifiedAttributes & (uint)NodeAttributesMask.UserWriteMask) != 0)
         {
-            node.WriteMask = attributes.UserWriteMask;
+            node.UserWriteMask = attributes.UserWriteMask;
         }
 
         if ((attributes.SpecifiedAttributes & (uint)NodeAttributesMask.AccessRestrictions) != 0)
