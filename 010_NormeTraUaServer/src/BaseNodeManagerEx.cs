@@ -492,7 +492,7 @@ namespace NormeTra.UaServer
             }
 
             // check if the sampling rate changed.
-            if (oldSamplingInterval == -1 && newSamplingInterval != -1)
+            if (oldSamplingInterval != newSamplingInterval)
             {
                 OnMonitoringChanged(context, nodeHandleEx, oldSamplingInterval, newSamplingInterval);
             }
