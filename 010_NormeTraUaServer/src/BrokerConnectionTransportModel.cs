@@ -55,7 +55,7 @@ namespace NormeTra.UaServer
         /// <summary>
         /// Initializes the object with its default attribute values.
         /// </summary>
-        public BrokerConnectionTransportModel() : this(null)
+        public BrokerConnectionTransportModel() : this((BrokerConnectionTransportModel)null)
         {
         }
 
