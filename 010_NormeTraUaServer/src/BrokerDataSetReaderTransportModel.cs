@@ -67,7 +67,7 @@ namespace NormeTra.UaServer
         /// <summary>
         /// Initializes the object with its default attribute values.
         /// </summary>
-        public BrokerDataSetReaderTransportModel() : this(null)
+        public BrokerDataSetReaderTransportModel() : this((BrokerDataSetReaderTransportModel)null)
         {
         }
 
