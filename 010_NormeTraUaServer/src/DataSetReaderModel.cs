@@ -625,13 +625,13 @@ namespace NormeTra.UaServer
 			PublisherId = configuration.PublisherId.Value;
 			WriterGroupId = configuration.WriterGroupId;
 			// A mode of Invalid clears all security settings. Otherwise the security group is
-			// fetched again only when the group id or key services change; a change of mode alone
-			// keeps the current group.
+			// fetched again only when the mode, group id or key services change.
 			if (configuration.SecurityMode != MessageSecurityMode.Invalid)
 			{
+				var modeChanged = configuration.SecurityMode != SecurityMode;
 				SecurityMode = configuration.SecurityMode;
 				var securityKeyServices = ((List<EndpointDescription>)configuration.SecurityKeyServices)?.ToArray();
-				if (configuration.SecurityGroupId != SecurityGroupId
+				if (modeChanged || configuration.SecurityGroupId != SecurityGroupId
 					|| !TypeUtils.IsEqual(securityKeyServices, SecurityKeyServices))
 				{
 					SecurityGroupId = configuration.SecurityGroupId;
