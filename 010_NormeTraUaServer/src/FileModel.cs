@@ -616,7 +616,8 @@ namespace NormeTra.UaServer
 
                     case FileAccessModes.Append | FileAccessModes.Write | FileAccessModes.Read:
                     {
-                        handle.Stream = FileOnDisk.Open(FileMode.Append, System.IO.FileAccess.ReadWrite, FileShare.None);
+                        handle.Stream = FileOnDisk.Open(FileMode.OpenOrCreate, System.IO.FileAccess.ReadWrite, FileShare.None);
+                        handle.Stream.Seek(0, SeekOrigin.End);
                         break;
                     }
 
