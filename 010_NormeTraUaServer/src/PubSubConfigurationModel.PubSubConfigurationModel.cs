@@ -99,11 +99,15 @@ namespace NormeTra.UaServer
         {
             switch (e.Mode)
             {
+                // Write with EraseExisting starts from an empty file that the client fills
+                // before calling CloseAndUpdate.
+                case FileAccessModes.Write | FileAccessModes.EraseExisting:
+                {
+                    e.Stream = new System.IO.MemoryStream();
+                    break;
+                }
                 case FileAccessModes.Read:
                 case FileAccessModes.Read | FileAccessModes.Write:
-                // Write with EraseExisting still gets the current configuration, so the client
-                // receives a full snapshot that it then replaces before calling CloseAndUpdate.
-                case FileAccessModes.Write | FileAccessModes.EraseExisting:
                 {
                     try
                     {
