@@ -201,6 +201,7 @@ namespace NormeTra.UaServer
             }
             catch (Exception e)
             {
+                PropagateConnection();
                 return new StatusCode(e);
             }
 
@@ -556,7 +557,7 @@ namespace NormeTra.UaServer
         {
             // Groups are disposed before the connection they were given. The lists are cleared
             // without raising CollectionChanged.
-            m_synchronizationContext.Dispose();
+            m_synchronizationContext?.Dispose();
             Status.Dispose();
             foreach(var writerGroup in m_writerGroups)
             {
