@@ -29,8 +29,8 @@ namespace NormeTra.UaServer
             Counters.StateOperationalByParent.Reset(false);
             Counters.StateOperationalFromError.Reset(false);
             Counters.StatePausedByParent.Reset(false);
-            // The totals are cleared here, but the additional counters added through Counters.Add
-            // are not touched by this method.
+            // The additional counters added through Counters.Add are cleared here too, then the totals.
+            foreach (var counter in Counters) counter.Reset(false);
             TotalError.Reset(true);
             TotalInformation.Reset(true);
             // This always returns Good. Failures in Reset surface only as exceptions.
