@@ -119,7 +119,8 @@ namespace NormeTra.UaServer
                 SecurityMode = configuration.SecurityMode;
                 var securityKeyServices = configuration.SecurityKeyServices?.ToArray();
 
-                if (configuration.SecurityGroupId != SecurityGroupId ||
+                if ((m_securityGroup == null) == (SecurityMode != MessageSecurityMode.None) ||
+                    configuration.SecurityGroupId != SecurityGroupId ||
                     !TypeUtils.IsEqual(securityKeyServices, SecurityKeyServices))
                 {
                     SecurityGroupId = configuration.SecurityGroupId;
