@@ -189,6 +189,16 @@ namespace NormeTra.UaServer
             m_cts = new CancellationTokenSource();
             m_synchronizationContext = SynchronizationContextPoster.Create();
 
+            InitializeState(template);
+
+            PropertyChanged += OnPropertyChanged;
+        }
+
+        /// <summary>
+        /// Sets the starting state: disabled and paused without a template, else the template's state.
+        /// </summary>
+        private void InitializeState(PubSubStatusModel template)
+        {
             if (template == null)
             {
                 IsParentEnabled = false;
@@ -205,8 +215,6 @@ namespace NormeTra.UaServer
                 ReducedState = template.ReducedState;
                 ElementState = template.ElementState;
             }
-
-            PropertyChanged += OnPropertyChanged;
         }
 
         /// <summary>
@@ -495,10 +503,12 @@ namespace NormeTra.UaServer
         /// </remarks>
         public PubSubStatusModel(PubSubStatusModel template, DummyArgument dummy = null) : base(template)
         {
-            if (template != null)
-            {
-                this.State = template.State;
-            }
+            m_cts = new CancellationTokenSource();
+            m_synchronizationContext = SynchronizationContextPoster.Create();
+
+            InitializeState(template);
+
+            PropertyChanged += OnPropertyChanged;
         }
         #endregion
 
