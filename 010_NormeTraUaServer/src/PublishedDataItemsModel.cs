@@ -420,8 +420,8 @@ namespace NormeTra.UaServer
             }
 
             /// <summary>
-            /// Good fields are never counted, so only bad and uncertain counts affect the result. A
-            /// null field slot causes an exception here.
+            /// Good, bad and uncertain fields are all counted for the result. A null field slot,
+            /// not yet received, is skipped.
             /// </summary>
             private static StatusCode GetCommonStatusCode(DataValue[] fields)
             {
@@ -429,6 +429,11 @@ namespace NormeTra.UaServer
 
                 foreach (var item in fields)
                 {
+                    if (item == null)
+                    {
+                        continue;
+                    }
+
                     var itemStatus = item.StatusCode;
 
                     if (itemStatus.IsBad())
@@ -438,6 +443,10 @@ namespace NormeTra.UaServer
                     else if (itemStatus.IsUncertain())
                     {
                         uncertain++;
+                    }
+                    else
+                    {
+                        good++;
                     }
                 }
 
@@ -459,6 +468,10 @@ namespace NormeTra.UaServer
                     else if (itemStatus.IsUncertain())
                     {
                         uncertain++;
+                    }
+                    else
+                    {
+                        good++;
                     }
                 }
 
