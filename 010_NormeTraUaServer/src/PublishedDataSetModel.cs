@@ -100,14 +100,25 @@ namespace NormeTra.UaServer
             {
                 DataSetMetaData = configuration.DataSetMetaData;
 
+                var keys = new HashSet<QualifiedName>();
+
                 if (configuration.ExtensionFields != null)
                 {
                     foreach (var item in configuration.ExtensionFields)
                     {
-                        // Existing keys keep their old values and keys missing from the new
-                        // configuration stay, so this only adds new fields.
-                        ExtensionFields.TryAdd(item.Key, item.Value.Value);
+                        // The new configuration replaces the fields in the bound model: an existing
+                        // key takes the new value, and the first value wins for a duplicate key.
+                        if (keys.Add(item.Key) && !ExtensionFields.TryAdd(item.Key, item.Value.Value))
+                        {
+                            ExtensionFields.First(f => f.Key == item.Key).Value = item.Value.Value;
+                        }
                     }
+                }
+
+                // Fields missing from the new configuration are removed.
+                foreach (var field in ExtensionFields.Where(f => !keys.Contains(f.Key)).ToList())
+                {
+                    ExtensionFields.Remove(field.Key);
                 }
 
                 return StatusCodes.Good;
