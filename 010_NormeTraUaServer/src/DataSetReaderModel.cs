@@ -409,7 +409,7 @@ namespace NormeTra.UaServer
 		{
 			// The synchronization context is disposed first, so diagnostic updates raised while
 			// the reader is shutting down are not posted to it.
-			m_synchronizationContext.Dispose();
+			m_synchronizationContext?.Dispose();
 			Status.Disable();
 			DisposeDataSetReader();
 		}

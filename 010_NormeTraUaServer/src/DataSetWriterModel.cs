@@ -459,7 +459,7 @@ namespace NormeTra.UaServer
         {
             // The context is disposed before the writer, so diagnostics events raised during
             // disposal are not posted through it.
-            m_synchronizationContext.Dispose();
+            m_synchronizationContext?.Dispose();
             Status.Dispose();
             DisposeDataSetWriter();
         }

@@ -332,7 +332,7 @@ namespace NormeTra.UaServer
 
         public void Dispose()
         {
-            m_synchronizationContext.Dispose();
+            m_synchronizationContext?.Dispose();
 
             Status.Dispose();
 

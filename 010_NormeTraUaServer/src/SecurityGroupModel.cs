@@ -559,7 +559,7 @@ namespace NormeTra.UaServer
         {
             // This only stops the generator loop. The token source is not disposed, and the key
             // arrays remain readable.
-            this.m_cts.Cancel();
+            this.m_cts?.Cancel();
         }
 
         #region SecurityGroupModel - Constructors

@@ -525,7 +525,7 @@ namespace NormeTra.UaServer
         /// </summary>
         public void Dispose()
         {
-            m_synchronizationContext.Dispose();
+            m_synchronizationContext?.Dispose();
             Status.Dispose();
 
             foreach (var dataSetWriter in m_writers)
