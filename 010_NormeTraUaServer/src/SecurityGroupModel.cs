@@ -19,6 +19,7 @@ namespace NormeTra.UaServer
     {
         private readonly KeyGenerator m_keyGenerator;
         private readonly CancellationTokenSource m_cts;
+        private readonly SemaphoreSlim m_paramsChanged = new SemaphoreSlim(0);
         private PubSubSecurityKey m_currentKey;
         private PubSubSecurityKey[] m_keys;
         private KeyGenerationParams m_keyParams;
@@ -118,7 +119,7 @@ namespace NormeTra.UaServer
                     // validity window. For example, a lifetime of 60000 ms gives a 30-second
                     // delay. A zero lifetime gives a zero delay and the loop spins without
                     // pausing.
-                    await Task.Delay(TimeSpan.FromTicks(keyParams.Lifetime.Ticks / 2), ct).ConfigureAwait(false);
+                    await this.m_paramsChanged.WaitAsync(TimeSpan.FromTicks(keyParams.Lifetime.Ticks / 2), ct).ConfigureAwait(false);
                 }
             }
             catch (OperationCanceledException)
@@ -442,6 +443,7 @@ namespace NormeTra.UaServer
             // Existing keys may have been generated with the old lifetime, so all of them are
             // replaced.
             this.InvalidateKeys();
+            this.m_paramsChanged.Release();
 
             return StatusCodes.Good;
         }
