@@ -120,9 +120,9 @@ namespace NormeTra.UaServer
 
             if (methods == null)
             {
-                // Without any handler the synchronous path reports BadUserAccessDenied, whereas
-                // the async path reports BadNotImplemented.
-                return StatusCodes.BadUserAccessDenied;
+                // Without any handler the synchronous path reports BadNotImplemented, as the
+                // async path does.
+                return StatusCodes.BadNotImplemented;
             }
 
             if (methodHandle.MethodDeclarationId == MethodIds.ServerConfigurationType_ApplyChanges)
