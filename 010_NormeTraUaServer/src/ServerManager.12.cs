@@ -686,7 +686,7 @@ namespace NormeTra.UaServer
                 RSAParameters publicKey = PlatformUtils.GetPublicKey(m_newCertificate).ExportParameters(false);
                 RSAParameters oldPublicKey = PlatformUtils.GetPublicKey(oldCertificate).ExportParameters(false);
 
-                if (certificateWithPrivateKey != null && publicKey.Equals(oldPublicKey))
+                if (certificateWithPrivateKey != null && !(publicKey.Modulus.SequenceEqual(oldPublicKey.Modulus) && publicKey.Exponent.SequenceEqual(oldPublicKey.Exponent)))
                 {
                     certificateWithPrivateKey = null;
 
