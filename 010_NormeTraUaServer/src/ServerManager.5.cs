@@ -194,6 +194,7 @@ namespace NormeTra.UaServer
                     // Each canceled request is completed with its own context and incoming
                     // request, not with the Cancel request's context.
                     OnAsyncRequestError(canceledRequest, canceledRequest.Incoming, false, new StatusException(StatusCodes.BadRequestCancelledByClient));
+                    cancelCount++;
                 }
 
                 return OnRequestComplete(context);
