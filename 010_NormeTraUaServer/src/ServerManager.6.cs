@@ -475,7 +475,7 @@ namespace NormeTra.UaServer
                 // Non-numeric type identifiers give null and stay Unknown, so they are rejected as
                 // unsupported below. The data type id and both encoding ids of each details type
                 // are accepted.
-                switch (details.TypeId.Identifier as uint?)
+                switch (details?.TypeId.Identifier as uint?)
                 {
                     case null: { break; }
 
@@ -512,7 +512,7 @@ namespace NormeTra.UaServer
                     }
                 }
 
-                if (transactionType == TransactionType.Unknown)
+                if (transactionType == TransactionType.Unknown && details != null)
                 {
                     throw new StatusException(StatusCodes.BadHistoryOperationUnsupported);
                 }
