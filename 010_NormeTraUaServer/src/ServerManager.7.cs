@@ -289,14 +289,6 @@ namespace NormeTra.UaServer
             
             try
             {
-                TraceBase<TraceServerModuleInfo>.Error("HistoryReadResults={0}",
-                    new Variant(new List<StatusCode>(data.Results.Select(i => i.StatusCode))));
-                if (TraceBase<TraceServerModuleInfo>.IncludeInterfaceCall)
-                {
-                    TraceBase<TraceServerModuleInfo>.InterfaceCall("HistoryReadResults={0}",
-                        new Variant(new List<StatusCode>(data.Results.Select(i => i.StatusCode))));
-                }
-
                 // Read has been canceled
                 if (data.Context.OperationStatus == StatusCodes.BadRequestCancelledByRequest)
                 {
@@ -314,6 +306,11 @@ namespace NormeTra.UaServer
                     // Diagnostics are built only when at least one status carries them. Otherwise
                     // DiagnosticInfos stays as it was.
                     if (data.Results[ii].StatusCode.Diagnostics != null) containsError = true;
+                }
+                if (TraceBase<TraceServerModuleInfo>.IncludeInterfaceCall)
+                {
+                    TraceBase<TraceServerModuleInfo>.InterfaceCall("HistoryReadResults={0}",
+                        new Variant(new List<StatusCode>(data.Results.Select(i => i.StatusCode))));
                 }
                 // fill the diagnostics.
                 if (containsError)
