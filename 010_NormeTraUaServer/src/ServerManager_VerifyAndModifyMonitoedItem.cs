@@ -265,10 +265,10 @@ namespace NormeTra.UaServer
                         }
 
                         // The sort is stable and false orders before true. Entries that list
-                        // endpoints come before entries with null EndpointUrls, and folder order
-                        // is kept within each group. An empty array is not null and keeps its
-                        // place. Example: folder [A (null), B (lists the URL)] yields B.
-                        candidates = candidates.OrderBy(k => k.EndpointUrls == null);
+                        // endpoints come before entries with null or empty EndpointUrls, and folder
+                        // order is kept within each group. Example: folder [A (null), B (lists the
+                        // URL)] yields B.
+                        candidates = candidates.OrderBy(k => k.EndpointUrls == null || k.EndpointUrls.Length == 0);
                     }
 
                     // Without an endpointUrl nothing is reordered, so the first match in folder
