@@ -177,7 +177,6 @@ namespace NormeTra.UaServer
             public void Dispose()
             {
                 ((IDisposable)m_innerSink).Dispose();
-                ((IDisposable)m_innerSink).Dispose();
                 // The flag is set before the post, so callbacks arriving while the reset is
                 // pending are already ignored.
                 m_disposed = true;
