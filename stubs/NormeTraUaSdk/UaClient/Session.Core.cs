@@ -1,5 +1,5 @@
 // Stand-in for the core partial of the OPC UA SDK client's Session, which the repo lacks (the
-// repo holds the other partials: Session.cs … Session.5.cs, Session_Async.cs): its fields,
+// repo holds the other partials: Session.cs, Session.*.cs, Session_Async.cs): its fields,
 // settings, nested async results, the connect flow (GetEndpoints → CreateSession →
 // ActivateSession, then the namespace table), disconnect, reactivate, and the service calls
 // (Read, Write, Call, TranslateBrowsePath, RegisterNodes, BrowseList…) over the SessionClient
