@@ -1053,7 +1053,7 @@ namespace NormeTra.UaServer
         }
 
         #region AsyncOperation
-        // BrowseAsyncRequestData: built once, from ServerManager.15.cs (the fuller copy, with DiagnosticInfos).
+        // BrowseAsyncRequestData: built once, from ServerManager.RolesAndUsers.cs (the fuller copy, with DiagnosticInfos).
         #endregion
         #endregion
     }

@@ -21,7 +21,7 @@ namespace NormeTra.UaServer
     public partial class ServerManager : SessionServerBase, IServerMethods, IServerConfigurationMethods, Model.ITraceObjectMethods
     {
         #region RequestServerStateChangeData Class
-        // RequestServerStateChangeData: built once, from ServerManager_VerifyAndModifyMonitoedItem.cs (the same fields).
+        // RequestServerStateChangeData: built once, from ServerManager.NestedTypes.cs (the same fields).
         #endregion
 
         #region Private Methods
