@@ -34,11 +34,11 @@ namespace NormeTra.UaServer
     {
         #region Private Methods
 
-        private void EvaluateNamespaceMetaDataOfModel(NodeId namespaceMataDataId)
+        private void EvaluateNamespaceMetaDataOfModel(NodeId namespaceMetaDataId)
         {
             if (TraceServerModule.IncludeInterfaceCall)
             {
-                TraceServerModule.InterfaceCall($"=> {nameof(BaseNodeManager)}.{nameof(EvaluateNamespaceMetaDataOfModel)}({namespaceMataDataId})");
+                TraceServerModule.InterfaceCall($"=> {nameof(BaseNodeManager)}.{nameof(EvaluateNamespaceMetaDataOfModel)}({namespaceMetaDataId})");
             }
 
             // The try/finally guarantees that the exit trace is written on every return path and
@@ -78,17 +78,17 @@ namespace NormeTra.UaServer
                 }
 
 
-                NodeId defaultAccessRestrictionsId = GetPropertyId(namespaceMataDataId, "DefaultAccessRestrictions"); ;
-                NodeId defaultRolePermissionsId = GetPropertyId(namespaceMataDataId, "DefaultRolePermissions"); ;
+                NodeId defaultAccessRestrictionsId = GetPropertyId(namespaceMetaDataId, "DefaultAccessRestrictions"); ;
+                NodeId defaultRolePermissionsId = GetPropertyId(namespaceMetaDataId, "DefaultRolePermissions"); ;
                 // The static NodeId properties are only examined when the namespace has neither
                 // DefaultAccessRestrictions nor DefaultRolePermissions. This branch always returns
                 // early, so no defaults are stored and no NamespaceMetadataModel is linked for
                 // such a namespace.
                 if (defaultAccessRestrictionsId == null && defaultRolePermissionsId == null)
                 {
-                    NodeId staticNodeIdTypesId = GetPropertyId(namespaceMataDataId, "StaticNodeIdTypes");
-                    NodeId staticNumericNodeIdRangeId = GetPropertyId(namespaceMataDataId, "StaticNumericNodeIdRange");
-                    NodeId staticStringNodeIdPatternId = GetPropertyId(namespaceMataDataId, "StaticStringNodeIdPattern");
+                    NodeId staticNodeIdTypesId = GetPropertyId(namespaceMetaDataId, "StaticNodeIdTypes");
+                    NodeId staticNumericNodeIdRangeId = GetPropertyId(namespaceMetaDataId, "StaticNumericNodeIdRange");
+                    NodeId staticStringNodeIdPatternId = GetPropertyId(namespaceMetaDataId, "StaticStringNodeIdPattern");
                     if (staticNodeIdTypesId == null &&
                         staticNumericNodeIdRangeId == null &&
                         staticStringNodeIdPatternId == null)
@@ -142,7 +142,7 @@ namespace NormeTra.UaServer
                 {
                     if (TraceServerModule.IncludeData)
                     {
-                        TraceServerModule.Data($"DefaultAccessRestrictions found for {namespaceMataDataId}");
+                        TraceServerModule.Data($"DefaultAccessRestrictions found for {namespaceMetaDataId}");
                     }
                     var result = Server.InternalClient.Read(Server.DefaultRequestContext, TimestampsToReturn.Both,
                         new List<ReadValueId>()
@@ -165,11 +165,11 @@ namespace NormeTra.UaServer
                             // AccessRestrictionType uses.
                             if (valueObject is AccessRestrictionType accessRestriction)
                             {
-                                m_defaultAccessRestrictions[namespaceMataDataId.NamespaceIndex] = accessRestriction;
+                                m_defaultAccessRestrictions[namespaceMetaDataId.NamespaceIndex] = accessRestriction;
                             }
                             else
                             {
-                                m_defaultAccessRestrictions[namespaceMataDataId.NamespaceIndex] = (AccessRestrictionType)result[0].WrappedValue.ToUInt16();
+                                m_defaultAccessRestrictions[namespaceMetaDataId.NamespaceIndex] = (AccessRestrictionType)result[0].WrappedValue.ToUInt16();
                             }
                             if (TraceServerModule.IncludeData)
                             {
@@ -183,7 +183,7 @@ namespace NormeTra.UaServer
                 {
                     if (TraceServerModule.IncludeData)
                     {
-                        TraceServerModule.Data($"DefaultRolePermissions found for {namespaceMataDataId}");
+                        TraceServerModule.Data($"DefaultRolePermissions found for {namespaceMetaDataId}");
                     }
                     var result = Server.InternalClient.Read(Server.DefaultRequestContext, TimestampsToReturn.Both,
                         new List<ReadValueId>()
@@ -208,11 +208,11 @@ namespace NormeTra.UaServer
                                 // The permissions are evaluated against the server's effective
                                 // role configurations at this point, so later role changes are not
                                 // reflected in the stored entry.
-                                m_defaultRolePermissions[namespaceMataDataId.NamespaceIndex] = RolePermissions.Evaluate(rolePermissionCollection, Server.EffectiveRoleConfigurations);
+                                m_defaultRolePermissions[namespaceMetaDataId.NamespaceIndex] = RolePermissions.Evaluate(rolePermissionCollection, Server.EffectiveRoleConfigurations);
                             }
                             else if (result[0].Value is ExtensionObject[] eoArray)
                             {
-                                m_defaultRolePermissions[namespaceMataDataId.NamespaceIndex] = RolePermissions.Evaluate(ExtensionObject.GetArray<RolePermissionType>(eoArray), Server.EffectiveRoleConfigurations);
+                                m_defaultRolePermissions[namespaceMetaDataId.NamespaceIndex] = RolePermissions.Evaluate(ExtensionObject.GetArray<RolePermissionType>(eoArray), Server.EffectiveRoleConfigurations);
                             }
                             if (TraceServerModule.IncludeData)
                             {
@@ -228,16 +228,16 @@ namespace NormeTra.UaServer
                     {
                         TraceServerModule.Info($"{nameof(NamespaceMetadataModel)} not created. {nameof(DisableMappingNamespaceMetadata)} is 'true'");
                     }
-                    if (GetNodeUserData(namespaceMataDataId) != null)
+                    if (GetNodeUserData(namespaceMetaDataId) != null)
                     {
-                        TraceServerModule.Info($"{nameof(NamespaceMetadataModel)} not created. UserData at {namespaceMataDataId} was set before.");
+                        TraceServerModule.Info($"{nameof(NamespaceMetadataModel)} not created. UserData at {namespaceMetaDataId} was set before.");
                     }
                 }
 
                 // A node that already has user data is left alone, so a model linked earlier is
                 // never replaced.
                 if (!DisableMappingNamespaceMetadata &&
-                    GetNodeUserData(namespaceMataDataId) == null)
+                    GetNodeUserData(namespaceMetaDataId) == null)
                 {
                     // The dictionary is created lazily on first use. It is keyed by namespace
                     // index, so a second metadata node in the same namespace overwrites the first.
@@ -249,12 +249,12 @@ namespace NormeTra.UaServer
                     try
                     {
                         NamespaceMetadataModel nsMetaData = new NamespaceMetadataModel(Server);
-                        LinkModelToNode(namespaceMataDataId,
+                        LinkModelToNode(namespaceMetaDataId,
                             nsMetaData,
                             null, null, 1000, true);
                         // The model is stored only after LinkModelToNode succeeded. When linking
                         // throws, the error is traced and nothing is stored.
-                        m_namespaceMetaData[namespaceMataDataId.NamespaceIndex] = nsMetaData;
+                        m_namespaceMetaData[namespaceMetaDataId.NamespaceIndex] = nsMetaData;
                     }
                     catch (Exception e)
                     {
