@@ -59,7 +59,7 @@ namespace NormeTra.UaServer
 				Diagnostics = new PubSubDiagnosticsDataSetReaderModel(template.Diagnostics);
 			}
 
-			HeaderLayoutUri = (string)((template.HeaderLayoutUri == null) ? null : ((string)template.HeaderLayoutUri.Clone()));
+			HeaderLayoutUri = (template.HeaderLayoutUri == null) ? null : ((string)template.HeaderLayoutUri.Clone());
 
 			KeyFrameCount = template.KeyFrameCount;
 
@@ -74,7 +74,7 @@ namespace NormeTra.UaServer
 
 			if (template.SecurityGroupId != null)
 			{
-				SecurityGroupId = (string)((template.SecurityGroupId == null) ? null : ((string)template.SecurityGroupId.Clone()));
+				SecurityGroupId = (template.SecurityGroupId == null) ? null : ((string)template.SecurityGroupId.Clone());
 			}
 
 			if (template.SecurityKeyServices != null)

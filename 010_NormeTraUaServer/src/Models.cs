@@ -1076,8 +1076,8 @@ namespace NormeTra.UaServer
                 var result = methods.AddPriorityMappingEntry(
                      context,
                      this,
-                     inputArguments[0].IsNull?null:(string)inputArguments[0].ToString(),
-                     inputArguments[1].IsNull?null:(string)inputArguments[1].ToString(),
+                     inputArguments[0].IsNull?null:inputArguments[0].ToString(),
+                     inputArguments[1].IsNull?null:inputArguments[1].ToString(),
                      inputArguments[2].ToByte(),
                      inputArguments[3].ToUInt32());
 
@@ -1091,8 +1091,8 @@ namespace NormeTra.UaServer
                 var result = methods.DeletePriorityMappingEntry(
                      context,
                      this,
-                     inputArguments[0].IsNull?null:(string)inputArguments[0].ToString(),
-                     inputArguments[1].IsNull?null:(string)inputArguments[1].ToString());
+                     inputArguments[0].IsNull?null:inputArguments[0].ToString(),
+                     inputArguments[1].IsNull?null:inputArguments[1].ToString());
 
                 return result;
             }
@@ -1154,8 +1154,8 @@ namespace NormeTra.UaServer
                 result = await methods.AddPriorityMappingEntryAsync(
                      context,
                      this,
-                     inputArguments[0].IsNull?null:(string)inputArguments[0].ToString(),
-                     inputArguments[1].IsNull?null:(string)inputArguments[1].ToString(),
+                     inputArguments[0].IsNull?null:inputArguments[0].ToString(),
+                     inputArguments[1].IsNull?null:inputArguments[1].ToString(),
                      inputArguments[2].ToByte(),
                      inputArguments[3].ToUInt32(),
                      context.CancellationToken).ConfigureAwait(false);
@@ -1168,8 +1168,8 @@ namespace NormeTra.UaServer
                 result = await methods.DeletePriorityMappingEntryAsync(
                      context,
                      this,
-                     inputArguments[0].IsNull?null:(string)inputArguments[0].ToString(),
-                     inputArguments[1].IsNull?null:(string)inputArguments[1].ToString(),
+                     inputArguments[0].IsNull?null:inputArguments[0].ToString(),
+                     inputArguments[1].IsNull?null:inputArguments[1].ToString(),
                      context.CancellationToken).ConfigureAwait(false);
             }
             else

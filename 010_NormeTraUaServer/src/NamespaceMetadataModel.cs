@@ -1019,7 +1019,7 @@ namespace NormeTra
                 {
                     // A non-matching argument falls back to a fresh EndpointType. Its empty URL is
                     // then rejected by the URI check in AddEndpoint.
-                    StatusCode errorId = methods.AddEndpoint(context, this, (EndpointType)inputArguments[0].GetValue<EndpointType>(new EndpointType()));
+                    StatusCode errorId = methods.AddEndpoint(context, this, inputArguments[0].GetValue<EndpointType>(new EndpointType()));
                     if (errorId.IsBad()) { return errorId; }
 
                     return errorId;
@@ -1027,7 +1027,7 @@ namespace NormeTra
 
                 if (methodHandle.MethodDeclarationId == MethodIds.RoleType_AddIdentity)
                 {
-                    StatusCode errorId = methods.AddIdentity(context, this, (IdentityMappingRuleType)inputArguments[0].GetValue<IdentityMappingRuleType>(new IdentityMappingRuleType()));
+                    StatusCode errorId = methods.AddIdentity(context, this, inputArguments[0].GetValue<IdentityMappingRuleType>(new IdentityMappingRuleType()));
                     if (errorId.IsBad()) { return errorId; }
 
                     return errorId;
@@ -1043,7 +1043,7 @@ namespace NormeTra
 
                 if (methodHandle.MethodDeclarationId == MethodIds.RoleType_RemoveEndpoint)
                 {
-                    StatusCode errorId = methods.RemoveEndpoint(context, this, (EndpointType)inputArguments[0].GetValue<EndpointType>(new EndpointType()));
+                    StatusCode errorId = methods.RemoveEndpoint(context, this, inputArguments[0].GetValue<EndpointType>(new EndpointType()));
                     if (errorId.IsBad()) { return errorId; }
 
                     return errorId;
@@ -1051,7 +1051,7 @@ namespace NormeTra
 
                 if (methodHandle.MethodDeclarationId == MethodIds.RoleType_RemoveIdentity)
                 {
-                    StatusCode errorId = methods.RemoveIdentity(context, this, (IdentityMappingRuleType)inputArguments[0].GetValue<IdentityMappingRuleType>(new IdentityMappingRuleType()));
+                    StatusCode errorId = methods.RemoveIdentity(context, this, inputArguments[0].GetValue<IdentityMappingRuleType>(new IdentityMappingRuleType()));
                     if (errorId.IsBad()) { return errorId; }
                     return errorId;
                 }
@@ -1106,11 +1106,11 @@ namespace NormeTra
                 }
                 else if (methodHandle.MethodDeclarationId == MethodIds.RoleType_AddEndpoint)
                 {
-                    error = await methods.AddEndpointAsync(context, this, (EndpointType)inputArguments[0].GetValue<EndpointType>(new EndpointType()), context.CancellationToken).ConfigureAwait(false);
+                    error = await methods.AddEndpointAsync(context, this, inputArguments[0].GetValue<EndpointType>(new EndpointType()), context.CancellationToken).ConfigureAwait(false);
                 }
                 else if (methodHandle.MethodDeclarationId == MethodIds.RoleType_AddIdentity)
                 {
-                    error = await methods.AddIdentityAsync(context, this, (IdentityMappingRuleType)inputArguments[0].GetValue<IdentityMappingRuleType>(new IdentityMappingRuleType()), context.CancellationToken).ConfigureAwait(false);
+                    error = await methods.AddIdentityAsync(context, this, inputArguments[0].GetValue<IdentityMappingRuleType>(new IdentityMappingRuleType()), context.CancellationToken).ConfigureAwait(false);
                 }
                 else if (methodHandle.MethodDeclarationId == MethodIds.RoleType_RemoveApplication)
                 {
@@ -1118,11 +1118,11 @@ namespace NormeTra
                 }
                 else if (methodHandle.MethodDeclarationId == MethodIds.RoleType_RemoveEndpoint)
                 {
-                    error = await methods.RemoveEndpointAsync(context, this, (EndpointType)inputArguments[0].GetValue<EndpointType>(new EndpointType()), context.CancellationToken).ConfigureAwait(false);
+                    error = await methods.RemoveEndpointAsync(context, this, inputArguments[0].GetValue<EndpointType>(new EndpointType()), context.CancellationToken).ConfigureAwait(false);
                 }
                 else if (methodHandle.MethodDeclarationId == MethodIds.RoleType_RemoveIdentity)
                 {
-                    error = await methods.RemoveIdentityAsync(context, this, (IdentityMappingRuleType)inputArguments[0].GetValue<IdentityMappingRuleType>(new IdentityMappingRuleType()), context.CancellationToken).ConfigureAwait(false);
+                    error = await methods.RemoveIdentityAsync(context, this, inputArguments[0].GetValue<IdentityMappingRuleType>(new IdentityMappingRuleType()), context.CancellationToken).ConfigureAwait(false);
                 }
                 else
                 {
