@@ -716,8 +716,7 @@ namespace NormeTra.UaServer
                 }
                 catch (Exception e)
                 {
-                    StatusCode error = new StatusCode(e);
-                    return error;
+                    return new StatusCode(e);
                 }
             }
 
