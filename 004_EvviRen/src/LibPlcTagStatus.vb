@@ -2,7 +2,7 @@
 ''' libplctag status codes as plc_tag_status, plc_tag_read and plc_tag_write return them: 0 is OK,
 ''' 1 is pending, negatives are errors.
 ''' </summary>
-Friend NotInheritable Class Tags
+Friend NotInheritable Class LibPlcTagStatus
     Public Const PLCTAG_STATUS_PENDING As Integer = 1
     Public Const PLCTAG_STATUS_OK As Integer = 0
     Public Const PLCTAG_ERR_ABORT As Integer = -1

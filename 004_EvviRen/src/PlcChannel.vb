@@ -310,18 +310,18 @@ Public Class PlcChannel
     ''' </summary>
     Private Function IsValidConnectionResponse(status As Integer) As Boolean
         Select Case status
-            Case Tags.PLCTAG_STATUS_OK
+            Case LibPlcTagStatus.PLCTAG_STATUS_OK
                 Return True
-            Case Tags.PLCTAG_STATUS_PENDING
+            Case LibPlcTagStatus.PLCTAG_STATUS_PENDING
                 Return True
-            Case Tags.PLCTAG_ERR_NOT_FOUND
+            Case LibPlcTagStatus.PLCTAG_ERR_NOT_FOUND
                 Return True
-            Case Tags.PLCTAG_ERR_BAD_DATA
+            Case LibPlcTagStatus.PLCTAG_ERR_BAD_DATA
                 Return True
-            Case Tags.PLCTAG_ERR_BAD_PARAM
+            Case LibPlcTagStatus.PLCTAG_ERR_BAD_PARAM
                 Return True
-            Case Tags.PLCTAG_ERR_TIMEOUT, Tags.PLCTAG_ERR_BAD_GATEWAY,
-                 Tags.PLCTAG_ERR_BAD_CONNECTION, Tags.PLCTAG_ERR_WINSOCK
+            Case LibPlcTagStatus.PLCTAG_ERR_TIMEOUT, LibPlcTagStatus.PLCTAG_ERR_BAD_GATEWAY,
+                 LibPlcTagStatus.PLCTAG_ERR_BAD_CONNECTION, LibPlcTagStatus.PLCTAG_ERR_WINSOCK
                 Return False
             Case Else
                 Return False
@@ -330,43 +330,43 @@ Public Class PlcChannel
 
     Private Function GetLibPlcTagErrorMessage(errorCode As Integer) As String
         Select Case errorCode
-            Case Tags.PLCTAG_ERR_ABORT : Return "PLCTAG_ERR_ABORT"
-            Case Tags.PLCTAG_ERR_BAD_CONFIG : Return "PLCTAG_ERR_BAD_CONFIG"
-            Case Tags.PLCTAG_ERR_BAD_CONNECTION : Return "PLCTAG_ERR_BAD_CONNECTION"
-            Case Tags.PLCTAG_ERR_BAD_DATA : Return "PLCTAG_ERR_BAD_DATA"
-            Case Tags.PLCTAG_ERR_BAD_DEVICE : Return "PLCTAG_ERR_BAD_DEVICE"
-            Case Tags.PLCTAG_ERR_BAD_GATEWAY : Return "PLCTAG_ERR_BAD_GATEWAY"
-            Case Tags.PLCTAG_ERR_BAD_PARAM : Return "PLCTAG_ERR_BAD_PARAM"
-            Case Tags.PLCTAG_ERR_BAD_REPLY : Return "PLCTAG_ERR_BAD_REPLY"
-            Case Tags.PLCTAG_ERR_BAD_STATUS : Return "PLCTAG_ERR_BAD_STATUS"
-            Case Tags.PLCTAG_ERR_CLOSE : Return "PLCTAG_ERR_CLOSE"
-            Case Tags.PLCTAG_ERR_CREATE : Return "PLCTAG_ERR_CREATE"
-            Case Tags.PLCTAG_ERR_DUPLICATE : Return "PLCTAG_ERR_DUPLICATE"
-            Case Tags.PLCTAG_ERR_ENCODE : Return "PLCTAG_ERR_ENCODE"
-            Case Tags.PLCTAG_ERR_MUTEX_DESTROY : Return "PLCTAG_ERR_MUTEX_DESTROY"
-            Case Tags.PLCTAG_ERR_MUTEX_INIT : Return "PLCTAG_ERR_MUTEX_INIT"
-            Case Tags.PLCTAG_ERR_MUTEX_LOCK : Return "PLCTAG_ERR_MUTEX_LOCK"
-            Case Tags.PLCTAG_ERR_MUTEX_UNLOCK : Return "PLCTAG_ERR_MUTEX_UNLOCK"
-            Case Tags.PLCTAG_ERR_NOT_ALLOWED : Return "PLCTAG_ERR_NOT_ALLOWED"
-            Case Tags.PLCTAG_ERR_NOT_FOUND : Return "PLCTAG_ERR_NOT_FOUND"
-            Case Tags.PLCTAG_ERR_NOT_IMPLEMENTED : Return "PLCTAG_ERR_NOT_IMPLEMENTED"
-            Case Tags.PLCTAG_ERR_NO_DATA : Return "PLCTAG_ERR_NO_DATA"
-            Case Tags.PLCTAG_ERR_NO_MATCH : Return "PLCTAG_ERR_NO_MATCH"
-            Case Tags.PLCTAG_ERR_NO_MEM : Return "PLCTAG_ERR_NO_MEM"
-            Case Tags.PLCTAG_ERR_NO_RESOURCES : Return "PLCTAG_ERR_NO_RESOURCES"
-            Case Tags.PLCTAG_ERR_NULL_PTR : Return "PLCTAG_ERR_NULL_PTR"
-            Case Tags.PLCTAG_ERR_OPEN : Return "PLCTAG_ERR_OPEN"
-            Case Tags.PLCTAG_ERR_OUT_OF_BOUNDS : Return "PLCTAG_ERR_OUT_OF_BOUNDS"
-            Case Tags.PLCTAG_ERR_READ : Return "PLCTAG_ERR_READ"
-            Case Tags.PLCTAG_ERR_REMOTE_ERR : Return "PLCTAG_ERR_REMOTE_ERR"
-            Case Tags.PLCTAG_ERR_THREAD_CREATE : Return "PLCTAG_ERR_THREAD_CREATE"
-            Case Tags.PLCTAG_ERR_THREAD_JOIN : Return "PLCTAG_ERR_THREAD_JOIN"
-            Case Tags.PLCTAG_ERR_TIMEOUT : Return "PLCTAG_ERR_TIMEOUT"
-            Case Tags.PLCTAG_ERR_TOO_LARGE : Return "PLCTAG_ERR_TOO_LARGE"
-            Case Tags.PLCTAG_ERR_TOO_SMALL : Return "PLCTAG_ERR_TOO_SMALL"
-            Case Tags.PLCTAG_ERR_UNSUPPORTED : Return "PLCTAG_ERR_UNSUPPORTED"
-            Case Tags.PLCTAG_ERR_WINSOCK : Return "PLCTAG_ERR_WINSOCK"
-            Case Tags.PLCTAG_ERR_WRITE : Return "PLCTAG_ERR_WRITE"
+            Case LibPlcTagStatus.PLCTAG_ERR_ABORT : Return "PLCTAG_ERR_ABORT"
+            Case LibPlcTagStatus.PLCTAG_ERR_BAD_CONFIG : Return "PLCTAG_ERR_BAD_CONFIG"
+            Case LibPlcTagStatus.PLCTAG_ERR_BAD_CONNECTION : Return "PLCTAG_ERR_BAD_CONNECTION"
+            Case LibPlcTagStatus.PLCTAG_ERR_BAD_DATA : Return "PLCTAG_ERR_BAD_DATA"
+            Case LibPlcTagStatus.PLCTAG_ERR_BAD_DEVICE : Return "PLCTAG_ERR_BAD_DEVICE"
+            Case LibPlcTagStatus.PLCTAG_ERR_BAD_GATEWAY : Return "PLCTAG_ERR_BAD_GATEWAY"
+            Case LibPlcTagStatus.PLCTAG_ERR_BAD_PARAM : Return "PLCTAG_ERR_BAD_PARAM"
+            Case LibPlcTagStatus.PLCTAG_ERR_BAD_REPLY : Return "PLCTAG_ERR_BAD_REPLY"
+            Case LibPlcTagStatus.PLCTAG_ERR_BAD_STATUS : Return "PLCTAG_ERR_BAD_STATUS"
+            Case LibPlcTagStatus.PLCTAG_ERR_CLOSE : Return "PLCTAG_ERR_CLOSE"
+            Case LibPlcTagStatus.PLCTAG_ERR_CREATE : Return "PLCTAG_ERR_CREATE"
+            Case LibPlcTagStatus.PLCTAG_ERR_DUPLICATE : Return "PLCTAG_ERR_DUPLICATE"
+            Case LibPlcTagStatus.PLCTAG_ERR_ENCODE : Return "PLCTAG_ERR_ENCODE"
+            Case LibPlcTagStatus.PLCTAG_ERR_MUTEX_DESTROY : Return "PLCTAG_ERR_MUTEX_DESTROY"
+            Case LibPlcTagStatus.PLCTAG_ERR_MUTEX_INIT : Return "PLCTAG_ERR_MUTEX_INIT"
+            Case LibPlcTagStatus.PLCTAG_ERR_MUTEX_LOCK : Return "PLCTAG_ERR_MUTEX_LOCK"
+            Case LibPlcTagStatus.PLCTAG_ERR_MUTEX_UNLOCK : Return "PLCTAG_ERR_MUTEX_UNLOCK"
+            Case LibPlcTagStatus.PLCTAG_ERR_NOT_ALLOWED : Return "PLCTAG_ERR_NOT_ALLOWED"
+            Case LibPlcTagStatus.PLCTAG_ERR_NOT_FOUND : Return "PLCTAG_ERR_NOT_FOUND"
+            Case LibPlcTagStatus.PLCTAG_ERR_NOT_IMPLEMENTED : Return "PLCTAG_ERR_NOT_IMPLEMENTED"
+            Case LibPlcTagStatus.PLCTAG_ERR_NO_DATA : Return "PLCTAG_ERR_NO_DATA"
+            Case LibPlcTagStatus.PLCTAG_ERR_NO_MATCH : Return "PLCTAG_ERR_NO_MATCH"
+            Case LibPlcTagStatus.PLCTAG_ERR_NO_MEM : Return "PLCTAG_ERR_NO_MEM"
+            Case LibPlcTagStatus.PLCTAG_ERR_NO_RESOURCES : Return "PLCTAG_ERR_NO_RESOURCES"
+            Case LibPlcTagStatus.PLCTAG_ERR_NULL_PTR : Return "PLCTAG_ERR_NULL_PTR"
+            Case LibPlcTagStatus.PLCTAG_ERR_OPEN : Return "PLCTAG_ERR_OPEN"
+            Case LibPlcTagStatus.PLCTAG_ERR_OUT_OF_BOUNDS : Return "PLCTAG_ERR_OUT_OF_BOUNDS"
+            Case LibPlcTagStatus.PLCTAG_ERR_READ : Return "PLCTAG_ERR_READ"
+            Case LibPlcTagStatus.PLCTAG_ERR_REMOTE_ERR : Return "PLCTAG_ERR_REMOTE_ERR"
+            Case LibPlcTagStatus.PLCTAG_ERR_THREAD_CREATE : Return "PLCTAG_ERR_THREAD_CREATE"
+            Case LibPlcTagStatus.PLCTAG_ERR_THREAD_JOIN : Return "PLCTAG_ERR_THREAD_JOIN"
+            Case LibPlcTagStatus.PLCTAG_ERR_TIMEOUT : Return "PLCTAG_ERR_TIMEOUT"
+            Case LibPlcTagStatus.PLCTAG_ERR_TOO_LARGE : Return "PLCTAG_ERR_TOO_LARGE"
+            Case LibPlcTagStatus.PLCTAG_ERR_TOO_SMALL : Return "PLCTAG_ERR_TOO_SMALL"
+            Case LibPlcTagStatus.PLCTAG_ERR_UNSUPPORTED : Return "PLCTAG_ERR_UNSUPPORTED"
+            Case LibPlcTagStatus.PLCTAG_ERR_WINSOCK : Return "PLCTAG_ERR_WINSOCK"
+            Case LibPlcTagStatus.PLCTAG_ERR_WRITE : Return "PLCTAG_ERR_WRITE"
             ' Codes not listed here return the numeric value in the text instead of throwing.
             Case Else : Return $"Unknown error: {errorCode}"
         End Select
