@@ -237,7 +237,7 @@ Public Class PlcModelDetector
                 ' treated as success below.
                 Dim result As Integer = identityTag.ReadTag(5000)
 
-                If result = 0 Then ' libplctag.PLCTAG_STATUS_OK
+                If result = LibPlcTagStatus.PLCTAG_STATUS_OK Then
                     ' Parse the CIP identity response
                     Dim modelInfo As PlcModelInfo = ParseIdentityResponse(identityTag)
                     ' Handlers run inside the Try. An exception thrown by a ModelDetected handler

@@ -348,19 +348,19 @@ Public Class PlcWriteEngine
     Private Function GetErrorMessage(errorCode As Integer) As String
         ' Only these five codes are named; any other code comes back as "Error code: n".
         Select Case errorCode
-            Case -1 ' PLCTAG_ERR_ABORT  
+            Case LibPlcTagStatus.PLCTAG_ERR_ABORT
                 Return "PLCTAG_ERR_ABORT"
 
-            Case -2 'PLCTAG_ERR_BAD_CONFIG
+            Case LibPlcTagStatus.PLCTAG_ERR_BAD_CONFIG
                 Return "PLCTAG_ERR_BAD_CONFIG"
 
-            Case -3 'PLCTAG_ERR_BAD_CONNECTION
+            Case LibPlcTagStatus.PLCTAG_ERR_BAD_CONNECTION
                 Return "PLCTAG_ERR_BAD_CONNECTION"
 
-            Case -4 '   PLCTAG_ERR_BAD_DATA
+            Case LibPlcTagStatus.PLCTAG_ERR_BAD_DATA
                 Return "PLCTAG_ERR_BAD_DATA"
 
-            Case -37 '  PLCTAG_ERR_WRITE
+            Case LibPlcTagStatus.PLCTAG_ERR_WRITE
                 Return "PLCTAG_ERR_WRITE"
 
         End Select
