@@ -949,8 +949,7 @@ Public Class NativeTag
         Next
 
         RaiseEvent Debug($"Micro800 STRING result: '{result.ToString()}'")
-        Dim finalResult As String = result.ToString()
-        Return finalResult
+        Return result.ToString()
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
