@@ -156,7 +156,7 @@ Partial Public Class PollingGroupManager
     ''' </summary>
     Private Async Function ProcessSingleBadTag(tagName As String, originalPollingRate As Integer, reason As String) As Task
 
-        ' *** FIX #3: ENSURE TAGREQUEST OBJECTS ARE PROPERLY STORED FOR RECOVERY ***
+        ' Ensure the TagRequest objects are properly stored for recovery.
         If Not _deletedTags.ContainsKey(tagName) Then
 
             Try
@@ -204,7 +204,7 @@ Partial Public Class PollingGroupManager
 
                 End If
 
-                ' *** FIX #1: ACTUALLY REMOVE TAG FROM ALL POLLING GROUPS - NO NULL CONVERSIONS! ***
+                ' Remove the tag from all polling groups - no NULL conversions.
                 Dim removalTasks As New List(Of Task(Of Boolean))
 
                 ' Removals from all groups are started together and awaited as one.
@@ -229,7 +229,7 @@ Partial Public Class PollingGroupManager
                     RaiseEvent [Error]($"Error during tag removal operations: {ex.Message}", ex)
                 End Try
 
-                ' *** FIX #2: DO NOT CLEAR TAG DATA - KEEP BAD TAGS OUT OF ISSUE LOG ***
+                ' Do not clear the tag data - keep bad tags out of the issue log.
 
                 ' Add to bad tag manager
                 _badTagManager.AddBadTag(tagName, reason)
