@@ -413,8 +413,8 @@ Partial Public Class ClassKafkaChannel_45
                     producerConfig.EnableIdempotence = True
                     producerConfig.Acks = Confluent.Kafka.Acks.All
 
-                    If (m_MaxInFlight > 5) Then
-                        producerConfig.MaxInFlight = 5
+                    If (m_MaxInFlight > IdempotentMaxInFlight) Then
+                        producerConfig.MaxInFlight = IdempotentMaxInFlight
                     End If
                 Else
                     producerConfig.EnableIdempotence = False
@@ -660,7 +660,7 @@ Partial Public Class ClassKafkaChannel_45
 
                     'Verify broker connectivity and credentials with a metadata request.
                     'Failure here leaves the channel not-connected and retried.
-                    Dim metadataTimeoutMs As Integer = Math.Min(5000, m_SocketConnectionSetupTimeoutMs)
+                    Dim metadataTimeoutMs As Integer = Math.Min(CONNECT_VERIFY_TIMEOUT_MS, m_SocketConnectionSetupTimeoutMs)
 
                     If (metadataTimeoutMs < 500) Then
                         metadataTimeoutMs = 500
@@ -739,7 +739,7 @@ Partial Public Class ClassKafkaChannel_45
                     ' same detail at t=40 is dropped, and a new detail at t=40 is logged.
                     Dim LogConnectFailure As Boolean = (m_SystemErrorKafkaComm03 = False)
 
-                    If (LogConnectFailure = False AndAlso m_SystemError003IsDisconnect = False AndAlso ConnectFailureDetail <> m_LastConnectFailureLogged AndAlso Date.UtcNow > m_LastConnectFailureLogTime.AddSeconds(30)) Then
+                    If (LogConnectFailure = False AndAlso m_SystemError003IsDisconnect = False AndAlso ConnectFailureDetail <> m_LastConnectFailureLogged AndAlso Date.UtcNow > m_LastConnectFailureLogTime.AddSeconds(CONNECT_FAILURE_RELOG_SECONDS)) Then
                         LogConnectFailure = True
                     End If
 

@@ -435,7 +435,7 @@ Partial Public Class ClassKafkaChannel_45
                                             ' from its remainder. The counter resets even when
                                             ' parking throws, so a failed park waits another 10
                                             ' passes.
-                                            If m_DrainStallCount >= 10 Then
+                                            If m_DrainStallCount >= DrainStallPassLimit Then
                                                 ' Park the leading refused value so the rest of the file can drain.
                                                 Try
                                                     Dim LeadPair As Object() = CType(BinaryRecords(0), Object())

@@ -156,9 +156,9 @@ Partial Public Class ClassKafkaChannel_45
                                 Dim localWaitedMs As TimeSpan = DateTime.UtcNow.Subtract(localOrphaned.AbandonedUtc)
                                 ' 60000 ms is one minute. Reported is set on the first log, so
                                 ' each stuck handle is logged once.
-                                If localWaitedMs.TotalMilliseconds > 60000.0 Then
+                                If localWaitedMs.TotalMilliseconds > OrphanReportAfterMs Then
                                     localOrphaned.Reported = True
-                                    LogError("Kafka: " & m_Name & ": a consumer connection has waited " & TOPIC_CREATION_RETRY_SECONDS.ToString & " seconds to close because its poll has not returned.")
+                                    LogError("Kafka: " & m_Name & ": a consumer connection has waited " & (OrphanReportAfterMs \ 1000).ToString & " seconds to close because its poll has not returned.")
                                 End If
                             End If
                         Next
@@ -294,7 +294,7 @@ Partial Public Class ClassKafkaChannel_45
                                                                                                               End Sub
             ' The deadline is fixed once before the loop. Queue-full retries stop after 10 s in
             ' total, each retry sleeping QueueFullPollSliceMs.
-            Dim localQueueFullByteDeadline As DateTime = DateTime.UtcNow.AddMilliseconds(10000)
+            Dim localQueueFullByteDeadline As DateTime = DateTime.UtcNow.AddMilliseconds(QueueFullWaitMs)
             While True
                 Try
                     m_producerBytes.Produce(topic, New Confluent.Kafka.Message(Of String, Byte()) With {.Value = localValueBytes, .Headers = localHeaders}, localByteDeliveryHandler)
@@ -327,7 +327,7 @@ Partial Public Class ClassKafkaChannel_45
                                                                                                         NoteDeliveryReport(localStringSendId, topic, message, report.Error, report.Status)
                                                                                                     End Sub
         ' Same 10 s queue-full retry window as the byte path.
-        Dim localQueueFullDeadline As DateTime = DateTime.UtcNow.AddMilliseconds(10000)
+        Dim localQueueFullDeadline As DateTime = DateTime.UtcNow.AddMilliseconds(QueueFullWaitMs)
         While True
             Try
                 m_producer.Produce(topic, New Confluent.Kafka.Message(Of String, String) With {.Value = message, .Headers = localHeaders}, localDeliveryHandler)
@@ -659,7 +659,7 @@ Partial Public Class ClassKafkaChannel_45
             If localConsumer IsNot Nothing Then
                 ' Only partition 0 is queried, with a 5 s timeout. The offsets are discarded, and
                 ' success alone marks the topic readable.
-                localConsumer.QueryWatermarkOffsets(New Confluent.Kafka.TopicPartition(topic, New Confluent.Kafka.Partition(0)), TimeSpan.FromMilliseconds(5000))
+                localConsumer.QueryWatermarkOffsets(New Confluent.Kafka.TopicPartition(topic, New Confluent.Kafka.Partition(0)), TimeSpan.FromMilliseconds(VerifyProbeTimeoutMs))
                 localReadable = True
             End If
         Catch ex As Exception

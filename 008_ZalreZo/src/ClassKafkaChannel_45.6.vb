@@ -141,7 +141,7 @@ Partial Public Class ClassKafkaChannel_45
             ' The read-back depth of 5000 records is split across partitions: 3 partitions give
             ' 1666 records each, and more than 5000 partitions give 0 by integer division, which
             ' is raised to 1.
-            Dim perPartitionDepth As Long = 5000 \ partitionIds.Count
+            Dim perPartitionDepth As Long = VerifyScanMaxRecords \ partitionIds.Count
             If perPartitionDepth < 1 Then
                 perPartitionDepth = 1
             End If
@@ -151,7 +151,7 @@ Partial Public Class ClassKafkaChannel_45
             Dim foundIds As HashSet(Of String)
             For Each partitionId As Integer In partitionIds
                 Dim topicPartition As New TopicPartition(topic, New Partition(partitionId))
-                Dim watermarks As WatermarkOffsets = verifyConsumer.QueryWatermarkOffsets(topicPartition, TimeSpan.FromMilliseconds(5000))
+                Dim watermarks As WatermarkOffsets = verifyConsumer.QueryWatermarkOffsets(topicPartition, TimeSpan.FromMilliseconds(VerifyProbeTimeoutMs))
                 Dim highOffset As Long = watermarks.High.Value
                 ' The read never starts below the low watermark, because records under it are no
                 ' longer kept; with high 1200, depth 1666 and low 0 the read starts at 0.
@@ -302,7 +302,7 @@ Partial Public Class ClassKafkaChannel_45
             If m_InDoubtHoldSinceUtc = DateTime.MinValue Then
                 m_InDoubtHoldSinceUtc = DateTime.UtcNow
             End If
-            If DateTime.UtcNow.Subtract(m_InDoubtHoldSinceUtc).TotalMilliseconds < 300000 Then
+            If DateTime.UtcNow.Subtract(m_InDoubtHoldSinceUtc).TotalMilliseconds < VerifyHoldMaxMs Then
                 holdDrain = True
                 Return foundIds
             End If
@@ -318,7 +318,7 @@ Partial Public Class ClassKafkaChannel_45
             ' The 60000 ms budget is shared by every topic and every call, since spent time is
             ' kept in a field this method does not reset; after 45000 ms spent, the next scan gets
             ' 15000 ms as its deadline.
-            Dim remainingMs As Long = 60000L - m_InDoubtScanSpentMs
+            Dim remainingMs As Long = VerifyRecoveryBudgetMs - m_InDoubtScanSpentMs
             If remainingMs > 0 Then
                 scanned = True
                 Dim scanStart As DateTime = DateTime.UtcNow
@@ -366,7 +366,7 @@ Partial Public Class ClassKafkaChannel_45
             Dim sinceAnsweredMs As Double = DateTime.UtcNow.Subtract(m_BrokerAnsweredUtc).TotalMilliseconds
             ' An answer, good or bad, is reused for 5 seconds. A negative age, from the clock
             ' being set back, forces a new probe instead of keeping a stale answer.
-            If sinceAnsweredMs >= 0 AndAlso sinceAnsweredMs < 5000 Then
+            If sinceAnsweredMs >= 0 AndAlso sinceAnsweredMs < BrokerLivenessRetryMs Then
                 Return m_BrokerAnswered
             End If
             Dim answered As Boolean = False
@@ -374,9 +374,9 @@ Partial Public Class ClassKafkaChannel_45
                 ' With no topic, cluster metadata is requested; any reply within 1500 ms counts as
                 ' the broker answering.
                 If topic = "" Then
-                    m_adminClient.GetMetadata(TimeSpan.FromMilliseconds(1500))
+                    m_adminClient.GetMetadata(TimeSpan.FromMilliseconds(BrokerLivenessTimeoutMs))
                 Else
-                    m_adminClient.GetMetadata(topic, TimeSpan.FromMilliseconds(1500))
+                    m_adminClient.GetMetadata(topic, TimeSpan.FromMilliseconds(BrokerLivenessTimeoutMs))
                 End If
                 answered = True
             Catch metadataEx As Exception
@@ -405,7 +405,7 @@ Partial Public Class ClassKafkaChannel_45
                 totalRecords += topicEntry.Value
                 ' At most 10 topics are named; with 13 unresolved topics the list ends ", and 3
                 ' more topic(s)".
-                If listedTopics < 10 Then
+                If listedTopics < PossibleDuplicateTopicsListed Then
                     If listedTopics > 0 Then
                         topicList.Append(", ")
                     End If
@@ -418,7 +418,7 @@ Partial Public Class ClassKafkaChannel_45
             End If
             cause = ""
             If budgetGone Then
-                cause = cause & " The recovery had spent its whole " & (60000).ToString() & " ms scanning budget before reaching them, which is bounded by design and errs toward a duplicate rather than a loss."
+                cause = cause & " The recovery had spent its whole " & VerifyRecoveryBudgetMs.ToString() & " ms scanning budget before reaching them, which is bounded by design and errs toward a duplicate rather than a loss."
             End If
             If unreadableTopic <> "" Then
                 cause = cause & " Topic " & unreadableTopic & " could not be read back, so the driver's consume rights on it are worth checking: until it can be read, every recovery republishes unchecked."
@@ -431,7 +431,7 @@ Partial Public Class ClassKafkaChannel_45
                 Dim sinceLoggedMs As Double = DateTime.UtcNow.Subtract(m_PossibleDuplicateLoggedUtc).TotalMilliseconds
                 ' Suppression compares the cause text, so two reports that both have an empty
                 ' cause match each other.
-                If cause = m_PossibleDuplicateLoggedCause AndAlso sinceLoggedMs >= 0 AndAlso sinceLoggedMs < 300000 Then
+                If cause = m_PossibleDuplicateLoggedCause AndAlso sinceLoggedMs >= 0 AndAlso sinceLoggedMs < PossibleDuplicateLogIntervalMs Then
                     m_PossibleDuplicateSuppressed += 1
                     Return
                 End If

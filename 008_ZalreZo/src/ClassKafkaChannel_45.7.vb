@@ -545,8 +545,8 @@ Partial Public Class ClassKafkaChannel_45
         ' Ten bytes: the two marker bytes 0xC3 0x01 of the Avro single-object encoding, then the
         ' eight fingerprint bytes at index 2 to 9.
         Dim localPrefix(9) As Byte
-        localPrefix(0) = &HC3
-        localPrefix(1) = &H1
+        localPrefix(0) = AVRO_SINGLE_OBJECT_MARKER_0
+        localPrefix(1) = AVRO_SINGLE_OBJECT_MARKER_1
         Array.Copy(localFingerprint, 0, localPrefix, 2, 8)
 
         Return localPrefix

@@ -497,7 +497,7 @@ Partial Public Class ClassKafkaChannel_45
 		If messageBytes Is Nothing Then Return Nothing
 
 		'Confluent wire format identifies the schema by a 32-bit registry ID
-		If messageBytes.Length >= 5 AndAlso messageBytes(0) = &H0 Then
+		If messageBytes.Length >= AVRO_WIRE_HEADER_LENGTH AndAlso messageBytes(0) = AVRO_WIRE_MAGIC_BYTE Then
 			' The ID is big-endian. Bytes 00 00 00 01 2C give ID 300. A first ID byte of 0x80 or
 			' above shifts into the sign bit and gives a negative ID, which ResolveConsumerSchema
 			' rejects.
@@ -511,7 +511,7 @@ Partial Public Class ClassKafkaChannel_45
 		End If
 
 		'Single-object encoding, identified by its 2-byte magic and 8-byte fingerprint
-		If messageBytes.Length >= 10 AndAlso messageBytes(0) = &HC3 AndAlso messageBytes(1) = &H1 Then
+		If messageBytes.Length >= AVRO_SINGLE_OBJECT_HEADER_LENGTH AndAlso messageBytes(0) = AVRO_SINGLE_OBJECT_MARKER_0 AndAlso messageBytes(1) = AVRO_SINGLE_OBJECT_MARKER_1 Then
 			Dim avroJson As String = DecodeAvroSingleObject(messageBytes)
 
 			If avroJson IsNot Nothing Then Return avroJson
@@ -532,7 +532,7 @@ Partial Public Class ClassKafkaChannel_45
 			Dim writerSchema As Schema = ResolveConsumerSchema(schemaId)
 			If writerSchema Is Nothing Then Return Nothing
 
-			Return ReadAvroDatum(messageBytes, 5, writerSchema)
+			Return ReadAvroDatum(messageBytes, AVRO_WIRE_HEADER_LENGTH, writerSchema)
 		Catch localEx As Exception
 
 			' Catches both resolution and datum-read failures, and logs them under the declared
@@ -554,7 +554,7 @@ Partial Public Class ClassKafkaChannel_45
 		If writerSchema Is Nothing Then Return Nothing
 
 		Try
-			Return ReadAvroDatum(messageBytes, 10, writerSchema)
+			Return ReadAvroDatum(messageBytes, AVRO_SINGLE_OBJECT_HEADER_LENGTH, writerSchema)
 		Catch localEx As Exception
 
 			LogSchemaDecodeFailure($"A consumed message carrying schema fingerprint {FingerprintHex(messageBytes, 2)} could not be decoded: {localEx.Message}")

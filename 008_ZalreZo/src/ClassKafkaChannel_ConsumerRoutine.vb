@@ -401,7 +401,7 @@ Partial Public Class ClassKafkaChannel_45
         ' CompareExchange with 0 for both arguments is an atomic read that never changes
         ' m_InTimerRoutine. The loop polls every 10 ms for at most 10000 ms, so Shutdown can block
         ' for about ten seconds.
-        While Threading.Interlocked.CompareExchange(m_InTimerRoutine, 0, 0) <> 0 AndAlso waitCount < 10000
+        While Threading.Interlocked.CompareExchange(m_InTimerRoutine, 0, 0) <> 0 AndAlso waitCount < ShutdownWaitMs
             System.Threading.Thread.Sleep(10)
             waitCount += 10
         End While
