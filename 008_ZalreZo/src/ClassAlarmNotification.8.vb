@@ -204,7 +204,7 @@ Partial Public Class ClassAlarmNotification
     Private Sub LogEmailError(Message As String, localStackFrame As Diagnostics.StackFrame)
         SyncLock m_EmailErrorLogLock
             Dim lOASTime As Date = Date.UtcNow
-            If (Not m_SystemError16) Or (lOASTime < m_LastEmailErrorLogTime) Or (lOASTime >= m_LastEmailErrorLogTime.AddSeconds(60)) Then
+            If (Not m_SystemError16) Or (lOASTime < m_LastEmailErrorLogTime) Or (lOASTime >= m_LastEmailErrorLogTime.AddSeconds(EmailErrorLogIntervalSeconds)) Then
                 If m_EmailErrorsSuppressed > 0 Then
                     Message = Message & vbCrLf & m_EmailErrorsSuppressed.ToString & " more E-Mail errors since the last entry were not logged"
                 End If

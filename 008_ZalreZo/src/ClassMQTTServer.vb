@@ -1664,7 +1664,7 @@ Public Class ClassMQTTServer
         If OASMQTTBrokerAutoSizePendingMessages Then
             ' Example: a peak of 3000 a second leaves room for 6000. The room never exceeds
             ' 50000.
-            Dim Room As Integer = CInt(Math.Min(50000.0, 2.0 * m_PeakMessagesPerSecond))
+            Dim Room As Integer = CInt(Math.Min(PendingLimitAutoCap, 2.0 * m_PeakMessagesPerSecond))
             ' the room of a delivery is held for 30 seconds
             If Stopwatch.GetTimestamp() - m_DeliveryRoomTicks < 30 * Stopwatch.Frequency Then
                 Room = Math.Max(Room, m_DeliveryRoom)

@@ -762,8 +762,8 @@ Friend NotInheritable Class ClassNorbeTecGatewayForwarder
         Dim name As String = EventNameFor(state)
         ' An over-long name is rejected locally. Returning True lets the pass continue with
         ' the other alarms.
-        If name.Length > 2000 Then
-            Reject(state, "the event name " & name & " is longer than the " & (2000).ToString() & " characters the gateway accepts")
+        If name.Length > NorbeTecGatewayClient.MaxEventNameLength Then
+            Reject(state, "the event name " & name & " is longer than the " & NorbeTecGatewayClient.MaxEventNameLength.ToString() & " characters the gateway accepts")
             Return True
         End If
 

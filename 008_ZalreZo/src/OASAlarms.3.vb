@@ -228,7 +228,7 @@ Partial Friend Class OASAlarms
                                                 ' colAlarmGUIDsRefresh so the next AllData broadcast
                                                 ' goes to it.
                                                 If oEachRowTS.QueuedAlarmCount > MaxQueuedAlarmsPerClient Then
-                                                    If oEachRowTS.LastPolledUtc < DateTime.UtcNow.AddMinutes(-5) Then
+                                                    If oEachRowTS.LastPolledUtc < DateTime.UtcNow.AddMinutes(-AlarmClientIdleMinutes) Then
                                                         RemoveList.Add(EnumThread)
                                                     Else
                                                         oEachRowTS.ClearQueue()

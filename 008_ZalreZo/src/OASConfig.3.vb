@@ -90,7 +90,7 @@ Partial Friend Class OASConfig
         SyncLock s_recentlyAddedLock
             Dim addedAt As DateTime
             If s_recentlyAddedTags.TryGetValue(targetType & "|" & targetName, addedAt) Then
-                If (DateTime.UtcNow - addedAt).TotalSeconds <= 30 Then Return True
+                If (DateTime.UtcNow - addedAt).TotalSeconds <= RECENT_ADD_WINDOW_SECONDS Then Return True
                 ' A stale entry is removed when read, keeping the map small between sweeps.
                 s_recentlyAddedTags.Remove(targetType & "|" & targetName)
             End If
@@ -282,7 +282,7 @@ Partial Friend Class OASConfig
 
     Private Shared Function SampleNames(ByVal names As String()) As String
         If names Is Nothing OrElse names.Length = 0 Then Return ""
-        Dim maxShow As Integer = Math.Min(names.Length, 3)
+        Dim maxShow As Integer = Math.Min(names.Length, AUDIT_NAME_SAMPLE_MAX)
         Dim sample As String = String.Join(", ", names, 0, maxShow)
         If names.Length > maxShow Then
             ' For example, five names give "a, b, c, …+2".

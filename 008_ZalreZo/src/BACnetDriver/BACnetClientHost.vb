@@ -286,7 +286,7 @@ Public NotInheritable Class BACnetClientHost
         ' answered after the reader had given up must keep counting against the invoke id
         ' even when the endpoint is closed in between.
         If Not s_InvokeIds.TryGetValue(key, Me.m_InvokeIds) Then
-            Me.m_InvokeIds = New BACnetInvokeIdPool(10000, Nothing, Nothing)
+            Me.m_InvokeIds = New BACnetInvokeIdPool(BACnetInvokeIdPool.DefaultQuarantineMs, Nothing, Nothing)
             s_InvokeIds(key) = Me.m_InvokeIds
         End If
 

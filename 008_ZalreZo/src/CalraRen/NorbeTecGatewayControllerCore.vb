@@ -16,7 +16,7 @@ Friend Class NorbeTecGatewayControllerCore
             Return New OkObjectResult(New With {.status = "error", .message = "Gateway Host is required"})
         End If
 
-        Dim port As Integer = If(Request.Port > 0, Request.Port, 8445)
+        Dim port As Integer = If(Request.Port > 0, Request.Port, NorbeTecGatewayOptions.DefaultPort)
         Dim result() As String = ClassNorbeTecGatewayForwarder.TestConnection(Session.Username,
                                                                            Session.CryptPassword,
                                                                            Request.Host,

@@ -262,15 +262,15 @@ Public NotInheritable Class ObixBrowseCore
     ''' </summary>
     Private Shared Function TryDepth(text As String, ByRef depth As Integer) As String
         If String.IsNullOrWhiteSpace(text) Then
-            depth = 4
+            depth = ObixBrowser.DefaultDepth
             Return Nothing
         End If
         Dim parsed As Long
         If Not Long.TryParse(text.Trim(), NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, parsed) Then
             Return "depth " & text & " is not a whole number"
         End If
-        If parsed < 1 OrElse parsed > 16 Then
-            Return "depth must be 1 to " & (16).ToString(CultureInfo.InvariantCulture)
+        If parsed < 1 OrElse parsed > ObixBrowser.MaxDepth Then
+            Return "depth must be 1 to " & ObixBrowser.MaxDepth.ToString(CultureInfo.InvariantCulture)
         End If
         depth = CInt(parsed)
         Return Nothing

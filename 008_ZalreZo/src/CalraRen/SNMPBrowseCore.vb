@@ -32,7 +32,7 @@ Public Class SNMPBrowseCore
 
         Dim result As New SNMPBrowseResult
         Dim flat() As String = CType(ret(1), String())
-        For i As Integer = 0 To flat.Length - 7 Step 7
+        For i As Integer = 0 To flat.Length - OASSNMP.RowFields Step OASSNMP.RowFields
             Dim item As New SNMPBrowseItem
             item.Oid = flat(i)
             item.ObjectOid = flat(i + 1)
@@ -44,7 +44,7 @@ Public Class SNMPBrowseCore
             result.Items.Add(item)
         Next i
         Dim flatObj() As String = CType(ret(2), String())
-        For i As Integer = 0 To flatObj.Length - 6 Step 6
+        For i As Integer = 0 To flatObj.Length - OASSNMP.ObjectFields Step OASSNMP.ObjectFields
             Dim obj As New SNMPBrowseObject
             obj.Oid = flatObj(i)
             obj.Kind = flatObj(i + 1)
@@ -102,7 +102,7 @@ Public Class SNMPBrowseCore
                                                .Note = CStr(ret(5)),
                                                .LoadedAt = CStr(ret(6))}
         Dim flat() As String = CType(ret(2), String())
-        For i As Integer = 0 To flat.Length - 5 Step 5
+        For i As Integer = 0 To flat.Length - SNMPMibImport.ReportFields Step SNMPMibImport.ReportFields
             result.Files.Add(New SNMPMibFile With {.File = flat(i),
                                                    .Modules = flat(i + 1),
                                                    .Added = CInt(flat(i + 2)),
@@ -128,7 +128,7 @@ Public Class SNMPBrowseCore
         If ret Is Nothing Then Return failure
         Dim result As New SNMPDiscoverResult
         Dim flat() As String = CType(ret(1), String())
-        For i As Integer = 0 To flat.Length - 11 Step 11
+        For i As Integer = 0 To flat.Length - SNMPDiscovery.DeviceFields Step SNMPDiscovery.DeviceFields
             result.Devices.Add(New SNMPDiscoveredDevice With {.Ip = flat(i), .Version = flat(i + 1),
                                                               .Credential = flat(i + 2), .SysName = flat(i + 3),
                                                               .SysDescr = flat(i + 4), .SysObjectId = flat(i + 5),
@@ -149,7 +149,7 @@ Public Class SNMPBrowseCore
         If ret Is Nothing Then Return failure
         Dim result As New SNMPTagPlanResult
         Dim flat() As String = CType(ret(1), String())
-        For i As Integer = 0 To flat.Length - 10 Step 10
+        For i As Integer = 0 To flat.Length - SNMPDiscovery.PlannedTagFields Step SNMPDiscovery.PlannedTagFields
             result.Tags.Add(New SNMPPlannedTag With {.Path = flat(i), .Oid = flat(i + 1),
                                                      .SnmpType = flat(i + 2), .DataType = flat(i + 3),
                                                      .WriteType = flat(i + 4), .Description = flat(i + 5),

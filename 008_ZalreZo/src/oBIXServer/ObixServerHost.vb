@@ -375,7 +375,7 @@ Namespace oBIXServer
 
             Try
                 ' The push sessions close first, so the host's wait covers them.
-                ObixServerWsSessions.Live.CloseAll(1001, "The oBIX server is stopping.", ObixServerWsSession.CloseWait)
+                ObixServerWsSessions.Live.CloseAll(ObixServerWsSession.CloseGoingAway, "The oBIX server is stopping.", ObixServerWsSession.CloseWait)
 
                 ' Each host gets up to 10 seconds to stop and 5 to dispose.
                 StopHosts(stopping)
