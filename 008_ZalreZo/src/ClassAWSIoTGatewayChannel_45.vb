@@ -324,8 +324,8 @@ Public Class ClassAWSIoTGatewayChannel_45
                 If m_SystemErrorAWSIoTGatewayConfig08 = False Then
                     m_SystemErrorAWSIoTGatewayConfig08 = True
 
-                    Dim dertificateInstpector As String = CertInspector.DecodeException(ex)
-                    OASLogs.LogSystemErrorWithStack(0, True, "DriverInterface", m_Name, "Configuration - 008", 8, "AWSIoTGatewayChannel: CreateCertificate: Error Step: " & loadProgress.ToString & " Exception: " & ex.Message & If(dertificateInstpector <> "", "  —  " & dertificateInstpector, ""))
+                    Dim certificateDetail As String = CertInspector.DecodeException(ex)
+                    OASLogs.LogSystemErrorWithStack(0, True, "DriverInterface", m_Name, "Configuration - 008", 8, "AWSIoTGatewayChannel: CreateCertificate: Error Step: " & loadProgress.ToString & " Exception: " & ex.Message & If(certificateDetail <> "", "  —  " & certificateDetail, ""))
 
                 End If
                 m_CertificateReady = False
@@ -403,8 +403,8 @@ Public Class ClassAWSIoTGatewayChannel_45
                 If m_SystemErrorAWSIoTGatewayConfig08 = False Then
                     m_SystemErrorAWSIoTGatewayConfig08 = True
 
-                    Dim dertificateInstpector As String = CertInspector.DecodeException(ex)
-                    OASLogs.LogSystemErrorWithStack(0, True, "DriverInterface", m_Name, "Configuration - 008", 8, "AWSIoTGatewayChannel: LoadCertificate: Error Step: " & loadProgress.ToString & " Exception: " & ex.Message & If(dertificateInstpector <> "", "  —  " & dertificateInstpector, ""))
+                    Dim certificateDetail As String = CertInspector.DecodeException(ex)
+                    OASLogs.LogSystemErrorWithStack(0, True, "DriverInterface", m_Name, "Configuration - 008", 8, "AWSIoTGatewayChannel: LoadCertificate: Error Step: " & loadProgress.ToString & " Exception: " & ex.Message & If(certificateDetail <> "", "  —  " & certificateDetail, ""))
 
                 End If
                 m_CertificateReady = False

@@ -1406,10 +1406,10 @@ Partial Public Class ClassAlarmNotification
                     ' Removing the prefix length, rather than calling Replace, strips only the
                     ' leading occurrence. A host or node name that repeats the prefix text further
                     ' on stays intact.
-                    Dim CurverserName = item.Remove(0, "RemoteSCADAHosting.".Length)
+                    Dim remainder = item.Remove(0, "RemoteSCADAHosting.".Length)
                     ' The marker is searched for in the remainder after the prefix, so a host name
                     ' that itself contains ".RemoteSCADAHost." is split at its first occurrence.
-                    Dim index As Integer = CurverserName.IndexOf(".RemoteSCADAHost.")
+                    Dim index As Integer = remainder.IndexOf(".RemoteSCADAHost.")
                     ' IndexOf returns -1 when the marker is absent and 0 when the host part is
                     ' empty. Both cases skip the entry, so no key is ever built with an empty host
                     ' name from a prefixed entry.
@@ -1417,11 +1417,11 @@ Partial Public Class ClassAlarmNotification
                     ' Everything before the marker becomes the host name. For the entry
                     ' "RemoteSCADAHosting.Plant1.RemoteSCADAHost.NodeA", the remainder is
                     ' "Plant1.RemoteSCADAHost.NodeA" and index is 6, so ScadaHostName is "Plant1".
-                    ScadaHostName = CurverserName.Remove(index)
+                    ScadaHostName = remainder.Remove(index)
                     ' Everything after the marker becomes the node name. In the same example,
                     ' skipping 6 + 17 characters leaves "NodeA". A marker at the very end leaves
                     ' an empty node name, and the entry is still added.
-                    ClassNodetName = CurverserName.Remove(0, index + ".RemoteSCADAHost.".Length)
+                    ClassNodetName = remainder.Remove(0, index + ".RemoteSCADAHost.".Length)
                 Else
                     ' Entries without the prefix, such as "localhost", map to the key
                     ' "localhost.RemoteSCADAHost." with an empty node part. Both branches

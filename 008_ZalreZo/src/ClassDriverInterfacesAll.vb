@@ -1022,17 +1022,17 @@ Public Class ClassDriverInterfacesAll
                                 listOfWriteValues3 = New List(Of Object)
                                 DriverInterfaceValues.Add(DriverInterfaceName, listOfWriteValues3)
                             End If
-                            Dim tobojr(8) As Object
-                            tobojr(0) = MQTTWriteValueArray(I * 9)
-                            tobojr(1) = MQTTWriteValueArray(I * 9 + 1)
-                            tobojr(2) = MQTTWriteValueArray(I * 9 + 2)
-                            tobojr(3) = MQTTWriteValueArray(I * 9 + 3)
-                            tobojr(4) = MQTTWriteValueArray(I * 9 + 4)
-                            tobojr(5) = MQTTWriteValueArray(I * 9 + 5)
-                            tobojr(6) = MQTTWriteValueArray(I * 9 + 6)
-                            tobojr(7) = MQTTWriteValueArray(I * 9 + 7)
-                            tobojr(8) = MQTTWriteValueArray(I * 9 + 8)
-                            listOfWriteValues3.Add(tobojr)
+                            Dim writeRecord(8) As Object
+                            writeRecord(0) = MQTTWriteValueArray(I * 9)
+                            writeRecord(1) = MQTTWriteValueArray(I * 9 + 1)
+                            writeRecord(2) = MQTTWriteValueArray(I * 9 + 2)
+                            writeRecord(3) = MQTTWriteValueArray(I * 9 + 3)
+                            writeRecord(4) = MQTTWriteValueArray(I * 9 + 4)
+                            writeRecord(5) = MQTTWriteValueArray(I * 9 + 5)
+                            writeRecord(6) = MQTTWriteValueArray(I * 9 + 6)
+                            writeRecord(7) = MQTTWriteValueArray(I * 9 + 7)
+                            writeRecord(8) = MQTTWriteValueArray(I * 9 + 8)
+                            listOfWriteValues3.Add(writeRecord)
                         Next
                     Next
                     For Each driverInterfaceValue As KeyValuePair(Of String, Object) In DriverInterfaceValues

@@ -531,8 +531,7 @@ Partial Class ClassFirebaseDatabaseConnection_45
     End Function
 
     Public Overrides Function ColumnsInIndex(ByVal IndexName As String) As List(Of String)
-        Dim CInTable = New List(Of String)
-        Return CInTable
+        Return New List(Of String)
     End Function
     Public Overrides Function ColumnsInTable() As List(Of TableColumn)
         Dim CInTable = New List(Of TableColumn)

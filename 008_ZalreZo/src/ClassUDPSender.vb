@@ -90,20 +90,20 @@ Public Class ClassUDPSender
                             ' overwrite the callback's reset and stop all further sends.
                             m_WaitingForSendComplete = True
 
-                            Dim bration As Boolean = False
+                            Dim needNewSender As Boolean = False
                             ' The client is created on first use and created again when the
                             ' adapter address changes, because a socket's local binding is fixed
                             ' once it is bound.
                             If udpSender Is Nothing Then
-                                bration = True
+                                needNewSender = True
                             Else
                                 If m_LastNetworkAdapterIPAddress <> Me.NetworkAdapterIPAddress Then
-                                    bration = True
+                                    needNewSender = True
                                 End If
                             End If
 
                             'Get the udpSender object, first time in or change on binding to a network adapater
-                            If bration = True Then
+                            If needNewSender = True Then
                                 If Me.NetworkAdapterIPAddress <> "" Then
                                     'Its a bind to a network adapater
                                     Dim tempEndPoint As New IPEndPoint(IPAddress.Parse(Me.NetworkAdapterIPAddress), m_PortNumber)

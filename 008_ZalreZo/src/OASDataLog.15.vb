@@ -113,10 +113,10 @@ Partial Friend Class OASDataLog
 
                         Dim Values As Object() = TempNameValuePair.Value
                         'Make the function call
-                        Dim Fieldsbob As New ClassNameAndObject(TempNameValuePair.Name, localAddDataLoggingFieldsProcess(Values(0), Values(1), Values(2), Values(3), Values(4)), TempNameValuePair.Id)
+                        Dim fields As New ClassNameAndObject(TempNameValuePair.Name, localAddDataLoggingFieldsProcess(Values(0), Values(1), Values(2), Values(3), Values(4)), TempNameValuePair.Id)
 
                         'Done processing, add the Id and response to response dictionary
-                        m_DBConfigResponses.Add(TempNameValuePair.Id, Fieldsbob)
+                        m_DBConfigResponses.Add(TempNameValuePair.Id, fields)
 
                     Case "localAddDataLoggingTagAlias"
 

@@ -123,9 +123,9 @@ Partial Friend Class FENREVELWriteTagValues
                                     ' Index 1 of the read result holds the values and index 2 the
                                     ' error codes. Code 0 marks a good read.
                                     Dim OldObjectsArray() As Object = RawTuple(1)
-                                    Dim ListOfergs() As Integer = RawTuple(2)
+                                    Dim errorCodes() As Integer = RawTuple(2)
 
-                                    If ListOfergs(0) = 0 Then
+                                    If errorCodes(0) = 0 Then
                                         PreviousValue = (OldObjectsArray(0)).ToString
                                     End If
                                 End If
@@ -311,9 +311,9 @@ Partial Friend Class FENREVELWriteTagValues
                                             If IsNothing(OldObjects) = False Then
                                                 Dim RawTuple As Object() = OldObjects
                                                 Dim OldObjectsArray() As Object = RawTuple(1)
-                                                Dim ListOfergs() As Integer = RawTuple(2)
+                                                Dim errorCodes() As Integer = RawTuple(2)
 
-                                                If ListOfergs(0) = 0 Then
+                                                If errorCodes(0) = 0 Then
                                                     PreviousValue = (OldObjectsArray(0)).ToString
                                                 End If
                                             End If

@@ -753,8 +753,8 @@ Namespace CalraRen
                     ja("historystart") = al.starthistorydate
                     ja("historyend") = al.endhistorydate
                     For Each a In al.data
-                        Dim catja As String = JsonConvert.SerializeObject(a)
-                        DirectCast(ja("alarms"), JArray).Add(JObject.Parse(catja))
+                        Dim alarmJson As String = JsonConvert.SerializeObject(a)
+                        DirectCast(ja("alarms"), JArray).Add(JObject.Parse(alarmJson))
                     Next
                     ' An empty alarm list sends nothing.
                     If ja("alarms").Count > 0 Then
