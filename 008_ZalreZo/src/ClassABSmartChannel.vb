@@ -658,7 +658,7 @@ Public Class ClassABSmartChannel
     ''' parameter change.
     ''' </summary>
     Private Sub SetupTagDelegatesInGroup()
-        ' PHASE 1: DIAGNOSTIC - Log that setup is starting
+        ' Diagnostic: Log that setup is starting
         Console.WriteLine("━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━")
         Console.WriteLine($"🔧 SETUP TAG DELEGATES IN GROUP - {DateTime.Now:HH:mm:ss.fff}")
         Console.WriteLine("━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━")
@@ -768,7 +768,7 @@ Public Class ClassABSmartChannel
 
                     OASLogs.LogCustomString("Driver-" & m_Name, $"Adding {tagRequests.Count} tags - driver will handle optimization")
 
-                    ' PHASE 1: DIAGNOSTIC - Summary before AddTags call
+                    ' Diagnostic: Summary before AddTags call
                     Console.WriteLine($"   Total tags: {addedTagCount}")
                     Console.WriteLine($"   Delegates registered: {m_AddressesAndDelegates.Count}")
                     Console.WriteLine("   ━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━")
@@ -828,7 +828,7 @@ Public Class ClassABSmartChannel
                 End If
             End If
 
-            ' PHASE 1: DIAGNOSTIC - Setup complete notification
+            ' Diagnostic: Setup complete notification
             Console.WriteLine("━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━")
             Console.WriteLine("✅ SETUP COMPLETE")
             Console.WriteLine("━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━━")

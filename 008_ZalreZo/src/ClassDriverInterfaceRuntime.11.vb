@@ -26,7 +26,7 @@ Partial Public Class ClassDriverInterfaceRuntime
     ''' Builds a single sample JSON message from the pieces the Message Schemas tab has before anything has been
     ''' published - the schema text, the field mappings and one sample tag value. No client provider or publisher is
     ''' involved; the only engine state used is the ISA-95 schema bundle. Returns Nothing with errorMessage populated
-    ''' when the record cannot be built. (Issue 52)
+    ''' when the record cannot be built.
     ''' </summary>
     Friend Shared Function PreviewSchemaRecord(schemaJson As String, mappingsJson As String, tagValue As ClassClientTagData, tagsToPublish As String(), ByRef errorMessage As String) As String
         ' Cleared first so callers can treat "" as success; every failure path below sets it
@@ -91,12 +91,12 @@ Partial Public Class ClassDriverInterfaceRuntime
     ''' Builds ALL messages for the supplied sample tag values, using the exact same message construction as the
     ''' live publish (FormatSchemaMessages) - including the Kafka topic and message name. No client provider is
     ''' involved, so tag or topic resolution is not performed; the only engine state used is the ISA-95 schema
-    ''' bundle. Returns Nothing with errorMessage populated when a message cannot be built. (Issue 52)
+    ''' bundle. Returns Nothing with errorMessage populated when a message cannot be built.
     ''' Tag collections: the notes parameter collects informative lines for the Designer - when tag collections are
     ''' enabled with no tag lists the record narrows to the published tags, and when no batched schema is detected at
     ''' format level the engine builds one message containing a 'collections' array holding one object per distinct
     ''' tag instance, derived from the sample tag values (that which was sent in by the client, so it does not grow
-    ''' with the number of tags). (Issue 52)
+    ''' with the number of tags).
     ''' </summary>
     Friend Shared Function PreviewSchemaMessages(schemaJson As String, mappingsJson As String, tagValues As List(Of ClassClientTagData), tagsToPublish As String(), options As SchemaMessageOptions, notes As List(Of String), ByRef errorMessage As String) As List(Of SchemaMessage)
         ' Same validation as PreviewSchemaRecord; a blank schema or blank mappings pass
@@ -167,7 +167,7 @@ Partial Public Class ClassDriverInterfaceRuntime
     ''' <summary>
     ''' Sets the publish tag ids a preview build sees (like a live start of the format). When no tag positions are
     ''' known (the Message Schemas tab sends none) they are derived with the same rule resolution the Designer vault
-    ''' publishing path uses, so a tagName field stamps each message with the position its tag occupies. (Issue 52)
+    ''' publishing path uses, so a tagName field stamps each message with the position its tag occupies.
     ''' </summary>
     Private Sub SetPreviewTagsToPublish(tagsToPublish As String(), options As SchemaMessageOptions)
         ' With no tags, m_PublishTagIds and m_PublishTagPositions keep whatever they already
@@ -498,7 +498,7 @@ Partial Public Class ClassDriverInterfaceRuntime
 
     ''' <summary>
     ''' Fetches one set of custom properties for every named tag path. The tags' vQTs are read as a single VL request, so the whole tag collection message build costs one synchronous
-    ''' client transaction, whatever the number of tags (issue 61). Custom properties share their tag's vQT, so each path is truncated to its tag first. A tag path which cannot be read
+    ''' client transaction, whatever the number of tags. Custom properties share their tag's vQT, so each path is truncated to its tag first. A tag path which cannot be read
     ''' is left out of the result - the caller falls back to a single tag read of its own.
     ''' </summary>
     Private Function FetchCustomPropertiesForTags(customPropertyNames As List(Of String), tagPaths As List(Of String)) As Dictionary(Of String, Dictionary(Of String, Object))

@@ -27,7 +27,7 @@ Public Class ClassLogixBrowse
     Private m_Device As CIPLibrary.LogixDevice = Nothing
     Private m_BrowseSucceeded As Boolean = False
 
-    ' Session 80: Increased timeouts for large PLC programs that can take >1500ms
+    ' Increased timeouts for large PLC programs that can take >1500ms
     Private Const CONNECTION_TIMEOUT As Integer = 1500
     Private Const RESPONSE_TIMEOUT As Integer = 3000   ' Increased for large data tables in Studio 5000 programs
     ''' <summary>
@@ -113,7 +113,7 @@ Public Class ClassLogixBrowse
 
                 m_BrowseSucceeded = True
             Else
-                ' Session 79: Pre-check connectivity before creating LogixDevice
+                ' Pre-check connectivity before creating LogixDevice
                 ' This prevents the underlying CIP library from crashing the service
                 ' when PLC is unreachable, instead of failing silently
                 Dim connectivityOK As Boolean = False
@@ -141,7 +141,7 @@ Public Class ClassLogixBrowse
                     Exit Function
                 End If
 
-                ' Session 80: Pre-detect standalone device (1769-L24ER) before LogixDevice creation
+                ' Pre-detect standalone device (1769-L24ER) before LogixDevice creation
                 Dim isStandalone As Boolean = False
                 Try
                     ' Detection errors leave isStandalone False, so the device is built in
@@ -162,7 +162,7 @@ Public Class ClassLogixBrowse
                     OASLogs.LogTransaction(debugMsg.ToString())
                 End If
 
-                ' Session 79: Wrap LogixDevice constructor in Try-Catch
+                ' Wrap LogixDevice constructor in Try-Catch
                 Try
                     ' The same isStandalone value is passed again whenever the device is
                     ' recreated during retries.
@@ -175,7 +175,7 @@ Public Class ClassLogixBrowse
                     Exit Function
                 End Try
 
-                ' Session 78: Retry logic to handle stale connections after PLC reconnection
+                ' Retry logic to handle stale connections after PLC reconnection
                 Dim retryCount As Integer = 0
                 Dim connectionSuccess As Boolean = False
                 Dim lastError As String = ""
@@ -203,7 +203,7 @@ Public Class ClassLogixBrowse
                             OASLogs.LogTransaction($"LogixBrowse: DownloadDatabase failed (try {retryCount}): {connEx.Message}")
                         End If
 
-                        ' Session 78: Brief delay before retry to allow PLC state to stabilize
+                        ' Brief delay before retry to allow PLC state to stabilize
                         Thread.Sleep(50)
 
                         ' Clean up stale device instance and create fresh one for retry
@@ -339,7 +339,7 @@ Public Class ClassLogixBrowse
     End Function
 
     ''' <summary>
-    ''' Session 80: Performs fast CIP discovery to detect product name before LogixDevice creation.
+    ''' Performs fast CIP discovery to detect product name before LogixDevice creation.
     ''' Returns True if the device is a standalone CompactLogix (1769-L24ER) that lacks
     ''' device properties like FirmwareVersion and MaxIOConnections.
     ''' Uses 500ms timeout to quickly detect non-responsive devices (e.g., 5069-series).
@@ -512,7 +512,7 @@ Public Class ClassLogixBrowse
     End Sub
 
     ' Helper to create consistent error results
-    ' Session 78: Added helper for reduced code duplication in error paths
+    ' Added helper for reduced code duplication in error paths
     Private Function CreateErrorResult(errorMsg As String, useProtobuf As Boolean) As Object
         If useProtobuf Then
             Return New BrilaRel.AB_Browse_Result With {.ErrorString = errorMsg, .Success = False}

@@ -30,7 +30,7 @@ Public Class ConfigFileNameTests
             Assert.Equal({"Success"}, OASDataLog.SecureLoadDBConfiguration("cfnadmin", pw, name & ".DataLog", True, False))
             Assert.Equal({"Success"}, OASAlarmLog.SecureLoadAlarmDBConfiguration("cfnadmin", pw, name & ".AlarmLog", True, False))
             Assert.Equal({"CfnLog"}, OASDataLog.DBs.GetDBNames())
-            ' No alarm logging group can be made yet (issue 24): the empty configuration is read back from its file.
+            ' No alarm logging group can be made yet: the empty configuration is read back from its file.
             Assert.NotSame(saved, OASAlarmLog.AlarmDBs)
             Assert.Equal(file & ".AlarmLog", OASAlarmLog.m_LastUsedAlarmDBConfigurationFilePath)
         Finally

@@ -38,7 +38,7 @@ Public Class RuntimeTagChangeTests
         End Try
     End Function
 
-    ' Issue 25: two tags made over REST from a Modbus driver reach it at once (without a Modbus
+    ' Two tags made over REST from a Modbus driver reach it at once (without a Modbus
     ' licence it reports "Modbus Not Licensed"); a tag deleted over REST leaves its driver's list.
     <Fact>
     Public Sub RestTagsReachTheirDriverWhileRuntimeRuns()
@@ -60,7 +60,7 @@ Public Class RuntimeTagChangeTests
         End Try
     End Sub
 
-    ' Issue 22 item 1: the engine's UDP broadcast sets a UDP-sourced tag added while runtime runs,
+    ' The engine's UDP broadcast sets a UDP-sourced tag added while runtime runs,
     ' in the clear and with the secure-UDP passphrase.
     <Fact>
     Public Sub UdpBroadcastSetsATagAddedWhileRuntimeRuns()

@@ -4,7 +4,7 @@ Imports System.Linq
 
 Namespace CalraRen
 ''' <summary>
-''' Phase 1 of pricing automation: exposes a read-only audit of DalveNor
+''' Exposes a read-only audit of DalveNor
 ''' usage and configuration so a downstream pricing/automation client can
 ''' translate it into a structured quote (one LDC per call).
 ''' </summary>

@@ -207,7 +207,7 @@ Public Class SecureCommsControllerCore
     'drivers are surfaced in the UA client audit, so they aren't duplicated here.
     'Each driver exposes GetTransportSecuritySnapshot(); secure vs insecure is
     'classified, and protocols that can NEVER be encrypted are flagged
-    '"unsecurable" with remediation guidance (#17/#20). Worst findings sort first
+    '"unsecurable" with remediation guidance. Worst findings sort first
     'so the actionable items lead.
     '****************************************************************************
     Private Shared Function BuildDriverSecurityAudit() As List(Of DriverSecurityAudit)
@@ -342,7 +342,7 @@ Public Class SecureCommsControllerCore
                         End If
 
                     Case "MODBUS", "ABLOGIX", "ABCLASSIC", "ABSMART", "SIEMENS", "DNP", "CANBUS", "BECKHOFF", "GPIO"
-                        ' Genuinely unsecurable wire protocols - no transport encryption exists (#20).
+                        ' Genuinely unsecurable wire protocols - no transport encryption exists.
                         item.secured = False
                         item.level = "unsecurable"
                         item.detail = UnsecurableReason(rawType)
@@ -383,7 +383,7 @@ Public Class SecureCommsControllerCore
         Return items
     End Function
 
-    '#20: a concrete WHY for each protocol that can never be encrypted.
+    'A concrete WHY for each protocol that can never be encrypted.
     Private Shared Function UnsecurableReason(ByVal raw As String) As String
         Select Case raw.ToUpperInvariant()
             Case "MODBUS" : Return "Modbus is plaintext by design - no encryption or authentication in the protocol."
@@ -399,7 +399,7 @@ Public Class SecureCommsControllerCore
         End Select
     End Function
 
-    '#30: a readable name per raw DriverType value. UDI* is shown generally -
+    'A readable name per raw DriverType value. UDI* is shown generally -
     'custom driver security depends on the UDI.
     Private Shared Function FriendlyDriverType(ByVal raw As String) As String
         Select Case raw.ToUpperInvariant()
@@ -429,7 +429,7 @@ Public Class SecureCommsControllerCore
     'Gathers every configured OPC DA connection point across all tags so they
     'can be reviewed as a group. A connection point is "networked" when its
     'OPCItem is a UNC path (\\server\...) - those render a clear-text DCOM/RPC
-    'connection (#22). READ-TIME ONLY: iterates the live tags once and groups by
+    'connection. READ-TIME ONLY: iterates the live tags once and groups by
     'endpoint, each row counting the tags that use it.
     '****************************************************************************
     Private Shared Function BuildOpcDaAudit() As List(Of OpcDaEndpoint)
@@ -497,7 +497,7 @@ Public Class SecureCommsControllerCore
     'NOT a single switch - it is negotiated per connection by the secure channel
     '(None / Sign / SignAndEncrypt), and can be disabled outright ("Allow Invalid
     'Certificate", "Disable Endpoint Validation"). So each connection gets a per
-    'connection level plus the contributing reasons (#36). READ-TIME ONLY.
+    'connection level plus the contributing reasons. READ-TIME ONLY.
     '****************************************************************************
     Private Shared Function BuildOpcUaClientAudit() As List(Of OpcUaClientAudit)
         Dim list As New List(Of OpcUaClientAudit)
@@ -656,7 +656,7 @@ Public Class SecureCommsControllerCore
         UDPCrypto.GetState(enabled, passPresent)
 
         'Emit a secure-comms system action so the Configure Options -> Security
-        'History picks up and reports the change (#32). Audited on enable/disable
+        'History picks up and reports the change. Audited on enable/disable
         'only - never the passphrase.
         OASConfig.EmitSecureCommsAction(session.Username, If(enabled AndAlso passPresent, "Secure UDP enabled (AES-256-GCM passphrase set)", "Secure UDP disabled"), "", "")
 
@@ -697,12 +697,12 @@ Public Class SecureCommsControllerCore
     End Function
 
     '****************************************************************************
-    '#38 - secure-only network enforcement: turns the secure binary + MCP ports on
+    'Secure-only network enforcement: turns the secure binary + MCP ports on
     'and closes plaintext on Binary, MCP, and REST in one user-triggered action.
     'Refused over a plaintext transport - otherwise it would sever the very
     'plaintext channel that triggered it before the operator could reconnect over a
-    'secure port (#14). Also surfaces the interfaces no config can fully govern
-    '(UDP, OPC UA) for the operator to lock down manually (#39).
+    'secure port. Also surfaces the interfaces no config can fully govern
+    '(UDP, OPC UA) for the operator to lock down manually.
     '****************************************************************************
     Public Shared Function RequireSecureAll(ByVal session As WebRESTSession, ByVal isHttps As Boolean) As IActionResult
 
@@ -715,7 +715,7 @@ Public Class SecureCommsControllerCore
             Return New ObjectResult(New With {.status = "Error", .message = "Require secure on all interfaces can only be run over a secure (HTTPS) connection - otherwise it would close the plaintext channel you're on. Open the secure config port (HTTPS) and try again."}) With {.StatusCode = 403}
         End If
 
-        'Clients kicked by the close-plaintext flips (#29).
+        'Clients kicked by the close-plaintext flips.
         Dim binaryAffected As Integer = CountDistinctRemoteHosts(New Integer(1) {ModuleCommon.ClientTCPPortNumber, ModuleCommon.ClientBackupPortNumber})
         Dim restAffected As Integer = CountDistinctRemoteHosts(New Integer(0) {ModuleCommon.RESTWebPortNumber})
         Dim mcpAffected As Integer = CountDistinctRemoteHosts(New Integer(0) {ModuleCommon.MCPPortNumber})
@@ -740,7 +740,7 @@ Public Class SecureCommsControllerCore
         applied.Add(New With {.key = "mcp", .message = "Secure MCP port enabled and plaintext MCP locked out."})
         applied.Add(New With {.key = "rest", .message = "Plaintext (non-HTTPS) REST requests are now refused."})
 
-        'What still needs MANUAL lock-down (not governed by any OAS config - #32).
+        'What still needs MANUAL lock-down (not governed by any OAS config).
         Dim manual As New List(Of Object)()
         Dim udpEnabled As Boolean, udpPassPresent As Boolean
         UDPCrypto.GetState(udpEnabled, udpPassPresent)
@@ -768,7 +768,7 @@ Public Class SecureCommsControllerCore
     End Function
 
     '****************************************************************************
-    '#38 - allow plaintext on all interfaces: the reversible inverse of
+    'Allow plaintext on all interfaces: the reversible inverse of
     'RequireSecureAll. Clears the secure-only lockdown (RequireSecureBinary /
     'RequireSecureMCP / RequireSecureREST) so plaintext reconnects are accepted
     'again, while leaving the secure ports themselves enabled.
