@@ -294,11 +294,11 @@ Partial Class ClassDBConn_45
                     ' cutoff with the kind set above.
                     localNoSQLDatabaseConnection.DeleteManyRecords(OASDataLog.CleanDBFieldName(m_DateTimeFieldName, True, m_DataLogProviderType, False, False, ModuleCommon.CleanDBFieldTypes.CleanWithoutWrap), RemoveOldDate.ToUniversalTime)
                 Case DBProviderTypes_45.InfluxDB
-                    DirectCast(DirectCast(localNoSQLDatabaseConnection, Object), ClassInfluxDBDatabaseConnection_45).DeleteOlderThan(localTableNameComplete, RemoveOldDate.ToUniversalTime)
+                    DirectCast(localNoSQLDatabaseConnection, ClassInfluxDBDatabaseConnection_45).DeleteOlderThan(localTableNameComplete, RemoveOldDate.ToUniversalTime)
                 Case DBProviderTypes_45.InfluxDBv2
-                    DirectCast(DirectCast(localNoSQLDatabaseConnection, Object), ClassInfluxDB_V2DatabaseConnection_45).DeleteOlderThan(RemoveOldDate.ToUniversalTime)
+                    DirectCast(localNoSQLDatabaseConnection, ClassInfluxDB_V2DatabaseConnection_45).DeleteOlderThan(RemoveOldDate.ToUniversalTime)
                 Case DBProviderTypes_45.Firebase
-                    DirectCast(DirectCast(localNoSQLDatabaseConnection, Object), ClassFirebaseDatabaseConnection_45).DeleteRowsBefore(RemoveOldDate)
+                    DirectCast(localNoSQLDatabaseConnection, ClassFirebaseDatabaseConnection_45).DeleteRowsBefore(RemoveOldDate)
                 Case DBProviderTypes_45.Cassandra
                     ' Cassandra supports direct time DELETE only per-partition, so delete
                     ' the old days one partition-day at a time.

@@ -655,7 +655,7 @@ Public Class ClassDBs
                                     ' 2.0, so it becomes rate 1.0 with 7200 samples and the
                                     ' caller's SampleRate.
                                     NumSamplesReturned = 3600
-                                    DBLoggingRate = CType(CType(TimeFrame, Double) / CType(NumSamplesReturned, Double), Double)
+                                    DBLoggingRate = TimeFrame / NumSamplesReturned
                                     LoggingRate = DBLoggingRate
                                     NumSamplesProcessed = NumSamplesReturned
 

@@ -244,7 +244,7 @@ Friend Class ClassDirectOPCParameter
                             If (TempArray.GetLength(0) > 0) Then
                                 For i As Integer = 0 To TempArray.GetLength(0) - 1
                                     If i > 0 Then TempValue = TempValue & CSVDelimiter
-                                    TempValue = TempValue & CStr(TempArray(i).ToString)
+                                    TempValue = TempValue & TempArray(i).ToString
                                 Next i
                             Else
                                 TempValue = ""
@@ -258,7 +258,7 @@ Friend Class ClassDirectOPCParameter
                             If (TempArray.GetLength(0) > 0) Then
                                 For i As Integer = 0 To TempArray.GetLength(0) - 1
                                     If i > 0 Then TempValue = TempValue & CSVDelimiter
-                                    TempValue = TempValue & CStr(TempArray(i).ToString)
+                                    TempValue = TempValue & TempArray(i).ToString
                                 Next i
                             Else
                                 TempValue = ""
@@ -286,7 +286,7 @@ Friend Class ClassDirectOPCParameter
                             If (TempArray.GetLength(0) > 0) Then
                                 For i As Integer = 0 To TempArray.GetLength(0) - 1
                                     If i > 0 Then TempValue = TempValue & CSVDelimiter
-                                    TempValue = TempValue & CStr(TempArray(i).ToString)
+                                    TempValue = TempValue & TempArray(i).ToString
                                 Next i
                             Else
                                 TempValue = ""
@@ -300,7 +300,7 @@ Friend Class ClassDirectOPCParameter
                             If (TempArray.GetLength(0) > 0) Then
                                 For i As Integer = 0 To TempArray.GetLength(0) - 1
                                     If i > 0 Then TempValue = TempValue & CSVDelimiter
-                                    TempValue = TempValue & CStr(TempArray(i).ToString)
+                                    TempValue = TempValue & TempArray(i).ToString
                                 Next i
                             Else
                                 TempValue = ""
@@ -314,7 +314,7 @@ Friend Class ClassDirectOPCParameter
                             If (TempArray.GetLength(0) > 0) Then
                                 For i As Integer = 0 To TempArray.GetLength(0) - 1
                                     If i > 0 Then TempValue = TempValue & CSVDelimiter
-                                    TempValue = TempValue & CStr(TempArray(i).ToString)
+                                    TempValue = TempValue & TempArray(i).ToString
                                 Next i
                             Else
                                 TempValue = ""

@@ -254,7 +254,7 @@ Partial Class ClassParameter
                                  ' shift count to the type width, so for 16 bits position 17 acts
                                  ' as position 1. With position 3 the mask is 8, and a raw 0x000C
                                  ' yields True.
-                                 ValueToSet = tmpUInt16 And CType(CType(1, UInt16) << ModbusBitPosition, UInt16)
+                                 ValueToSet = tmpUInt16 And CType(1, UInt16) << ModbusBitPosition
                                  If CStr(ValueToSet) <> CStr(0) Then
                                     ValueToSet = True
                                  Else
@@ -401,7 +401,7 @@ Partial Class ClassParameter
                                  ' The bits are reinterpreted as unsigned so that bit 31 tests
                                  ' like any other; the shift count is masked to 0..31.
                                  Dim tmpInt32 As UInt32 = BitConverter.ToUInt32(BitConverter.GetBytes(RawInt32), 0)
-                                 ValueToSet = tmpInt32 And CType(CType(1, UInt32) << (ModbusBitPosition), UInt32)
+                                 ValueToSet = tmpInt32 And CType(1, UInt32) << (ModbusBitPosition)
                                  If CStr(ValueToSet) <> CStr(0) Then
                                     ValueToSet = True
                                  Else
@@ -676,7 +676,7 @@ Partial Class ClassParameter
                                  ' The shift count is masked to 0..63, and bit 63 can be tested
                                  ' because the value is unsigned.
                                  Dim tmpInt64 As UInt64 = BitConverter.ToUInt64(BitConverter.GetBytes(RawInt64), 0)
-                                 ValueToSet = tmpInt64 And CType(CType(1, UInt64) << (ModbusBitPosition), UInt64)
+                                 ValueToSet = tmpInt64 And CType(1, UInt64) << (ModbusBitPosition)
                                  If CStr(ValueToSet) <> CStr(0) Then
                                     ValueToSet = True
                                  Else
