@@ -117,8 +117,7 @@ Public Class ClassByteConvert
             Dim sharedserializer As New Polenter.Serialization.SharpSerializer(True)
             Dim ms As New IO.MemoryStream
             sharedserializer.Serialize(ValuesArray, ms)
-            Dim data As Byte() = ms.ToArray
-            Return data
+            Return ms.ToArray
         Catch ex As Exception
             Return Nothing
         End Try

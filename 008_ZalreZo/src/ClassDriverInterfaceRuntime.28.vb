@@ -398,8 +398,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                 ' 12:00:07. The fractional part is below 10,000,000 ticks, so it fits in an
                 ' Integer.
                 Dim TicksInFractionalSecond As TimeSpan = TimeSpan.FromTicks(CInt(TimeStamp.Ticks Mod TimeSpan.TicksPerSecond))
-                Dim BaseDate As DateTime = TimeStamp.Subtract(TicksInFractionalSecond)
-                Return BaseDate
+                Return TimeStamp.Subtract(TicksInFractionalSecond)
             ElseIf UpdateRate <= 60000.0 Then
                 Dim BaseDate As DateTime = TimeStamp
                 ' Alignment is within the current minute. At 5000 ms, Interval is 5 and 12:00:07.3

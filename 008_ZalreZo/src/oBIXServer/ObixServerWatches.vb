@@ -298,8 +298,7 @@ Namespace oBIXServer
 		''' <summary>A watch's href, by its id: its folder in the client.</summary>
 		Friend Shared Function WatchPath(prefix As String, id As String) As String
 
-			Dim href As String = prefix & WatchesSegment & "/" & id & "/"
-			Return href
+			Return prefix & WatchesSegment & "/" & id & "/"
 		End Function
 
 		''' <summary><c>watches/</c>, the service's watch lifecycle object: making a watch.</summary>
