@@ -50,8 +50,8 @@ Public Class SNMPBrowseCore
             obj.Kind = flatObj(i + 1)
             obj.Access = flatObj(i + 2)
             obj.Units = flatObj(i + 3)
-            obj.Description = flatObj(i + 4)
-            obj.Enums = flatObj(i + 5)
+            obj.Enums = flatObj(i + 4)
+            obj.Description = flatObj(i + 5)
             result.Objects.Add(obj)
         Next i
         result.Truncated = CBool(ret(3))
