@@ -328,50 +328,6 @@ Public Class PlcChannel
         End Select
     End Function
 
-    Private Function GetLibPlcTagErrorMessage(errorCode As Integer) As String
-        Select Case errorCode
-            Case LibPlcTagStatus.PLCTAG_ERR_ABORT : Return "PLCTAG_ERR_ABORT"
-            Case LibPlcTagStatus.PLCTAG_ERR_BAD_CONFIG : Return "PLCTAG_ERR_BAD_CONFIG"
-            Case LibPlcTagStatus.PLCTAG_ERR_BAD_CONNECTION : Return "PLCTAG_ERR_BAD_CONNECTION"
-            Case LibPlcTagStatus.PLCTAG_ERR_BAD_DATA : Return "PLCTAG_ERR_BAD_DATA"
-            Case LibPlcTagStatus.PLCTAG_ERR_BAD_DEVICE : Return "PLCTAG_ERR_BAD_DEVICE"
-            Case LibPlcTagStatus.PLCTAG_ERR_BAD_GATEWAY : Return "PLCTAG_ERR_BAD_GATEWAY"
-            Case LibPlcTagStatus.PLCTAG_ERR_BAD_PARAM : Return "PLCTAG_ERR_BAD_PARAM"
-            Case LibPlcTagStatus.PLCTAG_ERR_BAD_REPLY : Return "PLCTAG_ERR_BAD_REPLY"
-            Case LibPlcTagStatus.PLCTAG_ERR_BAD_STATUS : Return "PLCTAG_ERR_BAD_STATUS"
-            Case LibPlcTagStatus.PLCTAG_ERR_CLOSE : Return "PLCTAG_ERR_CLOSE"
-            Case LibPlcTagStatus.PLCTAG_ERR_CREATE : Return "PLCTAG_ERR_CREATE"
-            Case LibPlcTagStatus.PLCTAG_ERR_DUPLICATE : Return "PLCTAG_ERR_DUPLICATE"
-            Case LibPlcTagStatus.PLCTAG_ERR_ENCODE : Return "PLCTAG_ERR_ENCODE"
-            Case LibPlcTagStatus.PLCTAG_ERR_MUTEX_DESTROY : Return "PLCTAG_ERR_MUTEX_DESTROY"
-            Case LibPlcTagStatus.PLCTAG_ERR_MUTEX_INIT : Return "PLCTAG_ERR_MUTEX_INIT"
-            Case LibPlcTagStatus.PLCTAG_ERR_MUTEX_LOCK : Return "PLCTAG_ERR_MUTEX_LOCK"
-            Case LibPlcTagStatus.PLCTAG_ERR_MUTEX_UNLOCK : Return "PLCTAG_ERR_MUTEX_UNLOCK"
-            Case LibPlcTagStatus.PLCTAG_ERR_NOT_ALLOWED : Return "PLCTAG_ERR_NOT_ALLOWED"
-            Case LibPlcTagStatus.PLCTAG_ERR_NOT_FOUND : Return "PLCTAG_ERR_NOT_FOUND"
-            Case LibPlcTagStatus.PLCTAG_ERR_NOT_IMPLEMENTED : Return "PLCTAG_ERR_NOT_IMPLEMENTED"
-            Case LibPlcTagStatus.PLCTAG_ERR_NO_DATA : Return "PLCTAG_ERR_NO_DATA"
-            Case LibPlcTagStatus.PLCTAG_ERR_NO_MATCH : Return "PLCTAG_ERR_NO_MATCH"
-            Case LibPlcTagStatus.PLCTAG_ERR_NO_MEM : Return "PLCTAG_ERR_NO_MEM"
-            Case LibPlcTagStatus.PLCTAG_ERR_NO_RESOURCES : Return "PLCTAG_ERR_NO_RESOURCES"
-            Case LibPlcTagStatus.PLCTAG_ERR_NULL_PTR : Return "PLCTAG_ERR_NULL_PTR"
-            Case LibPlcTagStatus.PLCTAG_ERR_OPEN : Return "PLCTAG_ERR_OPEN"
-            Case LibPlcTagStatus.PLCTAG_ERR_OUT_OF_BOUNDS : Return "PLCTAG_ERR_OUT_OF_BOUNDS"
-            Case LibPlcTagStatus.PLCTAG_ERR_READ : Return "PLCTAG_ERR_READ"
-            Case LibPlcTagStatus.PLCTAG_ERR_REMOTE_ERR : Return "PLCTAG_ERR_REMOTE_ERR"
-            Case LibPlcTagStatus.PLCTAG_ERR_THREAD_CREATE : Return "PLCTAG_ERR_THREAD_CREATE"
-            Case LibPlcTagStatus.PLCTAG_ERR_THREAD_JOIN : Return "PLCTAG_ERR_THREAD_JOIN"
-            Case LibPlcTagStatus.PLCTAG_ERR_TIMEOUT : Return "PLCTAG_ERR_TIMEOUT"
-            Case LibPlcTagStatus.PLCTAG_ERR_TOO_LARGE : Return "PLCTAG_ERR_TOO_LARGE"
-            Case LibPlcTagStatus.PLCTAG_ERR_TOO_SMALL : Return "PLCTAG_ERR_TOO_SMALL"
-            Case LibPlcTagStatus.PLCTAG_ERR_UNSUPPORTED : Return "PLCTAG_ERR_UNSUPPORTED"
-            Case LibPlcTagStatus.PLCTAG_ERR_WINSOCK : Return "PLCTAG_ERR_WINSOCK"
-            Case LibPlcTagStatus.PLCTAG_ERR_WRITE : Return "PLCTAG_ERR_WRITE"
-            ' Codes not listed here return the numeric value in the text instead of throwing.
-            Case Else : Return $"Unknown error: {errorCode}"
-        End Select
-    End Function
-
     ''' <summary>
     ''' Wires polling group events to channel-level events.
     ''' </summary>
