@@ -117,6 +117,7 @@ Module ModuleCommon
     Private Sub BeginUpdate()
         UpdateStep = 0
         Dim UpdateSuccess As Boolean = False
+        Dim RestoreFailed As Boolean = False
         Try
             m_BinFilePath = ProgramPath & "JalbeRaParameters.bin"
             If Not File.Exists(ModuleCommon.m_BinFilePath) Then m_BinFilePath = ProgramPath & "FENREVEL Update Parameters.bin"
@@ -169,6 +170,8 @@ Module ModuleCommon
                 If RestoreBackup() Then
                     Console.WriteLine("Backup Restored")
                     LogToFile("Backup Restored", True)
+                Else
+                    RestoreFailed = True
                 End If
             End If
             Console.WriteLine("*** Update Failed ***")
@@ -178,7 +181,7 @@ Module ModuleCommon
             LogStatus(True, "FENREVEL version is up to date.  No update is required.")
             LogToFile("FENREVEL version is up to date.  No update is required.", True)
         Else
-            If BackupDirectory <> "" Then
+            If BackupDirectory <> "" AndAlso Not RestoreFailed Then
                 If Directory.Exists(BackupDirectory) Then
                     Try
                         DeleteDirectory(BackupDirectory)
@@ -300,6 +303,7 @@ Module ModuleCommon
             Try
                 Directory.CreateDirectory(BackupDirectory)
             Catch ex As Exception
+                Result = ex.Message
                 Console.WriteLine(Result & vbCrLf)
                 LogStatus(True, "Could Not create backup directory " & BackupDirectory & vbCrLf & Result)
                 Return UpdateSuccess
@@ -316,6 +320,20 @@ Module ModuleCommon
         Console.WriteLine("Before backup from " & WorkingDirectory & " to " & BackupDirectory)
         LogToFile("Before backup from " & WorkingDirectory & " to " & BackupDirectory, True)
         Result = CopyFilesOnly(WorkingDirectory, BackupDirectory)
+        Try
+            For Each SubDirectory As String In Directory.GetDirectories(ZipFileExtractPath & Path.DirectorySeparatorChar & FENREVELZipSubDirectory)
+                If Result <> "Success" Then Exit For
+                Dim SubDirectoryName As String = Path.GetFileName(SubDirectory)
+                If Directory.Exists(Path.Combine(WorkingDirectory, SubDirectoryName)) Then Result = CopyDirectory(Path.Combine(WorkingDirectory, SubDirectoryName), Path.Combine(BackupDirectory, SubDirectoryName))
+            Next
+        Catch ex As Exception
+            Result = ex.Message
+        End Try
+        If Result <> "Success" Then
+            LogStatus(True, "Error backing up existing FENREVEL version." & vbCrLf & Result)
+            Console.WriteLine(Result & vbCrLf)
+            Return UpdateSuccess
+        End If
         UpdateStep = 10
 
         'Assume success at this point
@@ -411,6 +429,7 @@ Module ModuleCommon
                     ErrorString += s & vbCrLf
                 End If
             Next
+            If ex.Data.Count = 0 Then Return ex.Message
             If ErrorString <> "" Then
                 Return ErrorString
             End If
@@ -648,9 +667,12 @@ Module ModuleCommon
             sr.WriteLine(OutString)
             sr.Close()
         Catch ex As Exception
-            Dim sr As New StreamWriter(UpdateDirectory & "UpdateStatusFailed.txt", True)
-            sr.WriteLine(OutString & vbCrLf & "File write Exception: " & ex.Message)
-            sr.Close()
+            Try
+                Dim sr As New StreamWriter(UpdateDirectory & "UpdateStatusFailed.txt", True)
+                sr.WriteLine(OutString & vbCrLf & "File write Exception: " & ex.Message)
+                sr.Close()
+            Catch ex2 As Exception
+            End Try
         End Try
     End Sub
 
@@ -723,7 +745,7 @@ Module ModuleCommon
                                                     LastDouble = False
                                                 Else
                                                     TString &= Line(j)
-                                                    If Line(j) = """"c And Line(j + 1) = """"c Then LastDouble = True
+                                                    If Line(j) = """"c AndAlso Line(j + 1) = """"c Then LastDouble = True
                                                 End If
                                             Next
                                             If j = CharCount - 1 Then
@@ -1000,11 +1022,12 @@ Module ModuleCommon
                     If (Not String.IsNullOrWhiteSpace(proc)) AndAlso (Not String.IsNullOrWhiteSpace(pwd)) Then
                         proc = String.Format("cd {0};{1} &", pwd, proc)
                         Return proc
-                    ElseIf (Not String.IsNullOrWhiteSpace(proc)) Then
-                        proc = String.Format("{0} &", proc)
-                        Return proc
                     End If
                 Next
+                If (Not String.IsNullOrWhiteSpace(proc)) Then
+                    proc = String.Format("{0} &", proc)
+                    Return proc
+                End If
             End If
         End If
 
@@ -1013,24 +1036,26 @@ Module ModuleCommon
 
     Private Function execShell(ByVal cmd As String, Optional ByVal readOutput As Boolean = True) As String
         Try
-            Dim proc As Process = Process.Start(
+            Using proc As Process = Process.Start(
                 New ProcessStartInfo("bash", String.Format("-c ""{0}""", cmd)) With {
                     .CreateNoWindow = True,
                     .UseShellExecute = False,
                     .RedirectStandardOutput = readOutput,
                     .RedirectStandardError = True})
+            Dim errTask As Task(Of String) = proc.StandardError.ReadToEndAsync()
             Dim retVal As String = ""
             If readOutput Then
                 retVal = proc.StandardOutput.ReadToEnd()
             End If
-            Dim errOutput As String = proc.StandardError.ReadToEnd()
             proc.WaitForExit(3000)
+            Dim errOutput As String = If(errTask.Wait(3000), errTask.Result, "")
             If Not proc.ExitCode = 0 Then
                 LogToFile(String.Format("execShell FAILED: {0}{1}ExitCode={2}{3}Stderr={4}", cmd, vbLf, proc.ExitCode, vbLf, errOutput), True)
             ElseIf Not readOutput Then
                 LogToFile(String.Format("execShell OK: {0} (ExitCode=0)", cmd), True)
             End If
             Return retVal
+            End Using
         Catch ex As Exception
             LogToFile("ERROR in execShell(" & cmd & "):" & vbLf & ex.Message, True)
             Return Nothing

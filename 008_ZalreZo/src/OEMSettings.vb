@@ -140,7 +140,7 @@ Public Class OEMSettings
                                                     Continue For
                                                 End If
                                                 NewStr = NewStr & ReadStr(InnerLoopCounter)
-                                                If ReadStr(InnerLoopCounter) = Chr(34) And ReadStr(InnerLoopCounter + 1) = Chr(34) Then doubleQuotes = True
+                                                If ReadStr(InnerLoopCounter) = Chr(34) AndAlso ReadStr(InnerLoopCounter + 1) = Chr(34) Then doubleQuotes = True
                                             Next
                                             If InnerLoopCounter = Length - 1 Then
                                                 LoopCounter = InnerLoopCounter
