@@ -131,7 +131,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
                             Value_UInt64Array = value
                         Case "System.String[]"
                             DataTypeAsInt = 24
-                            Value_StringArray = value
+                            Value_StringArray = CType(DirectCast(value, String()).Clone(), String())
 
                             For index = 0 To Value_StringArray.Length - 1
                                 If Value_StringArray(index) Is Nothing Then Value_StringArray(index) = ""
