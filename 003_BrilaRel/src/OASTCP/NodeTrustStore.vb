@@ -51,6 +51,7 @@ Friend Module NodeTrustStore
                 Next
             End If
         Catch
+            s_pins = Nothing
         End Try
     End Sub
 
@@ -73,6 +74,7 @@ Friend Module NodeTrustStore
 
         SyncLock s_lock
             EnsureLoaded()
+            If s_pins Is Nothing Then Return False
             Dim pinned As String = Nothing
             If s_pins.TryGetValue(h, pinned) Then
                 Return String.Equals(pinned, actual, StringComparison.OrdinalIgnoreCase)
@@ -82,6 +84,8 @@ Friend Module NodeTrustStore
             Try
                 IO.File.AppendAllText(StorePath(), h & "=" & actual & Environment.NewLine)
             Catch
+                s_pins.Remove(h)
+                Return False
             End Try
             Return True
         End SyncLock
