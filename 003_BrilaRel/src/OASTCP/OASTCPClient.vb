@@ -215,6 +215,16 @@ Friend Class OASTCPClient
         Return (ns IsNot Nothing AndAlso ns.DataAvailable) 'Returns false if stream is null or nothing is in it.
     End Function
 
+    Private Shared Function ReadAtLeast(stream As Stream, ByRef bytes() As Byte, bytesRead As Integer, needed As Integer) As Integer
+        If bytes.Length < needed Then ReDim Preserve bytes(needed - 1)
+        Do While bytesRead < needed
+            Dim n As Integer = stream.Read(bytes, bytesRead, needed - bytesRead)
+            If n <= 0 Then Throw New IOException("Connection closed before the message header was complete.")
+            bytesRead += n
+        Loop
+        Return bytesRead
+    End Function
+
     Friend Sub Close()
         If m_stream IsNot Nothing Then
             Try
@@ -241,7 +251,7 @@ Friend Class OASTCPClient
     ''' <param name="sdata">Server Data to get. This must be a O;AS structure. Contains the Byte array of the ServerData.</param>
     ''' <remarks></remarks>
     Protected Function SendData(sdata() As Byte, startHeader As Integer, A As String, B As String, IsLDC As Boolean) As Byte()
-        Dim myCount As Long = m_msgStartCount : m_msgStartCount += 1
+        Dim myCount As Long = Interlocked.Increment(m_msgStartCount) - 1
         Do Until myCount <= m_msgCompleteCount
             Thread.Sleep(100)
         Loop
@@ -266,19 +276,24 @@ Friend Class OASTCPClient
             Dim ReceivedData As New List(Of Byte)
             Dim Datareceived As Integer = 0
             Dim msglen As Double = 0
+            Dim headerRead As Boolean = False
 
             bytesRead = stream.Read(bytes, 0, bytes.Length)
 
             Do While bytesRead > 0
                 Dim datasize As Integer = 0
-                If Datareceived = 0 Then
+                If Not headerRead Then
+                    headerRead = True
+                    bytesRead = ReadAtLeast(stream, bytes, bytesRead, 8)
                     msglen = BitConverter.ToDouble(bytes, 0)
                     'If value is zero the complete process should stop.
                     If msglen = 0 Then m_msgCompleteCount += 1 : Return Nothing
                     datasize = 8
                     If msglen = 1 Then
                         'Read the Int32 size of my object from bytes 8 through the next 4 bytes
+                        bytesRead = ReadAtLeast(stream, bytes, bytesRead, 12)
                         Dim objectsize As Integer = BitConverter.ToInt32(bytes, 8)
+                        bytesRead = ReadAtLeast(stream, bytes, bytesRead, 12 + objectsize)
                         'Now read the object based on that length from byte 12 to the end of the object length.
                         Dim servData(objectsize - 1) As Byte
                         For loopCntr As Integer = 0 To objectsize - 1
@@ -319,10 +334,10 @@ Friend Class OASTCPClient
                 bytesRead = stream.Read(bytes, 0, bytes.Length)
             Loop
 
-            m_msgCompleteCount += 1
             If Not CheckAB(A, B, IsLDC) Then
                 Throw New ApplicationException("Network Error")
             Else
+                m_msgCompleteCount += 1
                 Return ReceivedData.ToArray
             End If
         Catch ex As Exception
@@ -333,7 +348,7 @@ Friend Class OASTCPClient
     End Function
 
     Protected Function SendDataWithProgress(sdata() As Byte, startHeader As Integer, A As String, B As String, IsLDC As Boolean, progressCallback As Action(Of Integer, Integer)) As Byte()
-        Dim myCount As Long = m_msgStartCount : m_msgStartCount += 1
+        Dim myCount As Long = Interlocked.Increment(m_msgStartCount) - 1
         Do Until myCount <= m_msgCompleteCount
             Thread.Sleep(100)
         Loop
@@ -368,19 +383,24 @@ Friend Class OASTCPClient
             Dim ReceivedData As New List(Of Byte)
             Dim Datareceived As Integer = 0
             Dim msglen As Double = 0
+            Dim headerRead As Boolean = False
 
             bytesRead = stream.Read(bytes, 0, bytes.Length)
 
             Do While bytesRead > 0
                 Dim datasize As Integer = 0
-                If Datareceived = 0 Then
+                If Not headerRead Then
+                    headerRead = True
+                    bytesRead = ReadAtLeast(stream, bytes, bytesRead, 8)
                     msglen = BitConverter.ToDouble(bytes, 0)
                     'If value is zero the complete process should stop.
                     If msglen = 0 Then m_msgCompleteCount += 1 : Return Nothing
                     datasize = 8
                     If msglen = 1 Then
                         'Read the Int32 size of my object from bytes 8 through the next 4 bytes
+                        bytesRead = ReadAtLeast(stream, bytes, bytesRead, 12)
                         Dim objectsize As Integer = BitConverter.ToInt32(bytes, 8)
+                        bytesRead = ReadAtLeast(stream, bytes, bytesRead, 12 + objectsize)
                         'Now read the object based on that length from byte 12 to the end of the object length.
                         Dim servData(objectsize - 1) As Byte
                         For loopCntr As Integer = 0 To objectsize - 1
@@ -421,10 +441,10 @@ Friend Class OASTCPClient
                 bytesRead = stream.Read(bytes, 0, bytes.Length)
             Loop
 
-            m_msgCompleteCount += 1
             If Not CheckAB(A, B, IsLDC) Then
                 Throw New ApplicationException("Network Error")
             Else
+                m_msgCompleteCount += 1
                 Return ReceivedData.ToArray
             End If
         Catch ex As Exception
@@ -467,19 +487,24 @@ Friend Class OASTCPClient
                         Dim ReceivedData As New List(Of Byte)
                         Dim Datareceived As Integer = 0
                         Dim msglen As Double = 0
+                        Dim headerRead As Boolean = False
 
                         bytesRead = stream.Read(bytes, 0, bytes.Length)
 
                         Do While bytesRead > 0
                             Dim datasize As Integer = 0
-                            If Datareceived = 0 Then
+                            If Not headerRead Then
+                                headerRead = True
+                                bytesRead = ReadAtLeast(stream, bytes, bytesRead, 8)
                                 msglen = BitConverter.ToDouble(bytes, 0)
                                 'If value is zero the complete process should stop.
                                 If msglen = 0 Then Return False
                                 datasize = 8
                                 If msglen = 1 Then
                                     'Read the Int32 size of my object from bytes 8 through the next 4 bytes
+                                    bytesRead = ReadAtLeast(stream, bytes, bytesRead, 12)
                                     Dim objectsize As Integer = BitConverter.ToInt32(bytes, 8)
+                                    bytesRead = ReadAtLeast(stream, bytes, bytesRead, 12 + objectsize)
                                     'Now read the object based on that length from byte 12 to the end of the object length.
                                     Dim servData(objectsize - 1) As Byte
                                     For loopCntr As Integer = 0 To objectsize - 1
@@ -555,19 +580,24 @@ Friend Class OASTCPClient
                         ReceivedData = New List(Of Byte)
                         Datareceived = 0
                         msglen = 0
+                        headerRead = False
 
                         bytesRead = stream.Read(bytes, 0, bytes.Length)
 
                         Do While bytesRead > 0
                             Dim datasize As Integer = 0
-                            If Datareceived = 0 Then
+                            If Not headerRead Then
+                                headerRead = True
+                                bytesRead = ReadAtLeast(stream, bytes, bytesRead, 8)
                                 msglen = BitConverter.ToDouble(bytes, 0)
                                 'If value is zero the complete process should stop.
                                 If msglen = 0 Then Return False
                                 datasize = 8
                                 If msglen = 1 Then
                                     'Read the Int32 size of my object from bytes 8 through the next 4 bytes
+                                    bytesRead = ReadAtLeast(stream, bytes, bytesRead, 12)
                                     Dim objectsize As Integer = BitConverter.ToInt32(bytes, 8)
+                                    bytesRead = ReadAtLeast(stream, bytes, bytesRead, 12 + objectsize)
                                     'Now read the object based on that length from byte 12 to the end of the object length.
                                     Dim servData(objectsize - 1) As Byte
                                     For loopCntr As Integer = 0 To objectsize - 1
