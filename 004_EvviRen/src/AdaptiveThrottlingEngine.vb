@@ -34,6 +34,9 @@ Public Class AdaptiveThrottlingEngine
     ''' Set to 1 while a decision runs; read and written only through Interlocked.
     ''' </summary>
     Private _decisionInProgress As Integer = 0
+    Private ReadOnly _sync As New Object()
+    Private ReadOnly _groupIds As New Dictionary(Of PollingGroup, Integer)
+    Private _nextGroupId As Integer = 0
     Private ReadOnly _rollbackStack As New Stack(Of RollbackRecord)
     Private _lastThroughput As Double = 0.0
 
@@ -119,6 +122,7 @@ Public Class AdaptiveThrottlingEngine
     End Sub
 
     Public Sub PauseAdaptive(reason As String, Optional releaseThrottles As Boolean = True)
+        SyncLock _sync
         If _disposed Then
             Return
         End If
@@ -142,6 +146,7 @@ Public Class AdaptiveThrottlingEngine
         End If
 
         RaiseEvent ThrottlingPaused(_pauseReason, releasedThrottles)
+        End SyncLock
     End Sub
 
     Public Sub ResumeAdaptive(Optional stabilizationSeconds As Integer = DEFAULT_STABILIZATION_SECONDS)
@@ -180,6 +185,7 @@ Public Class AdaptiveThrottlingEngine
 
 #Region "Public API (Manual, Reset, Status, Errors)"
     Public Function GetThrottlingStatus() As ThrottlingStatus
+        SyncLock _sync
         ' Newest first, up to ten.
         Dim history = _snapshots.Reverse().Take(10).ToList()
         Dim weighted = If(_weightedHistory.Count > 0, _weightedHistory.Last(), 0.0)
@@ -206,16 +212,19 @@ Public Class AdaptiveThrottlingEngine
         .RecoveryStreak = _recoveryStreak,
         .GroupAnalyses = _lastGroupAnalyses
     }
+        End SyncLock
     End Function
 
     ''' <summary>
     ''' Runs regardless of pause, warm-up, stabilization and streaks.
     ''' </summary>
     Public Function ApplyManualThrottling(level As ThrottleLevel, reason As String) As String
+        SyncLock _sync
         Dim snap = BuildSnapshot()
         If snap Is Nothing Then Return "Manual throttling aborted: insufficient data"
         PerformEscalation(level, snap, reason & " (manual)")
         Return $"Manual throttling invoked: {level}"
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -224,6 +233,7 @@ Public Class AdaptiveThrottlingEngine
     ''' </summary>
     Public Sub ResetTelemetry()
         If _disposed Then Return
+        SyncLock _sync
         Try
             _weightedHistory.Clear()
             _throughputHistory.Clear()
@@ -242,9 +252,11 @@ Public Class AdaptiveThrottlingEngine
             _lastGroupAnalyses = New List(Of ThrottlingGroupAnalysis)()
         Catch
         End Try
+        End SyncLock
     End Sub
 
     Public Sub RecordCipError(message As String)
+        SyncLock _sync
         Dim cutoff = Date.UtcNow.AddMinutes(-5)
         _cipErrors.Enqueue(New ThrottleCipErrorEvent With {
         .ErrorTimestamp = Date.UtcNow,
@@ -255,6 +267,7 @@ Public Class AdaptiveThrottlingEngine
         While _cipErrors.Count > 0 AndAlso _cipErrors.Peek().ErrorTimestamp < cutoff
             _cipErrors.Dequeue()
         End While
+        End SyncLock
     End Sub
 
     Public Sub ForceMonitoringCheck()
@@ -287,6 +300,7 @@ Public Class AdaptiveThrottlingEngine
         If Interlocked.CompareExchange(_decisionInProgress, 1, 0) = 1 Then Return
 
         Try
+            SyncLock _sync
             Dim snap = BuildSnapshot()
             If snap Is Nothing Then Return
 
@@ -335,6 +349,7 @@ Public Class AdaptiveThrottlingEngine
                 PerformRecovery(weightedEff)
                 Return
             End If
+            End SyncLock
 
         Catch
         Finally
@@ -386,9 +401,9 @@ Public Class AdaptiveThrottlingEngine
                 ' Cost is tags per millisecond, e.g. 50 tags at 250 ms gives 0.2; shares
                 ' across the listed groups sum to 1.
                 Dim costMetric = group.TagCount / Math.Max(1, group.PollingRate)
-                ' Composite key from current rate and tag count, e.g. 250 ms with 40 tags
-                ' gives 2500040; FindGroup matches groups by the same formula.
-                Dim groupId As Integer = group.PollingRate * 10000 + group.TagCount
+                ' Stable key assigned to each group when first seen; FindGroup matches
+                ' groups by the same key.
+                Dim groupId As Integer = GetGroupId(group)
                 Dim lastChange = If(_throttleStates.ContainsKey(groupId), _throttleStates(groupId).AppliedTime, Date.MinValue)
                 metrics.Add(New GroupPressureInfo With {
                 .GroupId = groupId,
@@ -424,9 +439,9 @@ Public Class AdaptiveThrottlingEngine
             ' When no group is significant, falls back to a plain average.
             Return metrics.Average(Function(m) m.Efficiency)
         End If
-        ' Groups below the 2% cost threshold are dropped without renormalizing, e.g. shares
-        ' 0.99 and 0.01 both at 100% give 99.
-        Return significant.Sum(Function(m) m.Efficiency * m.CostShare)
+        ' Groups below the 2% cost threshold are dropped and the rest renormalized, e.g. shares
+        ' 0.99 and 0.01 both at 100% give 100.
+        Return significant.Sum(Function(m) m.Efficiency * m.CostShare) / significant.Sum(Function(m) m.CostShare)
     End Function
 
     Private Function MapGroupAnalyses(metrics As List(Of GroupPressureInfo)) As List(Of ThrottlingGroupAnalysis)
@@ -752,8 +767,18 @@ Public Class AdaptiveThrottlingEngine
 #End Region
 
     Private Function FindGroup(groupId As Integer) As PollingGroup
-        ' When two groups share rate and tag count, the first one found is returned.
-        Return _pgm.PollingGroups.Values.FirstOrDefault(Function(g) g.PollingRate * 10000 + g.TagCount = groupId)
+        ' Returns the group holding the given key, or Nothing.
+        Return _pgm.PollingGroups.Values.FirstOrDefault(Function(g) GetGroupId(g) = groupId)
+    End Function
+
+    Private Function GetGroupId(group As PollingGroup) As Integer
+        Dim id As Integer
+        If Not _groupIds.TryGetValue(group, id) Then
+            _nextGroupId += 1
+            id = _nextGroupId
+            _groupIds(group) = id
+        End If
+        Return id
     End Function
 
 #Region "ntoverhead"
