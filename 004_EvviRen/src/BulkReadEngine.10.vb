@@ -18,7 +18,7 @@ Partial Public Class BulkReadEngine
         RaiseEvent Warning($"BOOL array fallback: {group.Tags.Count} tags individually")
 
         ' Use existing semaphore pattern with lower concurrency for boolean reads
-        Using semaphore = New SemaphoreSlim(Math.Min(10, group.Tags.Count), Math.Min(30, group.Tags.Count))
+        Dim semaphore = New SemaphoreSlim(Math.Min(10, group.Tags.Count), Math.Min(30, group.Tags.Count))
             ' All tasks start here and each one waits on the semaphore itself, so at most ten
             ' reads run at once. For example, 25 tags give an initial count of 10 and a maximum of
             ' 25. The group must hold at least one tag, because SemaphoreSlim requires a positive
@@ -27,7 +27,8 @@ Partial Public Class BulkReadEngine
 
             Try
                 Using fallbackCts As New CancellationTokenSource(TimeSpan.FromSeconds(10))  ' Shorter timeout
-                    Await Task.WhenAll(fallbackTasks).ConfigureAwait(False)
+                    Dim finished = Await Task.WhenAny(Task.WhenAll(fallbackTasks), Task.Delay(Timeout.Infinite, fallbackCts.Token)).ConfigureAwait(False)
+                    Await finished.ConfigureAwait(False)
                 End Using
             Catch ex As OperationCanceledException
                 RaiseEvent Warning("BOOL fallback timed out")
@@ -41,7 +42,9 @@ Partial Public Class BulkReadEngine
                     End If
                 Next
             End Try
-        End Using
+            ' Reads still running after the timeout keep using the semaphore, so it is disposed
+            ' only once every read has finished.
+            Dim disposeWhenDone As Task = Task.WhenAll(fallbackTasks).ContinueWith(Sub(t) semaphore.Dispose(), TaskScheduler.Default)
     End Function
 
     ''' <summary>
