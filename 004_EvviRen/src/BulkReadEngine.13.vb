@@ -108,6 +108,7 @@ Partial Public Class BulkReadEngine
                     results.TryAdd(tagReq.TagName, Nothing)
                     qualities.TryAdd(tagReq.TagName, TagQuality.Bad)
                 Next
+                Throw New InvalidOperationException("Timer array bulk read failed: " & arrayTagName)
             End If
 
         Catch ex As Exception
@@ -117,6 +118,7 @@ Partial Public Class BulkReadEngine
                 results.TryAdd(tagReq.TagName, Nothing)
                 qualities.TryAdd(tagReq.TagName, TagQuality.Bad)
             Next
+            Throw
         End Try
     End Function
 
