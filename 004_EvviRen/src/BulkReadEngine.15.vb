@@ -110,9 +110,8 @@ Partial Public Class BulkReadEngine
                     ' Each SINT takes one byte, so the offset equals the index distance from
                     ' MinIndex.
                     Dim offset As Integer = (GetArrayIndex(tag.TagName) - group.MinIndex) * 1
-                    ' Masking with 255 keeps only the low 8 bits, so CByte always receives a value
-                    ' from 0 to 255.
-                    Dim value As Byte = CByte(nativeTag.GetInt32FromOffset(offset) And 255)
+                    ' A one-byte read stays inside the buffer, also at its last byte.
+                    Dim value As Byte = nativeTag.GetUInt8(offset)
                     results.TryAdd(tag.TagName, value)
                     qualities.TryAdd(tag.TagName, TagQuality.Good)
                 Next

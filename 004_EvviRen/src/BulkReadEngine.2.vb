@@ -152,9 +152,9 @@ Partial Public Class BulkReadEngine
                     ' The offset is the element's distance from the chunk start, times one byte
                     ' per element. Index 107 in a chunk starting at 105 gives offset 2.
                     Dim elementIndex = (GetArrayIndex(chunkTag.TagName) - startIndex) * 1
-                    ' The mask keeps only the low 8 bits, so CByte cannot overflow. Values come
+                    ' A one-byte read stays inside the buffer, also at its last byte. Values come
                     ' out as 0-255, and a stored -1 reads as 255.
-                    Dim value As Byte = CByte(readTag.GetInt32FromOffset(elementIndex) And &HFF)
+                    Dim value As Byte = readTag.GetUInt8(elementIndex)
                     ' TryAdd keeps the first value stored for a tag name, so a duplicate request
                     ' never overwrites an earlier result.
                     results.TryAdd(chunkTag.TagName, value)
