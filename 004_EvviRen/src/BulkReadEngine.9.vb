@@ -16,7 +16,7 @@ Partial Public Class BulkReadEngine
         Dim intelligentConcurrency As Integer = _detectedLimits.MaxConcurrency
         ' Both initial and maximum count are capped at the tag count, so no more slots exist
         ' than there are tags to read.
-        Using semaphore As New SemaphoreSlim(Math.Min(intelligentConcurrency, tagCount), Math.Min(intelligentConcurrency, tagCount))
+        Dim semaphore As New SemaphoreSlim(Math.Min(intelligentConcurrency, tagCount), Math.Min(intelligentConcurrency, tagCount))
 
             ' Every read starts at once here; the semaphore, not this line, limits how many
             ' talk to the controller at the same time.
@@ -63,7 +63,8 @@ Partial Public Class BulkReadEngine
                     End If
                 Next
             End Try
-        End Using
+        ' Reads still running after a timeout keep using the semaphore, so it is disposed only once every read has finished.
+        Dim disposeWhenDone As Task = Task.WhenAll(tasks).ContinueWith(Sub(t) semaphore.Dispose(), TaskScheduler.Default)
     End Function
 
     Private Async Function ReadSingleTag(tag As TagRequest, results As ConcurrentDictionary(Of String, Object), qualities As ConcurrentDictionary(Of String, TagQuality), semaphore As SemaphoreSlim) As Task
