@@ -274,8 +274,8 @@ Partial Public Class BulkReadEngine
 
                 groups.AddRange(arrayGroups_split)
 
-                ' Mark all tags from this array group as processed
-                For Each tag In kvp.Value
+                ' Mark the tags placed in bulk groups as processed
+                For Each tag In arrayGroups_split.SelectMany(Function(g) g.Tags)
                     arrayTagsUsed.Add(tag.TagName)
                 Next
             Next
@@ -304,6 +304,12 @@ Partial Public Class BulkReadEngine
                 individualTags.AddRange(nonContiguousArrayTags)
                 RaiseEvent Info($"🔧 Routing {nonContiguousArrayTags.Count} non-contiguous array tags to INDIVIDUAL reads")
             End If
+
+            ' Array tags left out of every bulk chunk are routed to individual reads
+            individualTags.AddRange(arrayGroups _
+                .Where(Function(kvp) kvp.Value.Count >= 3) _
+                .SelectMany(Function(kvp) kvp.Value) _
+                .Where(Function(t) Not arrayTagsUsed.Contains(t.TagName)))
 
             ' All leftover tags share one INDIVIDUAL group. It is added only when non-empty,
             ' so an empty tag list yields an empty group list.
