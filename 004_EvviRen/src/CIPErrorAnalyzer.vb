@@ -53,6 +53,7 @@ Public Class CipErrorAnalyzer
         LastErrorTime = DateTime.UtcNow
 
 
+        _invalidOperationExceptions.RemoveAll(Function(e) e.Timestamp <= DateTime.UtcNow.AddMinutes(-10))
         _invalidOperationExceptions.Add(New CipErrorEvent With {
             .Timestamp = DateTime.UtcNow,
             .TagCount = 1,
@@ -89,6 +90,7 @@ Public Class CipErrorAnalyzer
     ''' </summary>
     Public Sub RecordServiceError(groupName As String, elementCount As Integer, errorType As String)
 
+        _serviceErrors.RemoveAll(Function(e) e.Timestamp <= DateTime.UtcNow.AddMinutes(-10))
         _serviceErrors.Add(New CipErrorEvent With {
             .Timestamp = DateTime.UtcNow,
             .TagCount = elementCount,
@@ -119,6 +121,7 @@ Public Class CipErrorAnalyzer
             .ErrorMessage = errorMessage,
             .Timestamp = DateTime.UtcNow
         }
+        _groupFailures.RemoveAll(Function(e) e.Timestamp <= DateTime.UtcNow.AddMinutes(-10))
         _groupFailures.Add(failureEvent)
     End Sub
 
@@ -137,6 +140,7 @@ Public Class CipErrorAnalyzer
         ' InvalidOperationExceptionCount too and can trigger that pattern every fifth time.
         ServiceErrorCount += 1
         LastErrorTime = DateTime.UtcNow
+        _serviceErrors.RemoveAll(Function(e) e.Timestamp <= DateTime.UtcNow.AddMinutes(-10))
         _serviceErrors.Add(New CipErrorEvent With {
             .Timestamp = DateTime.UtcNow,
             .TagCount = tagCount,
