@@ -128,8 +128,8 @@ Public Class DisposableObjectTracker
         Dim aliveObjects = GetTrackedObjectCount()
         Dim reportedDisposed = _totalTracked - aliveObjects
 
-        'Every tracked object that is still alive counts as a potential leak
-        Return Math.Max(0, aliveObjects)
+        'Alive objects count as potential leaks, less the reported disposals not yet collected
+        Return Math.Max(0, aliveObjects - Math.Max(0, _totalDisposed - reportedDisposed))
     End Function
 
     ''' <summary>
@@ -219,7 +219,7 @@ Public Class DisposableObjectTracker
     ''' </summary>
     Public Function GetStatistics() As DisposableTrackerStatistics
         ' Alive and leaked come from two separate scans, so they can differ if a collection runs
-        ' in between; otherwise EstimatedLeaked equals CurrentlyAlive.
+        ' in between; EstimatedLeaked is CurrentlyAlive less reported disposals not yet collected.
         Return New DisposableTrackerStatistics() With {
             .TotalTracked = _totalTracked,
             .TotalDisposed = _totalDisposed,
