@@ -258,6 +258,7 @@ Public Class EventHandlerTracker
                         If eventDelegate IsNot Nothing Then
                             Dim invocationList = eventDelegate.GetInvocationList()
                             Dim validHandlers As New List(Of [Delegate])()
+                            Dim deadHandlers As New List(Of [Delegate])()
 
                             For Each handler In invocationList
                                 ' Shared method handlers have no Target and are always kept.
@@ -266,22 +267,18 @@ Public Class EventHandlerTracker
                                 ElseIf Not IsObjectDead(handler.Target) Then
                                     validHandlers.Add(handler)
                                 Else
+                                    deadHandlers.Add(handler)
                                     removedCount += 1
                                 End If
                             Next
 
                             ''' Update the delegate if we removed any handlers
-                            If removedCount > 0 Then
-                                Dim newDelegate As [Delegate] = Nothing
-                                If validHandlers.Count > 0 Then
-                                    ' Combine keeps the surviving handlers in their original
-                                    ' invocation order.
-                                    newDelegate = [Delegate].Combine(validHandlers.ToArray())
-                                End If
-                                ' Nothing leaves the event with no subscribers; the field is
-                                ' written directly, bypassing the event's add and remove
-                                ' accessors.
-                                backingField.SetValue(obj, newDelegate)
+                            If deadHandlers.Count > 0 Then
+                                ' Each dead handler is removed through the event's remove
+                                ' accessor, so handlers added meanwhile by other threads are kept.
+                                For Each deadHandler In deadHandlers
+                                    eventInfo.RemoveEventHandler(obj, deadHandler)
+                                Next
                             End If
                         End If
                     End If
