@@ -170,6 +170,7 @@ Public Class MemoryMonitor
             ' Set before the timer is created so the immediate first tick (due time 0) passes the
             ' check in MonitoringCallback.
             _isMonitoring = True
+            _monitoringTimer?.Dispose()
             _monitoringTimer = New Timer(AddressOf MonitoringCallback, Nothing, 0, _monitoringInterval)
             _objectTracker.StartTracking()
             _disposableTracker.StartTracking(_pollingGroupManager)
@@ -186,9 +187,12 @@ Public Class MemoryMonitor
             ' Example: 4 groups give 0.2, raised to the 0.25 MB floor. 10 groups give 0.5 MB.
             Dim nativeEstimateMB As Double = Math.Max(0.25, _pollingGroupManager.PollingGroups.Count * 0.05)
             Dim driverTotalMB As Double = driverManagedMB + nativeEstimateMB
-            Dim proc = Process.GetCurrentProcess()
-            Dim actualWorkingSetMB As Double = proc.WorkingSet64 / (1024.0 * 1024.0)
-            Dim actualPrivateMB As Double = proc.PrivateMemorySize64 / (1024.0 * 1024.0)
+            Dim actualWorkingSetMB As Double
+            Dim actualPrivateMB As Double
+            Using proc = Process.GetCurrentProcess()
+                actualWorkingSetMB = proc.WorkingSet64 / (1024.0 * 1024.0)
+                actualPrivateMB = proc.PrivateMemorySize64 / (1024.0 * 1024.0)
+            End Using
             Dim driverInfo As New DriverMemoryInfo With {
                 .PollingGroupCount = _pollingGroupManager.PollingGroups.Count,
                 .TotalTagCount = GetRealTagCount(),
