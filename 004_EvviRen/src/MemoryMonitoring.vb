@@ -29,8 +29,12 @@ Public Class ObjectLifetimeTracker
     End Sub
 
     Public Sub StopTracking()
-        _trackedObjects.Clear()
-        _memoryEstimates.Clear()
+        SyncLock _trackedObjects
+            _trackedObjects.Clear()
+        End SyncLock
+        SyncLock _memoryEstimates
+            _memoryEstimates.Clear()
+        End SyncLock
     End Sub
 
     ''' <summary>
