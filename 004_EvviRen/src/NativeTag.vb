@@ -103,12 +103,12 @@ Public Class NativeTag
 
         ' ACC is read from offset base+8
         Dim accOffset As Integer = baseOffset + 8
-        ' The DWORD at base+8 also carries the EN, TT and DN flags read below in bits 31, 30 and
-        ' 29. Masking to 24 bits strips them: 0xE0000123 gives ACC 291.
+        ' The DWORD at base+8 holds only ACC. The EN, TT and DN flags read below are in bits 31,
+        ' 30 and 29 of the control DWORD at base+0.
         Dim statusWord As UInteger = plc_tag_get_uint32(_tagHandle, accOffset)
 
-        ' ACC is bits 0-23 of the status word
-        Dim accValue As Integer = CInt(statusWord And &HFFFFFF)
+        ' ACC is the whole DWORD, read as a signed value
+        Dim accValue As Integer = plc_tag_get_int32(_tagHandle, accOffset)
 
         RaiseEvent Debug($"Timer ACC extraction: offset={accOffset}, statusWord=0x{statusWord:X8}, masked={accValue}")
         Return accValue
@@ -116,12 +116,11 @@ Public Class NativeTag
 
     ' Timer EN bit extraction  
     Public Function GetTimerEN(baseOffset As Integer) As Boolean
-        ' Reads the same DWORD at base+8 that GetTimerACC masks. The flag lives in the top byte,
-        ' which the ACC mask discards.
+        ' Reads the control DWORD at base+0. The flag lives in its top byte.
         If _disposed Then Throw New ObjectDisposedException("NativeTag")
 
-        ' Status bits are in CTRL DWORD at base+8
-        Dim statusOffset As Integer = baseOffset + 8
+        ' Status bits are in CTRL DWORD at base+0
+        Dim statusOffset As Integer = baseOffset + 0
 
         ' Read as individual bytes to avoid sign extension issues
         Dim byte0 As Byte = plc_tag_get_uint8(_tagHandle, statusOffset + 0)
@@ -146,7 +145,7 @@ Public Class NativeTag
     Public Function GetTimerTT(baseOffset As Integer) As Boolean
         If _disposed Then Throw New ObjectDisposedException("NativeTag")
 
-        Dim statusOffset As Integer = baseOffset + 8
+        Dim statusOffset As Integer = baseOffset + 0
 
         ' Read as individual bytes to avoid sign extension issues
         Dim byte0 As Byte = plc_tag_get_uint8(_tagHandle, statusOffset + 0)
@@ -167,7 +166,7 @@ Public Class NativeTag
     Public Function GetTimerDN(baseOffset As Integer) As Boolean
         If _disposed Then Throw New ObjectDisposedException("NativeTag")
 
-        Dim statusOffset As Integer = baseOffset + 8
+        Dim statusOffset As Integer = baseOffset + 0
 
         ' Read as individual bytes to avoid sign extension issues
         Dim byte0 As Byte = plc_tag_get_uint8(_tagHandle, statusOffset + 0)
@@ -234,12 +233,12 @@ Public Class NativeTag
         If _disposed Then Throw New ObjectDisposedException("NativeTag")
 
         ' Check if this is an array tag with sufficient index
-        If arrayIndex > 31 AndAlso tagName.Contains("[") Then
+        If arrayIndex >= 0 AndAlso tagName.Contains("[") AndAlso GetSize() >= offset + 4 Then
             ' Handle Rockwell array bit access
             Dim bitInDint As Integer = arrayIndex Mod 32
             ' The whole DINT at offset holds 32 packed bits. For example, arrayIndex 37 selects
-            ' bit 37 Mod 32 = 5 (mask 0x20). Indexes 0-31, or a tagName without "[", take the byte
-            ' path below.
+            ' bit 37 Mod 32 = 5 (mask 0x20). A negative index, a tagName without "[", or a buffer
+            ' holding just the element (one byte, as requested with elem_size=1) takes the byte path.
             Dim dintValue As UInteger = plc_tag_get_uint32(_tagHandle, offset)
             Dim bitMask As UInteger = 1UI << bitInDint
             Return (dintValue And bitMask) <> 0
@@ -287,9 +286,8 @@ Public Class NativeTag
     ''' </summary>
     Public Function GetStringValue(offset As Integer) As String
         Try
-            ' Every probe below, including the fallback, works from offset+1 rather than the given
-            ' offset.
-            Dim adjustedOffset As Integer = offset + 1
+            ' Every probe below, including the fallback, works from the given offset.
+            Dim adjustedOffset As Integer = offset
             RaiseEvent Debug($"🔍 Reading string at offset {offset} (adjusted to {adjustedOffset})")
 
             Dim structureInfo As String = AnalyzeStringStructure(adjustedOffset)
@@ -399,7 +397,7 @@ Public Class NativeTag
             ' the result can be shorter than stringLength.
             If stringLength > 0 AndAlso stringLength <= 200 Then
                 ' Try reading the string data after the length
-                Dim result As String = ReadBytesAsString(offset + 5, stringLength)
+                Dim result As String = ReadBytesAsString(offset + 4, stringLength)
                 If IsReasonableString(result) Then
                     Return result
                 End If
@@ -430,7 +428,7 @@ Public Class NativeTag
         Try
             Dim stringLength As Integer = plc_tag_get_int32(_tagHandle, offset)
             If stringLength > 0 AndAlso stringLength <= 200 Then
-                Dim result As String = ReadBytesAsString(offset + 5, stringLength)
+                Dim result As String = ReadBytesAsString(offset + 4, stringLength)
                 If IsReasonableString(result) Then
                     Return result
                 End If
@@ -758,17 +756,17 @@ Public Class NativeTag
 
     ' Complex data type methods
     Public Function GetTimerStructure(offset As Integer) As Object
-        ' PRE is at +0 and ACC at +4, and the flags come from bits 0-2 of the DINT at +8. It
+        ' PRE is at +4 and ACC at +8, and the flags come from bits 31-29 of the DINT at +0. It
         ' returns a boxed Dictionary(Of String, Object), and after Dispose the
         ' ObjectDisposedException from GetDINT arrives wrapped in InvalidOperationException.
         Try
             ' Timer structure: PRE (DINT), ACC (DINT), EN, TT, DN (BOOL)
             Dim timerData As New Dictionary(Of String, Object) From {
-            {"PRE", GetDINT(offset)},
-            {"ACC", GetDINT(offset + 4)},
-            {"EN", (GetDINT(offset + 8) And &H1) <> 0},
-            {"TT", (GetDINT(offset + 8) And &H2) <> 0},
-            {"DN", (GetDINT(offset + 8) And &H4) <> 0}
+            {"PRE", GetDINT(offset + 4)},
+            {"ACC", GetDINT(offset + 8)},
+            {"EN", (GetDINT(offset) And &H80000000) <> 0},
+            {"TT", (GetDINT(offset) And &H40000000) <> 0},
+            {"DN", (GetDINT(offset) And &H20000000) <> 0}
         }
             Return timerData
         Catch ex As Exception
@@ -777,17 +775,17 @@ Public Class NativeTag
     End Function
 
     Public Function GetCounterStructure(offset As Integer) As Object
-        ' Same +0, +4 and +8 layout, with CU, CD, DN, OV and UN from masks 0x1 to 0x10.
+        ' Same +0, +4 and +8 layout, with CU, CD, DN, OV and UN from bits 31-27 of the DINT at +0.
         Try
             ' Counter structure: PRE (DINT), ACC (DINT), CU, CD, DN, OV, UN (BOOL)
             Dim counterData As New Dictionary(Of String, Object) From {
-            {"PRE", GetDINT(offset)},
-            {"ACC", GetDINT(offset + 4)},
-            {"CU", (GetDINT(offset + 8) And &H1) <> 0},
-            {"CD", (GetDINT(offset + 8) And &H2) <> 0},
-            {"DN", (GetDINT(offset + 8) And &H4) <> 0},
-            {"OV", (GetDINT(offset + 8) And &H8) <> 0},
-            {"UN", (GetDINT(offset + 8) And &H10) <> 0}
+            {"PRE", GetDINT(offset + 4)},
+            {"ACC", GetDINT(offset + 8)},
+            {"CU", (GetDINT(offset) And &H80000000) <> 0},
+            {"CD", (GetDINT(offset) And &H40000000) <> 0},
+            {"DN", (GetDINT(offset) And &H20000000) <> 0},
+            {"OV", (GetDINT(offset) And &H10000000) <> 0},
+            {"UN", (GetDINT(offset) And &H8000000) <> 0}
         }
             Return counterData
         Catch ex As Exception
@@ -796,21 +794,20 @@ Public Class NativeTag
     End Function
 
     Public Function GetControlStructure(offset As Integer) As Object
-        ' LEN at +0, POS at +4, and eight flags from bits 0-7 (masks 0x1 to 0x80) of the DINT at
-        ' +8.
+        ' LEN at +4, POS at +8, and eight flags from bits 31-24 of the DINT at +0.
         Try
             ' Control structure: LEN, POS (DINT), EN, EU, DN, EM, ER, UL, IN, FD (BOOL)
             Dim controlData As New Dictionary(Of String, Object) From {
-            {"LEN", GetDINT(offset)},
-            {"POS", GetDINT(offset + 4)},
-            {"EN", (GetDINT(offset + 8) And &H1) <> 0},
-            {"EU", (GetDINT(offset + 8) And &H2) <> 0},
-            {"DN", (GetDINT(offset + 8) And &H4) <> 0},
-            {"EM", (GetDINT(offset + 8) And &H8) <> 0},
-            {"ER", (GetDINT(offset + 8) And &H10) <> 0},
-            {"UL", (GetDINT(offset + 8) And &H20) <> 0},
-            {"IN", (GetDINT(offset + 8) And &H40) <> 0},
-            {"FD", (GetDINT(offset + 8) And &H80) <> 0}
+            {"LEN", GetDINT(offset + 4)},
+            {"POS", GetDINT(offset + 8)},
+            {"EN", (GetDINT(offset) And &H80000000) <> 0},
+            {"EU", (GetDINT(offset) And &H40000000) <> 0},
+            {"DN", (GetDINT(offset) And &H20000000) <> 0},
+            {"EM", (GetDINT(offset) And &H10000000) <> 0},
+            {"ER", (GetDINT(offset) And &H8000000) <> 0},
+            {"UL", (GetDINT(offset) And &H4000000) <> 0},
+            {"IN", (GetDINT(offset) And &H2000000) <> 0},
+            {"FD", (GetDINT(offset) And &H1000000) <> 0}
         }
             Return controlData
         Catch ex As Exception
