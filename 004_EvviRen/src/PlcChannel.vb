@@ -40,6 +40,7 @@ Public Class PlcChannel
     Private _isReconnecting As Boolean = False
     Private _reconnectionTimer As Timer
     Private _reconnectionAttempts As Integer = 0
+    Private _reconnectionInProgress As Integer = 0
     ''' <summary>
     ''' This guards all health and reconnection state. StartReconnectionTimer and
     ''' StopReconnectionTimer re-acquire it from callers that already hold it.
@@ -549,12 +550,14 @@ Public Class PlcChannel
     ''' Attempts to restore connection when in connection-lost state.
     ''' </summary>
     Private Async Sub OnReconnectionTimer(state As Object)
+        If Interlocked.Exchange(_reconnectionInProgress, 1) = 1 Then Exit Sub
         Try
             ' Only attempt reconnection if we're in connection-lost state
             If _isReconnecting AndAlso Not _isConnected Then
                 _reconnectionAttempts += 1
                 RaiseEvent ReconnectionAttempt(_reconnectionAttempts)
                 RaiseEvent Info($"Automatic reconnection attempt #{_reconnectionAttempts}")
+                Dim attempt As Integer = _reconnectionAttempts
 
                 ' Try to establish connection
                 Dim connectionRestored As Boolean = Await TestConnection()
@@ -563,10 +566,8 @@ Public Class PlcChannel
                 ' the loss flag was set and its own probe answered, that call has already
                 ' raised ConnectionRestored, reset _reconnectionAttempts and stopped this
                 ' timer.
-                If connectionRestored Then
-                    Dim downtime As TimeSpan = DateTime.UtcNow - _lastSuccessfulResponse
-                    RaiseEvent ConnectionRestored(downtime)
-                    RaiseEvent Info($"Automatic reconnection successful on attempt #{_reconnectionAttempts} after {downtime.TotalSeconds:F1} seconds")
+                If connectionRestored AndAlso Not _connectionLossDetected Then
+                    RaiseEvent Info($"Automatic reconnection successful on attempt #{attempt}")
 
                     ' Reset connection state
                     SyncLock _lockObject
@@ -587,6 +588,8 @@ Public Class PlcChannel
             End If
         Catch ex As Exception
             RaiseEvent [Error]($"Error during automatic reconnection attempt: {ex.Message}", ex)
+        Finally
+            Interlocked.Exchange(_reconnectionInProgress, 0)
         End Try
     End Sub
 
@@ -595,11 +598,13 @@ Public Class PlcChannel
     ''' </summary>
     Public Async Function AddTag(tagName As String, dataType As PlcDataType, pollingRate As Integer) As Task(Of Boolean) Implements IPlcChannel.AddTag
         ' Add the tag to the polling group and return the result
-        Return Await _pollingGroups.GetOrAdd(pollingRate, Function(rate)
+        Dim created As PollingGroup = Nothing
+        Dim group = _pollingGroups.GetOrAdd(pollingRate, Function(rate)
                                                               ' ConcurrentDictionary may run this factory more
                                                               ' than once for the same rate when calls race. Only
                                                               ' one returned group is stored and receives the tag.
                                                               Dim newGroup = New PollingGroup(rate, Me)
+                                                              created = newGroup
 
                                                               ' Wire events from the polling group to the channel
                                                               WirePollingGroupEvents(rate, newGroup)
@@ -615,7 +620,11 @@ Public Class PlcChannel
                                                               ' started, before AddTag is called on the group.
                                                               newGroup.StartPolling().Wait() ' Start the new polling group immediately
                                                               Return newGroup
-                                                          End Function).AddTag(New TagRequest(tagName, dataType, pollingRate))
+                                                          End Function)
+        If created IsNot Nothing AndAlso Not ReferenceEquals(created, group) Then
+            Await created.StopPolling()
+        End If
+        Return Await group.AddTag(New TagRequest(tagName, dataType, pollingRate))
     End Function
 
     ''' <summary>
