@@ -30,8 +30,9 @@ Public Class PlcConnectionConfig
     ''' </summary>
     Public ReadOnly Property ConnectionSizeParam As String
         Get
+            If ProcessorType = ProcessorType.MICRO800 OrElse ProcessorType = ProcessorType.SLC OrElse ProcessorType = ProcessorType.PLC5 Then Return ""
             Select Case DetectedFamily
-                ' Unknown is grouped with the old CompactLogix families, so a controller not yet
+                ' Unknown is grouped with the old CompactLogix families, so a Logix controller not yet
                 ' probed gets the old ForwardOpen option as well.
                 Case ControlLogixFamily.Unknown, _
                      ControlLogixFamily.CompactLogix_L1x_L2x, _
