@@ -130,8 +130,8 @@ Public NotInheritable Class PlcConnectionProbe
         If response Is Nothing OrElse response.Length < 75 Then Return
 
         Dim cmd = BitConverter.ToUInt16(response, 0)
-        Dim status = BitConverter.ToUInt16(response, 2)
-        If cmd <> CMD_LIST_IDENTITY OrElse status = 0 Then Return
+        Dim status = BitConverter.ToUInt32(response, 8)
+        If cmd <> CMD_LIST_IDENTITY OrElse status <> 0 Then Return
         If response.Length < 53 Then Return
 
         ' Item starts at offset 26
@@ -139,17 +139,17 @@ Public NotInheritable Class PlcConnectionProbe
         ' Any other item type leaves the result unset.
         If itemType <> &HC Then Return
 
-        Dim vendorId = BitConverter.ToUInt16(response, 42)
-        Dim revMajor = response(44)
-        Dim revMinor = response(45)
-        Dim serial = BitConverter.ToUInt32(response, 48)
-        Dim nameLen = response(52)
+        Dim vendorId = BitConverter.ToUInt16(response, 48)
+        Dim revMajor = response(54)
+        Dim revMinor = response(55)
+        Dim serial = BitConverter.ToUInt32(response, 58)
+        Dim nameLen = response(62)
 
         Dim productName As String = String.Empty
         ' The name is read only when all nameLen bytes are in the buffer. Otherwise it stays empty
         ' and the family resolves to Unknown.
-        If nameLen > 0 AndAlso response.Length >= 53 + nameLen Then
-            productName = Encoding.ASCII.GetString(response, 53, nameLen).Trim()
+        If nameLen > 0 AndAlso response.Length >= 63 + nameLen Then
+            productName = Encoding.ASCII.GetString(response, 63, nameLen).Trim()
         End If
 
         result.IsAlive = True
