@@ -300,8 +300,10 @@ Public Class PlcModelDetector
                 ' empty.
                 Dim maxLen As Integer = Math.Min(63, identityTag.GetSize() - 1)
                 For i As Integer = 16 To maxLen
-                    ' Only the low byte of each 4-byte read is used, one character per offset.
-                    Dim byteVal As Byte = CByte(identityTag.GetInt32FromOffset(i) And &HFF)
+                    ' One byte is taken from each 4-byte read, one character per offset. Near the
+                    ' end of the buffer the read starts earlier and the wanted byte is shifted down.
+                    Dim readOffset As Integer = Math.Min(i, identityTag.GetSize() - 4)
+                    Dim byteVal As Byte = CByte((identityTag.GetInt32FromOffset(readOffset) >> ((i - readOffset) * 8)) And &HFF)
                     If byteVal = 0 Then Exit For ' Null-terminated string
                     ' Each byte becomes one character, with no multi-byte decoding.
                     productName.Append(Chr(byteVal))
