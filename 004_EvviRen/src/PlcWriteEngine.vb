@@ -422,9 +422,9 @@ Public Class PlcWriteEngine
             ' based on whether the shared channel is connected.
 
             If _sharedChannel IsNot Nothing AndAlso _sharedChannel.IsConnected Then
-                Return Await WriteUsingSharedConnection(tagName, value, dataType, effectiveTimeout)
+                result = Await WriteUsingSharedConnection(tagName, value, dataType, effectiveTimeout)
             Else
-                Return Await WriteUsingDedicatedConnection(tagName, value, dataType, effectiveTimeout)
+                result = Await WriteUsingDedicatedConnection(tagName, value, dataType, effectiveTimeout)
             End If
 
         Catch ex As Exception
