@@ -297,6 +297,8 @@ Public Class PollingOptimizationEngine
 
             ' Track groups that reach/meet the R* plateau so we stop re-examining them
             Dim plateauGroups As New HashSet(Of PollingGroup)()
+            ' Groups rolled back or whose efficiency dropped keep their current rate
+            Dim rejectedGroups As New HashSet(Of PollingGroup)()
 
             ' STEP 6) WORK EACH GROUP timing TOWARD R*; working slower group rates first.
             ' Only groups at RealEff >= 99.999% are moved; groups that drop below are finalized.
@@ -312,6 +314,7 @@ Public Class PollingOptimizationEngine
                 ' round's list.
                 workingGroups = workingGroups.Where(Function(g)
                                                         Dim stillEligible As Boolean = ComputeRealEfficiencyPercent(g) >= OptimizeAtOrAboveEfficiency
+                                                        If Not stillEligible Then rejectedGroups.Add(g)
                                                         If Not stillEligible AndAlso Not plateauGroups.Contains(g) Then
                                                             plateauGroups.Add(g)
                                                             Dim effNow As Double = ComputeRealEfficiencyPercent(g)
@@ -331,6 +334,7 @@ Public Class PollingOptimizationEngine
                     Dim preEff As Double = ComputeRealEfficiencyPercent(g)
                     If preEff < OptimizeAtOrAboveEfficiency Then
                         plateauGroups.Add(g)
+                        rejectedGroups.Add(g)
                         RaiseEvent Info($"[Optimize] Guard-skip {g.PollingRate}ms (RealEff={preEff:F1}% < 100%)")
                         Continue For
                     End If
@@ -423,6 +427,7 @@ Public Class PollingOptimizationEngine
                         g.UpdatePollingRateLive(oldRate)
                         ' A rejected group is not retried in this run.
                         plateauGroups.Add(g)
+                        rejectedGroups.Add(g)
                         Dim reason As String = $"sysΔTPS={sysImprove * 100:F2}%"
                         If Not headroomOK Then reason &= " headroom"
                         If Not qOK Then reason &= " quality"
@@ -441,14 +446,15 @@ Public Class PollingOptimizationEngine
             ' STEP 7) RATE OPTIMIZED GROUPS TO ACHIEVE THE BALANCED AVERAGE TOWARD R*
             Dim equalized As Integer = 0
             For Each g In eligible
+                If rejectedGroups.Contains(g) Then Continue For
                 Dim currentRate As Integer = g.PollingRate
                 If Math.Abs(currentRate - Rstar) > BalanceToleranceMs Then
                     Dim oldRate As Integer = currentRate
                     ' This moves the group to R* ± 5 ms on the side it came from, not onto R*
                     ' itself. Example: with R* = 200, a group at 320 goes to 205 and one at
                     ' 150 goes to 195. There is no throughput, quality or CIP check and no
-                    ' rollback here. It covers every eligible group, including ones that were
-                    ' rolled back or finalized.
+                    ' rollback here. It skips groups that were rolled back or whose efficiency
+                    ' dropped.
                     Dim newRate As Integer = If(currentRate > Rstar, Math.Max(Rstar, Rstar + BalanceToleranceMs), Math.Min(Rstar, Rstar - BalanceToleranceMs))
                     ' The 50 ms floor also applies when R* − 5 would fall below it.
                     newRate = Math.Max(MinRateMs, newRate)
