@@ -306,8 +306,8 @@ Public Class StructureOptimizer
     ''' Treats the BOOL array space itself as infrastructure and reads it in whole DINT ranges
     ''' </summary>
     Private Function GroupBoolArrays(tags As List(Of TagRequest), processedTags As HashSet(Of String)) As List(Of BulkReadGroup)
+        Dim boolGroups As New List(Of BulkReadGroup)
         Try
-            Dim boolGroups As New List(Of BulkReadGroup)
             Dim boolArrays As New Dictionary(Of String, List(Of TagRequest))
 
             ' Parse BOOL array tags
@@ -403,7 +403,7 @@ Public Class StructureOptimizer
 
         Catch ex As Exception
             RaiseEvent [Error]($"Exception in {NameOf(GroupBoolArrays)}: {ex.Message}", ex)
-            Return New List(Of BulkReadGroup)
+            Return boolGroups
         End Try
     End Function
 
@@ -421,8 +421,8 @@ Public Class StructureOptimizer
     ''' </summary>
     Private Function GroupArraysByDataType(tags As List(Of TagRequest), processedTags As HashSet(Of String),
                                          dataTypes As PlcDataType(), bulkType As BulkReadType) As List(Of BulkReadGroup)
+        Dim arrayGroups As New List(Of BulkReadGroup)
         Try
-            Dim arrayGroups As New List(Of BulkReadGroup)
             Dim arrays As New Dictionary(Of String, List(Of TagRequest))
 
             ' Parse array tags of specified data types (after Timers and Counters)
@@ -531,7 +531,7 @@ Public Class StructureOptimizer
 
         Catch ex As Exception
             RaiseEvent [Error]($"Exception in {NameOf(GroupArraysByDataType)} for {String.Join(",", dataTypes.Select(Function(d) d.ToString()))}: {ex.Message}", ex)
-            Return New List(Of BulkReadGroup)
+            Return arrayGroups
         End Try
     End Function
 
