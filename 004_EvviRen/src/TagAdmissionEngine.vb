@@ -349,7 +349,7 @@ Public Class TagAdmissionEngine
                                             ' TagStringPrefix must carry the connection
                                             ' attributes, because the element size, count and
                                             ' name are appended with ampersands.
-                                            Dim handle = LibPlcTagMethods.plc_tag_create($"{_config.TagStringPrefix}&elem_size={elemSize}&elem_count={elemCount}&name={probeName}", 0)
+                                            Dim handle = LibPlcTagMethods.plc_tag_create($"{_config.TagStringPrefix}&elem_size={elemSize}&elem_count={elemCount}&name={probeName}", timeout)
 
                                             If handle >= 0 Then
                                                 ' A non-negative handle counts as found; it is
@@ -358,7 +358,7 @@ Public Class TagAdmissionEngine
                                                 existenceProbeResult.Success.TryAdd(request.TagName, True)
                                                 LibPlcTagMethods.plc_tag_destroy(handle)
                                             Else
-                                                Dim errorStatus = LibPlcTagMethods.plc_tag_status(handle)
+                                                Dim errorStatus = handle
                                                 existenceProbeResult.Failures.TryAdd(request.TagName, True)
                                                 ' Only about the first ten failures are logged,
                                                 ' because the count is read while other probes are
