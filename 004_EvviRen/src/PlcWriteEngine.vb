@@ -449,7 +449,7 @@ Public Class PlcWriteEngine
         Try
             ' Step 1: Try special boolean write, or string handling first, no native tag processing
             ' ----------------------------------------------------------------------------------------
-            If dataType = PlcDataType.BOOL AndAlso IsPureArrayElementTag(tagName) Then
+            If dataType = PlcDataType.BOOL AndAlso IsPureArrayElementTag(tagName) AndAlso _config.ProcessorType <> ProcessorType.MICRO800 Then
                 ' BOOL array elements skip SetValueInTag and go through a read-modify-write of the
                 ' DWORD that holds them. This check comes before the generic path, whose BOOL case
                 ' sets only byte 0 of the buffer.
@@ -645,7 +645,7 @@ Public Class PlcWriteEngine
         Try
             ' Step 1: Try special boolean write, or string handling first, no native tag processing
             ' ----------------------------------------------------------------------------------------
-            If dataType = PlcDataType.BOOL AndAlso IsPureArrayElementTag(tagName) Then
+            If dataType = PlcDataType.BOOL AndAlso IsPureArrayElementTag(tagName) AndAlso _config.ProcessorType <> ProcessorType.MICRO800 Then
                 Return Await WriteBoolArrayElement(tagName, CBool(value), timeoutMs)
 
             ElseIf _config.ProcessorType = ProcessorType.MICRO800 AndAlso dataType = PlcDataType.STR Then
@@ -798,12 +798,12 @@ Public Class PlcWriteEngine
                                                           ' This predicate and the next are exact complements,
                                                           ' so each request lands in exactly one list. They
                                                           ' mirror the check in the single-tag write paths.
-                                                          Return r.DataType = PlcDataType.BOOL AndAlso IsPureArrayElementTag(r.TagName)
+                                                          Return r.DataType = PlcDataType.BOOL AndAlso IsPureArrayElementTag(r.TagName) AndAlso _config.ProcessorType <> ProcessorType.MICRO800
                                                       End Function).ToList()
 
             ' All other write types
             Dim otherWrites = writeRequests.Where(Function(r)
-                                                      Return r.DataType <> PlcDataType.BOOL OrElse Not IsPureArrayElementTag(r.TagName)
+                                                      Return r.DataType <> PlcDataType.BOOL OrElse Not IsPureArrayElementTag(r.TagName) OrElse _config.ProcessorType = ProcessorType.MICRO800
                                                   End Function).ToList()
 
             ' STEP 2: Process grouped BOOL array writes

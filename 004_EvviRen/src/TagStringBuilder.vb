@@ -255,7 +255,7 @@ Public Class TagStringBuilder
     ''' <returns>MVCMD tag string</returns>
     Public Shared Function BuildWriteTagString(config As PlcConnectionConfig, tagName As String, dataType As PlcDataType) As String
         ' There is no Micro800 branch for non-STR types here, so Micro800 writes get the
-        ' ControlLogix sizing, including the packed BOOL addressing.
+        ' ControlLogix sizing, except that BOOL array elements are addressed directly as in reads.
         Dim sb As New StringBuilder()
 
         ' Start with base config prefix
@@ -280,7 +280,7 @@ Public Class TagStringBuilder
         End If
 
         ' CRITICAL BUG FIX: Handle BOOL arrays with proper element sizing and individual indexing
-        If dataType = PlcDataType.BOOL AndAlso IsArrayElement(tagName) Then
+        If dataType = PlcDataType.BOOL AndAlso IsArrayElement(tagName) AndAlso config.ProcessorType <> ProcessorType.MICRO800 Then
             Dim arrayIndex As Integer = ExtractArrayIndex(tagName)
             Dim baseArrayName As String = ExtractArrayBaseName(tagName)
             
