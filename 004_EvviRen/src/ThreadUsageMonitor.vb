@@ -219,11 +219,14 @@ Public Class ThreadUsageMonitor : Implements IDisposable
             End Try
 
             ' Update peak tracking
-            If activeTasks > _peakActiveTasks Then
+            Dim observedPeak As Integer = Volatile.Read(_peakActiveTasks)
+            While activeTasks > observedPeak
                 ' The peak is never reset, so it is the highest estimate since construction.
                 ' GetCurrentThreadStatistics calls also update it.
-                _peakActiveTasks = activeTasks
-            End If
+                Dim previousPeak As Integer = Interlocked.CompareExchange(_peakActiveTasks, activeTasks, observedPeak)
+                If previousPeak = observedPeak Then Exit While
+                observedPeak = previousPeak
+            End While
 
             ' Calculate task completion rate
             Dim totalStarted = _totalTasksStarted + runningPollingGroups
