@@ -137,13 +137,14 @@ Module Program
     ''' </summary>
     Private Function IsAuthenticationError(response As String) As Boolean
         ' This is a plain substring match on the raw line rather than on a parsed error object.
-        ' Any forwarded line containing one of these strings forces a reconnect on the next
-        ' request.
-        Return response.Contains("""code"":-32002") OrElse
+        ' Any forwarded error reply (one with no result) containing one of these strings forces
+        ' a reconnect on the next request.
+        Return response.Contains("""error"":") AndAlso Not response.Contains("""result"":") AndAlso (
+               response.Contains("""code"":-32002") OrElse
                response.Contains("""code"":-32001") OrElse
                response.Contains("Authentication required") OrElse
                response.Contains("Invalid credentials") OrElse
-               response.Contains("Not authenticated")
+               response.Contains("Not authenticated"))
     End Function
 
     ''' <summary>
@@ -154,7 +155,7 @@ Module Program
         Try
             ' Look for "id": followed by a number or string
             ' Handles: "id": 123, "id":123, "id": "abc-123", "id":"abc-123"
-            Dim idIndex As Integer = message.IndexOf("""id"":")
+            Dim idIndex As Integer = FindTopLevelIdIndex(message)
             If idIndex < 0 Then Return Nothing
 
             ' Skip whitespace after colon
@@ -190,6 +191,35 @@ Module Program
             ' If parsing fails, return Nothing
         End Try
         Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Find the index of the "id": key of the outermost object, skipping keys inside
+    ''' nested objects, arrays and string values. Returns -1 if there is none.
+    ''' </summary>
+    Private Function FindTopLevelIdIndex(message As String) As Integer
+        Dim depth As Integer = 0
+        Dim inString As Boolean = False
+        Dim i As Integer = 0
+        While i < message.Length
+            Dim c As Char = message(i)
+            If inString Then
+                If c = "\"c Then
+                    i += 1
+                ElseIf c = """"c Then
+                    inString = False
+                End If
+            ElseIf c = """"c Then
+                If depth = 1 AndAlso String.CompareOrdinal(message, i, """id"":", 0, 5) = 0 Then Return i
+                inString = True
+            ElseIf c = "{"c OrElse c = "["c Then
+                depth += 1
+            ElseIf c = "}"c OrElse c = "]"c Then
+                depth -= 1
+            End If
+            i += 1
+        End While
+        Return -1
     End Function
 
     ''' <summary>
@@ -237,7 +267,12 @@ Module Program
                 ' The connect runs outside the lock because VB does not allow Await inside
                 ' SyncLock.
                 Dim client = New TcpClient()
-                Await client.ConnectAsync(_host, _port)
+                Try
+                    Await client.ConnectAsync(_host, _port)
+                Catch
+                    client.Close()
+                    Throw
+                End Try
 
                 SyncLock _connectLock
                     _client = client
@@ -463,7 +498,10 @@ Module Program
 
                     ' Polling DataAvailable instead of blocking in ReadAsync keeps this loop from
                     ' waiting on a stream that a reconnect has already replaced.
-                    If Not stream.DataAvailable Then
+                    ' A socket that polls readable with no data has been closed by the peer, so
+                    ' ReadAsync below returns 0 and the close is handled.
+                    Dim socket = _client?.Client
+                    If Not stream.DataAvailable AndAlso (socket Is Nothing OrElse Not socket.Poll(0, SelectMode.SelectRead)) Then
                         Await Task.Delay(10, _cts.Token)
                         Continue While
                     End If
@@ -499,7 +537,6 @@ Module Program
                             ' Check if this is the authentication response
                             If responseLine.Contains($"""id"":{AUTH_REQUEST_ID}") Then
                                 ' This is our authentication response - handle it here
-                                _pendingAuth = False
                                 ' A reply with neither "authenticated":true nor "error" still
                                 ' clears _pendingAuth. _authenticated then stays False, so the
                                 ' attempt fails without waiting for the timeout.
@@ -510,6 +547,7 @@ Module Program
                                     _authenticated = False
                                     DebugLog($"Authentication rejected (via reader): {responseLine}")
                                 End If
+                                Volatile.Write(_pendingAuth, False)
                                 ' Don't forward auth response to stdout/OpenCode
                             Else
                                 ' Check for authentication errors to trigger reconnect
