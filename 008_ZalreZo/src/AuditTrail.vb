@@ -62,6 +62,7 @@ Friend Class AuditTrail
     Friend Shared s_queue As BlockingCollection(Of AuditEntry)
     Friend Shared s_writerThread As Thread
     Private Shared ReadOnly s_lock As New Object()
+    Private Shared ReadOnly s_drainLock As New Object()
     Friend Shared s_initialized As Boolean = False
 
     ' Hash of the most recently written entry on disk. New entries take
@@ -163,7 +164,7 @@ Friend Class AuditTrail
             Else
                 Dim cutoffUtc As New Date(sinceUtcTicks, DateTimeKind.Utc)
                 Dim cutoffLocal As Date = cutoffUtc.ToLocalTime()
-                cutoffDateLocal = cutoffLocal.Date
+                cutoffDateLocal = If(AuditOptions.TimestampUseUtc, cutoffUtc.Date, cutoffLocal.Date)
             End If
 
             Dim cutoffFileDate As Date = cutoffDateLocal
@@ -262,7 +263,7 @@ Friend Class AuditTrail
             cutoffDateLocal = Date.MinValue
         Else
             Dim tmpUtc As New Date(fromUtcTicks, DateTimeKind.Utc)
-            cutoffDateLocal = tmpUtc.ToLocalTime().Date
+            cutoffDateLocal = If(AuditOptions.TimestampUseUtc, tmpUtc.Date, tmpUtc.ToLocalTime().Date)
         End If
         For Each fileEntry In candidates
             ' collected.Count is below maxEntries past this line, so preReadCap stays
@@ -298,7 +299,7 @@ Friend Class AuditTrail
             Dim head = ReadRecent(fileEntry.path, preReadCap)
             If hasFrom OrElse hasTo Then
                 Dim filtered As New List(Of AuditEntry)
-                For Each e In head
+                For Each e In ReadAll(fileEntry.path)
                     If hasFrom AndAlso e.TimestampUtcTicks < fromUtcTicks Then
                         Continue For
                     End If
@@ -1300,6 +1301,7 @@ Friend Class AuditTrail
     Friend Shared Sub RecordEntryForced(ByVal entry As AuditEntry)
         Try
             If entry Is Nothing Then Return
+            If s_shutdownRequested Then Return
             If Not s_initialized Then
                 Initialize()
             End If
@@ -1375,9 +1377,11 @@ Friend Class AuditTrail
         If s_queue Is Nothing Then Return
         Dim entry As AuditEntry = Nothing
         ' TryTake does not wait, so the loop ends as soon as the queue is empty.
-        While s_queue.TryTake(entry)
-            WriteSingleEntry(entry, skipRotateCheck:=False)
-        End While
+        SyncLock s_drainLock
+            While s_queue.TryTake(entry)
+                WriteSingleEntry(entry, skipRotateCheck:=False)
+            End While
+        End SyncLock
     End Sub
 
 #End Region
