@@ -387,9 +387,11 @@ Namespace CalraRen
                             If values(prop_index) IsNot Nothing Then group.OPCUAPFXCertificateFilePath = values(prop_index)
                         End If
 
-                        If dict_property_indexes.ContainsKey("OPCUAPFXCertificatePassword") Then
-                            prop_index = dict_property_indexes("OPCUAPFXCertificatePassword")
-                            If values(prop_index) IsNot Nothing Then group.OPCUAPFXCertificatePassword = values(prop_index)
+                        If name = "return_defaults" Then
+                            If dict_property_indexes.ContainsKey("OPCUAPFXCertificatePassword") Then
+                                prop_index = dict_property_indexes("OPCUAPFXCertificatePassword")
+                                If values(prop_index) IsNot Nothing Then group.OPCUAPFXCertificatePassword = values(prop_index)
+                            End If
                         End If
                         If dict_property_indexes.ContainsKey("OPCUAUseSecurity") Then
                             prop_index = dict_property_indexes("OPCUAUseSecurity")
@@ -486,6 +488,8 @@ Namespace CalraRen
                 ' A single-group read returns the object itself, not a one-element list.
                 If GetAllGroups Then
                     Return New ObjectResult(servers)
+                ElseIf servers.Count = 0 Then
+                    Return New NotFoundResult
                 Else
                     Return New ObjectResult(servers(0))
                 End If
