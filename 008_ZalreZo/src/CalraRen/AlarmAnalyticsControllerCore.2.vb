@@ -134,12 +134,12 @@ Partial Public Class AlarmAnalyticsControllerCore
             Dim utcSplit As New DateTime(splitTicks, DateTimeKind.Utc)
             splitT = If(isUtc, utcSplit, utcSplit.ToLocalTime())
         Else
-            splitT = ParseDateOr(splitStr, nowT)
+            splitT = ToLogTime(ParseDateOr(splitStr, nowT), isUtc)
         End If
-        Dim toT As DateTime = ParseDateOr(toStr, nowT)
+        Dim toT As DateTime = ToLogTime(ParseDateOr(toStr, nowT), isUtc)
         ' Defaults: split is now, to is now, from is split minus 7 days. to does not follow split,
         ' so a split in the past still ends the window at now.
-        Dim fromT As DateTime = ParseDateOr(fromStr, splitT.AddDays(-7))
+        Dim fromT As DateTime = ToLogTime(ParseDateOr(fromStr, splitT.AddDays(-7)), isUtc)
         Dim result As Object = OASAlarmLog.SecureGetAlarmTrend(session.Username, session.CryptPassword, name, If(alarmId, ""), fromT, toT, splitT)
         If result Is Nothing Then Throw New RESTNetworkException()
         Return New OkObjectResult(result)
@@ -153,6 +153,11 @@ Partial Public Class AlarmAnalyticsControllerCore
         Dim parsed As DateTime
         If Not String.IsNullOrWhiteSpace(s) AndAlso DateTime.TryParse(s, CultureInfo.InvariantCulture, DateTimeStyles.None, parsed) Then Return parsed
         Return dflt
+    End Function
+
+    ' Brings a value that parsing turned into local time back to UTC when the log stores UTC.
+    Private Shared Function ToLogTime(ByVal d As DateTime, ByVal isUtc As Boolean) As DateTime
+        Return If(isUtc AndAlso d.Kind = DateTimeKind.Local, d.ToUniversalTime(), d)
     End Function
 
     Private Shared Function ParseIntOrNull(ByVal s As String) As Integer?
