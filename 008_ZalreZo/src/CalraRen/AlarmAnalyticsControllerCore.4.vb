@@ -61,6 +61,7 @@ Partial Public Class AlarmAnalyticsControllerCore
                 Next
             End If
         Catch ex As Exception
+            Return New With {.status = "error", .message = "The alarm configuration could not be read."}
         End Try
         ' Counts cover all rows, not the capped list. dateWindow leaves out shelved rows because a
         ' shelf sets the same date-disable fields and would otherwise be counted twice.
