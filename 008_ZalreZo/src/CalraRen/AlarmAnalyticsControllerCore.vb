@@ -270,43 +270,50 @@ Public Class AlarmAnalyticsControllerCore
     End Function
 
     ''' <summary>
-    ''' Loads the shelves file once per process. The flag is set before loading, so a load that
-    ''' throws is not retried and keeps whatever records were read before the failure. A record
+    ''' Loads the shelves file once per process. The flag is set only after a complete load, so a
+    ''' load that throws keeps none of its records and is retried on the next call. A record
     ''' without a tag or limit is skipped, and a later duplicate key overwrites an earlier one.
+    ''' Loaded records do not replace shelves already held in memory.
     ''' </summary>
     Private Shared Sub EnsureShelvesLoaded()
         SyncLock _shelfLock
             If _shelvesHydrated Then Exit Sub
-            _shelvesHydrated = True
             Try
                 If OASRetainShelves.EnableRetainShelvesFile Then
+                    Dim loaded As New Dictionary(Of String, ShelfEntry)(StringComparer.Ordinal)
                     For Each r In OASRetainShelves.LoadShelves()
                         If r Is Nothing OrElse String.IsNullOrEmpty(r.Tag) OrElse String.IsNullOrEmpty(r.Limit) Then Continue For
-                        _shelves(ShelfKey(r.Tag, r.Limit)) = New ShelfEntry With {
+                        loaded(ShelfKey(r.Tag, r.Limit)) = New ShelfEntry With {
                             .Tag = r.Tag, .Limit = r.Limit, .ByUser = r.ByUser, .Reason = r.Reason,
                             .StartUtc = New DateTime(r.StartUtcTicks, DateTimeKind.Utc), .EndUtc = New DateTime(r.EndUtcTicks, DateTimeKind.Utc)}
                     Next
+                    For Each kv In loaded
+                        If Not _shelves.ContainsKey(kv.Key) Then _shelves(kv.Key) = kv.Value
+                    Next
                 End If
+                _shelvesHydrated = True
             Catch
             End Try
         End SyncLock
     End Sub
 
     ''' <summary>
-    ''' The lock is held only to copy the entries; the file is written outside it. Exceptions from
-    ''' SaveShelves are not caught here.
+    ''' The lock is held while copying the entries and writing the file, and nothing is written
+    ''' until the file has been loaded. Exceptions from SaveShelves are not caught here.
     ''' </summary>
     Private Shared Sub PersistShelves()
         If Not OASRetainShelves.EnableRetainShelvesFile Then Exit Sub
+        EnsureShelvesLoaded()
         Dim recs As New List(Of OASRetainShelves.ShelfRecord)()
         SyncLock _shelfLock
+            If Not _shelvesHydrated Then Exit Sub
             For Each e In _shelves.Values
                 recs.Add(New OASRetainShelves.ShelfRecord With {
                     .Tag = e.Tag, .Limit = e.Limit, .ByUser = e.ByUser, .Reason = e.Reason,
                     .StartUtcTicks = e.StartUtc.Ticks, .EndUtcTicks = e.EndUtc.Ticks})
             Next
+            OASRetainShelves.SaveShelves(recs)
         End SyncLock
-        OASRetainShelves.SaveShelves(recs)
     End Sub
 
     ' Snapshot of shelves, keyed "tag.limit", for the suppression
