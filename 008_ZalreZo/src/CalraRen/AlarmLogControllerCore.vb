@@ -1018,12 +1018,17 @@ Public Class AlarmLogControllerCore
                     rsltlist.Add(aLog)
                 End If
             Next
-            ' All-groups mode returns the list. Single-group mode returns its first item, which
-            ' relies on the single entry having been "Success".
+            ' All-groups mode returns the list. Single-group mode returns its first item, or an
+            ' ERROR body carrying the entry status when the single entry was not "Success".
             If GetAllGroups Then
                 rslt = New ObjectResult(rsltlist)
-            Else
+            ElseIf rsltlist.Count > 0 Then
                 rslt = New ObjectResult(rsltlist(0))
+            Else
+                Dim response As New Response
+                response.status = "ERROR"
+                response.messages = New List(Of String) From {CStr(entry(0))}
+                rslt = New ObjectResult(response)
             End If
         Else
             ' Engine errors that MapEngineError turns into a result are returned as that result.
