@@ -990,7 +990,7 @@ Namespace CalraRen
                                 group.SMSAccountUsername = values(rowCount)
                             End If
                         End If
-                        If names.ContainsKey("SMSAccountAPIKey") Then
+                        If name = "return_defaults" AndAlso names.ContainsKey("SMSAccountAPIKey") Then
                             rowCount = names("SMSAccountAPIKey")
                             If Not values(rowCount) Is Nothing Then
                                 group.SMSAccountAPIKey = values(rowCount)
@@ -1002,7 +1002,7 @@ Namespace CalraRen
                                 group.SMSAccountSID = values(rowCount)
                             End If
                         End If
-                        If names.ContainsKey("SMSAuthenticationToken") Then
+                        If name = "return_defaults" AndAlso names.ContainsKey("SMSAuthenticationToken") Then
                             rowCount = names("SMSAuthenticationToken")
                             If Not values(rowCount) Is Nothing Then
                                 group.SMSAuthenticationToken = values(rowCount)
@@ -1254,7 +1254,7 @@ Namespace CalraRen
                                 group.VoiceAccountUsername = values(rowCount)
                             End If
                         End If
-                        If names.ContainsKey("VoiceAccountAPIKey") Then
+                        If name = "return_defaults" AndAlso names.ContainsKey("VoiceAccountAPIKey") Then
                             rowCount = names("VoiceAccountAPIKey")
                             If Not values(rowCount) Is Nothing Then
                                 group.VoiceAccountAPIKey = values(rowCount)
@@ -1304,7 +1304,7 @@ Namespace CalraRen
                                 group.VoiceAccountSID = values(rowCount)
                             End If
                         End If
-                        If names.ContainsKey("VoiceAuthenticationToken") Then
+                        If name = "return_defaults" AndAlso names.ContainsKey("VoiceAuthenticationToken") Then
                             rowCount = names("VoiceAuthenticationToken")
                             If Not values(rowCount) Is Nothing Then
                                 group.VoiceAuthenticationToken = values(rowCount)
@@ -1693,8 +1693,10 @@ Namespace CalraRen
                 ' otherwise.
                 If GetAllGroups Then
                     Return New ObjectResult(groups)
-                Else
+                ElseIf groups.Count > 0 Then
                     Return New ObjectResult(groups(0))
+                Else
+                    Return New NotFoundResult()
                 End If
             Else
                 Dim errmsg As String = data(1)
