@@ -779,9 +779,9 @@ Public Class CertControllerCore
         Return String.Join(", ", parts)
     End Function
 
-    ' Escape a DN attribute value: backslash + comma + equals are metacharacters (RFC 4514).
+    ' Escape a DN attribute value: quote it so comma, equals and other separators stay literal; an embedded quote is doubled.
     Private Shared Function EscapeDn(s As String) As String
-        Return (If(s, "")).Trim().Replace("\", "\\").Replace(",", "\,").Replace("=", "\=")
+        Return """" & (If(s, "")).Trim().Replace("""", """""") & """"
     End Function
 
     ' Filename base with every invalid filename character replaced by "_".
