@@ -46,6 +46,32 @@ Partial Public Class ConfigAppController
     End Function
 
     ''' <summary>
+    ''' A 400 reply when an Options change turns a secure-only lockdown option on over plain HTTP;
+    ''' Nothing otherwise.
+    ''' </summary>
+    Private Function SecureLockdownRefusal(configtype As String, names() As String, values() As Object) As IActionResult
+        If String.Equals(configtype, "Options", StringComparison.OrdinalIgnoreCase) AndAlso
+           Not Request.IsHttps Then
+            For lockIdx = 0 To names.Length - 1
+                Dim propKey = names(lockIdx)
+                If String.Equals(propKey, "RequireSecureBinary", StringComparison.OrdinalIgnoreCase) OrElse
+                   String.Equals(propKey, "RequireSecureREST", StringComparison.OrdinalIgnoreCase) Then
+                    Dim lockVal As String = If(values(lockIdx) Is Nothing, "", values(lockIdx).ToString())
+                    If lockVal = "1" OrElse String.Equals(lockVal, "true", StringComparison.OrdinalIgnoreCase) Then
+                        Dim lockLabel = If(String.Equals(propKey, "RequireSecureREST", StringComparison.OrdinalIgnoreCase),
+                                           "Require Secure REST", "Require Secure Binary")
+                        Return BadRequest(New With {.status = "Error", .message =
+                            lockLabel & " (secure-only lockdown) can only be enabled over a secure (HTTPS) connection. " &
+                            "Open the secure config port (HTTPS) and try again."})
+                    End If
+                End If
+            Next
+        End If
+        Return Nothing
+    End Function
+
+
+    ''' <summary>
     ''' Unpacks a property-describing reply into the generic GUI contract.
     ''' </summary>
     Private Function ToProps(results As Object()) As IActionResult
@@ -305,23 +331,8 @@ Partial Public Class ConfigAppController
                 parms = New Object() {req.item, names, values}
             End If
             'The secure-only lockdown options may be turned on only over HTTPS.
-            If String.Equals(configtype, "Options", StringComparison.OrdinalIgnoreCase) AndAlso
-               Not Request.IsHttps Then
-                For lockIdx = 0 To names.Length - 1
-                    Dim propKey = names(lockIdx)
-                    If String.Equals(propKey, "RequireSecureBinary", StringComparison.OrdinalIgnoreCase) OrElse
-                       String.Equals(propKey, "RequireSecureREST", StringComparison.OrdinalIgnoreCase) Then
-                        Dim lockVal As String = If(values(lockIdx) Is Nothing, "", values(lockIdx).ToString())
-                        If lockVal = "1" OrElse String.Equals(lockVal, "true", StringComparison.OrdinalIgnoreCase) Then
-                            Dim lockLabel = If(String.Equals(propKey, "RequireSecureREST", StringComparison.OrdinalIgnoreCase),
-                                               "Require Secure REST", "Require Secure Binary")
-                            Return BadRequest(New With {.status = "Error", .message =
-                                lockLabel & " (secure-only lockdown) can only be enabled over a secure (HTTPS) connection. " &
-                                "Open the secure config port (HTTPS) and try again."})
-                        End If
-                    End If
-                Next
-            End If
+            Dim lockdownRefusal As IActionResult = SecureLockdownRefusal(configtype, names, values)
+            If lockdownRefusal IsNot Nothing Then Return lockdownRefusal
             Dim encodedCB = ClassByteConvert.ToByte(New Object() {1, "SetProperties", parms})
 
             Dim results As Object()
@@ -523,6 +534,10 @@ Partial Public Class ConfigAppController
                 End If
             Next
 
+            'The secure-only lockdown options may be turned on only over HTTPS.
+            Dim lockdownRefusal As IActionResult = SecureLockdownRefusal(cfgType, propNames, propValues)
+            If lockdownRefusal IsNot Nothing Then Return lockdownRefusal
+
             'One SetProperties call per item, sequentially on the server.
             Dim succeeded = 0, failed = 0
             For Each t In req.tags
@@ -566,6 +581,7 @@ Partial Public Class ConfigAppController
                 If loaded IsNot Nothing Then Return loaded
             End If
         Catch
+            Throw
         End Try
         Return New Dictionary(Of String, String)
     End Function
@@ -575,7 +591,12 @@ Partial Public Class ConfigAppController
     <Route("prefs"), HttpGet>
     Public Function GetPrefs() As IActionResult
         SyncLock s_prefsLock
-            Dim data = ReadAllPrefs()
+            Dim data As Dictionary(Of String, String)
+            Try
+                data = ReadAllPrefs()
+            Catch
+                data = New Dictionary(Of String, String)
+            End Try
             Dim v As String = Nothing
             data.TryGetValue(session.Username, v)
             Return New OkObjectResult(New With {.prefs = If(v, "")})
