@@ -15,6 +15,7 @@ Namespace CalraRen
                 Me.HttpContext.Response.ContentType = "text/plain"
                 Return New ObjectResult(ret)
             End If
+            Return New EmptyResult
         End Function
 
         <Route("csvdrivers/header"), HttpGet()>
