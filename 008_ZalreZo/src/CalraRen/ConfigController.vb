@@ -357,7 +357,7 @@ Partial Public Class ConfigController
             Case "ldc"
                 Return LDCControllerCore.GetGroupProperties(session.Username, session.CryptPassword, False, "return_defaults", networknode, ldc)
         End Select
-        Return Nothing
+        Return New NotFoundResult
     End Function
 
     ''' <summary>
