@@ -486,7 +486,7 @@ Partial Public Class ConfigControllerCore
                     Next
 
                     ' every tag a driver's settings reference must exist.
-                    AddTagRefFindings(issues, allTagNames, drvRuntime.GetActiveTagReferences(), "Drivers", kvp.Key, "/drivers", True)
+                    AddTagRefFindings(issues, allTagNames, drvRuntime.GetActiveTagReferences(), "Drivers", kvp.Key, "/drivers", drvActive)
                 Next
             Catch
                 ' driver enumeration can fail in edge cases; don't break the whole review
