@@ -83,6 +83,7 @@ Namespace CalraRen
                     Next
                 End If
             Catch
+                Return New StatusCodeResult(500)
             End Try
             Return New OkObjectResult(New With {.auditEnabled = ae, .changes = out})
         End Function
