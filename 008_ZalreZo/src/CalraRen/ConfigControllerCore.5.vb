@@ -311,7 +311,7 @@ Partial Public Class ConfigControllerCore
                         Dim dset = AlarmGroupSet(edb.AlarmGroups)
                         ' An empty configured group set makes logsAll true: no group filter means
                         ' every group qualifies.
-                        cuw.Invoke(0, "Alarm Log", d, edb.LoggingActive, dl, dset, dset.Count = 0, edb.MinPriority, edb.MaxPriority, "/alarmlogging?item=" & d)
+                        For li As Integer = 0 To 5 : cuw.Invoke(li, "Alarm Log", d, edb.LoggingActive, dl, dset, dset.Count = 0, edb.MinPriority, edb.MaxPriority, "/alarmlogging?item=" & d) : Next
                     End If
                 Next
             End If
@@ -327,7 +327,7 @@ Partial Public Class ConfigControllerCore
                         nl(0) = edn.IncludeHighHighAlarm : nl(1) = edn.IncludeHighAlarm : nl(2) = edn.IncludeLowAlarm
                         nl(3) = edn.IncludeLowLowAlarm : nl(4) = edn.IncludeDigitalAlarm : nl(5) = edn.IncludeROCAlarm
                         Dim nset = AlarmGroupSet(edn.AlarmGroups)
-                        cuw.Invoke(0, "Alarm Notify", n, edn.NotificationActive, nl, nset, nset.Count = 0, edn.MinPriority, edn.MaxPriority, "/alarmnotification?item=" & n)
+                        For li As Integer = 0 To 5 : cuw.Invoke(li, "Alarm Notify", n, edn.NotificationActive, nl, nset, nset.Count = 0, edn.MinPriority, edn.MaxPriority, "/alarmnotification?item=" & n) : Next
                     End If
                 Next
             End If
@@ -371,7 +371,7 @@ Partial Public Class ConfigControllerCore
                         sinkMatches.Add(aes.AlarmGroupStaticName)
                     End If
                     ' A&E servers have no priority band, so 0/0 passes as the open band.
-                    cuw.Invoke(0, "A&E OPC", aeName, aes.IsConnected, sinkIncl, sinkMatches, sinkMatches.Count = 0, 0, 0, "/aeopcservers?item=" & aeName)
+                    For li As Integer = 0 To 5 : cuw.Invoke(li, "A&E OPC", aeName, aes.IsConnected, sinkIncl, sinkMatches, sinkMatches.Count = 0, 0, 0, "/aeopcservers?item=" & aeName) : Next
                 Next
             End If
         Catch
@@ -452,7 +452,7 @@ Partial Public Class ConfigControllerCore
                             Dim tid As String = FindTagNode(tagNode, NormalizeTagRef(rt))
                             If tid = "" Then Continue For
                             If rid Is Nothing Then
-                                rid = "dr" & dlId.Count : dlId(rn) = rid
+                                rid = "dr" & dlId.Count : dlId(ChrW(0) & rn) = rid
                                 nodes.Add(New With {.id = rid, .role = "destination", .kind = "Data Route", .name = rn, .meta = "data route", .status = If(dr.RouteActive, "ok", "dis"), .route = "/dataroute?item=" & rn})
                             End If
                             edges.Add(New With {.[from] = tagNode(tid), .[to] = rid, .status = If(dr.RouteActive, "ok", "dis")})
