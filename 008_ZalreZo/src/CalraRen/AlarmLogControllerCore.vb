@@ -1062,7 +1062,9 @@ Public Class AlarmLogControllerCore
             header = OASAlarmLog.CSVAlarmDBHeaderString()
             result = OASAlarmLog.SecureGetCSVAlarmDBStrings(session.Username, session.CryptPassword, True)
         Else
-            header = CStr(GetLDCData("CSVAlarmDBHeaderString", {1}, networknode, ldc)(0))
+            Dim hdr() As Object = GetLDCData("CSVAlarmDBHeaderString", {1}, networknode, ldc)
+            If hdr Is Nothing Then Throw New RESTNetworkException()
+            header = CStr(hdr(0))
             result = DirectCast(GetLDCData("SecureGetCSVAlarmDBStrings", {1, "", If(remoteCred, session.CryptPassword)}, networknode, ldc), String())
         End If
         If result Is Nothing OrElse result.Length < 1 Then

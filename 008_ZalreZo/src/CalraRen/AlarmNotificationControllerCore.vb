@@ -1728,7 +1728,9 @@ Namespace CalraRen
 
                 ' The header is fetched from the same remote node as the rows, so its columns
                 ' match theirs.
-                header = RESTServiceModule.GetLDCData("CSVAlarmNotificationHeaderString", {1}, networknode, ldc)(0)
+                Dim hdr() As Object = RESTServiceModule.GetLDCData("CSVAlarmNotificationHeaderString", {1}, networknode, ldc)
+                If hdr Is Nothing Then Throw New RESTNetworkException
+                header = hdr(0)
                 ' remoteCred replaces the session password only on the remote path. The local call
                 ' always uses the session's own credentials.
                 data = DirectCast(RESTServiceModule.GetLDCData("SecureGetCSVAlarmNotificationStrings", {1, "", If(remoteCred, session.CryptPassword)}, networknode, ldc), String())
@@ -1842,7 +1844,9 @@ Namespace CalraRen
             Else
 
                 ' The endpoint header is taken from the same remote node as its rows.
-                header = RESTServiceModule.GetLDCData("CSVAlarmNotificationEndpointsHeaderString", {1}, networknode, ldc)(0)
+                Dim hdr() As Object = RESTServiceModule.GetLDCData("CSVAlarmNotificationEndpointsHeaderString", {1}, networknode, ldc)
+                If hdr Is Nothing Then Throw New RESTNetworkException
+                header = hdr(0)
                 data = DirectCast(RESTServiceModule.GetLDCData("SecureGetCSVAlarmNotificationEndpointsStrings", {1, "", If(remoteCred, session.CryptPassword)}, networknode, ldc), String())
             End If
 

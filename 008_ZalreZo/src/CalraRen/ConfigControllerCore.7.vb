@@ -262,6 +262,7 @@ Public Class ConfigCSVDriversControllerCore
             ' The header is fetched in a separate call, so the header and the driver lines come
             ' from two requests.
             Dim str() As Object = GetLDCData("CSVDriverInterfaceHeaderString", {1}, networknode, ldc)
+            If str Is Nothing Then Throw New RESTNetworkException
             headerString = str(0)
             driverlines = GetLDCData("SecureGetCSVDriverInterfaces", {1, "", If(remoteCred, session.CryptPassword)}, networknode, ldc)
         End If
@@ -345,7 +346,8 @@ Public Class ConfigCSVDriversControllerCore
             headerString = OASDrivers.CSVDriverInterfaceHeaderString()
         Else
             Dim str() As Object = GetLDCData("CSVDriverInterfaceHeaderString", {1}, networknode, ldc)
-            headerString = str(0)
+            If str Is Nothing Then Throw New RESTNetworkException
+            headerString = If(str.Length > 0, CStr(str(0)), Nothing)
         End If
         ' A blank header is returned as Nothing, so callers have only one "no header" case to
         ' check.
