@@ -48,7 +48,7 @@ Namespace CalraRen
             ' (ParseGroupColumnLevel above zero) are always kept. Matching is exact and
             ' case-sensitive against the trimmed requested names. Example: header
             ' "Name,Value,Desc" with columns "Desc, Name" gives "Name,Desc".
-            If Not (String.IsNullOrWhiteSpace(headerString)) AndAlso columns <> "" Then
+            If Not (String.IsNullOrWhiteSpace(headerString)) AndAlso Not (String.IsNullOrWhiteSpace(columns)) Then
                 Dim filtered As New List(Of String)
                 For Each col In headerString.Split(","c)
                     If OASTags.ParseGroupColumnLevel(col) > 0 Then
