@@ -4,7 +4,7 @@ Imports System.Reflection
 Imports Newtonsoft.Json.Linq
 
 Namespace CalraRen
-Public Class SchemaHelp
+Partial Public Class SchemaHelp
     Public Property summary As String
     Public Property detail As String
     Public Property example As String
