@@ -624,6 +624,10 @@ Namespace Messages
                 names.Add("DataChangeTagFieldName")
                 values.Add(Me.DataChangeTagFieldName)
             End If
+            If Not (Me.DataChangeValueFieldName Is Nothing) Then
+                names.Add("DataChangeValueFieldName")
+                values.Add(Me.DataChangeValueFieldName)
+            End If
             If Not (Me.DataChangeValueDataType Is Nothing) Then
                 names.Add("DataChangeValueDataType")
                 values.Add(Me.DataChangeValueDataType)
