@@ -1318,6 +1318,8 @@ Namespace CalraRen
                     ' the single requested group as one object.
                     If GetAllGroups Then
                         Return New ObjectResult(data_groups)
+                    ElseIf data_groups.Count = 0 Then
+                        Return New NotFoundResult()
                     Else
                         Return New ObjectResult(data_groups(0))
                     End If
