@@ -441,6 +441,8 @@ Namespace CalraRen
                 Next
                 If GetAllGroups Then
                     Return New ObjectResult(dataroutes)
+                ElseIf dataroutes.Count = 0 Then
+                    Return New NotFoundResult()
                 Else
                     Return New ObjectResult(dataroutes(0))
                 End If
