@@ -1308,11 +1308,9 @@ Public Class DriverControllerCore
                         Dim timeOfDay As TimeSpan
                         If opchvalues(indexOpcValue).GetType Is GetType(DateTime) Then
                             Try
-                                ' The TimeSpan takes all ticks of the DateTime, including the
-                                ' date. A value of 08:30 on the first day of year 1 gives
-                                ' "08:30:00". A later date adds its whole days: 08:30 on the
-                                ' second day gives "1.08:30:00".
-                                timeOfDay = New TimeSpan(CType(opchvalues(indexOpcValue), DateTime).Ticks)
+                                ' Only the time of day is taken and the date is dropped, so
+                                ' 08:30 on any date gives "08:30:00".
+                                timeOfDay = CType(opchvalues(indexOpcValue), DateTime).TimeOfDay
                             Catch ex As Exception
                                 ' Falls back to midnight if building the TimeSpan throws.
                                 timeOfDay = TimeSpan.FromHours(0) 'default if not set
