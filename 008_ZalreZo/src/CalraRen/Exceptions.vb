@@ -56,7 +56,7 @@ Public Class RESTExceptionMiddleware
             ' {"status":"ERROR", "messages":["a\"b"]}.
             msgstring = "{""status"":""ERROR"", ""messages"":[" & JsonConvert.ToString(msgstring) & "]}"
             Dim reply As Byte() = System.Text.Encoding.UTF8.GetBytes(msgstring)
-            res.Body.WriteAsync(reply, 0, reply.Length)
+            res.Body.WriteAsync(reply, 0, reply.Length).GetAwaiter().GetResult()
         End Try
     End Function
 End Class
@@ -106,7 +106,7 @@ Public Class RESTExceptionFilter
         res.ContentType = "application/json"
         msgstring = "{""status"":""ERROR"", ""messages"":[" & JsonConvert.ToString(msgstring) & "]}"
         Dim reply As Byte() = System.Text.Encoding.UTF8.GetBytes(msgstring)
-        res.Body.WriteAsync(reply, 0, reply.Length)
+        res.Body.WriteAsync(reply, 0, reply.Length).GetAwaiter().GetResult()
         context.ExceptionHandled = True
 
     End Sub
