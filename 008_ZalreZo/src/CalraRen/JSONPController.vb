@@ -44,7 +44,7 @@ Public Class JSONPController
         Dim script = callback & "(" & json & ");"
         Return New ContentResult() _
             With {
-                .ContentType = "application/json",
+                .ContentType = "application/javascript",
                 .Content = script}
     End Function
 
