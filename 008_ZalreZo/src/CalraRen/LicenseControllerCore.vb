@@ -169,7 +169,7 @@ Public Class LicenseControllerCore
     Private Shared Function CompareVersions(a As String, b As String) As Integer
         Dim pa() As String = a.Split("."c)
         Dim pb() As String = b.Split("."c)
-        For i As Integer = 0 To 2
+        For i As Integer = 0 To Math.Max(pa.Length, pb.Length) - 1
             Dim va As Integer = 0
             Dim vb As Integer = 0
             If i < pa.Length Then Integer.TryParse(pa(i), va)
