@@ -90,7 +90,7 @@ Namespace CalraRen
                 If String.IsNullOrWhiteSpace(body) Then
                     Dim errorResponse = MCPProtocolHandler.CreateErrorResponse(Nothing, -32600, "Empty request body")
                     MCPDebugLogger.LogResponse(requestId, 400, errorResponse, DateTime.UtcNow - requestStartTime)
-                    Return BadRequest(errorResponse)
+                    Return New ContentResult With {.Content = errorResponse, .ContentType = "application/json; charset=utf-8", .StatusCode = 400}
                 End If
 
                 ' Process the message (per-request session)
