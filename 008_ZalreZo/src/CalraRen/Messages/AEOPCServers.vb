@@ -204,6 +204,10 @@ Namespace CalraRen.Messages
         names.Add("OPCUAPFXCertificatePassword")
         values.Add(OPCUAPFXCertificatePassword)
       End If
+      If OPCUAUseSecurity IsNot Nothing Then
+        names.Add("OPCUAUseSecurity")
+        values.Add(OPCUAUseSecurity)
+      End If
       If OPCUADomainNameSecurityOverride IsNot Nothing Then
         names.Add("OPCUADomainNameSecurityOverride")
         values.Add(OPCUADomainNameSecurityOverride)
