@@ -1466,6 +1466,10 @@ Namespace CalraRen.Messages
                 PNames.Add("ServiceUserName")
                 PValues.Add(ServiceUserName)
             End If
+            If Not EncryptedServicePassword Is Nothing Then
+                PNames.Add("EncryptedServicePassword")
+                PValues.Add(EncryptedServicePassword)
+            End If
 
             ' The broker Enable flag is listed before the broker ID, the reverse of the
             ' declaration order.
