@@ -208,7 +208,8 @@ Public Class SystemErrorsControllerCore
                 Return New Microsoft.AspNetCore.Mvc.ObjectResult(Response)
             End If
         Else
-            Dim ErrMsg = CType(ReturnValues(1), String)
+            Dim ErrMsg = ""
+            If ReturnValues.Length > 1 Then ErrMsg = CType(ReturnValues(1), String)
             If ErrMsg.Contains("Invalid Security Access") Then
                 Return New Microsoft.AspNetCore.Mvc.UnauthorizedResult
             ElseIf ErrMsg.Contains("Does Not Exist") Then
