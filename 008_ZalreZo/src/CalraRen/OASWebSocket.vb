@@ -307,10 +307,10 @@ Namespace CalraRen
                 UsageLedger.RecordSessionTransport(token, SessionTransport.WebSocket)
                 UsageLedger.RecordSubscription(token, SubscriptionKind.Alarms)
                 SyncLock alarmTimers
-                    ' SyncLock is reentrant, so the nested lock in alarmlistStop is allowed. Any
+                    ' SyncLock is reentrant, so the nested lock in removeAlarmTimer is allowed. Any
                     ' existing timer for this id is disposed first because Dictionary.Add throws
                     ' on a duplicate key.
-                    alarmlistStop(session, id)
+                    removeAlarmTimer(id)
                     Dim period As Integer = 100
                     ' The first tick fires after 1000 ms and then every 100 ms. Callbacks can
                     ' overlap; their sends are ordered by m_SendLock.
@@ -647,6 +647,7 @@ Namespace CalraRen
                 ShutDown()
             Catch ex As Exception
                 LogWSMsg("WebSocket Receive ERROR" & vbCrLf & ex.Message() & vbCrLf & ex.StackTrace)
+                ShutDown()
             End Try
         End Function
 
