@@ -258,6 +258,9 @@ Public Class OneClickBACnetCore
             pollrate = 1.0
         End If
         Dim polltimeString As String = pollrate.ToString("0.###", Inv)
+        ' The driver name is written unquoted too, so commas, quotes and control characters are
+        ' cleaned out of it.
+        Dim driverColumn As String = System.Text.RegularExpressions.Regex.Replace(CleanField(If(drivername, "")), "\p{Cc}", " ")
         ' A Nothing group means no prefix. Commas and quotes are cleaned out, since the name is
         ' written unquoted.
         Dim groupPrefix As String = CleanField(If(taggroup, "")).Trim
@@ -292,16 +295,21 @@ Public Class OneClickBACnetCore
                 '-- The label is already used in this selection: the duplicate takes device,
                 '-- type and instance identifiers so the tag name is unique and stable.
                 finalname = $"{tagname}_{objectNode.DeviceInstance.ToString(Inv)}_{typename}_{objectNode.ObjectInstance.ToString(Inv)}"
-                usedNames.Add(finalname)
+                Dim basename As String = finalname
+                Dim suffix As Integer = 1
+                While Not usedNames.Add(finalname)
+                    suffix += 1
+                    finalname = $"{basename}_{suffix.ToString(Inv)}"
+                End While
             End If
             Dim fulltagname As String = If(groupPrefix <> "", groupPrefix & "." & finalname, finalname)
             ' A data type sent with the request wins. A blank one falls back to the suggested type
             ' for the object type. Either way it is cleaned for the CSV.
             Dim datatype As String = CleanField(If(String.IsNullOrWhiteSpace(objectNode.DataType),
                                                    ZalreZo.BACnetDriver.BACnetBrowser.SuggestedDataType(CType(objectNode.ObjectType, System.IO.BACnet.BacnetObjectTypes)), objectNode.DataType)).Trim
-            ' Fields are joined without quoting, which is why names and the data type pass through
-            ' CleanField first.
-            tagrows.Add(String.Join(",", {fulltagname, datatype, "BACnet", drivername, polltimeString, objectNode.DeviceInstance.ToString(Inv), typename, objectNode.ObjectInstance.ToString(Inv), "PresentValue", "Last Column"}))
+            ' Fields are joined without quoting, which is why names, the driver and the data type
+            ' pass through CleanField first.
+            tagrows.Add(String.Join(",", {fulltagname, datatype, "BACnet", driverColumn, polltimeString, objectNode.DeviceInstance.ToString(Inv), typename, objectNode.ObjectInstance.ToString(Inv), "PresentValue", "Last Column"}))
         Next
         Return tagrows
     End Function
