@@ -561,7 +561,11 @@ Public Class OptionsControllerCore
 
             ' The oBIX fields are filled by a helper using the same name-to-index map and Values
             ' array. Each field is assigned independently, so where this call sits in the sequence
-            ' does not change the result.
+            ' does not change the result. The stored server certificate password is left out
+            ' unless defaults were requested, as with the other stored passwords.
+            If Not return_defaults Then
+                newValues.Remove("oBIXServerCertPassword")
+            End If
             ReadoBIXFields(opts, newValues, Values)
 
             If newValues.ContainsKey("LogTransactionsMTConnect") Then
