@@ -60,10 +60,8 @@ Namespace CalraRen
                                 <FromQuery> Optional minPriority As String = Nothing,
                                 <FromQuery> Optional maxPriority As String = Nothing,
                                 <FromQuery> Optional limit As Integer = 500) As IActionResult
-            ' Routing has already decoded most escapes, so this second decode also turns '+' into
-            ' a space and resolves leftover sequences such as %2F. A literal '+' in a name has to
-            ' be sent as %252B to survive.
-            name = System.Web.HttpUtility.UrlDecode(name)
+            ' Routing has already decoded the route value except for %2F, which becomes "/" here.
+            name = name.Replace("%2F", "/").Replace("%2f", "/")
             Return AlarmAnalyticsControllerCore.
                 GetHistory(session, name, from, [to], group, minPriority, maxPriority, limit)
         End Function
@@ -74,7 +72,7 @@ Namespace CalraRen
                                 <FromQuery> Optional [to] As String = Nothing,
                                 <FromQuery> Optional group As String = Nothing,
                                 <FromQuery> Optional top As Integer = 10) As IActionResult
-            name = System.Web.HttpUtility.UrlDecode(name)
+            name = name.Replace("%2F", "/").Replace("%2f", "/")
             Return AlarmAnalyticsControllerCore.
                 GetSummary(session, name, from, [to], group, top)
         End Function
@@ -85,7 +83,7 @@ Namespace CalraRen
                                   <FromQuery> Optional [to] As String = Nothing,
                                   <FromQuery> Optional group As String = Nothing,
                                   <FromQuery> Optional top As Integer = 10) As IActionResult
-            name = System.Web.HttpUtility.UrlDecode(name)
+            name = name.Replace("%2F", "/").Replace("%2f", "/")
             Return AlarmAnalyticsControllerCore.
                 GetBadActors(session, name, from, [to], group, top)
         End Function
@@ -107,7 +105,7 @@ Namespace CalraRen
                                    <FromQuery> Optional from As String = Nothing,
                                    <FromQuery> Optional [to] As String = Nothing,
                                    <FromQuery> Optional splitAt As String = Nothing) As IActionResult
-            name = System.Web.HttpUtility.UrlDecode(name)
+            name = name.Replace("%2F", "/").Replace("%2f", "/")
             Return AlarmAnalyticsControllerCore.GetAlarmTrend(session, name, alarmId, splitTicks, from, [to], splitAt)
         End Function
 
@@ -170,9 +168,8 @@ Namespace CalraRen
         <HttpPut, Route("rationalization/{alarmId}")>
         Public Function PutRationalization(alarmId As String,
                                            <FromBody> dto As MADBRecordDto) As IActionResult
-            ' This is the same double decode as the name routes, so a '+' in an alarm id becomes a
-            ' space.
-            alarmId = System.Web.HttpUtility.UrlDecode(alarmId)
+            ' Same slash handling as the name routes.
+            alarmId = alarmId.Replace("%2F", "/").Replace("%2f", "/")
             Return AlarmAnalyticsControllerCore.PutRationalization(session, alarmId, dto)
         End Function
 

@@ -25,8 +25,8 @@ Namespace CalraRen
         Public Function CreateGroup(name As String, <FromBody> group As AlarmLog,
                                     <FromQuery> Optional networknode As String = Nothing,
                                     <FromQuery> Optional ldc As String = Nothing) As IActionResult
-            ' The second decode turns '+' into a space, as in the other name routes.
-            name = System.Web.HttpUtility.UrlDecode(name)
+            ' Routing has already decoded the route value except for %2F, which becomes "/" here.
+            name = name.Replace("%2F", "/").Replace("%2f", "/")
             Return AlarmLogControllerCore.CreateGroup(session, name, group, networknode, ldc)
         End Function
 
@@ -41,7 +41,7 @@ Namespace CalraRen
         Public Function UpdateGroup(name As String, <FromBody> group As AlarmLog,
                                     <FromQuery> Optional networknode As String = Nothing,
                                     <FromQuery> Optional ldc As String = Nothing) As IActionResult
-            name = System.Web.HttpUtility.UrlDecode(name)
+            name = name.Replace("%2F", "/").Replace("%2f", "/")
             Return AlarmLogControllerCore.UpdateGroup(session, name, group, networknode, ldc)
         End Function
 
@@ -49,14 +49,14 @@ Namespace CalraRen
         Public Function DeleteGroup(name As String,
                                     <FromQuery> Optional networknode As String = Nothing,
                                     <FromQuery> Optional ldc As String = Nothing) As IActionResult
-            name = System.Web.HttpUtility.UrlDecode(name)
+            name = name.Replace("%2F", "/").Replace("%2f", "/")
             Return AlarmLogControllerCore.DeleteGroup(session, name, networknode, ldc)
         End Function
         <HttpGet, Route("alarmlog/{name}")>
         Public Function GetGroup(name As String,
                                  <FromQuery> Optional networknode As String = Nothing,
                                  <FromQuery> Optional ldc As String = Nothing) As IActionResult
-            name = System.Web.HttpUtility.UrlDecode(name)
+            name = name.Replace("%2F", "/").Replace("%2f", "/")
             ' This uses the same core call as GetGroups with the flag False and a single name. The
             ' credentials come straight from the session rather than the session object.
             Return AlarmLogControllerCore.GetGroupProperties(session.Username, session.CryptPassword, False, name, networknode, ldc)
@@ -66,7 +66,7 @@ Namespace CalraRen
         Public Function TestConnection(name As String,
                                        <FromQuery> Optional networknode As String = Nothing,
                                        <FromQuery> Optional ldc As String = Nothing) As IActionResult
-            name = System.Web.HttpUtility.UrlDecode(name)
+            name = name.Replace("%2F", "/").Replace("%2f", "/")
             Return AlarmLogControllerCore.TestConnection(session, name, networknode, ldc)
         End Function
 
@@ -74,7 +74,7 @@ Namespace CalraRen
         Public Function VerifyTable(name As String,
                                     <FromQuery> Optional networknode As String = Nothing,
                                     <FromQuery> Optional ldc As String = Nothing) As IActionResult
-            name = System.Web.HttpUtility.UrlDecode(name)
+            name = name.Replace("%2F", "/").Replace("%2f", "/")
             Return AlarmLogControllerCore.VerifyTable(session, name, networknode, ldc)
         End Function
 
@@ -86,7 +86,7 @@ Namespace CalraRen
                                    <FromQuery> Optional limit As Integer = 25,
                                    <FromQuery> Optional networknode As String = Nothing,
                                    <FromQuery> Optional ldc As String = Nothing) As IActionResult
-            name = System.Web.HttpUtility.UrlDecode(name)
+            name = name.Replace("%2F", "/").Replace("%2f", "/")
             Return AlarmLogControllerCore.RecentRows(session, name, limit, networknode, ldc)
         End Function
 

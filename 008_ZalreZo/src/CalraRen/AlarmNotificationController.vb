@@ -18,10 +18,8 @@ Public Class AlarmNotificationController
     End Function
     <HttpPost()> <Route("alarmnotification/{name}")>
     Public Function CreateGroup(name As String, <FromBody> group As AlarmNotification, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' ASP.NET Core already decodes route values except %2F, so this second decode restores
-        ' encoded slashes in a group name. It also turns '+' into a space and decodes any literal
-        ' "%xx" left in the name.
-        name = HttpUtility.UrlDecode(name)
+        ' Routing has already decoded the route value except for %2F, which becomes "/" here.
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         Return AlarmNotificationControllerCore.CreateGroup(session, name, group, networknode, ldc)
     End Function
     <HttpPut()> <Route("alarmnotification")>
@@ -30,17 +28,17 @@ Public Class AlarmNotificationController
     End Function
     <HttpPut()> <Route("alarmnotification/{name}")>
     Public Function UpdateGroup(name As String, <FromBody> group As AlarmNotification, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = HttpUtility.UrlDecode(name)
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         Return AlarmNotificationControllerCore.UpdateGroup(session, name, group, networknode, ldc)
     End Function
     <HttpDelete()> <Route("alarmnotification/{name}")>
     Public Function DeleteGroup(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = HttpUtility.UrlDecode(name)
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         Return AlarmNotificationControllerCore.DeleteGroup(session, name, networknode, ldc)
     End Function
     <HttpGet()> <Route("alarmnotification/{name}")>
     Public Function GetGroup(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = HttpUtility.UrlDecode(name)
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         ' This call takes the username and encrypted password rather than the session. False
         ' selects the single group given by name.
         Return AlarmNotificationControllerCore.GetGroupProperties(session.Username, session.CryptPassword, False, name, networknode, ldc)
@@ -88,7 +86,7 @@ Public Class AlarmNotificationController
 
     <HttpPost()> <Route("alarmnotification/{name}/test/{kind}")>
     Public Function TestNotification(name As String, kind As String) As IActionResult
-        name = HttpUtility.UrlDecode(name)
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         ' No networknode or ldc is passed, so the test takes no target node from the query.
         Return AlarmNotificationControllerCore.TestNotification(session, name, kind)
     End Function

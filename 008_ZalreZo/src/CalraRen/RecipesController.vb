@@ -19,9 +19,8 @@ Public Class RecipesController
     <HttpPost()>
     <Route("recipes/{name}")>
     Public Function CreateGroup(name As String, <FromBody> group As Messages.Recipes, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' This decodes the route value a second time, so a literal "+" becomes a space and a %2F
-        ' that routing left encoded becomes "/".
-        name = System.Web.HttpUtility.UrlDecode(name)
+        ' Routing has already decoded the route value except for %2F, which becomes "/" here.
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         Return RecipesControllerCore.CreateGroup(session, name, group, networknode, ldc)
     End Function
 
@@ -36,8 +35,8 @@ Public Class RecipesController
     <HttpPut()>
     <Route("recipes/{name}")>
     Public Function UpdateGroup(name As String, <FromBody> group As Messages.Recipes, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' Same second decode as CreateGroup.
-        name = System.Web.HttpUtility.UrlDecode(name)
+        ' Same slash handling as CreateGroup.
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         Return RecipesControllerCore.UpdateGroup(session, name, group, networknode, ldc)
     End Function
 
@@ -45,8 +44,8 @@ Public Class RecipesController
     <HttpDelete()>
     <Route("recipes/{name}")>
     Public Function DeleteGroup(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' Same second decode as CreateGroup.
-        name = System.Web.HttpUtility.UrlDecode(name)
+        ' Same slash handling as CreateGroup.
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         Return RecipesControllerCore.DeleteGroup(session, name, networknode, ldc)
     End Function
 
@@ -54,8 +53,8 @@ Public Class RecipesController
     <HttpGet()>
     <Route("recipes/{name}")>
     Public Function GetGroup(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' Same second decode as CreateGroup.
-        name = System.Web.HttpUtility.UrlDecode(name)
+        ' Same slash handling as CreateGroup.
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         ' Passes False with the name, while GetGroups passes True with an empty name; this call
         ' takes credentials rather than the session.
         Return RecipesControllerCore.GetGroupProperties(session.Username, session.CryptPassword, False, name, networknode, ldc)
@@ -65,8 +64,8 @@ Public Class RecipesController
     <HttpPost()>
     <Route("recipes/{name}/testconnection")>
     Public Function TestConnection(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' Same second decode as CreateGroup.
-        name = System.Web.HttpUtility.UrlDecode(name)
+        ' Same slash handling as CreateGroup.
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         Return RecipesControllerCore.TestConnection(session, name, networknode, ldc)
     End Function
 
@@ -74,8 +73,8 @@ Public Class RecipesController
     <HttpPost()>
     <Route("recipes/{name}/verifytable")>
     Public Function VerifyTable(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' Same second decode as CreateGroup.
-        name = System.Web.HttpUtility.UrlDecode(name)
+        ' Same slash handling as CreateGroup.
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         Return RecipesControllerCore.VerifyTable(session, name, networknode, ldc)
     End Function
 

@@ -23,7 +23,6 @@ Public Class TagGroupController
                               <FromQuery> Optional trend As Boolean = False,
                               <FromQuery> Optional ext As Boolean = False) As IActionResult
         ' Forward to Core.
-        ref = HttpUtility.UrlDecode(ref)
         Return TagGroupControllerCore.GetTagGroups(session, ref, networknode, ldc, trend, ext)
     End Function
 
@@ -33,7 +32,7 @@ Public Class TagGroupController
                               <FromQuery> Optional networknode As String = Nothing,
                                  <FromQuery> Optional ldc As String = Nothing,
                                  <FromQuery> Optional ext As Boolean = False) As IActionResult
-        name = HttpUtility.UrlDecode(name)
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         Return TagGroupControllerCore.GetTagGroup(session, name, networknode, ldc, ext)
     End Function
 
@@ -45,7 +44,7 @@ Public Class TagGroupController
                                      <FromQuery> Optional networknode As String = Nothing,
                                      <FromQuery> Optional ldc As String = Nothing) As IActionResult
         ' Forward to Core.
-        name = HttpUtility.UrlDecode(name)
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         Return TagGroupControllerCore.UpdateTagGroups(session, name, taggroup, networknode, ldc)
     End Function
 
@@ -56,7 +55,7 @@ Public Class TagGroupController
                                    <FromQuery> Optional networknode As String = Nothing,
                                    <FromQuery> Optional ldc As String = Nothing) As IActionResult
         ' Forward to Core.
-        name = HttpUtility.UrlDecode(name)
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         Return TagGroupControllerCore.DeleteTagGroup(session, name, ref, networknode, ldc)
     End Function
 
@@ -66,7 +65,7 @@ Public Class TagGroupController
                                 <FromQuery> Optional networknode As String = Nothing,
                                 <FromQuery> Optional ldc As String = Nothing) As IActionResult
         ' Forward to Core.
-        path = HttpUtility.UrlDecode(If(path, ""))
+        path = If(path, "")
         Return TagGroupControllerCore.GetValidIsa95Levels(session, path, isnew, networknode, ldc)
     End Function
 
