@@ -730,6 +730,15 @@ Namespace CalraRen
 					' list.
 					If GetAllGroups Then
 						Return New ObjectResult(results)
+					ElseIf results.Count < 1 Then
+						' The item's own reply is {status, message}; its message maps like the
+						' outer error below.
+						Dim itemreply() As Object = CType(items(0), Object())
+						Dim itemmsg As String = CType(If(itemreply.Length > 1, itemreply(1), itemreply(0)), String)
+						Dim res2 As IActionResult = RESTServiceModule.MapEngineError(itemmsg, True)
+						If res2 IsNot Nothing Then Return res2
+						Dim response As Messages.Response = New Messages.Response() With {.status = "ERROR", .messages = New List(Of String)() From {itemmsg}}
+						Return New ObjectResult(response)
 					Else
 						Return New ObjectResult(results(0))
 					End If
