@@ -1126,6 +1126,8 @@ Public Class SecurityControllerCore
 
             If GetAllGroups Then
                 Return New ObjectResult(securities)
+            ElseIf securities.Count = 0 Then
+                Return New NotFoundResult
             Else
                 Return New ObjectResult(securities(0))
             End If
