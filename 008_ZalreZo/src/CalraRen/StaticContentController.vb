@@ -19,7 +19,10 @@ Namespace CalraRen
         <HttpGet, Route("app/{*content}")>
         Public Function GetStaticContent(content As String) As IActionResult
             Dim requested As String = content
-            Dim parts() As String = content.Split(New Char() {"/"c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim parts() As String = If(content, "").Split(New Char() {"/"c}, StringSplitOptions.RemoveEmptyEntries)
+            If parts.Length = 0 Then
+                Return New FourOhFourResult(HTMLEmbeds.NOTFOUND)
+            End If
             If knownApps.ContainsKey(parts(0).ToLower()) Then
                 parts(0) = knownApps(parts(0).ToLower())
                 If parts.Length = 1 AndAlso Not content.EndsWith("/") Then
