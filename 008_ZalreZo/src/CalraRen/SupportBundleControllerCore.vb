@@ -347,9 +347,10 @@ Public Module SupportBundleControllerCore
 
         ' Saved in the native OAS configuration (.Tags) format via
         ' OASTags.SecureSaveConfiguration, then read back into memory.
+        Dim tmpName As String = "_oas_support_export_" & System.Guid.NewGuid().ToString("N") & ".Tags"
         Dim tmp As String = ""
         Try
-            tmp = Path.Combine(OASSystem.configFilesDir, "_oas_support_export.Tags")
+            tmp = Path.Combine(OASSystem.configFilesDir, tmpName)
             OASTags.SecureSaveConfiguration(session.Username, session.CryptPassword, tmp, False, False)
             If File.Exists(tmp) Then
                 ' The bytes are read before Finally deletes the staged file. Finally still runs
@@ -363,7 +364,7 @@ Public Module SupportBundleControllerCore
             Try
                 ' Every file starting with the staged name is removed, on success and on failure
                 ' alike. Errors here are ignored, so a leftover file never stops the bundle.
-                For Each f In Directory.EnumerateFiles(OASSystem.configFilesDir, "_oas_support_export.Tags*")
+                For Each f In Directory.EnumerateFiles(OASSystem.configFilesDir, tmpName & "*")
                     Try : File.Delete(f) : Catch : End Try
                 Next
             Catch
@@ -450,7 +451,7 @@ Public Module SupportBundleControllerCore
                 n += 1
                 ' The list stops at 30 lines. With 45 signatures the last line reads "15 more in
                 ' system-errors.json".
-                If n >= 30 Then sb.AppendLine("  ... (" & (sigs.Count - n) & " more in system-errors.json)") : Exit For
+                If n >= 30 AndAlso sigs.Count > n Then sb.AppendLine("  ... (" & (sigs.Count - n) & " more in system-errors.json)") : Exit For
             Next
             sb.AppendLine()
         End If
