@@ -258,6 +258,11 @@ Namespace CalraRen
 
                         ' back up the live configuration before anything is replaced
                         result.backupPath = BackupConfigFiles(cfgDir)
+                        If result.backupPath = "" AndAlso Directory.Exists(cfgDir) Then
+                            result.ok = False
+                            result.message = "The current configuration could not be backed up, so nothing was imported."
+                            Return result
+                        End If
                         PruneBackups(MaxBackups)
 
                         ' copy the bundle's files in — RAW replace
@@ -278,7 +283,7 @@ Namespace CalraRen
                                 End If
                                 ' no path traversal out of the target folder
                                 Dim dest As String = Path.GetFullPath(Path.Combine(destRoot, rel.Replace("/"c, Path.DirectorySeparatorChar)))
-                                Dim rootFull As String = Path.GetFullPath(destRoot)
+                                Dim rootFull As String = Path.GetFullPath(destRoot).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
                                 If dest.StartsWith(rootFull, StringComparison.OrdinalIgnoreCase) Then
                                     Try
                                         Directory.CreateDirectory(Path.GetDirectoryName(dest))
@@ -526,6 +531,9 @@ Namespace CalraRen
 
                 ' 1) take a backup of the CURRENT config before restoring, so we can undo
                 result.backupPath = BackupConfigFiles(cfgDir)
+                If result.backupPath = "" AndAlso Directory.Exists(cfgDir) Then
+                    Return New OkObjectResult(New SystemImportResult With {.ok = False, .message = "The current configuration could not be backed up, so nothing was restored."})
+                End If
 
                 ' 2) copy the backup's files back into ConfigFiles — RAW replace
                 Dim copied As Integer = 0
@@ -651,21 +659,27 @@ Namespace CalraRen
                 Dim bytes() As Byte = File.ReadAllBytes(filePath)
                 AddBytes(zip, entryPath, bytes)
             Catch
+                Throw
             End Try
         End Sub
 
         Private Sub AddTree(zip As ZipArchive, dir As String, entryPrefix As String, included As List(Of String))
+            ' Only the listing is guarded; a file that cannot be read fails the export, as in
+            ' the top level.
+            Dim files() As String
             Try
                 If Not Directory.Exists(dir) Then Return
-                For Each f As String In Directory.EnumerateFiles(dir, "*", SearchOption.AllDirectories)
-                    Dim rel As String = f.Substring(dir.Length).TrimStart("\"c, "/"c).Replace("\"c, "/"c)
-                    If Not Path.GetFileName(f).ToLowerInvariant().Contains("_backup") Then
-                        AddFile(zip, entryPrefix & "/" & rel, f)
-                        included.Add(entryPrefix & "/" & rel)
-                    End If
-                Next
+                files = Directory.GetFiles(dir, "*", SearchOption.AllDirectories)
             Catch
+                Return
             End Try
+            For Each f As String In files
+                Dim rel As String = f.Substring(dir.Length).TrimStart("\"c, "/"c).Replace("\"c, "/"c)
+                If Not Path.GetFileName(f).ToLowerInvariant().Contains("_backup") Then
+                    AddFile(zip, entryPrefix & "/" & rel, f)
+                    included.Add(entryPrefix & "/" & rel)
+                End If
+            Next
         End Sub
 
         Private Sub AddText(zip As ZipArchive, path As String, content As String)
