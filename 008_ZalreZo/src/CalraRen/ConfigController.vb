@@ -20,10 +20,6 @@ Partial Public Class ConfigController
                                   <FromQuery> Optional ByVal networknode As String = Nothing,
                                   <FromQuery> Optional ByVal ldc As String = Nothing,
                                   <FromQuery> Optional ByVal groups As Boolean = False) As IActionResult
-        ' The value has already been bound, so any '+' or '%xx' still in ref is decoded a second
-        ' time here, and a '+' turns into a space.
-        ref = System.Web.HttpUtility.UrlDecode(ref)
-
         ' ---------------------------------------------------------------------
         ' Check the user permissions for this API
         ' ---------------------------------------------------------------------

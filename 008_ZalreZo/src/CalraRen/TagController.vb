@@ -46,7 +46,7 @@ Public Class TagController
                               <FromQuery> Optional ldc As String = Nothing) As IActionResult
 
         ' Forward to Core.
-        path = HttpUtility.UrlDecode(path)
+        path = path.Replace("%2F", "/").Replace("%2f", "/")
 
         Return TagControllerCore.DeleteTag(session, path, networknode, ldc)
     End Function
@@ -63,7 +63,7 @@ Public Class TagController
                               <FromQuery> Optional ldc As String = Nothing) As IActionResult
 
         ' Forward to Core.
-        path = HttpUtility.UrlDecode(path)
+        path = path.Replace("%2F", "/").Replace("%2f", "/")
 
         Return TagControllerCore.RenameTag(session, path, newName, networknode, ldc)
     End Function
@@ -77,8 +77,6 @@ Public Class TagController
                                   <FromQuery> Optional networknode As String = Nothing,
                                   <FromQuery> Optional ldc As String = Nothing) As IActionResult
         ' Forward to Core.
-        ref = HttpUtility.UrlDecode(ref)
-
         Return TagControllerCore.GetTags(session, ref, path, recurse, params, networknode, ldc)
     End Function
 #End Region
