@@ -195,7 +195,7 @@ Public Class TagControllerCore
         ' tag.path is passed whole; SetTag_Parameter_Values splits it into name and group again.
         Dim results As String() = SetTag_Parameter_Values(session.Username, session.CryptPassword, params.ToArray(), props.ToArray(), vals.ToArray(), tag.path, networknode, ldc)
 
-        If results Is Nothing OrElse (results.Length = 1 AndAlso results(0) <> "Success") Then Throw New ApplicationException(If(results IsNot Nothing, If(results.Length > 1, results(1), "Unknown error."), "Unknown error."))
+        If results Is Nothing OrElse (results.Length > 0 AndAlso results(0) <> "Success") Then Throw New ApplicationException(If(results IsNot Nothing, If(results.Length > 1, results(1), "Unknown error."), "Unknown error."))
     End Sub
     ''' <summary>
     ''' One backend call per parameter, in this fixed order. A failure throws, so later parameters
