@@ -167,7 +167,7 @@ Public Class TagGroupControllerCore
         ' Element 0 holds "Success" or a failure marker, and element 1 holds the message on
         ' failure. An empty reply falls through to the success branch.
         If stringReply.Length > 0 AndAlso stringReply(0) <> "Success" Then
-            Dim message As String = stringReply(1)
+            Dim message As String = If(stringReply.Length > 1, stringReply(1), "Error adding Group")
             If message.Contains("Invalid Security Access") Then
                 Return New UnauthorizedResult()
             Else
@@ -342,7 +342,7 @@ Public Class TagGroupControllerCore
                 nameList.Add(stringReply(i))
             Next
         Else
-            Dim message As String = stringReply(1)
+            Dim message As String = If(stringReply.Length > 1, stringReply(1), "Error Obtaining Groups")
             If message.Contains("Invalid Security Access") Then
                 Return New UnauthorizedResult()
             Else
@@ -354,6 +354,24 @@ Public Class TagGroupControllerCore
         End If
 
         Return New ObjectResult(New Response() With {.status = "OK", .data = nameList.ToArray()})
+    End Function
+
+    ''' <summary>
+    ''' The reply to a failed group name lookup: 401 for a security refusal, 404 when the parent
+    ''' group does not exist, else an error body. Nothing when the lookup succeeded or is empty.
+    ''' </summary>
+    Private Shared Function GroupNamesLookupFailure(stringReply() As String) As IActionResult
+        If stringReply.Length = 0 OrElse stringReply(0) = "Success" Then Return Nothing
+        Dim lookupMessage As String = If(stringReply.Length > 1, stringReply(1), "Error obtaining Group Names")
+        If lookupMessage.Contains("Invalid Security Access") Then
+            Return New UnauthorizedResult()
+        ElseIf lookupMessage.Contains("does not exist") Then
+            Return New NotFoundResult()
+        End If
+        Dim lookupError As New Response()
+        lookupError.status = "ERROR"
+        lookupError.messages = New List(Of String) From {lookupMessage}
+        Return New ObjectResult(lookupError)
     End Function
 
     Public Shared Function UpdateTagGroups(session As WebRESTSession, name As String, taggroup As TagGroup,
@@ -383,6 +401,8 @@ Public Class TagGroupControllerCore
 
         ' The group is looked up among the names under its parent path. An empty reply skips the
         ' check and proceeds.
+        Dim lookupFailure As IActionResult = GroupNamesLookupFailure(stringReply)
+        If lookupFailure IsNot Nothing Then Return lookupFailure
         If stringReply.Length > 0 AndAlso Not stringReply.Contains(namelookup) Then
             Return New NotFoundResult()
         End If
@@ -404,7 +424,7 @@ Public Class TagGroupControllerCore
             If stringReply Is Nothing Then Throw New RESTNetworkException()
 
             If stringReply.Length > 0 AndAlso stringReply(0) <> "Success" Then
-                Dim message As String = stringReply(1)
+                Dim message As String = If(stringReply.Length > 1, stringReply(1), "Error renaming Group")
                 If message.Contains("Invalid Security Access") Then
                     Return New UnauthorizedResult()
                 Else
@@ -497,6 +517,8 @@ Public Class TagGroupControllerCore
 
         ' Unlike update, the parent comes from ref, and name is matched as given without
         ' splitting.
+        Dim lookupFailure As IActionResult = GroupNamesLookupFailure(stringReply)
+        If lookupFailure IsNot Nothing Then Return lookupFailure
         If stringReply.Length > 0 AndAlso Not stringReply.Contains(name) Then
             Return New NotFoundResult()
         End If
@@ -518,7 +540,7 @@ Public Class TagGroupControllerCore
                 nameList.Add(stringReply(i))
             Next
         Else
-            Dim message As String = stringReply(1)
+            Dim message As String = If(stringReply.Length > 1, stringReply(1), "Error removing Group")
             If message.Contains("Invalid Security Access") Then
                 Return New UnauthorizedResult()
             ElseIf message.Contains("does not exist") Then
