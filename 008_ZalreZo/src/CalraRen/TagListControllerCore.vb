@@ -105,7 +105,7 @@ Public Class TagListControllerCore
 							Dim _scalarValues As New List(Of String)
 							If IsArray(sres.Value) Then
 								For Each _scalar In CType(sres.Value, Object())
-									Dim _scalarString As String = _scalar
+									Dim _scalarString As String = If(_scalar Is Nothing, Nothing, Convert.ToString(_scalar, py_format0))
 									Dim _scalarstring2 As String = ""
 									If sres.DataType.ToLower.StartsWith("string") Then
 										' String array elements are quoted with inner quotes
