@@ -22,7 +22,7 @@ Public Class TagsController
                               <FromQuery> Optional networknode As String = Nothing,
                               <FromQuery> Optional ldc As String = Nothing) As IActionResult
         ' Forward to Core.
-        name = HttpUtility.UrlDecode(name)
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         Return TagsControllerCore.CreateTag(session, name, tag, networknode, ldc)
     End Function
 
@@ -42,7 +42,7 @@ Public Class TagsController
                               <FromQuery> Optional networknode As String = Nothing,
                               <FromQuery> Optional ldc As String = Nothing) As IActionResult
         ' Forward to Core.
-        name = HttpUtility.UrlDecode(name)
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         Return TagsControllerCore.UpdateTag(session, name, tag, networknode, ldc)
     End Function
 
@@ -52,7 +52,7 @@ Public Class TagsController
                               <FromQuery> Optional networknode As String = Nothing,
                               <FromQuery> Optional ldc As String = Nothing) As IActionResult
         ' Forward to Core.
-        name = HttpUtility.UrlDecode(name)
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         Return TagControllerCore.DeleteTag(session, name, networknode, ldc)
     End Function
 
@@ -88,7 +88,7 @@ Public Class TagsController
                               <FromQuery> Optional networknode As String = Nothing,
                               <FromQuery> Optional ldc As String = Nothing) As IActionResult
 
-        name = HttpUtility.UrlDecode(name)
+        name = name.Replace("%2F", "/").Replace("%2f", "/")
         Return TagsControllerCore.GetTagProperties(session.Username, session.CryptPassword, "", name,
                                                    False, False, Nothing, Nothing, Nothing, networknode, ldc, False)
     End Function
@@ -102,7 +102,6 @@ Public Class TagsController
                             <FromQuery> Optional trend As Boolean = False) As IActionResult
 
         ' Forward to Core.
-        ref = HttpUtility.UrlDecode(ref)
         If params = False AndAlso trend = False Then
             Try
                 Dim names As String() = ConfigControllerCore.GetTagNames(session, ref, networknode, ldc)
@@ -144,7 +143,7 @@ Public Class TagsController
     Public Function GetParamterNames(<FromRoute> tagname As String,
                                      <FromQuery> Optional networknode As String = Nothing,
                                      <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        tagname = HttpUtility.UrlDecode(tagname)
+        tagname = tagname.Replace("%2F", "/").Replace("%2f", "/")
         Dim names As String() = ConfigControllerCore.GetParameterNames(tagname, networknode, ldc)
         If names Is Nothing OrElse names.Length = 0 Then
             Return New NotFoundResult
@@ -163,8 +162,6 @@ Public Class TagsController
     Public Function GetTagParams(<FromQuery> path As String,
                               <FromQuery> Optional networknode As String = Nothing,
                               <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        path = HttpUtility.UrlDecode(path)
-
         ' Forward to Core.
         If session Is Nothing Then Return New UnauthorizedResult
 
