@@ -126,7 +126,7 @@ Namespace CalraRen
                                       ByVal trendlist As Messages.TrendList) As Response
 
             ' Returns Nothing when the id is unknown. The remove and add keep the same id, and the
-            ' refresh below always uses RefreshAllData, even for a history trend.
+            ' refresh below issues a history request for a history trend.
             If session.GetTrendList(trendlist.id) Is Nothing Then
                 ' not found
                 Return Nothing
@@ -137,7 +137,7 @@ Namespace CalraRen
             session.AddTrendList(trendlist.id, trendlist)
 
             ' create get request to intialize
-            getTrendData(session, trendlist, TrendAction.RefreshAllData)
+            getTrendData(session, trendlist, If(trendlist.history, TrendAction.HistoryRequest, TrendAction.RefreshAllData))
 
             Dim rtn As New Response
             rtn.status = "OK"
