@@ -150,11 +150,12 @@ Namespace CalraRen
             End If
 
             ' The add notification is sent only after a successful set. Any exception it throws is
-            ' swallowed so that the response stays OK.
+            ' logged so that the response stays OK.
             If response.status = "OK" Then
                 Try
                     FENREVELConfig.EmitTagAdd(If(session?.Username, ""), If(tagname, ""), "")
-                Catch
+                Catch ex As Exception
+                    FENREVELLogs.LogError("TagsControllerCore: CreateTag: EmitTagAdd failed for """ & If(tagname, "") & """: " & ex.Message)
                 End Try
             End If
 
