@@ -127,8 +127,10 @@ Public NotInheritable Class ConfigMods
             olditem("name") = item("name")
         End If
 
-        ' Lock is always copied from the change, even when the change carries none.
-        olditem("lock") = item("lock")
+        ' Lock is copied from the change only when the change carries one.
+        If item("lock") IsNot Nothing Then
+            olditem("lock") = item("lock")
+        End If
 
     End Sub
 
