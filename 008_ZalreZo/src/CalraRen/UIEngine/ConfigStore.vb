@@ -25,6 +25,8 @@ Namespace CalraRen.UIEngine
 
         Private Shared ReadOnly _operationQueue As Channel(Of ConfigUpdater)
 
+        Private Shared ReadOnly _storedConfigsLock As New Object()
+
         ''' <summary>
         ''' Only ExecuteAsync reads, so SingleReader holds. Request threads write concurrently, so
         ''' SingleWriter must stay False.
@@ -148,6 +150,7 @@ Namespace CalraRen.UIEngine
         ''' Returns Ok whether or not the id was found. Only a Nothing list maps to Unauthorized.
         ''' </summary>
         Friend Shared Function DeleteStoredConfig(session As WebRESTSession, id As String) As IActionResult
+            SyncLock _storedConfigsLock
             Dim storedConfigs = GetStoredConfigs(session, False)
             Dim i As Integer = 0
             Dim prevent As Boolean = False
@@ -161,9 +164,9 @@ Namespace CalraRen.UIEngine
                                 prevent = True
                                 Exit For
                             End If
-                            i += 1
                         End If
                     End If
+                    i += 1
                 Next
             Else : Return New UnauthorizedResult()
             End If
@@ -172,6 +175,7 @@ Namespace CalraRen.UIEngine
                 SetDashObject(session, DASHSTOREDCONFIGS, storedConfigs.ToString())
             End If
             Return New OkResult()
+            End SyncLock
         End Function
 
         ''' <summary>
@@ -179,6 +183,7 @@ Namespace CalraRen.UIEngine
         ''' BadRequest. Nothing means the caller is not DashAdmin.
         ''' </summary>
         Public Shared Function SetStoredConfig(session As WebRESTSession, data As String) As IActionResult
+            SyncLock _storedConfigsLock
             Dim storedConfigs = GetStoredConfigs(session, False)
             If Not IsNothing(storedConfigs) Then
                 Dim rd As New Messages.Response()
@@ -242,6 +247,7 @@ Namespace CalraRen.UIEngine
                 Return New ObjectResult(rd)
             End If
             Return Nothing
+            End SyncLock
         End Function
 
 #End Region
@@ -258,8 +264,8 @@ Namespace CalraRen.UIEngine
 
         ''' <summary>
         ''' The cache changes before the write is queued, so readers see the new config even while
-        ''' the save is pending. ProcessConfigSave swallows write errors, so the awaited result is
-        ''' True for every item that is dequeued.
+        ''' the save is pending. A write error from ProcessConfigSave faults the awaited task
+        ''' instead of giving True.
         ''' </summary>
         Public Shared Async Function UpdateDashConfig(session As WebRESTSession, config As JObject) As Task(Of Boolean)
             _config = config.DeepClone()
@@ -292,6 +298,11 @@ Namespace CalraRen.UIEngine
             Catch
             End Try
 
+            Dim pending As ConfigUpdater = Nothing
+            While _reader.TryRead(pending)
+                pending.CompletionSource.TrySetCanceled()
+            End While
+
             Await cv.DisposeAsync()
 
         End Function
@@ -299,8 +310,13 @@ Namespace CalraRen.UIEngine
         Private Async Function ProcessConfigSave(operation As ConfigUpdater) As Task
 
             Try
-                Await SetDashObject(operation._session, operation._configString)
+                ' The store answers a failed write with an error status, not an exception.
+                Dim rvar As String() = Await SetDashObject(operation._session, operation._configString)
+                If rvar Is Nothing OrElse rvar.Length = 0 OrElse rvar(0) <> "Success" Then
+                    Throw New Exception(If(rvar IsNot Nothing AndAlso rvar.Length > 1, rvar(1), "The dashboard config could not be saved."))
+                End If
             Catch ex As Exception
+                Throw
             End Try
 
         End Function
