@@ -64,11 +64,12 @@ Namespace CalraRen.UIEngine
         End Function
 
         ''' <summary>
-        ''' Expects parent to have a "screens" array and every id to resolve in baseProject; neither
-        ''' is checked before tmp is dereferenced.
+        ''' Does nothing when parent has no "screens". Expects every id to resolve in baseProject;
+        ''' this is not checked before tmp is dereferenced.
         ''' </summary>
         Public Shared Sub populateSubScreens(ByVal baseProject As JToken, ByVal parent As JToken)
             Dim screens As JToken = parent("screens")
+            If screens Is Nothing Then Return
             For Each e As JToken In screens
                 Dim tmp As JToken = locateScreen(baseProject, e("id")?.Value(Of String))
                 ' Container values are deep-cloned so later edits to the light config do not reach
@@ -130,7 +131,7 @@ Namespace CalraRen.UIEngine
 
         Public Shared Function GetArrayValue(ByVal parent As JArray, ByVal key As String) As JArray
             Try
-                Dim re As JArray = parent(key)
+                Dim re As JArray = parent(CInt(key))
                 If Not re Is Nothing Then
                     Return re
                 End If
@@ -140,7 +141,7 @@ Namespace CalraRen.UIEngine
         End Function
 
         ''' <summary>
-        ''' Rnd is in [0,1), so Int(m * Rnd()) is always 0..35 for the 36-character ALPHA. A len of
+        ''' RandomNumberGenerator.GetInt32(m) is always 0..35 for the 36-character ALPHA. A len of
         ''' zero or less gives "".
         ''' </summary>
         Public Shared Function GetRndStr(ByVal len As Integer) As String
@@ -148,7 +149,7 @@ Namespace CalraRen.UIEngine
             Dim m As Integer = ALPHA.Length
             Dim re As String = ""
             For i = 1 To len
-                Dim l As Integer = Int(m * Rnd())
+                Dim l As Integer = RandomNumberGenerator.GetInt32(m)
                 re = re + ALPHA.Chars(l)
             Next
             Return re
