@@ -456,6 +456,9 @@ Public Class UsersControllerCore
 				Return New ObjectResult(userlist)
 			Else
 				' A single-user request returns the first kept row as an object, not a list.
+				If userlist.Count = 0 Then
+					Return New NotFoundResult()
+				End If
 				Return New ObjectResult(userlist(0))
 			End If
 		Else
