@@ -56,9 +56,6 @@ Public Class ClassDriverInterfaceCANBusRuntime
                         ' The network is fixed at 1, so every device goes under a single key.
                         Dim localCANBusNetwork As Integer = 1 'CANBusNetwork
                         Dim CANBusNodeAddress As Integer = localTagAndDelegate.DriverInterfaceData(1)
-                        If CANBusNodeAddress = 1 Then
-                            Continue For
-                        End If
                         Dim CANBusBlockIndex As Integer = localTagAndDelegate.DriverInterfaceData(2)
                         Dim CANBusBlockType As ClassParameterCANBusTag.CANBusBlockTypes = localTagAndDelegate.DriverInterfaceData(3)
                         If CANBusDevicesOrderedList.ContainsKey(localCANBusNetwork) = True Then
