@@ -238,7 +238,8 @@ Public Module CertInspector
                     AddPemExtras(certPem, c, extras)
                     Return c
                 Catch ex As Exception
-                    AddFinding(r, CertFindingCode.KEY_MISMATCH, ex.Message)
+                    Dim notKeyIssue As Boolean = spec.KeyPath = "" OrElse TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                    AddFinding(r, If(notKeyIssue, CertFindingCode.BAD_FORMAT, CertFindingCode.KEY_MISMATCH), ex.Message)
                     Return Nothing
                 End Try
             Case CertSourceKind.PemInline
@@ -247,7 +248,7 @@ Public Module CertInspector
                     AddPemExtras(spec.CertInline, c, extras)
                     Return c
                 Catch ex As Exception
-                    AddFinding(r, CertFindingCode.KEY_MISMATCH, ex.Message)
+                    AddFinding(r, If(String.IsNullOrEmpty(spec.KeyInline), CertFindingCode.BAD_FORMAT, CertFindingCode.KEY_MISMATCH), ex.Message)
                     Return Nothing
                 End Try
             Case CertSourceKind.Thumbprint
