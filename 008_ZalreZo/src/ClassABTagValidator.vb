@@ -21,9 +21,10 @@ Public Class ClassABTagValidator
     End Class
 
     Public Shared Function OpenChannel(ip As String, backplane As Integer, slot As Integer, model As String, ByRef errMsg As String) As ScanContext
+        Dim ch As Logix.Net.Channel = Nothing
         Try
             Dim ctx As New ScanContext
-            Dim ch As New Logix.Net.Channel
+            ch = New Logix.Net.Channel
             Dim isMicro800 As Boolean = (String.Equals(model, "Micro800", StringComparison.OrdinalIgnoreCase))
             ' For Micro800, or when ip already holds a comma, ip is used as the whole route.
             ' Otherwise backplane 1 and slot 0 give ip & ",1,0".
@@ -47,6 +48,10 @@ Public Class ClassABTagValidator
             Return ctx
         Catch ex As Exception
             errMsg = ex.Message
+            Try
+                If ch IsNot Nothing Then ch.Dispose()
+            Catch
+            End Try
             Return Nothing
         End Try
     End Function
