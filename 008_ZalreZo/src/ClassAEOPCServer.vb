@@ -643,6 +643,7 @@ Imports System.Collections.Concurrent
     ''' dequeuing item by item.
     ''' </summary>
     Private m_AlarmIDsToAckInOPCUAAE As New ConcurrentQueue(Of Object)
+    Private ReadOnly m_AlarmIDsToAckLock As New Object
     ''' <summary>
     ''' Keyed by alarm ID, so only the latest unsent comment for an alarm is delivered.
     ''' </summary>
@@ -654,7 +655,7 @@ Imports System.Collections.Concurrent
     ''' String array.
     ''' </summary>
     Friend Sub SetAlarmIDsToAck(ByVal AlarmIDsToAck() As String)
-        SyncLock Me.m_AlarmIDsToAckInOPCUAAE
+        SyncLock Me.m_AlarmIDsToAckLock
             For Each AlarmID As String In AlarmIDsToAck
                 Me.m_AlarmIDsToAckInOPCUAAE.Enqueue(AlarmID)
             Next
@@ -694,7 +695,7 @@ Imports System.Collections.Concurrent
                             Me.m_AEOPCUAServer.Shutdown()
                         End If
                     End If
-                    SyncLock Me.m_AlarmIDsToAckInOPCUAAE
+                    SyncLock Me.m_AlarmIDsToAckLock
                         If Me.m_AlarmIDsToAckInOPCUAAE.Count > 0 Then
                             Me.m_AlarmIDsToAckInOPCUAAE = New ConcurrentQueue(Of Object)
                         End If
@@ -808,7 +809,7 @@ Imports System.Collections.Concurrent
                     '*************************************
                     'OPC Classic Not Supported
                     '*************************************
-                    SyncLock Me.m_AlarmIDsToAckInOPCUAAE
+                    SyncLock Me.m_AlarmIDsToAckLock
                         If Me.m_AlarmIDsToAckInOPCUAAE.Count > 0 Then
                             Me.m_AlarmIDsToAckInOPCUAAE = New ConcurrentQueue(Of Object)
                         End If
@@ -826,7 +827,7 @@ Imports System.Collections.Concurrent
                 ' Take a snapshot under the lock and send outside it, so callers adding acks are
                 ' not blocked during the server call. IDs are removed before Ack runs and are not
                 ' re-queued if it throws.
-                SyncLock Me.m_AlarmIDsToAckInOPCUAAE
+                SyncLock Me.m_AlarmIDsToAckLock
                     AlarmIDsCount = Me.m_AlarmIDsToAckInOPCUAAE.Count
                     If AlarmIDsCount > 0 Then
                         ReDim AlarmIDs(AlarmIDsCount - 1)
