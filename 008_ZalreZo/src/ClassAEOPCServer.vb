@@ -876,10 +876,9 @@ CleanExit:
     Friend Sub Shutdown()
         ' -1 stops further ticks. A tick already running may still finish after this returns.
         ProcessTimer.Change(-1, -1)
+        ' Shut down also while disconnected, so a session that is reconnecting stops.
         If Me.m_AEOPCUAServer IsNot Nothing Then
-            If Me.m_AEOPCUAServer.IsConnected Then
-                Me.m_AEOPCUAServer.Shutdown()
-            End If
+            Me.m_AEOPCUAServer.Shutdown()
         End If
     End Sub
 

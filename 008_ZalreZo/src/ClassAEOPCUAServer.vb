@@ -252,9 +252,8 @@ Public Class ClassAEOPCUAServer
 
             Dim prevConnectAllowInvalidCert As Boolean = OASOPCUA.ConnectAllowInvalidCertificate
 
-            ' A non-empty domain name override also turns the shared flag on, even when invalid
-            ' certificates are not allowed.
-            OASOPCUA.ConnectAllowInvalidCertificate = (m_AllowInvalidCertificate = True) OrElse (m_DomainNameSecurityOverride <> "")
+            ' The shared flag is turned on only when invalid certificates are allowed.
+            OASOPCUA.ConnectAllowInvalidCertificate = (m_AllowInvalidCertificate = True)
 
             Try
 
@@ -452,11 +451,11 @@ Public Class ClassAEOPCUAServer
                 End Try
             End If
 
-            ' The session is disconnected only if this instance believed it was connected. The
-            ' subscription is deleted in every case.
-            If prevIsConnected Then
+            ' The session is disconnected if this instance believed it was connected, or always
+            ' on shutdown so an automatic reconnect stops. The subscription is deleted in every case.
+            If prevIsConnected OrElse m_Shutdown Then
                 If (Not (m_session Is Nothing)) Then
-                    If m_session.ConnectionStatus = ServerConnectionStatus.Connected Then
+                    If m_Shutdown OrElse m_session.ConnectionStatus = ServerConnectionStatus.Connected Then
                         m_session.Disconnect()
                     End If
                 End If
@@ -1195,15 +1194,20 @@ Public Class ClassAEOPCUAServer
             ' The calls go out as one batch, after the lock is released, so the network round trip
             ' never blocks Subscription_NewEvents.
             Dim CallMethodResults As List(Of NormeTra.UaBase.CallMethodResult) = NormeTra.UaClient.ServiceClient.CallList(Me.m_session, callMethodRequests)
-            ' Only an exception sets m_Error18. A bad status on a single call leaves the flag
-            ' unchanged.
+            ' An exception or a bad status on any single call sets m_Error18.
+            Dim ackFailed As Boolean = False
             For i As Integer = 0 To CallMethodResults.Count - 1
                 If (CallMethodResults.Item(i).StatusCode.IsBad()) Then
                     Dim tempstring As String = CallMethodResults.Item(i).StatusCode.ToString(True)
+                    ackFailed = True
+                    If Not m_Error18 Then
+                        m_Error18 = True
+                        OASLogs.LogSystemErrorWithStack(0, True, "OPCUAAlarmsAndEvents", m_Name, "Acknowledge", 1, "Acknowledge Error " & m_ServerURL & " " & tempstring, False, False, "", New System.Diagnostics.StackFrame(0, True))
+                    End If
                 End If
             Next
 
-            If m_Error18 Then
+            If m_Error18 AndAlso Not ackFailed Then
                 m_Error18 = False
                 Call OASLogs.LogSystemError(0, False, "OPCUAAlarmsAndEvents", m_Name, "Acknowledge", 1, "Acknowledge Success " & m_ServerURL)
             End If

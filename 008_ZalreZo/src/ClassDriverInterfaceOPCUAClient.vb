@@ -769,11 +769,11 @@ Public Class ClassDriverInterfaceOPCUAClient
 
             ' ConnectAllowInvalidCertificate is shared by all drivers. The lock serializes
             ' connects so each driver's value applies only to its own connect, and Finally
-            ' restores the previous value. A non-empty domain override also enables it.
+            ' restores the previous value.
             SyncLock OASOPCUA.ConnectCertLock
 
                 Dim tempBooleanConnect As Boolean = OASOPCUA.ConnectAllowInvalidCertificate
-                OASOPCUA.ConnectAllowInvalidCertificate = m_AllowInvalidCertificate OrElse m_DomainNameSecurityOverride <> ""
+                OASOPCUA.ConnectAllowInvalidCertificate = m_AllowInvalidCertificate
 
                 Try
                     Dim DidConnect As Boolean = False
