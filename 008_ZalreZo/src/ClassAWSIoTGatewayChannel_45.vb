@@ -591,9 +591,9 @@ Public Class ClassAWSIoTGatewayChannel_45
 
             Dim localStartTime As Date
             If TimeStampIsUTC Then
-                localStartTime = Date.Now
-            Else
                 localStartTime = Date.UtcNow
+            Else
+                localStartTime = Date.Now
             End If
 
 
@@ -800,6 +800,7 @@ Public Class ClassAWSIoTGatewayChannel_45
                                                 LoopStep = 27
                                                 m_AddressesAndDelegates.Add(localDriverTagName, m_DriverTagKeyValuePair.Value)
                                                 If m_SystemErrorConfig06 Then
+                                                    m_SystemErrorConfig06 = False
                                                     OASLogs.LogSystemError(0, False, "DriverInterface", m_Name, "Configuration - 006", 6, "The " & m_Driver.ToString & " Topic " & localDriverTagName & " was added")
                                                 End If
                                             End If
@@ -1513,6 +1514,7 @@ Public Class ClassAWSIoTGatewayChannel_45
 
                                             TimerRoutineStep = 48
 
+                                            Try
                                             ' remove the file name, so we get just the path
                                             ' make sure we first remove any filename
                                             If OASStoreAndForward.StoreDataLogBufferPathToUse.Contains(IO.Path.DirectorySeparatorChar) Then
@@ -1531,9 +1533,17 @@ Public Class ClassAWSIoTGatewayChannel_45
 
                                             End If
                                             ' If this write throws, the items already taken out of
-                                            ' the queue are not put back, and the outer handler
+                                            ' the queue are put back in order, and the outer handler
                                             ' ends this cycle.
                                             IO.File.WriteAllBytes(OASStoreAndForward.StoreDataLogBufferPathToUse & localBufferFileName, ClassByteConvert.ToByte(localNewSendDataTagDynamic.ToArray))
+                                            Catch
+                                                SyncLock m_StoreAndForwardQueue
+                                                    For Each localRestoredItem As Object In localNewSendDataTagDynamic
+                                                        m_StoreAndForwardQueue.Enqueue(localRestoredItem)
+                                                    Next
+                                                End SyncLock
+                                                Throw
+                                            End Try
 
                                             ' Re-arms the folder scan. GetAllBufferedFileNames
                                             ' skips the scan after one that found nothing.
@@ -1565,7 +1575,7 @@ Public Class ClassAWSIoTGatewayChannel_45
                     End If
 
 
-                Else
+                ElseIf m_DriverInterfaceParameterHaveBeenSetOnce Then
                     ' Store and forward is disabled, so we remove all check out left-over buffer
                     ' We also clear the in-memory queue if not already empty, since we do not want to send stale
                     ' buffer values when S&F is re-enabled
@@ -2050,9 +2060,9 @@ Public Class ClassAWSIoTGatewayChannel_45
 
         Dim localStartTime As Date
         If TimeStampIsUTC Then
-            localStartTime = Date.Now
-        Else
             localStartTime = Date.UtcNow
+        Else
+            localStartTime = Date.Now
         End If
 
         SyncLock m_AddressesAndDelegates
@@ -2105,6 +2115,19 @@ Public Class ClassAWSIoTGatewayChannel_45
                 ' reusing the one still blocked. The handler in Connect then skips Disconnect,
                 ' because m_client is Nothing.
                 m_client = Nothing
+                RemoveHandler localClient.ConnectionClosed, AddressOf m_client_ConnectionClosed
+                ' Once the blocked connect returns, the abandoned client is disconnected in the
+                ' background.
+                Dim localCleanupThread As New Threading.Thread(
+                    Sub()
+                        localThread.Join()
+                        Try
+                            localClient.Disconnect()
+                        Catch
+                        End Try
+                    End Sub)
+                localCleanupThread.IsBackground = True
+                localCleanupThread.Start()
                 Throw New TimeoutException("AWSIoTGateway: Connect exceeded watchdog (" & (m_ConnectWatchdogMs \ 1000) & "s) — half-open connection abandoned")
             End If
         End If
