@@ -8,10 +8,14 @@ Public Class ClassAWSIoTGateway_45
     ''' </summary>
     Dim localTimer As Timer = New Timer(AddressOf TimerRoutine, Nothing, 30, 30)
     Dim m_InTimerRoutine As Boolean = False
+    Dim m_TimerRoutineLock As New Object
 
     Dim m_DriverInterfaceQueue As New Concurrent.ConcurrentQueue(Of Object)
     Dim m_TagConfigQueue As New Concurrent.ConcurrentQueue(Of Object)
     Dim m_WriteValuesQueue As New Concurrent.ConcurrentQueue(Of Object)
+    Dim m_DriverInterfaceQueueLock As New Object
+    Dim m_TagConfigQueueLock As New Object
+    Dim m_WriteValuesQueueLock As New Object
 
 
     Dim m_MainListOfChannels As New Dictionary(Of String, Object)
@@ -28,7 +32,7 @@ Public Class ClassAWSIoTGateway_45
     ''' </summary>
     Friend Sub UpdateDriverInterfaceInfo(DriverInterfaceInfo As Object())
 
-        SyncLock m_DriverInterfaceQueue
+        SyncLock m_DriverInterfaceQueueLock
             m_DriverInterfaceQueue.Enqueue(DriverInterfaceInfo)
         End SyncLock
 
@@ -102,7 +106,7 @@ Public Class ClassAWSIoTGateway_45
 
     Friend Sub TagConfigChange(DriverInterfaceName As String, TagConfigs As Object())
 
-        SyncLock m_TagConfigQueue
+        SyncLock m_TagConfigQueueLock
             ' The channel name travels with its tag configs so the tick can find or create the
             ' channel.
             m_TagConfigQueue.Enqueue(New ClassDriverInterfaceAutomatedSolutionsTagConfig_45(DriverInterfaceName, TagConfigs))
@@ -113,7 +117,7 @@ Public Class ClassAWSIoTGateway_45
 
     Friend Sub WriteValues(FullWriteValuesArray As Object())
 
-        SyncLock m_WriteValuesQueue
+        SyncLock m_WriteValuesQueueLock
             ' Each element must be an Object() write request; each one is queued separately.
             For Each WriteArray As Object() In FullWriteValuesArray
                 m_WriteValuesQueue.Enqueue(WriteArray)
@@ -149,8 +153,10 @@ Public Class ClassAWSIoTGateway_45
 
         ' An overlapping tick returns at once, so only one tick works through the queues at a
         ' time.
-        If m_InTimerRoutine Then Exit Sub
-        m_InTimerRoutine = True
+        SyncLock m_TimerRoutineLock
+            If m_InTimerRoutine Then Exit Sub
+            m_InTimerRoutine = True
+        End SyncLock
 
         ' Records how far the tick got, so the error log names the stage that threw.
         Dim step_timer As Integer = 0
@@ -164,7 +170,7 @@ Public Class ClassAWSIoTGateway_45
             step_timer = 1
 
             '   Checking for new  pushes or configurations that need to be made
-            SyncLock m_DriverInterfaceQueue
+            SyncLock m_DriverInterfaceQueueLock
                 step_timer = 2
                 If m_DriverInterfaceQueue.Count > 0 Then
                     ReDim Work(m_DriverInterfaceQueue.Count - 1)
@@ -232,7 +238,7 @@ Public Class ClassAWSIoTGateway_45
             Dim WorkConfigs() As ClassDriverInterfaceAutomatedSolutionsTagConfig_45 = {}
 
             step_timer = 10
-            SyncLock m_TagConfigQueue
+            SyncLock m_TagConfigQueueLock
                 step_timer = 11
                 If m_TagConfigQueue.Count > 0 Then
                     ReDim WorkConfigs(m_TagConfigQueue.Count - 1)
@@ -255,6 +261,7 @@ Public Class ClassAWSIoTGateway_45
                     Dim DriverInterface As ClassAWSIoTGatewayChannel_45 = Nothing
                     Dim DoAdd As Boolean = False
 
+                    SyncLock m_MainListOfChannels
                     If m_MainListOfChannels.ContainsKey(ConfigChange.DriverInterfaceName) Then
                         step_timer = 16
                         DriverInterface = m_MainListOfChannels(ConfigChange.DriverInterfaceName)
@@ -272,6 +279,7 @@ Public Class ClassAWSIoTGateway_45
                         step_timer = 18
                         m_MainListOfChannels.Add(ConfigChange.DriverInterfaceName, DriverInterface)
                     End If
+                    End SyncLock
 
                     step_timer = 19
                     Dim TagConfigs() As Object = ConfigChange.m_TagConfigAll
@@ -290,7 +298,7 @@ Public Class ClassAWSIoTGateway_45
 
             step_timer = 22
             Dim Writes() As Object = {}
-            SyncLock m_WriteValuesQueue
+            SyncLock m_WriteValuesQueueLock
 
                 If m_WriteValuesQueue.Count > 0 Then
                     step_timer = 23

@@ -39,6 +39,10 @@ Public Class ClassKafka_45
     ''' the next tick.
     ''' </summary>
     Private m_InTimerRoutine As Boolean = False
+    Private ReadOnly m_TimerRoutineLock As New Object
+    Private ReadOnly m_DriverInterfaceQueueLock As New Object
+    Private ReadOnly m_TagConfigQueueLock As New Object
+    Private ReadOnly m_WriteValuesQueueLock As New Object
     Private m_DriverInterfaceQueue As Concurrent.ConcurrentQueue(Of Object) = New Concurrent.ConcurrentQueue(Of Object)
 
     Private m_TagConfigQueue As Concurrent.ConcurrentQueue(Of Object) = New Concurrent.ConcurrentQueue(Of Object)
@@ -61,13 +65,13 @@ Public Class ClassKafka_45
     Private m_DeviceReadsForChannels As New Generic.Dictionary(Of String, Object)
 
     Friend Sub UpdateDriverInterfaceInfo(DriverInterfaceInfo As Object())
-        SyncLock (m_DriverInterfaceQueue)
+        SyncLock (m_DriverInterfaceQueueLock)
             m_DriverInterfaceQueue.Enqueue(DriverInterfaceInfo)
         End SyncLock
     End Sub
 
     Friend Sub TagConfigChange(DriverInterfaceName As String, TagConfigs As Object())
-        SyncLock (m_TagConfigQueue)
+        SyncLock (m_TagConfigQueueLock)
             m_TagConfigQueue.Enqueue(New ClassDriverInterfaceAutomatedSolutionsTagConfig_45(DriverInterfaceName, TagConfigs))
         End SyncLock
     End Sub
@@ -78,7 +82,7 @@ Public Class ClassKafka_45
         'Then the array will be added to the queue based on the DriverInterfaceName
         'so that all values for a device will be written together.
 
-        SyncLock (m_WriteValuesQueue)
+        SyncLock (m_WriteValuesQueueLock)
             m_WriteValuesQueue.Enqueue(FullWriteValuesArray)
         End SyncLock
     End Sub
@@ -164,14 +168,21 @@ Public Class ClassKafka_45
     End Sub
 
     Private Sub TimerRoutine(State As Object)
-        If m_InTimerRoutine = False Then
-            m_InTimerRoutine = True
+        ' The check and the set are made under one lock, so two ticks cannot both enter.
+        Dim localEnter As Boolean = False
+        SyncLock m_TimerRoutineLock
+            If m_InTimerRoutine = False Then
+                m_InTimerRoutine = True
+                localEnter = True
+            End If
+        End SyncLock
+        If localEnter Then
             Dim stepNumber As Integer = 0
             Try
                 'Step 1: Process any driver interface updates
                 Dim localDriverInterfaceArray(-1) As Object
                 stepNumber = 1
-                SyncLock (m_DriverInterfaceQueue)
+                SyncLock (m_DriverInterfaceQueueLock)
                     stepNumber = 2
                     If m_DriverInterfaceQueue.Count > 0 Then
                         ' Copy and replace the queue inside the lock, then work on the copy
@@ -258,7 +269,7 @@ Public Class ClassKafka_45
                 'Step 2: Process tag changes
                 Dim localTagConfigArray(-1) As ClassDriverInterfaceAutomatedSolutionsTagConfig_45
                 stepNumber = 10
-                SyncLock (m_TagConfigQueue)
+                SyncLock (m_TagConfigQueueLock)
                     stepNumber = 11
                     If m_TagConfigQueue.Count > 0 Then
                         ReDim localTagConfigArray((m_TagConfigQueue.Count - 1))
@@ -275,6 +286,7 @@ Public Class ClassKafka_45
                     For Each localTagConfigInfo In localTagConfigArray
                         stepNumber = 15
                         Dim localChannel As ClassKafkaChannel_45
+                        SyncLock (m_MainListOfChannels)
                         If (m_MainListOfChannels.ContainsKey(localTagConfigInfo.DriverInterfaceName) = True) Then
                             'Channel already exists
                             stepNumber = 16
@@ -285,6 +297,7 @@ Public Class ClassKafka_45
                             stepNumber = 18
                             m_MainListOfChannels.Add(localTagConfigInfo.DriverInterfaceName, localChannel)
                         End If
+                        End SyncLock
                         stepNumber = 19
                         Dim localTagConfigs() = localTagConfigInfo.m_TagConfigAll
                         stepNumber = 20
@@ -296,7 +309,7 @@ Public Class ClassKafka_45
 
                 'Step 3: Process tag write value
                 Dim localArrayOfWriteValues(-1) As Object
-                SyncLock m_WriteValuesQueue
+                SyncLock m_WriteValuesQueueLock
                     If m_WriteValuesQueue.Count > 0 Then
                         stepNumber = 23
                         ReDim localArrayOfWriteValues((m_WriteValuesQueue.Count - 1))
