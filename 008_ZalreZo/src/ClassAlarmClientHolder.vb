@@ -59,6 +59,7 @@ Public Class ClassAlarmClientHolder
         m_MinPriority = MinPriority
         m_MaxPriority = MaxPriority
         ' Filters are replaced, not merged.
+        SyncLock m_NewAlarms
         m_AlarmGroups.Clear()
         If AlarmGroups IsNot Nothing AndAlso AlarmGroups.GetLength(0) > 0 Then
             For Each Alrm As String In AlarmGroups
@@ -76,6 +77,7 @@ Public Class ClassAlarmClientHolder
                 End If
             Next
         End If
+        End SyncLock
 
         ' Every alarm sent before is queued as DELETEALARM so the client clears its view. Alarms
         ' matching the new filter only reappear through later UpdateAlarm calls.
@@ -116,6 +118,7 @@ Public Class ClassAlarmClientHolder
                                 ByVal OKToComment As Boolean,
                                 ByVal TimeOffset As Integer)
         ' An empty type list matches no alarm, but an empty group list matches every group.
+        SyncLock m_NewAlarms
         If AlarmPriority >= m_MinPriority And AlarmPriority <= m_MaxPriority And m_AlarmTypes.ContainsKey(AlarmType) And (m_AlarmGroups.Count < 1 Or m_AlarmGroups.ContainsKey(AlarmGroup)) Then
             Dim newAlarm As New ClassAlarmHolder(AlarmID, AlarmType, AlarmGroup, AlarmPriority, AlarmText, AlarmActive, AlarmAcked, CInt(DelayTime), AlarmValue, ClearedValue, AlarmDateTime, ClearedDateTime, AckedDateTime, AckUser, AlarmUnits, AlarmLimit, Document, Comment, OKToDelete, OKToComment, TimeOffset)
             ' Key is host name, a backslash, then AlarmID. ClearAlarms selects by this prefix.
@@ -134,6 +137,7 @@ Public Class ClassAlarmClientHolder
                 End If
             End SyncLock
         End If
+        End SyncLock
     End Sub
     ''' <summary>
     ''' Removes queued rows for one host, then queues a deletion for each alarm it sent earlier.
@@ -144,7 +148,7 @@ Public Class ClassAlarmClientHolder
             ' throws.
             Dim lst As New List(Of Object)
             For Each NewAlarm As KeyValuePair(Of String, Object) In m_NewAlarms
-                If NewAlarm.Key.StartsWith(NetworkNodeAndRemoteSCADAHosting) Then
+                If NewAlarm.Key.StartsWith(NetworkNodeAndRemoteSCADAHosting & "\") Then
                     lst.Add(NewAlarm.Key)
                 End If
             Next
@@ -152,7 +156,7 @@ Public Class ClassAlarmClientHolder
                 m_NewAlarms.Remove(strID)
             Next
             For Each NewAlarm As KeyValuePair(Of String, Object) In m_AlarmPreviouslyAdded
-                If NewAlarm.Key.StartsWith(NetworkNodeAndRemoteSCADAHosting) Then
+                If NewAlarm.Key.StartsWith(NetworkNodeAndRemoteSCADAHosting & "\") Then
                     Dim newValue As ClassAlarmHolder = DirectCast(NewAlarm.Value, ClassAlarmHolder)
                     newValue.AlarmText = "DELETEALARM"
                     newValue.AlarmActive = False
@@ -201,21 +205,21 @@ Public Class ClassAlarmClientHolder
                 Else
                     ts = myDateTimeWithOffset.Subtract(dt1970)
                 End If
-                lst.Add(ts.TotalMilliseconds.ToString)
+                lst.Add(ts.TotalMilliseconds.ToString(OutProvider))
                 myDateTimeWithOffset = ModuleCommon_Utils.AddHoursToDate(NewAlarm.ClearedDateTime, (0 - NewAlarm.TimeOffset))
                 If myDateTimeWithOffset.Kind = DateTimeKind.Local Or myDateTimeWithOffset.Kind = DateTimeKind.Unspecified Then
                     ts = myDateTimeWithOffset.ToUniversalTime.Subtract(dt1970)
                 Else
                     ts = myDateTimeWithOffset.Subtract(dt1970)
                 End If
-                lst.Add(ts.TotalMilliseconds.ToString)
+                lst.Add(ts.TotalMilliseconds.ToString(OutProvider))
                 myDateTimeWithOffset = ModuleCommon_Utils.AddHoursToDate(NewAlarm.AckedDateTime, (0 - NewAlarm.TimeOffset))
                 If myDateTimeWithOffset.Kind = DateTimeKind.Local Or myDateTimeWithOffset.Kind = DateTimeKind.Unspecified Then
                     ts = myDateTimeWithOffset.ToUniversalTime.Subtract(dt1970)
                 Else
                     ts = myDateTimeWithOffset.Subtract(dt1970)
                 End If
-                lst.Add(ts.TotalMilliseconds.ToString)
+                lst.Add(ts.TotalMilliseconds.ToString(OutProvider))
                 lst.Add(NewAlarm.AckUser)
                 lst.Add(NewAlarm.AlarmUnits)
                 lst.Add(NewAlarm.Document)
