@@ -269,7 +269,7 @@ Partial Public Class ClassAlarmDB
             End If
 
             m_OracleUseTNSNamesFile = value
-            PropertyChanged("OraclePort")
+            PropertyChanged("OracleUseTNSNamesFile")
 
             If PropertyHasChanged Then
                 SendAllParameters = True '< 0 = Non Serialisé
@@ -331,7 +331,7 @@ Partial Public Class ClassAlarmDB
             End If
 
             m_OracleTNSNamesFolder = value
-            PropertyChanged("OraclePort")
+            PropertyChanged("OracleTNSNamesFolder")
 
             If PropertyHasChanged Then
                 SendAllParameters = True '< 0 = Non Serialisé
