@@ -275,6 +275,7 @@ Implements ISerializable
                          TagValuesIndex += 1
                      End If
                  Catch ex As Exception
+                     If OASLogs.m_LogErrors Then OASLogs.LogError("ClassAlarmDB: ProcessValues: Alarm Exception: " & ex.Message)
                  End Try
              Next
              ' Filter time is recorded even when no alarm matched.
@@ -335,6 +336,7 @@ Implements ISerializable
                                                    ListSizeAdjusted)
                          End If
                      Catch ex As Exception
+                         If OASLogs.m_LogErrors Then OASLogs.LogError("ClassAlarmDB: ProcessValues: Write Exception: " & ex.Message)
                      End Try
 
 
