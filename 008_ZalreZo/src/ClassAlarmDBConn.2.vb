@@ -660,6 +660,11 @@ Partial Friend Class ClassAlarmDBConn
                 End Try
             End If
 
+            Try
+                If Not m_OraConn Is Nothing Then m_OraConn.Close()
+            Catch ex As Exception
+            End Try
+
             If FENREVELLogs.m_LogTransactionsAlarmLog = True Then
                 FENREVELLogs.LogTransaction(m_Name & " ClassAlarmDBConn: CloseConnection: Logging Group: " & m_Name)
             End If
