@@ -56,13 +56,14 @@ Partial Friend Class ClassAlarmDBConn
         Catch ex As Exception
 
             If OASLogs.m_LogErrors Then OASLogs.LogError("ClassAlarmDBConn: OpenComplete_2: Main Exception: " & ex.Message)
+            OpenComplete_2Error(ex.Message)
 
         End Try
     End Sub
 
     ''' <summary>
-    ''' Marks the connection ErrorOpeningDB, raises an alarm and closes the SQL Server and Oracle
-    ''' connections.
+    ''' Marks the connection ErrorOpeningDB, raises an alarm and closes the MySQL, SQL Server and
+    ''' Oracle connections.
     ''' </summary>
     Private Sub OpenComplete_2Error(ErrorMessage As String)
 
@@ -102,6 +103,11 @@ Partial Friend Class ClassAlarmDBConn
 
             ' Each close has its own Try, so a failure closing one connection does not skip the
             ' next.
+            Try
+                If m_mySQLConn IsNot Nothing Then m_mySQLConn.Close()
+            Catch ex As Exception
+
+            End Try
             Try
                 If m_sqlConnection IsNot Nothing Then m_sqlConnection.Close()
             Catch ex As Exception
