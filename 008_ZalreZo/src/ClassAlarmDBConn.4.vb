@@ -1811,11 +1811,16 @@ Partial Class ClassAlarmDBConn
 
                 '###################################################################
                 Try
-                    ' Any exception from Create is discarded here. A failure at this point never
-                    ' reaches the ErrorCreatingFields handler below, so no log entry, state change
-                    ' or system alarm follows it.
-                    TempTable.Create()
+                    ' An existing table is altered to add its missing columns; a new one is created.
+                    ' Any exception is passed on to the ErrorCreatingFields handler below, which
+                    ' logs it, changes the state and raises a system alarm.
+                    If TableAlreadyCreated = True Then
+                        TempTable.Alter()
+                    Else
+                        TempTable.Create()
+                    End If
                 Catch ex As Exception
+                    Throw
                 End Try
                 '###################################################################
 
