@@ -3340,7 +3340,7 @@ Partial Friend Class ClassAlarmDBConn
                             Parameter(j) = New SqlParameter
                             With Parameter(j)
                                 .ParameterName = "@inAlarmGUID"
-                                .SqlDbType = SqlDbType.NChar
+                                .SqlDbType = SqlDbType.NVarChar
                                 .Size = 255
 
                                 .Value = ""
