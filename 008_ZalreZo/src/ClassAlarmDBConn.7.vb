@@ -478,7 +478,13 @@ Partial Friend Class ClassAlarmDBConn
                     headerValue = CType(row(1), Integer)
                     headerValue = CType(row(2), Integer)
                     i = CType(row(4), Integer)
-                    If i < 1 Then skipValue = True
+                    If i < 1 Then
+                        skipValue = True
+                        If readFromQueue Then
+                            Dim skippedPacket As Object = Nothing
+                            m_DataQueue.TryDequeue(skippedPacket)
+                        End If
+                    End If
                 End If
                 ' With i = 0 the record loop does not run, no batch is started and no row
                 ' counts as written.
@@ -928,6 +934,8 @@ Partial Friend Class ClassAlarmDBConn
                                         Else
                                             needsRecordInsert = True
                                         End If
+                                    Else
+                                        needsRecordInsert = True
                                     End If
                                 End If
                             Catch ex As Exception
