@@ -110,6 +110,7 @@ Partial Friend Class ClassAlarmDBConn
 
     Private Function WriteBufferFiles(packets As List(Of Object())) As Boolean
 
+        Dim packetsWritten As Integer = 0
         Try
             Dim BufferFolder As String = OASStoreAndForward.StoreDataLogBufferPathToUse
             Dim packetsInFile As New List(Of Object)
@@ -132,6 +133,7 @@ Partial Friend Class ClassAlarmDBConn
                     BufferredFileNames.Add(BufferFolder & baseFileName)
                     packetsInFile.Clear()
                     packetRowsInFile = 0
+                    packetsWritten = k + 1
                 End If
             Next
             WriteBufferFiles = True
@@ -139,6 +141,8 @@ Partial Friend Class ClassAlarmDBConn
             If OASLogs.m_LogErrors Then
                 OASLogs.LogError("ClassAlarmDBConn: WriteBufferFiles: " & m_Name & " Exception: " & ex.Message)
             End If
+            ' Only the packets that are not in a written file stay in the list.
+            packets.RemoveRange(0, packetsWritten)
             WriteBufferFiles = False
         End Try
 

@@ -1,6 +1,7 @@
 Imports System.Collections.Concurrent
 Imports System.Data.Common
 Imports System.IO
+Imports System.Linq
 Imports Microsoft.Data.SqlClient
 Imports MySql.Data.MySqlClient
 
@@ -126,9 +127,9 @@ Partial Class ClassAlarmDBConn
                         m_ProcessValuesLastWriteTime = DateTime.UtcNow
                         ReDim ValuesToSave(m_DataQueue.Count - 1)
                         m_DataQueue.CopyTo(ValuesToSave, 0)
-                        ' The snapshot and swap happen under one lock, so these values leave
-                        ' memory and live only in the file written below. Later enqueues go to the
-                        ' new queue.
+                        ' The snapshot and swap happen under one lock. If the file below cannot
+                        ' be written, these values are put back at the front of the queue. Later
+                        ' enqueues go to the new queue.
                         m_DataQueue = New ConcurrentQueue(Of Object)
                     End If
                 End SyncLock
@@ -174,6 +175,9 @@ Partial Class ClassAlarmDBConn
                         ' These flags let ClearSystemErrorsForTable log the recovery later.
                         m_SystemErrorBuffer2 = True
                         m_NeedsClearTableSystemErrors = True
+                        SyncLock m_DataQueue
+                            m_DataQueue = New ConcurrentQueue(Of Object)(ValuesToSave.Concat(m_DataQueue))
+                        End SyncLock
                     End Try
                 End If
             End If

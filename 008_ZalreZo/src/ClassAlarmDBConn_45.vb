@@ -1062,6 +1062,14 @@ Class ClassAlarmDBConn_45
                                 LogSystemErrorWithStack(0, True, "AlarmLog", SetName, "Buffer - 002", 2, "ClassAlarmDBConn: ProcessValues: StoreDataQueueToDisk for filename: " & localFileNameToStore & " Exception", False, False, "", New StackFrame(0, True))
                                 m_SystemErrorBuffer2 = True
                                 m_NeedsClearTableSystemErrors = True
+                                ' The records were not written, so they go back to the front of the queue.
+                                SyncLock m_DataQueue
+                                    Dim localLaterRecords() As Object = m_DataQueue.ToArray()
+                                    m_DataQueue.Clear()
+                                    For Each localRecord As Object In newObjects.Concat(localLaterRecords)
+                                        m_DataQueue.Enqueue(localRecord)
+                                    Next
+                                End SyncLock
                             End Try
                         End If
                     Else
