@@ -601,10 +601,12 @@ Class ClassAlarmDBConn_45
                 Case ClassEnumerations_45.ConnectionStateTypes_45.Pending
                     m_ConnectionState = ClassEnumerations_45.ConnectionStateTypes_45.Pending
                 Case ClassEnumerations_45.ConnectionStateTypes_45.Open
-                    m_ConnectionState = ClassEnumerations_45.ConnectionStateTypes_45.Open
                     ' Completes the open synchronously; OpenComplete does not use its
-                    ' argument.
+                    ' argument. The state is still Pending here, so OpenComplete promotes it.
                     OpenComplete(Nothing)
+                    If m_ConnectionState = ClassEnumerations_45.ConnectionStateTypes_45.Pending Then
+                        m_ConnectionState = ClassEnumerations_45.ConnectionStateTypes_45.Open
+                    End If
                 Case Else  ' Includes  ClassEnumerations_45.ConnectionStateTypes_45.ErrorOpeningDB:
                     m_ConnectionState = ClassEnumerations_45.ConnectionStateTypes_45.ErrorOpeningDB
                     m_LastCompleteState = ClassEnumerations_45.ConnectionStateTypes_45.ErrorOpeningDB
@@ -1262,6 +1264,7 @@ Class ClassAlarmDBConn_45
                         Dim localLogColumnDBAckDateTimeValue As String = ""
                         Dim localLogColumnDBAckUser As String = ""
                         Dim addComma As Boolean = False
+                        needsClearedDateTime = False
 
                         ' In one-record-per-alarm mode, for an alarm state of High High, High,
                         ' Low, Low Low, Digital or ROC, needToSkipUpdate is set True when the
@@ -1878,7 +1881,9 @@ SkipRest:
                         End If
 
                         'do the dequeue here to get rid of the record that was completed
-                        localRowValues = CType(m_DataQueue.Dequeue(), Object())
+                        SyncLock m_DataQueue
+                            localRowValues = CType(m_DataQueue.Dequeue(), Object())
+                        End SyncLock
                     End If
                     ' The buffer file is deleted once the loop ends.
                     If processingBufferedFile Then
@@ -1888,6 +1893,11 @@ SkipRest:
                     If (processLocalQueue Or processingBufferedFile) AndAlso m_NeedsClearTableSystemErrors Then
                         ClearSystemErrorsForTable(False)
                     End If
+                ElseIf processLocalQueue AndAlso localContinueLoop Then
+                    ' A queued record with no alarm to write is removed so the queue drains.
+                    SyncLock m_DataQueue
+                        localRowValues = CType(m_DataQueue.Dequeue(), Object())
+                    End SyncLock
                 End If
 
                 If processLocalQueue Then
@@ -2041,8 +2051,9 @@ SkipRemoveOldData:
     ''' Writes m_PendingInserts and always empties it. Returns True when there was nothing to
     ''' write, when the batch was written, or when it failed with "INVALID CHARACTER" or
     ''' "OVERFLOW", in which case the batch is dropped. Returns False after marking
-    ''' ErrorWritingValues. A False return from ExecuteStmt does not stop the loops or the
-    ''' clear; only an exception reaches the Catch.
+    ''' ErrorWritingValues. In the multi-row and Cassandra paths a False return from ExecuteStmt
+    ''' does not stop the loops or the clear; for other providers a False return is raised as
+    ''' an exception and reaches the Catch.
     ''' </summary>
     Private Function FlushAlarmInserts() As Boolean
         If m_PendingInserts.Count = 0 Then
@@ -2104,7 +2115,9 @@ SkipRemoveOldData:
                         End If
                     Case Else
                         For Each pending As KeyValuePair(Of String, String) In m_PendingInserts
-                            localNoSQLDatabaseConnection.ExecuteStmt(pending.Key & pending.Value)
+                            If Not localNoSQLDatabaseConnection.ExecuteStmt(pending.Key & pending.Value) Then
+                                Throw New Exception("The statement failed: " & pending.Key & pending.Value)
+                            End If
                         Next
                 End Select
                 m_PendingInserts.Clear()
@@ -2287,10 +2300,11 @@ SkipRemoveOldData:
 
     ''' <summary>
     ''' Called on each pass, and makes at most one OpenConnection call, in priority order: a
-    ''' requested reopen, new settings, then any state other than Pending, Open or
-    ''' ErrorWritingValues. ProcessValues runs when no open was tried, or when the open ended in
-    ''' ErrorOpeningDB, so records are still trimmed or buffered. ErrorWritingValues is not
-    ''' reopened here; with disk buffering on, moving the queue to a file sets SetToOpenAgain.
+    ''' requested reopen, new settings, then any state other than Pending, Open or, with disk
+    ''' buffering on, ErrorWritingValues. ProcessValues runs when no open was tried, or when the
+    ''' open ended in ErrorOpeningDB, so records are still trimmed or buffered. With disk
+    ''' buffering on, ErrorWritingValues is not reopened here; moving the queue to a file sets
+    ''' SetToOpenAgain.
     ''' </summary>
     Friend Sub ProcessValuesMaster()
         Try
@@ -2303,7 +2317,7 @@ SkipRemoveOldData:
                 NeedsOpenConnectionFromSetParameters = False
                 procesedProcessValues = True
                 OpenConnection()
-            ElseIf Not (ConnectionState = ClassEnumerations_45.ConnectionStateTypes_45.Pending Or ConnectionState = ClassEnumerations_45.ConnectionStateTypes_45.Open Or ConnectionState = ClassEnumerations_45.ConnectionStateTypes_45.ErrorWritingValues) Or
+            ElseIf Not (ConnectionState = ClassEnumerations_45.ConnectionStateTypes_45.Pending Or ConnectionState = ClassEnumerations_45.ConnectionStateTypes_45.Open Or (ConnectionState = ClassEnumerations_45.ConnectionStateTypes_45.ErrorWritingValues AndAlso StoreDataLogBufferToDisk)) Or
                 NeedsOpenConnectionFromNewParameters Then
                 procesedProcessValues = True
                 OpenConnection()
