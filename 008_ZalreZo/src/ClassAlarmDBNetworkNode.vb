@@ -20,7 +20,9 @@ Public Class ClassAlarmDBNetworkNode
     Private m_NETRemotingWaitCount As Integer = 200
 
     Private alarmDataQueue As New Concurrent.ConcurrentQueue(Of Object)
+    Private ReadOnly alarmDataQueueLock As New Object
     Private m_InProcessValuesMaster As Boolean = False
+    Private ReadOnly m_ProcessValuesLock As New Object
 
     ''' <summary>
     ''' Created stopped; the constructor starts it at a 100 ms period once the fields it reads are
@@ -967,7 +969,7 @@ Public Class ClassAlarmDBNetworkNode
                                 m_NoValuesCount = 0
                                 ' GetAlarmDataQueue takes the same lock before it copies and
                                 ' replaces the queue.
-                                SyncLock alarmDataQueue
+                                SyncLock alarmDataQueueLock
                                     For Counter As Integer = 0 To ArrayDimension - 1
                                         alarmDataQueue.Enqueue(New ClassAlarmData(Nothing, NetworkNode, m_RemoteSCADAHostName, m_NodeOPCSystemsVersion, Alarm_Log_Master_Packets.Alarm_Packets(Counter), True, Nothing, False))
                                     Next
@@ -996,7 +998,7 @@ Public Class ClassAlarmDBNetworkNode
 
                         If ArrayDimension > 0 Then
                             m_NoValuesCount = 0
-                            SyncLock alarmDataQueue
+                            SyncLock alarmDataQueueLock
                                 For Counter As Integer = 0 To ArrayDimension - 1
                                     Dim ArrayOutput() As Object = CType(ObjectArray(Counter + 2), Object())
                                     alarmDataQueue.Enqueue(New ClassAlarmData(ArrayOutput, NetworkNode, m_RemoteSCADAHostName, m_NodeOPCSystemsVersion, Nothing, False, Nothing, False))
@@ -1036,7 +1038,7 @@ Public Class ClassAlarmDBNetworkNode
     End Sub
     Friend Function GetAlarmDataQueue() As ClassAlarmData()
 
-        SyncLock alarmDataQueue
+        SyncLock alarmDataQueueLock
 
             ' Drains the queue by copying and replacing it, not by dequeuing item by item. With
             ' nothing queued the upper bound is -1, so the caller gets a zero-length array, never
@@ -1057,7 +1059,9 @@ Public Class ClassAlarmDBNetworkNode
         ' Timer callbacks run on pool threads and can overlap when a pass takes longer than the
         ' 100 ms period. A tick that finds a pass still running returns at once instead of
         ' waiting, so passes never stack up behind a slow node.
-        If m_InProcessValuesMaster Then Exit Sub
+        If Not Monitor.TryEnter(m_ProcessValuesLock) Then Exit Sub
+
+        Try
 
         m_InProcessValuesMaster = True
 
@@ -1094,6 +1098,10 @@ Public Class ClassAlarmDBNetworkNode
         Call GetSyncValuesFromNode()
 
         m_InProcessValuesMaster = False
+
+        Finally
+            Monitor.Exit(m_ProcessValuesLock)
+        End Try
 
     End Sub
 
