@@ -531,6 +531,13 @@ Friend Class ClassAlarmDBs
                     End If
                     Exit Sub
                 End Try
+                If NewDBName <> OldDBName AndAlso colDBs.ContainsKey(NewDBName) Then
+                    If OASLogs.m_LogErrors Then
+                        OASLogs.LogError("ClassAlarmDBs: ChangeDBName: Error: OldName: " + OldDBName + " NewName: " + NewDBName + " Exception: Logging Group Already Exists")
+                    End If
+                    ' The group keeps its old name and is restarted under it.
+                    NewDBName = OldDBName
+                End If
                 ThisDB.Shutdown()
                 ' The dictionary key must equal the group's Name, because loading and AddDB both
                 ' key groups by Name.
