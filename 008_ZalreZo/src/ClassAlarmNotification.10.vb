@@ -71,7 +71,7 @@ Partial Public Class ClassAlarmNotification
             SyncLock m_HashTableActiveNotAcked
                 SyncLock m_HashTableActiveAcked
                     SyncLock m_HashTableNotActiveNotAcked
-                        SyncLock m_HashTableNotActiveNotAcked
+                        SyncLock m_HashTableNotActiveAcked
                             SyncLock m_HashTablePrevious
                                 SyncLock m_HashTablePreviousForCheck
                                     If Active = True Then
@@ -336,7 +336,7 @@ Partial Public Class ClassAlarmNotification
                                         ConvertedClearedValue = ClearedValue.ToString(m_EMailAlarmValueFormat)
                                     Catch ex As Exception
                                         Try
-                                            ConvertedClearedValue = AlarmValue.ToString
+                                            ConvertedClearedValue = ClearedValue.ToString
                                         Catch
                                             ConvertedClearedValue = "?"
                                         End Try
@@ -441,6 +441,7 @@ Partial Public Class ClassAlarmNotification
                                     Dim mail1 As IMail = mailBuilder1.Create()
 
                                     Dim smtp1 As New Smtp
+                                    Try
 
                                     If (m_EMailSSL Or m_EmailSSL3 Or m_EmailTLS Or m_EmailTLS11 Or m_EmailTLS12) Then
                                         If m_EmailTLS12 Then
@@ -478,7 +479,9 @@ Partial Public Class ClassAlarmNotification
                                             FENREVELLogs.LogTransaction("*** ClassAlarmNotification: " & m_Name & " AddAlarm: SendAsync: Exception: " & ex1.Message)
                                         End If
                                     End Try
-                                    smtp1.Close()
+                                    Finally
+                                        smtp1.Close()
+                                    End Try
 
                                 Else
                                     Dim NewMAil As New System.Net.Mail.MailMessage
@@ -734,7 +737,7 @@ Partial Public Class ClassAlarmNotification
                                         ConvertedClearedValue = ClearedValue.ToString(m_SMSAlarmValueFormat)
                                     Catch ex As Exception
                                         Try
-                                            ConvertedClearedValue = AlarmValue.ToString
+                                            ConvertedClearedValue = ClearedValue.ToString
                                         Catch
                                             ConvertedClearedValue = "?"
                                         End Try
@@ -1215,7 +1218,7 @@ Partial Public Class ClassAlarmNotification
                                         ConvertedClearedValue = ClearedValue.ToString(m_VoiceAlarmValueFormat)
                                     Catch ex As Exception
                                         Try
-                                            ConvertedClearedValue = AlarmValue.ToString
+                                            ConvertedClearedValue = ClearedValue.ToString
                                         Catch
                                             ConvertedClearedValue = "unknown"
                                         End Try
