@@ -85,7 +85,7 @@ Partial Public Class ClassAlarmNotification
                 Dim email = oMailBuilder.Create()
 
                 '*** Send message
-                Dim SMTPClient As New Limilabs.Client.SMTP.Smtp()
+                Using SMTPClient As New Limilabs.Client.SMTP.Smtp()
 
                 ' Any one of the five flags makes the connection encrypted. Of these flags, only
                 ' TLS 1.2 changes the allowed protocol set. The other four only choose ConnectSSL
@@ -114,6 +114,7 @@ Partial Public Class ClassAlarmNotification
 
                 SMTPClient.SendMessage(email)
                 SMTPClient.Close()
+                End Using
 
             Else
                 '*** Standard Method
@@ -615,7 +616,15 @@ Partial Public Class ClassAlarmNotification
                         OASLogs.LogSystemError(0, False, "AlarmNotification", m_Name, "TestVoice", 40, "Twilio license mode", False, False, "")
                     End If
                     '*** Voice Twilio
-                    localSMSProvider = SetProvider(m_SMSProvider)
+                    If m_VoiceProvider = ClassOASProperties.NotificationProviderTypes.ClickSend Then
+                        Dim localVoiceProvider As New ClassClickSend
+                        localVoiceProvider.Authenticate(m_VoiceAccountUserName, m_VoiceAccountAPIKey)
+                        localSMSProvider = localVoiceProvider
+                    Else
+                        Dim localVoiceProvider As New ClassTwilio
+                        localVoiceProvider.Authenticate(m_VoiceAccountSID, m_VoiceAuthenticationToken)
+                        localSMSProvider = localVoiceProvider
+                    End If
                     ReturnValue = localSMSProvider.SendVoiceMessage(m_VoiceFromNumber, SendTo, MessageText, getVoiceCode())
                 End If
 
