@@ -136,7 +136,7 @@ Partial Public Class ClassAlarmNotification
                     m_NeedsStateWrite = True
                 End If
             End SyncLock
-            SyncLock m_HashTableNotActiveNotAcked
+            SyncLock m_HashTableNotActiveAcked
                 If m_HashTableNotActiveAcked.ContainsKey(NetworkNodeAlarmID) Then
                     m_HashTableNotActiveAcked.Remove(NetworkNodeAlarmID)
                     m_NeedsStateWrite = True
@@ -231,11 +231,11 @@ Partial Public Class ClassAlarmNotification
                         End If
                         myList = New List(Of Object)
                         ' This rebuilds the prefix that alarm keys begin with. For a hosted entry
-                        ' it equals the input string.
+                        ' it equals the input string followed by "_".
                         If Not RemoteSCADAHostingName = "" Then
-                            myListKey = RemoteSCADANodeID & ".RemoteSCADAHost." & RemoteSCADAHostingName
+                            myListKey = RemoteSCADANodeID & ".RemoteSCADAHost." & RemoteSCADAHostingName & "_"
                         Else
-                            myListKey = RemoteSCADANodeID
+                            myListKey = RemoteSCADANodeID & "_"
                         End If
                         SyncLock m_HashTableActiveNotAcked
                             If m_HashTableActiveNotAcked.Count > 0 Then
@@ -281,7 +281,7 @@ Partial Public Class ClassAlarmNotification
                                 myList.Clear()
                             End If
                         End SyncLock
-                        SyncLock m_HashTableNotActiveNotAcked
+                        SyncLock m_HashTableNotActiveAcked
                             If m_HashTableNotActiveAcked.Count > 0 Then
                                 For Each AlarmKey In m_HashTableNotActiveAcked.Keys
                                     If AlarmKey.StartsWith(myListKey) Then myList.Add(AlarmKey)

@@ -54,7 +54,7 @@ Partial Public Class ClassAlarmNotification
             SyncLock m_HashTableNotActiveNotAcked
                 m_HashTableNotActiveNotAcked.Clear()
             End SyncLock
-            SyncLock m_HashTableNotActiveNotAcked
+            SyncLock m_HashTableNotActiveAcked
                 m_HashTableNotActiveAcked.Clear()
             End SyncLock
 
@@ -118,7 +118,7 @@ Partial Public Class ClassAlarmNotification
         Catch
         End Try
         Try
-            SyncLock m_HashTableNotActiveNotAcked
+            SyncLock m_HashTableNotActiveAcked
                 m_HashTableNotActiveAcked.Clear()
             End SyncLock
         Catch
