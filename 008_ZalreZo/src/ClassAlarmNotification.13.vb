@@ -153,7 +153,7 @@ Partial Public Class ClassAlarmNotification
                     ProcessTagValueForSMSToNumber()
 
                 Case "UseTagValueForSMSResendToNumber",
-                 "TagForSMResendToNumber"
+                 "TagForSMSResendToNumber"
                     ProcessTagValueForSMSResendToNumber()
 
                 Case "SMSResendTimeDelay"
