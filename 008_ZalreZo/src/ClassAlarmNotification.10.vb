@@ -453,7 +453,7 @@ Partial Public Class ClassAlarmNotification
                                         ElseIf m_EmailSSL3 Then
                                             smtp1.SSLConfiguration.EnabledSslProtocols = System.Security.Authentication.SslProtocols.Ssl3
                                         ElseIf m_EMailSSL Then
-                                            smtp1.SSLConfiguration.EnabledSslProtocols = System.Security.Authentication.SslProtocols.Ssl2
+                                            smtp1.SSLConfiguration.EnabledSslProtocols = System.Security.Authentication.SslProtocols.None
                                         End If
 
                                         smtp1.ConnectSSL(EMailOutgoingMailServer, m_EMailOutgoingPortNumber)

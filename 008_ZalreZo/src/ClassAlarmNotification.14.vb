@@ -67,6 +67,7 @@ Partial Public Class ClassAlarmNotification
                         End If
                 End Select
             Catch ex As Exception
+                Throw
             End Try
 
             If m_SystemError47 Then
@@ -155,7 +156,7 @@ Partial Public Class ClassAlarmNotification
                         ElseIf m_EmailSSL3 Then
                             pop.SSLConfiguration.EnabledSslProtocols = SslProtocols.Ssl3
                         ElseIf m_EMailSSL Then
-                            pop.SSLConfiguration.EnabledSslProtocols = SslProtocols.Ssl2
+                            pop.SSLConfiguration.EnabledSslProtocols = SslProtocols.None
                         End If
                         pop.ConnectSSL(m_EMailIncomingMailServer, m_EMailIncomingPortNumber)
                     Else
@@ -178,7 +179,7 @@ Partial Public Class ClassAlarmNotification
                         pop.UseBestLogin(m_EMailIncomingUsername, m_EMailIncomingPassword)
                         If m_SystemError49 Then
                             m_SystemError49 = False
-                            OASLogs.LogSystemErrorWithStack(0, True, "AlarmNotification", m_Name, "Incoming Email", 49, "Logged in with credentials to acknowlege email incoming server", False, False, "", New StackFrame(0, True))
+                            OASLogs.LogSystemErrorWithStack(0, False, "AlarmNotification", m_Name, "Incoming Email", 49, "Logged in with credentials to acknowlege email incoming server", False, False, "", New StackFrame(0, True))
                         End If
                     Else
                         If m_SystemError49 Then
@@ -189,6 +190,7 @@ Partial Public Class ClassAlarmNotification
                 Catch ex As Exception
                     OASLogs.LogSystemErrorWithStack(0, True, "AlarmNotification", m_Name, "Incoming Email", 49, "Unable to login with credentials to acknowlege email incoming server: " & ex.Message, False, False, "", New StackFrame(0, True))
                     m_SystemError49 = True
+                    pop.Dispose()
                     m_InCheckForIncomingAck = False
                     Exit Sub
                 End Try
@@ -202,6 +204,7 @@ Partial Public Class ClassAlarmNotification
                 Catch ex As Exception
                     OASLogs.LogSystemErrorWithStack(0, True, "AlarmNotification", m_Name, "Incoming Email", 50, "Unable to GetAccountStat with acknowlege email incoming server: " & ex.Message, False, False, "", New StackFrame(0, True))
                     m_SystemError50 = True
+                    pop.Dispose()
                     m_InCheckForIncomingAck = False
                     Exit Sub
                 End Try

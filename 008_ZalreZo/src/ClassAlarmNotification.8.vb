@@ -107,7 +107,7 @@ Partial Public Class ClassAlarmNotification
                                     ElseIf m_EmailSSL3 = True Then
                                         smtp.SSLConfiguration.EnabledSslProtocols = SslProtocols.Ssl3
                                     ElseIf m_EMailSSL = True Then
-                                        smtp.SSLConfiguration.EnabledSslProtocols = SslProtocols.Ssl2
+                                        smtp.SSLConfiguration.EnabledSslProtocols = SslProtocols.None
                                     End If
                                     smtp.ConnectSSL(EMailOutgoingMailServer, m_EMailOutgoingPortNumber)
                                 Else
