@@ -559,7 +559,7 @@ Partial Public Class ClassAlarmNotification
         End Get
         Set(ByVal Value As Boolean)
             m_EmailResendContinuously = Value
-            PropertyChanged("EMailResend")
+            PropertyChanged("EMailResendContinuously")
         End Set
     End Property
 
