@@ -335,7 +335,7 @@ Partial Public Class ClassAlarmNotification
     Public Property SMSResendContinuously As Boolean
         Set(value As Boolean)
             m_SMSResendContinuously = value
-            PropertyChanged("SMSResend")
+            PropertyChanged("SMSResendContinuously")
         End Set
         Get
             Return m_SMSResendContinuously
@@ -807,7 +807,7 @@ Partial Public Class ClassAlarmNotification
     Public Property VoiceResendContinuously As Boolean
         Set(value As Boolean)
             m_VoiceResendContinuously = value
-            PropertyChanged("VoiceResend")
+            PropertyChanged("VoiceResendContinuously")
         End Set
         Get
             Return m_VoiceResendContinuously
