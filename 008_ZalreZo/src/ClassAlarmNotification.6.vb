@@ -326,7 +326,7 @@ Partial Public Class ClassAlarmNotification
             Dim FileName As String = m_FolderPathForNumberOfActiveAlarmsInPeriod & m_Name & ".NotificationCount"
             If File.Exists(FileName) Then
                 Try
-                    Dim fs As New FileStream(FileName, FileMode.Open)
+                    Using fs As New FileStream(FileName, FileMode.Open)
                     Dim binform As New BinaryFormatter()
                     binform.Binder = TypeOnlyBinder.Default
                     Dim VersionNumber As Integer
@@ -337,12 +337,12 @@ Partial Public Class ClassAlarmNotification
 
                         SyncLock m_HashTablePreviousForCheck
                             ' Tables are saved as Hashtable and rebuilt as Dictionary(Of String,
-                            ' Object) with string keys. The field is replaced with an empty
-                            ' dictionary before it is filled. An exception while copying therefore
+                            ' Object) with string keys. The existing dictionary is emptied before
+                            ' it is filled. An exception while copying therefore
                             ' leaves it partly filled, and the Previous table below is then not
                             ' read.
                             Dim PreviousForCheckTable As Hashtable = CType(binform.Deserialize(fs), Hashtable)
-                            m_HashTablePreviousForCheck = New System.Collections.Generic.Dictionary(Of String, Object)()
+                            m_HashTablePreviousForCheck.Clear()
                             If PreviousForCheckTable IsNot Nothing Then
                                 Dim CurrentIDE As IDictionaryEnumerator = PreviousForCheckTable.GetEnumerator()
                                 Do While CurrentIDE.MoveNext()
@@ -359,7 +359,7 @@ Partial Public Class ClassAlarmNotification
                         SyncLock m_HashTablePrevious
                             ' Must be read second, to match the write order.
                             Dim PreviousTable As Hashtable = CType(binform.Deserialize(fs), Hashtable)
-                            m_HashTablePrevious = New System.Collections.Generic.Dictionary(Of String, Object)()
+                            m_HashTablePrevious.Clear()
                             If PreviousTable IsNot Nothing Then
                                 Dim CurrentIDE As IDictionaryEnumerator = PreviousTable.GetEnumerator()
                                 Do While CurrentIDE.MoveNext()
@@ -370,7 +370,7 @@ Partial Public Class ClassAlarmNotification
                         End SyncLock
 
                     End If
-                    fs.Close()
+                    End Using
 
                     ' Same once-only recovery logging as in GetObjectData, tied to
                     ' m_SystemError03.
@@ -395,7 +395,7 @@ Partial Public Class ClassAlarmNotification
                 ' FileMode.Create truncates any earlier file. If serialization throws later, the
                 ' file holds only what was written before the failure, and the next load hits an
                 ' exception reading it.
-                Dim fs As New FileStream(m_FolderPathForNumberOfActiveAlarmsInPeriod & m_Name & ".NotificationCount", FileMode.Create)
+                Using fs As New FileStream(m_FolderPathForNumberOfActiveAlarmsInPeriod & m_Name & ".NotificationCount", FileMode.Create)
                 Dim binform As New BinaryFormatter()
                 binform.Binder = TypeOnlyBinder.Default
                 ' LoadActiveAlarmsHashtable requires a version of at least 1 before it reads the
@@ -412,7 +412,7 @@ Partial Public Class ClassAlarmNotification
                 SyncLock m_HashTablePrevious
                     binform.Serialize(fs, New Hashtable(m_HashTablePrevious))
                 End SyncLock
-                fs.Close()
+                End Using
 
                 ' Same once-only recovery logging, tied to m_SystemError04.
                 If m_SystemError04 = True Then m_SystemError04 = False : OASLogs.LogSystemError(0, False, "AlarmNotification", Me.m_Name, "StoreActiveAlarmsHashtable", 4, "StoreActiveAlarmsHashtable: OK", False, False, "")
