@@ -451,10 +451,10 @@ Partial Public Class ClassAlarmNotification
         Try
             If m_UseTagValueForNumberOfAlarmsStillActiveMoreThanPeriod = False Then
                 'Not used
+                ' -1 can never equal a real count, so the first count after the tag is enabled
+                ' always differs and gets written.
+                m_NumberOfAlarmsStillActive = -1
                 If m_NeedsStillActiveCountWrite Then
-                    ' -1 can never equal a real count, so the first count after the tag is enabled
-                    ' always differs and gets written.
-                    m_NumberOfAlarmsStillActive = -1
                     m_NeedsStillActiveCountWrite = False
                 End If
                 Exit Sub
