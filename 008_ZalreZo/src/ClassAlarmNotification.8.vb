@@ -96,7 +96,7 @@ Partial Public Class ClassAlarmNotification
 
                                 Dim email As IMail = builder.Create()
 
-                                Dim smtp As New Smtp()
+                                Using smtp As New Smtp()
                                 If m_EMailSSL = True Or m_EmailSSL3 = True Or m_EmailTLS = True Or m_EmailTLS11 = True Or m_EmailTLS12 = True Then
                                     If m_EmailTLS12 = True Then
                                         smtp.SSLConfiguration.EnabledSslProtocols = SslProtocols.Tls12
@@ -127,6 +127,7 @@ Partial Public Class ClassAlarmNotification
                                     If OASLogs.m_LogTransactionsAlarmNotification = True Then OASLogs.LogTransaction("*** ClassAlarmNotification: " & m_Name & " CheckForResend: SendAsync: Exception: " & ex.Message)
                                 End Try
                                 smtp.Close()
+                                End Using
                             Else
 
                                 Dim splitStr() As String = EMailResendToAddressToUse.Split(New String() {"::"}, StringSplitOptions.RemoveEmptyEntries)
@@ -177,6 +178,8 @@ Partial Public Class ClassAlarmNotification
                                 Catch ex As Exception
                                     OASLogs.LogSystemErrorWithStack(0, True, "AlarmNotification", m_Name, "Resend", 8, "Send Message Exception: " + ex.Message, False, False, "", New StackFrame(0, True))
                                     m_SystemError08 = True
+                                    smtpClient.Dispose()
+                                    mailMessage.Dispose()
                                     If OASLogs.m_LogTransactionsAlarmNotification = True Then OASLogs.LogTransaction("*** ClassAlarmNotification: " & m_Name & " CheckForResend: SendAsync: Exception: " & ex.Message)
                                 End Try
                             End If
@@ -271,6 +274,11 @@ Partial Public Class ClassAlarmNotification
         Catch ex As Exception
             LogEmailError("SmtpClient_OnCompleted: Main Exception: " & ex.Message, New StackFrame(0, True))
             If OASLogs.m_LogTransactionsAlarmNotification = True Then OASLogs.LogTransaction("*** ClassAlarmNotification: " & m_Name & " SmtpClient_OnCompleted: Main Exception: " & ex.Message)
+        Finally
+            Dim TempSmtpClient As SmtpClient = TryCast(sender, SmtpClient)
+            If TempSmtpClient IsNot Nothing Then TempSmtpClient.Dispose()
+            Dim TempDisposeMessage As MailMessage = TryCast(e.UserState, MailMessage)
+            If TempDisposeMessage IsNot Nothing Then TempDisposeMessage.Dispose()
         End Try
     End Sub
 
