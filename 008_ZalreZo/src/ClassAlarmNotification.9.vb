@@ -35,15 +35,21 @@ Partial Public Class ClassAlarmNotification
                         ' older than the delay. With a delay of 5 an entry last sent 6 minutes ago
                         ' goes out, but one sent 4 minutes ago waits.
                         If lastSent > dateTimeNow Or lastSent < dateTimeNow.AddMinutes(-m_WebhookResendTimeDelay) Then
-                            ' An exception from one endpoint skips the remaining endpoints for
-                            ' this entry, yet the entry still counts as sent.
-                            Try
-                                For Each ep As ClassWebhook.Endpoint In endpoints
-                                    If ep Is Nothing OrElse Not ep.Enabled Then Continue For
+                            ' An exception from one endpoint does not stop the others; the entry
+                            ' is then kept and tried again one full delay after this pass.
+                            Dim failed As Boolean = False
+                            For Each ep As ClassWebhook.Endpoint In endpoints
+                                If ep Is Nothing OrElse Not ep.Enabled Then Continue For
+                                Try
                                     ClassWebhook.Send(ep, info.Info, m_Name)
-                                Next
-                            Catch
-                            End Try
+                                Catch
+                                    failed = True
+                                End Try
+                            Next
+                            If failed Then
+                                info.LastSent = dateTimeNow
+                                Continue For
+                            End If
                             info.TimesSent += 1
                             ' TimesSent is at least 1 after the increment, so without continuous
                             ' mode every entry is dropped after its first resend.
