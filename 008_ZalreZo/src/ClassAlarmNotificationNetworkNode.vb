@@ -41,7 +41,9 @@ Public Class ClassAlarmNotificationNetworkNode
     Private m_NETRemotingWaitCount As Integer = 200
 
     Private alarmDataQueue As New ConcurrentQueue(Of Object)
+    Private ReadOnly alarmDataQueueLock As New Object
     Private m_InProcessValuesMaster As Boolean = False
+    Private ReadOnly m_ProcessValuesMasterLock As New Object
 
     ''' <summary>
     ''' A due time and period of -1 leave both timers stopped until the constructor calls Change.
@@ -957,7 +959,7 @@ Public Class ClassAlarmNotificationNetworkNode
                                 End If
                                 If TempCount > 0 Then
                                     m_NoValuesCount = 0
-                                    SyncLock alarmDataQueue
+                                    SyncLock alarmDataQueueLock
                                         For L As Integer = 0 To TempCount - 1
                                             alarmDataQueue.Enqueue(New ClassAlarmData(Nothing, NetworkNode, m_RemoteSCADAHostName, m_NodeOPCSystemsVersion, Nothing, False, TempMasterPacket.Alarm_Packets(L), True))
                                         Next
@@ -979,7 +981,7 @@ Public Class ClassAlarmNotificationNetworkNode
                             Dim TempCount As Integer = CInt(TempLost(1))
                             If TempCount > 0 Then
                                 m_NoValuesCount = 0
-                                SyncLock alarmDataQueue
+                                SyncLock alarmDataQueueLock
                                     For L As Integer = 0 To TempCount - 1
                                         Dim TheAlarm As Object() = DirectCast(TempLost(L + 2), Object())
                                         alarmDataQueue.Enqueue(New ClassAlarmData(TheAlarm, NetworkNode, m_RemoteSCADAHostName, m_NodeOPCSystemsVersion, Nothing, False, Nothing, False))
@@ -1019,7 +1021,7 @@ Public Class ClassAlarmNotificationNetworkNode
     ''' queue gives a zero-length array, never Nothing.
     ''' </summary>
     Friend Function GetAlarmDataQueue() As ClassAlarmData()
-        SyncLock alarmDataQueue
+        SyncLock alarmDataQueueLock
             ' Create an array with the same size as the queue
             Dim thisQueue(alarmDataQueue.Count - 1) As ClassAlarmData
             ' Copy all data in the queue into the array and start a new queue
@@ -1061,7 +1063,7 @@ Public Class ClassAlarmNotificationNetworkNode
     Private Sub ProcessValuesMaster(ByVal state As Object)
         ' A tick that finds a pass still running returns at once. A slow node therefore stretches
         ' the interval between passes rather than stacking them.
-        If m_InProcessValuesMaster = False Then
+        If Monitor.TryEnter(m_ProcessValuesMasterLock) Then
             m_InProcessValuesMaster = True
             Try
                 ' Removal runs before reconnection and polling, so a StopRuntime request is acted
@@ -1102,6 +1104,7 @@ Public Class ClassAlarmNotificationNetworkNode
                 If OASLogs.m_LogTransactionsAlarmNotification Then OASLogs.LogTransaction("*** ClassAlarmNotificationNetworkNode: ProcessValuesMaster: NetworkNode: " & m_NetworkNode & " RemoteSCADAHost: " & m_RemoteSCADAHostName & " Main Exception: " & ex.Message)
             End Try
             m_InProcessValuesMaster = False
+            Monitor.Exit(m_ProcessValuesMasterLock)
         End If
 
     End Sub
