@@ -44,11 +44,16 @@ Public Class UpdateTests
     End Sub
 
     ' The zip as the engine receives it: one folder SubDir holding the new files (no exec bits).
-    Private Sub WriteZip(newEngine As String)
+    Private Sub WriteZip(newEngine As String, Optional newPage As String = Nothing)
         Using zip = ZipFile.Open(_zipPath, ZipArchiveMode.Create)
             Using w As New StreamWriter(zip.CreateEntry(SubDir & "/FENREVELEngine").Open())
                 w.Write(newEngine)
             End Using
+            If newPage IsNot Nothing Then
+                Using w As New StreamWriter(zip.CreateEntry(SubDir & "/wwwroot/index.html").Open())
+                    w.Write(newPage)
+                End Using
+            End If
         End Using
     End Sub
 
@@ -107,6 +112,17 @@ Public Class UpdateTests
         Dim runs = EngineRuns()
         Assert.Single(runs)
         Assert.Equal("old", runs(0).Version)
+    End Sub
+
+    <Fact>
+    Public Sub Update_WithAnEngineThatDoesNotStart_RestoresTheOldFilesInSubfolders()
+        Directory.CreateDirectory(Path.Combine(_engineDir, "wwwroot"))
+        File.WriteAllText(Path.Combine(_engineDir, "wwwroot", "index.html"), "old page")
+        WriteZip("#!/bin/bash" & vbLf & "exit 1" & vbLf, "new page")
+        Dim status = RunUpdater()
+
+        Assert.StartsWith("Failure:", status.Last())
+        Assert.Equal("old page", File.ReadAllText(Path.Combine(_engineDir, "wwwroot", "index.html")))
     End Sub
 
     <Fact>
