@@ -77,4 +77,37 @@ Public Class OASTCPClientTests
         Assert.Equal("instance-1", client.BaseInstanceID())
         Assert.Equal("alice", matchedUser)
     End Function
+
+    <Fact>
+    Public Async Function ReadsAReplyWhoseHeaderArrivesInTwoParts() As Task
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim server = Task.Run(
+            Sub()
+                Using peer = listener.AcceptTcpClient(), stream = peer.GetStream()
+                    Assert.Equal({CByte(1)}, ReadFrame(stream))
+                    Dim frame As New MemoryStream()
+                    WriteFrame(frame, {42})
+                    Dim bytes = frame.ToArray()
+                    stream.Write(bytes, 0, 10)
+                    Threading.Thread.Sleep(300)
+                    stream.Write(bytes, 10, bytes.Length - 10)
+                    stream.ReadByte()
+                End Using
+            End Sub)
+
+        Dim client As New OASTCPClient()
+        Dim reply As Byte() = Nothing
+        Dim calls = Task.Run(
+            Sub()
+                client.Connect("127.0.0.1", port)
+                reply = client.SecureBrilaRel({1}, "", "", True)
+                client.Close()
+            End Sub)
+        Await Task.WhenAll(calls, server).WaitAsync(TimeSpan.FromSeconds(30))
+        listener.Stop()
+
+        Assert.Equal({CByte(42)}, reply)
+    End Function
 End Class
