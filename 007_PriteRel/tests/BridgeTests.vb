@@ -60,4 +60,82 @@ Public Class BridgeTests
             Assert.StartsWith("{""jsonrpc"":""2.0"",""id"":""a-1"",""error"":{""code"":-32003,", answer)
         End Using
     End Sub
+
+    ' One stdout line, or Nothing when none comes within 20 s.
+    Private Shared Function ReadAnswer(bridge As Process) As String
+        Dim line = bridge.StandardOutput.ReadLineAsync()
+        Return If(line.Wait(20000), line.Result, Nothing)
+    End Function
+
+    <Fact>
+    Public Sub ReconnectsWhenTheServerClosedTheIdleConnection()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim server = Task.Run(
+            Sub()
+                For Each id In {"1", "2"}
+                    Using client = listener.AcceptTcpClient(), stream = client.GetStream(),
+                          reader As New StreamReader(stream, Encoding.UTF8), writer As New StreamWriter(stream, New UTF8Encoding(False)) With {.AutoFlush = True}
+                        reader.ReadLine()
+                        writer.Write("{""jsonrpc"":""2.0"",""id"":-99999,""result"":{""authenticated"":true}}" & vbLf)
+                        reader.ReadLine()
+                        writer.Write("{""jsonrpc"":""2.0"",""id"":" & id & ",""result"":{}}" & vbLf)
+                        If id = "2" Then reader.ReadLine()
+                    End Using
+                Next
+            End Sub)
+        Using bridge = StartBridge(port)
+            Try
+                bridge.StandardInput.WriteLine("{""jsonrpc"":""2.0"",""id"":1,""method"":""tools/list""}")
+                bridge.StandardInput.Flush()
+                Assert.Equal("{""jsonrpc"":""2.0"",""id"":1,""result"":{}}", ReadAnswer(bridge))
+                Threading.Thread.Sleep(500)
+                bridge.StandardInput.WriteLine("{""jsonrpc"":""2.0"",""id"":2,""method"":""tools/list""}")
+                bridge.StandardInput.Flush()
+                Assert.Equal("{""jsonrpc"":""2.0"",""id"":2,""result"":{}}", ReadAnswer(bridge))
+                bridge.StandardInput.Close()
+                Assert.True(bridge.WaitForExit(10000))
+            Finally
+                If Not bridge.HasExited Then bridge.Kill()
+                listener.Stop()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ForwardsRepliesAfterAResultThatMentionsNotAuthenticated()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Const first As String = "{""jsonrpc"":""2.0"",""id"":1,""result"":{""content"":[{""type"":""text"",""text"":""Pump1.Value: Not authenticated""}]}}"
+        Dim server = Task.Run(
+            Sub()
+                Using client = listener.AcceptTcpClient(), stream = client.GetStream(),
+                      reader As New StreamReader(stream, Encoding.UTF8), writer As New StreamWriter(stream, New UTF8Encoding(False)) With {.AutoFlush = True}
+                    reader.ReadLine()
+                    writer.Write("{""jsonrpc"":""2.0"",""id"":-99999,""result"":{""authenticated"":true}}" & vbLf)
+                    reader.ReadLine()
+                    reader.ReadLine()
+                    writer.Write(first & vbLf)
+                    Threading.Thread.Sleep(300)
+                    writer.Write("{""jsonrpc"":""2.0"",""id"":2,""result"":{}}" & vbLf)
+                    reader.ReadLine()
+                End Using
+            End Sub)
+        Using bridge = StartBridge(port)
+            Try
+                bridge.StandardInput.WriteLine("{""jsonrpc"":""2.0"",""id"":1,""method"":""tools/call""}")
+                bridge.StandardInput.WriteLine("{""jsonrpc"":""2.0"",""id"":2,""method"":""tools/list""}")
+                bridge.StandardInput.Flush()
+                Assert.Equal(first, ReadAnswer(bridge))
+                Assert.Equal("{""jsonrpc"":""2.0"",""id"":2,""result"":{}}", ReadAnswer(bridge))
+                bridge.StandardInput.Close()
+                Assert.True(bridge.WaitForExit(10000))
+            Finally
+                If Not bridge.HasExited Then bridge.Kill()
+                listener.Stop()
+            End Try
+        End Using
+    End Sub
 End Class
