@@ -69,6 +69,71 @@ Public Class LogixTagTests
         End Try
     End Function
 
+    ' An array element split off by a gap into a chunk below the minimum chunk size is still read.
+    <Fact>
+    Public Async Function ArrayElementAfterGapIsRead() As Task
+        Dim cfg As New PlcConnectionConfig With {.IpAddress = "127.0.0.1", .ProcessorType = ProcessorType.LGX,
+                                                 .Backplane = 1, .CpuSlot = 0, .TransactionTimeout = 500, .ConnectionTimeout = 500}
+        Dim channel As New PlcChannel(cfg)
+        Dim manager As New PollingGroupManager(channel)
+        Dim writer As New PlcWriteEngine(cfg, channel)
+        Try
+            Assert.True((Await writer.WriteTag("Line2_Arr[20]", 77, PlcDataType.DINT)).Success)
+            Dim batches As New BlockingCollection(Of TagValueBatch)()
+            Await manager.AddTags(New List(Of TagRequest) From {
+                New TagRequest("Line2_Arr[0]", PlcDataType.DINT, 100),
+                New TagRequest("Line2_Arr[1]", PlcDataType.DINT, 100),
+                New TagRequest("Line2_Arr[2]", PlcDataType.DINT, 100),
+                New TagRequest("Line2_Arr[20]", PlcDataType.DINT, 100)})
+            For Each group In manager.PollingGroups.Values
+                AddHandler group.TagValuesBatchUpdated, Sub(b) batches.Add(b)
+            Next
+
+            Dim batch = NextBatch(batches)
+            Assert.True(batch.TagValues.ContainsKey("Line2_Arr[20]"), "Line2_Arr[20] was not read")
+            Assert.Equal(Of Object)(77, batch.TagValues("Line2_Arr[20]"))
+            Assert.Equal(TagQuality.Good, batch.TagQualities("Line2_Arr[20]"))
+        Finally
+            manager.Dispose()
+            writer.Dispose()
+            channel.Dispose()
+        End Try
+    End Function
+
+    ' A SINT array read in one request gives every element its own byte, the last one included.
+    <Fact>
+    Public Async Function SintArrayLastElementReadsItsValue() As Task
+        Dim cfg As New PlcConnectionConfig With {.IpAddress = "127.0.0.1", .ProcessorType = ProcessorType.LGX,
+                                                 .Backplane = 1, .CpuSlot = 0, .TransactionTimeout = 500, .ConnectionTimeout = 500}
+        Dim handle = LibPlcTagMethods.plc_tag_create(TagStringBuilder.BuildSintArrayTagString(cfg, "Line2_Bytes", 0, 3), 500)
+        Assert.True(handle >= 0)
+        For i = 0 To 2
+            LibPlcTagMethods.plc_tag_set_uint8(handle, i, CByte(5 + i))
+        Next
+        Assert.Equal(0, LibPlcTagMethods.plc_tag_write(handle, 500))
+        LibPlcTagMethods.plc_tag_destroy(handle)
+
+        Dim channel As New PlcChannel(cfg)
+        Dim manager As New PollingGroupManager(channel)
+        Try
+            Dim batches As New BlockingCollection(Of TagValueBatch)()
+            Await manager.AddTags(New List(Of TagRequest) From {
+                New TagRequest("Line2_Bytes[0]", PlcDataType.SINT, 100),
+                New TagRequest("Line2_Bytes[1]", PlcDataType.SINT, 100),
+                New TagRequest("Line2_Bytes[2]", PlcDataType.SINT, 100)})
+            For Each group In manager.PollingGroups.Values
+                AddHandler group.TagValuesBatchUpdated, Sub(b) batches.Add(b)
+            Next
+
+            Dim batch = NextBatch(batches)
+            Assert.Equal(Of Object)(CByte(5), batch.TagValues("Line2_Bytes[0]"))
+            Assert.Equal(Of Object)(CByte(7), batch.TagValues("Line2_Bytes[2]"))
+        Finally
+            manager.Dispose()
+            channel.Dispose()
+        End Try
+    End Function
+
     Private Shared Function NextBatch(batches As BlockingCollection(Of TagValueBatch)) As TagValueBatch
         Dim batch As TagValueBatch = Nothing
         Assert.True(batches.TryTake(batch, 5000), "no batch within 5 s")
