@@ -134,6 +134,33 @@ Public Class LogixTagTests
         End Try
     End Function
 
+    ' Micro800 BOOL arrays are read element by element, so a write to Flags[37] must land there.
+    <Fact>
+    Public Async Function Micro800BoolArrayElementAbove31ReadsBackWhatWasWritten() As Task
+        Dim cfg As New PlcConnectionConfig With {.IpAddress = "127.0.0.1", .ProcessorType = ProcessorType.MICRO800,
+                                                 .TransactionTimeout = 500, .ConnectionTimeout = 500}
+        Dim channel As New PlcChannel(cfg)
+        Dim manager As New PollingGroupManager(channel)
+        Dim writer As New PlcWriteEngine(cfg, channel)
+        Try
+            Assert.True((Await writer.WriteTag("M8_Flags[37]", True, PlcDataType.BOOL)).Success)
+
+            Dim batches As New BlockingCollection(Of TagValueBatch)()
+            Await manager.AddTags(New List(Of TagRequest) From {New TagRequest("M8_Flags[37]", PlcDataType.BOOL, 100)})
+            For Each group In manager.PollingGroups.Values
+                AddHandler group.TagValuesBatchUpdated, Sub(b) batches.Add(b)
+            Next
+
+            Dim batch = NextBatch(batches)
+            Assert.Equal(TagQuality.Good, batch.TagQualities("M8_Flags[37]"))
+            Assert.Equal(Of Object)(True, batch.TagValues("M8_Flags[37]"))
+        Finally
+            manager.Dispose()
+            writer.Dispose()
+            channel.Dispose()
+        End Try
+    End Function
+
     Private Shared Function NextBatch(batches As BlockingCollection(Of TagValueBatch)) As TagValueBatch
         Dim batch As TagValueBatch = Nothing
         Assert.True(batches.TryTake(batch, 5000), "no batch within 5 s")
