@@ -1,4 +1,7 @@
 Imports System.Collections.Concurrent
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
 Imports EvviRen
 Imports Xunit
 
@@ -159,6 +162,33 @@ Public Class LogixTagTests
             writer.Dispose()
             channel.Dispose()
         End Try
+    End Function
+
+    ' A ListIdentity reply from a 1756-L73 gives its name, revision and family.
+    <Fact>
+    Public Async Function ListIdentityReplyGivesProductNameAndFamily() As Task
+        Using device As New UdpClient(New IPEndPoint(IPAddress.Loopback, 44818))
+            Dim name = Encoding.ASCII.GetBytes("1756-L73/B LOGIX5573")
+            Dim reply(63 + name.Length) As Byte
+            BitConverter.GetBytes(CUShort(&H63)).CopyTo(reply, 0)
+            BitConverter.GetBytes(CUShort(reply.Length - 24)).CopyTo(reply, 2)
+            reply(24) = 1 : reply(26) = &HC : reply(28) = CByte(reply.Length - 30)
+            reply(48) = 1 : reply(50) = &HE : reply(52) = &H5A
+            reply(54) = 20 : reply(55) = 11
+            reply(62) = CByte(name.Length)
+            name.CopyTo(reply, 63)
+            Dim answer = Task.Run(Async Function()
+                                      Dim request = Await device.ReceiveAsync()
+                                      Await device.SendAsync(reply, reply.Length, request.RemoteEndPoint)
+                                  End Function)
+
+            Dim probe = Await PlcConnectionProbe.ProbeAsync("127.0.0.1", 3000)
+            Await answer
+            Assert.True(probe.IsAlive)
+            Assert.Equal("1756-L73/B LOGIX5573", probe.ProductName)
+            Assert.Equal("20.11", probe.Revision)
+            Assert.Equal(ControlLogixFamily.ControlLogix_5570_Series, probe.Family)
+        End Using
     End Function
 
     Private Shared Function NextBatch(batches As BlockingCollection(Of TagValueBatch)) As TagValueBatch
