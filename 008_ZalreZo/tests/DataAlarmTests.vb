@@ -230,6 +230,20 @@ Public Class DataAlarmTests
                               End Sub)
     End Sub
 
+    ' Job 45: the audit trail viewer asked for entries up to a time returns those at or before it, though
+    ' the day's file ends with more entries after that time than the viewer reads back.
+    <Fact>
+    Public Sub AuditViewerRangeReturnsEntriesBeforeLaterOnes()
+        Dim id = "DAT_Audit_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim upTo = DateTime.UtcNow.AddHours(1).Ticks
+        AuditTrail.RecordEntryForced(New AuditEntry With {.TimestampUtcTicks = upTo, .User = "test", .TargetType = "Tag", .TargetName = id})
+        For n = 1 To 30
+            AuditTrail.RecordEntryForced(New AuditEntry With {.TimestampUtcTicks = upTo + TimeSpan.TicksPerHour, .User = "test", .TargetType = "Tag", .TargetName = id & "_later"})
+        Next
+        AuditTrail.Flush()
+        Assert.Contains("""" & id & """", AuditTrail.BuildJsonForViewer(5, 0, upTo))
+    End Sub
+
     ''' <summary>The message of the engine's active system error of that type, group and category, or "".</summary>
     Private Shared Function SystemError(type As String, group As String, category As String) As String
         SyncLock OASLogs.m_SystemErrors
