@@ -66,4 +66,21 @@ Public Class AlarmLogGroupTests
             IO.File.Delete(file)
         End Try
     End Sub
+
+    ' Renaming a group to the name of another group is refused; the renamed group stays under its own name.
+    <Fact>
+    Public Sub RenamingAGroupToAnExistingNameKeepsIt()
+        Dim id = Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim names = {"ALG_A_" & id, "ALG_B_" & id}
+        Try
+            For Each name In names
+                Assert.Equal("Success", OASAlarmLog.SecureAddAlarmDB("", "", name, False, True)(0))
+            Next
+            OASAlarmLog.SecureSetAlarmDB_Parameter_Values("", "", {"Name"}, {names(1)}, names(0), 2, False, True)
+            Assert.Equal(names(0), OASAlarmLog.AlarmDBs.GetDB(names(0)).Name)
+            Assert.Equal(names(1), OASAlarmLog.AlarmDBs.GetDB(names(1)).Name)
+        Finally
+            OASAlarmLog.AlarmDBs.RemoveDBs(names)
+        End Try
+    End Sub
 End Class
