@@ -147,6 +147,26 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 35: the narrow-table value field name of a data logging group, sent through the REST
+    ' update, reaches the group.
+    <Fact>
+    Public Sub DataLogRestUpdateSetsNarrowValueFieldName()
+        Dim name = "DAT_Narrow_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim old = OASSecurity.Securities
+        Assert.Equal("Success", OASDataLog.SecureAddDB("", "", name, True, True)(0))
+        Try
+            OASSecurity.Securities = New ClassSecurities
+            OASSecurity.Securities.SetAdminUser("datrest", "DatRest-1")
+            Dim res = CType(CalraRen.DataLogControllerCore.UpdateGroup(New WebRESTSession("datrest", "DatRest-1"), name,
+                                                                        New CalraRen.Messages.DataLog With {.DataChangeValueFieldName = "Reading"}), Microsoft.AspNetCore.Mvc.ObjectResult)
+            Assert.Equal("OK", CType(res.Value, CalraRen.Messages.Response).status)
+            Assert.Equal("Reading", OASDataLog.DBs.GetDB(name).DataChangeValueFieldName)
+        Finally
+            OASSecurity.Securities = old
+            OASDataLog.DBs.RemoveDB(name)
+        End Try
+    End Sub
+
     ' Job 37: data route is behind the licence: once a route group is configured, the engine's
     ' routing pass reports it is not licensed and leaves the source values queued.
     <Fact>
@@ -242,6 +262,24 @@ Public Class DataAlarmTests
         Next
         AuditTrail.Flush()
         Assert.Contains("""" & id & """", AuditTrail.BuildJsonForViewer(5, 0, upTo))
+    End Sub
+
+    ' Job 45: a certificate signing request for an organisation whose name holds a comma is made,
+    ' with that name in its subject.
+    <Fact>
+    Public Sub CsrTakesAnOrganisationNameWithAComma()
+        Dim old = OASSecurity.Securities
+        Try
+            OASSecurity.Securities = New ClassSecurities
+            OASSecurity.Securities.SetAdminUser("datcsr", "DatCsr-1")
+            Dim req As New CalraRen.CertCsrRequest With {.commonName = "plant.example.test", .organization = "Acme, Inc."}
+            Dim res = CType(CType(CalraRen.CertControllerCore.GenerateCsr(New WebRESTSession("datcsr", "DatCsr-1"), req, True), Microsoft.AspNetCore.Mvc.ObjectResult).Value, CalraRen.CertCsrResult)
+            Assert.True(res.ok, res.message)
+            Dim csr = System.Security.Cryptography.X509Certificates.CertificateRequest.LoadSigningRequestPem(res.csrPem, System.Security.Cryptography.HashAlgorithmName.SHA256)
+            Assert.Contains(csr.SubjectName.EnumerateRelativeDistinguishedNames(), Function(r) r.GetSingleElementType().Value = "2.5.4.10" AndAlso r.GetSingleElementValue() = "Acme, Inc.")
+        Finally
+            OASSecurity.Securities = old
+        End Try
     End Sub
 
     ''' <summary>The message of the engine's active system error of that type, group and category, or "".</summary>
