@@ -195,6 +195,25 @@ Public Class ApiTests
             Assert.ThrowsAny(Of SocketException)(Sub() c.Connect(IPAddress.Loopback, 58728))
         End Using
     End Function
+    ''' <summary>A tag name with a plus sign, sent encoded in the REST route, makes the tag of that very name.</summary>
+    <Fact>
+    Public Async Function RestTagRouteKeepsAPlusSign() As Task
+        OASSecurity.Securities.SetAdminUser("apiplus", "ApiPlus1")
+        Using http As New HttpClient() With {.Timeout = TimeSpan.FromSeconds(30)}
+            Dim a = Await http.PostAsync(Rest & "authenticate", New StringContent("{""username"":""apiplus"",""password"":""ApiPlus1""}", Encoding.UTF8, "application/json"))
+            Dim data = Newtonsoft.Json.Linq.JObject.Parse(Await a.Content.ReadAsStringAsync())("data")
+            http.DefaultRequestHeaders.Add("clientid", CStr(data("clientid")))
+            http.DefaultRequestHeaders.Add("token", CStr(data("token")))
+            Dim created = Await http.PostAsync(Rest & "tag/ApiPlus%2BOne", New StringContent("{""Value"":{""Source"":""Value""}}", Encoding.UTF8, "application/json"))
+            Assert.Contains("CREATE COMPLETE", Await created.Content.ReadAsStringAsync())
+            Assert.True(EngineFixture.WaitFor(Function()
+                                                  SyncLock OASTags.m_Tags
+                                                      Return OASTags.m_Tags.ContainsKey("ApiPlus+One")
+                                                  End SyncLock
+                                              End Function, 10))
+        End Using
+    End Function
+
     ''' <summary>UDP broadcast, set up by an admin through the TCP API, sends a tag's value to a client's loopback port (a framed datagram: header version 1, 32+ byte header).</summary>
     <Fact>
     Public Sub UdpBroadcastSendsTagValuesToItsClients()

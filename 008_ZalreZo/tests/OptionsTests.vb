@@ -61,4 +61,25 @@ Public Class OptionsTests
             If kept Is Nothing Then IO.File.Delete(file) Else IO.File.WriteAllBytes(file, kept)
         End Try
     End Function
+
+    <Fact>
+    Public Async Function OptionsReadOverRestWithholdTheObixCertificatePassword() As Task
+        Assert.True(EngineFixture.WaitFor(Function() EngineFixture.PortOpen(ModuleCommon.RESTWebPortNumber), 90))
+        Dim kept = ModuleCommon.oBIXServerCertPassword
+        OASSecurity.Securities.SetAdminUser("optadmin", "OptAdmin1")
+        Try
+            ModuleCommon.oBIXServerCertPassword = "ObixCertPw9"
+            Using http As New HttpClient() With {.Timeout = TimeSpan.FromSeconds(30)}
+                Dim a = Await http.PostAsync(Rest & "authenticate", New StringContent("{""username"":""optadmin"",""password"":""OptAdmin1""}", Encoding.UTF8, "application/json"))
+                Dim j = JObject.Parse(Await a.Content.ReadAsStringAsync())
+                http.DefaultRequestHeaders.Add("clientid", CStr(j("data")("clientid")))
+                http.DefaultRequestHeaders.Add("token", CStr(j("data")("token")))
+                Dim body = Await http.GetStringAsync(Rest & "options")
+                Assert.Contains("oBIX_Server_Port_Number", body)
+                Assert.DoesNotContain("ObixCertPw9", body)
+            End Using
+        Finally
+            ModuleCommon.oBIXServerCertPassword = kept
+        End Try
+    End Function
 End Class
