@@ -60,8 +60,7 @@ Namespace CalraRen
                                 <FromQuery> Optional minPriority As String = Nothing,
                                 <FromQuery> Optional maxPriority As String = Nothing,
                                 <FromQuery> Optional limit As Integer = 500) As IActionResult
-            ' Routing has already decoded the route value except for %2F, which becomes "/" here.
-            name = name.Replace("%2F", "/").Replace("%2f", "/")
+            name = RouteValue(name)
             Return AlarmAnalyticsControllerCore.
                 GetHistory(session, name, from, [to], group, minPriority, maxPriority, limit)
         End Function
@@ -72,7 +71,7 @@ Namespace CalraRen
                                 <FromQuery> Optional [to] As String = Nothing,
                                 <FromQuery> Optional group As String = Nothing,
                                 <FromQuery> Optional top As Integer = 10) As IActionResult
-            name = name.Replace("%2F", "/").Replace("%2f", "/")
+            name = RouteValue(name)
             Return AlarmAnalyticsControllerCore.
                 GetSummary(session, name, from, [to], group, top)
         End Function
@@ -83,7 +82,7 @@ Namespace CalraRen
                                   <FromQuery> Optional [to] As String = Nothing,
                                   <FromQuery> Optional group As String = Nothing,
                                   <FromQuery> Optional top As Integer = 10) As IActionResult
-            name = name.Replace("%2F", "/").Replace("%2f", "/")
+            name = RouteValue(name)
             Return AlarmAnalyticsControllerCore.
                 GetBadActors(session, name, from, [to], group, top)
         End Function
@@ -105,7 +104,7 @@ Namespace CalraRen
                                    <FromQuery> Optional from As String = Nothing,
                                    <FromQuery> Optional [to] As String = Nothing,
                                    <FromQuery> Optional splitAt As String = Nothing) As IActionResult
-            name = name.Replace("%2F", "/").Replace("%2f", "/")
+            name = RouteValue(name)
             Return AlarmAnalyticsControllerCore.GetAlarmTrend(session, name, alarmId, splitTicks, from, [to], splitAt)
         End Function
 
@@ -168,8 +167,7 @@ Namespace CalraRen
         <HttpPut, Route("rationalization/{alarmId}")>
         Public Function PutRationalization(alarmId As String,
                                            <FromBody> dto As MADBRecordDto) As IActionResult
-            ' Same slash handling as the name routes.
-            alarmId = alarmId.Replace("%2F", "/").Replace("%2f", "/")
+            alarmId = RouteValue(alarmId)
             Return AlarmAnalyticsControllerCore.PutRationalization(session, alarmId, dto)
         End Function
 

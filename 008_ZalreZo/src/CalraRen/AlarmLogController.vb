@@ -25,8 +25,7 @@ Namespace CalraRen
         Public Function CreateGroup(name As String, <FromBody> group As AlarmLog,
                                     <FromQuery> Optional networknode As String = Nothing,
                                     <FromQuery> Optional ldc As String = Nothing) As IActionResult
-            ' Routing has already decoded the route value except for %2F, which becomes "/" here.
-            name = name.Replace("%2F", "/").Replace("%2f", "/")
+            name = RouteValue(name)
             Return AlarmLogControllerCore.CreateGroup(session, name, group, networknode, ldc)
         End Function
 
@@ -41,7 +40,7 @@ Namespace CalraRen
         Public Function UpdateGroup(name As String, <FromBody> group As AlarmLog,
                                     <FromQuery> Optional networknode As String = Nothing,
                                     <FromQuery> Optional ldc As String = Nothing) As IActionResult
-            name = name.Replace("%2F", "/").Replace("%2f", "/")
+            name = RouteValue(name)
             Return AlarmLogControllerCore.UpdateGroup(session, name, group, networknode, ldc)
         End Function
 
@@ -49,14 +48,14 @@ Namespace CalraRen
         Public Function DeleteGroup(name As String,
                                     <FromQuery> Optional networknode As String = Nothing,
                                     <FromQuery> Optional ldc As String = Nothing) As IActionResult
-            name = name.Replace("%2F", "/").Replace("%2f", "/")
+            name = RouteValue(name)
             Return AlarmLogControllerCore.DeleteGroup(session, name, networknode, ldc)
         End Function
         <HttpGet, Route("alarmlog/{name}")>
         Public Function GetGroup(name As String,
                                  <FromQuery> Optional networknode As String = Nothing,
                                  <FromQuery> Optional ldc As String = Nothing) As IActionResult
-            name = name.Replace("%2F", "/").Replace("%2f", "/")
+            name = RouteValue(name)
             ' This uses the same core call as GetGroups with the flag False and a single name. The
             ' credentials come straight from the session rather than the session object.
             Return AlarmLogControllerCore.GetGroupProperties(session.Username, session.CryptPassword, False, name, networknode, ldc)
@@ -66,7 +65,7 @@ Namespace CalraRen
         Public Function TestConnection(name As String,
                                        <FromQuery> Optional networknode As String = Nothing,
                                        <FromQuery> Optional ldc As String = Nothing) As IActionResult
-            name = name.Replace("%2F", "/").Replace("%2f", "/")
+            name = RouteValue(name)
             Return AlarmLogControllerCore.TestConnection(session, name, networknode, ldc)
         End Function
 
@@ -74,7 +73,7 @@ Namespace CalraRen
         Public Function VerifyTable(name As String,
                                     <FromQuery> Optional networknode As String = Nothing,
                                     <FromQuery> Optional ldc As String = Nothing) As IActionResult
-            name = name.Replace("%2F", "/").Replace("%2f", "/")
+            name = RouteValue(name)
             Return AlarmLogControllerCore.VerifyTable(session, name, networknode, ldc)
         End Function
 
@@ -86,7 +85,7 @@ Namespace CalraRen
                                    <FromQuery> Optional limit As Integer = 25,
                                    <FromQuery> Optional networknode As String = Nothing,
                                    <FromQuery> Optional ldc As String = Nothing) As IActionResult
-            name = name.Replace("%2F", "/").Replace("%2f", "/")
+            name = RouteValue(name)
             Return AlarmLogControllerCore.RecentRows(session, name, limit, networknode, ldc)
         End Function
 

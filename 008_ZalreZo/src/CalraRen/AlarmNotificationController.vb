@@ -18,8 +18,7 @@ Public Class AlarmNotificationController
     End Function
     <HttpPost()> <Route("alarmnotification/{name}")>
     Public Function CreateGroup(name As String, <FromBody> group As AlarmNotification, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' Routing has already decoded the route value except for %2F, which becomes "/" here.
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return AlarmNotificationControllerCore.CreateGroup(session, name, group, networknode, ldc)
     End Function
     <HttpPut()> <Route("alarmnotification")>
@@ -28,17 +27,17 @@ Public Class AlarmNotificationController
     End Function
     <HttpPut()> <Route("alarmnotification/{name}")>
     Public Function UpdateGroup(name As String, <FromBody> group As AlarmNotification, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return AlarmNotificationControllerCore.UpdateGroup(session, name, group, networknode, ldc)
     End Function
     <HttpDelete()> <Route("alarmnotification/{name}")>
     Public Function DeleteGroup(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return AlarmNotificationControllerCore.DeleteGroup(session, name, networknode, ldc)
     End Function
     <HttpGet()> <Route("alarmnotification/{name}")>
     Public Function GetGroup(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         ' This call takes the username and encrypted password rather than the session. False
         ' selects the single group given by name.
         Return AlarmNotificationControllerCore.GetGroupProperties(session.Username, session.CryptPassword, False, name, networknode, ldc)
@@ -86,7 +85,7 @@ Public Class AlarmNotificationController
 
     <HttpPost()> <Route("alarmnotification/{name}/test/{kind}")>
     Public Function TestNotification(name As String, kind As String) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         ' No networknode or ldc is passed, so the test takes no target node from the query.
         Return AlarmNotificationControllerCore.TestNotification(session, name, kind)
     End Function

@@ -20,8 +20,7 @@ Partial Public Class DataLogController
     ' Create a new object of this type
     <Route("datalog/{name}")> <HttpPost>
     Public Function CreateGroup(name As String, <FromBody> group As DataLog, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' Routing has already decoded the route value except for %2F, which becomes "/" here.
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return DataLogControllerCore.CreateGroup(session, name, group, networknode, ldc)
     End Function
 
@@ -36,21 +35,21 @@ Partial Public Class DataLogController
     ' Update object properties
     <Route("datalog/{name}")> <HttpPut>
     Public Function UpdateGroup(name As String, <FromBody> group As DataLog, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return DataLogControllerCore.UpdateGroup(session, name, group, networknode, ldc)
     End Function
 
     ' DELETE {domain}:{port}/OPCREST/v2/datalog/{name}
     <Route("datalog/{name}")> <HttpDelete>
     Public Function DeleteGroup(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return DataLogControllerCore.DeleteGroup(session, name, networknode, ldc)
     End Function
 
     ' GET {domain}:{port}/OPCREST/v2/datalog/{name}
     <Route("datalog/{name}")> <HttpGet>
     Public Function GetGroup(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         ' Reads pass the session user name and password rather than the session object.
         Return DataLogControllerCore.GetGroupProperties(session.Username, session.CryptPassword, False, name, networknode, ldc)
     End Function
@@ -58,21 +57,21 @@ Partial Public Class DataLogController
     ' POST {domain}:{port}/OPCREST/v2/datalog/{name}/testconnection
     <Route("datalog/{name}/testconnection")> <HttpPost>
     Public Function TestConnection(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return DataLogControllerCore.TestConnection(session, name, networknode, ldc)
     End Function
 
     ' POST {domain}:{port}/OPCREST/v2/datalog/{name}/verifytable
     <Route("datalog/{name}/verifytable")> <HttpPost>
     Public Function VerifyTable(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return DataLogControllerCore.VerifyTable(session, name, networknode, ldc)
     End Function
 
     ' GET {domain}:{port}/OPCREST/v2/datalog/{name}/data
     <Route("datalog/{name}/data")> <HttpGet>
     Public Function GetGroupData(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing, <FromQuery> Optional startdate As Long = 0, <FromQuery> Optional enddate As Long = 0) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
 
         'Check for invalid conditions
         If startdate >= enddate Then

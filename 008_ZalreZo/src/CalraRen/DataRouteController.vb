@@ -21,9 +21,7 @@ Partial Public Class DataRouteController
     ' Create a new object of this type
     <Route("dataroute/{name}")> <HttpPost>
     Public Function CreateGroup(name As String, <FromBody> group As DataRoute, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' Routing has already decoded the route value except for %2F, which becomes "/" here.
-        ' Every named action here does the same.
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return DataRouteControllerCore.CreateGroup(session, name, group, networknode, ldc)
     End Function
 
@@ -38,21 +36,21 @@ Partial Public Class DataRouteController
     ' Update object properties
     <Route("dataroute/{name}")> <HttpPut>
     Public Function UpdateGroup(name As String, <FromBody> group As DataRoute, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return DataRouteControllerCore.UpdateGroup(session, name, group, networknode, ldc)
     End Function
 
     ' DELETE {domain}:{port}/OPCREST/v2/dataroute/{name}
     <Route("dataroute/{name}")> <HttpDelete>
     Public Function DeleteGroup(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return DataRouteControllerCore.DeleteGroup(session, name, networknode, ldc)
     End Function
 
     ' GET {domain}:{port}/OPCREST/v2/dataroute/{name}
     <Route("dataroute/{name}")> <HttpGet>
     Public Function GetGroup(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         ' Single and list reads call the same core method. A single read passes False with the
         ' name; a list read passes True with an empty name. Both pass the session user name and
         ' password.
@@ -68,7 +66,7 @@ Partial Public Class DataRouteController
     ' GET {domain}:{port}/OPCREST/v2/dataroute/{name}/analysis
     <Route("dataroute/{name}/analysis")> <HttpGet>
     Public Function RouteAnalysis(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         ' Analysis receives the whole session, unlike the reads above, which pass only user name
         ' and password.
         Return DataRouteControllerCore.RouteAnalysis(session, name, networknode, ldc)

@@ -18,8 +18,7 @@ Partial Public Class DriverController
     ' Create a new object of this type
     <Route("drivers/{name}")> <HttpPost>
     Public Function CreateDriver(name As String, <FromBody> driver As Driver, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' Routing has already decoded the route value except for %2F, which becomes "/" here.
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return DriverControllerCore.CreateDriver(session, name, driver, networknode, ldc)
     End Function
 
@@ -34,21 +33,21 @@ Partial Public Class DriverController
     ' Update object properties
     <Route("drivers/{name}")> <HttpPut>
     Public Function UpdateDriver(name As String, <FromBody> driver As Driver, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return DriverControllerCore.UpdateDriver(session, name, driver, networknode, ldc)
     End Function
 
     ' DELETE {domain}:{port}/OPCREST/v2/drivers/{name}
     <Route("drivers/{name}")> <HttpDelete>
     Public Function DeleteDriver(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return DriverControllerCore.DeleteDriver(session, name, networknode, ldc)
     End Function
 
     ' GET {domain}:{port}/OPCREST/v2/drivers/{name}
     <Route("drivers/{name}")> <HttpGet>
     Public Function GetDrivers(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         ' The two GetDrivers overloads differ only by route. The named one passes False and the
         ' name; the list passes True and "".
         Return DriverControllerCore.GetDriverInterfaceProperties(session.Username, session.CryptPassword, False, name, networknode, ldc)

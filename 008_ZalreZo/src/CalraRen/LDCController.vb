@@ -23,9 +23,8 @@ Namespace CalraRen
         <Route("ldc/{name}")>
         Public Function CreateGroup(name As String, <FromBody> group As Messages.LDC, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
 
-            ' Routing has already decoded the route value except for %2F, which becomes "/" here.
             ' Every action taking {name} does the same, and they must stay alike.
-            name = name.Replace("%2F", "/").Replace("%2f", "/")
+            name = RouteValue(name)
             Return LDCControllerCore.CreateGroup(session, name, group, networknode, ldc)
         End Function
 
@@ -41,7 +40,7 @@ Namespace CalraRen
         <Route("ldc/{name}")>
         Public Function UpdateGroup(name As String, <FromBody> group As Messages.LDC, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
 
-            name = name.Replace("%2F", "/").Replace("%2f", "/")
+            name = RouteValue(name)
             Return LDCControllerCore.UpdateGroup(session, name, group, networknode, ldc)
         End Function
 
@@ -50,7 +49,7 @@ Namespace CalraRen
         <Route("ldc/{name}")>
         Public Function DeleteGroup(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
 
-            name = name.Replace("%2F", "/").Replace("%2f", "/")
+            name = RouteValue(name)
             Return LDCControllerCore.DeleteGroup(session, name, networknode, ldc)
         End Function
 
@@ -77,7 +76,7 @@ Namespace CalraRen
         <Route("ldc/{name}")>
         Public Function GetGroup(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
 
-            name = name.Replace("%2F", "/").Replace("%2f", "/")
+            name = RouteValue(name)
             ' False asks for the single group given by name. This call passes the user name and
             ' encrypted password rather than the session.
             Return LDCControllerCore.GetGroupProperties(session.Username, session.CryptPassword, False, name, networknode, ldc)

@@ -32,6 +32,14 @@ Namespace CalraRen
             End Try
         End Function
 
+        ''' <summary>
+        ''' A route value with its %2F turned into "/". Routing has already decoded every other
+        ''' escape, so nothing is decoded twice and a "+" stays a plus sign.
+        ''' </summary>
+        Protected Shared Function RouteValue(value As String) As String
+            Return value.Replace("%2F", "/").Replace("%2f", "/")
+        End Function
+
         Protected Shared Function RemoteCred(user As String, plainPass As String) As String
             Dim enc As New ClassSecEncrypt(ClassSecurities.PasswordEncryptionKey)
             Return ABFunctions.ComputeABAsString(user, enc.EncryptData(plainPass))

@@ -19,8 +19,7 @@ Public Class RecipesController
     <HttpPost()>
     <Route("recipes/{name}")>
     Public Function CreateGroup(name As String, <FromBody> group As Messages.Recipes, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' Routing has already decoded the route value except for %2F, which becomes "/" here.
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return RecipesControllerCore.CreateGroup(session, name, group, networknode, ldc)
     End Function
 
@@ -35,8 +34,7 @@ Public Class RecipesController
     <HttpPut()>
     <Route("recipes/{name}")>
     Public Function UpdateGroup(name As String, <FromBody> group As Messages.Recipes, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' Same slash handling as CreateGroup.
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return RecipesControllerCore.UpdateGroup(session, name, group, networknode, ldc)
     End Function
 
@@ -44,8 +42,7 @@ Public Class RecipesController
     <HttpDelete()>
     <Route("recipes/{name}")>
     Public Function DeleteGroup(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' Same slash handling as CreateGroup.
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return RecipesControllerCore.DeleteGroup(session, name, networknode, ldc)
     End Function
 
@@ -53,8 +50,7 @@ Public Class RecipesController
     <HttpGet()>
     <Route("recipes/{name}")>
     Public Function GetGroup(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' Same slash handling as CreateGroup.
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         ' Passes False with the name, while GetGroups passes True with an empty name; this call
         ' takes credentials rather than the session.
         Return RecipesControllerCore.GetGroupProperties(session.Username, session.CryptPassword, False, name, networknode, ldc)
@@ -64,8 +60,7 @@ Public Class RecipesController
     <HttpPost()>
     <Route("recipes/{name}/testconnection")>
     Public Function TestConnection(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' Same slash handling as CreateGroup.
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return RecipesControllerCore.TestConnection(session, name, networknode, ldc)
     End Function
 
@@ -73,8 +68,7 @@ Public Class RecipesController
     <HttpPost()>
     <Route("recipes/{name}/verifytable")>
     Public Function VerifyTable(name As String, <FromQuery> Optional networknode As String = Nothing, <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        ' Same slash handling as CreateGroup.
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return RecipesControllerCore.VerifyTable(session, name, networknode, ldc)
     End Function
 

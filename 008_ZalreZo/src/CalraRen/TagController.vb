@@ -46,7 +46,7 @@ Public Class TagController
                               <FromQuery> Optional ldc As String = Nothing) As IActionResult
 
         ' Forward to Core.
-        path = path.Replace("%2F", "/").Replace("%2f", "/")
+        path = RouteValue(path)
 
         Return TagControllerCore.DeleteTag(session, path, networknode, ldc)
     End Function
@@ -63,7 +63,7 @@ Public Class TagController
                               <FromQuery> Optional ldc As String = Nothing) As IActionResult
 
         ' Forward to Core.
-        path = path.Replace("%2F", "/").Replace("%2f", "/")
+        path = RouteValue(path)
 
         Return TagControllerCore.RenameTag(session, path, newName, networknode, ldc)
     End Function

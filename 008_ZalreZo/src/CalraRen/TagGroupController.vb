@@ -32,7 +32,7 @@ Public Class TagGroupController
                               <FromQuery> Optional networknode As String = Nothing,
                                  <FromQuery> Optional ldc As String = Nothing,
                                  <FromQuery> Optional ext As Boolean = False) As IActionResult
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return TagGroupControllerCore.GetTagGroup(session, name, networknode, ldc, ext)
     End Function
 
@@ -44,7 +44,7 @@ Public Class TagGroupController
                                      <FromQuery> Optional networknode As String = Nothing,
                                      <FromQuery> Optional ldc As String = Nothing) As IActionResult
         ' Forward to Core.
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return TagGroupControllerCore.UpdateTagGroups(session, name, taggroup, networknode, ldc)
     End Function
 
@@ -55,7 +55,7 @@ Public Class TagGroupController
                                    <FromQuery> Optional networknode As String = Nothing,
                                    <FromQuery> Optional ldc As String = Nothing) As IActionResult
         ' Forward to Core.
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return TagGroupControllerCore.DeleteTagGroup(session, name, ref, networknode, ldc)
     End Function
 

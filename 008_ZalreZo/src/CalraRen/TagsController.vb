@@ -22,7 +22,7 @@ Public Class TagsController
                               <FromQuery> Optional networknode As String = Nothing,
                               <FromQuery> Optional ldc As String = Nothing) As IActionResult
         ' Forward to Core.
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return TagsControllerCore.CreateTag(session, name, tag, networknode, ldc)
     End Function
 
@@ -42,7 +42,7 @@ Public Class TagsController
                               <FromQuery> Optional networknode As String = Nothing,
                               <FromQuery> Optional ldc As String = Nothing) As IActionResult
         ' Forward to Core.
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return TagsControllerCore.UpdateTag(session, name, tag, networknode, ldc)
     End Function
 
@@ -52,7 +52,7 @@ Public Class TagsController
                               <FromQuery> Optional networknode As String = Nothing,
                               <FromQuery> Optional ldc As String = Nothing) As IActionResult
         ' Forward to Core.
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return TagControllerCore.DeleteTag(session, name, networknode, ldc)
     End Function
 
@@ -88,7 +88,7 @@ Public Class TagsController
                               <FromQuery> Optional networknode As String = Nothing,
                               <FromQuery> Optional ldc As String = Nothing) As IActionResult
 
-        name = name.Replace("%2F", "/").Replace("%2f", "/")
+        name = RouteValue(name)
         Return TagsControllerCore.GetTagProperties(session.Username, session.CryptPassword, "", name,
                                                    False, False, Nothing, Nothing, Nothing, networknode, ldc, False)
     End Function
@@ -143,7 +143,7 @@ Public Class TagsController
     Public Function GetParamterNames(<FromRoute> tagname As String,
                                      <FromQuery> Optional networknode As String = Nothing,
                                      <FromQuery> Optional ldc As String = Nothing) As IActionResult
-        tagname = tagname.Replace("%2F", "/").Replace("%2f", "/")
+        tagname = RouteValue(tagname)
         Dim names As String() = ConfigControllerCore.GetParameterNames(tagname, networknode, ldc)
         If names Is Nothing OrElse names.Length = 0 Then
             Return New NotFoundResult
