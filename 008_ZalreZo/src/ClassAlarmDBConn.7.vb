@@ -293,9 +293,7 @@ Partial Friend Class ClassAlarmDBConn
                                 ' same logging and flag path as an I/O error.
                                 If WriteBufferFiles(devicePackets) = False Then
                                     ' The packets not written go back to the front of the queue.
-                                    SyncLock m_DataQueue
-                                        m_DataQueue = New ConcurrentQueue(Of Object)(devicePackets.Cast(Of Object)().Concat(m_DataQueue))
-                                    End SyncLock
+                                    PutBackAtFront(devicePackets)
                                     Throw New IOException("Could not write the alarm log disk buffer")
                                 End If
 

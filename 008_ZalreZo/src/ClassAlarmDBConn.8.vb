@@ -118,6 +118,16 @@ Partial Class ClassAlarmDBConn
         End If
     End Sub
 
+    ''' <summary>
+    ''' Puts records that could not be written back at the front of the queue, ahead of those
+    ''' enqueued since they were taken.
+    ''' </summary>
+    Private Sub PutBackAtFront(records As IEnumerable(Of Object))
+        SyncLock m_DataQueue
+            m_DataQueue = New ConcurrentQueue(Of Object)(records.Concat(m_DataQueue))
+        End SyncLock
+    End Sub
+
     Private Sub WriteBufferContents()
         Try
             If OASStoreAndForward.StoreDataLogBufferToDisk Then
@@ -175,9 +185,7 @@ Partial Class ClassAlarmDBConn
                         ' These flags let ClearSystemErrorsForTable log the recovery later.
                         m_SystemErrorBuffer2 = True
                         m_NeedsClearTableSystemErrors = True
-                        SyncLock m_DataQueue
-                            m_DataQueue = New ConcurrentQueue(Of Object)(ValuesToSave.Concat(m_DataQueue))
-                        End SyncLock
+                        PutBackAtFront(ValuesToSave)
                     End Try
                 End If
             End If
