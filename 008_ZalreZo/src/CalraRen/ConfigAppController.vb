@@ -70,7 +70,6 @@ Partial Public Class ConfigAppController
         Return Nothing
     End Function
 
-
     ''' <summary>
     ''' Unpacks a property-describing reply into the generic GUI contract.
     ''' </summary>
@@ -574,15 +573,11 @@ Partial Public Class ConfigAppController
     End Function
 
     Private Shared Function ReadAllPrefs() As Dictionary(Of String, String)
-        Try
-            Dim p = PrefsPath()
-            If IO.File.Exists(p) Then
-                Dim loaded = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(IO.File.ReadAllText(p))
-                If loaded IsNot Nothing Then Return loaded
-            End If
-        Catch
-            Throw
-        End Try
+        Dim p = PrefsPath()
+        If IO.File.Exists(p) Then
+            Dim loaded = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(IO.File.ReadAllText(p))
+            If loaded IsNot Nothing Then Return loaded
+        End If
         Return New Dictionary(Of String, String)
     End Function
 
