@@ -10,8 +10,7 @@ Public Class LogixTagTests
     ' PlcWriteEngine on it, values taken from the groups' TagValuesBatchUpdated.
     <Fact>
     Public Async Function WrittenTagsReadBackGood_UnknownTagBad() As Task
-        Dim cfg As New PlcConnectionConfig With {.IpAddress = "127.0.0.1", .ProcessorType = ProcessorType.LGX,
-                                                 .Backplane = 1, .CpuSlot = 0, .TransactionTimeout = 500, .ConnectionTimeout = 500}
+        Dim cfg = LgxConfig()
         Dim channel As New PlcChannel(cfg)
         Dim manager As New PollingGroupManager(channel)
         Dim writer As New PlcWriteEngine(cfg, channel)
@@ -19,14 +18,10 @@ Public Class LogixTagTests
             Assert.True((Await writer.WriteTag("Line1_Count", 4711, PlcDataType.DINT)).Success)
             Assert.True((Await writer.WriteTag("Line1_Temp", 21.5F, PlcDataType.REAL)).Success)
 
-            Dim batches As New BlockingCollection(Of TagValueBatch)()
-            Await manager.AddTags(New List(Of TagRequest) From {
+            Dim batches = Await StartPolling(manager,
                 New TagRequest("Line1_Count", PlcDataType.DINT, 100),
                 New TagRequest("Line1_Temp", PlcDataType.REAL, 100),
-                New TagRequest("Line1_Missing", PlcDataType.DINT, 100)})
-            For Each group In manager.PollingGroups.Values
-                AddHandler group.TagValuesBatchUpdated, Sub(b) batches.Add(b)
-            Next
+                New TagRequest("Line1_Missing", PlcDataType.DINT, 100))
 
             Dim batch = NextBatch(batches)
             Assert.Equal(Of Object)(4711, batch.TagValues("Line1_Count"))
@@ -75,22 +70,17 @@ Public Class LogixTagTests
     ' An array element split off by a gap into a chunk below the minimum chunk size is still read.
     <Fact>
     Public Async Function ArrayElementAfterGapIsRead() As Task
-        Dim cfg As New PlcConnectionConfig With {.IpAddress = "127.0.0.1", .ProcessorType = ProcessorType.LGX,
-                                                 .Backplane = 1, .CpuSlot = 0, .TransactionTimeout = 500, .ConnectionTimeout = 500}
+        Dim cfg = LgxConfig()
         Dim channel As New PlcChannel(cfg)
         Dim manager As New PollingGroupManager(channel)
         Dim writer As New PlcWriteEngine(cfg, channel)
         Try
             Assert.True((Await writer.WriteTag("Line2_Arr[20]", 77, PlcDataType.DINT)).Success)
-            Dim batches As New BlockingCollection(Of TagValueBatch)()
-            Await manager.AddTags(New List(Of TagRequest) From {
+            Dim batches = Await StartPolling(manager,
                 New TagRequest("Line2_Arr[0]", PlcDataType.DINT, 100),
                 New TagRequest("Line2_Arr[1]", PlcDataType.DINT, 100),
                 New TagRequest("Line2_Arr[2]", PlcDataType.DINT, 100),
-                New TagRequest("Line2_Arr[20]", PlcDataType.DINT, 100)})
-            For Each group In manager.PollingGroups.Values
-                AddHandler group.TagValuesBatchUpdated, Sub(b) batches.Add(b)
-            Next
+                New TagRequest("Line2_Arr[20]", PlcDataType.DINT, 100))
 
             Dim batch = NextBatch(batches)
             Assert.True(batch.TagValues.ContainsKey("Line2_Arr[20]"), "Line2_Arr[20] was not read")
@@ -106,8 +96,7 @@ Public Class LogixTagTests
     ' A SINT array read in one request gives every element its own byte, the last one included.
     <Fact>
     Public Async Function SintArrayLastElementReadsItsValue() As Task
-        Dim cfg As New PlcConnectionConfig With {.IpAddress = "127.0.0.1", .ProcessorType = ProcessorType.LGX,
-                                                 .Backplane = 1, .CpuSlot = 0, .TransactionTimeout = 500, .ConnectionTimeout = 500}
+        Dim cfg = LgxConfig()
         Dim handle = LibPlcTagMethods.plc_tag_create(TagStringBuilder.BuildSintArrayTagString(cfg, "Line2_Bytes", 0, 3), 500)
         Assert.True(handle >= 0)
         For i = 0 To 2
@@ -119,14 +108,10 @@ Public Class LogixTagTests
         Dim channel As New PlcChannel(cfg)
         Dim manager As New PollingGroupManager(channel)
         Try
-            Dim batches As New BlockingCollection(Of TagValueBatch)()
-            Await manager.AddTags(New List(Of TagRequest) From {
+            Dim batches = Await StartPolling(manager,
                 New TagRequest("Line2_Bytes[0]", PlcDataType.SINT, 100),
                 New TagRequest("Line2_Bytes[1]", PlcDataType.SINT, 100),
-                New TagRequest("Line2_Bytes[2]", PlcDataType.SINT, 100)})
-            For Each group In manager.PollingGroups.Values
-                AddHandler group.TagValuesBatchUpdated, Sub(b) batches.Add(b)
-            Next
+                New TagRequest("Line2_Bytes[2]", PlcDataType.SINT, 100))
 
             Dim batch = NextBatch(batches)
             Assert.Equal(Of Object)(CByte(5), batch.TagValues("Line2_Bytes[0]"))
@@ -148,11 +133,7 @@ Public Class LogixTagTests
         Try
             Assert.True((Await writer.WriteTag("M8_Flags[37]", True, PlcDataType.BOOL)).Success)
 
-            Dim batches As New BlockingCollection(Of TagValueBatch)()
-            Await manager.AddTags(New List(Of TagRequest) From {New TagRequest("M8_Flags[37]", PlcDataType.BOOL, 100)})
-            For Each group In manager.PollingGroups.Values
-                AddHandler group.TagValuesBatchUpdated, Sub(b) batches.Add(b)
-            Next
+            Dim batches = Await StartPolling(manager, New TagRequest("M8_Flags[37]", PlcDataType.BOOL, 100))
 
             Dim batch = NextBatch(batches)
             Assert.Equal(TagQuality.Good, batch.TagQualities("M8_Flags[37]"))
@@ -189,6 +170,21 @@ Public Class LogixTagTests
             Assert.Equal("20.11", probe.Revision)
             Assert.Equal(ControlLogixFamily.ControlLogix_5570_Series, probe.Family)
         End Using
+    End Function
+
+    Private Shared Function LgxConfig() As PlcConnectionConfig
+        Return New PlcConnectionConfig With {.IpAddress = "127.0.0.1", .ProcessorType = ProcessorType.LGX,
+                                             .Backplane = 1, .CpuSlot = 0, .TransactionTimeout = 500, .ConnectionTimeout = 500}
+    End Function
+
+    ' Adds the tags and collects the batches of every polling group they land in.
+    Private Shared Async Function StartPolling(manager As PollingGroupManager, ParamArray requests As TagRequest()) As Task(Of BlockingCollection(Of TagValueBatch))
+        Dim batches As New BlockingCollection(Of TagValueBatch)()
+        Await manager.AddTags(requests.ToList())
+        For Each group In manager.PollingGroups.Values
+            AddHandler group.TagValuesBatchUpdated, Sub(b) batches.Add(b)
+        Next
+        Return batches
     End Function
 
     Private Shared Function NextBatch(batches As BlockingCollection(Of TagValueBatch)) As TagValueBatch
