@@ -459,10 +459,9 @@ Partial Public Class ClassAutomatedSolutionsChannel
                                                 ' the index from changing meanwhile.
                                                 Dim myItem1 As AutomatedSolutions.ASCommStd.AB.Logix.Item = myABLogixDevice.Groups(myGroupAndItem.GroupNumber).Items(myGroupAndItem.ItemNumber)
 
-                                                ' The item is added before its value is converted.
-                                                ' The count check further down compares these two
-                                                ' lists.
-                                                myItemsForWriteListTemp.Add(myItem1)
+                                                ' The item is added only after its value is
+                                                ' converted. The count check further down compares
+                                                ' these two lists.
 
                                                 If FENREVELTransactionLogging Then
                                                     builder.AppendLine("Write to ABLogixItem Address: " & myWriteCommand & " Time: " & PresentTimePart)
@@ -538,6 +537,7 @@ Partial Public Class ClassAutomatedSolutionsChannel
                                                 Else
                                                     myVariantListTemp.Add(myItem(4))
                                                 End If
+                                                myItemsForWriteListTemp.Add(myItem1)
 
 
                                                 ' A write without an OPC UA caller still gets a
@@ -687,9 +687,8 @@ Partial Public Class ClassAutomatedSolutionsChannel
                                 'Write Values
                                 If myVariantListTemp.Count > 0 Then
                                     StepNumber = 20
-                                    ' If an exception strikes between adding an item and adding
-                                    ' its value, the two lists differ by one. This check then
-                                    ' skips the write step for the whole batch.
+                                    ' The write step runs only when every item in the batch has
+                                    ' its value.
                                     If myItemsForWriteListTemp.Count = myVariantListTemp.Count Then
                                         ' Single-write mode sends each value with its own
                                         ' Item.Write call. Success is reported as soon as Write
@@ -697,9 +696,11 @@ Partial Public Class ClassAutomatedSolutionsChannel
                                         If m_SingleWrite = True Then
                                             StepNumber = 21
                                             For myTagIndex As Int32 = 0 To myVariantListTemp.Count - 1
+                                                Dim myWriteSucceeded As Boolean = False
                                                 Try
                                                     Dim myItem1 As AutomatedSolutions.ASCommStd.AB.Logix.Item = myItemsForWriteListTemp(myTagIndex)
                                                     myItem1.Write(myVariantListTemp(myTagIndex))
+                                                    myWriteSucceeded = True
                                                     If myUseOPCUAWriteDataListTemp(myTagIndex) Then
                                                         Try
                                                             Dim myOpcWriteData As ClassOPCUAWriteData = myOPCUAWriteDataListTemp(myTagIndex)
@@ -725,6 +726,34 @@ Partial Public Class ClassAutomatedSolutionsChannel
                                                         myItem1.Read()
                                                     End If
                                                 Catch ex As Exception
+                                                    If Not myWriteSucceeded Then
+                                                        Try
+                                                            If myUseOPCUAWriteDataListTemp(myTagIndex) Then
+                                                                Try
+                                                                    Dim myOpcWriteData As ClassOPCUAWriteData = myOPCUAWriteDataListTemp(myTagIndex)
+                                                                    If myOpcWriteData.okToUse Then
+                                                                        CType(CType(myOpcWriteData.transaction, TransactionHandle).Callback, WriteCompleteEventHandler).Invoke(myOpcWriteData.operationHandle, CType(myOpcWriteData.transaction, TransactionHandle).CallbackData, CType(&H80000000UI, StatusCode), False)
+                                                                    End If
+                                                                Catch
+                                                                End Try
+                                                            End If
+                                                            Dim myUseWriteTagFlag As Boolean = myUseWriteTagsResultIndexList(myTagIndex)
+                                                            If myUseWriteTagFlag Then
+                                                                Dim myWriteIndex As ClassIndexAndGuid = myWriteIndexAndGuidListTemp(myTagIndex)
+                                                                SetWriteTagsResult(myUseWriteTagFlag, myWriteIndex.WriteTagsGuid, myWriteIndex.WriteIndex, 20)
+                                                            End If
+                                                            Try
+                                                                CType(myTagQualityUpdateListTemp(myTagIndex), DelegateQualityUpdate).Invoke(False)
+                                                            Catch
+                                                            End Try
+                                                            Dim myFailedItem As AutomatedSolutions.ASCommStd.AB.Logix.Item = myItemsForWriteListTemp(myTagIndex)
+                                                            If FENREVELTransactionLogging Then
+                                                                builder.AppendLine("*** Error writing to AB Address " & myFailedItem.HWTagName & " Exception: " & ex.Message)
+                                                            End If
+                                                            FENREVELLogs.LogSystemErrorWithStack(0, True, "ABLogix", m_Name, "Write-" & myFailedItem.HWTagName, 1, "Error writing to AB Address " & myFailedItem.HWTagName & " Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
+                                                        Catch
+                                                        End Try
+                                                    End If
                                                 End Try
                                             Next
                                         Else
@@ -969,8 +998,6 @@ Partial Public Class ClassAutomatedSolutionsChannel
 
                                                 Dim myItem1 As AutomatedSolutions.ASCommStd.AB.Legacy.Item = myABClassicDevice.Groups(myGroupAndItem.GroupNumber).Items(myGroupAndItem.ItemNumber)
 
-                                                myItemsForWriteListTemp.Add(myItem1)
-
                                                 If FENREVELTransactionLogging Then
                                                     builder.AppendLine("Write to ABClassicItem Address: " & myWriteCommand & " Time: " & PresentTimePart)
                                                 End If
@@ -1041,6 +1068,7 @@ Partial Public Class ClassAutomatedSolutionsChannel
                                                 Else
                                                     myVariantListTemp.Add(myItem(4))
                                                 End If
+                                                myItemsForWriteListTemp.Add(myItem1)
 
 
                                                 ' A placeholder ClassOPCUAWriteData keeps the
@@ -1172,9 +1200,8 @@ Partial Public Class ClassAutomatedSolutionsChannel
 
                                 'Write Values
                                 If myVariantListTemp.Count > 0 Then
-                                    ' A value that failed to convert after its item was added
-                                    ' leaves the two lists unequal. In that case the write step is
-                                    ' skipped for the batch.
+                                    ' The write step runs only when every item in the batch has
+                                    ' its value.
                                     If myItemsForWriteListTemp.Count = myVariantListTemp.Count Then
                                         StepNumber = 26
                                         ' Each value is written separately, and success is assumed
@@ -1182,9 +1209,11 @@ Partial Public Class ClassAutomatedSolutionsChannel
                                         If m_SingleWrite = True Then
                                             ' This is writing single data
                                             For myTagIndex As Int32 = 0 To myVariantListTemp.Count - 1
+                                                Dim myWriteSucceeded As Boolean = False
                                                 Try
                                                     Dim myItem1 As AutomatedSolutions.ASCommStd.AB.Legacy.Item = myItemsForWriteListTemp(myTagIndex)
                                                     myItem1.Write(myVariantListTemp(myTagIndex))
+                                                    myWriteSucceeded = True
                                                     If myUseOPCUAWriteDataListTemp(myTagIndex) Then
                                                         Try
                                                             Dim myOpcWriteData As ClassOPCUAWriteData = myOPCUAWriteDataListTemp(myTagIndex)
@@ -1211,6 +1240,34 @@ Partial Public Class ClassAutomatedSolutionsChannel
                                                     End If
 
                                                 Catch ex As Exception
+                                                    If Not myWriteSucceeded Then
+                                                        Try
+                                                            If myUseOPCUAWriteDataListTemp(myTagIndex) Then
+                                                                Try
+                                                                    Dim myOpcWriteData As ClassOPCUAWriteData = myOPCUAWriteDataListTemp(myTagIndex)
+                                                                    If myOpcWriteData.okToUse Then
+                                                                        CType(CType(myOpcWriteData.transaction, TransactionHandle).Callback, WriteCompleteEventHandler).Invoke(myOpcWriteData.operationHandle, CType(myOpcWriteData.transaction, TransactionHandle).CallbackData, CType(&H80000000UI, StatusCode), False)
+                                                                    End If
+                                                                Catch
+                                                                End Try
+                                                            End If
+                                                            Dim myUseWriteTagFlag As Boolean = myUseWriteTagsResultIndexList(myTagIndex)
+                                                            If myUseWriteTagFlag Then
+                                                                Dim myWriteIndex As ClassIndexAndGuid = myWriteIndexAndGuidListTemp(myTagIndex)
+                                                                SetWriteTagsResult(myUseWriteTagFlag, myWriteIndex.WriteTagsGuid, myWriteIndex.WriteIndex, 20)
+                                                            End If
+                                                            Try
+                                                                CType(myTagQualityUpdateListTemp(myTagIndex), DelegateQualityUpdate).Invoke(False)
+                                                            Catch
+                                                            End Try
+                                                            Dim myFailedItem As AutomatedSolutions.ASCommStd.AB.Legacy.Item = myItemsForWriteListTemp(myTagIndex)
+                                                            If FENREVELTransactionLogging Then
+                                                                builder.AppendLine("*** Error writing to AB Address " & myFailedItem.HWTagName & " Exception: " & ex.Message)
+                                                            End If
+                                                            FENREVELLogs.LogSystemErrorWithStack(0, True, "ABClassic", m_Name, "Write-" & myFailedItem.HWTagName, 1, "Error writing to AB Address " & myFailedItem.HWTagName & " Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
+                                                        Catch
+                                                        End Try
+                                                    End If
                                                 End Try
                                             Next
                                         Else
@@ -1443,8 +1500,6 @@ Partial Public Class ClassAutomatedSolutionsChannel
 
                                                 Dim myItem1 As AutomatedSolutions.ASCommStd.SI.S7.Item = mySiemensDevice.Groups(myGroupAndItem.GroupNumber).Items(myGroupAndItem.ItemNumber)
 
-                                                myItemsForWriteListTemp.Add(myItem1)
-
                                                 If FENREVELTransactionLogging Then
                                                     builder.AppendLine("Write to SiemensItem Address: " & myWriteCommand & " Time: " & PresentTimePart)
                                                 End If
@@ -1552,6 +1607,7 @@ Partial Public Class ClassAutomatedSolutionsChannel
                                                         myVariantListTemp.Add(myItem(4))
                                                     End If
                                                 End If
+                                                myItemsForWriteListTemp.Add(myItem1)
 
 
                                                 ' The placeholder for writes without an OPC UA
@@ -1684,6 +1740,7 @@ Partial Public Class ClassAutomatedSolutionsChannel
                                         If m_SingleWrite = True Or myItemsForWriteListTemp.Count = 1 Then
                                             ' This is writing single data
                                             For myTagIndex As Int32 = 0 To myVariantListTemp.Count - 1
+                                                Dim myWriteSucceeded As Boolean = False
                                                 Try
                                                     Dim myItem1 As AutomatedSolutions.ASCommStd.SI.S7.Item = myItemsForWriteListTemp(myTagIndex)
                                                     ' These sub-step numbers narrow down which call
@@ -1691,6 +1748,7 @@ Partial Public Class ClassAutomatedSolutionsChannel
                                                     ' catch.
                                                     StepNumber = 311
                                                     myItem1.Write(myVariantListTemp(myTagIndex))
+                                                    myWriteSucceeded = True
                                                     StepNumber = 312
                                                     If myUseOPCUAWriteDataListTemp(myTagIndex) Then
                                                         Try
@@ -1721,6 +1779,34 @@ Partial Public Class ClassAutomatedSolutionsChannel
                                                     End If
 
                                                 Catch ex As Exception
+                                                    If Not myWriteSucceeded Then
+                                                        Try
+                                                            If myUseOPCUAWriteDataListTemp(myTagIndex) Then
+                                                                Try
+                                                                    Dim myOpcWriteData As ClassOPCUAWriteData = myOPCUAWriteDataListTemp(myTagIndex)
+                                                                    If myOpcWriteData.okToUse Then
+                                                                        CType(CType(myOpcWriteData.transaction, TransactionHandle).Callback, WriteCompleteEventHandler).Invoke(myOpcWriteData.operationHandle, CType(myOpcWriteData.transaction, TransactionHandle).CallbackData, CType(&H80000000UI, StatusCode), False)
+                                                                    End If
+                                                                Catch
+                                                                End Try
+                                                            End If
+                                                            Dim myUseWriteTagFlag As Boolean = myUseWriteTagsResultIndexList(myTagIndex)
+                                                            If myUseWriteTagFlag Then
+                                                                Dim myWriteIndex As ClassIndexAndGuid = myWriteIndexAndGuidListTemp(myTagIndex)
+                                                                SetWriteTagsResult(myUseWriteTagFlag, myWriteIndex.WriteTagsGuid, myWriteIndex.WriteIndex, 20)
+                                                            End If
+                                                            Try
+                                                                CType(myTagQualityUpdateListTemp(myTagIndex), DelegateQualityUpdate).Invoke(False)
+                                                            Catch
+                                                            End Try
+                                                            Dim myFailedItem As AutomatedSolutions.ASCommStd.SI.S7.Item = myItemsForWriteListTemp(myTagIndex)
+                                                            If FENREVELTransactionLogging Then
+                                                                builder.AppendLine("*** Error writing to Siemens Address " & myFailedItem.HWTagName & " Exception: " & ex.Message)
+                                                            End If
+                                                            FENREVELLogs.LogSystemErrorWithStack(0, True, "Siemens", m_Name, "Write-" & myFailedItem.HWTagName, 1, "Error writing to Siemens Address " & myFailedItem.HWTagName & " Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
+                                                        Catch
+                                                        End Try
+                                                    End If
                                                 End Try
                                             Next
 
