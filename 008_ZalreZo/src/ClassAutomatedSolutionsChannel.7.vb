@@ -500,6 +500,16 @@ Partial Public Class ClassAutomatedSolutionsChannel
                         End SyncLock
                     End If
                 End If
+                If m_SystemErrorABComm03 = True Then
+                    m_SystemErrorABComm03 = False
+                    LogSystemError(0, False, "DriverInterface", m_Name, "Communications - 003", 3, "Shutdown", False, False, "")
+                    If IncludeOPCErrorsInAlarms Then
+                        Dim myAlarm As New ClassAlarmToProcess(m_Name + "_Communications-003", "OPC", "Communications", ClassAlarmToProcess.AlarmTypes.Alarm, m_Name + " Shutdown", False, 0, If(TimeStampIsUTC, DateTime.UtcNow, DateTime.Now), 0, False, True)
+                        SyncLock AlarmsToProcessQueue
+                            AlarmsToProcessQueue.Enqueue(myAlarm)
+                        End SyncLock
+                    End If
+                End If
                 '
                 If m_SystemErrorChannel01 = True Then
                     ' Cleared before logging, like the other flags, so a failure further on still
