@@ -407,7 +407,8 @@ Public Class ClassABSmartChannel
 
         Catch ex As Exception
             ' Any cast failure on the array lands here. Fields assigned before the failure keep
-            ' their new values, while later fields keep the old ones.
+            ' their new values, while later fields keep the old ones, so a restart is flagged.
+            m_DriverInterfaceParameterHasChanged = True
             If Not m_SystemErrorABConfig01 Then
                 m_SystemErrorABConfig01 = True
                 OASLogs.LogSystemErrorWithStack(0, True, "DriverInterface", m_Name, "Configuration - 001", 1, "Channel: UpdateDriverInterfaceInfo: Exception: " & ex.Message, False, False, "", New System.Diagnostics.StackFrame(0, True))

@@ -551,6 +551,7 @@ Public Class ClassAWSIoTGatewayChannel_45
 
         Catch ex As Exception
 
+            m_DriverInterfaceParameterHasChanged = True
             If m_SystemErrorAWSIoTGatewayConfig01 = False Then
                 m_SystemErrorAWSIoTGatewayConfig01 = True
                 OASLogs.LogSystemErrorWithStack(0, True, "DriverInterface", m_Name, "Configuration - 001", 1, "AWSIoTGatewayChannel: UpdateDriverInterfaceInfo: Exception: " & ex.Message)

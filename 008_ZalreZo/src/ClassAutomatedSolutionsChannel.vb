@@ -289,7 +289,7 @@ Partial Public Class ClassAutomatedSolutionsChannel
             End If
             ' Fields are assigned in order, so an exception at any index leaves the earlier fields
             ' with new values and the later ones with old values. The change checks below are then
-            ' skipped and no restart is flagged. Indexes 0 and 18 are never read.
+            ' skipped, so the Catch flags a restart instead. Indexes 0 and 18 are never read.
             m_Name = DriverInterfaceInfo(1)
             m_Driver = DriverInterfaceInfo(2)
             m_IPAddress = DriverInterfaceInfo(3)
@@ -423,6 +423,7 @@ Partial Public Class ClassAutomatedSolutionsChannel
             End If
 
         Catch ex As Exception
+            m_DriverInterfaceParameterHasChanged = True
             If m_SystemErrorABConfig01 = False Then
                 m_SystemErrorABConfig01 = True
                 ' The stack frame is captured here in the handler, not where the exception was

@@ -319,6 +319,7 @@ Partial Public Class ClassKafkaChannel_45
         Catch ex As Exception
             ' Only the first failure in a row is logged. Later failures stay silent until a
             ' successful call clears the flag.
+            m_DriverInterfaceParameterHasChanged = True
             If m_SystemErrorKafkaConfig01 = False Then
                 m_SystemErrorKafkaConfig01 = True
                 FENREVELLogs.LogSystemErrorWithStack(0, True, "DriverInterface", m_Name, "Configuration - 001", 1, "KafkaChannel: UpdateDriverInterfaceInfo: Exception: " & ex.Message, False, False, "", New System.Diagnostics.StackFrame(0, True))

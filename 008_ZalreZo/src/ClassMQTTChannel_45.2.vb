@@ -521,6 +521,7 @@ Partial Public Class ClassMQTTChannel_45
         Catch ex As Exception
             ' The exception is logged only on the first failure after a success, which keeps
             ' repeated bad deploys from flooding the log.
+            m_DriverInterfaceParameterHasChanged = True
             If (m_SystemErrorMQTTConfig01 = False) Then
                 m_SystemErrorMQTTConfig01 = True
                 OASLogs.LogSystemErrorWithStack(0, True, "MQTT", m_Name, "Configuration - 001",
