@@ -397,6 +397,7 @@ Public Class ClassAzureIoT_45
 
         Dim NeedsSetupDevice As Boolean
         Dim SchemaType As ClassOASProperties.SchemaTypes
+        Dim AzureType As ClassOASProperties.AzureTypes
         Dim AzureEventHubHost As String
         Dim AzureTenantId As String
         Dim AzureClientId As String
@@ -430,6 +431,7 @@ Public Class ClassAzureIoT_45
 
             ' Note the following examples of properties that might be used:
             SchemaType = m_Schema_Type
+            AzureType = m_Azure_Type
             ' Snapshot of the current settings. After the loop, each one is compared with its new
             ' value to decide whether a reconnect is needed. Settings not snapshotted here take
             ' effect without a reconnect.
@@ -574,6 +576,7 @@ Public Class ClassAzureIoT_45
             ' Test the interface specific properties here that require a change to the connection.
 
             If SchemaType <> m_Schema_Type Then NeedsSetupDevice = True
+            If AzureType <> m_Azure_Type Then NeedsSetupDevice = True
             If AzureEventHubHost <> m_AzureEventHubHost Then NeedsSetupDevice = True
             If AzureTenantId <> m_AzureTenantId Then NeedsSetupDevice = True
             If AzureClientId <> m_AzureClientId Then NeedsSetupDevice = True
@@ -784,15 +787,15 @@ Public Class ClassAzureIoT_45
         Dim CurrentTime As DateTime
 
         If ModuleCommon.TimeStampIsUTC Then
-            CurrentTime = DateTime.Now
-        Else
             CurrentTime = DateTime.UtcNow
+        Else
+            CurrentTime = DateTime.Now
         End If
 
         SyncLock m_AddressesAndDelegates
 
             For Each References In m_AddressesAndDelegates.Values
-                For Each Item As ClassDriverInterfaceMQTTRuntimeTopicUpdate_45 In References
+                For Each Item As ClassDriverInterfaceAzureIoTRuntimeUpdate In References
                     Item.UpdateValue(Nothing, CurrentTime, False)
                 Next
             Next
@@ -831,6 +834,28 @@ Public Class ClassAzureIoT_45
                          End Try
                      End Sub)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Releases replaced clients on a background task, so a slow close does not hold up setup.
+    ''' </summary>
+    Private Sub DisposeClientsInBackground(disposeClient As DeviceClient, closeEventHubClient As EventHubProducerClient)
+        If disposeClient Is Nothing AndAlso closeEventHubClient Is Nothing Then Return
+        Task.Run(Sub()
+                     Try
+                         If disposeClient IsNot Nothing Then
+                             disposeClient.Dispose()
+                         End If
+                     Catch
+                     End Try
+
+                     Try
+                         If closeEventHubClient IsNot Nothing Then
+                             closeEventHubClient.CloseAsync().GetAwaiter().GetResult()
+                         End If
+                     Catch
+                     End Try
+                 End Sub)
     End Sub
 
     'This is called from  store and forward or at startup once, other read from the BufferredFileNames array
@@ -1326,6 +1351,8 @@ Public Class ClassAzureIoT_45
                                             Try
                                                 messageBytes = System.IO.File.ReadAllBytes(FileName)
                                             Catch ex As Exception
+                                                dataBack = True
+                                                Throw
                                             End Try
 
                                             ' The file holds an array of Byte() messages, in the
@@ -1533,6 +1560,10 @@ Public Class ClassAzureIoT_45
                                             End If
 
                                         Catch ex As Exception
+                                            ' A batch that cannot be created keeps the file for a
+                                            ' later tick. A file that cannot be decoded is dropped,
+                                            ' since it would block every later file.
+                                            If CreatingBatch Then dataBack = True
                                             UpdateCommState(False)
                                             If LogTransactions Then
                                                 If CreatingBatch Then
@@ -1796,6 +1827,7 @@ Public Class ClassAzureIoT_45
                 Dim msgCount As Integer = 0
                 Dim skippedMsgCount As Integer = 0
                 Dim msgBytes As Integer = 0
+                Dim SerializedMessages As New List(Of Byte())
 
                 ' A batch is created only when nothing is waiting in files or in the queue.
                 ' Otherwise every row is stored, to keep the original order. If creation fails,
@@ -1886,7 +1918,7 @@ Public Class ClassAzureIoT_45
                         Topic = CStr(DriverSpecificInfo(1))
                         Value = DriverSpecificInfo(2)
                         If LogTransactions Then
-                            LogString.AppendLine("  Value: " & Value.ToString)
+                            LogString.AppendLine("  Value: " & Convert.ToString(Value))
                         End If
                         Quality = CBool(DriverSpecificInfo(3))
                         ValueStatus = CStr(DriverSpecificInfo(4))
@@ -1961,6 +1993,7 @@ Public Class ClassAzureIoT_45
                         SendMessage = False
 
                         If UnbufferedMessageSuccess Then
+                            SerializedMessages.Add(messageBytes)
                             ' Change filter. Runtime-tag and browse-and-poll rows are always sent.
                             ' Other rows are sent when no previous value is recorded, when the
                             ' quality changed, or when the quality is good and the value text
@@ -2301,7 +2334,7 @@ Public Class ClassAzureIoT_45
                 Next
 
                 ' Sends the last batch of this tick. If that send fails and store and forward is
-                ' on, every row of this tick's snapshot is queued again, so rows in batches
+                ' on, every serialized row of this tick's snapshot is queued again, so rows in batches
                 ' already sent during this tick can be delivered twice.
                 If AddedToBatch Then
                     If LogTransactions Then
@@ -2354,14 +2387,7 @@ Public Class ClassAzureIoT_45
 
                         If m_EnableStoreAndForward Then
                             SyncLock m_StoreAndForwardQueue
-                                For Each DriverSpecificInfo In TempWriteValuesQueue
-                                    Value = DriverSpecificInfo(2)
-                                    If ValueIsJSONString Then
-                                        JSONString = CStr(Value)
-                                    Else
-                                        JSONString = Newtonsoft.Json.JsonConvert.SerializeObject(New With {.deviceId = localDeviceId, .TagName = UseTopicName, .Value = Value, .DataType = ValueStatus, .Quality = Quality, .TimeStamp = Timestamp})
-                                    End If
-                                    Dim BufferedMessageBytes() As Byte = System.Text.Encoding.UTF8.GetBytes(JSONString)
+                                For Each BufferedMessageBytes As Byte() In SerializedMessages
                                     m_StoreAndForwardQueue.Enqueue(BufferedMessageBytes)
                                 Next
                             End SyncLock
@@ -2576,6 +2602,7 @@ Public Class ClassAzureIoT_45
             Else
 
                 'Azure - Setup Device and assign Connection string for IoT Hub
+                If RegistryManager IsNot Nothing Then RegistryManager.Dispose()
                 RegistryManager = Microsoft.Azure.Devices.RegistryManager.CreateFromConnectionString(LocalConnectionString)
                 ' Registration through the registry connection string returns the device's primary
                 ' symmetric key, which authenticates the DeviceClient below. "Fail" is the failure
@@ -2589,6 +2616,8 @@ Public Class ClassAzureIoT_45
                     Dim sanitizedConnectionString As String = Regex.Replace(LocalConnectionString, "(SharedAccessKey|SharedAccessSignature)=[^;]*", "$1=***REDACTED***", RegexOptions.IgnoreCase)
                     OASLogs.LogSystemErrorWithStack(0, True, "DriverInterface", m_Name, "Communications - 001", 1, "AzureIoT: SetupDevice: Exception: Failed to Register. Connection String: " & sanitizedConnectionString & " Device ID: " & LocalDeviceId, False, False, "", New StackFrame(0, True))
                     m_SystemErrorComm05 = True
+                    m_NeedsReconnect = True
+                    m_WaitingForSetupDevice = False
                     Exit Function
                 Else
 
@@ -2650,6 +2679,8 @@ Public Class ClassAzureIoT_45
                         Else
                             ' Without a schema, the producer uses a connection string plus the
                             ' event hub name, which is taken from the hub URL setting.
+                            DisposeClientsInBackground(Nothing, m_eventHubClient)
+                            m_eventHubClient = Nothing
                             If m_Schema_Type = ClassOASProperties.SchemaTypes.None Then
                                 Select Case LocalIoTTransport
 
@@ -2726,6 +2757,7 @@ Public Class ClassAzureIoT_45
                             prevAzureSchemaGUID = LocalSchemaGUID
                             prevConnectionString = LocalConnectionString
                             prevIoTHubURL = LocalIoTHubURL
+                            prevIoTTransport = LocalIoTTransport
                         End If
 
                     ' The DeviceClient is created again when it is missing or when the hub URL,
@@ -2734,6 +2766,7 @@ Public Class ClassAzureIoT_45
                         ' Default is ClassOASProperties.AzureTypes.IoT_x_Hub
                         'Azure - SetupDevice - IoT = Setup Device client
                         If (m_deviceClient Is Nothing) Or (Not prevIoTHubURL = LocalIoTHubURL) Or (Not prevDeviceId = LocalDeviceId) Or (Not prevIoTTransport = LocalIoTTransport) Then
+                            DisposeClientsInBackground(m_deviceClient, Nothing)
                             m_deviceClient = DeviceClient.Create(LocalIoTHubURL, New Microsoft.Azure.Devices.Client.DeviceAuthenticationWithRegistrySymmetricKey(LocalDeviceId, m_deviceKey), LocalIoTTransport)
 
                             prevIoTHubURL = LocalIoTHubURL

@@ -195,6 +195,20 @@ Public Class DriverTestsA
         End Try
     End Sub
     <Fact>
+    Public Sub AzureIoTHubWhoseDeviceCannotRegisterStillRunsItsTicks()
+        ' The IoT Hub registry is not to be had here, so the device registration fails. The driver
+        ' goes on ticking and so reaches its licence check, which refuses it without a licence.
+        Try
+            Assert.Equal("Success", AddDriver("DrvA_Azure", {"Driver", "AzureIoTDeviceID", "AzureIoTConnectionString", "AzureIoTHubURL", "Enable"},
+                                              {"AzureIoT", "DrvA_Device", "HostName=127.0.0.1;SharedAccessKeyName=iothubowner;SharedAccessKey=a2V5", "127.0.0.1", True})(0))
+            Assert.False(OASLicense.Azure_License)
+            Assert.True(EngineFixture.WaitFor(Function() OASLogs.HasActiveSystemError("AzureIoT", "DrvA_Azure"), 20))
+        Finally
+            RemoveDriver("DrvA_Azure")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub RuntimesFollowTheDriverConfigOnlyWhileRuntimeIsOn()
         Dim all = OASDrivers.m_DriverInterfacesRuntimeAll
         ' An operator stops runtime and adds a driver: it gets its runtime once runtime is started again, not before.
