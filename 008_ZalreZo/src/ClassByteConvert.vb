@@ -36,7 +36,7 @@ Public Class ClassByteConvert
             ms.Position = 0
             Return DirectCast(bf.Deserialize(ms), Integer)
         Catch ex As Exception
-            Return 0
+            Throw
         End Try
     End Function
 
@@ -107,7 +107,7 @@ Public Class ClassByteConvert
             Return CObj(bfDefault.Deserialize(msDefault))
 
         Catch ex As Exception
-            Return PCLDeserialize(data)
+            Return Nothing
         End Try
     End Function
 
