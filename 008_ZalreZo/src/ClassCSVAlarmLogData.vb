@@ -67,6 +67,7 @@ Friend Class ClassCSVAlarmLogData
     Friend Function WriteDataToFile() As FileStateTypes
         Dim AlarmChangeTime As DateTime
         Dim AlarmActiveLastTime As DateTime
+        Dim CSVOUTFile As System.IO.StreamWriter = Nothing
 
         Try
             Dim NumberOfAlarms As Integer
@@ -88,7 +89,6 @@ Friend Class ClassCSVAlarmLogData
             Dim CSVHeaders As String() = Nothing
             Dim FileExists As Boolean
 
-            Dim CSVOUTFile As System.IO.StreamWriter = Nothing
             Dim CSVINFile As System.IO.StreamReader = Nothing
 
             Try
@@ -645,6 +645,9 @@ Friend Class ClassCSVAlarmLogData
                                         Case 25
                                             WriteNumber = CType(m_WriteArray(m_NumberOfWriteHeaderRows + AlarmCount * m_NumberOfWriteDataFields + FieldCount2 - 1), Integer)
                                             WriteString &= WriteNumber.ToString("0")
+                                        Case 26
+                                            worktext = m_WriteArray(m_NumberOfWriteHeaderRows + AlarmCount * m_NumberOfWriteDataFields + FieldCount2 - 1).ToString()
+                                            WriteString &= worktext
                                     End Select
                                 End If
                             End If
@@ -692,6 +695,10 @@ Friend Class ClassCSVAlarmLogData
             ' count in slot 4 implies, or a slot that fails to convert.
             m_FileState = FileStateTypes.ErrorWritingValues
             If m_LogErrors Then LogError("ClassAlarmCSVFile: WriteDataToFile: Main Exception: " & ex.Message)
+            Try
+                If Not CSVOUTFile Is Nothing Then CSVOUTFile.Close()
+            Catch ex2 As Exception
+            End Try
         End Try
         Return m_FileState
     End Function
