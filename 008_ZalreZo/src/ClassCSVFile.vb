@@ -17,6 +17,7 @@ Class ClassCSVFile
     Private m_LastWriteDateTime As DateTime = DateTime.Now.AddDays(-10000)
     Private m_LastSuccessRowIndexOnFailure As Integer = -1
     Private m_InProcessValues As Boolean = False
+    Private m_ProcessValuesLock As New Object
 
     Private m_DBName As String
 
@@ -72,8 +73,14 @@ Class ClassCSVFile
         Dim bufferVersion As Integer
         ' Timer ticks and ImmediateWrite calls can arrive while a run is active. Those calls
         ' return without doing anything, and every exit path below clears the flag.
-        If Not m_InProcessValues Then
-            m_InProcessValues = True
+        Dim startRun As Boolean = False
+        SyncLock m_ProcessValuesLock
+            If Not m_InProcessValues Then
+                m_InProcessValues = True
+                startRun = True
+            End If
+        End SyncLock
+        If startRun Then
             Try
                 Dim CSVLogData As ClassCSVLogData = Nothing
                 Dim DataBufferedOnDisk As Boolean = False
@@ -134,9 +141,9 @@ Class ClassCSVFile
                         End Try
 
 
-                        ' Becomes True once any record in the file writes successfully. The whole
-                        ' file is then deleted, including records in it that failed.
-                        Dim tempFileStateSuccess As Boolean = False
+                        ' Stays True only while every record in the file writes successfully. On
+                        ' the first failure the file is rewritten with the records not yet written.
+                        Dim tempFileStateSuccess As Boolean = True
 
                         If Not FileData Is Nothing Then
                             If FileData.GetLength(0) > 0 Then
@@ -177,6 +184,15 @@ Class ClassCSVFile
                                         If (m_LogTransactionsAlarmLog Or (m_LogTransactionsDataLog And (m_LogTransactionsDataLog_Group = "" Or m_LogTransactionsDataLog_Group = m_DBName))) Then
                                             LogCustomString(m_DBName, "ClassCSVFile:ProcessValues: Checking for localCSVLogData.WriteDataToFile state: m_FileState: " & m_FileState.ToString)
                                         End If
+                                        tempFileStateSuccess = False
+                                        Try
+                                            Dim remainingFileData(0 To FileData.GetLength(0) - 1 - CurrentItemIndex) As Object
+                                            Array.Copy(FileData, CurrentItemIndex, remainingFileData, 0, remainingFileData.Length)
+                                            System.IO.File.WriteAllBytes(diskBufferFileName, ClassByteConvert.ToByte(remainingFileData))
+                                        Catch ex As Exception
+
+                                        End Try
+                                        Exit For
                                     End If
                                 Next
                             End If
@@ -262,16 +278,16 @@ Class ClassCSVFile
                 While localDataBufferCount > 0
                     Try
                         SyncLock (m_DataQueue)
+                            Dim headDataItem As Object = Nothing
+                            ' Peek rather than dequeue, so a record whose write fails stays at
+                            ' the head and keeps its order. It is removed only at the
+                            ' TryDequeue below.
+                            m_DataQueue.TryPeek(headDataItem)
+                            CSVLogData = CType(headDataItem, ClassCSVLogData)
                             ' While disk data is still pending, live records are not written to
                             ' the file. They go to the buffering branch below instead, so newer
                             ' rows never land ahead of older buffered ones.
                             If (Not DataBufferedOnDisk) Then
-                                Dim localDataChangeDirectItem As Object = Nothing
-                                ' Peek rather than dequeue, so a record whose write fails stays at
-                                ' the head and keeps its order. It is removed only at the
-                                ' TryDequeue below.
-                                m_DataQueue.TryPeek(localDataChangeDirectItem)
-                                CSVLogData = CType(localDataChangeDirectItem, ClassCSVLogData)
 
                                 Try
                                     m_FileState = CSVLogData.WriteDataToFile(m_LastWriteDateTime, m_LastSuccessRowIndexOnFailure, m_LastSuccessRowIndexOnFailure)
@@ -325,11 +341,10 @@ Class ClassCSVFile
                                             Dim tempCSVLogDataSerialize(0 To m_DataQueue.Count - 1) As Object
                                             m_DataQueue.CopyTo(tempCSVLogDataSerialize, 0)
                                             ' The queue is swapped for an empty one once its
-                                            ' contents are copied. From then on the captured
-                                            ' records exist only in the array written to the
-                                            ' buffer file.
-                                            m_DataQueue = New System.Collections.Concurrent.ConcurrentQueue(Of Object)
+                                            ' contents are written. From then on the captured
+                                            ' records exist only in the buffer file.
                                             System.IO.File.WriteAllBytes(StoreDataLogBufferPathToUse & filename, ClassByteConvert.ToByte(tempCSVLogDataSerialize))
+                                            m_DataQueue = New System.Collections.Concurrent.ConcurrentQueue(Of Object)
                                         Catch ex As Exception
                                             If m_LogErrors Then
                                                 LogError("ClassCSVFile: ProcessValues: StoreDataQueueToDisk for filename: " & filename & " Exception")
