@@ -364,7 +364,7 @@ Imports System.IO
                                 If m_OverwriteFile = False Then
                                     Try
                                         Dim FileInfo As FileInfo = New FileInfo(FileName)
-                                        AppendFileExists = FileInfo.Exists
+                                        AppendFileExists = FileInfo.Exists AndAlso FileInfo.Length > 0
                                     Catch ex2 As Exception
 
                                     End Try
@@ -729,10 +729,9 @@ Imports System.IO
                                                             End Try
                                                         Case ClassOASProperties.DataTypeDBTypes.SByteInteger
                                                             Try
-                                                                ' CByte accepts only 0 to 255, so a value outside
+                                                                ' CSByte accepts only -128 to 127, so a value outside
                                                                 ' that range leaves the cell empty.
-                                                                byteValue = CByte(m_WriteArray(m_NumberOfWriteHeaderRows + (rowIndex * (numColumns + 1)) + fldIndex))
-                                                                strRow = strRow & byteValue.ToString("0")
+                                                                strRow = strRow & CSByte(m_WriteArray(m_NumberOfWriteHeaderRows + (rowIndex * (numColumns + 1)) + fldIndex)).ToString("0")
                                                             Catch ex As Exception
                                                                 'do nothing
                                                             End Try
@@ -809,6 +808,13 @@ Imports System.IO
                         Catch ex As Exception
                             ' Any other failure in a row returns without a log entry or alarm.
                             m_FileState = FileStateTypes.ErrorWritingValues
+                            Try
+                                If sw IsNot Nothing Then
+                                    sw.Close()
+                                End If
+                            Catch ex2 As Exception
+                                'do nothing
+                            End Try
                             Return m_FileState
                         End Try
                     End If

@@ -119,6 +119,27 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 35: a group's CSV file that exists but is empty (as a user or an interrupted start can
+    ' leave it) gets the header and the group's row, as a new file would.
+    <Fact>
+    Public Sub CsvLogWritesIntoAnEmptyExistingFile()
+        Dim dir = Path.Combine(Path.GetTempPath(), "DAT_Csv_" & Guid.NewGuid().ToString("N").Substring(0, 8)) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(dir)
+        File.WriteAllText(dir & "log.csv", "")
+        Try
+            Dim fields = {New ClassDBField("Flow", Nothing, ClassOASProperties.DataTypeDBTypes.IntegerData, 0, False)}
+            ' One row of one field: five header slots (slot 2 = 1, rows, columns), then time and value.
+            Dim values As Object() = {0, 0, 1, 1, 1, New Date(2026, 1, 2, 3, 4, 5), 45}
+            Dim batch As New ClassCSVLogData("DAT_Csv", dir, "log", False, False, False, False, False, False, ",", True, "DateAndTime", False, "", False, "", False, "",
+                                             fields, values, False, "", False, "", False, False, 0, False, "", False, True, False, ".csv", False, "yyyy-MM-dd", "HH:mm:ss")
+            Dim lastWrite = Date.MinValue, lastRow = -1
+            Assert.Equal(FileStateTypes.SuccesfulWrite, batch.WriteDataToFile(lastWrite, -1, lastRow))
+            Assert.Equal({"DateAndTime,Flow", "2026-01-02 03:04:05,45"}, File.ReadAllLines(dir & "log.csv"))
+        Finally
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
     ' Job 35: a data logging group set up for SQLite connects to its database file and checks its
     ' table against the group's field map (the configuration's connection test and table check).
     <Fact>
