@@ -30,6 +30,7 @@ Public Class ClassCassandraDatabaseConnection_45
             Catch ex As Exception
                 cassandraSession = DirectCast(cassandraCluster.Connect(), Session)
                 cassandraSession.Execute("CREATE KEYSPACE " & DBName & " With REPLICATION = {'class' : 'SimpleStrategy', 'replication_factor' : 1 }")
+                cassandraSession.ChangeKeyspace(DBName)
             End Try
             State = ConnectionStateTypes_45.Open
 
@@ -113,7 +114,7 @@ Public Class ClassCassandraDatabaseConnection_45
             For Each column As TableColumn In Columns
                 Try
                     columnValue = Nothing
-                    If row(column.Name.ToLower) IsNot DBNull.Value Then
+                    If row(column.Name.ToLower) IsNot Nothing AndAlso row(column.Name.ToLower) IsNot DBNull.Value Then
                         If column.Type.Equals(ClassFENREVELProperties.DataTypeDBTypes.DateTimeData) Then
                             columnValue = row(column.Name.ToLower)
                             columnValue = CType(columnValue, DateTimeOffset).DateTime
@@ -151,12 +152,28 @@ Public Class ClassCassandraDatabaseConnection_45
             SQLCmd = SQLCmd.Substring(0, SQLCmd.Length - 2) & "))"
             cassandraRowSet = cassandraSession.Execute(SQLCmd)
 
+            SyncLock m_NoSQLSystemErrors
+                'Clear previous error message.
+                If m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_CreateTable") Then
+                    m_NoSQLSystemErrors.Remove(GroupType & "_+_" & Name & "_+_CreateTable")
+                    FENREVELLogs.LogSystemError(0, False, GroupType, Name, MethodBase.GetCurrentMethod.Name, 1, Me.GetType.Name & ": " & DBName & " OK", False, False, "")
+                End If
+            End SyncLock
+
         Catch ex As Exception
             If FENREVELLogs.m_LogTransactionsAlarmLog OrElse (FENREVELLogs.m_LogTransactionsDataLog AndAlso (FENREVELLogs.m_LogTransactionsDataLog_Group = "" OrElse FENREVELLogs.m_LogTransactionsDataLog_Group = "ClassNoSQLDatabaseConnection")) Then
                 If FENREVELLogs.m_LogTransactionsAlarmLog OrElse FENREVELLogs.m_LogTransactionsDataLog_Group = "" OrElse FENREVELLogs.m_LogTransactionsDataLog_Group = "ClassNoSQLDatabaseConnection" Then
                     FENREVELLogs.LogCustomString("ClassNoSQLDatabaseConnection", ex, "")
                 End If
             End If
+
+            FENREVELLogs.LogSystemErrorWithStack(0, True, GroupType, Name, MethodBase.GetCurrentMethod.Name, 1, Me.GetType.Name & ": " & DBName & " Main Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
+
+            SyncLock m_NoSQLSystemErrors
+                If Not m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_CreateTable") Then
+                    m_NoSQLSystemErrors.Add(GroupType & "_+_" & Name & "_+_CreateTable", True)
+                End If
+            End SyncLock
         End Try
     End Sub
 
@@ -343,8 +360,10 @@ Public Class ClassCassandraDatabaseConnection_45
             Keys = Keys.Replace("{", "").Replace("}", "").Replace(":1", "")
 
             Dim listOfKeys As String() = Keys.Split(",", StringSplitOptions.None)
+            Dim keyNumber As Integer = 0
             For Each key As String In listOfKeys
-                cassandraSession.Execute("CREATE INDEX " & IndexName & " ON " & DBTableComplete & "(" & key & ")")
+                cassandraSession.Execute("CREATE INDEX " & If(keyNumber = 0, IndexName, IndexName & "_" & keyNumber.ToString) & " ON " & DBTableComplete & "(" & key & ")")
+                keyNumber += 1
             Next
 
             SyncLock m_NoSQLSystemErrors
@@ -373,10 +392,17 @@ Public Class ClassCassandraDatabaseConnection_45
     End Sub
 
     Overrides Function DeleteRecord(Query As String) As Integer
+        Dim deletedCount As Integer = 0
         Try
-            DBTableRecordCount = cassandraRowSet.GetAvailableWithoutFetching()
+            Try
+                Dim countRowSet As RowSet = cassandraSession.Execute("SELECT COUNT(*) FROM " & DBName & "." & DBTableComplete & Query)
+                DBTableRecordCount = CInt(countRowSet.First().GetValue(Of Long)(0))
+            Catch ex2 As Exception
+                DBTableRecordCount = 0
+            End Try
             Dim SQLCmd As String = "DELETE FROM " & DBName & "." & DBTableComplete & Query
             cassandraSession.Execute(SQLCmd)
+            deletedCount = DBTableRecordCount
 
             SyncLock m_NoSQLSystemErrors
                 'Clear previous error message.
@@ -401,7 +427,7 @@ Public Class ClassCassandraDatabaseConnection_45
                 End If
             End SyncLock
         End Try
-        Return (DBTableRecordCount - cassandraRowSet.GetAvailableWithoutFetching())
+        Return deletedCount
     End Function
 
     Overrides Function DeleteManyRecords(ByVal Field As String, ByVal DateTime As DateTime) As Integer
@@ -587,14 +613,14 @@ Public Class ClassCassandraDatabaseConnection_45
 
         Try
 
-            ExecuteStmt("SELECT options FROM system_schema.indexes WHERE keyspace_name='" & DBName.ToLower & "' AND table_name= '" & DBTable.TableName.ToLower & "'")
+            If Not ExecuteStmt("SELECT options FROM system_schema.indexes WHERE keyspace_name='" & DBName.ToLower & "' AND table_name= '" & DBTable.TableName.ToLower & "'") Then Return allKeys
 
             For Each row In cassandraRowSet
                 Dim s As SortedDictionary(Of String, String) = row.GetValue(Of Object)(0)
                 allKeys.Add(s("target").Trim.ToLower)
             Next
             'All columns designated part of the Key are not in the index yet, need to add them to the list.
-            ExecuteStmt("SELECT column_name FROM system_schema.columns WHERE keyspace_name='" & DBName.ToLower & "' AND table_name= '" & DBTable.TableName.ToLower & "' AND kind = 'partition_key' ALLOW FILTERING")
+            If Not ExecuteStmt("SELECT column_name FROM system_schema.columns WHERE keyspace_name='" & DBName.ToLower & "' AND table_name= '" & DBTable.TableName.ToLower & "' AND kind = 'partition_key' ALLOW FILTERING") Then Return allKeys
             For Each row In cassandraRowSet
                 Dim s As String = row.GetValue(Of Object)(0)
                 If allKeys.Contains(s) = False Then
@@ -603,7 +629,7 @@ Public Class ClassCassandraDatabaseConnection_45
             Next
 
             'Get the Clustered Columns
-            ExecuteStmt("SELECT column_name FROM system_schema.columns WHERE keyspace_name='" & DBName.ToLower & "' AND table_name= '" & DBTable.TableName.ToLower & "' AND kind = 'clustering' ALLOW FILTERING")
+            If Not ExecuteStmt("SELECT column_name FROM system_schema.columns WHERE keyspace_name='" & DBName.ToLower & "' AND table_name= '" & DBTable.TableName.ToLower & "' AND kind = 'clustering' ALLOW FILTERING") Then Return allKeys
             For Each row In cassandraRowSet
                 Dim s As String = row.GetValue(Of Object)(0)
                 If allKeys.Contains(s) = False Then
@@ -641,7 +667,7 @@ Public Class ClassCassandraDatabaseConnection_45
     Overrides Function PrimaryKeyColumns() As List(Of String)
         Dim allKeys As New List(Of String)
 
-        ExecuteStmt("SELECT column_name, kind FROM system_schema.columns WHERE keyspace_name='" & DBName.ToLower & "' AND table_name= '" & DBTable.TableName.ToLower & "'")
+        If Not ExecuteStmt("SELECT column_name, kind FROM system_schema.columns WHERE keyspace_name='" & DBName.ToLower & "' AND table_name= '" & DBTable.TableName.ToLower & "'") Then Return allKeys
 
         If cassandraRowSet Is Nothing Then
             Return allKeys
@@ -664,7 +690,7 @@ Public Class ClassCassandraDatabaseConnection_45
             If String.IsNullOrEmpty(DBTable.TableName) Then
                 Return ColumnList
             End If
-            ExecuteStmt("SELECT column_name, type FROM system_schema.columns WHERE keyspace_name='" & DBName.ToLower & "' AND table_name= '" & DBTable.TableName.ToLower & "'")
+            If Not ExecuteStmt("SELECT column_name, type FROM system_schema.columns WHERE keyspace_name='" & DBName.ToLower & "' AND table_name= '" & DBTable.TableName.ToLower & "'") Then Return ColumnList
 
             For Each row As Row In cassandraRowSet
                 Dim s1 As New TableColumn

@@ -87,6 +87,10 @@ Namespace Cassandra
             Return New NotSupportedException("Cassandra is not available here")
         End Function
 
+        Public Sub ChangeKeyspace(keyspace As String)
+            Throw NotAvailable()
+        End Sub
+
         Public Function Execute(cqlQuery As String) As RowSet
             Throw NotAvailable()
         End Function
