@@ -9,6 +9,7 @@ Public Class ClassClickSend
 
     Dim Username As String = ""
     Dim Key As String = ""
+    Private Shared ReadOnly SharedHttpClient As New HttpClient()
 
     ''' <summary>
     ''' Credentials are only stored here; they are sent with each request.
@@ -47,7 +48,7 @@ Public Class ClassClickSend
 
         Dim SendAsyncTask = Task.Run(Function() SendVoiceMessageAsync(MyVoiceMessages))
 
-        Return "Success"
+        Return SendAsyncTask.Result
     End Function
 
 
@@ -59,9 +60,9 @@ Public Class ClassClickSend
 
             Dim jsonData As String = JsonConvert.SerializeObject(messages)
 
-            Dim httpClient As New HttpClient()
+            Dim httpClient As HttpClient = SharedHttpClient
 
-            Dim request As New HttpRequestMessage(HttpMethod.Post, "https://rest.clicksend.com/v3/sms/send")
+            Using request As New HttpRequestMessage(HttpMethod.Post, "https://rest.clicksend.com/v3/sms/send")
 
             ' Basic auth is Base64 of ASCII "Username:Key"; e.g. "u:k" becomes "dTpr". Non-ASCII
             ' characters become "?".
@@ -71,11 +72,13 @@ Public Class ClassClickSend
 
             request.Content = New StringContent(JsonConvert.SerializeObject(messages), Nothing, "application/json")
 
-            Dim response = Await httpClient.SendAsync(request)
+            Using response = Await httpClient.SendAsync(request)
 
             ' A non-2xx status throws and ends up as the returned error text.
             response.EnsureSuccessStatusCode()
             Result = Await response.Content.ReadAsStringAsync()
+            End Using
+            End Using
 
             ' On success the raw response body is returned, unlike the voice path, which returns
             ' "Success".
@@ -92,10 +95,10 @@ Public Class ClassClickSend
             Dim output As String = ""
             Dim Result As String = ""
 
-            Dim httpClient As New HttpClient()
+            Dim httpClient As HttpClient = SharedHttpClient
 
 
-            Dim request As New HttpRequestMessage(HttpMethod.Post, "https://rest.clicksend.com/v3/voice/send")
+            Using request As New HttpRequestMessage(HttpMethod.Post, "https://rest.clicksend.com/v3/voice/send")
 
 
             Dim authToken As String = Username & ":" & Key
@@ -109,10 +112,12 @@ Public Class ClassClickSend
 
             request.Content = MyStringContentMessage
 
-            Dim response = Await httpClient.SendAsync(request)
+            Using response = Await httpClient.SendAsync(request)
 
             response.EnsureSuccessStatusCode()
             Result = Await response.Content.ReadAsStringAsync()
+            End Using
+            End Using
 
         Catch ex As Exception
             Return ex.Message.ToString
