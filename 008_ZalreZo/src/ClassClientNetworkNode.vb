@@ -83,6 +83,7 @@ Friend Class ClassClientNetworkNode
             End If
             m_UserName = value
             If NeedsTagRefresh Then
+                m_RefreshClientTagDataAllTags = True
                 m_RefreshClientTagDataNeeded = True
             End If
         End Set
@@ -102,6 +103,7 @@ Friend Class ClassClientNetworkNode
             End If
             m_EncrPassword = value
             If NeedsTagRefresh Then
+                m_RefreshClientTagDataAllTags = True
                 m_RefreshClientTagDataNeeded = True
             End If
         End Set
@@ -2172,9 +2174,9 @@ Friend Class ClassClientNetworkNode
                                 Else
                                     GUID = m_NetworkNode & ".RemoteSCADAHost." & m_RemoteSCADAHostName & m_InstanceGUIDToUse
                                 End If
-                            End If
-                            If m_IsMQTT Then
-                                GUID &= "OAS_MQTT_OAS"
+                                If m_IsMQTT Then
+                                    GUID &= "OAS_MQTT_OAS"
+                                End If
                             End If
                             WriteValue.ClientIDGUID = GUID
 
