@@ -685,12 +685,14 @@ Public Class ClassClientTags
             End If
 
             Dim client As ClassClientNetworkNode
-            Try
-                For Each client In colClientNetworkNodes.Values
-                    client.RefreshAllClientTagDataFromNetworkNode()
-                Next
-            Catch
-            End Try
+            SyncLock colClientNetworkNodes
+                Try
+                    For Each client In colClientNetworkNodes.Values
+                        client.RefreshAllClientTagDataFromNetworkNode()
+                    Next
+                Catch
+                End Try
+            End SyncLock
 
         Catch ex As Exception
 
@@ -883,13 +885,14 @@ Public Class ClassClientTags
 
         If m_RefreshAllClientTagDataTags.Count < 1 Then Exit Sub
 
-        Dim localFullRefresh As Boolean = m_RefreshAllClientTagData_FullRefresh
-        m_RefreshAllClientTagData_FullRefresh = False
+        Dim localFullRefresh As Boolean
         Dim localTagList() As String = {}
 
 
         SyncLock m_RefreshAllClientTagDataTags
 
+            localFullRefresh = m_RefreshAllClientTagData_FullRefresh
+            m_RefreshAllClientTagData_FullRefresh = False
             ReDim localTagList(m_RefreshAllClientTagDataTags.Count - 1)
             m_RefreshAllClientTagDataTags.Keys.CopyTo(localTagList, 0)
             m_RefreshAllClientTagDataTags.Clear()
