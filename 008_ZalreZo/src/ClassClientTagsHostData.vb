@@ -462,6 +462,7 @@ Public Class ClassClientTagsHostData
 
             Dim TagName As String
             Dim l_ArrayDriverInterfaceName As String
+            SyncLock m_TagIndexList
             SyncLock ModuleCommon.ListOfTagsToAddDriverInterfaceItems
                 SyncLock ModuleCommon.ListOfTagsToRemoveDriverInterfaceItems
                     SyncLock colClientTagPoints
@@ -490,6 +491,7 @@ Public Class ClassClientTagsHostData
                         End SyncLock
                     End SyncLock
                 End SyncLock
+            End SyncLock
             End SyncLock
         Catch ex As Exception
             If OASLogs.m_LogErrors Then OASLogs.LogError("ClassClientTagsHostData: RefreshClientTags: Main Exception: " & ex.Message)
@@ -1779,7 +1781,7 @@ Public Class ClassClientTagsHostData
                                                                     'If Version is higher than 2 and Client is Local then Send as version 2 to avoid instance GUID
                                                                     If m_PacketVersion > 2 And ForcePacketVersion2 = False Then
                                                                         If UseProtobuf = False Then
-                                                                            arrData.Add(m_TagIndexList(l_ClientTagDataSource.ParameterPath))
+                                                                            If l_ClientTagDataSource.ParameterPath = "ServiceTimeUpdate" Then arrData.Add(-1) Else arrData.Add(m_TagIndexList(l_ClientTagDataSource.ParameterPath))
                                                                         End If
                                                                     Else
                                                                         If UseProtobuf = False Then
