@@ -232,8 +232,8 @@ Partial Class ClassAlarmDB
             End If
             ' A tag-driven name is only known at runtime, so the saved configuration cannot
             ' identify the table to check.
-            If m_UseTagValueForTableName OrElse m_UseTagValueForDatabaseName Then
-                Return New With {.status = "unsupported", .message = "This group’s " & If(m_UseTagValueForTableName, "table name", "database name") & " comes from a tag at runtime, so the target can’t be verified from the saved configuration. Use Test Connection to confirm reachability."}
+            If m_UseTagValueForTableName OrElse m_UseTagValueForDatabaseName OrElse m_UseTagValueForDBServerName Then
+                Return New With {.status = "unsupported", .message = "This group’s " & If(m_UseTagValueForTableName, "table name", If(m_UseTagValueForDatabaseName, "database name", "database server name")) & " comes from a tag at runtime, so the target can’t be verified from the saved configuration. Use Test Connection to confirm reachability."}
             End If
             Select Case m_DBProvider
                 ' These providers have a fixed table schema that can be checked. Every other

@@ -17,7 +17,7 @@ Partial Public Class ClassDB
             ' field holds the procedure name.
             If m_StoredProcedureLogging Then Return VerifyStoredProcedure()
             If m_UseTagValueForQueryString Then Return New With {.status = "unsupported", .message = "This group uses a custom query string (not a direct table), so there’s no fixed column map to verify."}
-            If m_UseTagValueForTableName OrElse m_UseTagValueForDatabaseName Then Return New With {.status = "unsupported", .message = "This group’s " & If(m_UseTagValueForTableName, "table name", "database name") & " comes from a tag at runtime, so the target can’t be verified from the saved configuration."}
+            If m_UseTagValueForTableName OrElse m_UseTagValueForDatabaseName OrElse m_UseTagValueForDBServerName Then Return New With {.status = "unsupported", .message = "This group’s " & If(m_UseTagValueForTableName, "table name", If(m_UseTagValueForDatabaseName, "database name", "database server name")) & " comes from a tag at runtime, so the target can’t be verified from the saved configuration."}
 
             Select Case m_DBProvider
                 Case DBProviderTypes.SQLServerDesktop_MDSE, DBProviderTypes.SQLServer,
