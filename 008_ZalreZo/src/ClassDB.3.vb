@@ -142,13 +142,15 @@ Partial Public Class ClassDB
             '---------------------------------
             Dim DictTagAliases As New Dictionary(Of String, Object)
             Dim Index0 As Integer
-            For Index0 = 0 To m_DataChangeTagsWithAlias.GetLength(0) - 1
-                ' Only the first entry for each alias goes into the lookup. Duplicates already in
-                ' the array are not removed.
-                If DictTagAliases.ContainsKey(m_DataChangeTagsWithAlias(Index0).AliasName) = False Then
-                    DictTagAliases.Add(m_DataChangeTagsWithAlias(Index0).AliasName, m_DataChangeTagsWithAlias(Index0).TagName)
-                End If
-            Next
+            If m_DataChangeTagsWithAlias IsNot Nothing Then
+                For Index0 = 0 To m_DataChangeTagsWithAlias.GetLength(0) - 1
+                    ' Only the first entry for each alias goes into the lookup. Duplicates already in
+                    ' the array are not removed.
+                    If DictTagAliases.ContainsKey(m_DataChangeTagsWithAlias(Index0).AliasName) = False Then
+                        DictTagAliases.Add(m_DataChangeTagsWithAlias(Index0).AliasName, m_DataChangeTagsWithAlias(Index0).TagName)
+                    End If
+                Next
+            End If
             ' Uniqueness is by alias only, using the dictionary's default case-sensitive comparer.
             ' The same tag may sit under several aliases.
             If DictTagAliases.ContainsKey(TagAlias) = True Then
@@ -195,11 +197,13 @@ Partial Public Class ClassDB
             Dim DictTagAliases As New Dictionary(Of String, Object)
             Dim Index0 As Integer
 
-            For Index0 = 0 To m_DataChangeTagsWithAlias.GetLength(0) - 1
-                If DictTagAliases.ContainsKey(m_DataChangeTagsWithAlias(Index0).AliasName) = False Then
-                    DictTagAliases.Add(m_DataChangeTagsWithAlias(Index0).AliasName, m_DataChangeTagsWithAlias(Index0).TagName)
-                End If
-            Next
+            If m_DataChangeTagsWithAlias IsNot Nothing Then
+                For Index0 = 0 To m_DataChangeTagsWithAlias.GetLength(0) - 1
+                    If DictTagAliases.ContainsKey(m_DataChangeTagsWithAlias(Index0).AliasName) = False Then
+                        DictTagAliases.Add(m_DataChangeTagsWithAlias(Index0).AliasName, m_DataChangeTagsWithAlias(Index0).TagName)
+                    End If
+                Next
+            End If
 
             Dim lstNewTagNames As New List(Of Object)
             Dim lstNewTagAliases As New List(Of Object)
@@ -219,10 +223,10 @@ Partial Public Class ClassDB
             ' When every alias was already present, nothing is appended and no change is
             ' signalled.
             If lstNewTagNames.Count > 0 Then
-                Dim IStartIndex As Integer = m_DataChangeTagsWithAlias.GetLength(0)
+                Dim IStartIndex As Integer = If(m_DataChangeTagsWithAlias Is Nothing, 0, m_DataChangeTagsWithAlias.GetLength(0))
                 ' The array grows once by the number of new pairs. For example, 3 existing plus 2
                 ' new gives upper bound 3 + 2 - 1 = 4, and the new pairs land at indexes 3 and 4.
-                ReDim Preserve m_DataChangeTagsWithAlias(m_DataChangeTagsWithAlias.GetLength(0) + lstNewTagNames.Count - 1)
+                ReDim Preserve m_DataChangeTagsWithAlias(IStartIndex + lstNewTagNames.Count - 1)
                 Index0 = 0
                 For Index0 = 0 To lstNewTagNames.Count - 1
                     m_DataChangeTagsWithAlias(IStartIndex + Index0) = New ClassTagNamesWithAlias(CStr(lstNewTagNames(Index0)), CStr(lstNewTagAliases(Index0)))
