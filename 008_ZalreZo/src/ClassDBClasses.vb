@@ -175,6 +175,7 @@ Public Class ClassDBConnDelete
                 m_OPCSystemsDatabase.ProcessDataLoggingCountSinceDelete = 0
                 m_OPCSystemsDatabase.DatabaseDeletePending = False
                 m_OPCSystemsDatabase.DatabaseDeletePendingName = ""
+                Exit Sub
 
             End Try
 
@@ -476,10 +477,10 @@ Public Class ClassDBConnDelete
                     m_mySQLDeleteCommand = Nothing
 
                 ElseIf m_Provider = DBProviderTypes.SQLServer Or m_Provider = DBProviderTypes.SQLServerDesktop_MDSE Then
-                    m_SQLDbDeleteConnection = Nothing
+                    m_SQLDeleteCommand = Nothing
 
                 ElseIf m_Provider = DBProviderTypes.Oracle Then
-                    m_OracleDeleteConnection = Nothing
+                    m_OracleDeleteCommand = Nothing
 
                 End If
             Catch ex As Exception
