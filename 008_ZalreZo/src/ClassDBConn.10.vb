@@ -58,6 +58,7 @@ Partial Friend Class ClassDBConn
             End Try
 
         Catch ex As Exception
+            LogSystemErrorWithStack(0, True, "DataLog", SetName, "Buffer - 002", 2, "ClassDBConn: WriteToCSVFileInBufferDirectory Exception: " & ex.Message,,,, New StackFrame(0, True))
             Try
                 If Not x Is Nothing Then x.Close()
                 x = Nothing
@@ -76,8 +77,11 @@ Partial Friend Class ClassDBConn
                 ' With buffering off, queued values and updates are discarded rather than kept for
                 ' a later write.
                 SyncLock m_DataQueue
-                    m_DataQueue = New Concurrent.ConcurrentQueue(Of Object)
-                    m_UpdateQueue = New Concurrent.ConcurrentQueue(Of Object)
+                    Dim droppedItem As Object = Nothing
+                    While m_DataQueue.TryDequeue(droppedItem)
+                    End While
+                    While m_UpdateQueue.TryDequeue(droppedItem)
+                    End While
                 End SyncLock
             End If
 
@@ -104,14 +108,19 @@ Partial Friend Class ClassDBConn
                         ReDim bufferArrayValues(m_DataQueue.Count - 1)
 
                         m_DataQueue.CopyTo(bufferArrayValues, 0)
-                        ' The queues are swapped for new ones inside the lock, so values added
-                        ' after the copy go to the new queue and are not lost or copied twice.
-                        m_DataQueue = New Concurrent.ConcurrentQueue(Of Object)
+                        ' Only the copied values are dequeued inside the lock, so values added
+                        ' after the copy stay in the queue and are not lost or copied twice.
+                        Dim movedItem As Object = Nothing
+                        For itemIndex As Integer = 1 To bufferArrayValues.Length
+                            m_DataQueue.TryDequeue(movedItem)
+                        Next
 
                         ' An empty update queue gives ReDim (-1), which is a valid empty array.
                         ReDim bufferUpdateValues(m_UpdateQueue.Count - 1)
                         m_UpdateQueue.CopyTo(bufferUpdateValues, 0)
-                        m_UpdateQueue = New Concurrent.ConcurrentQueue(Of Object)
+                        For itemIndex As Integer = 1 To bufferUpdateValues.Length
+                            m_UpdateQueue.TryDequeue(movedItem)
+                        Next
 
                     End If
                 End SyncLock
