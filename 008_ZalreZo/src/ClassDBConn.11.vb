@@ -256,8 +256,8 @@ Partial Class ClassDBConn
                 ' FailureRowIndex = 2 with 5 values writes only rows 3 and 4; passing -1 writes
                 ' every row.
                 If valuesNumberOfRowIndex > FailureRowIndex Then
-                    ' A fresh array per row keeps a slot that is never assigned (for example after
-                    ' a failed DateTimeData conversion) from carrying a previous row's value.
+                    ' A fresh array per row keeps a slot that is never assigned from carrying a
+                    ' previous row's value.
                     ReDim WriteValues(FieldsCount - 1)
                     localWriteTagValueBad = False
 
@@ -593,6 +593,7 @@ Partial Class ClassDBConn
                                                         WriteValues(WriteIndex) = localDateValue
                                                     End If
                                                 Catch
+                                                    Throw
                                                 End Try
                                             Case ClassOASProperties.DataTypeDBTypes.LongInteger
                                                 localLongValue = CType(valuesArray(Me.m_NumberOfWriteHeaderRows + valuesNumberOfRowIndex * (valuesNumberOfFields + 1) + columnIndex + 1), Long)
@@ -977,6 +978,9 @@ BulkWriteDone:
                         Catch
                         End Try
                     End If
+                    If Me.m_UseSQLBulkCopy = True And (Me.m_Provider = DBProviderTypes.SQLServer Or Me.m_Provider = DBProviderTypes.SQLServerDesktop_MDSE) Then
+                        Me.m_bulkCopyTable.Rows.Clear()
+                    End If
 
                     ' Matched on the start of the SQL Server message text. Returning 5 buffers the
                     ' batch so it can be written after the connection is rebuilt for the new
@@ -1049,7 +1053,9 @@ BulkWriteDone:
                     ' uniqueness check depends on them. This has its own Try, so a length mismatch
                     ' is logged with both lengths but does not change the return code.
                     For columnIndex = 0 To valuesNumberOfFields - 1
-                        Me.m_LastLoggedDateTime(columnIndex) = localLastLoggedDateTime(columnIndex)
+                        If localLastLoggedDateTime(columnIndex) <> Date.MinValue Then
+                            Me.m_LastLoggedDateTime(columnIndex) = localLastLoggedDateTime(columnIndex)
+                        End If
                     Next
                     If Me.m_SystemErrorWrite11 = True Then  'just so this does not constantly display the same error message.
                         Me.m_SystemErrorWrite11 = False
@@ -1071,9 +1077,11 @@ BulkWriteDone:
             Else
                 ' no values to write - update LastLoggedDateTime values used with Buffer positon tracking
                 For columnIndex = 0 To valuesNumberOfFields - 1
-                    ' When no row was processed, every entry copied here is the default Date
-                    ' value.
-                    Me.m_LastLoggedDateTime(columnIndex) = localLastLoggedDateTime(columnIndex)
+                    ' When no row was processed, every entry here is the default Date value,
+                    ' which is not copied.
+                    If localLastLoggedDateTime(columnIndex) <> Date.MinValue Then
+                        Me.m_LastLoggedDateTime(columnIndex) = localLastLoggedDateTime(columnIndex)
+                    End If
                 Next
                 ' Nothing was inserted but every row counts as handled. This branch returns 0 and
                 ' skips the connection check, the old-data purge and the confirmation tag.
