@@ -133,6 +133,7 @@ Partial Class ClassDBConn
                 OASLogs.LogSystemErrorWithStack(0, True, "DataLog", Me.SetName, "Write - 013", 13, "ClassDBConn: SingleWriteDataToFile: Logging Group: " & m_Name & " Exception 01: " & ex.Message, False, False, "", New StackFrame(0, True))
                 m_SystemErrorWrite13 = True
                 ErrorFound = True
+                TotalRecordsToWrite = 0
             End Try
 
             Dim LogTransactionsStringBuilder As New StringBuilder
@@ -182,6 +183,7 @@ Partial Class ClassDBConn
                         End If
 
 
+                        ErrorFound = False
                         Try
 
                             If ErrorFound = False Then
@@ -2906,7 +2908,7 @@ Partial Class ClassDBConn
                                                                                     SQLSyntax = SQLSyntax & " AND " & CStr(m_CompleteFieldNames(m_NanoSecondFieldName)) & " = " & NanoSeconds.ToString("0")
                                                                                 End If
                                                                             Else
-                                                                                Dim aDateString As String = AddHoursToDate(DateAndTimeToLog, m_TimeStampOffsetHours).ToString(SQLDateFormat)
+                                                                                Dim aDateString As String = AddHoursToDate(DateAndTimeToLog, m_TimeStampOffsetHours).ToString(SQLDateFormat & ".fff")
                                                                                 SQLSyntax = SQLSyntax & " WHERE " & CStr(m_CompleteFieldNames(m_DateTimeFieldName)) & " = '" & aDateString & "'"
                                                                             End If
 
