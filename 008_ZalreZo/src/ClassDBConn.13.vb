@@ -25,7 +25,9 @@ Partial Friend Class ClassDBConn
     Friend Sub ClearValues()
         Try
             SyncLock m_DataQueue
-                m_DataQueue = New ConcurrentQueue(Of Object)
+                Dim discarded As Object = Nothing
+                While m_DataQueue.TryDequeue(discarded)
+                End While
                 m_UpdateQueue = New ConcurrentQueue(Of Object)
                 ' The flag must go with the update queue, or it would describe records that were
                 ' just discarded.
