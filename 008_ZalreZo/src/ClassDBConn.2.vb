@@ -129,26 +129,26 @@ Partial Friend Class ClassDBConn
                     SetPortNumber = CType(objectArray(44), Integer)
                 End If
 
-                ' These indexes are read for every version, so an array shorter than 74 entries
-                ' throws here. The exception is logged and the parameters stay not set.
-                SetDateTimeFieldHighRes = CType(objectArray(45), Boolean)
+                ' These indexes are read only when the array holds them, so a shorter array
+                ' leaves these settings at their previous values.
+                If objectArray.GetLength(0) > 45 Then SetDateTimeFieldHighRes = CType(objectArray(45), Boolean)
 
                 'connect timeout
-                SetConnectTimeout = CType(objectArray(48), Integer)
+                If objectArray.GetLength(0) > 48 Then SetConnectTimeout = CType(objectArray(48), Integer)
 
-                SetOracleUseTNSNamesFile = CType(objectArray(54), Boolean)
-                SetOracleTNSNamesFolder = CType(objectArray(55), String)
+                If objectArray.GetLength(0) > 54 Then SetOracleUseTNSNamesFile = CType(objectArray(54), Boolean)
+                If objectArray.GetLength(0) > 55 Then SetOracleTNSNamesFolder = CType(objectArray(55), String)
 
-                SetWithTimeZone = CType(objectArray(61), Boolean)
-                SetLogWithTimeZone = CType(objectArray(62), Boolean)
-                SetBulkCopyTimeout = CType(objectArray(63), Integer)
-                SetTimeout = CType(objectArray(64), Integer)
-                SetNumberOfRetries = CType(objectArray(65), Integer)
-                SetReconnectTime = CType(objectArray(66), Integer)
-                SetRetryWaitTime = CType(objectArray(67), Double)
+                If objectArray.GetLength(0) > 61 Then SetWithTimeZone = CType(objectArray(61), Boolean)
+                If objectArray.GetLength(0) > 62 Then SetLogWithTimeZone = CType(objectArray(62), Boolean)
+                If objectArray.GetLength(0) > 63 Then SetBulkCopyTimeout = CType(objectArray(63), Integer)
+                If objectArray.GetLength(0) > 64 Then SetTimeout = CType(objectArray(64), Integer)
+                If objectArray.GetLength(0) > 65 Then SetNumberOfRetries = CType(objectArray(65), Integer)
+                If objectArray.GetLength(0) > 66 Then SetReconnectTime = CType(objectArray(66), Integer)
+                If objectArray.GetLength(0) > 67 Then SetRetryWaitTime = CType(objectArray(67), Double)
 
-                SetMySQLSSLMode = CType(objectArray(72), ClassOASProperties.MySQLSSLModes)
-                SetTrustServerCertificate = CType(objectArray(73), Boolean)
+                If objectArray.GetLength(0) > 72 Then SetMySQLSSLMode = CType(objectArray(72), ClassOASProperties.MySQLSSLModes)
+                If objectArray.GetLength(0) > 73 Then SetTrustServerCertificate = CType(objectArray(73), Boolean)
 
 
                 ' Server names are adjusted before the connection key is built. This way "(local)"

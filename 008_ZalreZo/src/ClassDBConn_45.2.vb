@@ -33,8 +33,8 @@ Partial Class ClassDBConn_45
             If objectArray Is Nothing Then Exit Sub
 
             ' Arrays under 31 entries are ignored without logging. Indexes 45 to 71 are read
-            ' whatever the version number, so any array shorter than 72 entries throws inside the
-            ' inner Try and leaves the group unset.
+            ' only when the array holds them, so a shorter, older array leaves those settings
+            ' at their previous values.
             If objectArray.GetLength(0) < 31 Then Exit Sub
 
             ' The previous state is captured before any field is overwritten, so the old-data
@@ -161,14 +161,14 @@ Partial Class ClassDBConn_45
                     SetPortNumber = objectArray(44)
                 End If
 
-                SetDateTimeFieldHighRes = objectArray(45)
+                If objectArray.GetLength(0) > 45 Then SetDateTimeFieldHighRes = objectArray(45)
 
-                SetInfluxDBIndexedFields = objectArray(46)
-                SetInfluxDBRetentionTime = objectArray(47)
-                SetConnectTimeout = objectArray(48)
+                If objectArray.GetLength(0) > 46 Then SetInfluxDBIndexedFields = objectArray(46)
+                If objectArray.GetLength(0) > 47 Then SetInfluxDBRetentionTime = objectArray(47)
+                If objectArray.GetLength(0) > 48 Then SetConnectTimeout = objectArray(48)
 
                 Dim myInfluxDBVersion As String
-                myInfluxDBVersion = objectArray(49)
+                If objectArray.GetLength(0) > 49 Then myInfluxDBVersion = objectArray(49)
                 ' Only applies to InfluxDB. "V2" switches the provider to InfluxDBv2. Any other
                 ' string leaves SetInfluxDBVersion and the provider unchanged. A provider that is
                 ' already InfluxDBv2 does not enter this block.
@@ -182,33 +182,33 @@ Partial Class ClassDBConn_45
                             SetDBProvider = ClassEnumerations_45.DBProviderTypes_45.InfluxDBv2
                     End Select
                 End If
-                SetInfluxDBBucket = objectArray(50)
-                SetInfluxDBOrg = objectArray(51)
-                SetInfluxDBUrl = objectArray(52)
-                SetInfluxDBToken = objectArray(53)
+                If objectArray.GetLength(0) > 50 Then SetInfluxDBBucket = objectArray(50)
+                If objectArray.GetLength(0) > 51 Then SetInfluxDBOrg = objectArray(51)
+                If objectArray.GetLength(0) > 52 Then SetInfluxDBUrl = objectArray(52)
+                If objectArray.GetLength(0) > 53 Then SetInfluxDBToken = objectArray(53)
 
-                SetCluster = objectArray(56)
-                SetAccessKey = objectArray(57)
-                SetSecretKey = objectArray(58)
-                SetAmazonRegion = objectArray(59)
-                SetUrl = objectArray(60)
+                If objectArray.GetLength(0) > 56 Then SetCluster = objectArray(56)
+                If objectArray.GetLength(0) > 57 Then SetAccessKey = objectArray(57)
+                If objectArray.GetLength(0) > 58 Then SetSecretKey = objectArray(58)
+                If objectArray.GetLength(0) > 59 Then SetAmazonRegion = objectArray(59)
+                If objectArray.GetLength(0) > 60 Then SetUrl = objectArray(60)
 
-                SetWithTimeZone = objectArray(61)
-                SetLogWithTimeZone = objectArray(62)
+                If objectArray.GetLength(0) > 61 Then SetWithTimeZone = objectArray(61)
+                If objectArray.GetLength(0) > 62 Then SetLogWithTimeZone = objectArray(62)
 
-                SetBulkCopyTimeout = objectArray(63)
-                SetTimeout = objectArray(64)
-                SetNumberOfRetries = objectArray(65)
-                SetReconnectTime = objectArray(66)
+                If objectArray.GetLength(0) > 63 Then SetBulkCopyTimeout = objectArray(63)
+                If objectArray.GetLength(0) > 64 Then SetTimeout = objectArray(64)
+                If objectArray.GetLength(0) > 65 Then SetNumberOfRetries = objectArray(65)
+                If objectArray.GetLength(0) > 66 Then SetReconnectTime = objectArray(66)
 
                 '******************************************
                 '**************  62 IS USED
                 '******************************************
 
-                SetMongoDBSrv = objectArray(68)
-                SetEnableSSL = objectArray(69)
-                SetSSLCertificate = objectArray(70)
-                SetSSLKey = objectArray(71)
+                If objectArray.GetLength(0) > 68 Then SetMongoDBSrv = objectArray(68)
+                If objectArray.GetLength(0) > 69 Then SetEnableSSL = objectArray(69)
+                If objectArray.GetLength(0) > 70 Then SetSSLCertificate = objectArray(70)
+                If objectArray.GetLength(0) > 71 Then SetSSLKey = objectArray(71)
 
                 ' With Windows authentication the user name and password are left out, so
                 ' credential changes do not alter this string. The parts are joined without
