@@ -67,7 +67,7 @@ Partial Friend Class ClassAlarmDBConn
                     End If
 
                     If Not SetDBPassword = "" Then
-                        OpenConnectionString &= " password='" & SetDBPassword & "';"
+                        OpenConnectionString &= " password='" & SetDBPassword.Replace("'", "''") & "';"
                     End If
 
                     ' Port 0 leaves the driver default.
@@ -150,7 +150,12 @@ Partial Friend Class ClassAlarmDBConn
                             ' Example: server "db1", port 1521, name "ORCL" gives Data
                             ' Source=//db1:1521/ORCL. For localhost, or a server already starting
                             ' with "//", the slashes are left off. The port is always written.
-                            OpenConnectionString = "User Id=" & SetDBUserName & ";Password=" & SetDBPassword & ";Data Source=" & SlashOracle & SetDBServerName & ":" & SetPortNumber.ToString & "/" & SetDatabaseName
+                            Dim OracleConnectionStringBuilder As New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder With {
+                                .UserID = If(SetDBUserName, ""),
+                                .Password = If(SetDBPassword, ""),
+                                .DataSource = SlashOracle & SetDBServerName & ":" & SetPortNumber.ToString & "/" & SetDatabaseName
+                            }
+                            OpenConnectionString = OracleConnectionStringBuilder.ConnectionString
 
                         End If
                     End If
@@ -522,7 +527,12 @@ Partial Friend Class ClassAlarmDBConn
                             If SetDBServerName = "" Then SetDBServerName = "localhost"
                             If SetDBServerName.ToLower = "localhost" Or SetDBServerName.StartsWith("//") Then SlashOracle = ""
 
-                            OpenConnectionString = "User Id=" & SetDBUserName & ";Password=" & SetDBPassword & ";Data Source=" & SlashOracle & SetDBServerName & ":" & SetPortNumber.ToString & "/" & SetDatabaseName
+                            Dim OracleConnectionStringBuilder As New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder With {
+                                .UserID = If(SetDBUserName, ""),
+                                .Password = If(SetDBPassword, ""),
+                                .DataSource = SlashOracle & SetDBServerName & ":" & SetPortNumber.ToString & "/" & SetDatabaseName
+                            }
+                            OpenConnectionString = OracleConnectionStringBuilder.ConnectionString
 
                         End If
 

@@ -173,7 +173,7 @@ Partial Friend Class ClassAlarmDBConn
                         CreateConnectionString &= " user id='" + m_UserName + "';"
                     End If
                     If m_Password <> "" Then
-                        CreateConnectionString &= " password='" + m_Password + "';"
+                        CreateConnectionString &= " password='" + m_Password.Replace("'", "''") + "';"
                     End If
                     ' SetPortNumber is an Integer, so comparing it with Nothing means comparing
                     ' with 0. A port of 0 leaves the port out, and the driver default is used.

@@ -92,9 +92,10 @@ Partial Friend Class ClassDBConn
                     Select Case SetDBProvider
                         Case DBProviderTypes.mySQL
                             If SetDBServerName = "(local)" Then SetDBServerName = "localhost"
+                            SetDatabaseName = SetDatabaseName.ToLower
                             TempConnectionString = "server='" & SetDBServerName & "';"
                             If SetDBUserName <> "" Then TempConnectionString &= " user id='" & SetDBUserName & "';"
-                            If SetDBPassword <> "" Then TempConnectionString &= " password='" & SetDBPassword & "';"
+                            If SetDBPassword <> "" Then TempConnectionString &= " password='" & SetDBPassword.Replace("'", "''") & "';"
                             ' Port is added only when nonzero; otherwise the driver default
                             ' applies.
                             If SetPortNumber <> 0 Then TempConnectionString &= " port=" & SetPortNumber.ToString & ";"
@@ -144,9 +145,12 @@ Partial Friend Class ClassDBConn
                                     Dim DoubleSlash As String = "//"
                                     If SetDBServerName = "" Then SetDBServerName = "localhost"
                                     If SetDBServerName.ToLower = "localhost" Or SetDBServerName.StartsWith("//") Then DoubleSlash = ""
-                                    TempConnectionString = "User Id=" & SetDBUserName &
-                                        ";Password=" & SetDBPassword & ";Data Source=" & DoubleSlash & SetDBServerName & ":" &
+                                    Dim OracleBuilder As New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder
+                                    OracleBuilder.UserID = If(SetDBUserName, "")
+                                    OracleBuilder.Password = If(SetDBPassword, "")
+                                    OracleBuilder.DataSource = DoubleSlash & SetDBServerName & ":" &
                                         SetPortNumber.ToString & "/" & SetDatabaseName
+                                    TempConnectionString = OracleBuilder.ConnectionString
                                 End If
                                 ' The SystemErrorOpenConnection1 to 4 flags pair each error entry
                                 ' with one later non-error entry under the same code, so a

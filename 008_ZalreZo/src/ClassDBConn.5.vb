@@ -55,7 +55,7 @@ Partial Friend Class ClassDBConn
                         str_MainConnString &= " user id='" & m_UserName & "';"
                     End If
                     If m_Password <> "" Then
-                        str_MainConnString &= " password='" & m_Password & "';"
+                        str_MainConnString &= " password='" & m_Password.Replace("'", "''") & "';"
                     End If
                     ' For an Integer, Nothing is 0, so port 0 leaves the port out and the driver
                     ' default is used.

@@ -36,7 +36,7 @@ Public Class ClassMySQLDatabaseConnection_45
                 "Port=" & dbConnProps.Port.ToString() & ";" &
                 "Database=" & dbConnProps.Database & ";" &
                 "Uid=" & dbConnProps.UserId & ";" &
-                "Pwd=" & dbConnProps.Password
+                "Pwd='" & If(dbConnProps.Password, "").Replace("'", "''") & "'"
 
             ' Apply SSL/TLS connection options if enabled
             If dbConnProps.EnableSSL Then

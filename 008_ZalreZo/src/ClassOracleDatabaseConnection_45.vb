@@ -27,7 +27,12 @@ Public Class ClassOracleDatabaseConnection_45
 
             ' EZConnect form, where Database is the service name. Host "h", port 1521 and database
             ' "ORCL" give "Data Source=//h:1521/ORCL".
-            DBConnectionString = "User Id=" & dbConnProps.UserId & ";Password=" & dbConnProps.Password & ";Data Source=//" & dbConnProps.Host & ":" & dbConnProps.Port.ToString() & "/" & dbConnProps.Database & ""
+            Dim OracleBuilder As New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder With {
+                .UserID = If(dbConnProps.UserId, ""),
+                .Password = If(dbConnProps.Password, ""),
+                .DataSource = "//" & dbConnProps.Host & ":" & dbConnProps.Port.ToString() & "/" & dbConnProps.Database
+            }
+            DBConnectionString = OracleBuilder.ConnectionString
 
             'if the connection is already established, we close the connection
             If (DBConnection IsNot Nothing) Then

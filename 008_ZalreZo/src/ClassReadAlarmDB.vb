@@ -289,7 +289,7 @@ Friend Class ClassReadAlarmDB
                     If m_DBServerName = "(local)" Then m_DBServerName = "localhost"
                     ConnectionString = "server='" & m_DBServerName & "';"
                     If m_DBUserName <> "" Then ConnectionString += " user id='" & m_DBUserName & "';"
-                    If m_DBPassword <> "" Then ConnectionString += " password='" & m_DBPassword & "';"
+                    If m_DBPassword <> "" Then ConnectionString += " password='" & m_DBPassword.Replace("'", "''") & "';"
                     If m_PortNumber <> 0 Then ConnectionString += " port=" & m_PortNumber.ToString & ";"
                     ConnectionString += " database='" & m_DatabaseName & "';"
                     ConnectionString += " pooling=false;"
@@ -332,7 +332,11 @@ Friend Class ClassReadAlarmDB
                         Dim slashes = "//"
                         If m_DBServerName = "" Then m_DBServerName = "localhost"
                         If m_DBServerName.ToLower = "localhost" Or m_DBServerName.StartsWith("//") Then slashes = ""
-                        ConnectionString = "User Id=" & m_DBUserName & ";Password=" & m_DBPassword & ";Data Source=" & slashes & m_DBServerName & ":" & m_PortNumber.ToString & "/" & m_DatabaseName
+                        Dim builder = New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder()
+                        builder.DataSource = slashes & m_DBServerName & ":" & m_PortNumber.ToString & "/" & m_DatabaseName
+                        builder.UserID = If(m_DBUserName, "")
+                        builder.Password = If(m_DBPassword, "")
+                        ConnectionString = builder.ConnectionString
                     End If
 
                 Case DBProviderTypes.SQLServerDesktop_MDSE

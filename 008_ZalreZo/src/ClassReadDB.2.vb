@@ -25,7 +25,7 @@ Partial Friend Class ClassReadDB
                     End If
                     ConnectionString = "server='" & m_DBServerName & "';"
                     If m_DBUserName <> "" Then ConnectionString &= " user id='" & m_DBUserName & "';"
-                    If m_DBPassword <> "" Then ConnectionString &= " password='" & m_DBPassword & "';"
+                    If m_DBPassword <> "" Then ConnectionString &= " password='" & m_DBPassword.Replace("'", "''") & "';"
                     ' For an Integer, Nothing is 0, so a port of 0 leaves the port out and the
                     ' driver default applies.
                     If m_PortNumber <> Nothing Then ConnectionString &= " port=" & m_PortNumber.ToString & ";"
@@ -74,7 +74,11 @@ Partial Friend Class ClassReadDB
                             ' server of localhost, or one that already starts with "//", gets no
                             ' prefix.
                             If m_DBServerName.ToLower = "localhost" Or m_DBServerName.StartsWith("//") Then SlashType = ""
-                            ConnectionString = "User Id=" & m_DBUserName & ";Password=" & m_DBPassword & ";Data Source=" & SlashType & m_DBServerName & ":" & m_PortNumber.ToString & "/" & m_DatabaseName
+                            Dim ocn As New OracleConnectionStringBuilder
+                            ocn.DataSource = SlashType & m_DBServerName & ":" & m_PortNumber.ToString & "/" & m_DatabaseName
+                            ocn.UserID = If(m_DBUserName, "")
+                            ocn.Password = If(m_DBPassword, "")
+                            ConnectionString = ocn.ConnectionString
                         End If
                     End If
                 Case DBProviderTypes.SQLServerDesktop_MDSE
@@ -133,7 +137,7 @@ Partial Friend Class ClassReadDB
                 ' The guard is needed because String.Replace throws on an empty search string.
                 ' Masking works by matching the password's text, so it applies only when a
                 ' password is set.
-                If m_DBPassword <> "" Then LogConnectionString = LogConnectionString.Replace(m_DBPassword, "********")
+                If m_DBPassword <> "" Then LogConnectionString = LogConnectionString.Replace(m_DBPassword.Replace("'", "''"), "********").Replace(m_DBPassword, "********")
                 FENREVELLogs.LogCustomString("ReadDB" & m_Name, "StartDBConn: ConnectionString: " & LogConnectionString)
             End If
             Try

@@ -49,7 +49,7 @@ Partial Public Class ClassRecipe
                         connStr = connStr & " user id='" & Me.m_DBUserName & "';"
                     End If
                     If Me.m_DBPassword <> "" Then
-                        connStr = connStr & " password='" & Me.m_DBPassword & "';"
+                        connStr = connStr & " password='" & Me.m_DBPassword.Replace("'", "''") & "';"
                     End If
                     ' For an Integer, comparing against Nothing means comparing against 0. A port
                     ' of 0 leaves the port out of the string.
@@ -121,7 +121,12 @@ Partial Public Class ClassRecipe
                         If Me.m_DBServerName.ToLower = "localhost" Or Me.m_DBServerName.StartsWith("//") Then
                             DBDoubleBackSlashes = ""
                         End If
-                        connStr = "User Id=" & Me.m_DBUserName & ";Password=" & Me.m_DBPassword & ";Data Source=" & DBDoubleBackSlashes & Me.m_DBServerName & ":" & Me.m_OraclePort.ToString & "/" & Me.m_DatabaseName & ""
+                        Dim builder = New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder With {
+                            .DataSource = DBDoubleBackSlashes & Me.m_DBServerName & ":" & Me.m_OraclePort.ToString & "/" & Me.m_DatabaseName,
+                            .UserID = If(Me.m_DBUserName, ""),
+                            .Password = If(Me.m_DBPassword, "")
+                        }
+                        connStr = builder.ConnectionString
                     End If
 
                 ' This desktop variant swaps "localhost" for "(local)", the reverse of the mySQL
@@ -183,7 +188,7 @@ Partial Public Class ClassRecipe
 
             ' The password is masked only when it is non-empty, because String.Replace throws on
             ' an empty search string.
-            If m_LogRecipes Then LogCustom("Recipe-" & m_Name, "StartDBConn: ConnectionString: " & If(Me.m_DBPassword <> "", connStr.Replace(Me.m_DBPassword, "****"), connStr))
+            If m_LogRecipes Then LogCustom("Recipe-" & m_Name, "StartDBConn: ConnectionString: " & If(Me.m_DBPassword <> "", connStr.Replace(Me.m_DBPassword.Replace("'", "''"), "****").Replace(Me.m_DBPassword, "****"), connStr))
 
             ' The command name and its payload array are enqueued under one lock. This keeps the
             ' two adjacent, so another producer's pair cannot land between them.

@@ -644,7 +644,11 @@ Friend Class ClassRecipeConn
                         LocalHostSla = ""
                     End If
                     'Data Source=//localhost:1521/service;User Id=user;Password=pass;
-                    ConnectionString = "User Id=" & UserName & ";Password=" & Password & ";Data Source=" & LocalHostSla & ServerName & ":" & ServerPort.ToString & "/" & DatabaseName
+                    Dim OracleStrBuilder As New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder
+                    OracleStrBuilder.DataSource = LocalHostSla & ServerName & ":" & ServerPort.ToString & "/" & DatabaseName
+                    OracleStrBuilder.UserID = If(UserName, "")
+                    OracleStrBuilder.Password = If(Password, "")
+                    ConnectionString = OracleStrBuilder.ConnectionString
                 End If
             End If
 
@@ -810,7 +814,7 @@ Friend Class ClassRecipeConn
             If m_LogRecipes Then
                 Dim LogConnString = ConnectionString
                 If m_Password <> "" Then
-                    If LogConnString.Contains(m_Password) Then LogConnString = LogConnString.Replace(m_Password, "*******")
+                    LogConnString = LogConnString.Replace(m_Password.Replace("'", "''"), "*******").Replace(m_Password, "*******")
                 End If
                 If m_UserName <> "" Then
                     If LogConnString.Contains(m_UserName) Then LogConnString = LogConnString.Replace(m_UserName, "*******")

@@ -534,7 +534,7 @@ Friend Module DBConnectionTester
                 If port <> 0 Then s &= "Port=" & port.ToString() & ";"
                 s &= "Database=" & database & ";"
                 If user <> "" Then s &= "Uid=" & user & ";"
-                If pwd <> "" Then s &= "Pwd=" & pwd & ";"
+                If pwd <> "" Then s &= "Pwd='" & pwd.Replace("'", "''") & "';"
                 ' With pooling off, disposing really closes the server connection, and each call
                 ' opens a fresh one rather than reusing a pooled session.
                 s &= "Pooling=false;Connection Timeout=" & timeoutSec.ToString() & ";"
@@ -542,17 +542,15 @@ Friend Module DBConnectionTester
             Case DBProviderTypes.Oracle
                 ' "Server/Database" → Data Source. A full connect descriptor pasted into
                 ' "Database" (SERVICE_NAME/PORT, ADDRESS_LIST, PROTOCOL, DESCRIPTION nesting,
-                ' or a "data source" property) is passed whole; a value containing ":" goes
-                ' through the connection string builder; otherwise host:port/service is
+                ' or a "data source" property) or a value containing ":" is passed whole as the
+                ' connection string builder's Data Source; otherwise host:port/service is
                 ' composed, with "//" in front unless the host is localhost (a blank host
                 ' means localhost) or already starts with "//".
                 Dim connStr As String
                 Dim dbUp As String = database.ToUpperInvariant()
-                If dbUp.Contains("(SERVICE_NAME") OrElse dbUp.Contains("PORT=") OrElse dbUp.Contains("ADDRESS_LIST") OrElse dbUp.Contains("PROTOCOL=") OrElse dbUp.Contains("(DESCRIPTION") OrElse dbUp.Contains("DATA SOURCE=") Then
-                    connStr = "User Id=" & user & ";Password=" & pwd & ";Data Source=" & database & ";Connection Timeout=" & timeoutSec.ToString()
-                ElseIf database.Contains(":") Then
+                If dbUp.Contains("(SERVICE_NAME") OrElse dbUp.Contains("PORT=") OrElse dbUp.Contains("ADDRESS_LIST") OrElse dbUp.Contains("PROTOCOL=") OrElse dbUp.Contains("(DESCRIPTION") OrElse dbUp.Contains("DATA SOURCE=") OrElse database.Contains(":") Then
                     Dim ecsb As New OracleConnectionStringBuilder
-                    ecsb.DataSource = database : ecsb.UserID = user : ecsb.Password = pwd
+                    ecsb.DataSource = database : ecsb.UserID = If(user, "") : ecsb.Password = If(pwd, "")
                     ecsb.ConnectionTimeout = timeoutSec
                     connStr = ecsb.ConnectionString
                 Else
@@ -562,7 +560,10 @@ Friend Module DBConnectionTester
                     ' Example: server "dbhost", port 1521, database "ORCL" → Data
                     ' Source=//dbhost:1521/ORCL. With server "localhost" it becomes
                     ' localhost:1521/ORCL.
-                    connStr = "User Id=" & user & ";Password=" & pwd & ";Data Source=" & orHeader & server & ":" & port.ToString() & "/" & database & ";Connection Timeout=" & timeoutSec.ToString()
+                    Dim ecsb As New OracleConnectionStringBuilder
+                    ecsb.DataSource = orHeader & server & ":" & port.ToString() & "/" & database : ecsb.UserID = If(user, "") : ecsb.Password = If(pwd, "")
+                    ecsb.ConnectionTimeout = timeoutSec
+                    connStr = ecsb.ConnectionString
                 End If
                 conn = New OracleConnection(connStr)
             Case DBProviderTypes.SQLite
