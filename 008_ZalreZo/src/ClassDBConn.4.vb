@@ -631,8 +631,8 @@ Partial Friend Class ClassDBConn
 
             If m_SystemErrorOpenConnection6 = True Then
                 m_SystemErrorOpenConnection6 = False
-                OASLogs.LogSystemErrorWithStack(0, True, "DataLog", SetName, "OpenConnection - 006", 6,
-                               "ClassDBConn: OpenComplete_2: Main OK", False, False, "", New StackFrame(0, True))
+                OASLogs.LogSystemError(0, False, "DataLog", SetName, "OpenConnection - 006", 6,
+                               "ClassDBConn: OpenComplete_2: Main OK", False, False, "")
             End If
 
 
