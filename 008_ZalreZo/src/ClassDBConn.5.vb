@@ -390,9 +390,8 @@ Partial Friend Class ClassDBConn
                                 ' Only a Closed or PendingConnection entry is opened by this
                                 ' instance, and an Open entry is reused as it is. Any other state
                                 ' marks this group ErrorOpeningDB and exits without a log entry,
-                                ' an alarm or removing the entry. That exit also skips the close
-                                ' of the create connection below, so it stays open until the next
-                                ' CreateDB closes it before reuse.
+                                ' an alarm or removing the entry. The create connection is closed
+                                ' before that exit.
                                 If DBConnObj.State = ConnectionStates.Closed Or DBConnObj.State = ConnectionStates.PendingConnection Then
 
                                     DBConnObj.SetState(ConnectionStates.PendingConnection, m_InstanceGUID)
@@ -411,6 +410,14 @@ Partial Friend Class ClassDBConn
                                         m_ConnectionState = ConnectionStateTypes.ErrorOpeningDB
                                         m_LastCompleteState = ConnectionStateTypes.ErrorOpeningDB
                                         m_LastTimeOpenedDBWithError = Date.UtcNow
+                                        If m_SQLCreateConnection IsNot Nothing Then
+                                            Try
+                                                m_SQLCreateConnection.Close()
+                                                m_SQLCreateConnection = Nothing
+                                            Catch ex2 As Exception
+
+                                            End Try
+                                        End If
                                         Exit Sub
                                     End If
                                 End If
