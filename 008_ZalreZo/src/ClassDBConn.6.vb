@@ -527,10 +527,15 @@ Partial Friend Class ClassDBConn
 
                                         SQLString = SQLString & " NCHAR(" & size.ToString("0") & ")"
                                     Case ClassOASProperties.DataTypeDBTypes.Varchar
-                                        ' A VARCHAR length below 1 or above m_MaxVarcharSize falls
-                                        ' back to the unbounded MAX form instead of being clamped.
+                                        ' A VARCHAR length below 1 or above m_MaxVarcharSize is
+                                        ' unbounded: LONGTEXT on MySQL, the largest VARCHAR on
+                                        ' Oracle.
                                         If Current10.TextLength < 1 Or Current10.TextLength > m_MaxVarcharSize Then
-                                            SQLString = SQLString & " VARCHAR(MAX)"
+                                            If m_Provider = DBProviderTypes.mySQL Then
+                                                SQLString = SQLString & " LONGTEXT"
+                                            Else
+                                                SQLString = SQLString & " VARCHAR(" & m_MaxVarcharSize.ToString("0") & ")"
+                                            End If
                                         Else
                                             SQLString = SQLString & " VARCHAR(" & Current10.TextLength.ToString("0") & ")"
                                         End If
@@ -810,7 +815,11 @@ Partial Friend Class ClassDBConn
                                     SQLString = SQLString & " NCHAR(" & size.ToString("0") & ")"
                                 Case ClassOASProperties.DataTypeDBTypes.Varchar
                                     If Current10.TextLength < 1 Or Current10.TextLength > m_MaxVarcharSize Then
-                                        SQLString = SQLString & " VARCHAR(MAX)"
+                                        If m_Provider = DBProviderTypes.mySQL Then
+                                            SQLString = SQLString & " LONGTEXT"
+                                        Else
+                                            SQLString = SQLString & " VARCHAR(" & m_MaxVarcharSize.ToString("0") & ")"
+                                        End If
                                     Else
                                         SQLString = SQLString & " VARCHAR(" & Current10.TextLength.ToString("0") & ")"
                                     End If
@@ -899,6 +908,10 @@ Partial Friend Class ClassDBConn
                     ' The MySQL and Oracle paths always end here. Everything below runs only for
                     ' the SQL Server providers through SMO, including the one-time success logs
                     ' for errors 004 and 005.
+                    If m_SystemErrorCreateTable7 = True Then
+                        m_SystemErrorCreateTable7 = False
+                        OASLogs.LogSystemError(0, False, "DataLog", SetName, "CreateTable - 007", 7, "ClassDBConn: CreateTableAndFields: Main OK", False, False, "")
+                    End If
                     Exit Sub
                 End If
 
@@ -1355,6 +1368,8 @@ Partial Friend Class ClassDBConn
                         Catch ex As Exception
                             If FieldsAdded = False Then
                                 CreateTableErrorString = "ClassDBConn: CreateTableAndFields: Could not alter table : Logging Group: " & m_Name & " " & ex.Message
+                            Else
+                                CreateTableErrorString = "ClassDBConn: CreateTableAndFields: Could not add fields to table : Logging Group: " & m_Name & " " & ex.Message
                             End If
                         End Try
                     End If
@@ -1480,6 +1495,10 @@ Partial Friend Class ClassDBConn
                     m_SystemErrorCreateFields17 = False
                     OASLogs.LogSystemError(0, False, "DataLog", SetName, "CreateFields - 017", 17, "ClassDBConn: CreateTableAndFields: Creating Fields : Logging Group: " & m_Name, False, False, "")
                 End If
+                If m_SystemErrorCreateTable7 = True Then
+                    m_SystemErrorCreateTable7 = False
+                    OASLogs.LogSystemError(0, False, "DataLog", SetName, "CreateTable - 007", 7, "ClassDBConn: CreateTableAndFields: Main OK", False, False, "")
+                End If
             Catch ex As Exception
                 If m_UseTagValueForErrors = True And m_TagForErrors <> "" Then
                     If m_ConfirmWithSuccessWhenWrittenToBuffer = False Then
@@ -1556,10 +1575,6 @@ Partial Friend Class ClassDBConn
                 End SyncLock
                 m_LastAlarmState = True
 
-                If m_SystemErrorCreateTable7 = True Then
-                    m_SystemErrorCreateTable7 = False
-                    OASLogs.LogSystemError(0, False, "DataLog", SetName, "CreateTable - 007", 7, "ClassDBConn: CreateTableAndFields: Main OK", False, False, "")
-                End If
                 Exit Sub
             End Try
 
