@@ -541,7 +541,11 @@ Partial Friend Class ClassDBConn
                                         End If
                                     Case ClassOASProperties.DataTypeDBTypes.NVarchar
                                         If Current10.TextLength < 1 Or Current10.TextLength > m_MaxVarcharSize Then
-                                            SQLString = SQLString & " NVARCHAR(MAX)"
+                                            If m_Provider = DBProviderTypes.mySQL Then
+                                                SQLString = SQLString & " LONGTEXT CHARACTER SET utf8"
+                                            Else
+                                                SQLString = SQLString & " NVARCHAR(MAX)"
+                                            End If
                                         Else
                                             SQLString = SQLString & " NVARCHAR(" & Current10.TextLength.ToString("0") & ")"
                                         End If
@@ -825,7 +829,11 @@ Partial Friend Class ClassDBConn
                                     End If
                                 Case ClassOASProperties.DataTypeDBTypes.NVarchar
                                     If Current10.TextLength < 1 Or Current10.TextLength > m_MaxVarcharSize Then
-                                        SQLString = SQLString & " NVARCHAR(MAX)"
+                                        If m_Provider = DBProviderTypes.mySQL Then
+                                            SQLString = SQLString & " LONGTEXT CHARACTER SET utf8"
+                                        Else
+                                            SQLString = SQLString & " NVARCHAR(MAX)"
+                                        End If
                                     Else
                                         SQLString = SQLString & " NVARCHAR(" & Current10.TextLength.ToString("0") & ")"
                                     End If

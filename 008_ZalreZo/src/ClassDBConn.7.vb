@@ -382,6 +382,7 @@ Partial Class ClassDBConn
                             oraclepara_i_DateTimeField.DbType = DbType.DateTime
                             m_OracleDBSqlCmdInsertMult.Parameters.Add(oraclepara_i_DateTimeField)
                         End If
+                        If InVarFound = True Then CreateString &= ", "
                         If m_UseMicroSecondFieldName = True Then
                             CreateString &= "inDate timestamp"
                         Else
@@ -543,6 +544,7 @@ Partial Class ClassDBConn
                         InVarFound = True
                     End If
                     If m_UseDateAndTimeField = True Then
+                        If InVarFound = True Then CreateString &= ", "
                         CreateString &= CStr(m_CompleteFieldNames.Item(m_DateTimeFieldName))
                         InVarFound = True
                     End If
@@ -571,7 +573,12 @@ Partial Class ClassDBConn
                     CreateString &= ")"
                     CreateString &= " VALUES ("
                     InVarFound = False
+                    If m_EnableTransactionIDProcessing = True Then
+                        CreateString &= "inDBTransactionID"
+                        InVarFound = True
+                    End If
                     If m_UseDateAndTimeField = True Then
+                        If InVarFound = True Then CreateString &= ", "
                         CreateString &= "inDate"
                         InVarFound = True
                     End If
@@ -605,12 +612,17 @@ Partial Class ClassDBConn
                     CreateString &= "); end;"
 
                 ElseIf m_Provider = DBProviderTypes.mySQL Then
-                    ' The MySQL procedure takes IN arguments in this order: date, milliseconds,
-                    ' microseconds, nanoseconds, then one per field. The parameters added further
-                    ' down follow the same order.
+                    ' The MySQL procedure takes IN arguments in this order: transaction ID, date,
+                    ' milliseconds, microseconds, nanoseconds, then one per field. The parameters
+                    ' added further down follow the same order.
                     CreateString = "CREATE PROCEDURE " & TempCreationProcName & " ("
                     Dim InVarFound As Boolean = False
+                    If m_EnableTransactionIDProcessing = True Then
+                        CreateString &= "IN inDBTransactionID INTEGER"
+                        InVarFound = True
+                    End If
                     If m_UseDateAndTimeField = True Then
+                        If InVarFound = True Then CreateString &= ", "
                         'fractional part of up to six digits (microseconds) for TIME, DATETIME, and TIMESTAMP values
                         If mySQLVersionLess57 = True Then
                             CreateString &= "IN inDate DATETIME"
@@ -678,16 +690,16 @@ Partial Class ClassDBConn
                                 CreateString &= "IN inDataValue" & z.ToString("0") & " NCHAR(" & textLength.ToString("0") & ")"
                             Case ClassOASProperties.DataTypeDBTypes.Varchar
                                 ' Varchar is not limited like CHAR. A TextLength below 1 or above
-                                ' m_MaxVarcharSize switches the declaration to MAX. Example: 0
-                                ' gives VARCHAR(MAX) and 50 gives VARCHAR(50).
+                                ' m_MaxVarcharSize switches the declaration to LONGTEXT. Example: 0
+                                ' gives LONGTEXT and 50 gives VARCHAR(50).
                                 If df.TextLength < 1 Or df.TextLength > m_MaxVarcharSize Then
-                                    CreateString &= "IN inDataValue" & z.ToString("0") & " VARCHAR(MAX)"
+                                    CreateString &= "IN inDataValue" & z.ToString("0") & " LONGTEXT"
                                 Else
                                     CreateString &= "IN inDataValue" & z.ToString("0") & " VARCHAR(" & df.TextLength.ToString("0") & ")"
                                 End If
                             Case ClassOASProperties.DataTypeDBTypes.NVarchar
                                 If df.TextLength < 1 Or df.TextLength > m_MaxVarcharSize Then
-                                    CreateString &= "IN inDataValue" & z.ToString("0") & " NVARCHAR(MAX)"
+                                    CreateString &= "IN inDataValue" & z.ToString("0") & " LONGTEXT CHARACTER SET utf8"
                                 Else
                                     CreateString &= "IN inDataValue" & z.ToString("0") & " NVARCHAR(" & df.TextLength.ToString("0") & ")"
                                 End If
@@ -716,6 +728,7 @@ Partial Class ClassDBConn
                         InVarFound = True
                     End If
                     If m_UseDateAndTimeField = True Then
+                        If InVarFound = True Then CreateString &= ", "
                         CreateString &= CStr(m_CompleteFieldNames.Item(m_DateTimeFieldName))
                         InVarFound = True
                     End If
@@ -744,7 +757,12 @@ Partial Class ClassDBConn
                     CreateString &= ")"
                     CreateString &= " Values("
                     InVarFound = False
+                    If m_EnableTransactionIDProcessing = True Then
+                        CreateString &= "inDBTransactionID"
+                        InVarFound = True
+                    End If
                     If m_UseDateAndTimeField = True Then
+                        If InVarFound = True Then CreateString &= ", "
                         CreateString &= "inDate"
                         InVarFound = True
                     End If
@@ -827,6 +845,7 @@ Partial Class ClassDBConn
                         ' For Firebird the date argument is plain DateTime. On SQL Server, high
                         ' resolution uses DateTime2(7), with seven fractional digits, and
                         ' otherwise DateTime.
+                        If InVarFound = True Then CreateString &= ", "
                         If m_Provider = DBProviderTypes.ODBC And SetFirebird = True Then
                             CreateString &= "inDate DateTime"
                         Else
@@ -1138,6 +1157,7 @@ Partial Class ClassDBConn
                             InVarFound = True
                         End If
                         If m_UseDateAndTimeField = True Then
+                            If InVarFound = True Then CreateString &= ", "
                             CreateString &= CStr(m_CompleteFieldNames.Item(m_DateTimeFieldName))
                             InVarFound = True
                         End If
@@ -1201,7 +1221,16 @@ Partial Class ClassDBConn
                     CreateString &= ")"
                     CreateString &= " VALUES ("
                     InVarFound = False
+                    If m_EnableTransactionIDProcessing = True Then
+                        If m_Provider = DBProviderTypes.ODBC And SetFirebird = True Then
+                            CreateString &= "inDBTransactionID"
+                        Else
+                            CreateString &= "@inDBTransactionID"
+                        End If
+                        InVarFound = True
+                    End If
                     If m_UseDateAndTimeField = True Then
+                        If InVarFound = True Then CreateString &= ", "
                         If m_LoggingType = LoggingTypeTypes.Merlin Then
                             ' For Merlin the date is cast to SQL Server SMALLDATETIME, which
                             ' stores whole minutes and rounds the seconds. Example: 10:15:31 is
