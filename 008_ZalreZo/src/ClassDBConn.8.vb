@@ -24,6 +24,8 @@ Partial Friend Class ClassDBConn
 
 #Region "Variables or Properties"
 
+    Private ReadOnly RawWriteValuesQueueLock As New Object
+
 
 #End Region
 
@@ -37,7 +39,7 @@ Partial Friend Class ClassDBConn
             Exit Sub
         End If
 
-        SyncLock RawWriteValuesQueue
+        SyncLock RawWriteValuesQueueLock
             RawWriteValuesQueue.Enqueue(ArrayOfRawObjects)
         End SyncLock
 
@@ -62,7 +64,7 @@ Partial Friend Class ClassDBConn
         WriteIsPending = True
         Dim tempObjects() As Object
 
-        SyncLock RawWriteValuesQueue
+        SyncLock RawWriteValuesQueueLock
             If RawWriteValuesQueue.Count < 1 Then
                 WriteIsPending = False
                 WriteQueueHasValues = False
@@ -141,7 +143,7 @@ Partial Friend Class ClassDBConn
         End If
 
         Dim BufferedRecords() As Object
-        SyncLock RawWriteValuesQueue
+        SyncLock RawWriteValuesQueueLock
             If RawWriteValuesQueue.Count < 1 Then
                 WriteQueueHasValues = False
                 Exit Sub
@@ -171,7 +173,7 @@ Partial Friend Class ClassDBConn
             For Each singleBuffer As Object() In BufferedRecords
                 Dim HasNoRecords As Boolean = False
                 If singleBuffer Is Nothing Then
-                    HasNoRecords = True
+                    Continue For
                 End If
 
                 Dim NumberOfRecords As Integer = singleBuffer.GetLength(0)
@@ -255,7 +257,7 @@ Partial Friend Class ClassDBConn
             For Each singleBuffer As Object() In ArrayOfArrayOfRawObjects
                 Dim HasNoRecords As Boolean = False
                 If singleBuffer Is Nothing Then
-                    HasNoRecords = True
+                    Continue For
                 End If
 
                 Dim NumberOfRecords As Integer = singleBuffer.GetLength(0)
@@ -456,6 +458,20 @@ Partial Friend Class ClassDBConn
                             OASLogs.LogSystemError(0, False, "DataLog", SetName, "Buffer - 002", 2, "ClassDBConn: ProcessValues: StoreDataQueueToDisk for filename: " & Filename & " OK", False, False, "")
                         End If
                     Catch ex As Exception
+                        ' The drained records go back in front of anything queued since, keeping
+                        ' the data and update queues paired, so a later call writes them again.
+                        SyncLock m_DataQueue
+                            Dim RestoredData As New ConcurrentQueue(Of Object)(ArrayOfData)
+                            Dim RestoredUpdates As New ConcurrentQueue(Of Object)(ArrayOfUpdateQueryArray)
+                            For Each QueuedData As Object In m_DataQueue
+                                RestoredData.Enqueue(QueuedData)
+                            Next
+                            For Each QueuedUpdate As Object In m_UpdateQueue
+                                RestoredUpdates.Enqueue(QueuedUpdate)
+                            Next
+                            m_DataQueue = RestoredData
+                            m_UpdateQueue = RestoredUpdates
+                        End SyncLock
                         OASLogs.LogSystemErrorWithStack(0, True, "DataLog", SetName, "Buffer - 002", 2, "ClassDBConn: ProcessValues: StoreDataQueueToDisk for filename: " & Filename & " Exception",
                                                         False, False, "", New StackFrame(0, True))
                         m_SystemErrorBuffer2 = True
