@@ -378,8 +378,7 @@ Partial Friend Class ClassDBConn
             ' below is then skipped, and the ElseIf runs only when disk buffering is off.
             If m_DoNotBufferOnError Then
                 SyncLock m_DataQueue
-                    m_DataQueue = New ConcurrentQueue(Of Object)
-                    m_UpdateQueue = New ConcurrentQueue(Of Object)
+                    ClearDataAndUpdateQueues()
                 End SyncLock
             End If
 
@@ -397,11 +396,10 @@ Partial Friend Class ClassDBConn
                         m_ProcessValuesLastWriteTime = DateTime.UtcNow
                         ReDim ArrayOfData(m_DataQueue.Count - 1)
                         m_DataQueue.CopyTo(ArrayOfData, 0)
-                        m_DataQueue = New ConcurrentQueue(Of Object)
 
                         ReDim ArrayOfUpdateQueryArray(m_UpdateQueue.Count - 1)
                         m_UpdateQueue.CopyTo(ArrayOfUpdateQueryArray, 0)
-                        m_UpdateQueue = New ConcurrentQueue(Of Object)
+                        ClearDataAndUpdateQueues()
                     End If
                 End SyncLock
 
@@ -460,18 +458,7 @@ Partial Friend Class ClassDBConn
                     Catch ex As Exception
                         ' The drained records go back in front of anything queued since, keeping
                         ' the data and update queues paired, so a later call writes them again.
-                        SyncLock m_DataQueue
-                            Dim RestoredData As New ConcurrentQueue(Of Object)(ArrayOfData)
-                            Dim RestoredUpdates As New ConcurrentQueue(Of Object)(ArrayOfUpdateQueryArray)
-                            For Each QueuedData As Object In m_DataQueue
-                                RestoredData.Enqueue(QueuedData)
-                            Next
-                            For Each QueuedUpdate As Object In m_UpdateQueue
-                                RestoredUpdates.Enqueue(QueuedUpdate)
-                            Next
-                            m_DataQueue = RestoredData
-                            m_UpdateQueue = RestoredUpdates
-                        End SyncLock
+                        RestoreQueuedItems(ArrayOfData, ArrayOfUpdateQueryArray)
                         OASLogs.LogSystemErrorWithStack(0, True, "DataLog", SetName, "Buffer - 002", 2, "ClassDBConn: ProcessValues: StoreDataQueueToDisk for filename: " & Filename & " Exception",
                                                         False, False, "", New StackFrame(0, True))
                         m_SystemErrorBuffer2 = True
@@ -492,8 +479,7 @@ Partial Friend Class ClassDBConn
 
                 SyncLock m_DataQueue
                     If m_DoNotBufferOnError Then
-                        m_DataQueue = New ConcurrentQueue(Of Object)
-                        m_UpdateQueue = New ConcurrentQueue(Of Object)
+                        ClearDataAndUpdateQueues()
                     Else
                         ' Drops the oldest entries from both queues together, keeping them paired,
                         ' until at most MaximumDataLoggingRecords remain. For example, with a

@@ -240,8 +240,7 @@ Partial Class ClassDBConn
                     'Discard data if a write occurs while writing to the buffer and exclusive process is set.
                     If m_DoNotBufferOnError Then
                         SyncLock m_DataQueue
-                            m_DataQueue = New System.Collections.Concurrent.ConcurrentQueue(Of Object)
-                            m_UpdateQueue = New System.Collections.Concurrent.ConcurrentQueue(Of Object)
+                            ClearDataAndUpdateQueues()
                         End SyncLock
                     End If
 
@@ -269,17 +268,15 @@ Partial Class ClassDBConn
                                     ProcesingBufferFiles = True
                                     m_LastCheckBufferToWriteDirectlyTime = DateTime.UtcNow
                                     m_ProcessValuesLastWriteTime = DateTime.UtcNow
-                                    ' Data and update queues are copied and replaced under the
+                                    ' Data and update queues are copied and emptied under the
                                     ' same lock, so the two snapshots have equal length and
                                     ' matching order. ConcurrentQueue.CopyTo copies oldest first.
                                     ReDim DataForFileQueuedItems(m_DataQueue.Count - 1)
                                     m_DataQueue.CopyTo(DataForFileQueuedItems, 0)
-                                    'Create new queue
-                                    m_DataQueue = New System.Collections.Concurrent.ConcurrentQueue(Of Object)
                                     ReDim UpdateDataForFileQueuedItems(m_UpdateQueue.Count - 1)
                                     m_UpdateQueue.CopyTo(UpdateDataForFileQueuedItems, 0)
-                                    'Create new queue
-                                    m_UpdateQueue = New System.Collections.Concurrent.ConcurrentQueue(Of Object)
+                                    'Empty both queues
+                                    ClearDataAndUpdateQueues()
                                 End If
                             End If
                         End SyncLock
@@ -345,6 +342,7 @@ Partial Class ClassDBConn
                                 OASLogs.LogSystemErrorWithStack(0, True, "DataLog", SetName, "Buffer - 002", 2, "ClassDBConn: ProcessValues: StoreDataQueueToDisk for filename: " & strBufferFileName & " Exception", False, False, "", New StackFrame(0, True))
                                 m_SystemErrorBuffer2 = True
                                 m_NeedsClearTableSystemErrors = True
+                                RestoreQueuedItems(DataForFileQueuedItems, UpdateDataForFileQueuedItems)
                                 'Once the db is in an error state and buffering, we cannot clear it here, it must be cleared immediately via a sel 1 query to the open db function, so we do not clear the db system errors here.
                             End Try
                         End If
@@ -362,8 +360,7 @@ Partial Class ClassDBConn
                             SyncLock m_DataQueue
                                 'discard data if exclusive process is set.
                                 If m_DoNotBufferOnError Then
-                                    m_DataQueue = New System.Collections.Concurrent.ConcurrentQueue(Of Object)
-                                    m_UpdateQueue = New System.Collections.Concurrent.ConcurrentQueue(Of Object)
+                                    ClearDataAndUpdateQueues()
                                 Else
                                     ' The queue is trimmed to MaximumDataLoggingRecords by
                                     ' dropping the oldest records from both queues together, which
@@ -592,6 +589,7 @@ Partial Class ClassDBConn
                 ' for later calls. Files are replayed before any queued or new records, which
                 ' keeps the table in time order.
                 Do Until QueueCount > 19 Or strBufferedFileName = ""
+                    ProcessValuesError = False
                     Dim strOriginalFileName As String = ""
                     Dim UpdateDataAvailableFlag As Boolean
                     Try
@@ -614,6 +612,8 @@ Partial Class ClassDBConn
                     End Try
 
                     Dim ErrorDetected As Boolean = False
+                    Dim PendingFileData As New System.Collections.Generic.List(Of Object)
+                    Dim PendingFileUpdates As New System.Collections.Generic.List(Of Object)
                     If DataFromFile IsNot Nothing Then
                         If DataFromFile.GetLength(0) > 0 Then
 
@@ -631,6 +631,14 @@ Partial Class ClassDBConn
 
                                 'File Data is alwsys to a row destination in the database
                                 Dim ReturnCodeAndRowIndex As Integer = WriteDataToFile(DataValues, m_LastSuccessRowIndexOnFailure, m_LastSuccessRowIndexOnFailure, m_UsePrimaryIndex And m_UseDateAndTimeField, UpdateQueries, UpdateDataAvailableFlag)
+                                If ReturnCodeAndRowIndex <> 0 And ReturnCodeAndRowIndex <> 2 Then
+                                    Dim LastPendingIndex As Integer = CurrentQueueElement
+                                    If ReturnCodeAndRowIndex = 3 Then LastPendingIndex = DataFromFile.GetLength(0) - 1
+                                    For PendingIndex As Integer = CurrentQueueElement To LastPendingIndex
+                                        PendingFileData.Add(DataFromFile(PendingIndex))
+                                        If UpdateDataAvailableFlag Then PendingFileUpdates.Add(UpdateDataFromFile(PendingIndex))
+                                    Next
+                                End If
                                 'Success or exclusive process failure logged to buffer directory.
                                 If ReturnCodeAndRowIndex = 0 Or ReturnCodeAndRowIndex = 2 Then
                                     '0 Success or 2 exclusive
@@ -663,11 +671,20 @@ Partial Class ClassDBConn
                     Else
                         ProcessValuesError = True
                     End If
+                    ' Records that were not written are kept in the buffer file for a later call.
+                    If ErrorDetected AndAlso PendingFileData.Count > 0 Then
+                        Try
+                            File.WriteAllBytes(strBufferedFileName, ClassByteConvert.ToByte(PendingFileData.ToArray()))
+                            If UpdateDataAvailableFlag Then File.WriteAllBytes(strOriginalFileName, ClassByteConvert.ToByte(PendingFileUpdates.ToArray()))
+                        Catch
+                        End Try
+                        ErrorDetected = False
+                    End If
                     'If there was an error then do not post records in the buffer
                     If ErrorDetected = True Then ProcessValuesError = True
-                    ' ProcessValuesError is declared outside the loop, so once it is set it
-                    ' carries over to the following files in this call. If no record succeeded,
-                    ' the file is kept and the loop ends, so the next call retries it.
+                    ' ProcessValuesError is reset for each file. If no record succeeded, or some
+                    ' records were kept in the file, the file is kept and the loop ends, so the
+                    ' next call retries it.
                     If ProcessValuesError Then
                         Try
                             ' Removal from the list is attempted before the delete. A file that
@@ -714,6 +731,19 @@ Partial Class ClassDBConn
                         End If
                     End If
                     SyncLock m_DataQueue
+                        If AddingNewValues And bolDataAddedToBuffer = False Then
+                            'Store values upon receipt behind the queued records.
+                            Dim DataObject() As Object
+                            ReDim DataObject(Values.GetLength(0) - 1)
+                            Values.CopyTo(DataObject, 0)
+                            m_DataQueue.Enqueue(DataObject)
+                            bolDataAddedToBuffer = True
+                            Dim UpdateQuery() As ClassUpdateQuery
+                            ReDim UpdateQuery(UpdateQueryArray.GetLength(0) - 1)
+                            UpdateQueryArray.CopyTo(UpdateQuery, 0)
+                            m_UpdateQueue.Enqueue(UpdateQuery)
+                            If AtLeastOneRecordHasUpdate Then m_AtLeastOnceRecordContainsUpdate = True
+                        End If
                         Do While m_DataQueue.Count > 0
                             Try
                                 'no lock needed because only one reader and entire inserted in one critical region.
@@ -808,8 +838,7 @@ Partial Class ClassDBConn
                                     '------ New system write back condition -----------------------------
                                     'discard data if exclusive process is set.
                                     If m_DoNotBufferOnError Then
-                                        m_DataQueue = New System.Collections.Concurrent.ConcurrentQueue(Of Object)
-                                        m_UpdateQueue = New System.Collections.Concurrent.ConcurrentQueue(Of Object)
+                                        ClearDataAndUpdateQueues()
                                     Else
                                         Do Until m_DataQueue.Count <= MaximumDataLoggingRecords
                                             'no lock needed because only one reader and entire inserted in one critical region.
@@ -868,18 +897,20 @@ Partial Class ClassDBConn
 
                     Else
                         If AddingNewValues And bolDataAddedToBuffer = False Then
-                            'Store values upon receipt in case not open.
-                            Dim DataObject() As Object
-                            ReDim DataObject(Values.GetLength(0) - 1)
-                            Values.CopyTo(DataObject, 0)
-                            m_DataQueue.Enqueue(DataObject)
-                            bolDataAddedToBuffer = True
-                            'Store system name and time it was determined it was out of service and needed data buffering.
-                            Dim UpdateQuery() As ClassUpdateQuery
-                            ReDim UpdateQuery(UpdateQueryArray.GetLength(0) - 1)
-                            UpdateQueryArray.CopyTo(UpdateQuery, 0)
-                            m_UpdateQueue.Enqueue(UpdateQuery)
-                            If AtLeastOneRecordHasUpdate Then m_AtLeastOnceRecordContainsUpdate = True
+                            SyncLock m_DataQueue
+                                'Store values upon receipt in case not open.
+                                Dim DataObject() As Object
+                                ReDim DataObject(Values.GetLength(0) - 1)
+                                Values.CopyTo(DataObject, 0)
+                                m_DataQueue.Enqueue(DataObject)
+                                bolDataAddedToBuffer = True
+                                'Store system name and time it was determined it was out of service and needed data buffering.
+                                Dim UpdateQuery() As ClassUpdateQuery
+                                ReDim UpdateQuery(UpdateQueryArray.GetLength(0) - 1)
+                                UpdateQueryArray.CopyTo(UpdateQuery, 0)
+                                m_UpdateQueue.Enqueue(UpdateQuery)
+                                If AtLeastOneRecordHasUpdate Then m_AtLeastOnceRecordContainsUpdate = True
+                            End SyncLock
                         End If
                         If localStoppingRuntime Then
                             WriteBufferContents()
@@ -909,6 +940,36 @@ Partial Class ClassDBConn
             'Once the db is in an error state and buffering, we cannot clear it here, it must be cleared immediately via a sel 1 query to the open db function, so we do not clear the db system errors here.
 
         End Try
+    End Sub
+
+    ' Empties both queues in place. The caller holds the m_DataQueue lock.
+    Private Sub ClearDataAndUpdateQueues()
+        Dim Discarded As Object = Nothing
+        Do While m_DataQueue.TryDequeue(Discarded)
+        Loop
+        Do While m_UpdateQueue.TryDequeue(Discarded)
+        Loop
+    End Sub
+
+    ' Puts snapshot records back at the head of both queues, ahead of records queued since.
+    Private Sub RestoreQueuedItems(ByVal DataItems() As Object, ByVal UpdateItems() As Object)
+        SyncLock m_DataQueue
+            Dim NewerData() As Object = m_DataQueue.ToArray()
+            Dim NewerUpdates() As Object = m_UpdateQueue.ToArray()
+            ClearDataAndUpdateQueues()
+            For Each Item As Object In DataItems
+                m_DataQueue.Enqueue(Item)
+            Next
+            For Each Item As Object In NewerData
+                m_DataQueue.Enqueue(Item)
+            Next
+            For Each Item As Object In UpdateItems
+                m_UpdateQueue.Enqueue(Item)
+            Next
+            For Each Item As Object In NewerUpdates
+                m_UpdateQueue.Enqueue(Item)
+            Next
+        End SyncLock
     End Sub
 
 End Class

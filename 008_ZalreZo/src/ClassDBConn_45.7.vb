@@ -621,6 +621,8 @@ Partial Class ClassDBConn_45
                 End Try
 
                 Dim DeleteFile As Boolean = False
+                Dim PendingRecords As New List(Of Object)
+                Dim PendingUpdateRecords As New List(Of Object)
 
                 If Not Records Is Nothing Then
 
@@ -642,9 +644,18 @@ Partial Class ClassDBConn_45
                             ' values to a CSV file in the buffer directory. A return of 3
                             ' stops the replay of this file, and any other value moves on to
                             ' the next record. The file is deleted after the loop if at least
-                            ' one record returned 0 or 2; if none did, it stays first in the
-                            ' list and is replayed on the next call.
+                            ' one record returned 0 or 2 and none is left unwritten; unwritten
+                            ' records are written back to it. If none did, it stays first in
+                            ' the list and is replayed on the next call.
                             Dim WriteReturn As Integer = WriteDataToFile(Values, m_LastSuccessRowIndexOnFailure, m_LastSuccessRowIndexOnFailure, m_UsePrimaryIndex And m_UseDateAndTimeField, UpdateQueryArray, AtLeastOneRecordHasUpdate)
+                            If WriteReturn <> 0 And WriteReturn <> 2 Then
+                                Dim LastPendingIndex As Integer = i
+                                If WriteReturn = 3 Then LastPendingIndex = Records.GetLength(0) - 1
+                                For PendingIndex As Integer = i To LastPendingIndex
+                                    PendingRecords.Add(Records(PendingIndex))
+                                    If AtLeastOneRecordHasUpdate = True Then PendingUpdateRecords.Add(UpdateRecords(PendingIndex))
+                                Next
+                            End If
 
                             If WriteReturn = 0 Or WriteReturn = 2 Then
                                 m_LastSuccessRowIndexOnFailure = -1
@@ -687,6 +698,17 @@ Partial Class ClassDBConn_45
                     Catch ex As Exception
 
                     End Try
+                End If
+
+                ' Records that were not written are kept in the buffer file for a later call.
+                If DeleteFile = True And PendingRecords.Count > 0 Then
+                    Try
+                        System.IO.File.WriteAllBytes(FileListName, ClassByteConvert.ToByte(PendingRecords.ToArray()))
+                        If AtLeastOneRecordHasUpdate = True Then System.IO.File.WriteAllBytes(CheckFileUpdateName, ClassByteConvert.ToByte(PendingUpdateRecords.ToArray()))
+                    Catch ex As Exception
+
+                    End Try
+                    DeleteFile = False
                 End If
 
                 If DeleteFile = True Then
