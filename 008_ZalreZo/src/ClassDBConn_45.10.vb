@@ -1380,7 +1380,7 @@ Partial Friend Class ClassDBConn_45
 
                                                     If m_SystemErrorWrite31 = True Then
                                                         m_SystemErrorWrite31 = False
-                                                        OASLogs.LogSystemError(0, False, "DataLog", SetName, "Write - 031", 30, "ClassDBConn: SingleWriteDataToFile: Success writing values", False, False, "")
+                                                        OASLogs.LogSystemError(0, False, "DataLog", SetName, "Write - 031", 31, "ClassDBConn: SingleWriteDataToFile: Success writing values", False, False, "")
                                                     End If
 
                                                 End If
@@ -1519,7 +1519,7 @@ Partial Friend Class ClassDBConn_45
 
                                                     Else
 
-                                                        OASLogs.LogSystemErrorWithStack(0, True, "DataLog", SetName, "Write - 031", 30, "ClassDBConn: SingleWriteDataToFile: Error writing values", False, False, "", New System.Diagnostics.StackFrame(0, True))
+                                                        OASLogs.LogSystemErrorWithStack(0, True, "DataLog", SetName, "Write - 031", 31, "ClassDBConn: SingleWriteDataToFile: Error writing values", False, False, "", New System.Diagnostics.StackFrame(0, True))
                                                         m_SystemErrorWrite31 = True
                                                         m_NeedsClearTableSystemErrors = True
 

@@ -64,9 +64,11 @@ Partial Class ClassDBConn_45
             FENREVELLogs.LogSystemError(0, False, "DataLog", SetName, "CreateFields - 001", 1, SubTitle, False, False, "")
         End If
         If (m_SystemErrorCreateFields2 = True) Then
+            m_SystemErrorCreateFields2 = False
             FENREVELLogs.LogSystemError(0, False, "DataLog", SetName, "CreateFields - 002", 2, SubTitle, False, False, "")
         End If
         If (m_SystemErrorCreateFields3 = True) Then
+            m_SystemErrorCreateFields3 = False
             FENREVELLogs.LogSystemError(0, False, "DataLog", SetName, "CreateFields - 003", 3, SubTitle, False, False, "")
         End If
         If (m_SystemErrorCreateFields4 = True) Then
@@ -344,7 +346,7 @@ Partial Class ClassDBConn_45
         End If
         If (m_SystemErrorWrite31 = True) Then
             m_SystemErrorWrite31 = False
-            FENREVELLogs.LogSystemError(0, False, "DataLog", SetName, "Write - 031", 30, SubTitle, False, False, "")
+            FENREVELLogs.LogSystemError(0, False, "DataLog", SetName, "Write - 031", 31, SubTitle, False, False, "")
         End If
         If (m_SystemErrorWrite32 = True) Then
             m_SystemErrorWrite32 = False
