@@ -33,6 +33,7 @@ Partial Class ClassDBConn_45
                 If Me.SetDBServerName = "(local)" Then
                     Me.SetDBServerName = "localhost"
                 End If
+                PrivateConnectionString = "Host=" & Me.SetDBServerName & ";Port=" & Me.SetPortNumber.ToString & ";Database=" & Me.SetDatabaseName & ";UserId=" & Me.SetDBUserName & ";Password=" & Me.SetDBPassword
 
                 SetConnection = True
                 ' The provider object is reused only while the provider type is unchanged.
@@ -90,9 +91,9 @@ Partial Class ClassDBConn_45
                 Me.m_LoggingType = Me.SetLoggingType
 
                 NeedsNewConnection = False
-                ' PrivateConnectionString is still empty at this point. Any stored connection
-                ' string therefore marks the group for removal from the shared connection
-                ' below, including one built further down on an earlier pass.
+                ' PrivateConnectionString holds the string built from the current settings. A
+                ' stored connection string that differs from it marks the group for removal
+                ' from the shared connection below.
                 If Not m_ConnectionString = "" Then
                     If Not PrivateConnectionString = m_ConnectionString Then
                         NeedsNewConnection = True
