@@ -148,7 +148,7 @@ Partial Friend Class ClassDBConn_45
 
                         ' MongoDB has no separate create-table step; inserting a placeholder
                         ' document with myUniqueColumnValue "1" creates the collection. It is
-                        ' deleted only after the unique index is built below.
+                        ' deleted further down, once the index step has run.
                         Dim MongoDBInitColumnList As New List(Of TableColumn)
 
                         Dim newcolumn As New TableColumn With {.Name = "myUniqueColumnValue", .RawName = "myUniqueColumnValue", .Type = ClassFENREVELProperties.DataTypeDBTypes.StringData, .Value = "1"}
@@ -210,7 +210,7 @@ Partial Friend Class ClassDBConn_45
                             ' When a configured name differs from an existing column only in case,
                             ' its complete name is rebuilt from the table's own spelling. For
                             ' example, "Temp" against an existing "temp" is written as "temp".
-                            If ThisItem.RawName.ToLower <> ThisItem.RawName Then 'If fields are different then try to change completefields
+                            If CStr(ColumnNamesDictionary(ThisItem.RawName.ToLower)) <> ThisItem.RawName Then 'If fields are different then try to change completefields
 
                                 If m_CompleteFieldNames.ContainsKey(ThisItem.RawName) Then
                                     Dim existingRawName As String = ColumnNamesDictionary(ThisItem.RawName.ToLower)
@@ -325,7 +325,15 @@ Partial Friend Class ClassDBConn_45
                     localNoSQLDatabaseConnection.DropIndex(ChangeIndexName)
 
                     If m_EnableTransactionIDProcessing Then
-                        localNoSQLDatabaseConnection.CreateIndex(TimeStampIndexName, True, "{DBTransactionID:1}")
+                        If SetDBProvider = ClassEnumerations_45.DBProviderTypes_45.MongoDB Then
+                            localNoSQLDatabaseConnection.CreateIndex(TimeStampIndexName, True, "{DBTransactionID:1}")
+                        Else
+                            localNoSQLDatabaseConnection.CreateIndex(TimeStampIndexName, True, "DBTransactionID")
+                        End If
+                    End If
+
+                    If SetDBProvider = ClassEnumerations_45.DBProviderTypes_45.MongoDB Then
+                        localNoSQLDatabaseConnection.DeleteRecord("{'myUniqueColumnValue' : '1'}")
                     End If
 
                 Else
@@ -397,9 +405,10 @@ Partial Friend Class ClassDBConn_45
                                 End Select
 
                             Catch ex As Exception
-                                ' A failed index build only sets the flag; it does not abort the
-                                ' setup.
+                                ' A failed index build sets the flag and is passed on to the
+                                ' handler below, which aborts the setup.
                                 m_SystemErrorCreateFields17 = True
+                                Throw
                             End Try
 
                         Else
@@ -420,6 +429,12 @@ Partial Friend Class ClassDBConn_45
                 If m_SystemErrorCreateFields17 Then
                     m_SystemErrorCreateFields17 = False
                     FENREVELLogs.LogSystemError(0, False, "DataLog", SetName, "CreateFields - 017", 17, "ClassDBConn: CreateTableAndFields: Creating Fields : Logging Group: " & m_DBName, False, False, "")
+                End If
+
+                If m_SystemErrorCreateTable7 Then
+                    m_SystemErrorCreateTable7 = False
+                    FENREVELLogs.LogSystemError(0, False, "DataLog", SetName, "CreateTable - 007", 7, "ClassDBConn: CreateTableAndFields: Main OK", False, False, "")
+
                 End If
 
             Catch ex As Exception
@@ -468,12 +483,6 @@ Partial Friend Class ClassDBConn_45
                 End SyncLock
 
                 m_LastAlarmState = True
-
-                If m_SystemErrorCreateTable7 Then
-                    m_SystemErrorCreateTable7 = False
-                    FENREVELLogs.LogSystemError(0, False, "DataLog", SetName, "CreateTable - 007", 7, "ClassDBConn: CreateTableAndFields: Main OK", False, False, "")
-
-                End If
 
             End Try
 
@@ -669,7 +678,7 @@ Partial Friend Class ClassDBConn_45
                     boolEmpty = True
                 End If
 
-                Dim count2 As Integer = ArrayOfArrayOfRawObjects.GetLength(0) 'Each an array representing a row of data from the reading
+                Dim count2 As Integer = If(boolEmpty, 0, ArrayOfArrayOfRawObjects.GetLength(0)) 'Each an array representing a row of data from the reading
 
                 If count2 < 1 Then
                     boolEmpty = True
