@@ -180,6 +180,8 @@ Partial Friend Class ClassDBConn
                         LogSystemErrorWithStack(0, True, "DataLog", SetName, "Buffer - 002", 2, "ClassDBConn: WriteBufferContents: StoreDataQueueToDisk for filename: " & filename & " Exception",,,, New StackFrame(0, True))
                         m_SystemErrorBuffer2 = True
                         m_NeedsClearTableSystemErrors = True
+                        ' The batch goes back into the queues so a later call writes it again.
+                        RestoreQueuedItems(bufferArrayValues, bufferUpdateValues)
                     End Try
                 End If
             End If

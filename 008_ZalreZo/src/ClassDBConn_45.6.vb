@@ -17,7 +17,7 @@ Partial Friend Class ClassDBConn_45
             For Each RawObjects In ArrayOfArrayOfRawObjects
                 EmptyArray = False
                 If RawObjects Is Nothing Then EmptyArray = True
-                Dim RangeOfRawObjects As Integer = RawObjects.GetLength(0)
+                Dim RangeOfRawObjects As Integer = If(EmptyArray, 0, RawObjects.GetLength(0))
                 If RangeOfRawObjects < 1 Then EmptyArray = True
                 If Not EmptyArray Then
                     For I As Integer = 0 To RangeOfRawObjects - 1
@@ -184,6 +184,15 @@ Partial Friend Class ClassDBConn_45
                         ' This is reached only after every file write in this batch succeeded.
                         m_CheckBufferedState = True
                     Catch ex As Exception
+                        ' The batch goes back into the queues so the next call writes it again.
+                        SyncLock Me.m_DataQueue
+                            For Each QueuedValues As Object In DataQueueToPass
+                                Call Me.m_DataQueue.Enqueue(QueuedValues)
+                            Next
+                            For Each QueuedUpdate As Object In DataQueueToPassUpdate
+                                Call Me.m_UpdateQueue.Enqueue(QueuedUpdate)
+                            Next
+                        End SyncLock
                         Call FENREVELLogs.LogSystemErrorWithStack(0, True, "DataLog", Me.SetName, "Buffer - 002", 2, "ClassDBConn: ProcessValues: StoreDataQueueToDisk for filename: " & FileToSave & " Exception", False, False, "", New StackFrame(0, True))
                         Me.m_SystemErrorBuffer2 = True
                         Me.m_NeedsClearTableSystemErrors = True

@@ -169,7 +169,15 @@ Partial Friend Class ClassDBConn_45 : Inherits ClassEnumerations_45
                         Me.m_CheckBufferedState = True
                     Catch ex As Exception
                         FENREVELLogs.LogSystemErrorWithStack(0, True, "DataLog", Me.SetName, "Buffer - 002", 2, "ClassDBConn: WriteBufferContents: StoreDataQueueToDisk for filename: " & filename & "Exception", False, False, "", New StackFrame(0, True))
-                        ' The dequeued values are not re-queued here.
+                        ' The batch goes back into the queues so a later call writes it again.
+                        SyncLock Me.m_DataQueue
+                            For Each QueuedValues As Object In valuesArray
+                                Me.m_DataQueue.Enqueue(QueuedValues)
+                            Next
+                            For Each QueuedUpdate As Object In updateArray
+                                Me.m_UpdateQueue.Enqueue(QueuedUpdate)
+                            Next
+                        End SyncLock
                         Me.m_SystemErrorBuffer2 = True
                         Me.m_NeedsClearTableSystemErrors = True
                     End Try
