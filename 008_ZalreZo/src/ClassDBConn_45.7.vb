@@ -912,6 +912,7 @@ Partial Class ClassDBConn_45
 
                         'Queue up the values for later writing
                         If AddingNewValues = True And AddedNewEntryToBuffer = False Then
+                          SyncLock (m_DataQueue)
 
                             Dim tmpValues(Values.GetLength(0) - 1) As Object
                             Values.CopyTo(tmpValues, 0)
@@ -928,6 +929,7 @@ Partial Class ClassDBConn_45
                                 m_AtLeastOnceRecordContainsUpdate = True
                             End If
 
+                          End SyncLock
                         End If
 
                         'Write to disk if it is stopping the runtime
