@@ -44,7 +44,9 @@ Partial Friend Class ClassDBConn
                         ' keeps the column positions.
                         str.Append("NULL")
                     Else
-                        str.Append(valuesArray(m_NumberOfWriteHeaderRows + recordIndex * (colunmCount + 1) + cCount + 1).ToString)
+                        Dim cellText As String = valuesArray(m_NumberOfWriteHeaderRows + recordIndex * (colunmCount + 1) + cCount + 1).ToString
+                        If cellText.IndexOfAny(New Char() {","c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then cellText = """" & cellText.Replace("""", """""") & """"
+                        str.Append(cellText)
                     End If
                 Next
                 ' Write the line
@@ -163,6 +165,11 @@ Partial Friend Class ClassDBConn
                         Dim declaredBufferDir As String
 
                         declaredBufferDir = StoreDataLogBufferPathToUse
+                        ' A name already in use this second is waited out until the next second.
+                        Do While System.IO.File.Exists(declaredBufferDir & filename)
+                            System.Threading.Thread.Sleep(100)
+                            filename = "DataLog_" & m_Name & "_DataLog" & Date.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
+                        Loop
 
                         ' The buffer path is joined with no separator here, unlike the CSV file,
                         ' so the file lands inside the directory only if that path ends with one.

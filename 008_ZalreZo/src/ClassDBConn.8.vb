@@ -434,11 +434,14 @@ Partial Friend Class ClassDBConn
                     End SyncLock
 
                     ' The timestamp always comes from UTC to the second, whatever TimeStampIsUTC
-                    ' says. File.WriteAllBytes replaces an existing file, so two writes for the
-                    ' same group within one second share a name.
+                    ' says. A name already in use this second is waited out until the next second.
                     Dim Filename As String = "DataLog_" & m_Name & "_DataLog" & Date.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
                     Try
                         Dim tmpStoreAndForwardPath As String = OASStoreAndForward.StoreDataLogBufferPathToUse
+                        Do While File.Exists(tmpStoreAndForwardPath & Filename)
+                            System.Threading.Thread.Sleep(100)
+                            Filename = "DataLog_" & m_Name & "_DataLog" & Date.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
+                        Loop
                         ' The path and file name are joined directly, so
                         ' StoreDataLogBufferPathToUse must end with a directory separator.
                         File.WriteAllBytes(tmpStoreAndForwardPath & Filename, ClassByteConvert.ToByte(ArrayOfData))

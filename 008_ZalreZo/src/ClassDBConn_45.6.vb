@@ -171,6 +171,11 @@ Partial Friend Class ClassDBConn_45
                         Dim FileNamePath As String = FENREVELStoreAndForward.StoreDataLogBufferPathToUse
                         ' The path is joined by plain concatenation, so the configured buffer
                         ' path must end with a directory separator.
+                        ' A name already in use this second is waited out until the next second.
+                        Do While System.IO.File.Exists(FileNamePath & FileToSave)
+                            System.Threading.Thread.Sleep(100)
+                            FileToSave = "DataLog_" & m_DBName & "_DataLog" & Date.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
+                        Loop
                         System.IO.File.WriteAllBytes(FileNamePath & FileToSave, ClassByteConvert.ToByte(DataQueueToPass))
                         If m_AtLeastOnceRecordContainsUpdate Then
                             ' The update file shares the data file's name plus "_Update",

@@ -56,7 +56,9 @@ Partial Friend Class ClassDBConn_45 : Inherits ClassEnumerations_45
                     If valuesArray.GetValue(Me.m_NumberOfWriteHeaderRows + ind * (columnLength + 1) + ind2 + 1) Is Nothing Then
                         strBuilder.Append("NULL")
                     Else
-                        strBuilder.Append(valuesArray.GetValue(Me.m_NumberOfWriteHeaderRows + ind * (columnLength + 1) + ind2 + 1).ToString())
+                        Dim cellText As String = valuesArray.GetValue(Me.m_NumberOfWriteHeaderRows + ind * (columnLength + 1) + ind2 + 1).ToString()
+                        If cellText.IndexOfAny(New Char() {","c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then cellText = """" & cellText.Replace("""", """""") & """"
+                        strBuilder.Append(cellText)
                     End If
 
 
@@ -75,6 +77,7 @@ Partial Friend Class ClassDBConn_45 : Inherits ClassEnumerations_45
             End Try
 
         Catch ex As Exception
+            FENREVELLogs.LogSystemErrorWithStack(0, True, "DataLog", Me.SetName, "Buffer - 002", 2, "ClassDBConn: WriteToCSVFileInBufferDirectory: Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
             Try
                 If streamWriter IsNot Nothing Then
                     streamWriter.Close()
@@ -151,12 +154,16 @@ Partial Friend Class ClassDBConn_45 : Inherits ClassEnumerations_45
                     End SyncLock
 
                     Dim filename As String
-                    ' The name has only one-second resolution, and WriteAllBytes replaces an
-                    ' existing file of the same name.
+                    ' The name has only one-second resolution, so a name already in use is
+                    ' waited out until the next second.
                     filename = "DataLog_" & Me.m_DBName & "_" & "DataLog" & DateTime.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
 
                     Try
                         Dim monitorPath As String = FENREVELStoreAndForward.StoreDataLogBufferPathToUse & ""
+                        Do While System.IO.File.Exists(monitorPath & filename)
+                            System.Threading.Thread.Sleep(100)
+                            filename = "DataLog_" & Me.m_DBName & "_" & "DataLog" & DateTime.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
+                        Loop
 
                         System.IO.File.WriteAllBytes(monitorPath & filename, ClassByteConvert.ToByte(valuesArray))
                         ' The update file uses the data file name plus "_Update". It is written
