@@ -431,7 +431,7 @@ Partial Class ClassDBConn_45
                                     ' A later row overwrites an earlier one, so each entry holds
                                     ' the time of the last row that had a value for that field. A
                                     ' field that is null in every row keeps Date's default of
-                                    ' 1/1/0001, and that default is copied into
+                                    ' 1/1/0001, and that default is not copied into
                                     ' m_LastLoggedDateTime after a successful insert.
                                     successLoggedDateTimeVariant(writeFieldToColumnIndex) = CType(valuesDateTime, System.DateTime)
 
@@ -650,7 +650,9 @@ Partial Class ClassDBConn_45
                     ' check on the next call. A length mismatch is caught and logged as error 11
                     ' without failing the write.
                     For writeColumnNumber = 0 To valuesNumberOfDBFields - 1
-                        m_LastLoggedDateTime(writeColumnNumber) = successLoggedDateTimeVariant(writeColumnNumber)
+                        If successLoggedDateTimeVariant(writeColumnNumber) <> Date.MinValue Then
+                            m_LastLoggedDateTime(writeColumnNumber) = successLoggedDateTimeVariant(writeColumnNumber)
+                        End If
                     Next
                     If Me.m_SystemErrorWrite11 Then
                         Me.m_SystemErrorWrite11 = False
