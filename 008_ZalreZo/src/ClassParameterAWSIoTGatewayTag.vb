@@ -273,7 +273,13 @@ End Class
             m_DiscardOldest = info.GetBoolean("DiscardOldest")
             m_SamplingInterval = info.GetDouble("SamplingInterval")
          End If
-         ' If version = 11 then nothing
+         If VersionNumber >= 11 Then
+            IntValue = info.GetInt32("DataChangeTrigger")
+            m_DataChangeTrigger = CType(IntValue, ClassOASProperties.OPCUADataChangeTriggerTypes)
+            IntValue = info.GetInt32("DeadbandType")
+            m_DeadbandType = CType(IntValue, ClassOASProperties.OPCUADeadbandTypes)
+            m_Deadband = info.GetDouble("Deadband")
+         End If
 
       Catch ex As Exception
          If OASLogs.m_LogErrors Then
@@ -286,10 +292,9 @@ End Class
       ByVal context As System.Runtime.Serialization.StreamingContext) _
       Implements System.Runtime.Serialization.ISerializable.GetObjectData
       Try
-         ' Version 10 here and in the constructor above. The trigger and deadband fields are
-         ' written only by GetDataToStore (version 11), so after this path they hold their
-         ' defaults.
-         Dim VersionNumber As Integer = 10    ' Should go in order with ascending characters and any integers after a 9.
+         ' Version 11 here and in the constructor above. The trigger and deadband fields are
+         ' written here and by GetDataToStore (version 11).
+         Dim VersionNumber As Integer = 11    ' Should go in order with ascending characters and any integers after a 9.
          info.AddValue("VersionNumber", VersionNumber)
          info.AddValue("NodeID", m_NodeID)
          info.AddValue("Namespace", m_Namespace)
@@ -301,7 +306,11 @@ End Class
          info.AddValue("QueueSize", m_QueueSize)
          info.AddValue("DiscardOldest", m_DiscardOldest)
          info.AddValue("SamplingInterval", m_SamplingInterval)
-         ' If version = 11 then nothing
+         IntValue = CType(m_DataChangeTrigger, Integer)
+         info.AddValue("DataChangeTrigger", IntValue)
+         IntValue = CType(m_DeadbandType, Integer)
+         info.AddValue("DeadbandType", IntValue)
+         info.AddValue("Deadband", m_Deadband)
 
       Catch ex As Exception
          If OASLogs.m_LogErrors Then
