@@ -222,6 +222,7 @@ Partial Public Class ClassDBRuntime
                 'the time of day to log data differs from the last one, so the last logged day is reset
                 m_LastDayLogged = 0
                 m_LastDayLocked = 0
+                m_LastTimeOfDayToLogData = m_TimeOfDayToLogData
             Else
                 m_LastTimeOfDayToLogData = m_TimeOfDayToLogData
             End If
@@ -340,9 +341,9 @@ Partial Public Class ClassDBRuntime
                         Dim NetworkRemoteSCADAHostTagsHashtable As New Dictionary(Of String, Object)
 
                         For Each TagName_Local As ClassTagNamesWithAlias In m_DataChangeTagsWithAlias
-                            ' A tag name that appears twice in m_DataChangeTagsWithAlias makes Add
-                            ' throw. The rest of this call is then skipped and error 7 is logged.
-                            m_DataChangeTagsHashTable.Add(TagName_Local.TagName, TagName_Local.AliasName)
+                            ' A tag name that appears twice in m_DataChangeTagsWithAlias keeps the
+                            ' alias of its first entry.
+                            If Not (m_DataChangeTagsHashTable.ContainsKey(TagName_Local.TagName)) Then m_DataChangeTagsHashTable.Add(TagName_Local.TagName, TagName_Local.AliasName)
                             If TagName_Local.TagName <> "" Then
                                 If (TagName_Local.TagName.StartsWith("\\")) Or
                                     (TagName_Local.TagName.Contains("RemoteSCADAHosting.")) Then

@@ -119,6 +119,29 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 35: a tag listed under two aliases in a narrow data change group (which the group's
+    ' alias list allows) is still registered for monitoring by the group's runtime.
+    <Fact>
+    Public Sub DataChangeGroupMonitorsATagListedUnderTwoAliases()
+        Assert.True(EngineFixture.WaitFor(Function() OASRuntime.m_InRuntime AndAlso Not OASRuntime.m_FullyStopped, 60))
+        Dim name = "DAT_Alias_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim tag = name & ".Value"
+        Assert.Equal("Success", OASDataLog.SecureAddDB("", "", name, True, True)(0))
+        Try
+            Assert.Equal("Success", OASDataLog.SecureSetDB_Parameter_Values("", "", {"LogToDB", "LoggingType", "LoggingActive"},
+                                                                            {False, "DataChangeNarrow", True}, name, 2, False, True, True)(0))
+            Assert.Equal("Success", OASDataLog.localAddDataLoggingTagAlias(tag, "First", name, True)(0))
+            Assert.Equal("Success", OASDataLog.localAddDataLoggingTagAlias(tag, "Second", name, True)(0))
+            Assert.True(EngineFixture.WaitFor(Function()
+                                                  SyncLock OASDataLog.ListOfTagsForDBs
+                                                      Return OASDataLog.ListOfTagsForDBs.ContainsKey(tag)
+                                                  End SyncLock
+                                              End Function))
+        Finally
+            OASDataLog.DBs.RemoveDB(name)
+        End Try
+    End Sub
+
     ' Job 35: a group's CSV file that exists but is empty (as a user or an interrupted start can
     ' leave it) gets the header and the group's row, as a new file would.
     <Fact>
