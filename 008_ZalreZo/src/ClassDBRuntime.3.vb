@@ -148,6 +148,7 @@ Partial Public Class ClassDBRuntime
                         DBConnParameters(18) = ConvertedDBFieldsArray()
                     End If
                 End If
+                If DBConnParameters(18) Is Nothing Then Throw New InvalidOperationException("Field layout conversion failed")
             Catch ex As Exception
                 SendAllParameters = True
                 m_DBConnParametersSent = False
