@@ -466,7 +466,9 @@ Partial Public Class ClassDBRuntime
                                                                             If quality Then
                                                                                 ' The change test uses the String form of both
                                                                                 ' values, so Double 1 and Integer 1 both become "1"
-                                                                                ' and count as equal.
+                                                                                ' and count as equal. If the comparison throws, the
+                                                                                ' reading is treated as changed and queued.
+                                                                                Try
                                                                                 If CType(oldDataChangeTagValue.Value, String) <> CType(value, String) Then
                                                                                     'If a value changes and the quality is equal to true add it
                                                                                     m_DataChangeTagValuesHashtable(tagName) = dataChangeTagValue
@@ -480,6 +482,10 @@ Partial Public Class ClassDBRuntime
                                                                                     End If
                                                                                     If Not dontLogThisRow Then oneOrMoreDataChangeValuesToUpdate = True
                                                                                 End If
+                                                                                Catch
+                                                                                    m_DataChangeTagValuesHashtable(tagName) = dataChangeTagValue
+                                                                                    oneOrMoreDataChangeValuesToUpdate = True
+                                                                                End Try
                                                                             End If
                                                                         End If
                                                                     End If
@@ -578,8 +584,9 @@ Partial Public Class ClassDBRuntime
                                         End If
                                     End If
                                     'End lines changed 6/24/2015 to fix use string for value instead of tag value issue
+                                    Continue For
                                 End If
-                                ' forceSeviceTimeInData sends every row through this block;
+                                ' forceSeviceTimeInData sends every other row through this block;
                                 ' otherwise only the listed kinds of tag do.
                                 If forceSeviceTimeInData OrElse m_EventDrivenTagIndexes.ContainsKey(tagName) OrElse tagName = m_TagForEventDrivenLogging OrElse tagName = m_TagForQueryString OrElse tagName.EndsWith("ServiceTimeUpdate") Then
                                     quality = CType(values(rowIndex * 5 + 2), Boolean)
@@ -659,7 +666,7 @@ Partial Public Class ClassDBRuntime
                                     End If
                                     If quality Then
                                         value = values(rowIndex * 5 + 1)
-                                        If Not m_TagsNotArray.ContainsKey(tagName) Then
+                                        If value IsNot Nothing AndAlso Not m_TagsNotArray.ContainsKey(tagName) Then
                                             ' Arrays are flattened by the same rules as in the
                                             ' data change branch.
                                             If value.GetType.IsArray Then 'Handled on 1/16/2018
