@@ -168,6 +168,14 @@ Partial Public Class ClassDBRuntime
                 Dim Row As Integer
 
 
+                If m_LoggingType = LoggingTypeTypes.Continuous _
+                Or m_LoggingType = LoggingTypeTypes.ContinuousNarrow _
+                Or m_LoggingType = LoggingTypeTypes.Snapshot Then
+                    If m_NumberOfContinuousValues > 0 AndAlso m_LastDateTimeIsSet Then
+                        SendLogData(m_LastDateTime, m_NumberOfEventDrivenRowsPerEvent, m_NumberOfEventDrivenColumnsPerEvent, m_LoggingType, False, False, True)
+                    End If
+                End If
+
                 m_NumberOfEventDrivenRowsPerEvent = 0
                 m_NumberOfEventDrivenColumnsPerEvent = 0
 
@@ -373,10 +381,6 @@ Partial Public Class ClassDBRuntime
                     If m_LoggingType = LoggingTypeTypes.Continuous _
                     Or m_LoggingType = LoggingTypeTypes.ContinuousNarrow _
                     Or m_LoggingType = LoggingTypeTypes.Snapshot Then
-                        If m_NumberOfContinuousValues > 0 AndAlso m_LastDateTimeIsSet Then
-                            SendLogData(m_LastDateTime, m_NumberOfEventDrivenRowsPerEvent, m_NumberOfEventDrivenColumnsPerEvent, m_LoggingType, False, False, True)
-                        End If
-
                         m_SnapshotQueue = New Collections.Concurrent.ConcurrentQueue(Of Object)
                     End If
 
