@@ -809,6 +809,7 @@ Partial Public Class ClassDBRuntime
                                                                     If MultiResults Is Nothing Then
                                                                         result = True
                                                                     Else
+                                                                        result = False
                                                                         MultiResults_TagValues = CType(MultiResults(1), Object())
                                                                     End If
 
