@@ -101,12 +101,13 @@ Partial Public Class ClassDBRuntime
         If m_SystemErrorLicense1 Then m_SystemErrorLicense1 = False : OASLogs.LogSystemError(0, False, "DataLog", m_Name, "License - 001", 1, "ClassDBRuntime: Removed", False, False, "")
         If m_SystemErrorProcess20 Then m_SystemErrorProcess20 = False : OASLogs.LogSystemError(0, False, "DataLog", m_Name, "Process - 020", 20, "ClassDBRuntime: Removed", False, False, "")
         ' The P22 errors are kept per tunnel, so one "Removed" entry is logged per key, with the
-        ' tunnel name passed and the ninth argument True. The dictionary is not emptied here, so
-        ' every call logs each key still in it.
+        ' tunnel name passed and the ninth argument True. The dictionary is then emptied, so
+        ' repeated calls log nothing further for these keys.
         If m_SystemErrorProcess22List.Count > 0 Then 'remove P22, Tunn Error
             For Each TunnelName As String In m_SystemErrorProcess22List.Keys
                 OASLogs.LogSystemError(0, False, "DataLog", m_Name, "Process - 022", 22, "ClassDBRuntime: Removed", False, True, TunnelName)
             Next
+            m_SystemErrorProcess22List.Clear()
         End If
 
         If m_SystemErrorProcess23 Then m_SystemErrorProcess23 = False : OASLogs.LogSystemError(0, False, "DataLog", m_Name, "Process - 023", 23, "ClassDBRuntime: Removed", False, False, "")
