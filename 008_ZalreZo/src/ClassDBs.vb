@@ -75,11 +75,13 @@ Public Class ClassDBs
                 Return ReturnString
             End If
             colStringBuilder = New Generic.List(Of String)
-            For Each ThisDB In colRuntimeDBs.Values
-                ThisDBQueue = ThisDB.GetDataChangeQueueCount()
-                colStringBuilder.Add(ThisDB.Name & " - " & ThisDB.LoggingType.ToString() & " - Values to process: " & ThisDBQueue.ToString())
-                TotalQueueCount += ThisDBQueue
-            Next
+            SyncLock colRuntimeDBs
+                For Each ThisDB In colRuntimeDBs.Values
+                    ThisDBQueue = ThisDB.GetDataChangeQueueCount()
+                    colStringBuilder.Add(ThisDB.Name & " - " & ThisDB.LoggingType.ToString() & " - Values to process: " & ThisDBQueue.ToString())
+                    TotalQueueCount += ThisDBQueue
+                Next
+            End SyncLock
             colStringBuilder.Add(" ")
             colStringBuilder.Add("Queue to send to Database Service: " & (ModuleCommon.DBConnWriteValuesQueue_45.Count + ModuleCommon.DBConnWriteValuesQueue_Local.Count).ToString())
             TotalQueueCount += (ModuleCommon.DBConnWriteValuesQueue_45.Count + ModuleCommon.DBConnWriteValuesQueue_Local.Count)
