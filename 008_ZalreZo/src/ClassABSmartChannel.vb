@@ -1259,14 +1259,14 @@ Public Class ClassABSmartChannel
 
                 ' Write
                 Dim LocalValuesToWrite(-1) As Object
-                ' The writes are taken out as one snapshot under the lock, and the queue object is
-                ' then replaced. WriteValue calls that arrive while this tick writes go into the
-                ' new queue and are handled on the next tick.
+                ' The writes are taken out as one snapshot under the lock, and the queue is then
+                ' emptied. WriteValue calls that arrive while this tick writes wait in the queue
+                ' and are handled on the next tick.
                 SyncLock m_WriteValuesQueue
                     If m_WriteValuesQueue.Count > 0 Then
                         ReDim LocalValuesToWrite(m_WriteValuesQueue.Count - 1)
                         m_WriteValuesQueue.CopyTo(LocalValuesToWrite, 0)
-                        m_WriteValuesQueue = New Concurrent.ConcurrentQueue(Of Object)
+                        m_WriteValuesQueue.Clear()
                     End If
                 End SyncLock
 

@@ -260,13 +260,13 @@ Partial Public Class ClassAutomatedSolutionsChannel
             ' result is wanted (15 index, 16 guid). A change to that layout has to be made in
             ' every driver branch here.
             Dim myWriteValues() As Object = Array.Empty(Of Object)
-            ' The whole queue is taken in one go and replaced by an empty one. Writes queued after
-            ' the swap wait for the next tick.
+            ' The whole queue is taken in one go and emptied. Writes queued after that wait for
+            ' the next tick.
             SyncLock m_WriteValuesQueue
                 If m_WriteValuesQueue.Count > 0 Then
                     ReDim myWriteValues(m_WriteValuesQueue.Count - 1)
                     m_WriteValuesQueue.CopyTo(myWriteValues, 0)
-                    m_WriteValuesQueue = New ConcurrentQueue(Of Object)
+                    m_WriteValuesQueue.Clear()
                 End If
             End SyncLock
 

@@ -624,8 +624,8 @@ Public Class ClassDatabaseDriver
 
                             ' Every rate is reset to the far-past time so all records are polled
                             ' on the first connected tick, instead of waiting out their periods.
-                            For Each kvp As Generic.KeyValuePair(Of String, Object) In LastPolledTimes
-                                LastPolledTimes(kvp.Key) = Date.UtcNow.AddYears(-100)
+                            For Each rateKey As String In New Generic.List(Of String)(LastPolledTimes.Keys)
+                                LastPolledTimes(rateKey) = Date.UtcNow.AddYears(-100)
                             Next
 
                         End SyncLock
@@ -639,16 +639,24 @@ Public Class ClassDatabaseDriver
                     If LogTransactions Then LogTransactionsString.AppendLine("Parameters have changed")
                     m_DriverInterfaceParameterHasChanged = False
                     Connect()
+                ElseIf Not m_Connected AndAlso m_DriverInterfaceParameterHaveBeenSetOnce AndAlso CurrentTimeUTC.Subtract(m_LastReconnectTime).TotalSeconds >= m_DBReconnectTime Then
+                    m_LastReconnectTime = CurrentTimeUTC
+                    If LogTransactions Then LogTransactionsString.AppendLine("Reconnecting")
+                    Connect()
                 End If
 
-                ' The write queue is drained in one step. Its contents are copied in enqueue order
-                ' and a fresh queue replaces it, so items enqueued later wait for the next tick.
+                ' The write queue is drained in one step. Its contents are dequeued in enqueue
+                ' order and the same queue stays in place, so items enqueued after the drain wait
+                ' for the next tick.
                 Dim TransferValues(-1) As Object
                 SyncLock m_WriteValuesQueue
                     If m_WriteValuesQueue.Count > 0 Then
-                        ReDim TransferValues(m_WriteValuesQueue.Count - 1)
-                        m_WriteValuesQueue.CopyTo(TransferValues, 0)
-                        m_WriteValuesQueue = New ConcurrentQueue(Of Object)()
+                        Dim drainedValues As New Generic.List(Of Object)
+                        Dim drainedItem As Object = Nothing
+                        While m_WriteValuesQueue.TryDequeue(drainedItem)
+                            drainedValues.Add(drainedItem)
+                        End While
+                        TransferValues = drainedValues.ToArray()
                     End If
                 End SyncLock
 
@@ -796,7 +804,7 @@ Public Class ClassDatabaseDriver
                                     ' Fractional seconds are dropped: 12:00:00.750 is written as
                                     ' 12:00:00.
                                     Case ClassFENREVELProperties.DBFieldTypes.DateTime : localCmdString = localCmdString & CleanDBFieldName & " = '" & CDate(ValueToWrite).ToString("yyyy-MM-dd HH:mm:ss") & "'"
-                                    Case ClassFENREVELProperties.DBFieldTypes.Double : localCmdString = localCmdString & CleanDBFieldName & " = " & CDbl(ValueToWrite).ToString
+                                    Case ClassFENREVELProperties.DBFieldTypes.Double : localCmdString = localCmdString & CleanDBFieldName & " = " & CDbl(ValueToWrite).ToString(System.Globalization.CultureInfo.InvariantCulture)
                                     Case ClassFENREVELProperties.DBFieldTypes.Integer : localCmdString = localCmdString & CleanDBFieldName & " = " & CInt(ValueToWrite).ToString
                                     ' Single quotes are doubled inside the literal, so it's
                                     ' becomes 'it''s'.
@@ -806,11 +814,11 @@ Public Class ClassDatabaseDriver
                                     ' out-of-range values, for example 300 into a Byte. That
                                     ' exception ends the whole timer pass in the outer Catch. The
                                     ' remaining drained rows are neither written nor requeued,
-                                    ' because the queue was already swapped out.
+                                    ' because the queue was already drained.
                                     Case ClassFENREVELProperties.DBFieldTypes.Byte : localCmdString = localCmdString & CleanDBFieldName & " = " & CByte(ValueToWrite).ToString
                                     Case ClassFENREVELProperties.DBFieldTypes.Short : localCmdString = localCmdString & CleanDBFieldName & " = " & CShort(ValueToWrite).ToString
                                     Case ClassFENREVELProperties.DBFieldTypes.Long : localCmdString = localCmdString & CleanDBFieldName & " = " & CLng(ValueToWrite).ToString
-                                    Case ClassFENREVELProperties.DBFieldTypes.Single : localCmdString = localCmdString & CleanDBFieldName & " = " & CSng(ValueToWrite).ToString
+                                    Case ClassFENREVELProperties.DBFieldTypes.Single : localCmdString = localCmdString & CleanDBFieldName & " = " & CSng(ValueToWrite).ToString(System.Globalization.CultureInfo.InvariantCulture)
 
 
                                 End Select
@@ -953,7 +961,7 @@ Public Class ClassDatabaseDriver
                                         If CurrentTimeLocal.Subtract(LastPolledTime).TotalMilliseconds > pollingRate * 1000 Then LastPolledTime = GetBaseDate(CurrentTimeLocal, pollingRate * 1000)
                                     End If
 
-                                    LastPolledTimes(pollingRate.ToString) = CStr(LastPolledTime)
+                                    LastPolledTimes(pollingRate.ToString) = LastPolledTime
 
                                     If AddPollingToLastPolletTime Then
 
@@ -1133,8 +1141,8 @@ Public Class ClassDatabaseDriver
 
                                 Dim FieldDBTable2 As String = Items(x + 1).DriverInterfaceData(1)
                                 Dim FieldDBFieldName2 As String = Items(x + 1).DriverInterfaceData(2)
-                                Dim FieldDBFieldWhere2 As String = Items(x + 1).DriverInterfaceData(5)
-                                Dim FieldDBFieldOrderBy2 As String = Items(x + 1).DriverInterfaceData(6)
+                                Dim FieldDBFieldWhere2 As String = Items(x + 1).DriverInterfaceData(4)
+                                Dim FieldDBFieldOrderBy2 As String = Items(x + 1).DriverInterfaceData(5)
 
                                 ' EndOfRows is set when the next item differs in table, WHERE or
                                 ' ORDER BY, or when this is the last item.
@@ -1264,6 +1272,14 @@ Public Class ClassDatabaseDriver
                                     End If
 
                                 Catch ex As Exception
+
+                                    For y As Integer = 0 To delegatesForUpdate.Count - 1
+                                        Try
+                                            Dim invokeArray() As Object = {m_Name, FieldDBTable, tagNames(y), Nothing, FieldDBFieldType, FieldDBFieldWhere, FieldDBFieldOrderBy}
+                                            DirectCast(delegatesForUpdate(y), DelegateDriverInterfaceUpdateValues).Invoke(invokeArray, UseLocalTimeUTC, False, False)
+                                        Catch
+                                        End Try
+                                    Next
 
                                 End Try
 

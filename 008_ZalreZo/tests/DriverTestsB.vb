@@ -88,6 +88,30 @@ Public Class DriverTestsB
     End Sub
 
     ''' <summary>
+    ''' A database that cannot be opened when the driver first connects (its folder is not there
+    ''' yet) is tried again after the driver's Reconnect Time, so the driver connects once the
+    ''' database is there.
+    ''' </summary>
+    <Fact>
+    Public Sub DatabaseDriverConnectsOnceItsDatabaseComesBack()
+        Dim folder = Path.Combine(Path.GetTempPath(), "drvB_" & Guid.NewGuid().ToString("N"))
+        Dim file = Path.Combine(folder, "late.db")
+        Dim rt As ClassDriverInterfaceRuntime = Nothing
+        Try
+            rt = New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "DBProvider", "DatabaseName", "DBServerName", "DBReconnectTime"}, New Object() {"DrvB_DBLate", "Database", True, "SQLite", file, "", 1})
+            Dim got As New ConcurrentQueue(Of Object())
+            rt.UpdateTagConfigs(Tag(ClassParameter.ParameterSourceType.Database, "DrvB_DBLateTag.Value", "DrvB_DBLate", 0.1, {"Database", 0.1, "Tank", "Level", ClassOASProperties.DBFieldTypes.Double, "ID=1", "", 0}, got), False)
+            Assert.True(RunUntil(rt, Function() rt.GetUIStatus() = "error", 5), rt.GetUIStatus())
+            Directory.CreateDirectory(folder)
+            Assert.True(RunUntil(rt, Function() rt.GetUIStatus() = "connected", 10), rt.GetUIStatus())
+        Finally
+            rt?.Shutdown("test")
+            SQLiteConnection.ClearAllPools()
+            If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' SNMP stays behind its licence: with no SNMP licence the channel sends nothing to the
     ''' (loopback) agent, no good value reaches its tag and a queued write fails.
     ''' </summary>
