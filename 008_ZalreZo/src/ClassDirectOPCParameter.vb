@@ -361,14 +361,14 @@ Friend Class ClassDirectOPCParameter
                         UpdateTrendData(m_FullTagPath, NewValue, m_LastTimeStamp, m_Quality)
                     End If
                 Else
-                    UpdateValue(Value, m_LastTimeStamp, False, Quality, ClientRefreshOnly, UpdateValueTypes.FromOther)
+                    UpdateValue(m_Value, m_LastTimeStamp, False, Quality, ClientRefreshOnly, UpdateValueTypes.FromOther)
                 End If
             End If
         Else
             If TimeStampIsUTC Then
-                UpdateValue(Value, Date.UtcNow, False, Quality, False, UpdateValueTypes.FromOther)
+                UpdateValue(m_Value, Date.UtcNow, False, Quality, False, UpdateValueTypes.FromOther)
             Else
-                UpdateValue(Value, Date.Now, False, Quality, False, UpdateValueTypes.FromOther)
+                UpdateValue(m_Value, Date.Now, False, Quality, False, UpdateValueTypes.FromOther)
             End If
         End If
     End Sub
@@ -378,12 +378,12 @@ Friend Class ClassDirectOPCParameter
         If Not (m_Quality = NewQuality) Or PointIsAlarmStatus Then
             m_Quality = NewQuality
             If m_LastTimeStampSet Then
-                UpdateValue(Value, m_LastTimeStamp, PointIsAlarmStatus, Quality, ClientRefreshOnly, UpdateValueTypes.FromOther)
+                UpdateValue(m_Value, m_LastTimeStamp, PointIsAlarmStatus, Quality, ClientRefreshOnly, UpdateValueTypes.FromOther)
             Else
                 If TimeStampIsUTC Then
-                    UpdateValue(Value, Date.UtcNow, PointIsAlarmStatus, Quality, False, UpdateValueTypes.FromOther)
+                    UpdateValue(m_Value, Date.UtcNow, PointIsAlarmStatus, Quality, False, UpdateValueTypes.FromOther)
                 Else
-                    UpdateValue(Value, Date.Now, PointIsAlarmStatus, Quality, False, UpdateValueTypes.FromOther)
+                    UpdateValue(m_Value, Date.Now, PointIsAlarmStatus, Quality, False, UpdateValueTypes.FromOther)
                 End If
             End If
         End If
@@ -395,12 +395,12 @@ Friend Class ClassDirectOPCParameter
         ' last value and timestamp are kept.
         m_OPCQuality = 0
         If m_LastTimeStampSet Then
-            UpdateValue(Value, m_LastTimeStamp, False, Quality, False, UpdateValueTypes.FromOther)
+            UpdateValue(m_Value, m_LastTimeStamp, False, Quality, False, UpdateValueTypes.FromOther)
         Else
             If TimeStampIsUTC Then
-                UpdateValue(Value, Date.UtcNow, False, Quality, False, UpdateValueTypes.FromOther)
+                UpdateValue(m_Value, Date.UtcNow, False, Quality, False, UpdateValueTypes.FromOther)
             Else
-                UpdateValue(Value, Date.Now, False, Quality, False, UpdateValueTypes.FromOther)
+                UpdateValue(m_Value, Date.Now, False, Quality, False, UpdateValueTypes.FromOther)
             End If
         End If
     End Sub
