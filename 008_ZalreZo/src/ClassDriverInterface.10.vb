@@ -647,6 +647,7 @@ Partial Class ClassDriverInterface
             If TLSVersion <> m_TLSVersion Then Changed = True
             If UserName <> m_UserName Then Changed = True
             If Password <> m_Password Then Changed = True
+            If LastWill <> m_LastWill Then Changed = True
             If KeepAliveTime <> m_KeepAliveTime Then Changed = True
             If SessionExpiryInterval <> m_SessionExpiryInterval Then Changed = True
             If ReconnectTime <> m_ReconnectTime Then Changed = True
