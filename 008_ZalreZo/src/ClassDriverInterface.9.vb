@@ -145,8 +145,11 @@ Partial Class ClassDriverInterface
             DataToStore.Add(CInt(m_SiemensLinkType))
 
             'User Defined Information Properties
+            Dim UDICountPlaceHolder As Integer = DataToStore.Count
             DataToStore.Add(m_UDIProperties.Count)
-            ' The count is written before the entries, and each entry adds two values, name then
+            Dim UDIWrittenCount As Integer = 0
+            ' The count slot is written before the entries and set afterwards to the number of
+            ' pairs written. Each entry adds two values, name then
             ' dictionary, so a reader takes that many pairs after it. If m_UDIProperties is
             ' Nothing, reading Count throws and the whole call returns the error list.
             If m_UDIProperties.Count > 0 Then
@@ -156,10 +159,12 @@ Partial Class ClassDriverInterface
                         Dim PropertyValue As Dictionary(Of String, Object) = UDIItem.Value
                         DataToStore.Add(PropertyName)
                         DataToStore.Add(PropertyValue)
+                        UDIWrittenCount += 1
                     Catch
                     End Try
                 Next
             End If
+            DataToStore(UDICountPlaceHolder) = UDIWrittenCount
             'Machine Name
             DataToStore.Add(m_UDIMachineName)
 
