@@ -29,7 +29,7 @@ Public Class ClassDriverInterfaceAzureIoTRuntimeUpdate
         m_ValueUpdateArray(1) = Value
 
         ' Queued item layout: {full tag path, {interface name, value}, timestamp, quality}.
-        Dim m_ValueUpdate() As Object = {m_FullTagPath, m_ValueUpdateArray, TimeStamp, Quality}
+        Dim m_ValueUpdate() As Object = {m_FullTagPath, New Object() {m_ValueUpdateArray(0), Value}, TimeStamp, Quality}
 
         ' The lock makes the check and the Add one step, so two first updates for an interface
         ' cannot both create a queue.
