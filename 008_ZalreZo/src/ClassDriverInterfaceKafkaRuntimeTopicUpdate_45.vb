@@ -8,7 +8,7 @@ Public Class ClassDriverInterfaceKafkaRuntimeTopicUpdate_45
     Friend m_ReadOnly As Boolean = False
     Friend m_WriteOnly As Boolean = False
     ''' <summary>
-    ''' Elements 0 and 1 are set once in the constructor. Element 2 is overwritten on every update.
+    ''' Elements 0 and 1 are set once in the constructor. Element 2 is set on a copy for every update.
     ''' </summary>
     Private m_ValueUpdateArray(2) As Object
     Public Sub New(ByVal NewFullTagPath As String, ByVal NewDriverInterfaceName As String, ByVal NewTopic As String, ByVal NewReadOnly As Boolean, ByVal NewWriteOnly As Boolean)
@@ -23,12 +23,13 @@ Public Class ClassDriverInterfaceKafkaRuntimeTopicUpdate_45
 
     Friend Sub UpdateValue(ByVal Value As Object, ByVal TimeStamp As Date, ByVal Quality As Boolean)
 
-        m_ValueUpdateArray(2) = Value
+        Dim ValueUpdateArray() As Object = CType(m_ValueUpdateArray.Clone(), Object())
+        ValueUpdateArray(2) = Value
         ' Message layout: 0 tag path, 1 the interface name, topic and value array, 2 timestamp, 3
         ' quality.
         Dim KafkaMessage(3) As Object
         KafkaMessage(0) = m_FullTagPath
-        KafkaMessage(1) = m_ValueUpdateArray
+        KafkaMessage(1) = ValueUpdateArray
         KafkaMessage(2) = TimeStamp
         KafkaMessage(3) = Quality
 
