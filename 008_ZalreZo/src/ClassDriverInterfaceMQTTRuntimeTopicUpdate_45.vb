@@ -41,9 +41,11 @@ Public Class ClassDriverInterfaceMQTTRuntimeTopicUpdate_45
     Friend Sub UpdateValue(ByVal Value As Object, ByVal TimeStamp As Date, ByVal Quality As Boolean)
         Dim args(3) As Object
         m_ValueUpdateArray(3) = Value
+        Dim ValueUpdate As Object() = CType(m_ValueUpdateArray.Clone(), Object())
+        ValueUpdate(3) = Value
 
         args(0) = m_FullTagPath
-        args(1) = m_ValueUpdateArray
+        args(1) = ValueUpdate
         args(2) = TimeStamp
         args(3) = Quality
 
