@@ -64,6 +64,7 @@ Public Class ClassDriverInterfaceOPCUA
     Private m_Driver As DriverTypes = DriverTypes.Modbus
     Private localTimer As Threading.Timer = New Threading.Timer(AddressOf TimerRoutine, Nothing, 30, 30)
     Private m_InTimerRoutine As Boolean = False
+    Private ReadOnly m_TimerRoutineLock As New Object
     Private m_DriverInterfaceParameterHasChanged As Boolean
     Private m_DriverInterfaceParameterHaveBeenSetOnce As Boolean
     Private m_ForceConnect As Boolean = True
@@ -212,6 +213,7 @@ Public Class ClassDriverInterfaceOPCUA
             Dim localDriverInterfaceFailoverOPCUAPassword = Me.m_Failover_OPCUAPassword
             Dim localDriverInterfaceFailoverOPCUAPFXCertificateFilePath = Me.m_Failover_OPCUAPFXCertificateFilePath
             Dim localDriverInterfaceFailoverOPCUAPFXCertificatePassword = Me.m_Failover_OPCUAPFXCertificatePassword
+            Dim localDriverInterfaceCheckToReturnToOnlineRate = Me.m_CheckToReturnToOnlineRate
 
             If OASLogs.m_LogTransactionsOPCUA Then OASLogs.LogTransaction("Driver Interface: " & m_Name & " " & "UpdateDriverInterfaceInfo")
             If OASLogs.OPCUATracking Then OASLogs.LogCustomString("OPCUATracking", "Driver Interface: " & m_Name & " " & "UpdateDriverInterfaceInfo")
@@ -296,6 +298,7 @@ Public Class ClassDriverInterfaceOPCUA
             If localDriverInterfaceFailoverOPCUAPassword <> m_Failover_OPCUAPassword Then m_DriverInterfaceParameterHasChanged = True
             If localDriverInterfaceFailoverOPCUAPFXCertificateFilePath <> m_Failover_OPCUAPFXCertificateFilePath Then m_DriverInterfaceParameterHasChanged = True
             If localDriverInterfaceFailoverOPCUAPFXCertificatePassword <> m_Failover_OPCUAPFXCertificatePassword Then m_DriverInterfaceParameterHasChanged = True
+            If localDriverInterfaceCheckToReturnToOnlineRate <> m_CheckToReturnToOnlineRate Then m_DriverInterfaceParameterHasChanged = True
 
             m_DriverInterfaceParameterHaveBeenSetOnce = True
 
@@ -764,9 +767,15 @@ Public Class ClassDriverInterfaceOPCUA
         Dim localClassOPCUADataValues As ClassOPCUADataValues
         Dim listForAddressesAndDelegates As List(Of Object)
 
-        If m_InTimerRoutine = False Then
+        Dim localEnterTimerRoutine As Boolean = False
+        SyncLock m_TimerRoutineLock
+            If m_InTimerRoutine = False Then
+                m_InTimerRoutine = True
+                localEnterTimerRoutine = True
+            End If
+        End SyncLock
+        If localEnterTimerRoutine Then
             'Don't Reenter Timer routine
-            m_InTimerRoutine = True
 
             If ModuleCommon.RuntimeStarted = False Or m_Disabled = True Then
                 If m_OPCUAClient.IsConnected = True Then
@@ -1011,13 +1020,14 @@ Public Class ClassDriverInterfaceOPCUA
 
                                                                             Else
                                                                                 ' For Simple Types
+                                                                                Dim listOfSimpleValues As New List(Of Object)
                                                                                 For j As Integer = 0 To jArray.Count - 1
                                                                                     Dim j_genericValue As Object
                                                                                     Dim tapArre As JToken = jArray.Item(j)
                                                                                     If Not tapArre Is Nothing Then
                                                                                         ' Determine the type of simple value
                                                                                         Dim value As [Variant] = genericValue(i)
-                                                                                        Select Case value.TypeInfo
+                                                                                        Select Case New TypeInfo(value.TypeInfo.BuiltInType, ValueRanks.Scalar)
 
                                                                                             Case TypeInfo.Scalars.Double
                                                                                                 j_genericValue = New [Variant](Convert.ToDouble(tapArre.ToString))
@@ -1049,11 +1059,12 @@ Public Class ClassDriverInterfaceOPCUA
                                                                                                 j_genericValue = New [Variant](tapArre.ToString)
                                                                                         End Select
                                                                                     End If
-                                                                                    listOfGenericEncodableObjects.Add(j_genericValue)
+                                                                                    listOfSimpleValues.Add(If(TypeOf j_genericValue Is [Variant], CType(j_genericValue, [Variant]).Value, j_genericValue))
 
                                                                                 Next
-                                                                                Dim SimpleTypeArray As Object = listOfGenericEncodableObjects.ToArray
-                                                                                genericValue(i) = SimpleTypeArray
+                                                                                Dim SimpleTypeArray As Array = Array.CreateInstance(If(listOfSimpleValues.Count > 0 AndAlso listOfSimpleValues(0) IsNot Nothing, listOfSimpleValues(0).GetType(), GetType(Object)), listOfSimpleValues.Count)
+                                                                                listOfSimpleValues.ToArray.CopyTo(SimpleTypeArray, 0)
+                                                                                genericValue(i) = New [Variant](SimpleTypeArray, genericValue(i).TypeInfo)
                                                                             End If
 
                                                                         End If
@@ -1176,6 +1187,7 @@ Public Class ClassDriverInterfaceOPCUA
                                                                         End If
                                                                     End If
                                                                 Catch ex As Exception
+                                                                    Throw
                                                                 End Try
 
 
@@ -1190,9 +1202,11 @@ Public Class ClassDriverInterfaceOPCUA
 
                                                         Catch ex As Exception
 
+                                                            Throw
                                                         End Try
                                                     End If
                                                 Catch ex As Exception
+                                                    If step1 >= 10 Then Throw
 
                                                 End Try
                                             End If
@@ -1343,7 +1357,7 @@ Public Class ClassDriverInterfaceOPCUA
                                         localStepInfo = "Obtaining ExtensionObject from value"
                                         ' Way to convert the ExtensionObject to JSON
                                         Dim testExtensionObject As NormeTra.UaBase.ExtensionObject = localClassOPCUADataValues.Values(itemAttributeIndex)
-                                        Dim localGenericEncodeableObject As GenericEncodeableObject
+                                        Dim localGenericEncodeableObject As GenericEncodeableObject = Nothing
                                         localStepInfo = "Obtaining GenericEncodeableObject from DataTypeManager"
 
                                         Try
@@ -1483,6 +1497,7 @@ Public Class ClassDriverInterfaceOPCUA
                             Dim NodeIDsAndNamespaces As New List(Of String)
                             Dim NodeIDsAndNamespaces2 As New List(Of String)
                             Dim localListOfIdTypes As New List(Of ClassParameterOPCUATag.IdTypes)
+                            Dim localDeviceReadKeys As New List(Of String)
                             For Each itemAttribute In localDeviceReadItemArray
                                 Dim localItemDataSource As ClassParameter.ParameterSourceType = itemAttribute.DriverInterfaceData(0)
                                 Dim localNodeID As String = itemAttribute.DriverInterfaceData(1)
@@ -1493,16 +1508,16 @@ Public Class ClassDriverInterfaceOPCUA
                                     localClassDriverInterfaceOPCUAUpdate.UpdateDelegate = itemAttribute.DelegateForValueUpdate
                                     If m_AddressesAndDelegates.ContainsKey(localNodeID & "_|_" & localTheNamespace & "_|_" & localIdType.ToString & "_|_0") = True Then
                                         listForAddressesAndDelegates = m_AddressesAndDelegates(localNodeID & "_|_" & localTheNamespace & "_|_" & localIdType.ToString() & "_|_0")
-                                        If listForAddressesAndDelegates.Count > 0 Then
-                                            listForAddressesAndDelegates(0) = localClassDriverInterfaceOPCUAUpdate
-                                        Else
-                                            listForAddressesAndDelegates.Add(localClassDriverInterfaceOPCUAUpdate)
+                                        If localDeviceReadKeys.Contains(localNodeID & "_|_" & localTheNamespace & "_|_" & localIdType.ToString() & "_|_0") = False Then
+                                            listForAddressesAndDelegates.Clear()
                                         End If
+                                        listForAddressesAndDelegates.Add(localClassDriverInterfaceOPCUAUpdate)
                                     Else
                                         listForAddressesAndDelegates = New List(Of Object)
                                         listForAddressesAndDelegates.Add(localClassDriverInterfaceOPCUAUpdate)
                                         m_AddressesAndDelegates.Add(localNodeID & "_|_" & localTheNamespace & "_|_" & localIdType.ToString() & "_|_0", listForAddressesAndDelegates)
                                     End If
+                                    localDeviceReadKeys.Add(localNodeID & "_|_" & localTheNamespace & "_|_" & localIdType.ToString() & "_|_0")
                                     NodeIDsAndNamespaces.Add(localNodeID)
                                     NodeIDsAndNamespaces2.Add(localTheNamespace)
                                     localListOfIdTypes.Add(localIdType)

@@ -104,8 +104,10 @@ Public Class ClassDriverInterfaceOPCUAMaster
     Private Sub TimerRoutine(State As Object)
         ' A tick that starts while the previous one is still running returns at once. Its
         ' queued work waits for the next tick.
-        If m_InTimerRoutine Then Return
-        m_InTimerRoutine = True
+        SyncLock localTimer
+            If m_InTimerRoutine Then Return
+            m_InTimerRoutine = True
+        End SyncLock
         ' Records how far the tick got, so the single error log shows the step that failed.
         Dim Step1 As Integer = 0
         Try

@@ -82,6 +82,41 @@ Public Class OpcUaClientTests
         End Try
     End Sub
 
+    ' Job 20: two tags that ask for a device read of the same node in one batch both get the value read.
+    <Fact>
+    Public Sub DeviceReadOfOneNodeReachesEveryTagThatAskedForIt()
+        Dim server = PlantServer.Start()
+        Dim driver = "OpcUa_DevRead"
+        Try
+            Dim ns = server.NamespaceUris.GetIndex(PlantUri)
+            server.Plant.CreateVariable(server.DefaultRequestContext, New CreateVariableSettings With {
+                .ParentNodeId = ObjectIds.ObjectsFolder, .ReferenceTypeId = ReferenceTypeIds.Organizes, .RequestedNodeId = New NodeId("Tank.Volume", CUShort(ns)),
+                .BrowseName = New QualifiedName("Tank.Volume", CUShort(ns)), .TypeDefinitionId = VariableTypeIds.BaseDataVariableType,
+                .DataType = DataTypeIds.Double, .ValueRank = ValueRanks.Scalar, .Value = New [Variant](7.25)})
+            Assert.Equal("Success", OASDrivers.localSetDriverInterfaceProperties(New Object() {True, New String() {"Name", "Driver", "OPCUAServer", "Enable"}, New Object() {driver, "OPCUA", server.Url, True}}, 2, driver)(0))
+            Assert.True(EngineFixture.WaitFor(Function() OPCUAMaster.GetUIStatus(driver) = "connected", 30))
+            ' The device reads as the driver runtime hands them on (TimerStep_DeviceRead), both in one batch.
+            Dim sinks = {New BlockingCollection(Of Object()), New BlockingCollection(Of Object())}
+            Dim items(1) As ClassDriverInterfaceTagAndDelegate
+            For k = 0 To 1
+                Dim sink = sinks(k)
+                items(k) = New ClassDriverInterfaceTagAndDelegate(ClassParameter.ParameterSourceType.OPCUA, "OpcUa.Volume" & k & ".Value", driver, 0,
+                    {ClassParameter.ParameterSourceType.OPCUA, "Tank.Volume", PlantUri, ClassParameterOPCUATag.IdTypes.IdTypeString})
+                items(k).DelegateForValueUpdate = Sub(raw, ts, quality, tsOnly) sink.Add({If(raw Is Nothing, Nothing, raw(4)), quality})
+            Next
+            OPCUAMaster.UpdateDeviceReads(driver, items)
+            For Each sink In sinks
+                Dim item As Object() = Nothing
+                Assert.True(sink.TryTake(item, 20000))
+                Assert.True(CBool(item(1)))
+                Assert.Equal(7.25, CDbl(item(0)))
+            Next
+        Finally
+            OASDrivers.localRemoveDriverInterface(driver)
+            server.Stop()
+        End Try
+    End Sub
+
     ' Job 21: an event the server reports on its Server object reaches the engine's alarm list through an alarms and
     ' events connection (OPC UA, events included).
     <Fact>
