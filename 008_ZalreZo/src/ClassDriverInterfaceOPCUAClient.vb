@@ -280,8 +280,12 @@ Public Class ClassDriverInterfaceOPCUAClient
     ''' The primary is tried again after 60 s, and the failover follows on the next tick.
     ''' </summary>
     Private Sub TimerRoutine(ByVal State As Object)
-        If m_InTimerRoutine = False Then
+        Dim tempEnterTimer As Boolean = False
+        SyncLock localTimer
+            tempEnterTimer = Not m_InTimerRoutine
             m_InTimerRoutine = True
+        End SyncLock
+        If tempEnterTimer = True Then
             Try
 
                 If m_NeedsReconnect = True AndAlso m_Shutdown = False Then
@@ -810,8 +814,8 @@ Public Class ClassDriverInterfaceOPCUAClient
 
                                     ' The secure channel timeout is held at 20 s while the connect
                                     ' runs. It is set back to the configured value only after a
-                                    ' successful connect. If the connect fails, the next Connect
-                                    ' sets it again near the top of the method.
+                                    ' successful connect. If the connect fails, it is set back in
+                                    ' the catch below.
                                     m_session.SecureChannelTimeout = 20000
 
                                     If UseSecurityToUse = True Then
@@ -870,7 +874,7 @@ Public Class ClassDriverInterfaceOPCUAClient
 
                                     DidConnect = True
                                 Catch ex As Exception
-
+                                    m_session.SecureChannelTimeout = m_OPCUASecureChannelTimeout * 1000
                                 End Try
                                 ' The loop ends after the first matching endpoint, whether or not
                                 ' connecting to it succeeded.
@@ -1276,9 +1280,16 @@ Public Class ClassDriverInterfaceOPCUAClient
                                     ' that position.
                                     If tempRegisteredNode IsNot Nothing Then
                                         Dim tempAddedIndex As Object = AddedItemsList(I)
-                                        Dim tempFulNodeText As String = CType(localAddItemsList(tempAddedIndex), DataMonitoredItem).UserData
+                                        Dim tempOriginalItem As DataMonitoredItem = CType(localAddItemsList(tempAddedIndex), DataMonitoredItem)
+                                        Dim tempFulNodeText As String = tempOriginalItem.UserData
                                         localAddItemsList(tempAddedIndex) = New DataMonitoredItem(tempRegisteredNode) With {
-                                            .UserData = tempFulNodeText}
+                                            .UserData = tempFulNodeText,
+                                            .QueueSize = tempOriginalItem.QueueSize,
+                                            .DiscardOldest = tempOriginalItem.DiscardOldest,
+                                            .SamplingInterval = tempOriginalItem.SamplingInterval,
+                                            .DataChangeTrigger = tempOriginalItem.DataChangeTrigger,
+                                            .DeadbandType = tempOriginalItem.DeadbandType,
+                                            .Deadband = tempOriginalItem.Deadband}
 
                                         If m_RegisteredNodes.ContainsKey(localNodeKeysUsedToRegisterNodes(I)) = False Then
                                             m_RegisteredNodes.Add(localNodeKeysUsedToRegisterNodes(I), tempRegisteredNode)
@@ -1908,10 +1919,12 @@ Public Class ClassDriverInterfaceOPCUAClient
                         state.TheDels(I).Invoke(True)
                     Catch ex As Exception
                     End Try
-                    If m_WriteErrorList.ContainsKey(state.TheFullNodeID(I)) Then
-                        OASLogs.LogSystemError(0, False, "OPCUA - " & m_Name, "WriteValues", state.TheFullNodeID(I), 1, "Write Success " & LogUrl & " NodeID: " & state.TheFullNodeText(I) & " " & results(I).ToString, False, False, "")
-                        m_WriteErrorList.Remove(state.TheFullNodeID(I))
-                    End If
+                    SyncLock m_WriteErrorList
+                        If m_WriteErrorList.ContainsKey(state.TheFullNodeID(I)) Then
+                            OASLogs.LogSystemError(0, False, "OPCUA - " & m_Name, "WriteValues", state.TheFullNodeID(I), 1, "Write Success " & LogUrl & " NodeID: " & state.TheFullNodeText(I) & " " & results(I).ToString, False, False, "")
+                            m_WriteErrorList.Remove(state.TheFullNodeID(I))
+                        End If
+                    End SyncLock
 
 
                 Else
@@ -1935,10 +1948,12 @@ Public Class ClassDriverInterfaceOPCUAClient
                     Catch ex As Exception
                     End Try
 
-                    If Not m_WriteErrorList.ContainsKey(state.TheFullNodeID(I)) Then
-                        OASLogs.LogSystemErrorWithStack(0, True, "OPCUA - " & m_Name, "WriteValues", state.TheFullNodeID(I), 1, "Write Error " & LogUrl & " NodeID: " & state.TheFullNodeText(I) & " " & results(I).ToString, False, False, "", New StackFrame(0, True))
-                        m_WriteErrorList.Add(state.TheFullNodeID(I), state.TheFullNodeID(I))
-                    End If
+                    SyncLock m_WriteErrorList
+                        If Not m_WriteErrorList.ContainsKey(state.TheFullNodeID(I)) Then
+                            OASLogs.LogSystemErrorWithStack(0, True, "OPCUA - " & m_Name, "WriteValues", state.TheFullNodeID(I), 1, "Write Error " & LogUrl & " NodeID: " & state.TheFullNodeText(I) & " " & results(I).ToString, False, False, "", New StackFrame(0, True))
+                            m_WriteErrorList.Add(state.TheFullNodeID(I), state.TheFullNodeID(I))
+                        End If
+                    End SyncLock
 
                 End If
             Next
@@ -2335,6 +2350,10 @@ Public Class ClassDriverInterfaceOPCUAClient
         If m_Error12 = True Then
             m_Error12 = False
             OASLogs.LogSystemError(0, False, "OPCUA", m_Name, "Read", 1, "Shutdown", False, False, "")
+        End If
+        If m_Error13 = True Then
+            m_Error13 = False
+            OASLogs.LogSystemError(0, False, "OPCUA", m_Name, "Write", 1, "Shutdown", False, False, "")
         End If
 
         For Each UpdateRateStruct As KeyValuePair(Of String, Object) In m_UpdateRateAddItemsErrorList
