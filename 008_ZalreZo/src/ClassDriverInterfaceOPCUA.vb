@@ -822,7 +822,7 @@ Public Class ClassDriverInterfaceOPCUA
 
                 SyncLock m_OPCUADataQueue
                     If m_OPCUADataQueue.Count > 0 Then
-                        m_OPCUADataQueue = New ConcurrentQueue(Of Object)
+                        m_OPCUADataQueue.Clear()
                     End If
                 End SyncLock
 
@@ -885,7 +885,7 @@ Public Class ClassDriverInterfaceOPCUA
                     If m_WriteValuesQueue.Count > 0 Then
                         ReDim localObjectArray(m_WriteValuesQueue.Count - 1)
                         m_WriteValuesQueue.CopyTo(localObjectArray, 0)
-                        m_WriteValuesQueue = New ConcurrentQueue(Of Object)
+                        m_WriteValuesQueue.Clear()
                     End If
                 End SyncLock
 
@@ -1333,7 +1333,7 @@ Public Class ClassDriverInterfaceOPCUA
                     If m_OPCUADataQueue.Count > 0 Then
                         ReDim localOPCUADataValuesArray(m_OPCUADataQueue.Count - 1)
                         m_OPCUADataQueue.CopyTo(localOPCUADataValuesArray, 0)
-                        m_OPCUADataQueue = New ConcurrentQueue(Of Object)
+                        m_OPCUADataQueue.Clear()
                     End If
                 End SyncLock
                 If localOPCUADataValuesArray.GetLength(0) > 0 Then

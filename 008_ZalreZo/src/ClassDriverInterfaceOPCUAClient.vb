@@ -373,7 +373,7 @@ Public Class ClassDriverInterfaceOPCUAClient
                 If m_DataValues.Count <> 0 Then
                     Dim localDataValuesFromServer() As DataValuesFromServer = Array.Empty(Of DataValuesFromServer)()
 
-                    ' The snapshot and the swap to a fresh queue both happen under the lock
+                    ' The snapshot and the clear of the queue both happen under the lock
                     ' Subscription_DataChanged takes before it calls Enqueue.
                     SyncLock m_DataValues
 
@@ -381,7 +381,7 @@ Public Class ClassDriverInterfaceOPCUAClient
 
                         m_DataValues.CopyTo(localDataValuesFromServer, 0)
 
-                        m_DataValues = New ConcurrentQueue(Of Object)
+                        m_DataValues.Clear()
 
                     End SyncLock
 

@@ -116,13 +116,16 @@ Public Class ClassDriverInterfaceOPCUAMaster
             SyncLock m_DriverInterfaceQueue
                 Step1 = 2
                 If m_DriverInterfaceQueue.Count > 0 Then
-                    ' Takes a snapshot in queue order and starts a fresh queue. Anything
-                    ' queued after this is handled on the next tick.
-                    ReDim localDriverInterfaceInfoArray(m_DriverInterfaceQueue.Count - 1)
+                    ' Takes the queued items in queue order. Anything queued after this is
+                    ' handled on the next tick.
+                    Dim localDriverInterfaceInfoList As New List(Of Object)
+                    Dim localDriverInterfaceInfo As Object = Nothing
                     Step1 = 3
-                    m_DriverInterfaceQueue.CopyTo(localDriverInterfaceInfoArray, 0)
+                    While m_DriverInterfaceQueue.TryDequeue(localDriverInterfaceInfo)
+                        localDriverInterfaceInfoList.Add(localDriverInterfaceInfo)
+                    End While
                     Step1 = 4
-                    m_DriverInterfaceQueue = New ConcurrentQueue(Of Object)
+                    localDriverInterfaceInfoArray = localDriverInterfaceInfoList.ToArray
                 End If
             End SyncLock
             Step1 = 5
@@ -172,7 +175,7 @@ Public Class ClassDriverInterfaceOPCUAMaster
                 If m_TagConfigQueue.Count > 0 Then
                     ReDim localTagConfigInfoArray(m_TagConfigQueue.Count - 1)
                     m_TagConfigQueue.CopyTo(localTagConfigInfoArray, 0)
-                    m_TagConfigQueue = New ConcurrentQueue(Of Object)
+                    m_TagConfigQueue.Clear()
                 End If
             End SyncLock
             Step1 = 12
@@ -182,6 +185,7 @@ Public Class ClassDriverInterfaceOPCUAMaster
                 For Each localClassDriverInterfaceAutomatedSolutionsTagConfig As ClassDriverInterfaceAutomatedSolutionsTagConfig In localTagConfigInfoArray
                     Dim localOPCUA As ClassDriverInterfaceOPCUA
                     Step1 = 15
+                    SyncLock m_MainListOfChannels
                     If m_MainListOfChannels.ContainsKey(localClassDriverInterfaceAutomatedSolutionsTagConfig.DriverInterfaceName) Then
                         Step1 = 16
                         localOPCUA = DirectCast(m_MainListOfChannels(localClassDriverInterfaceAutomatedSolutionsTagConfig.DriverInterfaceName), ClassDriverInterfaceOPCUA)
@@ -191,6 +195,7 @@ Public Class ClassDriverInterfaceOPCUAMaster
                         Step1 = 18
                         m_MainListOfChannels.Add(localClassDriverInterfaceAutomatedSolutionsTagConfig.DriverInterfaceName, localOPCUA)
                     End If
+                    End SyncLock
                     Step1 = 19
                     Dim objectData() As Object = localClassDriverInterfaceAutomatedSolutionsTagConfig.GetTagConfigAll
                     Dim localTagNameArray() As String
@@ -215,7 +220,7 @@ Public Class ClassDriverInterfaceOPCUAMaster
                     Step1 = 23
                     ReDim localWriteValues(m_WriteValuesQueue.Count - 1)
                     m_WriteValuesQueue.CopyTo(localWriteValues, 0)
-                    m_WriteValuesQueue = New ConcurrentQueue(Of Object)
+                    m_WriteValuesQueue.Clear()
                 End If
             End SyncLock
             Step1 = 24
