@@ -38,7 +38,7 @@ Public Class ClassDriverInterfaceOPCUDiscovery
             Dim theMachineName As String = ""
             Try
                 theMachineName = Environment.MachineName
-                If theMachineName <> "" Then
+                If theMachineName <> "" AndAlso (String.IsNullOrWhiteSpace(HostName) OrElse String.Equals(HostName.Trim(), "localhost", StringComparison.OrdinalIgnoreCase)) Then
                     HostName = theMachineName
                 End If
             Catch ex As Exception
