@@ -163,8 +163,8 @@ Partial Public Class ClassDriverInterfaceRuntime
 					Next
 				End If
 
-				' Unlike TagPath, a Nothing fieldType throws here.
-				If fieldType.Contains("array") Then
+				' As with TagPath, a Nothing fieldType gives the string form.
+				If fieldType IsNot Nothing AndAlso fieldType.Contains("array") Then
 					Return groupNames
 				Else
 					Return New JValue(String.Join(".", groupNames.Select(Function(t) t.ToString())))
@@ -343,14 +343,13 @@ Partial Public Class ClassDriverInterfaceRuntime
 				Return New JValue(FormatISO8601RoundTrip(timestamp))
 			Case "epoch-sec"
 				Dim unixEpoch As New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
-				' Unlike the iso8601 path, ToUniversalTime treats an Unspecified timestamp as
-				' local time, so the number moves by the machine's UTC offset. CLng also rounds
+				' As in the iso8601 path, an Unspecified timestamp is taken as UTC. CLng also rounds
 				' half-to-even, so 1.5 s becomes 2.
-				Dim epochSeconds As Long = CLng((timestamp.ToUniversalTime() - unixEpoch).TotalSeconds)
+				Dim epochSeconds As Long = CLng((If(timestamp.Kind = DateTimeKind.Unspecified, DateTime.SpecifyKind(timestamp, DateTimeKind.Utc), timestamp).ToUniversalTime() - unixEpoch).TotalSeconds)
 				Return New JValue(epochSeconds)
 			Case "epoch-milli"
 				Dim unixEpoch As New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
-				Dim epochMilliseconds As Long = CLng((timestamp.ToUniversalTime() - unixEpoch).TotalMilliseconds)
+				Dim epochMilliseconds As Long = CLng((If(timestamp.Kind = DateTimeKind.Unspecified, DateTime.SpecifyKind(timestamp, DateTimeKind.Utc), timestamp).ToUniversalTime() - unixEpoch).TotalMilliseconds)
 				Return New JValue(epochMilliseconds)
 			Case "ticks"
 				' Raw 100-ns ticks since year 1, with no UTC conversion.
@@ -373,7 +372,7 @@ Partial Public Class ClassDriverInterfaceRuntime
 				' milliseconds. fieldType must not be Nothing.
 				If fieldType.ToLower().Contains("long") OrElse fieldType.ToLower().Contains("int") Then
 					Dim unixEpoch As New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
-					Dim epochMilliseconds As Long = CLng((timestamp.ToUniversalTime() - unixEpoch).TotalMilliseconds)
+					Dim epochMilliseconds As Long = CLng((If(timestamp.Kind = DateTimeKind.Unspecified, DateTime.SpecifyKind(timestamp, DateTimeKind.Utc), timestamp).ToUniversalTime() - unixEpoch).TotalMilliseconds)
 					Return New JValue(epochMilliseconds)
 				Else
 					Return New JValue(FormatISO8601RoundTrip(timestamp))

@@ -368,15 +368,14 @@ Partial Public Class ClassDriverInterfaceRuntime
 
             Case ClassOASProperties.TimestampTypes.Unix
                 Dim unixEpoch As New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
-                ' ToUniversalTime treats an Unspecified kind as local time, unlike
-                ' FormatISO8601Timestamp. CInt rounds to the nearest second rather than
-                ' truncating.
-                Return CInt((timestamp.ToUniversalTime() - unixEpoch).TotalSeconds)
+                ' As in FormatISO8601Timestamp, an Unspecified kind is taken as UTC. CInt rounds
+                ' to the nearest second rather than truncating.
+                Return CInt((If(timestamp.Kind = DateTimeKind.Unspecified, DateTime.SpecifyKind(timestamp, DateTimeKind.Utc), timestamp).ToUniversalTime() - unixEpoch).TotalSeconds)
 
             Case ClassOASProperties.TimestampTypes.Unix_x_ms
                 Dim unixEpoch As New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
                 ' CLng rounds the fractional milliseconds, for example 1500.6 ms to 1501.
-                Return CLng((timestamp.ToUniversalTime() - unixEpoch).TotalMilliseconds)
+                Return CLng((If(timestamp.Kind = DateTimeKind.Unspecified, DateTime.SpecifyKind(timestamp, DateTimeKind.Utc), timestamp).ToUniversalTime() - unixEpoch).TotalMilliseconds)
 
             Case ClassOASProperties.TimestampTypes.Ticks
                 ' Raw ticks of the value as given, in 100-nanosecond units, with no UTC conversion
