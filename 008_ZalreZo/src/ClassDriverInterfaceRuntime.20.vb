@@ -2163,6 +2163,12 @@ Partial Public Class ClassDriverInterfaceRuntime
                                                                                         state.LogModbusString.AppendLine(ex.Message)
                                                                                     End If
 
+                                                                                    If m_SystemErrorModbusComm06 = False Then
+                                                                                        m_SystemErrorModbusComm06 = True
+                                                                                        OASLogs.LogSystemErrorWithStack(OASLogs.LogPriorities.NoAction, True, "Modbus", m_Name, "Communications - 006", 1, "Modbus Comm Failure: " & ex.Message, False, False, "", New StackFrame(0, True))
+                                                                                        OASAlarms.PostAlarm("Modbus" & "-" & m_Name & "-" & "006", "OPC", "Communications", OASAlarms.AlarmLevels.NoAction, m_Name & " Modbus Comm Failure " & ex.Message, True, 0)
+                                                                                    End If
+
                                                                                     ModbusRegisterData = Nothing
 
                                                                                     Try
@@ -2771,19 +2777,6 @@ Partial Public Class ClassDriverInterfaceRuntime
 
                                                                                 End Try
 
-                                                                                Try
-                                                                                    ModbusU32RegisterData = EnronModbus.ReadHoldingRegisters32(m_ModbusIpMaster, DeviceID, lngStartAddress, lngNumberOfPoints)
-                                                                                Catch exs As NModbus.SlaveException
-                                                                                    m_ModbusReadWasDeviceException = True
-                                                                                    Throw
-                                                                                End Try
-
-                                                                                UpdateReadQuality(True)
-
-                                                                                If m_ModbusDelayBetweenPackets > 0 Then
-                                                                                    Thread.Sleep(CInt(m_ModbusDelayBetweenPackets * 1000))
-                                                                                End If
-
                                                                             End Try
 
                                                                             'For TCPClient, try to read values from the socket if it is connected.
@@ -3144,7 +3137,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                             If m_SystemErrorModbusComm01 = False Then
                                                 m_SystemErrorModbusComm01 = True
                                                 Dim modbusErrMsg As String = ex.Message
-                                                If (modbusErrMsg = "Index was outside the bounds of the array") Then
+                                                If (modbusErrMsg.StartsWith("Index was outside the bounds of the array")) Then
                                                     modbusErrMsg = "It is possible that Enron protocol should be enabled or disabled in the Driver Interface: " & modbusErrMsg
                                                 End If
                                                 OASLogs.LogSystemErrorWithStack(OASLogs.LogPriorities.NoAction, True, "Modbus", m_Name, "Communications - 001", 1, "Modbus Comm Failure: " & modbusErrMsg, False, False, "", New StackFrame(0, True))
