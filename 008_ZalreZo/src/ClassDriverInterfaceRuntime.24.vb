@@ -919,7 +919,7 @@ Partial Public Class ClassDriverInterfaceRuntime
         If (m_Driver = DriverTypes.SparkplugB) Then
             ' A channel that reports it needs a birth while connected forces the full Sparkplug B
             ' rebuild below.
-            If (m_MQTTChannel IsNot Nothing) AndAlso m_MQTTChannel.NeedsSpBBirth And m_MQTTChannel.m_ClientConnected Then
+            If (m_MQTTChannel IsNot Nothing) AndAlso m_MQTTChannel.NeedsSpBBirth AndAlso m_MQTTChannel.m_ClientConnected Then
                 m_OneOfPublishSpBPropertiesHasChanged = True
             End If
         End If
