@@ -570,6 +570,8 @@ Partial Public Class ClassDriverInterfaceRuntime
                                 groupOfWrites_DeviceNumber = tempDeviceNumber
                                 groupOfWrites_MemoryType = tempMemoryType
                                 groupOfWrites_DataType = tempDataType
+                                groupOfWrites_IsBigEndian = tempIsBigEndian
+                                groupOfWrites_IsLittleEndian = tempIsLittleEndian
                                 groupOfWrites_StartAddress = tempStartAddress
 
                             End If
@@ -642,6 +644,9 @@ Partial Public Class ClassDriverInterfaceRuntime
                                                         groupOfWrites_varLongAsLong = OptimizeTagObject(23)
                                                 End Select
 
+                                                groupOfWrites_DataType = tempDataType
+                                                groupOfWrites_IsBigEndian = tempIsBigEndian
+                                                groupOfWrites_IsLittleEndian = tempIsLittleEndian
                                                 groupOfWrites_isActive = True
                                             Else
                                                 Dim tempBoolValue As Boolean = OptimizeTagObject(24)
@@ -661,7 +666,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                                     Case ClassParameterModbusTag.ModbusDataTypes.Integer32BitAsBoolean
 
                                                         If tempBoolValue Then
-                                                            groupOfWrites_varAsLong = groupOfWrites_varAsLong Or (1 << CInt(tempBoolBit))
+                                                            groupOfWrites_varAsLong = groupOfWrites_varAsLong Or (1UI << CInt(tempBoolBit))
                                                         Else
                                                             groupOfWrites_varAsLong = groupOfWrites_varAsLong And Not (1 << CInt(tempBoolBit))
                                                         End If
