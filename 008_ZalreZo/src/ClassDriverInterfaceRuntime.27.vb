@@ -615,11 +615,10 @@ Partial Public Class ClassDriverInterfaceRuntime
         If m_Driver = DriverTypes.Kafka Then
             Return FormatISO8601Timestamp(timestamp)
         Else
-            ' The custom pattern is formatted with the current culture, so ':' becomes that
-            ' culture's time separator. The time is also written exactly as given with 'Z'
-            ' appended. The result is a correct UTC stamp only for a UTC input under a culture
-            ' whose time separator is ':'.
-            Return timestamp.ToString("yyyy-MM-ddTHH:mm:ss.fff") & "Z"
+            ' The custom pattern is formatted with the invariant culture, so ':' stays the
+            ' time separator. A local time is converted to UTC before 'Z' is appended; as in
+            ' FormatISO8601Timestamp, an Unspecified time is taken as UTC.
+            Return If(timestamp.Kind = DateTimeKind.Local, timestamp.ToUniversalTime(), timestamp).ToString("yyyy-MM-ddTHH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "Z"
         End If
     End Function
 

@@ -348,10 +348,10 @@ Partial Public Class ClassDriverInterfaceRuntime
         ' Only Local is converted. Unspecified is treated as already UTC and gets the "Z" suffix
         ' unchanged. Milliseconds keep three digits, with sub-millisecond ticks dropped.
         If timestamp.Kind = DateTimeKind.Local Then
-            Return timestamp.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss.fff") & "Z"
+            Return timestamp.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "Z"
         End If
 
-        Return timestamp.ToString("yyyy-MM-ddTHH:mm:ss.fff") & "Z"
+        Return timestamp.ToString("yyyy-MM-ddTHH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "Z"
     End Function
 
 #End Region
