@@ -113,6 +113,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                         m_ModbusIpMaster.WriteSingleCoil(DeviceAddressByte, CType(StartAddress, UShort), vtw(0))
                                         emptyTagConfig = False
                                     Catch ex As Exception
+                                        If m_TagConfigAll.Count <> 0 Then Throw
                                         If m_TagConfigAll.Count = 0 Then
                                             If m_ModbusType = ModbusTypes.Master Then
                                                 If SerialType = SerialTypes.TCP OrElse SerialType = SerialTypes.ENRON_TCP Then
@@ -137,6 +138,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                         m_ModbusIpMaster.WriteMultipleCoils(DeviceAddressByte, CType(StartAddress, UShort), vtw)
                                         emptyTagConfig = False
                                     Catch ex As Exception
+                                        If m_TagConfigAll.Count <> 0 Then Throw
                                         If m_TagConfigAll.Count = 0 Then
                                             If m_ModbusType = ModbusTypes.Master Then
                                                 If SerialType = SerialTypes.TCP OrElse SerialType = SerialTypes.ENRON_TCP Then
@@ -287,6 +289,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                             m_ModbusIpMaster.WriteSingleRegister(DeviceAddressByte, CType(StartAddress, UShort), vtw(0))
                                             emptyTagConfig = False
                                         Catch ex As Exception
+                                            If m_TagConfigAll.Count <> 0 Then Throw
                                             If m_TagConfigAll.Count = 0 Then
                                                 If m_ModbusType = ModbusTypes.Master Then
                                                     If SerialType = SerialTypes.TCP OrElse SerialType = SerialTypes.ENRON_TCP Then
@@ -310,6 +313,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                             m_ModbusIpMaster.WriteMultipleRegisters(DeviceAddressByte, CType(StartAddress, UShort), vtw)
                                             emptyTagConfig = False
                                         Catch ex As Exception
+                                            If m_TagConfigAll.Count <> 0 Then Throw
                                             If m_TagConfigAll.Count = 0 Then
                                                 If m_ModbusType = ModbusTypes.Master Then
                                                     If SerialType = SerialTypes.TCP OrElse SerialType = SerialTypes.ENRON_TCP Then
