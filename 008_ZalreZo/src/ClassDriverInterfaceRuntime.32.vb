@@ -569,7 +569,13 @@ Partial Public Class ClassDriverInterfaceRuntime
 
                     If DoDetailedLog Then
                         SBLog.Append("Serial Port ")
-                        If FENREVELSystem.WinOS Then
+                        If m_ModbusType = ModbusTypes.Master And UseFailOverSettings Then
+                            If FENREVELSystem.WinOS Then
+                                SBLog.Append("COM" & m_Failover_SerialPortNumber.ToString)
+                            Else
+                                SBLog.Append(m_Failover_SerialPortName)
+                            End If
+                        ElseIf FENREVELSystem.WinOS Then
                             SBLog.Append("COM" & m_SerialPortNumber.ToString)
                         Else
                             SBLog.Append(m_SerialPortName)
@@ -793,7 +799,13 @@ Partial Public Class ClassDriverInterfaceRuntime
 
                 If DoDetailedLog Then
                     SBLog.Append("Serial Port ")
-                    If FENREVELSystem.WinOS Then
+                    If UseFailOverSettings = True Then
+                        If FENREVELSystem.WinOS Then
+                            SBLog.Append("COM" & m_Failover_SerialPortNumber.ToString)
+                        Else
+                            SBLog.Append(m_Failover_SerialPortName)
+                        End If
+                    ElseIf FENREVELSystem.WinOS Then
                         SBLog.Append("COM" & m_SerialPortNumber.ToString)
                     Else
                         SBLog.Append(m_SerialPortName)
