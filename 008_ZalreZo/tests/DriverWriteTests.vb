@@ -123,6 +123,38 @@ Public Class DriverWriteTests
         End Try
     End Sub
 
+    ''' <summary>The ten slots of one driver property: name, choice flag, default and type.</summary>
+    Private Shared Function OneSlot(name As String, isEnum As Boolean, value As Object, typeName As String) As Object()
+        Return {New String() {name}, New Boolean() {isEnum}, New String() {name}, New String() {""}, New Object() {value}, New String() {typeName},
+                New String() {""}, New Integer() {0}, New String() {""}, New Object() {value}}
+    End Function
+
+    <Fact>
+    Public Sub CustomDriverSettingsKeepTheirKindAfterAnotherCustomDriverLoads()
+        ' Two custom driver types call in one after the other: DrvEnA with a choice setting, DrvEnB with a text setting.
+        Dim pw = Credential()
+        For Each t In {("DrvEnA", OneSlot("Mode", True, New String() {"0", "Fast", "1", "1", "Slow", "0"}, "System.String[]")),
+                       ("DrvEnB", OneSlot("Host", False, "127.0.0.1", "System.String"))}
+            Tcp("ReturnValuesForOASDriver", "Version", 2, "DriverName", t.Item1, "MachineName", "drven", "GUID", "drven-" & t.Item1, "CommCount", 1L,
+                "DriverDefaultConfig", t.Item2, "TagDefaultConfig", OneSlot("Address", False, "", "System.String"))
+            Assert.True(EngineFixture.WaitFor(Function() OASUDI.m_UDIDriverSDK.GetDriverTypes().Contains("UDI " & t.Item1)))
+        Next
+        Try
+            Assert.Equal("Success", AddDriver("DrvEn_A", {"Driver", "MachineName", "UDI_x_DrvEnA__Mode", "Enable"}, {"UDI DrvEnA", "drven", "Slow", False}))
+            Assert.Equal("Success", AddDriver("DrvEn_B", {"Driver", "MachineName", "UDI_x_DrvEnB__Host", "Enable"}, {"UDI DrvEnB", "drven", "plc1", False}))
+            ' What the driver screens read: the choice comes as its option list with "Slow" marked, the text as it is.
+            For Each d In {("DrvEn_A", "UDI_x_DrvEnA__Mode", CObj(New String() {"0", "Fast", "0", "1", "Slow", "1"})), ("DrvEn_B", "UDI_x_DrvEnB__Host", CObj("plc1"))}
+                Dim reply = OASDrivers.SecureGetDriverInterfaceProperties("drvwrite", pw, d.Item1, 2, False, 1, False, False)
+                Assert.Equal("Success", CStr(reply(0)))
+                Dim props = CType(reply(1), Object())
+                Assert.Equal(Of Object)(d.Item3, CType(props(4), Object())(Array.IndexOf(CType(props(0), String()), d.Item2)))
+            Next
+        Finally
+            OASDrivers.localRemoveDriverInterface("DrvEn_A")
+            OASDrivers.localRemoveDriverInterface("DrvEn_B")
+        End Try
+    End Sub
+
     <Fact>
     Public Sub TcpApiWriteToALogixTagEndsInTheABSmartLicenceRefusal()
         Dim pw = Credential()
