@@ -10,6 +10,7 @@ Public Class ClassDriverInterfacesAll
     ''' </summary>
     Private localTimer As Threading.Timer = New Threading.Timer(AddressOf TimerRoutine, Nothing, 30, 30)
     Private m_InTimerRoutine As Boolean = False
+    Private ReadOnly m_InTimerRoutineLock As New Object
 
     ''' <summary>
     ''' Keyed by driver name, with ClassDriverInterfaceRuntime values. It is also the lock
@@ -173,8 +174,14 @@ Public Class ClassDriverInterfacesAll
     ''' </summary>
     Private Sub TimerRoutine(ByVal State As Object)
 
-        If m_InTimerRoutine = False Then
-            m_InTimerRoutine = True
+        Dim enterRoutine As Boolean = False
+        SyncLock m_InTimerRoutineLock
+            If m_InTimerRoutine = False Then
+                m_InTimerRoutine = True
+                enterRoutine = True
+            End If
+        End SyncLock
+        If enterRoutine Then
 
             ' Runtime is read once into lastRuntime so the whole pass acts on one state, even
             ' if Runtime flips part way through. m_LastRuntime is compared against it to
@@ -318,7 +325,9 @@ Public Class ClassDriverInterfacesAll
                             Else
                                 ' Create the runtime Then
                                 Dim localDriverInterfaceRuntime As New ClassDriverInterfaceRuntime(localDriverInterface.GetPropertyNames, localDriverInterface.GetProperties(True))
-                                m_RuntimeInterfaces.Add(DriverNameValuePair.Key, localDriverInterfaceRuntime)
+                                SyncLock m_RuntimeInterfaces
+                                    m_RuntimeInterfaces.Add(DriverNameValuePair.Key, localDriverInterfaceRuntime)
+                                End SyncLock
 
                                 localDriverInterfaceRuntime.ProcessTagValueForExecute()
 
@@ -368,7 +377,9 @@ Public Class ClassDriverInterfacesAll
                                 ' Shutdown is requested but not waited for here, unlike the
                                 ' runtime-stop branch, which loops until IsShutdown.
                                 localDriverInterfaceRuntime.Shutdown("Driver Interface Changed")
-                                m_RuntimeInterfaces.Remove(DriverInterfaceName)
+                                SyncLock m_RuntimeInterfaces
+                                    m_RuntimeInterfaces.Remove(DriverInterfaceName)
+                                End SyncLock
                                 If m_ListOfDriverInterfaceDelegates.ContainsKey(DriverInterfaceName) Then
                                     m_ListOfDriverInterfaceDelegates.Remove(DriverInterfaceName)
                                 End If
@@ -435,7 +446,7 @@ Public Class ClassDriverInterfacesAll
                                         If localHashtableOfTags.ContainsKey(DriverInterfaceTagFullPath) Then
                                             localHashtableOfTags.Remove(DriverInterfaceTagFullPath)
                                             If localHashtableOfTags.Count < 1 Then
-                                                DriverInterfacesListContainingTagChanges.Remove(DriverInterfaceTagFullPath)
+                                                DriverInterfacesListContainingTagChanges.Remove(OldDriverInterface)
                                             End If
                                         End If
                                     End If
@@ -444,7 +455,7 @@ Public Class ClassDriverInterfacesAll
                                         If localHashtableOfTags.ContainsKey(DriverInterfaceTagFullPath) Then
                                             localHashtableOfTags.Remove(DriverInterfaceTagFullPath)
                                             If localHashtableOfTags.Count < 1 Then
-                                                DriverInterfacesListContainingAllTags.Remove(DriverInterfaceTagFullPath)
+                                                DriverInterfacesListContainingAllTags.Remove(OldDriverInterface)
                                             End If
                                         End If
                                     End If
@@ -581,7 +592,9 @@ Public Class ClassDriverInterfacesAll
                                     If Not m_RuntimeInterfaces.ContainsKey(LocalClassTagAndDelegate.DriverInterface) Then ' Haven't added this tag yet
 
                                         Dim localDriverInterfaceRuntime As New ClassDriverInterfaceRuntime({"Name", "Driver"}, {"GPIO_Driver_X", "GPIO"})
-                                        m_RuntimeInterfaces.Add(LocalClassTagAndDelegate.DriverInterface, localDriverInterfaceRuntime)
+                                        SyncLock m_RuntimeInterfaces
+                                            m_RuntimeInterfaces.Add(LocalClassTagAndDelegate.DriverInterface, localDriverInterfaceRuntime)
+                                        End SyncLock
 
                                         If m_ListOfDriverInterfaceDelegates.ContainsKey(LocalClassTagAndDelegate.DriverInterface) Then
                                             m_ListOfDriverInterfaceDelegates.Item(LocalClassTagAndDelegate.DriverInterface) = New DelegateTimerRoutine(AddressOf localDriverInterfaceRuntime.EnableToRun)
@@ -846,7 +859,9 @@ Public Class ClassDriverInterfacesAll
                                 End If
                             Next
                             For Each s1 As String In listToRemove
-                                m_RuntimeInterfaces.Remove(s1)
+                                SyncLock m_RuntimeInterfaces
+                                    m_RuntimeInterfaces.Remove(s1)
+                                End SyncLock
                                 If m_ListOfDriverInterfaceDelegates.ContainsKey(s1) Then
                                     m_ListOfDriverInterfaceDelegates.Remove(s1)
                                 End If
