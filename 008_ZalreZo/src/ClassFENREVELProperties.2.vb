@@ -323,7 +323,7 @@ Partial Public Class ClassOASProperties
                    & "Firebase: Use Google Firebase.", DBProviderTypes.SQL_x_Server, "Visible,LogToDB.IsChecked")
         ' PostgreSQL only, with a default of True.
         AddBool("WithTimeZone", "Create With Time Zone", "When enabled PostgreSQL date and time field is created with time zone.", True, ClassProperty.ePropInputType.CheckBox, "Visible,!LoggingType.Merlin & DBProvider.PostgreSQL")
-        AddBool("LogWithTimeZone", "Log With Time Zone", "When enabled PostgreSQL date and time values are logged with with time zone offset.", False, ClassProperty.ePropInputType.CheckBox, "Visible,!LoggingType.Merlin & WithTimeZone.IsChecked & DBProvider.PostgreSQL & !WithTimeZone.IsChecked")
+        AddBool("LogWithTimeZone", "Log With Time Zone", "When enabled PostgreSQL date and time values are logged with with time zone offset.", False, ClassProperty.ePropInputType.CheckBox, "Visible,!LoggingType.Merlin & WithTimeZone.IsChecked & DBProvider.PostgreSQL")
         ' V1 and V2 use different settings. V2 uses Url, Bucket, Org and Token. V1 uses the
         ' Server, Port and Database settings whose rules test InfluxDBVersion.V1.
         AddEnum("InfluxDBVersion", "Version", "InfluxDB version.", VersionTypes.V1, "Visible,LogToDB.IsChecked & DBProvider.InfluxDB")
@@ -373,7 +373,7 @@ Partial Public Class ClassOASProperties
         AddInt("MongoDBPort", "Port", "The port number to use for MongoDB.", 27017, ClassProperty.ePropInputType.Standard, "Visible,DBProvider.MongoDB & LogToDB.IsChecked", "")
         AddInt("CassandraPort", "Port", "The port number to use for Cassandra.", 9042, ClassProperty.ePropInputType.Standard, "Visible,DBProvider.Cassandra & LogToDB.IsChecked", "")
         AddInt("PostgreSQLPort", "Port", "The port number to use for PostgreSQL.", 5432, ClassProperty.ePropInputType.Standard, "Visible,DBProvider.PostgreSQL & LogToDB.IsChecked", "")
-        AddInt("SQLServerPort", "Port", "The port number to use for SQL Server.", 1433, ClassProperty.ePropInputType.Standard, "Visible,DBProvider.SQL_x_Server_x_MDSE | DBProvider.SQL_x_Server & LogToDB.IsChecked", "")
+        AddInt("SQLServerPort", "Port", "The port number to use for SQL Server.", 1433, ClassProperty.ePropInputType.Standard, "Visible,(DBProvider.SQL_x_Server_x_MDSE | DBProvider.SQL_x_Server) & LogToDB.IsChecked", "")
         AddInt("OraclePort", "Port", "The port number to use for Oracle.", 1521, ClassProperty.ePropInputType.Standard, "Visible,DBProvider.Oracle & LogToDB.IsChecked", "")
         AddInt("mySQLPort", "Port", "The port number to use for mySQL.", 3306, ClassProperty.ePropInputType.Standard, "Visible,DBProvider.mySQL & LogToDB.IsChecked", "")
         AddInt("MariaDBPort", "Port", "The port number to use for MariaDB.", 3306, ClassProperty.ePropInputType.Standard, "Visible,DBProvider.MariaDB & LogToDB.IsChecked", "")

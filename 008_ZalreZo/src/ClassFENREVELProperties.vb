@@ -171,7 +171,7 @@ Partial Public Class ClassOASProperties
               5432, "Visible,DBProvider.PostgreSQL & LogToDB.IsChecked", "")
 
         AddInt("SQLServerPort", "Port", "The port number to use for SQL Server.",
-              1433, "Visible,DBProvider.SQL_x_Server_x_MDSE | DBProvider.SQL_x_Server & LogToDB.IsChecked", "")
+              1433, "Visible,(DBProvider.SQL_x_Server_x_MDSE | DBProvider.SQL_x_Server) & LogToDB.IsChecked", "")
 
         AddInt("OraclePort", "Port", "The port number to use for Oracle.",
                1521, "Visible,DBProvider.Oracle & LogToDB.IsChecked", "")
