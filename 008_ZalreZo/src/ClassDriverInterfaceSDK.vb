@@ -95,7 +95,7 @@ Friend Class ClassDriverInterfaceSDK
         "!Value_ParameterSource.OPC_x_UA & !Value_ParameterSource.MTConnect & !Value_ParameterSource.Simulation & " &
         "!Value_ParameterSource.Tag & !Value_ParameterSource.Time & !Value_ParameterSource.System & " &
         "!Value_ParameterSource.UDP_x_Client_x_Tag & !Value_ParameterSource.CANBus & !Value_ParameterSource.MQTT & " &
-        "!Value_ParameterSource.Sparkplug_x_B & !Value_ParameterSource.Kafka & !Value_ParameterSource.Azure_IoT & " &
+        "!Value_ParameterSource.Sparkplug_x_B & !Value_ParameterSource.Kafka & !Value_ParameterSource.Azure_x_IoT & " &
         "!Value_DriverInterfaceEnableDeviceRead.IsChecked"
 
     Friend ValuePollingRateVisibleString As String = "Visible,!Value_ParameterSource.Value & !Value_ParameterSource.Calculation & " &
@@ -103,7 +103,7 @@ Friend Class ClassDriverInterfaceSDK
     "!Value_ParameterSource.OPC_x_UA & !Value_ParameterSource.MTConnect & !Value_ParameterSource.Simulation & " &
     "!Value_ParameterSource.Tag & !Value_ParameterSource.Time & !Value_ParameterSource.System & " &
     "!Value_ParameterSource.UDP_x_Client_x_Tag & !Value_ParameterSource.CANBus & !Value_ParameterSource.MQTT & " &
-    "!Value_ParameterSource.Sparkplug_x_B & !Value_ParameterSource.Kafka & !Value_ParameterSource.Azure_IoT & " &
+    "!Value_ParameterSource.Sparkplug_x_B & !Value_ParameterSource.Kafka & !Value_ParameterSource.Azure_x_IoT & " &
     "!Value_DriverInterfaceEnableDeviceRead.IsChecked"
 
 #End Region
