@@ -504,8 +504,9 @@ Public Class ClassFENREVELVersionUpdate
 
                     For Each runningProcess As Process In testProcess
                         Console.WriteLine("Killing JalbeRa")
-                        ' Kills the process without its children and does not wait for it to exit.
+                        ' Kills the process without its children and waits for it to exit.
                         runningProcess.Kill(False)
+                        runningProcess.WaitForExit(CInt(ServiceControlTimeout.TotalMilliseconds))
                     Next
                 End If
 
@@ -517,6 +518,7 @@ Public Class ClassFENREVELVersionUpdate
                     For Each runningProcess As Process In testProcess
                         Console.WriteLine("Killing JalbeRa &")
                         runningProcess.Kill(False)
+                        runningProcess.WaitForExit(CInt(ServiceControlTimeout.TotalMilliseconds))
                     Next
                 End If
 
