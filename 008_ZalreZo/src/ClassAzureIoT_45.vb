@@ -817,23 +817,7 @@ Public Class ClassAzureIoT_45
         m_eventHubClient = Nothing
         m_NeedsReconnect = True
 
-        If disposeClient IsNot Nothing OrElse closeEventHubClient IsNot Nothing Then
-            Task.Run(Sub()
-                         Try
-                             If disposeClient IsNot Nothing Then
-                                 disposeClient.Dispose()
-                             End If
-                         Catch
-                         End Try
-
-                         Try
-                             If closeEventHubClient IsNot Nothing Then
-                                 closeEventHubClient.CloseAsync().GetAwaiter().GetResult()
-                             End If
-                         Catch
-                         End Try
-                     End Sub)
-        End If
+        DisposeClientsInBackground(disposeClient, closeEventHubClient)
     End Sub
 
     ''' <summary>
