@@ -79,11 +79,7 @@ Partial Friend Class ClassDBConn
                 ' With buffering off, queued values and updates are discarded rather than kept for
                 ' a later write.
                 SyncLock m_DataQueue
-                    Dim droppedItem As Object = Nothing
-                    While m_DataQueue.TryDequeue(droppedItem)
-                    End While
-                    While m_UpdateQueue.TryDequeue(droppedItem)
-                    End While
+                    ClearDataAndUpdateQueues()
                 End SyncLock
             End If
 
@@ -158,18 +154,13 @@ Partial Friend Class ClassDBConn
                     '************************************************************
                     'CONVERT TO BYTES AND STORE IN A FILE ON THE DISK
                     '************************************************************
-                    Dim filename As String = "DataLog_" & m_Name & "_DataLog" & Date.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
+                    Dim filename As String = FENREVELStoreAndForward.FreeDataLogBufferFileName(m_Name)
 
                     Try
 
                         Dim declaredBufferDir As String
 
                         declaredBufferDir = StoreDataLogBufferPathToUse
-                        ' A name already in use this second is waited out until the next second.
-                        Do While System.IO.File.Exists(declaredBufferDir & filename)
-                            System.Threading.Thread.Sleep(100)
-                            filename = "DataLog_" & m_Name & "_DataLog" & Date.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
-                        Loop
 
                         ' The buffer path is joined with no separator here, unlike the CSV file,
                         ' so the file lands inside the directory only if that path ends with one.

@@ -25,10 +25,7 @@ Partial Friend Class ClassDBConn
     Friend Sub ClearValues()
         Try
             SyncLock m_DataQueue
-                Dim discarded As Object = Nothing
-                While m_DataQueue.TryDequeue(discarded)
-                End While
-                m_UpdateQueue = New ConcurrentQueue(Of Object)
+                ClearDataAndUpdateQueues()
                 ' The flag must go with the update queue, or it would describe records that were
                 ' just discarded.
                 m_AtLeastOnceRecordContainsUpdate = False

@@ -435,13 +435,9 @@ Partial Friend Class ClassDBConn
 
                     ' The timestamp always comes from UTC to the second, whatever TimeStampIsUTC
                     ' says. A name already in use this second is waited out until the next second.
-                    Dim Filename As String = "DataLog_" & m_Name & "_DataLog" & Date.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
+                    Dim Filename As String = FENREVELStoreAndForward.FreeDataLogBufferFileName(m_Name)
                     Try
                         Dim tmpStoreAndForwardPath As String = OASStoreAndForward.StoreDataLogBufferPathToUse
-                        Do While File.Exists(tmpStoreAndForwardPath & Filename)
-                            System.Threading.Thread.Sleep(100)
-                            Filename = "DataLog_" & m_Name & "_DataLog" & Date.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
-                        Loop
                         ' The path and file name are joined directly, so
                         ' StoreDataLogBufferPathToUse must end with a directory separator.
                         File.WriteAllBytes(tmpStoreAndForwardPath & Filename, ClassByteConvert.ToByte(ArrayOfData))

@@ -944,11 +944,8 @@ Partial Class ClassDBConn
 
     ' Empties both queues in place. The caller holds the m_DataQueue lock.
     Private Sub ClearDataAndUpdateQueues()
-        Dim Discarded As Object = Nothing
-        Do While m_DataQueue.TryDequeue(Discarded)
-        Loop
-        Do While m_UpdateQueue.TryDequeue(Discarded)
-        Loop
+        m_DataQueue.Clear()
+        m_UpdateQueue.Clear()
     End Sub
 
     ' Puts snapshot records back at the head of both queues, ahead of records queued since.

@@ -166,16 +166,11 @@ Partial Friend Class ClassDBConn_45
                     End SyncLock
                     ' The name is "DataLog_", the DB name, "_DataLog", a 14-digit UTC stamp
                     ' (yyyyMMddHHmmss) and ".dlb".
-                    Dim FileToSave As String = "DataLog_" & m_DBName & "_DataLog" & Date.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
+                    Dim FileToSave As String = FENREVELStoreAndForward.FreeDataLogBufferFileName(m_DBName)
                     Try
                         Dim FileNamePath As String = FENREVELStoreAndForward.StoreDataLogBufferPathToUse
                         ' The path is joined by plain concatenation, so the configured buffer
                         ' path must end with a directory separator.
-                        ' A name already in use this second is waited out until the next second.
-                        Do While System.IO.File.Exists(FileNamePath & FileToSave)
-                            System.Threading.Thread.Sleep(100)
-                            FileToSave = "DataLog_" & m_DBName & "_DataLog" & Date.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
-                        Loop
                         System.IO.File.WriteAllBytes(FileNamePath & FileToSave, ClassByteConvert.ToByte(DataQueueToPass))
                         If m_AtLeastOnceRecordContainsUpdate Then
                             ' The update file shares the data file's name plus "_Update",
@@ -190,14 +185,7 @@ Partial Friend Class ClassDBConn_45
                         m_CheckBufferedState = True
                     Catch ex As Exception
                         ' The batch goes back into the queues so the next call writes it again.
-                        SyncLock Me.m_DataQueue
-                            For Each QueuedValues As Object In DataQueueToPass
-                                Call Me.m_DataQueue.Enqueue(QueuedValues)
-                            Next
-                            For Each QueuedUpdate As Object In DataQueueToPassUpdate
-                                Call Me.m_UpdateQueue.Enqueue(QueuedUpdate)
-                            Next
-                        End SyncLock
+                        RequeueBatch(DataQueueToPass, DataQueueToPassUpdate)
                         Call FENREVELLogs.LogSystemErrorWithStack(0, True, "DataLog", Me.SetName, "Buffer - 002", 2, "ClassDBConn: ProcessValues: StoreDataQueueToDisk for filename: " & FileToSave & " Exception", False, False, "", New StackFrame(0, True))
                         Me.m_SystemErrorBuffer2 = True
                         Me.m_NeedsClearTableSystemErrors = True
@@ -236,6 +224,18 @@ Partial Friend Class ClassDBConn_45
             Me.m_SystemErrorBuffer3 = True
             Me.m_NeedsClearTableSystemErrors = True
         End Try
+    End Sub
+
+    ' Puts a batch that could not be stored back at the end of both queues, in step.
+    Private Sub RequeueBatch(ByVal DataItems() As Object, ByVal UpdateItems() As Object)
+        SyncLock Me.m_DataQueue
+            For Each QueuedValues As Object In DataItems
+                Me.m_DataQueue.Enqueue(QueuedValues)
+            Next
+            For Each QueuedUpdate As Object In UpdateItems
+                Me.m_UpdateQueue.Enqueue(QueuedUpdate)
+            Next
+        End SyncLock
     End Sub
 
 #End Region

@@ -386,14 +386,7 @@ Partial Class ClassDBConn_45
                                 m_CheckBufferedState = True
                             Catch ex As Exception
                                 ' The batch goes back into the queues so a later call writes it again.
-                                SyncLock (m_DataQueue)
-                                    For Each QueuedValues As Object In gdatableuffer
-                                        m_DataQueue.Enqueue(QueuedValues)
-                                    Next
-                                    For Each QueuedUpdate As Object In gdatablueUpdatefer
-                                        m_UpdateQueue.Enqueue(QueuedUpdate)
-                                    Next
-                                End SyncLock
+                                RequeueBatch(gdatableuffer, gdatablueUpdatefer)
                                 OASLogs.LogSystemErrorWithStack(0, True, "DataLog", SetName, "Buffer - 002", 2, "ClassDBConn: ProcessValues: StoreDataQueueToDisk for filename: " & FileNameForStoreForward & " Exception", False, False, "", New StackFrame(0, True))
                                 m_SystemErrorBuffer2 = True
                                 m_NeedsClearTableSystemErrors = True

@@ -156,14 +156,10 @@ Partial Friend Class ClassDBConn_45 : Inherits ClassEnumerations_45
                     Dim filename As String
                     ' The name has only one-second resolution, so a name already in use is
                     ' waited out until the next second.
-                    filename = "DataLog_" & Me.m_DBName & "_" & "DataLog" & DateTime.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
+                    filename = FENREVELStoreAndForward.FreeDataLogBufferFileName(Me.m_DBName)
 
                     Try
                         Dim monitorPath As String = FENREVELStoreAndForward.StoreDataLogBufferPathToUse & ""
-                        Do While System.IO.File.Exists(monitorPath & filename)
-                            System.Threading.Thread.Sleep(100)
-                            filename = "DataLog_" & Me.m_DBName & "_" & "DataLog" & DateTime.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
-                        Loop
 
                         System.IO.File.WriteAllBytes(monitorPath & filename, ClassByteConvert.ToByte(valuesArray))
                         ' The update file uses the data file name plus "_Update". It is written
@@ -177,14 +173,7 @@ Partial Friend Class ClassDBConn_45 : Inherits ClassEnumerations_45
                     Catch ex As Exception
                         FENREVELLogs.LogSystemErrorWithStack(0, True, "DataLog", Me.SetName, "Buffer - 002", 2, "ClassDBConn: WriteBufferContents: StoreDataQueueToDisk for filename: " & filename & "Exception", False, False, "", New StackFrame(0, True))
                         ' The batch goes back into the queues so a later call writes it again.
-                        SyncLock Me.m_DataQueue
-                            For Each QueuedValues As Object In valuesArray
-                                Me.m_DataQueue.Enqueue(QueuedValues)
-                            Next
-                            For Each QueuedUpdate As Object In updateArray
-                                Me.m_UpdateQueue.Enqueue(QueuedUpdate)
-                            Next
-                        End SyncLock
+                        RequeueBatch(valuesArray, updateArray)
                         Me.m_SystemErrorBuffer2 = True
                         Me.m_NeedsClearTableSystemErrors = True
                     End Try

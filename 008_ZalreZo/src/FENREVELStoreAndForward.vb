@@ -13,6 +13,20 @@ Public Class FENREVELStoreAndForward
 
     Friend Shared StoreDataLogBufferPathToUse As String = System.AppDomain.CurrentDomain.BaseDirectory & "StoreAndForward" & System.IO.Path.DirectorySeparatorChar
 
+    ''' <summary>
+    ''' The name of a new data log buffer file for the group in StoreDataLogBufferPathToUse:
+    ''' "DataLog_", the group, "_DataLog", a UTC stamp to the second and ".dlb". A name already in
+    ''' use this second is waited out until the next second.
+    ''' </summary>
+    Friend Shared Function FreeDataLogBufferFileName(groupName As String) As String
+        Dim fileName As String = "DataLog_" & groupName & "_DataLog" & Date.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
+        Do While File.Exists(StoreDataLogBufferPathToUse & fileName)
+            Threading.Thread.Sleep(100)
+            fileName = "DataLog_" & groupName & "_DataLog" & Date.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
+        Loop
+        Return fileName
+    End Function
+
     Friend Shared Sub CheckIfBufferDirectoryExists()
         If StoreDataLogBufferToDisk Then
             ' For an empty path or the bare drive root, no directory is created.
