@@ -102,7 +102,7 @@ Public Class ClassFileDataSource
                     CommandValueToUse = m_ColOfValues(PropertyName)
                 Else
                     'new object
-                    CommandValueToUse = New ClassFileDataSourceValue(Value, TimeStamp)
+                    CommandValueToUse = New ClassFileDataSourceValue(Nothing, TimeStamp)
                     m_ColOfValues.Add(PropertyName, CommandValueToUse)
                 End If
 
@@ -173,6 +173,12 @@ Public Class ClassFileDataSourceValue
             Return HasChanged
 
         Catch
+            If Not Object.Equals(Value, LastValue) Then
+                LastTimeStamp = TimeStamp
+                LastValue = Value
+                Return True
+            End If
+            Return False
         End Try
 
     End Function
