@@ -380,7 +380,8 @@ Partial Class ClassFirebaseDatabaseConnection_45
             DBTableRecordCount = RowCount(DBTable.TableName)
 
             If DateTime <> Nothing Then
-                Query = DateTime.ToString("yyyy-MM-dd HH:mm:ss")
+                DeleteRowsBefore(DateTime)
+                Return DBTableRecordCount - RowCount(DBTable.TableName)
             End If
 
             Dim dbCursor As Task = DBConnection.Child(DBTable.TableName).Child(Query).DeleteAsync()
@@ -491,6 +492,9 @@ Partial Class ClassFirebaseDatabaseConnection_45
                 Next
                 If recordidavailable = True Then
                     recordid = RowKey(timestamp, indexedColumns)
+                Else
+                    ' A row without DateAndTime has no key of its own and produces no write.
+                    Continue For
                 End If
                 Dim jsonData As String = Newtonsoft.Json.JsonConvert.SerializeObject(sdo)
                 ' Json.NET writes whole doubles with a trailing ".0". This strips it when it
@@ -602,6 +606,12 @@ Partial Class ClassFirebaseDatabaseConnection_45
             ' returns 0, the same as an empty table.
             Dim dynamicCollection As Task(Of IReadOnlyCollection(Of FirebaseObject(Of SerializableDynamicObject))) = DBConnection.Child(TableName).OrderByKey().OnceAsync(Of SerializableDynamicObject)()
             dynamicCollection.Wait()
+            SyncLock m_NoSQLSystemErrors
+                If m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_RowCount") = True Then
+                    m_NoSQLSystemErrors.Remove(GroupType & "_+_" & Name & "_+_RowCount")
+                    FENREVELLogs.LogSystemError(0, False, GroupType, Name, System.Reflection.MethodInfo.GetCurrentMethod().Name, 1, Me.GetType.Name & ": " & DBName & " OK", False, False, "")
+                End If
+            End SyncLock
             Return dynamicCollection.Result.Count
         Catch ex As Exception
             If (FENREVELLogs.m_LogTransactionsAlarmLog = True) OrElse (FENREVELLogs.m_LogTransactionsDataLog = True And (FENREVELLogs.m_LogTransactionsDataLog_Group = "" OrElse FENREVELLogs.m_LogTransactionsDataLog_Group = "ClassNoSQLDatabaseConnection")) Then
@@ -609,8 +619,8 @@ Partial Class ClassFirebaseDatabaseConnection_45
             End If
             FENREVELLogs.LogSystemErrorWithStack(0, True, GroupType, Name, System.Reflection.MethodInfo.GetCurrentMethod().Name, 1, Me.GetType.Name & ": " & DBName & " Main Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
             SyncLock m_NoSQLSystemErrors
-                If m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_IsColumnInTable") = False Then
-                    m_NoSQLSystemErrors.Add(GroupType & "_+_" & Name & "_+_IsColumnInTable", True)
+                If m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_RowCount") = False Then
+                    m_NoSQLSystemErrors.Add(GroupType & "_+_" & Name & "_+_RowCount", True)
                 End If
             End SyncLock
         End Try
