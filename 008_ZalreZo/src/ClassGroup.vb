@@ -1371,7 +1371,7 @@ Friend Class ClassGroup
             Try
                 ' Version 2 here belongs to the binary format and is separate from the list
                 ' format's version 4. A record without this key leaves the group unnamed and
-                ' empty, because the empty Catch below swallows the error.
+                ' empty, because the Catch below logs the error and stops reading.
                 Dim GroupVersion As Integer = info.GetInt32("GroupVersionNumber")
                 If GroupVersion >= 1 Then
                     m_Name = info.GetString("Name")
@@ -1393,7 +1393,7 @@ Friend Class ClassGroup
                     SyncLock colGroups
                         For Count = 1 To GroupCount
                             ' A subgroup that fails to load, or a duplicate group name, throws out
-                            ' of this loop. The empty Catch below then drops the remaining
+                            ' of this loop. The Catch below logs it, then drops the remaining
                             ' subgroups and the ISA-95 fields of this group.
                             Dim localGroup As ClassGroup = CType(info.GetValue("Group" & Count.ToString("0"), GetType(ClassGroup)), ClassGroup)
                             ' m_Parent is not part of the serialized data, so the parent restores
@@ -1423,7 +1423,8 @@ Friend Class ClassGroup
                     End Try
                 End If
 
-            Catch
+            Catch ex As Exception
+                If m_LogErrors = True Then LogError("ClassGroup: New: Exception: " & ex.Message)
             End Try
 
         Catch ex As Exception
@@ -1669,6 +1670,7 @@ Friend Class ClassGroup
                 End If
 
             Catch ex As Exception
+                If m_LogErrors = True Then LogError("ClassGroup: New from file: Exception: " & ex.Message)
             End Try
         Catch ex As Exception
             If m_LogErrors = True Then LogError("ClassGroup: New from file: Main Exception: " & ex.Message)
