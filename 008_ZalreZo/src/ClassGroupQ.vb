@@ -31,7 +31,6 @@ Friend Class ClassGroupQ
                 Quality = False
                 UpdateGroupNQ = True
             End If
-        End SyncLock
 
         'Update NewGroupNQ
         If UpdateGroupNQ Then
@@ -47,6 +46,7 @@ Friend Class ClassGroupQ
                 End If
             End SyncLock
         End If
+        End SyncLock
     End Sub
 
     Friend Function NumberOfBadTags() As Integer
