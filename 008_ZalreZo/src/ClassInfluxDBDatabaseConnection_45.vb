@@ -173,6 +173,8 @@ Public Class ClassInfluxDBDatabaseConnection_45
                     DBTableRecordCount = Convert.ToInt32(field.Value)
                     Exit For
                 Next
+            Else
+                DBTableRecordCount = 0
             End If
 
             SyncLock m_NoSQLSystemErrors
@@ -303,8 +305,8 @@ Public Class ClassInfluxDBDatabaseConnection_45
         col.Type = ClassFENREVELProperties.DataTypeDBTypes.StringData
         columns.Add(col)
 
-        ' This changes DBTableRecordCount through ExecuteReader. GetTable overwrites it afterwards
-        ' only when its count query returns a series.
+        ' This changes DBTableRecordCount through ExecuteReader. GetTable sets it to zero when the
+        ' measurement is missing, and otherwise overwrites it only when its count query returns a series.
         Dim data As List(Of Dictionary(Of String, Object)) = ExecuteReader("Show Measurements", columns)
 
         If data IsNot Nothing Then
@@ -360,6 +362,7 @@ Public Class ClassInfluxDBDatabaseConnection_45
             ' Wait blocks until the statement finishes and wraps any failure in an
             ' AggregateException.
             ExecuteStmtAsync(SQLCmd).Wait()
+            If Not result.Succeeded Then Throw New Exception(result.ErrorMessage)
             SyncLock m_NoSQLSystemErrors
                 If m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_" & "ExecuteStatement") = True Then
                     m_NoSQLSystemErrors.Remove(GroupType & "_+_" & Name & "_+_" & "ExecuteStatement")
@@ -512,6 +515,7 @@ Public Class ClassInfluxDBDatabaseConnection_45
             Dim index As Integer = 0
             ClassNoSQLDatabaseConnection_45.ParseTableName(Query, DBTableComplete, index)
             DBTableRecordCount = RowCount(DBTableComplete)
+            ExecuteStmt(Query)
 
             SyncLock m_NoSQLSystemErrors
                 If m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_" & "DeleteRecord") = True Then
@@ -549,9 +553,9 @@ Public Class ClassInfluxDBDatabaseConnection_45
     Public Overrides Function DeleteManyRecords(ByVal Field As String, ByVal DateTime As Date) As Integer
         Try
             DBTableRecordCount = RowCount(DBTableComplete)
-            ' The statement has no WHERE clause, so every point in DBTableComplete is removed.
-            ' ExecuteStmt reports failure by returning False, not by throwing.
-            ExecuteStmt("Delete From " & DBTableComplete)
+            ' The date column is stored as the point timestamp, so only the points older than
+            ' DateTime are removed. A failed delete throws into the Catch below.
+            DeleteOlderThan(DBTableComplete, DateTime.ToUniversalTime())
 
             SyncLock m_NoSQLSystemErrors
                 If m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_" & "DeleteManyRecords") = True Then

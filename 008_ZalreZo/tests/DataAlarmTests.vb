@@ -163,6 +163,60 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 35: a batch of logged rows, one with an empty string value, reaches an SQLite table with
+    ' every value in its own column (the data log's batch insert through its connection).
+    <Fact>
+    Public Sub BatchInsertKeepsColumnsAfterAnEmptyValue()
+        Dim file = Path.Combine(Path.GetTempPath(), "DAT_Batch_" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".db")
+        Sqlite(file, "CREATE TABLE Readings (Flow REAL, Label TEXT, Level REAL)")
+        Dim conn As New ClassSQLiteDatabaseConnection_45
+        Try
+            conn.Connect(New ClassDBConnectionProperties With {.Database = file})
+            conn.DBTableComplete = "Readings"
+            Dim cols As New List(Of TableColumn) From {New TableColumn("Flow", "Flow", ClassOASProperties.DataTypeDBTypes.DoubleFloatData),
+                New TableColumn("Label", "Label", ClassOASProperties.DataTypeDBTypes.StringData), New TableColumn("Level", "Level", ClassOASProperties.DataTypeDBTypes.DoubleFloatData)}
+            Assert.True(conn.InsertManyRecords(cols, New List(Of List(Of Object)) From {New List(Of Object) From {1.5, "", 2.5}}))
+            Assert.Equal(2.5, CDbl(Sqlite(file, "SELECT Level FROM Readings")))
+        Finally
+            conn.CloseConnection()
+            System.Data.SQLite.SQLiteConnection.ClearAllPools()
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    ' Job 35: the data log's delete of rows older than a date, for an InfluxDB group, asks the
+    ' server to delete only the points before that date.
+    <Fact>
+    Public Sub InfluxDeleteOfOldRowsKeepsNewerPoints()
+        Dim port = EngineFixture.FreePort()
+        Dim queries As New Concurrent.ConcurrentQueue(Of String)
+        Using listener As New HttpListener()
+            listener.Prefixes.Add($"http://127.0.0.1:{port}/")
+            listener.Start()
+            Task.Run(Sub()
+                         Do While listener.IsListening
+                             Dim ctx As HttpListenerContext
+                             Try
+                                 ctx = listener.GetContext()
+                             Catch
+                                 Exit Do
+                             End Try
+                             Using rd As New StreamReader(ctx.Request.InputStream)
+                                 queries.Enqueue(WebUtility.UrlDecode(rd.ReadToEnd()))
+                             End Using
+                             Dim reply = Encoding.UTF8.GetBytes("{""results"":[{""statement_id"":0}]}")
+                             ctx.Response.ContentType = "application/json"
+                             ctx.Response.OutputStream.Write(reply, 0, reply.Length)
+                             ctx.Response.Close()
+                         Loop
+                     End Sub)
+            Dim purge As New ClassDBConnDelete_45("DAT_Influx", "plant", "Host=127.0.0.1;Port=" & port, ClassEnumerations_45.DBProviderTypes_45.InfluxDB,
+                                                  "DELETE FROM [Readings] WHERE [DateAndTime] < '2026-01-01 00:00:00'", False, False, "", "")
+        End Using
+        Dim delete = queries.First(Function(q) q.StartsWith("q=DELETE", StringComparison.OrdinalIgnoreCase))
+        Assert.Contains("WHERE time <", delete, StringComparison.OrdinalIgnoreCase)
+    End Sub
+
     ' Job 35: a data logging group set up for SQLite connects to its database file and checks its
     ' table against the group's field map (the configuration's connection test and table check).
     <Fact>
