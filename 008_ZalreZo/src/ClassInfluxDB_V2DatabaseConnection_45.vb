@@ -278,7 +278,7 @@ Public Class ClassInfluxDB_V2DatabaseConnection_45
         Try
             ' Compares the argument before cleaning with the cleaned name saved at the end. Only
             ' names that cleaning leaves unchanged can skip the query.
-            If TableName = m_LastTableName Then Return
+            If m_LastTableName <> "" AndAlso TableName = m_LastTableName Then Return
 
             TableName = CleanLoggingGroup(TableName)
             ' DBTable is replaced before the query, so a failure leaves an empty table named after
@@ -509,7 +509,7 @@ Public Class ClassInfluxDB_V2DatabaseConnection_45
 
 
     ''' <summary>
-    ''' Reads rows from a measurement, returning the latest `limit` records.
+    ''' Reads rows from a measurement, returning the first (oldest) `limit` records.
     ''' </summary>
     ''' <param name="measurement">The name of the measurement to read from.</param>
     ''' <param name="limit">The maximum number of records to return.</param>
@@ -846,7 +846,7 @@ Public Class ClassInfluxDB_V2DatabaseConnection_45
         Try
             m_LastTableName = ""
             DBTableRecordCount = RowCount(DBTableComplete)
-            Dim deleteTask As Task = DBConnection.GetDeleteApi().Delete(myDateTime, Date.Now, "", m_Bucket, m_Organization)
+            Dim deleteTask As Task = DBConnection.GetDeleteApi().Delete(New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc), myDateTime, "_measurement=""" & DBTable.TableName & """", m_Bucket, m_Organization)
             deleteTask.Wait()
         Catch Ex As Exception
             Dim ErrMess As String = Ex.Message
@@ -1271,12 +1271,13 @@ Public Class ClassInfluxDB_V2DatabaseConnection_45
 
         TableName = CleanLoggingGroup(TableName)
 
-        DBConnection.GetDeleteApi().Delete(
+        Dim dropTask As Task = DBConnection.GetDeleteApi().Delete(
             New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc),
             New DateTime(2030, 4, 27, 0, 0, 0, DateTimeKind.Utc),
-            "_measurement=" & TableName,
+            "_measurement=""" & TableName & """",
             m_Bucket.Name,
             m_Organization.Name)
+        dropTask.Wait()
 
         m_LastTableName = ""
     End Sub
