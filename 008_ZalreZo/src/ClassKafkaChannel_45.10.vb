@@ -723,6 +723,7 @@ Partial Public Class ClassKafkaChannel_45
                     End If
 
                     m_NeedsRestart = True
+                    m_ClientConnected = False
 
                     ' Every failed attempt marks all values as bad quality, whether or not the
                     ' failure is logged below.
