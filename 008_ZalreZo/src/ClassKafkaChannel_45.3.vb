@@ -119,10 +119,8 @@ Partial Public Class ClassKafkaChannel_45
                                             '<Step - 027>
                                             Step_Renamed = 27
                                             m_AddressesAndDelegates.Add(Topic_Renamed, Topic.Value)
-                                            ' The 006 flag is not cleared here. After one
-                                            ' duplicate, every later topic that is added logs this
-                                            ' message.
                                             If m_SystemErrorConfig06 = True Then
+                                                m_SystemErrorConfig06 = False
                                                 FENREVELLogs.LogSystemError(0, False, "DriverInterface", m_Name, "Configuration - 006", 6, "The " & m_Driver.ToString & " Topic " & Topic_Renamed & " was added", False, False, "")
                                             End If
                                         End If
@@ -186,8 +184,8 @@ Partial Public Class ClassKafkaChannel_45
             Dim Topics() As String = {}
             SyncLock m_TopicConsumerList
                 ReDim Topics(m_TopicConsumerList.Count - 1)
+                m_TopicConsumerList.Keys.CopyTo(Topics, 0)
             End SyncLock
-            m_TopicConsumerList.Keys.CopyTo(Topics, 0)
             ' Subscribe replaces the whole previous subscription set with these topics.
             m_consumer.Subscribe(Topics)
             m_consumerToken = New CancellationTokenSource
