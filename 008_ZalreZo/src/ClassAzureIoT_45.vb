@@ -1721,6 +1721,7 @@ Public Class ClassAzureIoT_45
                                 ' the file name as a plain prefix, so it must end with a separator
                                 ' for the file to land in the directory that
                                 ' GetAllBufferedFileNames searches.
+                                Try
                                 If OASStoreAndForward.StoreDataLogBufferPathToUse.Contains(Path.DirectorySeparatorChar) Then
                                     Dim lastIndex As Integer = OASStoreAndForward.StoreDataLogBufferPathToUse.LastIndexOf(Path.DirectorySeparatorChar)
                                     Dim directory As String = OASStoreAndForward.StoreDataLogBufferPathToUse.Substring(0, lastIndex + 1)
@@ -1743,6 +1744,12 @@ Public Class ClassAzureIoT_45
                                     BufferredFileNames.Insert(0, OASStoreAndForward.StoreDataLogBufferPathToUse & NewFileName) ' since we are going LIFO, put the file at the beginning of the list
                                     UpdateBufferingState(True)
                                 End If
+                                Catch
+                                    ' The file was not written, so the messages go back to the queue.
+                                    For Each QueuedMessage As Object In MessageList
+                                        m_StoreAndForwardQueue.Enqueue(QueuedMessage)
+                                    Next
+                                End Try
                             End If
                             m_LastWriteToBufferTime = DateTime.UtcNow
 

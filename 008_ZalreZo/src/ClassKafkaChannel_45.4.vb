@@ -399,6 +399,13 @@ Partial Public Class ClassKafkaChannel_45
                                                 Next
 
                                             Catch ex As Exception
+                                                ' A file that cannot be read now, or whose values could not be sent, is kept and the
+                                                ' drain stops for this pass; it is offered again on a later run. A file that was read
+                                                ' but does not decode is deleted below.
+                                                If BinaryRecords IsNot Nothing OrElse TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException Then
+                                                    CaptureKafkaClientDiagnostic("Buffer file " & FileName & " could not be read or drained: " & ex.Message, True)
+                                                    Exit Do
+                                                End If
                                                 BinaryRecords = Nothing
                                                 DeliveredCount = 0
                                             End Try
@@ -408,8 +415,8 @@ Partial Public Class ClassKafkaChannel_45
 
                                     ' Only a decoded file reaches the keep or rewrite logic. When
                                     ' BinaryRecords is Nothing, because the file was missing or
-                                    ' reading, decoding or flushing threw, Remove stays False and
-                                    ' the file is deleted and dropped from the list below.
+                                    ' does not decode, Remove stays False and the file is deleted
+                                    ' and dropped from the list below.
                                     If BinaryRecords IsNot Nothing Then
                                         If DeliveredCount > 0 Then
 
@@ -631,6 +638,7 @@ Partial Public Class ClassKafkaChannel_45
                                 Or Duration2.TotalSeconds < -60 Then
                                     Dim FileName As String = "Kafka" & "_" & m_Name & "_" & "Kafka" & Date.UtcNow.ToString("yyyyMMddHHmmss") & ".kab"
                                     Dim MyByteArrayList As New List(Of Object)
+                                    Dim HadInDoubt As Boolean = m_StoreAndForwardHasInDoubt
                                     SyncLock m_StoreAndForwardQueue
                                         Try
                                             ' Set flag to look for newly saved buffer files
@@ -648,29 +656,49 @@ Partial Public Class ClassKafkaChannel_45
                                     End SyncLock
 
                                     If MyByteArrayList.Count > 0 Then
+                                        Try
 
-                                        ' Make sure the buffer directory exists.
-                                        If FENREVELStoreAndForward.StoreDataLogBufferPathToUse.Contains(Path.DirectorySeparatorChar) Then
-                                            Dim LastSeparator As Integer = FENREVELStoreAndForward.StoreDataLogBufferPathToUse.LastIndexOf(Path.DirectorySeparatorChar)
-                                            Dim DirectoryOnlyName As String = FENREVELStoreAndForward.StoreDataLogBufferPathToUse.Substring(0, LastSeparator + 1)
-                                            Dim DirectoryInfo As New IO.DirectoryInfo(DirectoryOnlyName)
-                                            If DirectoryInfo.Exists = False Then
-                                                DirectoryInfo.Create()
+                                            ' Make sure the buffer directory exists.
+                                            If FENREVELStoreAndForward.StoreDataLogBufferPathToUse.Contains(Path.DirectorySeparatorChar) Then
+                                                Dim LastSeparator As Integer = FENREVELStoreAndForward.StoreDataLogBufferPathToUse.LastIndexOf(Path.DirectorySeparatorChar)
+                                                Dim DirectoryOnlyName As String = FENREVELStoreAndForward.StoreDataLogBufferPathToUse.Substring(0, LastSeparator + 1)
+                                                Dim DirectoryInfo As New IO.DirectoryInfo(DirectoryOnlyName)
+                                                If DirectoryInfo.Exists = False Then
+                                                    DirectoryInfo.Create()
+                                                End If
+
                                             End If
 
-                                        End If
+                                            File.WriteAllBytes(FENREVELStoreAndForward.StoreDataLogBufferPathToUse & FileName, ClassByteConvert.ToByte(MyByteArrayList.ToArray))
+                                            m_CheckBufferedState = True
 
-                                        File.WriteAllBytes(FENREVELStoreAndForward.StoreDataLogBufferPathToUse & FileName, ClassByteConvert.ToByte(MyByteArrayList.ToArray))
-                                        m_CheckBufferedState = True
+                                            ' In last-in-first-out mode, the new file goes to the
+                                            ' front of the list so it drains first. Otherwise it is
+                                            ' not listed here and is found when the list is reloaded
+                                            ' at 188 or 415.
+                                            If m_LastInFirstOut = True Then
+                                                BufferredFileNames.Insert(0, FENREVELStoreAndForward.StoreDataLogBufferPathToUse & FileName)
+                                            End If
 
-                                        ' In last-in-first-out mode, the new file goes to the
-                                        ' front of the list so it drains first. Otherwise it is
-                                        ' not listed here and is found when the list is reloaded
-                                        ' at 188 or 415.
-                                        If m_LastInFirstOut = True Then
-                                            BufferredFileNames.Insert(0, FENREVELStoreAndForward.StoreDataLogBufferPathToUse & FileName)
-                                        End If
-
+                                        Catch ex As Exception
+                                            ' The file was not written, so remove any partial file and put the values back at the front of the queue in order.
+                                            Try
+                                                File.Delete(FENREVELStoreAndForward.StoreDataLogBufferPathToUse & FileName)
+                                            Catch
+                                            End Try
+                                            SyncLock m_StoreAndForwardQueue
+                                                Dim NewerValues As Object() = m_StoreAndForwardQueue.ToArray()
+                                                m_StoreAndForwardQueue.Clear()
+                                                For Each Item As Object() In MyByteArrayList
+                                                    m_StoreAndForwardQueue.Enqueue(Item)
+                                                Next
+                                                For Each Item As Object() In NewerValues
+                                                    m_StoreAndForwardQueue.Enqueue(Item)
+                                                Next
+                                                If HadInDoubt = True Then m_StoreAndForwardHasInDoubt = True
+                                            End SyncLock
+                                            CaptureKafkaClientDiagnostic("Store and Forward values could not be written to a buffer file and were kept in the queue: " & ex.Message, True)
+                                        End Try
                                     End If
                                     m_LastWriteToBufferTime = Date.UtcNow
                                 End If

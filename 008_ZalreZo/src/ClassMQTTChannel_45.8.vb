@@ -458,11 +458,20 @@ Partial Public Class ClassMQTTChannel_45
                     Rows.Add(Item)
                 End While
                 Dim Directory As String = OASStoreAndForward.StoreDataLogBufferPathToUse
-                System.IO.Directory.CreateDirectory(Directory)
                 ' The fixed-width UTC stamp makes name order write order, which the sort in
                 ' GetAllBufferedFileNames relies on.
                 Dim FileName As String = System.IO.Path.Combine(Directory, "MQTT_" & m_Name & "_MQTT" & Date.UtcNow.ToString("yyyyMMddHHmmss") & ".mqb")
-                System.IO.File.WriteAllBytes(FileName, ClassByteConvert.ToByte(Rows.ToArray))
+                Try
+                    System.IO.Directory.CreateDirectory(Directory)
+                    System.IO.File.WriteAllBytes(FileName, ClassByteConvert.ToByte(Rows.ToArray))
+                Catch
+                    ' The file was not written, so the values go back to the queue for the next spill.
+                    For Each Row As Object In Rows
+                        m_StoreAndForwardQueue.Enqueue(Row)
+                    Next
+                    m_LastWriteToBufferTime = Date.UtcNow
+                    Exit Sub
+                End Try
                 m_checkForBufferFiles = True
                 m_CheckBufferedState = True
                 If m_LastInFirstOut Then BufferredFileNames.Insert(0, FileName)
