@@ -31,7 +31,7 @@ Partial Public Class ClassKafkaChannel_45
                 ' result, on close, or on an exception. m_ConsumerPolling stays 1 for the whole
                 ' drain, and CloseConsumer waits on that flag.
                 While True
-                    If m_ConsumerClosing Then Exit While
+                    If m_ConsumerClosing OrElse m_consumer IsNot localConsumer Then Exit While
                     Try
                         localResult = localConsumer.Consume(ConsumerPollTimeout)
 
