@@ -426,7 +426,7 @@ Partial Public Class ClassKafkaChannel_45
 			ElseIf logicalType.Equals("timestamp-micros", StringComparison.OrdinalIgnoreCase) Then
 				Dim timestamp_microS = jsonToken.ToObject(Of Long)()
 				'Convert microseconds to UTC DateTime
-				Return DateTimeOffset.FromUnixTimeMilliseconds(timestamp_microS \ 1000).UtcDateTime
+				Return DateTimeOffset.UnixEpoch.AddTicks(timestamp_microS * 10).UtcDateTime
 			Else
 				'For other logical types we convert to the underlying value
 				Select Case baseSchema.Tag

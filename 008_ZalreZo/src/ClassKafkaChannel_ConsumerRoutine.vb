@@ -317,9 +317,9 @@ Partial Public Class ClassKafkaChannel_45
             ' Milliseconds since the Unix epoch. For example, one second past the epoch gives
             ' 1000.
             If logicalName.Equals("timestamp-millis", StringComparison.OrdinalIgnoreCase) Then Return New JValue(utcTicks.ToUnixTimeMilliseconds())
-            ' Built from whole milliseconds times 1000, so the result is always a multiple of
-            ' 1000. For example, 1.5 ms past the epoch gives 1000.
-            If logicalName.Equals("timestamp-micros", StringComparison.OrdinalIgnoreCase) Then Return New JValue(utcTicks.ToUnixTimeMilliseconds() * 1000)
+            ' Microseconds since the Unix epoch, from ticks divided by 10. For example, 1.5 ms
+            ' past the epoch gives 1500.
+            If logicalName.Equals("timestamp-micros", StringComparison.OrdinalIgnoreCase) Then Return New JValue((utcTicks - DateTimeOffset.UnixEpoch).Ticks \ 10L)
             ' An int base is treated as a day count since the epoch, and the time of day is
             ' dropped. For example, 2 days 5 hours past the epoch gives 2. Values before 1970 give
             ' negative days.
