@@ -332,7 +332,11 @@ Public Class ClassLogHostData
                     Try
                         ' Row r, point p (1-based) sits at 10 + r * points + p - 1. Example: 3
                         ' points, row 2, point 1 gives 16.
-                        DataArray(m_NumberOfHeaderRows + (AddedLogsIndex * m_NumberOfLogPoints) + PointNumber - 1) = Value
+                        If Quality Then
+                            DataArray(m_NumberOfHeaderRows + (AddedLogsIndex * m_NumberOfLogPoints) + PointNumber - 1) = Value
+                        Else
+                            DataArray(m_NumberOfHeaderRows + (AddedLogsIndex * m_NumberOfLogPoints) + PointNumber - 1) = Nothing
+                        End If
                     Catch ex As Exception
 
                     End Try
@@ -352,7 +356,7 @@ Public Class ClassLogHostData
                                 DataArray(m_NumberOfHeaderRows + (LogToLogIndex * m_NumberOfLogPoints) + PointNumber - 1) = Nothing
                             End If
                             LogToLogIndex += 1
-                            If LogToLogIndex >= NumberOfValuesLastindex Then Exit Do
+                            If LogToLogIndex > NumberOfValuesLastindex Then Exit Do
                         Catch ex As Exception
                             Exit Do
                         End Try
@@ -898,9 +902,11 @@ Public Class ClassLogHostData
         Dim fields As System.Reflection.FieldInfo() = Me.GetType.GetFields(System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.NonPublic)
         For Each f As System.Reflection.FieldInfo In fields
             Try
-                ' Every instance field is saved under its own name. Renaming a field means its
-                ' saved value is no longer restored.
-                info.AddValue(f.Name, f.GetValue(Me))
+                ' Every instance field except the timer is saved under its own name. Renaming a
+                ' field means its saved value is no longer restored.
+                If f.FieldType IsNot GetType(System.Threading.Timer) Then
+                    info.AddValue(f.Name, f.GetValue(Me))
+                End If
             Catch
             End Try
         Next
