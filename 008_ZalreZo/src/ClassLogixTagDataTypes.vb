@@ -97,8 +97,11 @@ Public Class ClassLogixTagDataTypes
             Else
                 fileReader = New StreamReader(myDirectory & System.IO.Path.DirectorySeparatorChar & "ConfigFiles" & System.IO.Path.DirectorySeparatorChar & "abdt1.xml")
             End If
-            DataType = CType(reader.Deserialize(fileReader), List(Of ClassAbDTProperties))
-            fileReader.Close()
+            Try
+                DataType = CType(reader.Deserialize(fileReader), List(Of ClassAbDTProperties))
+            Finally
+                fileReader.Close()
+            End Try
         Catch ex As Exception
             Return False
         End Try
