@@ -334,6 +334,7 @@ Partial Public Class ClassMQTTChannel_45
             If (CurrentTLSVersion <> m_TLSVersion) Then m_DriverInterfaceParameterHasChanged = True
             If (CurrentUserName <> m_UserName) Then m_DriverInterfaceParameterHasChanged = True
             If (CurrentPassword <> m_Password) Then m_DriverInterfaceParameterHasChanged = True
+            If (CurrentLastWill <> m_LastWill) Then m_DriverInterfaceParameterHasChanged = True
             If (CurrentSimulate <> m_Simulate) Then m_DriverInterfaceParameterHasChanged = True
             If (CurrentKeepAliveTime <> m_KeepAliveTime) Then m_DriverInterfaceParameterHasChanged = True
             If (CurrentSessionExpiryInterval <> m_SessionExpiryInterval) Then m_DriverInterfaceParameterHasChanged = True
