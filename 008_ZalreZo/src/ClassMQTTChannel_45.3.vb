@@ -335,6 +335,7 @@ Partial Public Class ClassMQTTChannel_45
                                                     Step0 = 27
                                                     m_AddressesAndDelegates.Add(RuntimeTopic1.Key, RuntimeTopic1.Value)
                                                     If m_SystemErrorConfig06 = True Then
+                                                        m_SystemErrorConfig06 = False
                                                         FENREVELLogs.LogSystemError(0, False, "MQTT", m_Name, "Configuration - 006", 6, "The " & m_Driver.ToString & " Topic " & RuntimeTopic1.Key & " was added", False, False, "")
                                                     End If
 
