@@ -273,14 +273,14 @@ Partial Public Class ClassMQTTChannel_45
     End Sub
 
     Private Sub Disconnect()
-        ' Pending writes are dropped by swapping in a new queue. Code that locks
-        ' m_WriteValuesQueue after this locks the new instance.
-        m_ClientConnected = False
         m_OnlineTimestampSet = False
         If m_ClientConnected Then
             UpdateCommState(False)
             m_ParentDriverInterfaceRuntime.ConnectionLost()
         End If
+        m_ClientConnected = False
+        ' Pending writes are dropped by swapping in a new queue. Code that locks
+        ' m_WriteValuesQueue after this locks the new instance.
         SyncLock m_WriteValuesQueue
             m_WriteValuesQueue = New ConcurrentQueue(Of Object)
         End SyncLock

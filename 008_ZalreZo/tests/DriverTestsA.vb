@@ -174,6 +174,28 @@ Public Class DriverTestsA
         End Try
     End Function
     <Fact>
+    Public Async Function MqttClientSetsItsCommBadTagWhenRemoved() As Task
+        ' A local tag takes the client's communication state (Comm_Bad): False while connected, True once the driver is removed.
+        Assert.Equal("Success", OASTags.localProcessCSVImport("", "", {"Tag,Value - Source,Value - Value", "DrvA_MqttCommBad,Value,5"}, Nothing, False, False, True, "")(0))
+        Dim commBad = Function() CBool(OASTags.localGetTag_Parameter_Value("Value", "Value", "DrvA_MqttCommBad", "", True)(1))
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim broker = New MQTTnet.Server.MqttServerFactory().CreateMqttServer(New MQTTnet.Server.MqttServerOptionsBuilder().WithDefaultEndpoint().WithDefaultEndpointPort(port).Build())
+        Await broker.StartAsync()
+        Try
+            Assert.Equal("Success", AddDriver("DrvA_MQTTComm", {"Driver", "Connection", "IPAddress", "MQTTPort", "ClientID", "Comm_Bad", "Comm_BadTag", "Enable"},
+                              {"MQTT", "Ethernet", "127.0.0.1", port, "DrvA_MQTTComm_Client", True, "DrvA_MqttCommBad.Value", True})(0))
+            Assert.True(EngineFixture.WaitFor(Function() Not commBad(), 20))
+            RemoveDriver("DrvA_MQTTComm")
+            Assert.True(EngineFixture.WaitFor(commBad, 20))
+        Finally
+            RemoveDriver("DrvA_MQTTComm")
+            broker.Dispose()
+        End Try
+    End Function
+    <Fact>
     Public Sub KafkaAndAwsIoTReportAnErrorStatusWithoutAReachableBroker()
         ' Cloud ends are not to be had here: Kafka's bootstrap server is a closed loopback port, and the AWS IoT
         ' gateway, pointed at the same, has no device certificate and refuses to connect.
