@@ -599,10 +599,10 @@ Partial Public Class ClassMQTTChannel_45
     End Sub
 
     Private Sub LoadCertificate()
-        If m_CertificateFilePath <> "" Then
+        Dim CertificateFilePath As String = m_CertificateFilePath
+        If m_UseFailoverSettings Then CertificateFilePath = m_Failover_CertificateFilePath
+        If CertificateFilePath <> "" Then
             Try
-                Dim CertificateFilePath As String = m_CertificateFilePath
-                If m_UseFailoverSettings Then CertificateFilePath = m_Failover_CertificateFilePath
                 Using textReader As TextReader = New StreamReader(CertificateFilePath)
                     m_CertString = textReader.ReadToEnd()
                 End Using
@@ -632,11 +632,13 @@ Partial Public Class ClassMQTTChannel_45
                                                          False, False, "", New StackFrame(0, True))
                 End If
             End Try
+        Else
+            m_CertString = ""
         End If
-        If m_ServerCertificateFilePath <> "" Then
+        Dim ServerCertificateFilePath As String = m_ServerCertificateFilePath
+        If m_UseFailoverSettings Then ServerCertificateFilePath = m_Failover_ServerCertificateFilePath
+        If ServerCertificateFilePath <> "" Then
             Try
-                Dim ServerCertificateFilePath As String = m_ServerCertificateFilePath
-                If m_UseFailoverSettings Then ServerCertificateFilePath = m_Failover_ServerCertificateFilePath
 
                 Using textReader As TextReader = New StreamReader(ServerCertificateFilePath)
                     m_ServerCertString = textReader.ReadToEnd()
@@ -667,6 +669,8 @@ Partial Public Class ClassMQTTChannel_45
                                                          False, False, "", New StackFrame(0, True))
                 End If
             End Try
+        Else
+            m_ServerCertString = ""
         End If
     End Sub
 
