@@ -357,7 +357,7 @@ Partial Public Class ClassMQTTChannel_45
                 End If
 
                 step1 = 4
-                If m_PFXCertificateFilePath = "" And m_ServerPFXCertificateFilePath = "" Then
+                If cert1Loaded = False And cert2Loaded = False Then
                 Else
                     m_CertificateReady = True
                 End If
