@@ -516,9 +516,7 @@ Public Class ClassMQTTServer
     Public Async Function BeginStartDataMonitoring() As Task
         Try
             If OASMQTTBrokerEnable Then
-                ' The handlers are attached after StartAsync returns.
-                Await MqttServer.StartAsync()
-
+                ' The handlers are attached before StartAsync is called.
                 AddHandler MqttServer.ClientConnectedAsync, AddressOf ClientConnectedAsync
                 AddHandler MqttServer.ValidatingConnectionAsync, AddressOf ConnectionStateValidator
                 AddHandler MqttServer.ClientSubscribedTopicAsync, AddressOf ClientSubscribedTopicAsync
@@ -529,6 +527,8 @@ Public Class ClassMQTTServer
                 AddHandler MqttServer.ClientDisconnectedAsync, AddressOf ClientDisconnectedAsync
                 AddHandler MqttServer.StartedAsync, AddressOf MQTTServerStartedHandler
                 AddHandler MqttServer.QueuedApplicationMessageOverwrittenAsync, AddressOf CountSubscriberMessageDropped
+
+                Await MqttServer.StartAsync()
 
                 Call LogSystemError(0, False, "Service", "MQTT Broker", "Broker", 1, "MQTT Broker BeginStartDataMonitoring", False, False, "")
                 If m_LogTransactionsMQTT Then LogCustomString(OEM_Short_Product_Name & "-MQTT-Broker", "MQTT Broker BeginStartDataMonitoring")
@@ -719,9 +719,9 @@ Public Class ClassMQTTServer
                 ' make sure the client can read all the tags in which we want to add, otherwise it will not be added
                 Dim locMQTTClientInfo As ClassMQTTClientInfo
                 ' A client not in m_ClientIds adds no tags.
-                If m_ClientIds.ContainsKey(Context.ClientId) Then
+                locMQTTClientInfo = GetGroupClient(Context.ClientId)
+                If locMQTTClientInfo IsNot Nothing Then
                     ' Get the username and encrypted password ready for authentication check
-                    locMQTTClientInfo = m_ClientIds.Item(Context.ClientId)
                     Dim ListOfTagDataSource() As ClassClientTagDataSource
                     Dim NoAccess As Boolean = False
 
@@ -1348,6 +1348,7 @@ Public Class ClassMQTTServer
             Call LogSystemError(0, False, "Service", "MQTT Broker", "Connection", 1, "Client Connection " & args.ClientId, False, False, "")
 
         Catch ex As Exception
+            args.ReasonCode = MqttConnectReasonCode.UnspecifiedError
             If m_LogTransactionsMQTT Then LogCustomString(OEM_Short_Product_Name & "-MQTT-Broker", "*** MQTT Connection State Validator Exception: " & ex.Message)
         End Try
         Return Task.CompletedTask
@@ -1425,9 +1426,9 @@ Public Class ClassMQTTServer
                 Call LogSystemErrorWithStack(0, True, "Service", "MQTT Broker", "Message Received", 1, "Empty Payload ", False, False, "", New System.Diagnostics.StackFrame(0, True))
                 If m_LogTransactionsMQTT Then LogCustomString(OEM_Short_Product_Name & "-MQTT-Broker", "MQTT Message - ClientID - " & args.ClientId & "Empty Payload")
             Else
-                ' The payload is read as ASCII, so any byte above 127 becomes ?. The text is
+                ' The payload is read as UTF-8. The text is
                 ' then trimmed.
-                values(0) = System.Text.Encoding.ASCII.GetString(args.ApplicationMessage.Payload).Trim()
+                values(0) = System.Text.Encoding.UTF8.GetString(args.ApplicationMessage.Payload).Trim()
                 readprocessedokay = True
             End If
 
@@ -1915,10 +1916,12 @@ Public Class ClassMQTTServer
             Exit Sub
         End If
         ' Elapsed can fire again while a pass is running. A later firing returns at once.
-        If m_InPublishTimer = True Then
-            Exit Sub
-        End If
-        m_InPublishTimer = True
+        SyncLock m_lock
+            If m_InPublishTimer = True Then
+                Exit Sub
+            End If
+            m_InPublishTimer = True
+        End SyncLock
 
 
         Try
