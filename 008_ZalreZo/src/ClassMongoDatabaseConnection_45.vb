@@ -31,13 +31,13 @@ Public Class ClassMongoDatabaseConnection_45
     ''' </summary>
     Friend DBTable As IMongoCollection(Of BsonDocument)
     ''' <summary>
-    ''' Accepts the server certificate only when the pinned certificate shows up in one of three
-    ''' places: as the leaf itself, inside the chain the TLS layer presented, or inside a chain
-    ''' built here with the pinned certificate as an extra store. Every comparison is by thumbprint,
+    ''' Accepts the server certificate only when the pinned certificate shows up in one of two
+    ''' places: as the leaf itself, or inside a chain that is built and validated here with the
+    ''' pinned certificate and the presented chain as extra stores. Every comparison is by thumbprint,
     ''' ignoring case. Any exception returns False, so a certificate that cannot be read rejects the
     ''' connection instead of throwing into the driver.
     ''' </summary>
-    Private Shared Function DbTrustMatches(ByVal presented As X509Certificate, ByVal chain As X509Chain, ByVal pinned As X509Certificate2) As Boolean
+    Private Shared Function DbTrustMatches(ByVal presented As X509Certificate, ByVal chain As X509Chain, ByVal pinned As X509Certificate2, ByVal errors As SslPolicyErrors) As Boolean
         Try
             ' With nothing to compare against, the connection is refused.
             If presented Is Nothing OrElse pinned Is Nothing Then Return False
@@ -47,31 +47,35 @@ Public Class ClassMongoDatabaseConnection_45
 
             ' Leaf cert equals pinned (typical when chain isn't complete)
             If String.Equals(cand.Thumbprint, pinned.Thumbprint, StringComparison.OrdinalIgnoreCase) Then Return True
+            ' Any other certificate must also be issued for the host name connected to.
+            If (errors And SslPolicyErrors.RemoteCertificateNameMismatch) <> SslPolicyErrors.None Then Return False
 
-            ' Pinned appears anywhere in the presented chain
+            ' The presented chain is offered as extra certificates to the chain built below
+            Dim presentedCerts As New X509Certificate2Collection()
             If chain IsNot Nothing Then
                 For Each ce As X509ChainElement In chain.ChainElements
-                    If String.Equals(ce.Certificate.Thumbprint, pinned.Thumbprint, StringComparison.OrdinalIgnoreCase) Then Return True
+                    presentedCerts.Add(ce.Certificate)
                 Next
             End If
 
             ' Build our own chain with the pinned CA root as the only anchor
             Using ch As New X509Chain()
                 ' Revocation is not checked and an unknown root is allowed. This is because the
-                ' built chain only has to link the leaf up to the pinned certificate. The Build
-                ' return value is not used; only the elements it produced are scanned.
+                ' built chain only has to link the leaf up to the pinned certificate. A chain that
+                ' Build rejects is refused; otherwise the elements it produced are scanned.
                 ch.ChainPolicy.RevocationMode = X509RevocationMode.NoCheck
                 ch.ChainPolicy.VerificationFlags = X509VerificationFlags.AllowUnknownCertificateAuthority
                 ' Placing the pinned certificate in ExtraStore lets Build link the leaf to it
                 ' without the certificate being installed in a machine store.
                 ch.ChainPolicy.ExtraStore.Add(pinned)
-                ch.Build(cand)
+                ch.ChainPolicy.ExtraStore.AddRange(presentedCerts)
+                If Not ch.Build(cand) Then Return False
                 For Each ce As X509ChainElement In ch.ChainElements
                     If String.Equals(ce.Certificate.Thumbprint, pinned.Thumbprint, StringComparison.OrdinalIgnoreCase) Then Return True
                 Next
             End Using
 
-            ' None of the three places held the pinned thumbprint.
+            ' Neither place held the pinned thumbprint.
             Return False
         Catch
             Return False
@@ -118,12 +122,11 @@ Public Class ClassMongoDatabaseConnection_45
                 portStr = ""
             End If
 
-            ' UserId and Password are placed into the URL without escaping. Characters that the
-            ' URL syntax reserves, such as '@', ':' or '/', change how the driver splits the
-            ' string.
+            ' UserId and Password are escaped before going into the URL, so characters that the
+            ' URL syntax reserves, such as '@', ':' or '/', stay part of the credentials.
             If Not String.IsNullOrEmpty(dbConnProps.UserId) Then
 
-                userString = dbConnProps.UserId & ":" & dbConnProps.Password & "@"
+                userString = Uri.EscapeDataString(dbConnProps.UserId) & ":" & Uri.EscapeDataString(If(dbConnProps.Password, "")) & "@"
             End If
 
             Dim trustedCertPath As String = ""
@@ -159,7 +162,7 @@ Public Class ClassMongoDatabaseConnection_45
                 s.AllowInsecureTls = False
                 s.SslSettings = New SslSettings() With {
                     .ServerCertificateValidationCallback =
-                        Function(sender, cert, chain, errors) DbTrustMatches(cert, chain, pinned)
+                        Function(sender, cert, chain, errors) DbTrustMatches(cert, chain, pinned, errors)
                 }
                 mongoClient = New MongoDB.Driver.MongoClient(s)
             Else
@@ -646,8 +649,8 @@ Public Class ClassMongoDatabaseConnection_45
                     pos1 = UpdateCmd.IndexOf("MIN", pos)
                     If pos1 > 0 Then
                         Direction = "MIN"
-                        selVal = UpdateCmd.Substring(UpdateCmd.IndexOf("(") + 1)
-                        selVal = selVal.Substring(0, selVal.IndexOf(")") - 1).Trim
+                        selVal = UpdateCmd.Substring(UpdateCmd.IndexOf("(", pos1) + 1)
+                        selVal = selVal.Substring(0, selVal.IndexOf(")")).Trim
                         sortField = selVal
                         docSort = MongoDB.Driver.Builders(Of BsonDocument).Sort.Ascending(sortField)
                     End If
@@ -999,7 +1002,7 @@ Public Class ClassMongoDatabaseConnection_45
                             fieldName = lstStr(pos + 1).Replace(")", "")
                             nextFieldVal = fieldName.Replace(ctrlChar, " ")
                             Try
-                                nextFieldVal = New BsonDateTime(Date.Parse(lstStr(pos).Replace(ctrlChar, " ")))
+                                nextFieldVal = New BsonDateTime(Date.Parse(fieldName.Replace(ctrlChar, " ")))
                             Catch ex As Exception
                                 Try
                                     nextFieldVal = Double.Parse(fieldName)
@@ -1360,9 +1363,9 @@ Public Class ClassMongoDatabaseConnection_45
             Dim tableOptions As New FindOptions()
             tableOptions.BatchSize = 1
             tableOptions.NoCursorTimeout = False
-            Dim colRes As IAsyncCursor(Of BsonDocument) = TableCollection.Find(TableFilter, tableOptions)
+            Dim colRes As IAsyncCursor(Of BsonDocument) = TableCollection.Find(TableFilter, tableOptions).ToCursor()
 
-            colRes.MoveNext()
+            Dim hasDoc As Boolean = colRes.MoveNext()
 
 
             SyncLock m_NoSQLSystemErrors
@@ -1371,7 +1374,7 @@ Public Class ClassMongoDatabaseConnection_45
                     OASLogs.LogSystemError(0, False, GroupType, Name, System.Reflection.MethodBase.GetCurrentMethod().Name, 1, Me.GetType.Name & ": " & DBName & " OK")
                 End If
             End SyncLock
-            Return colRes.Current.ToBsonDocument.Contains(columnName)
+            Return hasDoc AndAlso colRes.Current.First().Contains(columnName)
 
         Catch ex As Exception
             If (OASLogs.m_LogTransactionsAlarmLog = True) OrElse (OASLogs.m_LogTransactionsDataLog = True AndAlso (OASLogs.m_LogTransactionsDataLog_Group = "" OrElse OASLogs.m_LogTransactionsDataLog_Group = "ClassNoSQLDatabaseConnection")) Then
