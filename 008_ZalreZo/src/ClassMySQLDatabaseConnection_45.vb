@@ -48,9 +48,9 @@ Public Class ClassMySQLDatabaseConnection_45
                     DBConnectionString += ";SslMode=VerifyCA;SslCa=" & trustedCert
                 Else
                     ' With no stored CA, TrustServerCertificate selects Required, which encrypts
-                    ' without validating the server certificate. Otherwise it selects VerifyCA,
-                    ' which validates the chain but not the host name.
-                    DBConnectionString += ";SslMode=" & If(dbConnProps.TrustServerCertificate, "Required", "VerifyCA")
+                    ' without validating the server certificate. Otherwise it selects VerifyFull,
+                    ' which validates the chain and the host name.
+                    DBConnectionString += ";SslMode=" & If(dbConnProps.TrustServerCertificate, "Required", "VerifyFull")
                 End If
 
                 ' The client certificate and key are appended only when non-empty, for servers
@@ -412,7 +412,7 @@ Public Class ClassMySQLDatabaseConnection_45
                 param.ParameterName = "@" & fld.Name
                 ' The key is the enum member name. A type missing from GetMySQLDBTypeToDBField
                 ' throws KeyNotFoundException, and the method returns False.
-                param.DbType = GetMySQLDBType(fld.Type.ToString())
+                param.MySqlDbType = GetMySQLDBType(fld.Type.ToString())
                 param.Value = fld.Value
                 param.Direction = ParameterDirection.Input
                 DBSqlCmd.Parameters.Add(param)
@@ -482,11 +482,9 @@ Public Class ClassMySQLDatabaseConnection_45
             ' other sort marker stays in the key text.
             Keys = Keys.Replace("{", "").Replace("}", "").Replace(":1", "")
 
-            ' Each key gets its own CREATE INDEX, all under the same IndexName. Example:
-            ' "{ts:1,tag:1}" yields one statement on (ts) and one on (tag).
-            For Each key As String In Keys.Split(",")
-                ExecuteStmt("CREATE INDEX IF NOT EXISTS " & IndexName & " ON " & DBTableComplete & "(" & key & ")")
-            Next
+            ' All keys go into one CREATE INDEX under IndexName. Example:
+            ' "{ts:1,tag:1}" yields one statement on (ts,tag).
+            ExecuteStmt("CREATE INDEX IF NOT EXISTS " & IndexName & " ON " & DBTableComplete & "(" & Keys & ")")
 
             SyncLock m_NoSQLSystemErrors
                 If m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_CreateIndex") Then
@@ -638,29 +636,31 @@ Public Class ClassMySQLDatabaseConnection_45
         End Try
     End Function
 
+    Private MySQLDBtypes As IDictionary(Of String, MySqlDbType)
+
     ''' <summary>
     ''' The map is filled once. Its keys are enum member names as strings, matching the ToString
     ''' call in ExecuteStoredProc.
     ''' </summary>
     Friend Function GetMySQLDBTypeToDBField() As IDictionary(Of String, MySqlDbType)
-        If DBtypes Is Nothing Then
-            DBtypes = CType(New Dictionary(Of String, MySqlDbType), IDictionary(Of String, DbType))
-            DBtypes("DoubleFloatData") = MySqlDbType.Double
-            DBtypes("BooleanData") = MySqlDbType.Bool
-            DBtypes("IntegerData") = MySqlDbType.Int32
-            DBtypes("StringData") = MySqlDbType.String
-            DBtypes("DateTimeData") = MySqlDbType.DateTime
-            DBtypes("SingleFloatData") = MySqlDbType.Decimal
-            DBtypes("LongInteger") = MySqlDbType.Int64
-            DBtypes("ShortInteger") = MySqlDbType.Int16
-            DBtypes("SByteInteger") = MySqlDbType.Byte
-            DBtypes("Guid") = MySqlDbType.Guid
-            DBtypes("NChar") = MySqlDbType.VarChar
-            DBtypes("Varchar") = MySqlDbType.VarChar
-            DBtypes("NVarchar") = MySqlDbType.VarChar
+        If MySQLDBtypes Is Nothing Then
+            MySQLDBtypes = New Dictionary(Of String, MySqlDbType)
+            MySQLDBtypes("DoubleFloatData") = MySqlDbType.Double
+            MySQLDBtypes("BooleanData") = MySqlDbType.Bool
+            MySQLDBtypes("IntegerData") = MySqlDbType.Int32
+            MySQLDBtypes("StringData") = MySqlDbType.String
+            MySQLDBtypes("DateTimeData") = MySqlDbType.DateTime
+            MySQLDBtypes("SingleFloatData") = MySqlDbType.Float
+            MySQLDBtypes("LongInteger") = MySqlDbType.Int64
+            MySQLDBtypes("ShortInteger") = MySqlDbType.Int16
+            MySQLDBtypes("SByteInteger") = MySqlDbType.Byte
+            MySQLDBtypes("Guid") = MySqlDbType.Guid
+            MySQLDBtypes("NChar") = MySqlDbType.VarChar
+            MySQLDBtypes("Varchar") = MySqlDbType.VarChar
+            MySQLDBtypes("NVarchar") = MySqlDbType.VarChar
         End If
 
-        Return DBtypes
+        Return MySQLDBtypes
     End Function
 
     Friend Function GetMySQLDBType(DBFieldType As String) As MySqlDbType
@@ -824,6 +824,12 @@ Public Class ClassMySQLDatabaseConnection_45
             If DBDataSet.Tables.Item("Table").Rows.Count > 0 Then
                 ' COUNT(*) is converted to Integer, so counts above Integer.MaxValue throw into
                 ' the catch. On any error the function ends without a value and returns 0.
+                SyncLock m_NoSQLSystemErrors
+                    If m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_RowCount") Then
+                        m_NoSQLSystemErrors.Remove(GroupType & "_+_" & Name & "_+_RowCount")
+                        OASLogs.LogSystemError(0, False, GroupType, Name, System.Reflection.MethodBase.GetCurrentMethod.Name, 1, Me.GetType.Name & ": " & DBName & " OK")
+                    End If
+                End SyncLock
                 Return CType(DBDataSet.Tables.Item("Table").Rows(0).ItemArray(0), Integer)
             Else
                 SyncLock m_NoSQLSystemErrors
@@ -841,8 +847,8 @@ Public Class ClassMySQLDatabaseConnection_45
             OASLogs.LogSystemErrorWithStack(0, True, GroupType, Name, System.Reflection.MethodBase.GetCurrentMethod.Name, 1, Me.GetType.Name & ": " & DBName & " Main Exception: " & ex1.Message,,,, New System.Diagnostics.StackFrame(0, True))
 
             SyncLock m_NoSQLSystemErrors
-                If Not m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_ExecuteReader") Then
-                    m_NoSQLSystemErrors.Add(GroupType & "_+_" & Name & "_+_ExecuteReader", True)
+                If Not m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_RowCount") Then
+                    m_NoSQLSystemErrors.Add(GroupType & "_+_" & Name & "_+_RowCount", True)
                 End If
             End SyncLock
         End Try

@@ -61,13 +61,13 @@ Public Class ClassPostgresDatabaseConnection_45
             If dbConnProps.EnableSSL Then
                 ' With a root certificate for this host, the server certificate is verified
                 ' against it (VerifyCA). Without one, TrustServerCertificate picks Require, and
-                ' VerifyCA is used otherwise.
+                ' VerifyFull (chain and host name) is used otherwise.
                 Dim rootCertPath = DbTrustStore.TrustedCertPath(dbConnProps.Host)
 
                 If rootCertPath <> "" Then
                     DBConnectionString &= $" SslMode=VerifyCA; Root Certificate={rootCertPath}; SSLCertificate={dbConnProps.SSLCertificate}; SSLKey={dbConnProps.SSLKey};"
                 Else
-                    DBConnectionString &= $" SslMode={If(dbConnProps.TrustServerCertificate, "Require", "VerifyCA")}; SSLCertificate={dbConnProps.SSLCertificate}; SSLKey={dbConnProps.SSLKey};"
+                    DBConnectionString &= $" SslMode={If(dbConnProps.TrustServerCertificate, "Require", "VerifyFull")}; SSLCertificate={dbConnProps.SSLCertificate}; SSLKey={dbConnProps.SSLKey};"
                 End If
             End If
 
