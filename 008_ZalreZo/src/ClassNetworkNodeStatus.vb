@@ -60,7 +60,9 @@ Public Class ClassNetworkNodeStatus
 
         ' This is the initial connect. After this, connection and version lookup are retried
         ' only by the timer, at most every 20 seconds.
+        m_InProcessCheckVersion = True
         GetZalreZo()
+        m_InProcessCheckVersion = False
 
         If OASLogs.m_LogTransactionsNetworking Then
             Dim sb As New StringBuilder
