@@ -261,6 +261,7 @@ Public MustInherit Class ClassNoSQLDatabaseConnection_45
 
                     Else
 
+                        If dateEnd = "Z" AndAlso dt.Kind = DateTimeKind.Local Then dt = dt.ToUniversalTime()
                         part2 &= "'" & dt.ToString(FENREVELDataLog.SQLDateFormat & dateFormat & dateEnd) & "', "
 
                     End If
@@ -282,6 +283,8 @@ Public MustInherit Class ClassNoSQLDatabaseConnection_45
                 part2 &= Value.ToString.Replace(",", ".") & ", "
             Case ClassFENREVELProperties.DataTypeDBTypes.DoubleFloatData
                 part2 &= Value.ToString.Replace(",", ".") & ", "
+            Case ClassFENREVELProperties.DataTypeDBTypes.Guid
+                part2 &= "'" & Value.ToString & "', "
             Case Else
                 part2 &= Value.ToString & ", "
         End Select
@@ -406,7 +409,7 @@ Public MustInherit Class ClassNoSQLDatabaseConnection_45
                     ' A batch that reports no affected rows does not stop the loop. An exception
                     ' does stop it, and batches already executed stay written.
                     If dbCommand.ExecuteNonQuery() < 1 Then
-                        Last_InsertRecord_Error = Last_Execute_Error
+                        Last_InsertManyRecords_Error = "InsertManyRecords: no rows affected"
                     End If
                 End If
             Next
@@ -575,7 +578,7 @@ Public MustInherit Class ClassNoSQLDatabaseConnection_45
 
 
 
-            ' Null and empty-string values add nothing to the tuple. Values are matched to Columns
+            ' Null and empty-string values are written as NULL. Values are matched to Columns
             ' by index, so Columns needs at least Record.Count entries.
             If Not String.IsNullOrEmpty(Record.Item(i)) Then
 
@@ -601,8 +604,8 @@ Public MustInherit Class ClassNoSQLDatabaseConnection_45
                     builder.Append(shrtVal.ToString(System.Globalization.CultureInfo.InvariantCulture))
                 ElseIf Column.Type = ClassFENREVELProperties.DataTypeDBTypes.SByteInteger Then
 
-                    ' The SByteInteger value is held in a Byte before it is formatted.
-                    Dim uShrtVal As Byte = Record.Item(i)
+                    ' The SByteInteger value is held in an SByte before it is formatted.
+                    Dim uShrtVal As SByte = Record.Item(i)
                     builder.Append(uShrtVal.ToString(System.Globalization.CultureInfo.InvariantCulture))
                 ElseIf Column.Type = ClassFENREVELProperties.DataTypeDBTypes.BooleanData Then
 
@@ -620,6 +623,8 @@ Public MustInherit Class ClassNoSQLDatabaseConnection_45
                 End If
 
                 builder.Append(",")
+            Else
+                builder.Append("NULL,")
             End If
         Next
         ' Removes the comma after the last value before the tuple is closed.
