@@ -123,6 +123,7 @@ Public Class ClassOASFramework_45
             If m_SystemErrorService31_45 Then m_SystemErrorService31_45 = False : OASLogs.LogSystemError(0, False, "Framework45", "Service", "031", 31, OEMSettings.OEM_Engine_Service & " Stopped", False, False, "")
 
             If m_SystemErrorServiceDatabaseProcess1 Then m_SystemErrorServiceDatabaseProcess1 = False : OASLogs.LogSystemError(0, False, "Service", "Database", "Process - 001", 1, OEMSettings.OEM_Reports_Service & ": Stopped", False, False, "")
+            If m_SystemErrorServiceDataLogProcess1 Then m_SystemErrorServiceDataLogProcess1 = False : OASLogs.LogSystemError(0, False, "Service", "DataLog", "Process - 001", 1, OEMSettings.OEM_Reports_Service & ": Stopped", False, False, "")
             If m_SystemErrorServiceDataLogProcess2 Then m_SystemErrorServiceDataLogProcess2 = False : OASLogs.LogSystemError(0, False, "Service", "DataLog", "Process - 002", 2, OEMSettings.OEM_Reports_Service & ": Stopped", False, False, "")
             If m_SystemErrorServiceDataLogProcess3 Then m_SystemErrorServiceDataLogProcess3 = False : OASLogs.LogSystemError(0, False, "Service", "DataLog", "Process - 003", 3, OEMSettings.OEM_Reports_Service & ": Stopped", False, False, "")
             If m_SystemErrorServiceDatabaseProcess4 Then m_SystemErrorServiceDatabaseProcess4 = False : OASLogs.LogSystemError(0, False, "Service", "Framework45", "Process - 004", 4, OEMSettings.OEM_Reports_Service & ": Stopped", False, False, "")
@@ -132,7 +133,7 @@ Public Class ClassOASFramework_45
             If m_SystemErrorServiceRecipesProcess1 Then m_SystemErrorServiceRecipesProcess1 = False : OASLogs.LogSystemError(0, False, "Service", "Recipes", "Process - 001", 1, OEMSettings.OEM_Reports_Service & ": Stopped", False, False, "")
             If m_SystemErrorServiceDataLogProcess5 Then m_SystemErrorServiceDataLogProcess5 = False : OASLogs.LogSystemError(0, False, "Service", "DataLog", "Process - 005", 5, OEMSettings.OEM_Reports_Service & ": Stopped", False, False, "")
             If m_SystemErrorServiceAlarmLogProcess3 Then m_SystemErrorServiceAlarmLogProcess3 = False : OASLogs.LogSystemError(0, False, "Service", "AlarmLog", "Process - 003", 3, OEMSettings.OEM_Reports_Service & ": Stopped", False, False, "")
-            If m_SystemErrorServiceDatabaseProcess2 Then m_SystemErrorServiceDatabaseProcess2 = False : OASLogs.LogSystemError(0, False, "Service", "Framework45", "Process - 002", 2, OEMSettings.OEM_Reports_Service & ": Stopped", False, False, "")
+            If m_SystemErrorServiceDatabaseProcess2 Then m_SystemErrorServiceDatabaseProcess2 = False : OASLogs.LogSystemError(0, False, "Service", "Database", "Process - 002", 2, OEMSettings.OEM_Reports_Service & ": Stopped", False, False, "")
             If m_SystemErrorServiceHistoryProcess1 Then m_SystemErrorServiceHistoryProcess1 = False : OASLogs.LogSystemError(0, False, "Service", "History", "Process - 001", 1, OEMSettings.OEM_Reports_Service & ": Stopped", False, False, "")
             If m_SystemErrorServiceHistoryProcess2 Then m_SystemErrorServiceHistoryProcess2 = False : OASLogs.LogSystemError(0, False, "Service", "History", "Process - 002", 2, OEMSettings.OEM_Reports_Service & ": Stopped", False, False, "")
             If m_SystemErrorServiceAlarmLogProcess4 Then m_SystemErrorServiceAlarmLogProcess4 = False : OASLogs.LogSystemError(0, False, "Service", "AlarmLog", "Process - 004", 4, OEMSettings.OEM_Reports_Service & ": Stopped", False, False, "")
@@ -576,7 +577,7 @@ DetChecked:
                     ElseIf ConnNeedsToBeOpen Then
                         ' Recording the instance here keeps the others with the same number
                         ' waiting until the first loop sees this turn finished.
-                        myDBPending.DBPending = DBConn.InstanceGUID  'DB Method will not be called until the current thread finishes
+                        If Not DBConn.IsMSMQ Then myDBPending.DBPending = DBConn.InstanceGUID  'DB Method will not be called until the current thread finishes
                         ' A connection is opened again when its previous turn was not an opening
                         ' and either it is flagged to open again, or it is not Pending and is not
                         ' Open or holds new parameters. LastTryWasOpening alternates the turns:

@@ -213,6 +213,11 @@ Public Class ClassOPCSystemsDatabase
                 LogSystemError(0, False, "MainService", "Database", "Process - 001", 1, "Service: Stopped", False, False, "")
             End If
 
+            If m_SystemErrorServiceDataLogProcess1 Then
+                m_SystemErrorServiceDataLogProcess1 = False
+                LogSystemError(0, False, "MainService", "DataLog", "Process - 001", 1, "Service: Stopped", False, False, "")
+            End If
+
             If m_SystemErrorServiceDataLogProcess2 Then
                 m_SystemErrorServiceDataLogProcess2 = False
                 LogSystemError(0, False, "MainService", "DataLog", "Process - 002", 2, "Service: Stopped", False, False, "")
