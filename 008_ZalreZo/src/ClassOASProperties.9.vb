@@ -78,7 +78,7 @@ Partial Public Class ClassOASProperties
         AddBool("DBEnableSSL", "Enable SSL", "Enable SSL for PostgreSQL, MariaDB, or mySQL.", False, Visibility:="Visible,(DBProvider.PostgreSQL | DBProvider.MariaDB | DBProvider.mySQL) & Driver.Database")
         AddStr("DBSSLCertificate", "SSL Certificate", "The path to the SSL Certificate (client certificate for mutual TLS) for PostgreSQL, MariaDB, or mySQL.", Visibility:="Visible,(DBProvider.PostgreSQL | DBProvider.MariaDB | DBProvider.mySQL) & Driver.Database & DBEnableSSL.IsChecked")
         AddStr("DBSSLKey", "SSL Key", "The path to the SSL Key (client key for mutual TLS) for PostgreSQL, MariaDB, or mySQL.", Visibility:="Visible,(DBProvider.PostgreSQL | DBProvider.MariaDB | DBProvider.mySQL) & Driver.Database & DBEnableSSL.IsChecked")
-        AddEnum(Of MySQLSSLModes)("MySQLSSLMode", "SSL Mode", "SSL Mode to use for mySQL.", MySQLSSLModes.Preferred, Visibility:="Visible,DBProvider.mySQL & !DBProvider.mySQL & Driver.Database")
+        AddEnum(Of MySQLSSLModes)("MySQLSSLMode", "SSL Mode", "SSL Mode to use for mySQL.", MySQLSSLModes.Preferred, Visibility:="Visible,DBProvider.mySQL & Driver.Database")
         AddInt("CassandraPort", "Port", "The port number to use for Cassandra.", 9042, ePropInputType.Integer, Visibility:="Visible,DBProvider.Cassandra & Driver.Database")
         AddInt("PostgreSQLPort", "Port", "The port number to use for PostgreSQL.", 5432, ePropInputType.Integer, Visibility:="Visible,DBProvider.PostgreSQL & Driver.Database")
         AddInt("SQLServerPort", "Port", "The port number to use for SQL Server.", 1433, ePropInputType.Integer, Visibility:="Visible,(DBProvider.SQL_x_Server_x_MDSE | DBProvider.SQL_x_Server) & Driver.Database")
