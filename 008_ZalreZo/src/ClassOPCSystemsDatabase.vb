@@ -343,17 +343,22 @@ Public Class ClassOPCSystemsDatabase
         End If
         m_InGetValuesFromService = True
 
-        'First Step: get new values - we always get new values even if we do not process them due to RuntimeStarted = false
-        'These values are start/stop of databases and pending results
-        'One of the values could be another update for new parameters
-        Dim NewValuesLocal() As Object = DirectCast(FENREVELNetwork.ReturnValuesForLocalOPCSystemsDatabase(NeedsAllValuesFromService), Object())
-        ' Only the first call after start, or after a runtime restart, asks for all values.
-        NeedsAllValuesFromService = False
-        If Not NewValuesLocal Is Nothing Then
-            m_ValuesFromServiceQueue.Enqueue(NewValuesLocal)
-        End If
-
+        Dim NeedsAll As Boolean = False
         Try
+            'First Step: get new values - we always get new values even if we do not process them due to RuntimeStarted = false
+            'These values are start/stop of databases and pending results
+            'One of the values could be another update for new parameters
+            SyncLock m_ValuesFromServiceQueue
+                NeedsAll = NeedsAllValuesFromService
+                NeedsAllValuesFromService = False
+            End SyncLock
+            Dim NewValuesLocal() As Object = DirectCast(FENREVELNetwork.ReturnValuesForLocalOPCSystemsDatabase(NeedsAll), Object())
+            ' Only the first call after start, or after a runtime restart, asks for all values.
+            NeedsAll = False
+            If Not NewValuesLocal Is Nothing Then
+                m_ValuesFromServiceQueue.Enqueue(NewValuesLocal)
+            End If
+
             Dim objectArray As New List(Of Object)
 
             'Add Values here adding a String with the functionality followed by an object
@@ -433,6 +438,9 @@ Public Class ClassOPCSystemsDatabase
         Catch ex As Exception
             LogSystemErrorWithStack(0, True, "MainService", "Database", "Process - 001", 1, "ClassOPCSystemsDatabase: ProcessValues: Main Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
             m_SystemErrorServiceDatabaseProcess1 = True
+            If NeedsAll Then
+                NeedsAllValuesFromService = True
+            End If
         End Try
         m_InGetValuesFromService = False
 
@@ -576,7 +584,9 @@ Public Class ClassOPCSystemsDatabase
                         ' engine for all values again.
                         If m_WillNeedConfigurationsOnRuntimeStarted AndAlso RuntimeStarted Then
                             m_WillNeedConfigurationsOnRuntimeStarted = False
-                            NeedsAllValuesFromService = True
+                            SyncLock m_ValuesFromServiceQueue
+                                NeedsAllValuesFromService = True
+                            End SyncLock
                         End If
 
                         m_PreviousRuntimeStarted = RuntimeStarted
@@ -716,7 +726,9 @@ Public Class ClassOPCSystemsDatabase
                     If DBConnProcessed.FlagForClosing Then
                         DBConnProcessed.CheckToClose()
                     ElseIf PendingAndAlreadyExists Then
-                        DBsBeingProcessed.DBPending = DBConnProcessed.InstanceGUID
+                        If Not DBConnProcessed.IsMSMQ Then
+                            DBsBeingProcessed.DBPending = DBConnProcessed.InstanceGUID
+                        End If
 
                         ' LastTryWasOpening makes open attempts and write turns alternate. Right
                         ' after an open attempt, the next turn goes to ProcessRawWriteQueue when
