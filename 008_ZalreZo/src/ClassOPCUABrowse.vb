@@ -538,7 +538,7 @@ Public Class ClassOPCUABrowse
                     Try
                         References = ServiceClient.Browse(m_session, SourceNodeId, _browseContext, continuationPoint)
                     Catch ex As Exception
-                        'nop
+                        Throw
                     End Try
                     'RESOLVE THROUGH NODEID
                     Dim _NodeClassToolBoxResolvedNodeIDs As New List(Of ReadValueId)
@@ -1288,7 +1288,7 @@ Public Class ClassOPCUABrowse
                             If m_LogTransactionsOPCUABrowse = True Then
                                 resultBuilder.Append(" Exception: " + ex.Message)
                             End If
-                            For Counter As Integer = 0 To _NodeClassToolBoxResolvedNodeIDs.Count - 1
+                            For Counter As Integer = 0 To _NodeClassToolBoxResolvedNodeIDs.Count - 1 Step 3
                                 ' Mark as Object
                                 VariableDataTypes.Add("Object Type")
                                 VariableDescriptions.Add("")

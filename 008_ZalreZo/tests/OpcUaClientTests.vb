@@ -82,6 +82,20 @@ Public Class OpcUaClientTests
         End Try
     End Sub
 
+    ' Job 20: the engine's browse of a node that the server does not have reports the server's
+    ' refusal, not an empty success.
+    <Fact>
+    Public Sub BrowseOfAMissingNodeReportsAnError()
+        Dim server = PlantServer.Start()
+        Try
+            Dim ns = server.NamespaceUris.GetIndex(PlantUri)
+            Dim browsed = CType(OASOPCUA.localOPCUABrowse({1, server.Url, False, "", "ns=" & ns & ";s=Tank.Missing", False}, Nothing, False), Object())
+            Assert.Equal("Error", CStr(browsed(0)))
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+
     ' Job 20: two tags that ask for a device read of the same node in one batch both get the value read.
     <Fact>
     Public Sub DeviceReadOfOneNodeReachesEveryTagThatAskedForIt()
