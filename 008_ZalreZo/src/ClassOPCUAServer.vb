@@ -7,7 +7,7 @@ Public Class ClassOPCUAServer
     Dim m_Error11 As Boolean = False
     Dim m_Error12 As Boolean = False
     Dim server As ClassOPCUAServerManager
-    Dim m_opcua_application As ApplicationInstanceBase
+    Friend m_opcua_application As ApplicationInstanceBase
 
 #Disable Warning BC42105
 #Disable Warning BC42106
@@ -62,7 +62,8 @@ Public Class ClassOPCUAServer
     End Sub
 
     Private Sub Application_UntrustedCertificate(sender As Object, e As UntrustedCertificateEventArgs)
-        If e.Certificate.ApplicationUri = m_opcua_application.ApplicationCertificate.ApplicationUri Then
+        ' Only the engine's own client certificate is trusted by the shared application URI.
+        If e.Certificate.ApplicationUri = m_opcua_application.ApplicationCertificate.ApplicationUri AndAlso OASOPCUA.opcua_application IsNot Nothing AndAlso OASOPCUA.opcua_application.ApplicationCertificate IsNot Nothing AndAlso e.Certificate.Thumbprint = OASOPCUA.opcua_application.ApplicationCertificate.Thumbprint Then
             e.Accept = True
             If m_Error11 = True Then
                 m_Error11 = False

@@ -163,7 +163,8 @@ Public Class OASOPCUA
 	End Function
 	Private Shared Sub Application_UntrustedCertificate(ByVal sender As Object, ByVal e As Global.NormeTra.UaBase.UntrustedCertificateEventArgs)
 		Try
-			If e.Certificate.ApplicationUri = opcua_application.ApplicationCertificate.ApplicationUri Then
+			' Only the engine's own server certificate is trusted by the shared application URI.
+			If e.Certificate.ApplicationUri = opcua_application.ApplicationCertificate.ApplicationUri AndAlso m_OPCUAServer IsNot Nothing AndAlso m_OPCUAServer.m_opcua_application IsNot Nothing AndAlso m_OPCUAServer.m_opcua_application.ApplicationCertificate IsNot Nothing AndAlso e.Certificate.Thumbprint = m_OPCUAServer.m_opcua_application.ApplicationCertificate.Thumbprint Then
 				e.Accept = True
 				If OPCUA_Error11 = True Then
 					OPCUA_Error11 = False
