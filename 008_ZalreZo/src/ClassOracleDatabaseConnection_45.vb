@@ -230,11 +230,11 @@ Public Class ClassOracleDatabaseConnection_45
         Dim AlterStmt As String
 
         Try
-            AlterStmt = "ALTER TABLE " & DBTable.TableName
+            AlterStmt = "ALTER TABLE " & DBTable.TableName & " ADD ("
             For Each Column As TableColumn In Columns
-                AlterStmt &= " ADD COLUMN " & Column.Name & " " & GetDBFieldType(Column.Type) & ", "
+                AlterStmt &= Column.Name & " " & GetDBFieldType(Column.Type) & ", "
             Next
-            AlterStmt = AlterStmt.Substring(0, AlterStmt.Length - 2)
+            AlterStmt = AlterStmt.Substring(0, AlterStmt.Length - 2) & ")"
             ExecuteStmt(AlterStmt)
 
         Catch ex As Exception
@@ -367,11 +367,17 @@ Public Class ClassOracleDatabaseConnection_45
 
     Public Overrides Function DeleteRecord(ByVal Query As String) As Integer
 
+        Dim CountBefore As Integer = 0
+        Dim CountAfter As Integer = 0
+
         Try
-            DBTableRecordCount = DBDataSet.Tables("Table").Rows.Count
+            Dim CountCmd As New Oracle.ManagedDataAccess.Client.OracleCommand("SELECT COUNT(*) FROM " & DBTable.TableName, DBConnection)
+            CountBefore = Convert.ToInt32(CountCmd.ExecuteScalar())
+            CountAfter = CountBefore
             ' Query is appended directly after the table name, so it must begin with a space, for
-            ' example " WHERE ...". DBDataSet must already hold a loaded "Table".
+            ' example " WHERE ...". DBTable must already name a loaded table.
             ExecuteStmt("DELETE FROM " & DBTable.TableName & Query)
+            CountAfter = Convert.ToInt32(CountCmd.ExecuteScalar())
             GetTable(DBTable.TableName, 1)
 
         Catch ex As Exception
@@ -381,7 +387,7 @@ Public Class ClassOracleDatabaseConnection_45
 
         End Try
 
-        Return DBTableRecordCount - DBDataSet.Tables("Table").Rows.Count
+        Return CountBefore - CountAfter
 
     End Function
 
@@ -485,26 +491,22 @@ Public Class ClassOracleDatabaseConnection_45
             cmdInsert.Append(")")
             cmdInsert = cmdInsert.Replace(",)", ")")
 
-            For Each Value As String In Values.ToString.Split(")")
+            For Each Row As List(Of Object) In Values
 
-                If Not Value.Length.Equals(0) Then
+                If Not Row.Count.Equals(0) Then
 
 
                     numOfColumns = 0
-                    ' Fields are matched to Columns by position, so a chunk with more fields than
-                    ' Columns throws on the index. A comma inside a value splits it into two
-                    ' fields.
-                    For Each Param As String In Value.Replace(",(", "").Replace("(", "").Split(",")
+                    ' Fields are matched to Columns by position, so a row with more fields than
+                    ' Columns throws on the index.
+                    For Each Param As Object In Row
                         Select Case Columns(numOfColumns).Type
                             Case ClassOASProperties.DataTypeDBTypes.DateTimeData
-                                dicValues(cmdColumns(numOfColumns)).Add(Convert.ToDateTime(Param.Replace("'", "")))
+                                dicValues(cmdColumns(numOfColumns)).Add(Convert.ToDateTime(Param))
                             Case ClassOASProperties.DataTypeDBTypes.BooleanData
-                                ' Boolean and string fields drop their first and last character,
-                                ' which must be the enclosing quotes. A field shorter than two
-                                ' characters makes Substring throw.
-                                dicValues(cmdColumns(numOfColumns)).Add(Convert.ToBoolean(Param.Substring(1, Param.Length - 2)))
+                                dicValues(cmdColumns(numOfColumns)).Add(Convert.ToBoolean(Param))
                             Case ClassOASProperties.DataTypeDBTypes.StringData
-                                dicValues(cmdColumns(numOfColumns)).Add(Param.Substring(1, Param.Length - 2))
+                                dicValues(cmdColumns(numOfColumns)).Add(Convert.ToString(Param))
                             Case ClassOASProperties.DataTypeDBTypes.IntegerData
                                 dicValues(cmdColumns(numOfColumns)).Add(Convert.ToInt32(Param))
                             Case ClassOASProperties.DataTypeDBTypes.SByteInteger
@@ -656,7 +658,7 @@ Public Class ClassOracleDatabaseConnection_45
             ' without a query.
             If String.IsNullOrEmpty(DBTable.TableName) Then Return Columns
 
-            DBSqlCmd = New Oracle.ManagedDataAccess.Client.OracleCommand("Select column_name, data_type From user_tab_columns Where table_name = :TableName", DBConnection)
+            DBSqlCmd = New Oracle.ManagedDataAccess.Client.OracleCommand("Select column_name, CASE WHEN data_type = 'NUMBER' THEN 'number(' || data_precision || ')' WHEN data_type = 'VARCHAR2' THEN 'varchar(' || char_length || ')' ELSE data_type END From user_tab_columns Where table_name = :TableName", DBConnection)
             DBSqlCmd.Parameters.Add(New Oracle.ManagedDataAccess.Client.OracleParameter("TableName", DBTable.ToString.ToUpper))
             DBDataSet = New DataSet
             DBDataAdapter = New Oracle.ManagedDataAccess.Client.OracleDataAdapter(DBSqlCmd)
@@ -668,7 +670,7 @@ Public Class ClassOracleDatabaseConnection_45
                 Column.Name = CType(row(0), String).Trim.ToLower
                 Column.RawName = Column.Name
                 TypeName = CType(row(1), String)
-                ' The data_type text read here is lowercased and must equal one of the mapped
+                ' The type text read here is lowercased and must equal one of the mapped
                 ' strings exactly. Otherwise GetDBFieldName throws, the catch logs "type= " with
                 ' the name, and only the columns read before it are returned.
                 Column.Type = GetDBFieldName(TypeName.ToLower)
