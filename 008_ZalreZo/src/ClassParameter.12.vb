@@ -36,7 +36,7 @@ Partial Friend Class ClassParameter
         If FENREVELTags.TrackTags AndAlso FENREVELLogs.m_LogErrors Then
             If FENREVELTags.TrackingTags.ContainsKey(m_FullTagPath) Then
                 ' Logs the raw incoming value, before bitmask, gain or offset.
-                FENREVELLogs.LogError("Tracking Tag: CalcTagClientValueUpdate: SourceTag: " & SourceTag & " Value: " & Value.ToString & " Quality: " & TagQuality.ToString)
+                FENREVELLogs.LogError("Tracking Tag: CalcTagClientValueUpdate: SourceTag: " & SourceTag & " Value: " & Convert.ToString(Value) & " Quality: " & TagQuality.ToString)
             End If
         End If
 
@@ -133,8 +133,11 @@ Partial Friend Class ClassParameter
 
                 If localSetAlarmText Then
                     ' On the alarm-text path a bad source leaves here, after the transition
-                    ' alarm, without storing its quality or touching the alarm-text parser.
-                    If TagQuality = False Then Exit Sub
+                    ' alarm, storing its quality but without touching the alarm-text parser.
+                    If TagQuality = False Then
+                        ClientTagDataForCalcs.Quality = False
+                        Exit Sub
+                    End If
                 Else
 
                     'These are lower level tags - just update the quality
@@ -566,7 +569,7 @@ Partial Friend Class ClassParameter
 
                 If FENREVELTags.TrackTags AndAlso FENREVELLogs.m_LogErrors Then
                     If FENREVELTags.TrackingTags.ContainsKey(m_FullTagPath) Then
-                        FENREVELLogs.LogError("Tracking Tag: CalcTagClientValueUpdate: SourceTag: " & SourceTag & " Value After Gain and Offset: " & Value.ToString & " Quality: " & TagQuality.ToString)
+                        FENREVELLogs.LogError("Tracking Tag: CalcTagClientValueUpdate: SourceTag: " & SourceTag & " Value After Gain and Offset: " & Convert.ToString(Value) & " Quality: " & TagQuality.ToString)
                     End If
                 End If
 
