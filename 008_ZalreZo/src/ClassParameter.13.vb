@@ -205,7 +205,7 @@ Partial Friend Class ClassParameter
                                 ' m_JSON_Keys and m_JSON_Tags are parallel. Index i pairs a
                                 ' JSONPath key with the source tag that fills it.
                                 For i As Integer = 0 To m_JSON_Keys.Length - 1
-                                    Dim Json_Value As JToken
+                                    Dim Json_Value As JToken = Nothing
                                     If m_JSONSourceTagValues.ContainsKey(m_JSON_Tags(i)) Then
                                         Json_Value = m_JSONSourceTagValues.Item(m_JSON_Tags(i))
                                     End If
@@ -340,7 +340,7 @@ Partial Friend Class ClassParameter
                             If Not (m_JToken Is Nothing) Then
                                 If Not (m_KeysAndTags Is Nothing) Then
                                     For i As Integer = 0 To m_JSON_Keys.Length - 1
-                                        Dim Json_Value As JToken
+                                        Dim Json_Value As JToken = Nothing
                                         If m_JSONSourceTagValues.ContainsKey(m_JSON_Tags(i)) Then
                                             Json_Value = m_JSONSourceTagValues.Item(m_JSON_Tags(i))
                                         End If
