@@ -284,8 +284,8 @@ Partial Class ClassParameter : Implements ISerializable
 
                                         ' Assigning the Double to an Integer rounds half to even,
                                         ' e.g. 2.5 becomes 2 and 3.5 becomes 4. A result outside
-                                        ' the Integer range throws, and the empty catch leaves the
-                                        ' tag unwritten with its old quality.
+                                        ' the Integer range throws, and the catch below leaves the
+                                        ' tag unwritten and marks its quality bad.
                                         MyNewValue = MyNewValueToHandleGainOffset
 
                                         If MyNewValue = Convert.ToInt32(m_ValueToUse) And Quality = True Then
@@ -305,7 +305,11 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-
+                                        m_ActualQuality = False
+                                        m_OPCQuality = 0
+                                        Quality = False
+                                        localQualityClientUpdate()
+                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: IntegerNumber: " & ex.Message)
                                     End Try
 
                                 Case DataTypeTypes.LogicalDiscrete
@@ -377,7 +381,11 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-
+                                        m_ActualQuality = False
+                                        m_OPCQuality = 0
+                                        Quality = False
+                                        localQualityClientUpdate()
+                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: ByteInteger: " & ex.Message)
                                     End Try
 
 
@@ -419,7 +427,11 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-
+                                        m_ActualQuality = False
+                                        m_OPCQuality = 0
+                                        Quality = False
+                                        localQualityClientUpdate()
+                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: LongInteger: " & ex.Message)
                                     End Try
 
                                 Case DataTypeTypes.SByteInteger
@@ -460,7 +472,11 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-
+                                        m_ActualQuality = False
+                                        m_OPCQuality = 0
+                                        Quality = False
+                                        localQualityClientUpdate()
+                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: SByteInteger: " & ex.Message)
                                     End Try
 
                                 Case DataTypeTypes.ShortInteger
@@ -500,7 +516,11 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-
+                                        m_ActualQuality = False
+                                        m_OPCQuality = 0
+                                        Quality = False
+                                        localQualityClientUpdate()
+                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: ShortInteger: " & ex.Message)
                                     End Try
 
                                 Case DataTypeTypes.SingleFloat
@@ -582,7 +602,11 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-
+                                        m_ActualQuality = False
+                                        m_OPCQuality = 0
+                                        Quality = False
+                                        localQualityClientUpdate()
+                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: UIntegerNumber: " & ex.Message)
                                     End Try
 
                                 Case DataTypeTypes.ULongInteger
@@ -622,7 +646,11 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-
+                                        m_ActualQuality = False
+                                        m_OPCQuality = 0
+                                        Quality = False
+                                        localQualityClientUpdate()
+                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: ULongInteger: " & ex.Message)
                                     End Try
 
                                 Case DataTypeTypes.UShortInteger
@@ -662,7 +690,11 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-
+                                        m_ActualQuality = False
+                                        m_OPCQuality = 0
+                                        Quality = False
+                                        localQualityClientUpdate()
+                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: UShortInteger: " & ex.Message)
                                     End Try
 
                             End Select

@@ -83,6 +83,27 @@ Public Class RuntimeTests
         Assert.True(EngineFixture.WaitFor(Function() CStr(Read("RtJobCalc")) = "42", 15))
     End Sub
 
+    ''' <summary>A Minute source goes through its bit mask like the other clock parts.</summary>
+    <Fact>
+    Public Sub MinuteSourceAppliesItsBitmask()
+        Assert.Equal("Success", CStr(OASTags.localProcessCSVImport("", "", {"Tag,Value - Source,Value - Enable Bitmask,Value - Bitmask", "RtJobMinMask,Minute,True,F0"}, Nothing, False, False, True, "")(0)))
+        ' Minute 45 is &H2D; the mask &HF0 leaves 32.
+        CType(OASTags.m_Tags("RtJobMinMask"), ClassTag).Value.UpdateDateTimeValue(New Date(2026, 1, 1, 10, 45, 0))
+        Assert.Equal(0, CInt(Read("RtJobMinMask")) Mod 16)
+    End Sub
+
+    ''' <summary>An averaged Integer calc whose result leaves the Integer range turns bad.</summary>
+    <Fact>
+    Public Sub AveragedIntegerCalcOutOfRangeTurnsBad()
+        Assert.Equal("Success", CStr(OASTags.localProcessCSVImport("", "", {"Tag,Value - Source,Value - Value,Value - Calculation,Value - Data Type",
+            "RtJobAvgSrc,Value,5,,DoubleFloat", "RtJobAvgInt,Calc,0,""AVG([RtJobAvgSrc.Value],1)*100000000"",IntegerNumber"}, Nothing, False, False, True, "")(0)))
+        Assert.True(Restart())
+        Assert.True(EngineFixture.WaitFor(Function() CStr(Read("RtJobAvgInt")) = "500000000" AndAlso CBool(Read("RtJobAvgInt", "Value", "Quality")), 15))
+        ' 50 averages to 5000000000, past the Integer range.
+        Assert.True(Write("RtJobAvgSrc", 50))
+        Assert.True(EngineFixture.WaitFor(Function() Not CBool(Read("RtJobAvgInt", "Value", "Quality")), 15))
+    End Sub
+
     <Fact>
     Public Sub WrittenValueReadsBack()
         Assert.True(Write("RtJobA", 7))
