@@ -105,11 +105,10 @@ Partial Class ClassParameter
             End If
             ' The type flags are checked in this order and only the first true one posts. If none
             ' is set, nothing is posted, but the state, time stamps and acknowledge still update.
+            m_CommonTime = CurrentTimeValue
             If isHighHighParam Then
-                ' These client posts use m_CommonTime as it stands. It is set only in
-                ' UpdateAcknowledgedValue, which runs below, after these posts, so a new
-                ' activation is posted with the time of the previous acknowledgement call. The
-                ' trend point uses CurrentTimeValue instead.
+                ' These client posts use m_CommonTime, set above to CurrentTimeValue, which is
+                ' also the time the trend point uses.
                 If CheckForNeedsPosting("HighHighAlarmActive") Then UpdateClientTagData(m_FullTagPath & ".HighHighAlarmActive", m_AlarmActive, m_CommonTime, True, 192)
                 If CheckForNeedsPosting("AlarmStatusHighHigh") Then UpdateClientTagData(m_FullTagPath & ".AlarmStatusHighHigh", m_AlarmActive, m_CommonTime, True, 192)
                 ' Trend data stores the alarm state as 1.0 for active and 0.0 for inactive.
