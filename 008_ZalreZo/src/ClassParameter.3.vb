@@ -363,10 +363,12 @@ Partial Friend Class ClassParameter
 
                             End Try
                             If TimeStampIsUTC Then ' update time stamps if enabled
-                                ' Unlike the branch without gain and offset, no Kind test is made
-                                ' here. ToUniversalTime leaves a Utc reading unchanged but
-                                ' converts an Unspecified reading as local time.
-                                Call UpdateValue(CType(tValue, Object), Value.ToUniversalTime, False, True, UpdateValueTypes.FromOther, False, Nothing, False, 0, "", False)
+                                ' Only a Local kind is converted; Unspecified is stamped as given.
+                                If Value.Kind = DateTimeKind.Local Then
+                                    Call UpdateValue(CType(tValue, Object), Value.ToUniversalTime, False, True, UpdateValueTypes.FromOther, False, Nothing, False, 0, "", False)
+                                Else
+                                    Call UpdateValue(CType(tValue, Object), Value, False, True, UpdateValueTypes.FromOther, False, Nothing, False, 0, "", False)
+                                End If
                             Else
                                 Call UpdateValue(CType(tValue, Object), Value, False, True, UpdateValueTypes.FromOther, False, Nothing, False, 0, "", False)
                             End If
@@ -391,15 +393,51 @@ Partial Friend Class ClassParameter
                         m_ActualQuality = True
                         m_OPCQuality = 192
                         localQualityClientUpdate()
-                        ' Minute has no bit mask stage: m_UseBitmask is not consulted and
-                        ' m_PreviousBitmaskRawValue is not written. Only gain and offset apply.
+                        Dim iValue As Integer = Value.Minute
+                        If m_UseBitmask AndAlso m_BitmaskAsUInt64IsValid Then 'if valid bit mask use bitmask
+                            'resets if bits are no longer in range
+                            m_PreviousBitmaskRawValue = iValue
+                            If m_BitmaskCompress AndAlso m_BitmaskAsBinaryString.Length > 0 Then 'compress bits, eliminating leading zeros in bitmask
+                                'convert bitmask to string
+                                'get source value as string
+                                Dim tmpSourceValue As String = Convert.ToString(iValue, 2)
+                                Dim tmpBitmask As String = m_BitmaskAsBinaryString
+                                'test for greater than 1 bit
+                                If tmpSourceValue.Length > tmpBitmask.Length Then 'eliminate leading bits
+                                    tmpSourceValue = tmpSourceValue.Remove(0, tmpSourceValue.Length - tmpBitmask.Length)
+                                ElseIf tmpSourceValue.Length < tmpBitmask.Length Then 'eliminate leading bits
+                                    tmpBitmask = tmpBitmask.Remove(0, tmpBitmask.Length - tmpSourceValue.Length)
+                                End If
+                                Dim chars() As Char = tmpSourceValue.ToCharArray()
+                                Dim mask() As Char = tmpBitmask.ToCharArray()
+                                Dim sb As New System.Text.StringBuilder()
+                                For i As Integer = 0 To mask.Length - 1
+                                    If mask(i) = "1" Then sb.Append(chars(i))
+                                Next
+                                If sb.Length > 0 Then
+                                    iValue = CInt(Convert.ToInt64(sb.ToString(), 2))
+                                Else
+                                    iValue = 0
+                                End If
+                            ElseIf m_BitmaskCompress Then 'empty mask
+                                iValue = 0
+                            Else
+                                'test new value 
+                                Try
+                                    iValue = CInt(Convert.ToUInt64(iValue) And m_BitmaskAsUInt64)
+                                Catch ex As Exception
+
+                                End Try
+                            End If
+                            m_PreviousBitmaskUpdate = True
+                        End If
                         If m_UseGainOffset Then
-                            Dim tValue As Double = Value.Minute
+                            Dim tValue As Double = iValue
                             'process gain and offset
                             Try
                                 ' Example: minute 30 with gain 2 and offset 0.5 gives 60.5. If the
-                                ' calculation throws, the raw minute is published as a Double.
-                                tValue = (Value.Minute * m_Gain) + m_Offset
+                                ' calculation throws, the masked minute is published as a Double.
+                                tValue = (iValue * m_Gain) + m_Offset
                                 m_PreviousGainOffsetUpdate = True
                             Catch ex As Exception
 
@@ -416,14 +454,14 @@ Partial Friend Class ClassParameter
                         Else
                             If TimeStampIsUTC Then ' update time stamps if enabled
                                 If Value.Kind = DateTimeKind.Local Then
-                                    ' Value.Minute is boxed as an Integer, matching the other
+                                    ' iValue is boxed as an Integer, matching the other
                                     ' parts when gain and offset are off.
-                                    Call UpdateValue(CType(Value.Minute, Object), Value.ToUniversalTime, False, True, UpdateValueTypes.FromOther, False, Nothing, False, 0, "", False)
+                                    Call UpdateValue(CType(iValue, Object), Value.ToUniversalTime, False, True, UpdateValueTypes.FromOther, False, Nothing, False, 0, "", False)
                                 Else
-                                    Call UpdateValue(CType(Value.Minute, Object), Value, False, True, UpdateValueTypes.FromOther, False, Nothing, False, 0, "", False)
+                                    Call UpdateValue(CType(iValue, Object), Value, False, True, UpdateValueTypes.FromOther, False, Nothing, False, 0, "", False)
                                 End If
                             Else
-                                Call UpdateValue(CType(Value.Minute, Object), Value, False, True, UpdateValueTypes.FromOther, False, Nothing, False, 0, "", False)
+                                Call UpdateValue(CType(iValue, Object), Value, False, True, UpdateValueTypes.FromOther, False, Nothing, False, 0, "", False)
                             End If
                         End If
                         ' The raw minute is stored; the next refresh happens when the minute
@@ -873,7 +911,7 @@ Partial Friend Class ClassParameter
                                 Call UpdateValue(CType(iValue, Object), Value, False, True, UpdateValueTypes.FromOther, False, Nothing, False, 0, "", False)
                             End If
                         End If
-                        m_PreviousDateTimeValue = Value.ToUniversalTime.Year
+                        m_PreviousDateTimeValue = newValue.Year
                     End If
                 Case ParameterSourceType.UTCMonth
                     Dim newValue As DateTime
@@ -1115,7 +1153,7 @@ Partial Friend Class ClassParameter
                     Else
                         newValue = Value
                     End If
-                    ' Unlike the local Minute case, the universal minute goes through the bit mask
+                    ' As in the local Minute case, the universal minute goes through the bit mask
                     ' stage as well.
                     If m_PreviousDateTimeValue <> newValue.Minute Then 'only update value if minute has changed
                         m_ActualQuality = True
