@@ -134,7 +134,7 @@ Partial Class ClassParameter
         End If
 
         If (setAsLast) Then
-            m_LastTableNameToUse = OrderByStringToUse
+            m_LastOrderByStringToUse = OrderByStringToUse
         End If
     End Function
 
