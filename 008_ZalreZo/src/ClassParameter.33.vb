@@ -282,7 +282,7 @@ Partial Friend Class ClassParameter
         Set(value As UInteger)
             If m_ParameterOPCUATag IsNot Nothing Then
                 m_ParameterOPCUATag.m_QueueSize = value
-            ElseIf value <> Nothing Then
+            ElseIf value <> 1UI Then
                 m_ParameterOPCUATag = New ClassParameterOPCUATag("", "", ClassParameterOPCUATag.IdTypes.IdTypeString, ClassParameterOPCUATag.StructureConversionTypes.JSON, False, value, True, -1, ClassOASProperties.OPCUADataChangeTriggerTypes.StatusValue, ClassOASProperties.OPCUADeadbandTypes.None, 0)
             End If
             If isValueParam Then
@@ -325,7 +325,7 @@ Partial Friend Class ClassParameter
         Set(value As Boolean)
             If m_ParameterOPCUATag IsNot Nothing Then
                 m_ParameterOPCUATag.m_DiscardOldest = value
-            ElseIf value <> Nothing Then
+            ElseIf value <> True Then
                 m_ParameterOPCUATag = New ClassParameterOPCUATag("", "", ClassParameterOPCUATag.IdTypes.IdTypeString, ClassParameterOPCUATag.StructureConversionTypes.JSON, False, 1, value, -1, ClassOASProperties.OPCUADataChangeTriggerTypes.StatusValue, ClassOASProperties.OPCUADeadbandTypes.None, 0)
             End If
             If isValueParam Then
