@@ -420,6 +420,7 @@ Partial Friend Class ClassParameter
                                                                "", _
                                                                False, _
                                                                False)
+                    m_ParameterAlarm.m_AlarmAckGroups = value
                 End If
             End If
             Dim valueToUse As String
