@@ -741,6 +741,7 @@ Partial Friend Class ClassParameter
         m_ShortTagName = ShortTagName
 
         Dim ParseArray() As String = m_FullTagPath.Split(".")
+        m_GroupNames = New String() {}
         If ParseArray.Length > 1 Then
             ReDim m_GroupNames(ParseArray.Length - 2)
             For J As Integer = 0 To ParseArray.Length - 2
