@@ -530,6 +530,7 @@ Partial Friend Class ClassParameter
                 End If
 
                 m_ParameterType = info.GetString("ParameterType")
+                isValueParam = (m_ParameterType = "Value")
 
                 ' For example, "Area.Tank" with "LowAlarmLimit" gives
                 ' "Area.Tank.LowAlarmLimit".
