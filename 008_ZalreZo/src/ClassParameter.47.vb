@@ -873,7 +873,8 @@ Partial Friend Class ClassParameter
             ' before the failure.
             Try
                 If FENREVELLogs.m_LogErrors Then
-                    Dim st As New StackFrame(0, True)
+                    Dim stTrace As New StackTrace(ex, True)
+                    Dim st As StackFrame = stTrace.GetFrame(stTrace.FrameCount - 1)
                     FENREVELLogs.LogError("ClassParameter: New from file: Main Exception: " & ex.Message & Chr(13) & Chr(10) & "Tag Name: " & m_FullTagPath & Chr(13) & Chr(10) & "LineNumber: " & st.GetFileLineNumber().ToString)
                 End If
             Catch
