@@ -610,7 +610,13 @@ Partial Friend Class ClassParameter
                 l_DataToStore.Add(0)
             Else
 
-                l_DataToStore.Add(UDIProperties.Count)
+                Dim l_UDICount As Int32 = 0
+                For Each l_UDIPair In UDIProperties
+                    If l_UDIPair.Value IsNot Nothing Then
+                        l_UDICount += 1
+                    End If
+                Next
+                l_DataToStore.Add(l_UDICount)
 
                 If UDIProperties.Count > 0 Then
 
