@@ -227,7 +227,7 @@ Partial Class ClassParameter
                               Else
                                  If ModbusUseUInt32ValueReturned Then
                                     'If this is being used, then use only the lower 16 bits
-                                    RawUInt16 = CType(RawValueUInt32(0), UInt16)
+                                    RawUInt16 = CType(RawValueUInt32(0) And &HFFFFUI, UInt16)
                                     If DoLog = True Then
                                        Try
                                           lSB.AppendLine(" Raw UInt32: " & RawValueUInt32(0).ToString)
@@ -1401,6 +1401,7 @@ Partial Class ClassParameter
             ' For example, group "G", edge node "E", device "D" and metric "M" give
             ' "spBv1.0/G/DDATA/E/D/M"; without a device the result is "spBv1.0/G/NDATA/E/M". The
             ' device ID is appended only when an edge node ID is set.
+            If m_ParameterMQTTTag Is Nothing Then Exit Sub
             DriverInterfaceAddress = "spBv1.0"
             If m_ParameterMQTTTag.m_SpBClientGroupID <> "" Then
                DriverInterfaceAddress = DriverInterfaceAddress & "/" & m_ParameterMQTTTag.m_SpBClientGroupID
