@@ -411,8 +411,8 @@ Partial Class ClassReadDB
 									localFieldName = CStr(cleanFieldOrdinals(m_DBFieldNamesArray(localStartFieldNumber)))
 									localIndex(localStartFieldNumber) = myDR.GetOrdinal(localFieldName)
 								Catch ex As Exception
-									If OASLogs.m_LogTransactionsReadDB = True Then sbLog.AppendLine("OpenComplete: m_Name: " & m_Name & " The Column " & CStr(cleanFieldOrdinals(localFieldName)) & " is missing in the table")
-									If OASLogs.m_LogErrors Then OASLogs.LogError("ClassReadDB: OpenComplete: m_Name: " & m_Name & " The Column " & CStr(cleanFieldOrdinals(localFieldName)) & " is missing in the table")
+									If OASLogs.m_LogTransactionsReadDB = True Then sbLog.AppendLine("OpenComplete: m_Name: " & m_Name & " The Column " & localFieldName & " is missing in the table")
+									If OASLogs.m_LogErrors Then OASLogs.LogError("ClassReadDB: OpenComplete: m_Name: " & m_Name & " The Column " & localFieldName & " is missing in the table")
 								End Try
 							Next
 
@@ -1183,7 +1183,7 @@ Partial Class ClassReadDB
 							If m_UseMicroSecondFieldName Then
 								step_Renamed = 52
 								Try
-									localMicrosecondIndex = myDR.GetOrdinal(m_MicroSecondFieldName)
+									localMicrosecondIndex = myDR.GetOrdinal(CStr(cleanFieldOrdinals(m_MicroSecondFieldName)))
 								Catch ex As Exception
 									If OASLogs.m_LogTransactionsReadDB = True Then sbLog.AppendLine("OpenComplete: m_Name: " & m_Name & " The Microsecond Column " & CStr(cleanFieldOrdinals(m_MicroSecondFieldName)) & " is missing in the table")
 									If OASLogs.m_LogErrors Then OASLogs.LogError("ClassReadDB: OpenComplete: m_Name: " & m_Name & " The Microsecond Column " & CStr(cleanFieldOrdinals(m_MicroSecondFieldName)) & " is missing in the table")
