@@ -495,21 +495,22 @@ Partial Friend Class ClassReadDB
                                     ' in the same Catch.
                                     FileFields = CurrentRowFileStream.ReadLine.Split(m_CSVSepartorCharacter)
                                     ' This resize discards the -1 markers set above and fills the
-                                    ' array with 0, sized by this file's column count. A field
+                                    ' array with 0, one slot per requested field. A field
                                     ' missing from the header therefore maps to column 0. Column 0
                                     ' always holds the date, so the > 0 test below treats such a
                                     ' field as absent.
-                                    ReDim CurrentSampleTimeValueInArray(FileFields.GetLength(0) - 1)
+                                    ReDim CurrentSampleTimeValueInArray(m_NumberOfFields - 1)
                                     If FileFields.GetLength(0) > 0 Then
                                         For ArrayIndex = 0 To m_DBFieldNamesArray.GetLength(0) - 1
                                             For ii = 0 To FileFields.GetLength(0) - 1
                                                 If m_DBFieldNamesArray(ArrayIndex) = FileFields(ii) Then
-                                                    CurrentSampleTimeValueInArray(ArrayIndex) = ii
+                                                    If CurrentSampleTimeValueInArray(ArrayIndex) = 0 Then
+                                                        CurrentSampleTimeValueInArray(ArrayIndex) = ii
+                                                    End If
                                                     ' A file counts only if at least one requested field
                                                     ' appears in its header. Otherwise its rows are
                                                     ' never read.
                                                     CheckStatsFields = True
-                                                    Exit For
                                                 Else
                                                     ' Sub-second columns are picked up from header cells
                                                     ' that did not match the field being searched for.
@@ -560,6 +561,8 @@ Partial Friend Class ClassReadDB
 
                                         If CheckStatsFields Then
                                             Try
+
+                                                ExitWithException = False
 
                                                 NumberOfReadRows += 1
 
@@ -672,19 +675,19 @@ Partial Friend Class ClassReadDB
                                                 Else
 
                                                     ' A row at or past NextSampleTime closes the current
-                                                    ' interval. Every interval start below the row time
-                                                    ' gets the values held in TimeValue, so a gap with
+                                                    ' interval. Every interval ending at or before the row
+                                                    ' time gets the values held in TimeValue, so a gap with
                                                     ' no rows repeats the last result. With a start of 0
-                                                    ' s and a 10 s rate, a row at 12 s fills rows 0 and
-                                                    ' 1 with the same values. It leaves
-                                                    ' CurrentStartDateTime at 20 s and NextSampleTime at
-                                                    ' 30 s.
+                                                    ' s and a 10 s rate, a row at 12 s fills row 0
+                                                    ' only. It leaves
+                                                    ' CurrentStartDateTime at 10 s and NextSampleTime at
+                                                    ' 20 s.
                                                     If CurrentRowTime >= NextSampleTime Then
 
                                                         ' The counter check caps interval rows at indexes 0
                                                         ' through m_ProcessNumberOfSamples. A row far beyond
                                                         ' the range writes nothing past that.
-                                                        Do While (CurrentStartDateTime < CurrentRowTime) And (NumberOfExtractedRows <= m_ProcessNumberOfSamples)
+                                                        Do While (CurrentStartDateTime.AddTicks(m_ProcessSampleRate * 10000000.0) <= CurrentRowTime) And (NumberOfExtractedRows <= m_ProcessNumberOfSamples)
 
                                                             For ArrayIndex = 0 To m_NumberOfFields - 1
                                                                 ' The interval layout has no time slot. Each row is
@@ -721,10 +724,9 @@ Partial Friend Class ClassReadDB
                                                             NumberOfExtractedRows = NumberOfExtractedRows + 1
 
                                                         Loop
-                                                        ' After the loop CurrentStartDateTime is at or past
-                                                        ' the row time. In the example above, the 12 s row
-                                                        ' is folded into the interval that starts at 20 s,
-                                                        ' not the one that starts at 10 s.
+                                                        ' After the loop the current interval holds the row
+                                                        ' time. In the example above, the 12 s row is
+                                                        ' folded into the interval that starts at 10 s.
                                                         NextSampleTime = CurrentStartDateTime.AddTicks(m_ProcessSampleRate * 10000000.0)
 
                                                     End If

@@ -2048,7 +2048,7 @@ Class ClassReadDB_45
 
                                     localWords = localReadText.ReadLine().Split(m_CSVSepartorCharacter)
 
-                                    ReDim LocalMatchingFieldIndex(localWords.GetLength(0) - 1)
+                                    ReDim LocalMatchingFieldIndex(m_NumberOfFields - 1)
 
                                     'Match the fields to read and their index in the csv line.
                                     If localWords.GetLength(0) > 0 Then
@@ -2056,9 +2056,8 @@ Class ClassReadDB_45
                                         For LocalFieldIndex = 0 To m_DBFieldNamesArray.GetLength(0) - 1
                                             For LocalWordIndex = 0 To localWords.GetLength(0) - 1
                                                 If m_DBFieldNamesArray(LocalFieldIndex) = localWords(LocalWordIndex) Then     'If the word is found
-                                                    LocalMatchingFieldIndex(LocalFieldIndex) = LocalWordIndex
+                                                    If LocalMatchingFieldIndex(LocalFieldIndex) = 0 Then LocalMatchingFieldIndex(LocalFieldIndex) = LocalWordIndex
                                                     LocalStartReadingFields = True
-                                                    Exit For
                                                 Else
                                                     If m_UseMilliSecondFieldName Then
                                                         If m_MilliSecondFieldName = localWords(LocalWordIndex) Then
