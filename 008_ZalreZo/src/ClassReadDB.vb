@@ -273,9 +273,9 @@ Partial Friend Class ClassReadDB
                     m_TimeFrame = CDbl(ArrayOfItems(36))
                     m_EventData = CDbl(ArrayOfItems(37)) <> 0
 
-                    m_ExpectedSampleRate = CDbl(CBool(ArrayOfItems(38)))
+                    m_ExpectedSampleRate = CDbl(ArrayOfItems(38))
                     m_ExpectedNumberOfSamples = CInt(CDbl(ArrayOfItems(39)))
-                    m_ProcessSampleRate = CDbl(CInt(ArrayOfItems(40)))
+                    m_ProcessSampleRate = CDbl(ArrayOfItems(40))
                     m_ProcessNumberOfSamples = CInt(CDbl(ArrayOfItems(41)))
                     m_ReturnFullHistory = CInt(ArrayOfItems(42)) <> 0
                     If QueryVersion >= 2 Then
@@ -327,7 +327,7 @@ Partial Friend Class ClassReadDB
 
                     m_UseQueryString = True
                     m_EventData = CBool(ArrayOfItems(35))
-                    m_ExpectedSampleRate = CDbl(CBool(ArrayOfItems(36)))
+                    m_ExpectedSampleRate = CDbl(ArrayOfItems(36))
                     m_ProcessSampleRate = CDbl(ArrayOfItems(37))
                     m_ReturnFullHistory = CDbl(ArrayOfItems(38)) <> 0
 
