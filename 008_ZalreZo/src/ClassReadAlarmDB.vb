@@ -195,6 +195,8 @@ Friend Class ClassReadAlarmDB
                     m_EndDateTime = Convert.ToDateTime(endTime, enUSFormat)
                 Catch ex As Exception
                     If m_LogErrors Then LogError("ClassReadAlarmDB: Constructor: m_Name: " & m_Name & " Exception: " & ex.Message)
+                    InitResultsArray()
+                    m_DataReady = True
                     Exit Sub
                 End Try
 

@@ -268,6 +268,9 @@ Partial Friend Class ClassReadDB
                         m_StartDateTime = Convert.ToDateTime(tStart, provider)
                         m_EndDateTime = Convert.ToDateTime(tEnd, provider)
                     Catch ex As Exception
+                        If OASLogs.m_LogErrors Then OASLogs.LogError("ClassReadDB: New: Date Exception: " & ex.Message)
+                        InitResultsArray()
+                        m_DataReady = True
                         Return
                     End Try
                     m_TimeFrame = CDbl(ArrayOfItems(36))

@@ -411,6 +411,9 @@ Class ClassReadDB_45
                     m_EndDateTime = Convert.ToDateTime(LocalEndDateTime, DateProvider)
 
                 Catch Ex As Exception
+                    If OASLogs.m_LogErrors = True Then OASLogs.LogError("ClassReadDB: New: Date Exception: " & Ex.Message)
+                    InitResultsArray()
+                    m_DataReady = True
                     Exit Sub
                 End Try
 
@@ -898,6 +901,7 @@ Class ClassReadDB_45
                         For LocalFieldIndex = 0 To m_NumberOfFields - 1
                             Try
                                 currentFieldNameColumn = m_DBFieldNamesArray(LocalFieldIndex)
+                                Dim LocalTestValue As Object = currentDataItem(currentFieldNameColumn)
                             Catch ex As Exception
                                 If LocalLogString = True Then LocalLogStringBuilder.AppendLine("OpenComplete: " & "m_Name: " & m_Name & " The Column " & currentFieldNameColumn & " is missing in the table")
                                 If OASLogs.m_LogErrors = True Then OASLogs.LogError("ClassReadDB: OpenComplete: m_Name: " & m_Name & " The Column " & currentFieldNameColumn & " is missing in the table")
@@ -1446,7 +1450,7 @@ Class ClassReadDB_45
                         For LocalFieldIndex = 0 To m_NumberOfFields - 1
                             m_ResultData(m_NumberOfHeaderRows + m_NumberOfFields * m_NumberOfFieldsPerPoint + m_NumberOfFields * LocalPointIndex + LocalFieldIndex) = LocalCurrentValue(LocalFieldIndex)
                             If m_EventData = False Then
-                                If LocalNextSampleTime >= LocalFirstTime(LocalFieldIndex) Then
+                                If LocalNextSampleTime > LocalFirstTime(LocalFieldIndex).AddTicks(m_ExpectedSampleRate * TimeSpan.TicksPerSecond) Then
                                     LocalCurrentValue(LocalFieldIndex) = Nothing
                                 End If
                             End If
