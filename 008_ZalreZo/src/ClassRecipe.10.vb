@@ -200,7 +200,7 @@ Partial Public Class ClassRecipe
                         ' "MasterControl.Array.Value" was added to TagNames before the loop, so
                         ' the packed array is placed at index 0 of TagValues to pair with it. With
                         ' no per-tag values it is appended as the only value.
-                        TagValues(0) = m_VisionaryDataArrays.m_VisionaryMasterControlParametersArray
+                        TagValues.Insert(0, m_VisionaryDataArrays.m_VisionaryMasterControlParametersArray)
                     Else
                         TagValues.Add(m_VisionaryDataArrays.m_VisionaryMasterControlParametersArray)
                     End If
@@ -333,7 +333,7 @@ Partial Public Class ClassRecipe
 
                     ErrorStep = 54
                     If TagValues.Count > 0 Then
-                        TagValues(0) = m_VisionaryDataArrays.m_VisionaryPIDSettingsArray
+                        TagValues.Insert(0, m_VisionaryDataArrays.m_VisionaryPIDSettingsArray)
                     Else
                         TagValues.Add(m_VisionaryDataArrays.m_VisionaryPIDSettingsArray)
                     End If
@@ -351,6 +351,10 @@ Partial Public Class ClassRecipe
                     ' Resets the 167 slots of the formula array before the fields fill them.
                     For index = 0 To 167 - 1
                         m_VisionaryDataArrays.m_VisionaryFormulaDownloadArray(index) = 0
+                    Next
+                    ' Resets every slot of the fall plate array as well.
+                    For index = 0 To m_VisionaryDataArrays.m_VisionaryFallPlateDownloadArray.Length - 1
+                        m_VisionaryDataArrays.m_VisionaryFallPlateDownloadArray(index) = 0
                     Next
 
                     ErrorStep = 57
@@ -486,12 +490,12 @@ Partial Public Class ClassRecipe
                     Next
                     If m_LogRecipes Then LogCustom("Recipe-" & m_Name, sbTmp.ToString)
                     If TagValues.Count > 0 Then
-                        TagValues(0) = m_VisionaryDataArrays.m_VisionaryFormulaDownloadArray
+                        TagValues.Insert(0, m_VisionaryDataArrays.m_VisionaryFormulaDownloadArray)
                     Else
                         TagValues.Add(m_VisionaryDataArrays.m_VisionaryFormulaDownloadArray)
                     End If
                     If TagValues.Count > 1 Then
-                        TagValues(1) = m_VisionaryDataArrays.m_VisionaryFallPlateDownloadArray
+                        TagValues.Insert(1, m_VisionaryDataArrays.m_VisionaryFallPlateDownloadArray)
                     Else
                         TagValues.Add(m_VisionaryDataArrays.m_VisionaryFallPlateDownloadArray)
                     End If
