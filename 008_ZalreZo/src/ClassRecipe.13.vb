@@ -53,7 +53,7 @@ Partial Public Class ClassRecipe
         If m_SystemError18 Then OASLogs.LogSystemError(0, False, "Recipe", m_Name, "DBEventTagUpdate", 18, "Recipe Group Deleted", False, False, "")
         If m_SystemError19 Then OASLogs.LogSystemError(0, False, "Recipe", m_Name, "CheckForNewRawData", 19, "Recipe Group Deleted", False, False, "")
         If m_SystemError20 Then OASLogs.LogSystemError(0, False, "Recipe", m_Name, "Process Values", 20, "Recipe Group Deleted", False, False, "")
-        If m_SystemError21 Then OASLogs.LogSystemError(0, False, "Recipe", m_Name, "Process Values", 21, "Recipe did not complete within Timeout period.", False, False, "")
+        If m_SystemError21 Then OASLogs.LogSystemError(0, False, "Recipe", m_Name, "Process Values", 21, "Recipe Group Deleted", False, False, "")
         If m_SystemError22 Then OASLogs.LogSystemError(0, False, "Recipe", m_Name, "Process Values", 22, "Recipe Group Deleted", False, False, "")
         If m_SystemError23 Then OASLogs.LogSystemError(0, False, "Recipe", m_Name, "Process Values", 23, "Recipe Group Deleted", False, False, "")
         If m_SystemError24 Then OASLogs.LogSystemError(0, False, "Recipe", m_Name, "Process Values", 24, "Recipe Group Deleted", False, False, "")
