@@ -340,8 +340,8 @@ Partial Public Class ClassRecipe
                                                                     ' Any non-Boolean value is converted by Visual Basic
                                                                     ' Boolean rules, so any nonzero number gives True.
                                                                     ' If the conversion throws, the exception is
-                                                                    ' swallowed and boolValue keeps its earlier
-                                                                    ' contents.
+                                                                    ' passed on to the handler below and no
+                                                                    ' field is made for this row.
                                                                     ulongValue = If(CType(localCols(subField.ReadIndex), Boolean), 1UL, 0UL)
                                                                     If ulongValue.Equals(ULong.Parse("1")) Then
                                                                         boolValue = True
@@ -352,6 +352,7 @@ Partial Public Class ClassRecipe
                                                                 End If
                                                             Catch ex As Exception
 
+                                                                Throw
                                                             End Try
                                                             ' The placeholder text RecipeDBValueString in the
                                                             ' template tag name is replaced with the value read.
@@ -553,6 +554,7 @@ Partial Public Class ClassRecipe
 
                                                                     End If
                                                                 Catch ex As Exception
+                                                                    Throw
 
                                                                 End Try
                                                                 subField.ReadValue = boolValue
@@ -700,6 +702,7 @@ Partial Public Class ClassRecipe
 
                                                                     End If
                                                                 Catch ex As Exception
+                                                                    Throw
 
                                                                 End Try
                                                                 subField.ReadValue = boolValue
