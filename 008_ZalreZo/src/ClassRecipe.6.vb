@@ -29,6 +29,7 @@ Partial Public Class ClassRecipe
                     ProcessTagValueForDBServerName()
                     ProcessTagValueForDatabaseName()
                     ProcessTagValueForTableName()
+                    ProcessTagValueForQueryString()
                     m_DBConnNeedsRestart = True
 
                 Case "DBFields", "SPInputParameters"
