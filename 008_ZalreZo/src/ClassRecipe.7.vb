@@ -68,6 +68,7 @@ Partial Class ClassRecipe : Implements ISerializable
                 SyncLock m_colTags
                     SyncLock m_SPInputValues
                         For Each ArrayValue In DataChangeValues
+                            If ArrayValue Is Nothing Then Continue For
                             For Each ArrayValues In ArrayValue
                                 EventWithValues = CInt(ArrayValues.GetLength(0) / 5)
                                 If EventWithValues > 0 Then
