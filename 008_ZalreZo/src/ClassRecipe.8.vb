@@ -326,8 +326,8 @@ Partial Public Class ClassRecipe
                 Call FENREVELLogs.LogSystemError(0, False, "Recipe", m_Name, "Process Values", 48, "Execute Started", False, False, "")
             End If
 
-            ' Exceptions raised in this block stop here without any log entry. Error 52 covers
-            ' only failures outside it.
+            ' Exceptions raised in this block are passed on and logged as error 52 by the outer
+            ' handler.
             Try
 
                 ' When the recipe or the runtime is inactive, no fields are prepared. An open
@@ -832,7 +832,7 @@ Partial Public Class ClassRecipe
                 End If
 
             Catch ex As Exception
-
+                Throw
             End Try
 
             If m_SystemError52 = True Then
