@@ -529,6 +529,7 @@ Partial Public Class ClassRecipe
                                         tmpSQLFields &= ", "
                                     End If
                                     tmpSQLFields &= dbFld.DBFieldName
+                                    i += 1
                                 End If
                                 dbFld.ReadValue = Nothing
                                 dbFld.ReadValueQuality = False
@@ -579,7 +580,7 @@ Partial Public Class ClassRecipe
                                         ' An existing WHERE gets the ROWNUM test in front of its
                                         ' own condition. For example, "SELECT A FROM T WHERE B =
                                         ' 1" becomes "SELECT A FROM T WHERE ROWNUM = 1 AND B = 1".
-                                        strReadCmd = strReadCmd.ToUpper.Replace("WHERE", "WHERE ROWNUM = 1 AND")
+                                        strReadCmd = strReadCmd.Insert(strReadCmd.IndexOf("WHERE", StringComparison.OrdinalIgnoreCase) + 5, " ROWNUM = 1 AND")
                                     Else
                                         strReadCmd &= " WHERE ROWNUM = 1"
                                     End If
