@@ -1,4 +1,5 @@
 Imports System.Collections.Concurrent
+Imports System.Globalization
 Imports Microsoft.Data.SqlClient
 Imports MySql.Data.MySqlClient
 Imports Oracle.ManagedDataAccess.Client
@@ -203,7 +204,7 @@ Friend Class ClassRecipeConn
                                 Else
                                     DateAndTime = Date.Now
                                 End If
-                                UpdateString = "INSERT DownloadedMaster (DateAndTime, RunNumber, FormulaName, ProductCode, BaseWeight, BasePHR, CutLength, Width, RunLength, ConveyorSpeed, MixerSpeed, AdjustedIndex, PctMDI) VALUES ('" & DateAndTime.ToString("MM/dd/yyyy HH:mm:ss") & "', " & RunNumber.ToString & ", @FormulaName, @ProductCode, " & BaseWeight.ToString & ", " & BasePHR.ToString & ", " & CutLength.ToString & ", " & Width.ToString & ", " & RunLength.ToString & ", " & ConveyorSpeed.ToString & ", " & MixerSpeed.ToString & ", " & AdjustedIndex.ToString & ", " & PctMDI.ToString & ")"
+                                UpdateString = "INSERT DownloadedMaster (DateAndTime, RunNumber, FormulaName, ProductCode, BaseWeight, BasePHR, CutLength, Width, RunLength, ConveyorSpeed, MixerSpeed, AdjustedIndex, PctMDI) VALUES ('" & DateAndTime.ToString("MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "', " & RunNumber.ToString(CultureInfo.InvariantCulture) & ", @FormulaName, @ProductCode, " & BaseWeight.ToString(CultureInfo.InvariantCulture) & ", " & BasePHR.ToString(CultureInfo.InvariantCulture) & ", " & CutLength.ToString(CultureInfo.InvariantCulture) & ", " & Width.ToString(CultureInfo.InvariantCulture) & ", " & RunLength.ToString(CultureInfo.InvariantCulture) & ", " & ConveyorSpeed.ToString(CultureInfo.InvariantCulture) & ", " & MixerSpeed.ToString(CultureInfo.InvariantCulture) & ", " & AdjustedIndex.ToString(CultureInfo.InvariantCulture) & ", " & PctMDI.ToString(CultureInfo.InvariantCulture) & ")"
 
                                 If m_LogRecipes Then LogCustom("Recipe-" & m_Name, "SuccessDownload UpdateString 1:" & UpdateString)
                                 DeleteRecordCmd.CommandText = UpdateString
@@ -231,7 +232,7 @@ Friend Class ClassRecipeConn
                                         Dim TimeDelay = CDbl(DBDataSetExecuteDetail.Tables(0).Rows(N)("TimeDelay"))
 
                                         UpdateString = "INSERT DownloadedDetail (RunNumber, StreamNumber, Location, PHR, CriticalFlowError, NonCriticalFlowError, Temperature, CriticalTemperatureError, NonCriticalTemperatureError, TimeDelay) "
-                                        UpdateString &= "VALUES (" & RunNumber.ToString & ", " & StreamNumber.ToString & ", @Location, " & PHR.ToString & ", " & CriticalFlowError.ToString & ", " & NonCriticalFlowError.ToString & ", " & Temperature.ToString & ", " & CriticalTemperatureError.ToString & ", " & NonCriticalTemperatureError.ToString & ", " & TimeDelay.ToString & ")"
+                                        UpdateString &= "VALUES (" & RunNumber.ToString & ", " & StreamNumber.ToString & ", @Location, " & PHR.ToString(CultureInfo.InvariantCulture) & ", " & CriticalFlowError.ToString(CultureInfo.InvariantCulture) & ", " & NonCriticalFlowError.ToString(CultureInfo.InvariantCulture) & ", " & Temperature.ToString(CultureInfo.InvariantCulture) & ", " & CriticalTemperatureError.ToString(CultureInfo.InvariantCulture) & ", " & NonCriticalTemperatureError.ToString(CultureInfo.InvariantCulture) & ", " & TimeDelay.ToString(CultureInfo.InvariantCulture) & ")"
 
                                         If m_LogRecipes Then LogCustom("Recipe-" & m_Name, "SuccessDownload Detail UpdateString 2:" & UpdateString)
                                         DeleteRecordCmd.CommandText = UpdateString
@@ -272,7 +273,7 @@ Friend Class ClassRecipeConn
                                     Dim Setpoint07 = CDbl(DBDataSetExecuteFallPlates.Tables(0).Rows(0)("Setpoint07"))
 
                                     UpdateString = "INSERT DownloadedFallPlates (RunNumber, Setpoint01, Setpoint02, Setpoint03, Setpoint04, Setpoint05, Setpoint06, Setpoint07) "
-                                    UpdateString &= "VALUES (" & RunNumber.ToString & ", " & Setpoint01.ToString & ", " & Setpoint02.ToString & ", " & Setpoint03.ToString & ", " & Setpoint04.ToString & ", " & Setpoint05.ToString & ", " & Setpoint06.ToString & ", " & Setpoint07.ToString & ")"
+                                    UpdateString &= "VALUES (" & RunNumber.ToString & ", " & Setpoint01.ToString(CultureInfo.InvariantCulture) & ", " & Setpoint02.ToString(CultureInfo.InvariantCulture) & ", " & Setpoint03.ToString(CultureInfo.InvariantCulture) & ", " & Setpoint04.ToString(CultureInfo.InvariantCulture) & ", " & Setpoint05.ToString(CultureInfo.InvariantCulture) & ", " & Setpoint06.ToString(CultureInfo.InvariantCulture) & ", " & Setpoint07.ToString(CultureInfo.InvariantCulture) & ")"
 
                                     If m_LogRecipes Then LogCustom("Recipe-" & m_Name, "SuccessDownload FallPlates UpdateString 3:" & UpdateString)
                                     DeleteRecordCmd.CommandText = UpdateString
@@ -307,11 +308,6 @@ Friend Class ClassRecipeConn
 
                                 If m_LogRecipes Then LogCustom("Recipe-" & m_Name, "SuccessDownload " & DBDeletes.ToString & " ExecuteMaster records deleted")
 
-                                SyncLock m_DataToReturnQueue
-                                    m_DataToReturnQueue.Enqueue("SetConfirmation")
-                                    m_DataToReturnQueue.Enqueue(New Object() {True, m_LastOpenIndex, CInt(m_ConnectionState)})
-                                End SyncLock
-
                                 Exit Try
                             Catch ex As Exception
                                 If m_LogRecipes Then LogCustom("Recipe-" & m_Name, "****  Error: SuccessDownload Error:" & ex.Message)
@@ -324,6 +320,7 @@ Friend Class ClassRecipeConn
                                 SyncLock OASAlarms.AlarmsToProcessQueue
                                     OASAlarms.AlarmsToProcessQueue.Enqueue(DeleteAlarm)
                                 End SyncLock
+                                Throw
                             End Try
                         Else
                             If m_LogRecipes Then LogCustom("Recipe-" & m_Name, "****  Error: SuccessDownload, but could not delete Queued record: Database connection was not open")
@@ -344,6 +341,7 @@ Friend Class ClassRecipeConn
                             End SyncLock
                             NewDataAvialble = True
                             m_OPCSystemsDatabase.ThereIsRecipeDataToReturn = True
+                            Return
                         End If
                     End If
                 End If
@@ -456,6 +454,7 @@ Friend Class ClassRecipeConn
                             End SyncLock
                             NewDataAvialble = True
                             m_OPCSystemsDatabase.ThereIsRecipeDataToReturn = True
+                            Return
 
                         End If
                     End If
@@ -495,6 +494,7 @@ Friend Class ClassRecipeConn
                             End SyncLock
                             NewDataAvialble = True
                             m_OPCSystemsDatabase.ThereIsRecipeDataToReturn = True
+                            Return
 
                         End If
                     End If
@@ -2049,7 +2049,7 @@ Friend Class ClassRecipeConn
 
                                 If I < 100 Then
                                     For N = I + 1 To 100
-                                        For K = 0 To 4
+                                        For K = 0 To 3
                                             VariableNames.Add("MasterControl.Value" & J.ToString("0000") & ".Value")
                                             MarkAsChanged.Add(False)
                                             ValuesToReturn.Add(0)
@@ -2192,6 +2192,8 @@ Friend Class ClassRecipeConn
                                 Dim m_DoubleVariablesIndex As Integer
                                 Dim m_FallPlateDownloadIndex As Integer
                                 Dim LogString As New Text.StringBuilder
+                                Dim ReaderExecuteDetail As SqlDataReader = Nothing
+                                Dim ReaderExecuteFallPlates As SqlDataReader = Nothing
                                 Try
                                     ExecuteID = CType(SQLServerDataReader("ExecuteID"), Integer)
                                     ExecuteIDForLog = ExecuteID
@@ -2283,7 +2285,7 @@ Friend Class ClassRecipeConn
                                     MySqlCmdStr &= " WHERE ExecuteID = " & ExecuteID.ToString("0")
                                     If m_LogRecipes Then LogCustom("Recipe-" & m_Name, "ReadValues: VisionarySchedule: ReadCmdString for ExecuteDetail: " & MySqlCmdStr)
 
-                                    Dim ReaderExecuteDetail As SqlDataReader = Nothing
+                                    ReaderExecuteDetail = Nothing
                                     If m_OPCSystemsDatabase.RecipeDatabaseConnectionsHastable.ContainsKey(m_ConnectionString) Then
                                         Dim sqlConn As ClassSQLDatabaseConnection = CType(m_OPCSystemsDatabase.RecipeDatabaseConnectionsHastable(m_ConnectionString), ClassSQLDatabaseConnection)
                                         sqlConn.SetDBConnNameState(m_InstanceGUID, False)
@@ -2386,7 +2388,7 @@ Friend Class ClassRecipeConn
                                     MySqlCmdStr &= " WHERE ExecuteID = " & ExecuteID.ToString("0")
                                     If m_LogRecipes Then LogCustom("Recipe-" & m_Name, "ReadValues: VisionarySchedule: ReadCmdString for ExecuteFallPlates: " & MySqlCmdStr)
 
-                                    Dim ReaderExecuteFallPlates As SqlDataReader = Nothing
+                                    ReaderExecuteFallPlates = Nothing
                                     If m_OPCSystemsDatabase.RecipeDatabaseConnectionsHastable.ContainsKey(m_ConnectionString) Then
                                         Dim sqlConn As ClassSQLDatabaseConnection = CType(m_OPCSystemsDatabase.RecipeDatabaseConnectionsHastable(m_ConnectionString), ClassSQLDatabaseConnection)
                                         sqlConn.SetDBConnNameState(m_InstanceGUID, False)
@@ -2429,6 +2431,8 @@ Friend Class ClassRecipeConn
                                     End SyncLock
                                     Try
                                         If SQLServerDataReader IsNot Nothing Then SQLServerDataReader.Close()
+                                        If ReaderExecuteDetail IsNot Nothing Then ReaderExecuteDetail.Close()
+                                        If ReaderExecuteFallPlates IsNot Nothing Then ReaderExecuteFallPlates.Close()
                                     Catch ex2 As Exception
                                     End Try
                                     NewDataAvialble = True
