@@ -198,23 +198,23 @@ Friend Class ClassRecipeConn_45
                             End If
                             ' Text columns go in as parameters. The timestamp, written as
                             ' MM/dd/yyyy HH:mm:ss, and all numbers are placed in the SQL text with
-                            ' ToString().
+                            ' ToString(), using the invariant culture for the timestamp and decimals.
                             Dim updateString As String = "INSERT DownloadedMaster " +
                                     "(DateAndTime, RunNumber, FormulaName, ProductCode, BaseWeight, BasePHR, CutLength, Width, " +
                                     "RunLength, ConveyorSpeed, MixerSpeed, AdjustedIndex, PctMDI) " +
-                                    "VALUES ('" + downloadTime.ToString("MM/dd/yyyy HH:mm:ss") +
+                                    "VALUES ('" + downloadTime.ToString("MM/dd/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) +
                                     "', " + master_RunNumber.ToString() +
                                     ", @FormulaName" +
                                     ", @ProductCode" +
-                                    ", " + master_BaseWeight.ToString() +
-                                    ", " + master_BasePHR.ToString() +
-                                    ", " + master_CutLength.ToString() +
-                                    ", " + master_Width.ToString() +
-                                    ", " + master_RunLength.ToString() +
-                                    ", " + master_ConveyorSpeed.ToString() +
-                                    ", " + master_MixerSpeed.ToString() +
-                                    ", " + master_AdjustedIndex.ToString() +
-                                    ", " + master_PctMDI.ToString() +
+                                    ", " + master_BaseWeight.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                    ", " + master_BasePHR.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                    ", " + master_CutLength.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                    ", " + master_Width.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                    ", " + master_RunLength.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                    ", " + master_ConveyorSpeed.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                    ", " + master_MixerSpeed.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                    ", " + master_AdjustedIndex.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                    ", " + master_PctMDI.ToString(Globalization.CultureInfo.InvariantCulture) +
                                 ")"
                             If m_LogRecipes Then LogCustom("Recipe-" + m_Name, "SuccessDownload UpdateString 1:" + updateString)
                             cmdExecute.CommandText = updateString
@@ -253,13 +253,13 @@ Friend Class ClassRecipeConn_45
                                     updateString += "VALUES (" + master_RunNumber.ToString() +
                                         ", " + streamNumber.ToString() +
                                         ", @Location" +
-                                        ", " + phr.ToString() +
-                                        ", " + criticalFlowError.ToString() +
-                                        ", " + nonCriticalFlowError.ToString() +
-                                        ", " + temperature.ToString() +
-                                        ", " + criticalTemperatureError.ToString() +
-                                        ", " + nonCriticalTemperatureError.ToString() +
-                                        ", " + timeDelay.ToString() +
+                                        ", " + phr.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                        ", " + criticalFlowError.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                        ", " + nonCriticalFlowError.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                        ", " + temperature.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                        ", " + criticalTemperatureError.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                        ", " + nonCriticalTemperatureError.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                        ", " + timeDelay.ToString(Globalization.CultureInfo.InvariantCulture) +
                                     ")"
                                     If m_LogRecipes Then LogCustom("Recipe-" + m_Name, "SuccessDownload Detail UpdateString 2:" + updateString)
                                     cmdExecute.CommandText = updateString
@@ -310,13 +310,13 @@ Friend Class ClassRecipeConn_45
                                 updateString = "INSERT DownloadedFallPlates " +
                                     "(RunNumber, Setpoint01, Setpoint02, Setpoint03, Setpoint04, Setpoint05, Setpoint06, Setpoint07) "
                                 updateString += "VALUES (" + master_RunNumber.ToString() +
-                                    ", " + setpoint01.ToString() +
-                                    ", " + setpoint02.ToString() +
-                                    ", " + setpoint03.ToString() +
-                                    ", " + setpoint04.ToString() +
-                                    ", " + setpoint05.ToString() +
-                                    ", " + setpoint06.ToString() +
-                                    ", " + setpoint07.ToString() +
+                                    ", " + setpoint01.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                    ", " + setpoint02.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                    ", " + setpoint03.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                    ", " + setpoint04.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                    ", " + setpoint05.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                    ", " + setpoint06.ToString(Globalization.CultureInfo.InvariantCulture) +
+                                    ", " + setpoint07.ToString(Globalization.CultureInfo.InvariantCulture) +
                                     ")"
                                 If m_LogRecipes Then LogCustom("Recipe-" + m_Name, "SuccessDownload FallPlates UpdateString 3:" + updateString)
                                 cmdExecute.CommandText = updateString
@@ -356,12 +356,7 @@ Friend Class ClassRecipeConn_45
                             End Try
                             If m_LogRecipes Then LogCustom("Recipe-" + m_Name, "SuccessDownload " + deletedRecords.ToString() + " ExecuteMaster records deleted")
 
-                            'advance row number
-                            SyncLock m_DataToReturnQueue
-                                m_DataToReturnQueue.Enqueue("SetConfirmation")
-                                ' Payload is {success, open index, state - 1}.
-                                m_DataToReturnQueue.Enqueue(New Object() {True, m_LastOpenIndex, m_ConnectionState - 1})
-                            End SyncLock
+                            'advance row number: the True confirmation is queued below
 
                         Catch ex As Exception
                             If m_LogRecipes Then LogCustom("Recipe-" + m_Name, "****  Error: SuccessDownload Error:" + ex.Message)
@@ -377,6 +372,13 @@ Friend Class ClassRecipeConn_45
                             SyncLock AlarmsToProcessQueue
                                 AlarmsToProcessQueue.Enqueue(myAlarm)
                             End SyncLock
+                            SyncLock m_DataToReturnQueue
+                                m_DataToReturnQueue.Enqueue("SetConfirmation")
+                                m_DataToReturnQueue.Enqueue(New Object() {False, m_LastOpenIndex, m_ConnectionState - 1})
+                            End SyncLock
+                            NewDataAvialble = True
+                            ThereIsRecipeDataToReturn_45 = True
+                            Return
                         End Try
                     Else
                         ' Reached when no shared connection is registered under this connection
@@ -397,10 +399,11 @@ Friend Class ClassRecipeConn_45
                         End SyncLock
                         NewDataAvialble = True
                         ThereIsRecipeDataToReturn_45 = True
+                        Return
                     End If
                 End If
 
-                ' Every path above that does not throw reaches here. It clears the QueueDelete
+                ' An empty connection string or a completed archive reaches here. It clears the QueueDelete
                 ' alarm (active flag False) and queues a True confirmation.
                 If TimeStampIsUTC Then
                     myAlarm = New ClassAlarmToProcess(m_Name + "_Recipe_QueueDelete", "System", "System", 0, m_Name + " Recipe Cannot Delete Queued Table, must have Primary Index", False, 0, DateTime.UtcNow, 0, False, False)
@@ -748,7 +751,8 @@ Friend Class ClassRecipeConn_45
                 If m_LogRecipes Then LogCustom("Recipe-" + m_Name, "OpenConnection: " + m_ConnectionState.ToString())
 
             Catch ex As Exception
-
+                If m_LogErrors Then LogError("Recipe: OpenConnection: Connect Exception: " + ex.Message)
+                m_ConnectionState = ConnectionStateTypes_45.Closed
             End Try
 
 
@@ -870,7 +874,7 @@ Friend Class ClassRecipeConn_45
                 ' the full command, and the table part is then cut at the WHERE.
                 If WhereClauseIndex > 0 Then
                     readStep = 203
-                    multipleRecordCriteriaClause = CType(localNoSQLDatabaseConnection, ClassMongoDatabaseConnection_45).ParseForMongoDBQueryClause(readCmdString)
+                    If m_Provider = DBProviderTypes_45.MongoDB Then multipleRecordCriteriaClause = CType(localNoSQLDatabaseConnection, ClassMongoDatabaseConnection_45).ParseForMongoDBQueryClause(readCmdString)
                     readStep = 204
                     selectString = selectString.Substring(0, WhereClauseIndex)
                 End If
@@ -1057,7 +1061,7 @@ Friend Class ClassRecipeConn_45
                             For FieldNum As Integer = 0 To m_NumberOfFields - 1
                                 Try
                                     Dim element As BsonElement = doc.GetElement(multipleRecordCriteriaList(FieldNum).Trim.Trim(""""c))
-                                    If element.Equals(BsonNull.Value) Then
+                                    If element.Value.IsBsonNull Then
                                         ' With m_SkipNullDBValues the slot is left Nothing.
                                         ' Otherwise the whole read stops with Failure 7, and
                                         ' records already gathered are not returned.
