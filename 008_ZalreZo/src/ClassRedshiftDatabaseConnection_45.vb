@@ -117,9 +117,9 @@ Public Class ClassRedshiftDatabaseConnection_45
             Return RedshiftTimeLiteral(value)
         End If
 
-        ' Other types go in unquoted through ToString. A Boolean becomes True or False, which
+        ' Other types go in unquoted, formatted with the invariant culture. A Boolean becomes True or False, which
         ' Redshift takes as boolean keywords.
-        Return value.ToString()
+        Return Convert.ToString(value, CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>
@@ -174,8 +174,7 @@ Public Class ClassRedshiftDatabaseConnection_45
 
             'check that database exists else error
             If Not CheckDBExists(DBConnectionString, DBName) Then
-                ' State is left as it was, so a missing or unreachable database shows only in the
-                ' log.
+                ' State is left as it was, so a missing database shows only in the log.
                 If OASLogs.m_LogTransactionsDataLog = True Then
                     If (OASLogs.m_LogTransactionsDataLog_Group = "" OrElse OASLogs.m_LogTransactionsDataLog_Group = Name) Then
                         OASLogs.LogCustomString(Name, "Connect: Database " & DBName & " did not exist")
@@ -347,6 +346,7 @@ Public Class ClassRedshiftDatabaseConnection_45
                         data = row(col).LongValue
                     End If
                 Catch ex As Exception
+                    data = Nothing
 
                     If OASLogs.m_LogTransactionsDataLog = True Then
                         If (OASLogs.m_LogTransactionsDataLog_Group = "" OrElse OASLogs.m_LogTransactionsDataLog_Group = "ClassNoSQLDatabaseConnection") Then
@@ -519,7 +519,7 @@ Public Class ClassRedshiftDatabaseConnection_45
 
             ' Each poll waits 200 ms, and 151 passes (0 to 150) give about 30 seconds. A statement
             ' still pending after the last pass leaves the loop with no result set and no Error,
-            ' so the call returns True with the empty response from the start of this method.
+            ' so the call then returns False with Last_Execute_Error set.
             For i = 0 To 150
                 ' PICKED, STARTED and SUBMITTED are the Data API's pending states. Any other
                 ' status ends the sleeping: a FINISHED statement with no result set (DDL, INSERT,
@@ -545,6 +545,11 @@ Public Class ClassRedshiftDatabaseConnection_45
             ' as False with its text in Last_Execute_Error and does not reach the catch below.
             If DBDescribeResult.Error IsNot Nothing Then
                 Last_Execute_Error = DBDescribeResult.Error
+                Return False
+            End If
+
+            If getResultTask Is Nothing AndAlso (DBDescribeResult.Status.Equals(StatusString.PICKED) Or DBDescribeResult.Status.Equals(StatusString.STARTED) Or DBDescribeResult.Status.Equals(StatusString.SUBMITTED) OrElse DBDescribeResult.HasResultSet) Then
+                Last_Execute_Error = "Statement result was not available within the wait time"
                 Return False
             End If
 
@@ -623,7 +628,7 @@ Public Class ClassRedshiftDatabaseConnection_45
     ''' <remarks></remarks>
     Public Overrides Function ExecuteReader(SQLCmd As String, Columns As List(Of TableColumn)) As List(Of Dictionary(Of String, Object))
         Try
-            ExecuteStmt(SQLCmd)
+            If Not ExecuteStmt(SQLCmd) Then Throw New Exception(Last_Execute_Error)
             ' CInt throws OverflowException above 2,147,483,647 rows; the catch then returns
             ' Nothing.
             DBTableRecordCount = CInt(DBSqlStatementResult.TotalNumRows)
@@ -683,7 +688,7 @@ Public Class ClassRedshiftDatabaseConnection_45
         Try
             ' "{tag:1,time:1}" becomes "tag,time". Unique is not used; the keys always become a
             ' primary key.
-            Keys = Keys.Replace("{", "").Replace("}", "").Replace(":1", "")
+            Keys = Keys.Replace("{", "").Replace("}", "").Replace(":-1", "").Replace(":1", "")
             ' Redshift allows one primary key per table and does not enforce it, so duplicate rows
             ' are not rejected.
             ExecuteStmt("ALTER TABLE " & DBTableComplete & " ADD PRIMARY KEY (" & Keys & ")")
@@ -1121,8 +1126,8 @@ Public Class ClassRedshiftDatabaseConnection_45
             End If
             OASLogs.LogSystemErrorWithStack(0, True, GroupType, Name, MethodBase.GetCurrentMethod.Name, 1, Me.GetType().Name & ": " & DBName & " Main Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
             SyncLock m_NoSQLSystemErrors
-                If Not m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_" & "IsColumnInTable") Then
-                    m_NoSQLSystemErrors.Add(GroupType & "_+_" & Name & "_+_" & "IsColumnInTable", True)
+                If Not m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_" & "RowCount") Then
+                    m_NoSQLSystemErrors.Add(GroupType & "_+_" & Name & "_+_" & "RowCount", True)
                 End If
             End SyncLock
         End Try
@@ -1221,6 +1226,14 @@ Public Class ClassRedshiftDatabaseConnection_45
             ' reads back under this name.
             Case "character varying(256)"
                 Return ClassOASProperties.DataTypeDBTypes.StringData
+            Case "bigint"
+                Return ClassOASProperties.DataTypeDBTypes.LongInteger
+            Case "double precision"
+                Return ClassOASProperties.DataTypeDBTypes.DoubleFloatData
+            Case "real"
+                Return ClassOASProperties.DataTypeDBTypes.SingleFloatData
+            Case "smallint"
+                Return ClassOASProperties.DataTypeDBTypes.ShortInteger
         End Select
     End Function
 
@@ -1251,9 +1264,8 @@ Public Class ClassRedshiftDatabaseConnection_45
                 Return False
             End If
         Catch ex As Exception
-            ' Any exception, credentials or network alike, reads as "database did not exist" in
-            ' Connect rather than reaching its catch.
-            Return False
+            ' Any exception, credentials or network alike, is passed on to Connect's catch.
+            Throw
         End Try
 
     End Function

@@ -245,6 +245,32 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 35: the connection test of a MySQL data logging group whose user name holds a ";" gets
+    ' as far as the connect (refused here: nothing listens on the port).
+    <Fact>
+    Public Sub DataLogMySqlTestConnectionTakesUserWithSemicolon()
+        Dim name = "DAT_My_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Assert.Equal("Success", OASDataLog.SecureAddDB("", "", name, True, True)(0))
+        Try
+            Assert.Equal("Success", OASDataLog.SecureSetDB_Parameter_Values("", "", {"LogToDB", "DBProvider", "DBServerName", "mySQLPort", "DatabaseName", "DBUserName", "DBPassword"},
+                                                                            {True, "mySQL", "127.0.0.1", EngineFixture.FreePort(), "plant", "ops;line1", "pw"}, name, 2, False, True, True)(0))
+            Dim result = OASDataLog.DBs.GetDB(name).TestConnection()
+            Assert.Equal("error", result(0))
+            Assert.Contains("Unable to connect", result(1))
+        Finally
+            OASDataLog.DBs.RemoveDB(name)
+        End Try
+    End Sub
+
+    ' Job 35: a Redshift logging connection whose Data API can't be reached (no cloud service
+    ' here) ends in ErrorOpeningDB, so the group backs off and opens again later.
+    <Fact>
+    Public Sub RedshiftConnectToUnreachableServiceFails()
+        Dim conn As New ClassRedshiftDatabaseConnection_45()
+        conn.Connect(New ClassDBConnectionProperties() With {.Cluster = "plant", .Database = "dev", .UserId = "ops", .AccessKeyId = "key", .SecretAccessKey = "secret", .AmazonRegion = "us-east-1"})
+        Assert.Equal(ClassEnumerations_45.ConnectionStateTypes_45.ErrorOpeningDB, conn.State)
+    End Sub
+
     ' Job 35: the narrow-table value field name of a data logging group, sent through the REST
     ' update, reaches the group.
     <Fact>
