@@ -445,6 +445,9 @@ End Class
                                 ' Only a result of 2 repeats the protobuf version probe. Any other
                                 ' result leaves the version from the earlier attempts.
                                 If mConnectionType = 2 Then 'Preferred network ON BACKUP PORT
+                                    Dim mOASTCP As New BrilaRel.OASTCP.OASTCPClient
+                                    mOASTCP.Connect(mComputerName, ClientBackupPortNumber)
+                                    mOPCWCF = mOASTCP
                                     Dim stream0 As New IO.MemoryStream
                                     Dim Packet0 As Integer = 6
                                     ProtoBuf.Serializer.Serialize(Of  _
@@ -480,6 +483,12 @@ End Class
 
                         End Try
 
+                    End If
+
+                    If m_OPCSystemsVersion < 1 Then
+                        m_OPCSystemsVersion = 0
+                        mOPCWCF = Nothing
+                        Return False
                     End If
 
                 Catch ex As Exception
