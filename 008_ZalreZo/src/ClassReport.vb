@@ -877,6 +877,8 @@ Public Class ClassReport
                 I = info.GetInt32("ExecutionType")
                 m_ExecutionType = CType(I, ExecutionTypes)
                 m_ExecutionRate = info.GetInt32("ExecutionRate")
+                m_LastExecuteDateTime = GetBaseDate(TimeStamp, m_ExecutionRate * 1000)
+                m_LastExecuteDateTime = m_LastExecuteDateTime.AddSeconds(m_ExecutionRate)
                 m_OffsetTime = info.GetInt32("OffsetTime")
                 m_TimeOfDay = CType(info.GetValue("TimeOfDay", GetType(TimeSpan)), TimeSpan)
                 I = info.GetInt32("DayOfWeek")
@@ -1177,7 +1179,7 @@ Public Class ClassReport
 
                 Dim message As IMail = builder.Create()
 
-                Dim smtp As New Limilabs.Client.SMTP.Smtp()
+                Using smtp As New Limilabs.Client.SMTP.Smtp()
 
 
                 If m_EMailSSL Or m_EmailSSL3 Or m_EmailTLS Or m_EmailTLS11 Or m_EmailTLS12 Then
@@ -1190,7 +1192,7 @@ Public Class ClassReport
                     ElseIf (m_EmailSSL3) Then
                         smtp.SSLConfiguration.EnabledSslProtocols = Security.Authentication.SslProtocols.Ssl3
                     ElseIf (m_EMailSSL) Then
-                        smtp.SSLConfiguration.EnabledSslProtocols = Security.Authentication.SslProtocols.Ssl2
+                        smtp.SSLConfiguration.EnabledSslProtocols = Security.Authentication.SslProtocols.None
                     End If
                     smtp.ConnectSSL(m_EmailSmtpServer, m_EMailOutgoingPortNumber)
                 Else
@@ -1203,6 +1205,7 @@ Public Class ClassReport
                 End If
                 smtp.SendMessage(message)
                 smtp.Close()
+                End Using
 
             Else
 
@@ -1313,6 +1316,11 @@ Public Class ClassReport
             LogSystemErrorWithStack(0, True, "Report", m_Name, "Email", 16, "SmtpClient_OnCompleted: Main Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
             m_SystemError16 = True
             If m_LogTransactionsReports Then LogTransaction("*** ClassReport: " & m_Name & " SmtpClient_OnCompleted: Main Exception: " & ex.Message)
+        Finally
+            Dim completedMessage As MailMessage = TryCast(e.UserState, MailMessage)
+            If completedMessage IsNot Nothing Then completedMessage.Dispose()
+            Dim completedClient As SmtpClient = TryCast(sender, SmtpClient)
+            If completedClient IsNot Nothing Then completedClient.Dispose()
         End Try
     End Sub
 
@@ -1329,6 +1337,7 @@ Public Class ClassReport
 
                     RemoveEventTagsOfUnusedClassReports = True
 
+                    ProcessTagValueForEMailToAddress()
                     ProcessTagValueForExecution()
                     ProcessTagValueForOutputPath()
                     ProcessTagValueForQueryString()
@@ -1533,7 +1542,7 @@ Public Class ClassReport
                 End Select
 
             Catch ex As Exception
-
+                If m_LogErrors Then LogError("ClassReport: DBEventTagUpdate: Exception: " & ex.Message)
             End Try
 
         Catch ex As Exception
