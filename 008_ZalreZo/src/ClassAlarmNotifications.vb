@@ -486,9 +486,13 @@ Friend Class ClassAlarmNotifications
                     Exit Sub
                 End Try
 
-                ' The group is shut down, renamed and restarted before it is re-keyed. If
-                ' NewNotificationName is already a key, Add fails and is logged after the old key
-                ' is gone, so the group is then held by no key.
+                If NewNotificationName <> OldNotificationName AndAlso colNotifications.ContainsKey(NewNotificationName) Then
+                    If OASLogs.m_LogErrors Then OASLogs.LogError("ClassAlarmNotifications: ChangeNotificationName: Notification Already Exists: OldName: " & OldNotificationName & " NewName: " & NewNotificationName)
+                    ' The group keeps its old name and is restarted under it.
+                    NewNotificationName = OldNotificationName
+                End If
+
+                ' The group is shut down, renamed and restarted before it is re-keyed.
                 Notification.Shutdown()
                 Notification.Name = NewNotificationName
                 Notification.Startup()

@@ -189,6 +189,11 @@ Imports System.Runtime.Serialization
                     If FENREVELLogs.m_LogErrors Then FENREVELLogs.LogError("ClassReports: ChangeReportName: OldName: " & OldReportName & " NewName: " & NewReportName & " Exception: " & ex.Message)
                     Exit Sub
                 End Try
+                If NewReportName <> OldReportName AndAlso colReports.ContainsKey(NewReportName) Then
+                    If FENREVELLogs.m_LogErrors Then FENREVELLogs.LogError("ClassReports: ChangeReportName: Report Already Exists: OldName: " & OldReportName & " NewName: " & NewReportName)
+                    ' The report keeps its old name and is restarted under it.
+                    NewReportName = OldReportName
+                End If
                 'Shutdown The Report
                 localReport.Shutdown()
                 ' The name is changed between Shutdown and Startup, so the report restarts under
@@ -253,7 +258,9 @@ Imports System.Runtime.Serialization
     End Function
 
     Public Function GetReport(ReportName As String) As ClassReport
-        Return colReports(ReportName)
+        SyncLock colReports
+            Return colReports(ReportName)
+        End SyncLock
     End Function
     Public Function GetReportNames() As String()
         Try

@@ -326,6 +326,23 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 40: renaming a report to the name of another report is refused; both stay under their own names.
+    <Fact>
+    Public Sub RenamingAReportToAnExistingNameKeepsIt()
+        Dim id = Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim names = {"DAT_RepA_" & id, "DAT_RepB_" & id}
+        Try
+            For Each name In names
+                Assert.Equal("Success", OASReports.SecureAddReport("", "", name, ModuleCommon.NewStartInstanceGUID, True)(0))
+            Next
+            OASReports.SecureSetReport_Parameter_Values("", "", {"Name"}, {names(1)}, names(0), 2, True, ModuleCommon.NewStartInstanceGUID)
+            Assert.Equal(names(0), OASReports.Reports.GetReport(names(0)).Name)
+            Assert.Equal(names(1), OASReports.Reports.GetReport(names(1)).Name)
+        Finally
+            OASReports.Reports.RemoveReports(names)
+        End Try
+    End Sub
+
     ' Job 46: the engine reads how the updater (part 001) ended from the UpdateStatus.txt it writes in
     ' the engine's folder; a status line after a failure replaces it. The update itself needs a user
     ' allowed to update the version.
