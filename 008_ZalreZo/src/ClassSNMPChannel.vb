@@ -438,7 +438,7 @@ Friend Class ClassSNMPChannel
     End Sub
 
     Private Sub PollDueGroups()
-        If m_Client Is Nothing Then Exit Sub
+        If m_Client Is Nothing AndAlso Not m_Offline Then Exit Sub
         Dim nowTime = Date.UtcNow
         If m_Offline Then
             'RETRY THE AGENT, ON THE OTHER ADDRESS WHEN FAILOVER IS ALLOWED
@@ -450,13 +450,14 @@ Friend Class ClassSNMPChannel
                 ForcedFailoverLog.LogForcedFailoverFailure("SNMP", m_Name, "agent at the failover address not answering")
                 m_UsingFailover = True
                 BuildClient()
-                If m_Client Is Nothing Then Exit Sub
+                If m_Client Is Nothing Then GoOffline() : Exit Sub
             ElseIf FailoverAllowed Then
                 ' Each retry switches to the other address.
                 m_UsingFailover = Not m_UsingFailover
                 BuildClient()
-                If m_Client Is Nothing Then Exit Sub
+                If m_Client Is Nothing Then GoOffline() : Exit Sub
             End If
+            If m_Client Is Nothing Then Exit Sub
         End If
         If m_Groups.Count = 0 Then
             'DEVICE WITH NO TAGS - ONLY CONFIRM THAT THE AGENT IS THERE
@@ -895,6 +896,7 @@ Friend Class ClassSNMPChannel
             ' A device-read tag is added to the OID index so the read result reaches its
             ' callback, once per path. The entry lasts until the next RebuildIndex.
             If Not lst.Any(Function(x) x.FullTagPath = t.FullTagPath AndAlso Not x.Failed) Then lst.Add(t)
+            If m_Client Is Nothing OrElse m_Offline Then ReportTag(t, Nothing, False, False)
             If Not deviceOids.Any(Function(o) o.Equals(t.Oid)) Then deviceOids.Add(t.Oid)
         Loop
         If deviceOids.Count = 0 Then Exit Sub
