@@ -464,9 +464,9 @@ Public Class ClassSQLiteDatabaseConnection_45
     End Sub
 
     ''' <summary>
-    ''' ParseTableName supplies the table and Limit. The subquery is compared with "=", so
-    ''' SQLite uses only its first row. At most the single oldest row by DateAndTime is deleted,
-    ''' and a Limit of 0 yields NULL and deletes nothing.
+    ''' ParseTableName supplies the table and Limit. The subquery is matched with "IN", so
+    ''' every row it returns is used. At most the Limit oldest rows by DateAndTime are deleted,
+    ''' and a Limit of 0 yields no rows and deletes nothing.
     ''' </summary>
     Public Overrides Function DeleteRecord(ByVal Query As String) As Integer
         Dim TableName As String = Nothing
@@ -474,7 +474,7 @@ Public Class ClassSQLiteDatabaseConnection_45
             Dim Limit As Integer = 0
             ParseTableName(Query, TableName, Limit)
             'Does not support differential time
-            Query = "Delete From " & TableName & " WHERE rowid = (SELECT rowid FROM " & TableName & " ORDER BY DateAndTime LIMIT " & Limit.ToString & ")"
+            Query = "Delete From " & TableName & " WHERE rowid IN (SELECT rowid FROM " & TableName & " ORDER BY DateAndTime LIMIT " & Limit.ToString & ")"
             ' Counted before the delete. If this throws, DBTableRecordCount keeps its previous
             ' value.
             DBTableRecordCount = RowCount(TableName)
