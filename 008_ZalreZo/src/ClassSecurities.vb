@@ -569,7 +569,7 @@ Public Class ClassSecurities
                 Return Nothing
             End If
 
-            SyncLock CType(colEncryptedPasswords, ICollection).SyncRoot
+            SyncLock colEncryptedPasswords
                 If colEncryptedPasswords.ContainsKey(SecUserName) Then
                     Return colEncryptedPasswords(SecUserName).ToString()
                 End If
@@ -2284,7 +2284,7 @@ Public Class ClassSecurities
     End Function
 
     ''' <summary>
-    ''' Only colUser entries are removed; colEncryptedPasswords and ABList are left as they are. A
+    ''' The removed users' stored passwords are removed as well, and the reverse map is rebuilt. A
     ''' Nothing array throws in GetLength and returns the Error result.
     ''' </summary>
     Public Function RemoveUsers(ByVal UserNames() As String) As String()
@@ -2305,6 +2305,9 @@ Public Class ClassSecurities
                     If colUser.ContainsKey(LocalName) Then
                         Try
                             colUser.Remove(LocalName)
+                            SyncLock colEncryptedPasswords
+                                colEncryptedPasswords.Remove(LocalName)
+                            End SyncLock
                         Catch Ex As Exception
                             LocalResult = False
                         End Try
@@ -2312,6 +2315,15 @@ Public Class ClassSecurities
                         LocalResult = False
                     End If
                 Next
+                SyncLock colEncryptedPasswords
+                    SyncLock ABList
+                        ABList.Clear()
+                        For Each LocalKV As KeyValuePair(Of String, Object) In colEncryptedPasswords
+                            ABList.Add(LocalKV.Value.ToString, New ABHashed(LocalKV.Key.ToString, LocalKV.Value.ToString))
+                        Next
+                    End SyncLock
+                End SyncLock
+                ABListID = Guid.NewGuid.ToString
             End SyncLock
 
             OASSecurity.ReadAccessChanged()
