@@ -1158,11 +1158,19 @@ Public Class ClassSecurity
                                     If m_WriteTagsDisableAll Then
                                         strCause = "Disable All Tags"
                                         If WriteTagsIncludeHashtable.ContainsKey(TagName.ToUpper) Then
-                                            AllowWrite = True
+                                            If SecuritySet Then
+                                                AllowWrite = True
+                                            Else
+                                                strCause = "Security not setup"
+                                            End If
                                         Else
                                             For Each IncludeTagPath As String In WriteTagsThatStartWithIncludeHashtable.Values
                                                 If TagName.StartsWith(IncludeTagPath) Then 'Yes it starts with the tag path
-                                                    AllowWrite = True
+                                                    If SecuritySet Then
+                                                        AllowWrite = True
+                                                    Else
+                                                        strCause = "Security not setup"
+                                                    End If
                                                 End If
                                             Next
                                         End If
@@ -1238,6 +1246,8 @@ Public Class ClassSecurity
             End If
         Catch ex As Exception
             If m_LogErrors Then LogError("ClassSecurity: CheckWriteTags: Main Exception: " & ex.Message) 'Check Write Tags
+            Tags = New String() {}
+            Values = New Object() {}
         End Try
     End Sub
 
@@ -1371,6 +1381,7 @@ Public Class ClassSecurity
             OPCUAWriteDatas = localOPCUAWriteDatas.ToArray
         Catch ex As Exception
             If m_LogErrors Then LogError("ClassSecurity: CheckWriteTagsWithGuids: Main Exception: " & ex.Message) 'Check Write Tags
+            Tags = New String() {}
         End Try
     End Sub
 
@@ -1491,6 +1502,7 @@ Public Class ClassSecurity
             IndexesToWrite = KeepIndexes.ToArray
         Catch ex As Exception
             If m_LogErrors Then LogError("ClassSecurity: CheckWriteTagsWithResults: Main Exception: " & ex.Message) 'Check Write Tags
+            Tags = New String() {}
         End Try
     End Sub
 
@@ -1531,7 +1543,7 @@ Public Class ClassSecurity
                                 Dim TagName As String = Tags(i)
                                 If m_WriteTagsDisableAll Then
                                     If WriteTagsIncludeHashtable.ContainsKey(TagName.ToUpper) Then
-                                        AllowWrite = True
+                                        If SecuritySet Then AllowWrite = True
                                     Else
                                         For Each IncludeTagPath As String In WriteTagsThatStartWithIncludeHashtable.Values
                                             If TagName.StartsWith(IncludeTagPath) Then 'Yes it starts with the tag path
@@ -1585,6 +1597,7 @@ Public Class ClassSecurity
             IndexesToWrite = KeepIndexes.ToArray
         Catch ex As Exception
             If m_LogErrors Then LogError("ClassSecurity: CheckWriteTagsWithTimeStamps: Main Exception: " & ex.Message) 'Check Write Tags
+            Tags = New String() {}
         End Try
     End Sub
 
@@ -1653,6 +1666,7 @@ Public Class ClassSecurity
             TimeStamps = localTimeStamps.ToArray
         Catch ex As Exception
             If m_LogErrors Then LogError("ClassSecurity: CheckWriteTagsWithTimeStamps: Main Exception: " & ex.Message) 'Check Write Tags
+            Tags = New String() {}
         End Try
     End Sub
 
@@ -1720,6 +1734,7 @@ Public Class ClassSecurity
             TimeStampValues = localTimeStampValues.ToArray
         Catch ex As Exception
             If m_LogErrors Then LogError("ClassSecurity: CheckWriteTagsWithTimeStampValues: Main Exception: " & ex.Message) 'Check Write Tags
+            Tags = New String() {}
         End Try
     End Sub
 
@@ -1803,6 +1818,7 @@ Public Class ClassSecurity
             EventGroups = localEventGroups.ToArray
         Catch ex As Exception
             If m_LogErrors Then LogError("ClassSecurity: CheckWriteTagsWithEventData: Main Exception: " & ex.Message) 'Check Write Tags
+            Tags = New String() {}
         End Try
     End Sub
 

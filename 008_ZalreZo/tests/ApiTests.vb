@@ -158,6 +158,23 @@ Public Class ApiTests
         End Using
     End Function
 
+    ''' <summary>Before security is set up (no user yet), a write is refused also for a tag that the Default group lists as writable.</summary>
+    <Fact>
+    Public Sub WriteBeforeSecuritySetUpIsRefusedForAnIncludedTag()
+        Dim old = OASSecurity.Securities
+        OASSecurity.Securities = New ClassSecurities
+        Try
+            Dim defaultGroup = OASSecurity.Securities.GetSecurity("Default")
+            defaultGroup.WriteTagsDisableAll = True
+            defaultGroup.WriteTagsIncludeList = {"ApiTcp1.Value"}
+            Dim tags = {"ApiTcp1.Value"}, values = New Object() {1.0}
+            OASSecurity.Securities.CheckWriteTags("", "", "", tags, values, False)
+            Assert.Empty(tags)
+        Finally
+            OASSecurity.Securities = old
+        End Try
+    End Sub
+
     ''' <summary>The broker takes a client's connection; tag reads and writes through it are behind the MQTT licence.</summary>
     <Fact>
     Public Async Function MqttBrokerRefusesTagTrafficWithoutLicence() As Task
