@@ -19,6 +19,7 @@ Public Class ClassSnowflake
 
     Private ReadOnly m_Timer As New Timer(AddressOf TimerRoutine, Nothing, 30, 30)
     Private m_InTimerRoutine As Boolean = False
+    Private ReadOnly m_TimerLock As New Object
 
     '*******************************************************************************************************
     '
@@ -101,8 +102,10 @@ Public Class ClassSnowflake
 
         ' The timer fires every 30 ms, so a tick that arrives while a pass is still running
         ' returns at once instead of starting a second pass.
-        If m_InTimerRoutine = True Then Return
-        m_InTimerRoutine = True
+        SyncLock m_TimerLock
+            If m_InTimerRoutine = True Then Return
+            m_InTimerRoutine = True
+        End SyncLock
 
         ' The step number marks how far the pass got, and it is included in the error log text.
         Dim Step1 As Integer = 0
