@@ -101,6 +101,8 @@ Friend Class ClassSnowflakeChannel
     ''' path below has to clear this flag, or the channel stops working.
     ''' </summary>
     Private m_InTimerRoutine As Boolean = False
+    ' Held for the whole of a tick and of Shutdown, so the two never run together.
+    Private ReadOnly m_TickLock As New Object
     Private m_ShuttingDown As Boolean = False
     Private m_Configured As Boolean = False
 
@@ -353,6 +355,7 @@ Friend Class ClassSnowflakeChannel
         If m_InTimerRoutine = False Then
             m_InTimerRoutine = True
             Dim Step_ As Integer = 0
+            Threading.Monitor.Enter(m_TickLock)
 
             Try
                 Step_ = 1
@@ -407,6 +410,8 @@ Friend Class ClassSnowflakeChannel
                 ' once until a successful append clears it.
                 RecordFailure("TimerRoutine step " & Step_.ToString & ": " & ex.Message, m_ReportedAppendError)
                 m_ReportedAppendError = True
+            Finally
+                Threading.Monitor.Exit(m_TickLock)
             End Try
 
             m_InTimerRoutine = False
@@ -1571,6 +1576,8 @@ Friend Class ClassSnowflakeChannel
             Else
                 RecordFailure("append failed after " & m_MaxRetries.ToString & " retries - " & Response.Describe() & "; reopening the channel.", m_ReportedAppendError)
                 m_ReportedAppendError = True
+                ' The reopened channel gets the full number of retries again.
+                m_InFlightAttempts = 0
                 m_NeedsReconnect = True
                 m_ClientConnected = False
                 ScheduleRetry()
@@ -1713,13 +1720,16 @@ Friend Class ClassSnowflakeChannel
         Catch
         End Try
 
-        ' The backlog is sent within the grace period before the channel closes; whatever could
-        ' not be sent is then spilled to disk when store and forward is on.
-        DrainBeforeClose()
-        SpillOnShutdown()
+        ' A tick that is already running is waited for before the drain starts.
+        SyncLock m_TickLock
+            ' The backlog is sent within the grace period before the channel closes; whatever could
+            ' not be sent is then spilled to disk when store and forward is on.
+            DrainBeforeClose()
+            SpillOnShutdown()
 
-        CloseConnection(False)
-        m_Configured = False
+            CloseConnection(False)
+            m_Configured = False
+        End SyncLock
     End Sub
 
     Private Sub SpillOnShutdown()
