@@ -289,11 +289,11 @@ Partial Friend Class ClassTag
     ' path "Area.Line".
     If FullTagPath.Contains(".") = True Then
       Dim LastPeriodIndex As Integer = FullTagPath.LastIndexOf(".")
-      m_Name = FullTagPath.Remove(0, LastPeriodIndex + 1)
       ' A trailing "." leaves an empty name, which is rejected.
-      If m_Name = "" Then
+      If LastPeriodIndex = FullTagPath.Length - 1 Then
         Return False
       End If
+      m_Name = FullTagPath.Remove(0, LastPeriodIndex + 1)
       m_ReferencePath = FullTagPath.Remove(LastPeriodIndex)
     Else
       ' A path with no period is a top-level tag with an empty reference path.
