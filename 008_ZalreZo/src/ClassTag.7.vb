@@ -107,7 +107,7 @@ Partial Friend Class ClassTag
                 If LowAlarmLimit.IsAlarmEnabled(localCurrentTime) And TagAlarmIsEnabled Then
                     processingLo = True
                     localWasInAlarmState = True
-                ElseIf LowAlarmLimit.LatchEnable Or m_HiLatchReset Then
+                ElseIf LowAlarmLimit.LatchEnable Or m_LoLatchReset Then
                     localWasInAlarmState = True
                 End If
             End If
