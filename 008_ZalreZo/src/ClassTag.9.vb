@@ -49,6 +49,7 @@ Partial Class ClassTag
                     Case Else
                         Exit Sub
                 End Select
+                If localTimeOnAndCountParameter Is Nothing Then Exit Sub
                 ' Every field of the matched parameter is overwritten from the stored record.
                 ' Nothing is merged with the values already held.
                 With localTimeOnAndCountParameter
