@@ -416,14 +416,16 @@ Friend Class ClassTimeOnAndCountParameter
 
                                 'Process the period 2 time
                                 If m_Period2Minutes <> 0 Then
-                                    If m_Period2TimeOnArray.Count < 1 Then
-                                        'It is the first item entering the queue.
-                                        'Update the first time in the queue property.
-                                        m_Period2TimeOnFirstStartTimeInQueue = m_TimeStarted
-                                        m_Period2TimeOnFirstEndTimeInQueue = endTime
-                                    End If
-                                    'Add the new time segment to the queue
-                                    m_Period2TimeOnArray.Add(New ClassTimeOnTimes(m_TimeStarted, endTime, timeOnCycleTime))
+                                    SyncLock m_Period2TimeOnArray
+                                        If m_Period2TimeOnArray.Count < 1 Then
+                                            'It is the first item entering the queue.
+                                            'Update the first time in the queue property.
+                                            m_Period2TimeOnFirstStartTimeInQueue = m_TimeStarted
+                                            m_Period2TimeOnFirstEndTimeInQueue = endTime
+                                        End If
+                                        'Add the new time segment to the queue
+                                        m_Period2TimeOnArray.Add(New ClassTimeOnTimes(m_TimeStarted, endTime, timeOnCycleTime))
+                                    End SyncLock
 
                                     'Increment the time total
                                     m_Period2TimeOnTotal += timeOnCycleTime
