@@ -148,13 +148,17 @@ Public Class ClassTrend
         'Add the trend points to the object
         Try
 
-            For Each ParmPath In FullParameterPaths
-                If colTrendData.ContainsKey(ParmPath) = False Then
-                    'Trend does not exist yet
-                    colTrendData.Add(ParmPath, New List(Of Object))
-                    colTrendTime.Add(ParmPath, New List(Of Object))
-                End If
-            Next
+            SyncLock colTrendData
+                SyncLock colTrendTime
+                    For Each ParmPath In FullParameterPaths
+                        If colTrendData.ContainsKey(ParmPath) = False Then
+                            'Trend does not exist yet
+                            colTrendData.Add(ParmPath, New List(Of Object))
+                            colTrendTime.Add(ParmPath, New List(Of Object))
+                        End If
+                    Next
+                End SyncLock
+            End SyncLock
 
             'Data server should now receive OASValueUpdate RCIs and fill the collections with data
             m_ReadyForData = True
@@ -442,6 +446,8 @@ Public Class ClassTrend
             ' The chart collection stays locked for the whole build, so RefreshChart and the
             ' remove methods wait until every chart's array is done.
             SyncLock m_colChartInstanceGUIDs
+            SyncLock colTrendData
+            SyncLock colTrendTime
 
                 For Each ChartDataPenPair As KeyValuePair(Of String, Object) In m_colChartInstanceGUIDs
                     ChartDataPens = ChartDataPenPair.Value
@@ -1365,6 +1371,8 @@ Public Class ClassTrend
                     End If
                 Next
             End SyncLock
+            End SyncLock
+            End SyncLock
 
         Catch Ex As Exception
             If m_LogErrors Then LogError("ClassTrend: PrepareSendData: Main Exception: Error Step: " & localErrorIndex.ToString & " " & Ex.Message)
@@ -1434,10 +1442,10 @@ Public Class ClassTrend
                         If ChartClassVersionNumber >= 7 Then
                             For i = 0 To info.GetInt32("TrendPointsCount") - 1
                                 PointKey = info.GetString("TrendPointsKey" & i.ToString)
-                                PointList = CType(info.GetValue("TrendPointsValue" & i.ToString, GetType(ArrayList)), ArrayList)
+                                Dim StoredPoints As List(Of Object) = CType(info.GetValue("TrendPointsValue" & i.ToString, GetType(List(Of Object))), List(Of Object))
                                 Dim newList As New List(Of Object)
-                                If PointList IsNot Nothing Then
-                                    For Each value In PointList
+                                If StoredPoints IsNot Nothing Then
+                                    For Each value In StoredPoints
                                         newList.Add(value)
                                     Next
                                 End If
@@ -1446,10 +1454,10 @@ Public Class ClassTrend
 
                             For i = 0 To info.GetInt32("TrendTimesCount") - 1
                                 TimeKey = info.GetString("TrendTimesKey" & i.ToString)
-                                TimeList = CType(info.GetValue("TrendTimesValue" & i.ToString, GetType(ArrayList)), ArrayList)
+                                Dim StoredTimes As List(Of Object) = CType(info.GetValue("TrendTimesValue" & i.ToString, GetType(List(Of Object))), List(Of Object))
                                 Dim newList As New List(Of Object)
-                                If TimeList IsNot Nothing Then
-                                    For Each value In TimeList
+                                If StoredTimes IsNot Nothing Then
+                                    For Each value In StoredTimes
                                         newList.Add(value)
                                     Next
                                 End If
