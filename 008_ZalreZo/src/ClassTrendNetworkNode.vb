@@ -41,6 +41,7 @@ Friend Class ClassTrendNetworkNode
     Private m_RuntimeSampleRate As Double, m_RuntimeTimeFrame As Double, m_RuntimeSamplesOnly As Boolean
 
     Private trendDataQueue As New Concurrent.ConcurrentQueue(Of Object)
+    Private ReadOnly trendDataQueueLock As New Object
 
     Private m_RequestGetAllHistoryBlock As Boolean = False
     ''' <summary>
@@ -92,7 +93,7 @@ Friend Class ClassTrendNetworkNode
         ' the swap to a new queue. Every item is a ClassTrendData. Anything else in the Object
         ' queue would fail the copy into the typed array. An empty queue returns an empty array,
         ' never Nothing.
-        SyncLock trendDataQueue
+        SyncLock trendDataQueueLock
             If trendDataQueue.Count > 0 Then
                 ReDim ReturnValues(trendDataQueue.Count - 1)
                 trendDataQueue.CopyTo(ReturnValues, 0)
@@ -688,7 +689,7 @@ Friend Class ClassTrendNetworkNode
                     If NumberOfRows > 0 Then  'was AllValues.GetLength(0) > 0 changed on 8/15/09 second row added on 8/16/09
                         m_NoValuesCount = 0
                         'FEATURE_SERVER_CACHED_HISTORY_OF_CURRENT_DAY_GRAPHS processing here
-                        SyncLock trendDataQueue
+                        SyncLock trendDataQueueLock
                             For Row_Counter = 0 To CInt(NumberOfRows - 1)
                                 Row_Data = AllValues(Row_Counter + 2)
                                 'Row_Data(0) should have the Tag Name
@@ -1245,11 +1246,11 @@ Friend Class ClassTrendNetworkNode
                 End If
 
             Catch ex As Exception
-                m_BaseOPCSystemsVersion = 0
-                m_RuntimeStatus = False
                 If m_RemoteSCADAHostName = "" Then
-                    m_NodeOPCSystemsVersion = 0
+                    m_BaseOPCSystemsVersion = 0
                 End If
+                m_NodeOPCSystemsVersion = 0
+                m_RuntimeStatus = False
             End Try
             Removed = True
 
