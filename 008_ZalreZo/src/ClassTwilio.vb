@@ -56,9 +56,9 @@ Public Class ClassTwilio
 
     Public Overrides Function SendVoiceMessage(ByVal FromNum As String, ByVal ToNum As String, ByVal Message As String, ByVal Language As String) As String
 
-        ' Only spaces and backslashes are encoded; the text is spliced into an already
+        ' The text is XML-escaped and then percent-encoded before it is spliced into an already
         ' percent-encoded TwiML query.
-        Dim NewMessage As String = Message.Replace(" ", "%20").Replace("\", "%20")
+        Dim NewMessage As String = Uri.EscapeDataString(System.Security.SecurityElement.Escape(Message))
 
         Try
             ' "DefaultVoice" picks the woman voice with no language attribute; any other value
