@@ -391,6 +391,7 @@ Public Class ClassUDIHolder
                 ' The Count check guards the array below. A Count of zero would otherwise make the
                 ' upper bound -1.
                 If m_AllTagsToAdd.Count > 0 Then
+                    m_LastSendAll = True
 
                     If LogTransaction Then
                         AtLeastOneItem = True
@@ -677,10 +678,12 @@ Public Class ClassUDIHolder
                     TransactionLoggingMessage.AppendLine(" SyncRead:")
                 End If
 
-                Dim SyncReadValues(m_SyncReadQueue.Count - 1) As Object
-
-                m_SyncReadQueue.CopyTo(SyncReadValues, 0) 'Note, all adds to the queue that happen after this copyto are kept in the queue for the next time
-                m_SyncReadQueue = New Concurrent.ConcurrentQueue(Of Object) ' all adds to the queue that happen before the copyto are discarded since placed into the SyncReadValues object
+                Dim SyncReadDrained As New Generic.List(Of Object)
+                Dim SyncReadItem As Object = Nothing
+                While m_SyncReadQueue.TryDequeue(SyncReadItem) 'Note, all adds to the queue that happen after the queue is emptied are kept in the queue for the next time
+                    SyncReadDrained.Add(SyncReadItem)
+                End While
+                Dim SyncReadValues() As Object = SyncReadDrained.ToArray
 
                 If UseProtobuf Then
                     Dim SyncReadProtobuf(SyncReadValues.Length - 1) As BrilaRel.Array_of_UDI_Property
@@ -715,18 +718,19 @@ Public Class ClassUDIHolder
                     BytesList.Add(GUIDAndBytes)
                     If LogTransaction Then 'Write out new Tags added
                         For Each NewTagsEntry As Generic.KeyValuePair(Of String, Object) In m_NewTagsSent
-                            Dim Property_ As BrilaRel.UDI_Property = NewTagsEntry.Value
-                            TransactionLoggingMessage.Append("  Name: ")
-                            TransactionLoggingMessage.AppendLine(Property_.Name)
-                            TransactionLoggingMessage.Append("  Desc: ")
-                            TransactionLoggingMessage.AppendLine(Property_.Description)
-                            TransactionLoggingMessage.Append("  Value: ")
-                            Try
-                                TransactionLoggingMessage.AppendLine(Property_.OASValue.GetValue.ToString)
-                            Catch ex As Exception
-                                TransactionLoggingMessage.AppendLine("Exception: " & ex.Message)
-                            End Try
-                            TransactionLoggingMessage.AppendLine("")
+                            For Each Property_ As BrilaRel.UDI_Property In CType(NewTagsEntry.Value, BrilaRel.UDI_Property())
+                                TransactionLoggingMessage.Append("  Name: ")
+                                TransactionLoggingMessage.AppendLine(Property_.Name)
+                                TransactionLoggingMessage.Append("  Desc: ")
+                                TransactionLoggingMessage.AppendLine(Property_.Description)
+                                TransactionLoggingMessage.Append("  Value: ")
+                                Try
+                                    TransactionLoggingMessage.AppendLine(Property_.OASValue.GetValue.ToString)
+                                Catch ex As Exception
+                                    TransactionLoggingMessage.AppendLine("Exception: " & ex.Message)
+                                End Try
+                                TransactionLoggingMessage.AppendLine("")
+                            Next
                         Next
                     End If
                 Else
@@ -781,9 +785,12 @@ Public Class ClassUDIHolder
 
                 'Copy the queue into the object array
 
-                Dim ValuesToWrite(m_WriteValuesQueue.Count - 1) As Object
-                m_WriteValuesQueue.CopyTo(ValuesToWrite, 0) 'Note, all adds to the queue that happen after this copyto are kept in the queue for the next time
-                m_WriteValuesQueue = New Concurrent.ConcurrentQueue(Of Object)
+                Dim WriteValuesDrained As New Generic.List(Of Object)
+                Dim WriteValuesItem As Object = Nothing
+                While m_WriteValuesQueue.TryDequeue(WriteValuesItem) 'Note, all adds to the queue that happen after the queue is emptied are kept in the queue for the next time
+                    WriteValuesDrained.Add(WriteValuesItem)
+                End While
+                Dim ValuesToWrite() As Object = WriteValuesDrained.ToArray
 
                 If UseProtobuf Then
 

@@ -123,6 +123,25 @@ Public Class DriverWriteTests
         End Try
     End Sub
 
+    ''' <summary>A restarted custom driver gets its full tag list again until it acknowledges the call that carried it.</summary>
+    <Fact>
+    Public Sub RestartedCustomDriverGetsAllItsTagsUntilItAcknowledges()
+        Dim drv As New DrvWUdiDriver()
+        Dim hello = Function(guid As String) New Object() {"Version", 2, "DriverName", drv.DriverName, "MachineName", "drvr", "GUID", guid, "CommCount", 1L}
+        Tcp("ReturnValuesForOASDriver", hello("drvr-1").Concat({"DriverDefaultConfig", Slots(drv.GetDefaultDriverConfig()), "TagDefaultConfig", Slots(drv.GetDefaultTagConfig())}).ToArray())
+        Assert.True(EngineFixture.WaitFor(Function() OASUDI.m_UDIDriverSDK.GetDriverTypes().Contains("UDI DrvWUdi")))
+        Try
+            Assert.Equal("Success", AddDriver("DrvR_Udi", {"Driver", "MachineName", "Enable"}, {"UDI DrvWUdi", "drvr", True}))
+            Assert.Equal("Success", OASTags.localProcessCSVImport("", "", {"Tag,Value - Source,Value - Driver Interface", "DrvRUdi1,UDI DrvWUdi,DrvR_Udi"}, Nothing, False, False, True, "")(0))
+            Assert.True(EngineFixture.WaitFor(Function() Tcp("ReturnValuesForOASDriver", hello("drvr-1")).Contains("AddTags"), 20))
+            ' The driver restarts (new GUID); the reply with all its tags is lost, so it calls again with the same count.
+            Assert.Contains("AddAllTags", Tcp("ReturnValuesForOASDriver", hello("drvr-2")))
+            Assert.Contains("AddAllTags", Tcp("ReturnValuesForOASDriver", hello("drvr-2")))
+        Finally
+            OASDrivers.localRemoveDriverInterface("DrvR_Udi")
+        End Try
+    End Sub
+
     ''' <summary>The ten slots of one driver property: name, choice flag, default and type.</summary>
     Private Shared Function OneSlot(name As String, isEnum As Boolean, value As Object, typeName As String) As Object()
         Return {New String() {name}, New Boolean() {isEnum}, New String() {name}, New String() {""}, New Object() {value}, New String() {typeName},
