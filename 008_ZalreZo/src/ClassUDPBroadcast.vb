@@ -153,6 +153,12 @@ Imports System.Runtime.Serialization
                                 Exit For
                             End If
                         Next
+                        For Each UDPTag In TagsDict.Keys
+                            If Array.IndexOf(OASUDPBroadcast.UDPTagsToSend, UDPTag) < 0 Then
+                                PropChange = True
+                                Exit For
+                            End If
+                        Next
                     End If
                     If PropChange = True Then
                         ' When a change is found, the array passed in is copied as given and in
@@ -376,7 +382,7 @@ Imports System.Runtime.Serialization
                                                 ' Inside a quoted field, a doubled quote keeps the
                                                 ' first quote and skips the second, so a""b inside
                                                 ' quotes reads as a"b.
-                                                If CurrentRowString(ColumnSub) = """"c And CurrentRowString(ColumnSub + 1) = """"c Then
+                                                If CurrentRowString(ColumnSub) = """"c AndAlso CurrentRowString(ColumnSub + 1) = """"c Then
                                                     IsQuoteQuote = True
                                                 End If
                                             End If
@@ -396,7 +402,7 @@ Imports System.Runtime.Serialization
                                     CurrentColumnString = CurrentColumnString & CurrentRowString(Column)
                                 End If
                             Next
-                            If CurrentColumnString.Length > 0 Then
+                            If CurrentColumnString.Length > 0 OrElse CStr(CurrentRowString(RowLength - 1)) = CSVDelimiter Then
                                 ReDim Preserve CurrentStringSegments(CurrentStringSegments.GetLength(0))
                                 CurrentStringSegments(CurrentStringSegments.GetLength(0) - 1) = CurrentColumnString
                                 CurrentColumnString = ""

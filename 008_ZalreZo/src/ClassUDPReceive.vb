@@ -286,10 +286,9 @@ Imports System.Threading
                                             End If
                                         Next
 
-                                        ' A trailing empty field is not added. So "5000," has one
-                                        ' field, and it fails the count check below when the
-                                        ' header has two columns.
-                                        If tempString.Length > 0 Then
+                                        ' A trailing empty field is added too, so "5000," has two
+                                        ' fields.
+                                        If tempString.Length > 0 OrElse csvLine.Chars(splitColumns - 1) = columnSeparator Then
                                             ReDim Preserve splitStrings(splitStrings.GetLength(0) + 1 - 1)
                                             splitStrings(splitStrings.GetLength(0) - 1) = tempString
                                             tempString = ""

@@ -60,6 +60,19 @@ Public Class RuntimeTagChangeTests
         End Try
     End Sub
 
+    ' The UDP broadcast's tag list, once set with a name given twice, takes a new name set with it.
+    <Fact>
+    Public Sub UdpBroadcastTagListTakesANewTagAfterARepeatedOne()
+        Dim pw = Admin()
+        Try
+            Assert.Equal("Success", OASUDPBroadcast.SecureSetUDPBroadcastProperties("rtcadmin", pw, {"UDPTagsToSend"}, {New String() {"RtcUdpA.Value", "RtcUdpA.Value"}})(0))
+            Assert.Equal("Success", OASUDPBroadcast.SecureSetUDPBroadcastProperties("rtcadmin", pw, {"UDPTagsToSend"}, {New String() {"RtcUdpA.Value", "RtcUdpB.Value"}})(0))
+            Assert.Contains("RtcUdpB.Value", OASUDPBroadcast.UDPTagsToSend)
+        Finally
+            OASUDPBroadcast.SecureSetUDPBroadcastProperties("rtcadmin", pw, {"UDPTagsToSend"}, {New String() {}})
+        End Try
+    End Sub
+
     ' The engine's UDP broadcast sets a UDP-sourced tag added while runtime runs,
     ' in the clear and with the secure-UDP passphrase.
     <Fact>
