@@ -156,6 +156,8 @@ Public Class ClassUDPListener
             End If
         Catch Ex As Exception
 
+        Finally
+            If mListener IsNot Nothing Then mListener.Close()
         End Try
     End Sub
 
