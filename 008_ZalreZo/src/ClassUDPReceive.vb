@@ -260,7 +260,7 @@ Imports System.Threading
                                                             tempString = tempString & csvLine.Chars(linePos)
                                                             ' A doubled quote inside a quoted field keeps one
                                                             ' quote and skips the second.
-                                                            If csvLine.Chars(linePos) = Chr(34) And csvLine.Chars(linePos + 1) = Chr(34) Then
+                                                            If csvLine.Chars(linePos) = Chr(34) AndAlso linePos + 1 < splitColumns AndAlso csvLine.Chars(linePos + 1) = Chr(34) Then
                                                                 Skip = True
                                                             End If
                                                         End If
@@ -718,12 +718,16 @@ Public Class ClassUDPReceiveMessage
                 End If
                 ' Once rdata reaches the end of the current span, the header after this fragment
                 ' is checked.
-                If rdata.Count >= 60241 - m_LastNumberRemoved AndAlso rdata.Count >= 32 Then
+                If rdata.Count >= 60241 - m_LastNumberRemoved Then
 
+                    ' Fewer than 32 bytes left in the span after this fragment hold no header, so
+                    ' they are read as filler.
+                    vNumber = 0
+                    If 60241 - m_LastNumberRemoved - totalRemoved >= 32 Then
+                        Array.Copy(rdata.GetRange(hLength + pLength, 32).ToArray, hData, 32)
 
-                    Array.Copy(rdata.GetRange(hLength + pLength, 32).ToArray, hData, 32)
-
-                    vNumber = BitConverter.ToInt32(hData, 0)
+                        vNumber = BitConverter.ToInt32(hData, 0)
+                    End If
 
                     ' A version below 1 there marks the rest of the span as filler, and the whole
                     ' remainder is removed. For example, with 60000 counted and a 100-byte
