@@ -264,6 +264,7 @@ Public Class ClassDBConnDelete_45
             ModuleOPCSystems_45.ProcessDataLoggingCountSinceDelete_45 = 0
             ModuleOPCSystems_45.DatabaseDeletePending_45 = False
             ModuleOPCSystems_45.DatabaseDeletePendingName_45 = ""
+            If localNoSQLDatabaseConnection IsNot Nothing Then localNoSQLDatabaseConnection.CloseConnection()
         End Try
         ' Only the success path returns True. The constructor discards the result.
         Return False
