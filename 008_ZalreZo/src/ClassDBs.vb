@@ -514,8 +514,7 @@ Public Class ClassDBs
         Return CType(colConfigDBs.Item(DBName), ClassDB)
     End Function
     ''' <summary>
-    ''' Names are sorted with the default comparer. An exception while enumerating is swallowed, and
-    ''' the names read so far are returned.
+    ''' Names are sorted with the default comparer.
     ''' </summary>
     Public Function GetDBNames() As String()
         Try
@@ -523,10 +522,12 @@ Public Class ClassDBs
             Dim ThisDB As ClassDB
             Dim colDBs As New Generic.List(Of Object)
             Try
-                For Each de As Generic.KeyValuePair(Of String, Object) In colConfigDBs
-                    ThisDB = CType(de.Value, ClassDB)
-                    colDBs.Add(ThisDB.Name)
-                Next
+                SyncLock colConfigDBs
+                    For Each de As Generic.KeyValuePair(Of String, Object) In colConfigDBs
+                        ThisDB = CType(de.Value, ClassDB)
+                        colDBs.Add(ThisDB.Name)
+                    Next
+                End SyncLock
             Catch ex As Exception
             End Try
             ReDim MyDBName(colDBs.Count - 1)

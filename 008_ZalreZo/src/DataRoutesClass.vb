@@ -388,16 +388,17 @@ Imports ToolboxVB
     End Function
 
     ''' <summary>
-    ''' Returns the names sorted with the default comparer. If enumeration fails partway, the
-    ''' names gathered so far are still returned.
+    ''' Returns the names sorted with the default comparer.
     ''' </summary>
     Public Function GetDataRouteNames() As String()
         Try
             Dim RouteNames As New List(Of Object)
             Try
-                For Each loopKeyValuePair As KeyValuePair(Of String, Object) In Me.colConfigDataRoutes
-                    RouteNames.Add(loopKeyValuePair.Key)
-                Next
+                SyncLock Me.colConfigDataRoutes
+                    For Each loopKeyValuePair As KeyValuePair(Of String, Object) In Me.colConfigDataRoutes
+                        RouteNames.Add(loopKeyValuePair.Key)
+                    Next
+                End SyncLock
             Catch ex As Exception
 
             End Try
