@@ -42,7 +42,7 @@ Partial Friend Class OASAlarmLog
     ''' reading it.
     ''' </summary>
     Friend Shared m_AlarmDBConfigQueue As New ConcurrentQueue(Of Object)
-    Friend Shared m_AlarmDBConfigResponses As New Dictionary(Of String, Object)
+    Friend Shared m_AlarmDBConfigResponses As IDictionary(Of String, Object) = New ConcurrentDictionary(Of String, Object)
 
 
     ' queue of alarm log data waiting to be processed
