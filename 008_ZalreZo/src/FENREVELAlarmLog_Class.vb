@@ -1048,16 +1048,11 @@ Partial Friend Class OASAlarmLog
                                                 Exit For
                                                 'Else, if it's the end of the Field data, it will be followed by the SeparatorChar character
                                             ElseIf (CStr(Dataline.Chars(CurrentCompareIndex + 1)) = SeparatorChar) And QuotemarkCounter Mod 2 = 0 Then
-                                                'A new resized array
-                                                ReDim Preserve aryDataLine(aryDataLine.GetLength(0))
-                                                'Now TempString goes into the last position of the array
-                                                aryDataLine(aryDataLine.GetLength(0) - 1) = TempString.Trim
-                                                TempString = ""
-                                                ' Points at the separator after the closing quote.
-                                                ' The outer Next steps past it, so the separator
-                                                ' branch does not run for it and no empty field is
-                                                ' added between this field and the next.
-                                                CurrentCSVLineCharacterIndex = CurrentCompareIndex + 1
+                                                ' Points at the closing quote. The outer Next moves
+                                                ' to the separator, whose branch stores TempString
+                                                ' as this field and checks whether the next field
+                                                ' is quoted.
+                                                CurrentCSVLineCharacterIndex = CurrentCompareIndex
                                                 Exit For
                                             End If
                                         End If
@@ -1080,8 +1075,8 @@ Partial Friend Class OASAlarmLog
                                         End If
                                     Next
                                     ' This If handles the case where the field data ends without the ending Quotemark
-                                    If CurrentCompareIndex = NumberOfCurrentCSVLineCharacters - 1 Then
-                                        CurrentCSVLineCharacterIndex = CurrentCompareIndex
+                                    If CurrentCompareIndex >= NumberOfCurrentCSVLineCharacters - 1 Then
+                                        CurrentCSVLineCharacterIndex = NumberOfCurrentCSVLineCharacters - 1
                                     End If
                                 End If
                                 ' CurrentCSVLineCharacterIndex is within the limits of the Dataline CSVLine, then it means that one of the
@@ -1107,7 +1102,7 @@ Partial Friend Class OASAlarmLog
                             End If
                         Next
                         ' Add the remaining tempstring
-                        If TempString.Length > 0 Then
+                        If TempString.Length > 0 OrElse CStr(Dataline.Chars(NumberOfCurrentCSVLineCharacters - 1)) = SeparatorChar Then
                             'A new resized array
                             ReDim Preserve aryDataLine(aryDataLine.GetLength(0))
                             'Now TempString goes into the last position of the array
@@ -1127,8 +1122,7 @@ Partial Friend Class OASAlarmLog
                     ' Rows with a different field count are rejected before any lookup, so they
                     ' never create a group. Passing this check also guarantees that every column
                     ' number used below lies inside aryDataLine. A line that ends in the separator
-                    ' adds no field for its empty last cell, so it comes up one short and is
-                    ' rejected.
+                    ' adds an empty field for its last cell.
                     If NumberOfDataLineFields <> NumberOfFields Then
                         ' The first failing row number is written alone and later ones follow ",
                         ' ". Example: "2, 5".
@@ -1181,6 +1175,7 @@ Partial Friend Class OASAlarmLog
 
                     ' lstFieldValues is shared by all rows. Every slot is rewritten for each row
                     ' that reaches here, so no value carries over from the previous row.
+                    Try
                     If NameField > -1 Then
                         lstFieldValues(NameField) = aryDataLine(NameIndex)
                     End If
@@ -1240,8 +1235,8 @@ Partial Friend Class OASAlarmLog
                     End If
                     If MinPriority > -1 Then
                         ' Convert.ToInt32 throws FormatException for blank or non-numeric text and
-                        ' OverflowException outside the Int32 range. Nothing here catches it, so
-                        ' the exception leaves this function and stops the import. This function
+                        ' OverflowException outside the Int32 range. The Catch after the last
+                        ' column reports the row as rejected and the next row is processed. This function
                         ' does not undo earlier rows or a group created for this row. The same
                         ' holds for every Convert.ToInt32 column below.
                         lstFieldValues(MinPriority) = Convert.ToInt32(aryDataLine(MinPriorityIndex))
@@ -1390,7 +1385,7 @@ Partial Friend Class OASAlarmLog
                     End If
                     If MongoDBPort > -1 Then
                         ' Ports must be whole numbers, for the reasons given at Min Priority. A
-                        ' blank port cell ends the import.
+                        ' blank port cell rejects the row.
                         lstFieldValues(MongoDBPort) = Convert.ToInt32(aryDataLine(MongoDBPortIndex))
                     End If
                     If CassandraPort > -1 Then
@@ -1469,6 +1464,14 @@ Partial Friend Class OASAlarmLog
                     If RedshiftPort > -1 Then
                         lstFieldValues(RedshiftPort) = Convert.ToInt32(aryDataLine(RedshiftPortIndex))
                     End If
+                    Catch ex As Exception
+                        If ResultsError = "" Then
+                            ResultsError += ErrorCount.ToString
+                        Else
+                            ResultsError = ResultsError + ", " + ErrorCount.ToString
+                        End If
+                        GoTo SkipArray
+                    End Try
 
                     ' Names and values go in the same order and have the same length, as built in
                     ' the header block, and Name selects the group. The return value is not

@@ -83,4 +83,25 @@ Public Class AlarmLogGroupTests
             OASAlarmLog.AlarmDBs.RemoveDBs(names)
         End Try
     End Sub
+
+    ' The CSV import, as the REST import calls it, reads two quoted cells in a row, each holding the
+    ' separator, and a blank last cell.
+    <Fact>
+    Public Sub CsvImportReadsQuotedCellsAndBlankLastCell()
+        Dim name = "ALG_Imp_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim oldSecurities = OASSecurity.Securities
+        Try
+            OASSecurity.Securities = New ClassSecurities
+            OASSecurity.Securities.SetAdminUser("algadmin", "Alg-Admin-1")
+            Dim pw = OASSecurity.Securities.GetEncryptedPasswordForUser("algadmin")
+            Dim lines = {"Logging Group Name,DB Server Name,Database Name,Table Name", name & ",""srv,1"",""db,2"","}
+            Assert.Equal("Success", OASAlarmLog.SecureCSVImportAlarmDBs("algadmin", pw, lines, True)(0))
+            Dim db = OASAlarmLog.AlarmDBs.GetDB(name)
+            Assert.Equal("srv,1", db.DBServerName)
+            Assert.Equal("db,2", db.DatabaseName)
+        Finally
+            OASSecurity.Securities = oldSecurities
+            OASAlarmLog.AlarmDBs.RemoveDBs({name})
+        End Try
+    End Sub
 End Class
