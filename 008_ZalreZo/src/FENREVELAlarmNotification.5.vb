@@ -431,7 +431,7 @@ Partial Friend Class OASAlarmNotification
                         strOut &= CSVDelimiter
                         strOut &= ModuleCommon_Status.FullConvertForExcel(objTemp.EMailIncomingUsername)
                         strOut &= CSVDelimiter
-                        strOut &= ModuleCommon_Status.FullConvertForExcel(objTemp.EMailIncomingMailServer)
+                        strOut &= ModuleCommon_Status.FullConvertForExcel(objTemp.EMailIncomingPassword)
                         strOut &= CSVDelimiter
                         strOut &= ModuleCommon_Status.FullConvertForExcel(objTemp.EMailRequiredResponseToAcknowledge)
                         strOut &= CSVDelimiter

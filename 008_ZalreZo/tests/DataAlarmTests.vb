@@ -343,6 +343,18 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 43: the CSV export of notification groups writes the incoming mail password in its column.
+    <Fact>
+    Public Sub NotificationCsvExportHoldsIncomingPassword()
+        Dim name = AddNotificationGroup("DAT_Csv_", {"EMailIncomingMailServer", "EMailIncomingPassword"}, {"pop.example.test", "InPw77"})
+        Try
+            Dim row = OASAlarmNotification.localGetCSVAlarmNotificationStringsProcess().Single(Function(l) l.Contains(name))
+            Assert.Contains(",InPw77,", row)
+        Finally
+            OASAlarmNotification.localRemoveAlarmNotificationProcess(name)
+        End Try
+    End Sub
+
     ' Job 46: the engine reads how the updater (part 001) ended from the UpdateStatus.txt it writes in
     ' the engine's folder; a status line after a failure replaces it. The update itself needs a user
     ' allowed to update the version.
