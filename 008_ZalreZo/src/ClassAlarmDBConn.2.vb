@@ -149,11 +149,11 @@ Partial Friend Class ClassAlarmDBConn
 
                             ' Example: server "db1", port 1521, name "ORCL" gives Data
                             ' Source=//db1:1521/ORCL. For localhost, or a server already starting
-                            ' with "//", the slashes are left off. The port is always written.
+                            ' with "//", the slashes are left off. Port 0 leaves the port out.
                             Dim OracleConnectionStringBuilder As New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder With {
                                 .UserID = If(SetDBUserName, ""),
                                 .Password = If(SetDBPassword, ""),
-                                .DataSource = SlashOracle & SetDBServerName & ":" & SetPortNumber.ToString & "/" & SetDatabaseName
+                                .DataSource = SlashOracle & SetDBServerName & If(SetPortNumber <> 0, ":" & SetPortNumber.ToString, "") & "/" & SetDatabaseName
                             }
                             OpenConnectionString = OracleConnectionStringBuilder.ConnectionString
 
@@ -530,7 +530,7 @@ Partial Friend Class ClassAlarmDBConn
                             Dim OracleConnectionStringBuilder As New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder With {
                                 .UserID = If(SetDBUserName, ""),
                                 .Password = If(SetDBPassword, ""),
-                                .DataSource = SlashOracle & SetDBServerName & ":" & SetPortNumber.ToString & "/" & SetDatabaseName
+                                .DataSource = SlashOracle & SetDBServerName & If(SetPortNumber <> 0, ":" & SetPortNumber.ToString, "") & "/" & SetDatabaseName
                             }
                             OpenConnectionString = OracleConnectionStringBuilder.ConnectionString
 

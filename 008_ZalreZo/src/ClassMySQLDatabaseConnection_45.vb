@@ -35,7 +35,7 @@ Public Class ClassMySQLDatabaseConnection_45
             DBConnectionString = "Server=" & dbConnProps.Host & ";" &
                 "Port=" & dbConnProps.Port.ToString() & ";" &
                 "Database=" & dbConnProps.Database & ";" &
-                "Uid=" & dbConnProps.UserId & ";" &
+                "Uid='" & If(dbConnProps.UserId, "").Replace("'", "''") & "';" &
                 "Pwd='" & If(dbConnProps.Password, "").Replace("'", "''") & "'"
 
             ' Apply SSL/TLS connection options if enabled

@@ -30,7 +30,7 @@ Public Class ClassOracleDatabaseConnection_45
             Dim OracleBuilder As New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder With {
                 .UserID = If(dbConnProps.UserId, ""),
                 .Password = If(dbConnProps.Password, ""),
-                .DataSource = "//" & dbConnProps.Host & ":" & dbConnProps.Port.ToString() & "/" & dbConnProps.Database
+                .DataSource = "//" & dbConnProps.Host & If(dbConnProps.Port <> 0, ":" & dbConnProps.Port.ToString(), "") & "/" & dbConnProps.Database
             }
             DBConnectionString = OracleBuilder.ConnectionString
 

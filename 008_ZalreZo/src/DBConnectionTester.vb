@@ -533,7 +533,7 @@ Friend Module DBConnectionTester
                 Dim s As String = "Server=" & server & ";"
                 If port <> 0 Then s &= "Port=" & port.ToString() & ";"
                 s &= "Database=" & database & ";"
-                If user <> "" Then s &= "Uid=" & user & ";"
+                If user <> "" Then s &= "Uid='" & user.Replace("'", "''") & "';"
                 If pwd <> "" Then s &= "Pwd='" & pwd.Replace("'", "''") & "';"
                 ' With pooling off, disposing really closes the server connection, and each call
                 ' opens a fresh one rather than reusing a pooled session.
@@ -559,9 +559,9 @@ Friend Module DBConnectionTester
                     If server.ToLowerInvariant() = "localhost" OrElse server.StartsWith("//") Then orHeader = ""
                     ' Example: server "dbhost", port 1521, database "ORCL" → Data
                     ' Source=//dbhost:1521/ORCL. With server "localhost" it becomes
-                    ' localhost:1521/ORCL.
+                    ' localhost:1521/ORCL. Port 0 leaves the port out (the default listener port).
                     Dim ecsb As New OracleConnectionStringBuilder
-                    ecsb.DataSource = orHeader & server & ":" & port.ToString() & "/" & database : ecsb.UserID = If(user, "") : ecsb.Password = If(pwd, "")
+                    ecsb.DataSource = orHeader & server & If(port <> 0, ":" & port.ToString(), "") & "/" & database : ecsb.UserID = If(user, "") : ecsb.Password = If(pwd, "")
                     ecsb.ConnectionTimeout = timeoutSec
                     connStr = ecsb.ConnectionString
                 End If
@@ -573,7 +573,12 @@ Friend Module DBConnectionTester
                 Return Nothing ' no standard native connect-and-test path for ODBC/Access
         End Select
         ' The returned connection is already open, and the caller owns it and must dispose it.
-        conn.Open() ' an unreachable host errors within the connect timeout set above
+        Try
+            conn.Open() ' an unreachable host errors within the connect timeout set above
+        Catch
+            conn.Dispose()
+            Throw
+        End Try
         Return conn
     End Function
 
