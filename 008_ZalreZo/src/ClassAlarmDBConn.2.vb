@@ -63,7 +63,7 @@ Partial Friend Class ClassAlarmDBConn
                     OpenConnectionString = "server='" & SetDBServerName & "';"
 
                     If SetDBUserName <> "" Then
-                        OpenConnectionString &= " user id='" & SetDBUserName & "';"
+                        OpenConnectionString &= " user id='" & SetDBUserName.Replace("'", "''") & "';"
                     End If
 
                     If Not SetDBPassword = "" Then

@@ -170,7 +170,7 @@ Partial Friend Class ClassAlarmDBConn
 
                     CreateConnectionString = "server='" & m_ServerName & "';"
                     If m_UserName <> "" Then
-                        CreateConnectionString &= " user id='" + m_UserName + "';"
+                        CreateConnectionString &= " user id='" + m_UserName.Replace("'", "''") + "';"
                     End If
                     If m_Password <> "" Then
                         CreateConnectionString &= " password='" + m_Password.Replace("'", "''") + "';"

@@ -94,7 +94,7 @@ Partial Friend Class ClassDBConn
                             If SetDBServerName = "(local)" Then SetDBServerName = "localhost"
                             SetDatabaseName = SetDatabaseName.ToLower
                             TempConnectionString = "server='" & SetDBServerName & "';"
-                            If SetDBUserName <> "" Then TempConnectionString &= " user id='" & SetDBUserName & "';"
+                            If SetDBUserName <> "" Then TempConnectionString &= " user id='" & SetDBUserName.Replace("'", "''") & "';"
                             If SetDBPassword <> "" Then TempConnectionString &= " password='" & SetDBPassword.Replace("'", "''") & "';"
                             ' Port is added only when nonzero; otherwise the driver default
                             ' applies.

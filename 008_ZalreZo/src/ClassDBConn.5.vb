@@ -52,7 +52,7 @@ Partial Friend Class ClassDBConn
                     ' pool.
                     str_MainConnString = "server='" & m_ServerName & "';"
                     If m_UserName <> "" Then
-                        str_MainConnString &= " user id='" & m_UserName & "';"
+                        str_MainConnString &= " user id='" & m_UserName.Replace("'", "''") & "';"
                     End If
                     If m_Password <> "" Then
                         str_MainConnString &= " password='" & m_Password.Replace("'", "''") & "';"

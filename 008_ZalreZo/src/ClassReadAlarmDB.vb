@@ -290,7 +290,7 @@ Friend Class ClassReadAlarmDB
                 Case DBProviderTypes.mySQL
                     If m_DBServerName = "(local)" Then m_DBServerName = "localhost"
                     ConnectionString = "server='" & m_DBServerName & "';"
-                    If m_DBUserName <> "" Then ConnectionString += " user id='" & m_DBUserName & "';"
+                    If m_DBUserName <> "" Then ConnectionString += " user id='" & m_DBUserName.Replace("'", "''") & "';"
                     If m_DBPassword <> "" Then ConnectionString += " password='" & m_DBPassword.Replace("'", "''") & "';"
                     If m_PortNumber <> 0 Then ConnectionString += " port=" & m_PortNumber.ToString & ";"
                     ConnectionString += " database='" & m_DatabaseName & "';"
@@ -462,6 +462,7 @@ Friend Class ClassReadAlarmDB
 
             Catch ex As Exception
                 If m_LogErrors Then LogError("ClassReadAlarmDB: StartDBConn: m_Name: " & m_Name & " Exception: " & ex.Message)
+                m_DataReady = True
                 Exit Sub
             End Try
 

@@ -24,7 +24,7 @@ Partial Friend Class ClassReadDB
                         m_DBServerName = "localhost"
                     End If
                     ConnectionString = "server='" & m_DBServerName & "';"
-                    If m_DBUserName <> "" Then ConnectionString &= " user id='" & m_DBUserName & "';"
+                    If m_DBUserName <> "" Then ConnectionString &= " user id='" & m_DBUserName.Replace("'", "''") & "';"
                     If m_DBPassword <> "" Then ConnectionString &= " password='" & m_DBPassword.Replace("'", "''") & "';"
                     ' For an Integer, Nothing is 0, so a port of 0 leaves the port out and the
                     ' driver default applies.
@@ -228,8 +228,11 @@ Partial Friend Class ClassReadDB
 
             Catch ex As Exception
                 ' Errors from creating the connection or assigning the connection string end the
-                ' call here without logging. Only errors raised while building the string reach
+                ' call here. Only errors raised while building the string reach
                 ' the outer handler.
+                If FENREVELLogs.m_LogTransactionsReadDB Then FENREVELLogs.LogCustomString("ReadDB" & m_Name, "StartDBConn: Exception: " & ex.Message)
+                If FENREVELLogs.m_LogErrors Then FENREVELLogs.LogError("ClassReadDB: StartDBConn: Exception: " & ex.Message)
+                m_DataReady = True
                 Exit Sub
             End Try
         Catch ex As Exception

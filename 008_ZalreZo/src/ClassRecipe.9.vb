@@ -46,7 +46,7 @@ Partial Public Class ClassRecipe
                     connStr = "server='" & Me.m_DBServerName & "';"
 
                     If Me.m_DBUserName <> "" Then
-                        connStr = connStr & " user id='" & Me.m_DBUserName & "';"
+                        connStr = connStr & " user id='" & Me.m_DBUserName.Replace("'", "''") & "';"
                     End If
                     If Me.m_DBPassword <> "" Then
                         connStr = connStr & " password='" & Me.m_DBPassword.Replace("'", "''") & "';"
