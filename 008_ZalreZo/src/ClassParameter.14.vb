@@ -305,11 +305,7 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-                                        m_ActualQuality = False
-                                        m_OPCQuality = 0
-                                        Quality = False
-                                        localQualityClientUpdate()
-                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: IntegerNumber: " & ex.Message)
+                                        SetAVGResultBad("IntegerNumber", ex)
                                     End Try
 
                                 Case DataTypeTypes.LogicalDiscrete
@@ -381,11 +377,7 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-                                        m_ActualQuality = False
-                                        m_OPCQuality = 0
-                                        Quality = False
-                                        localQualityClientUpdate()
-                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: ByteInteger: " & ex.Message)
+                                        SetAVGResultBad("ByteInteger", ex)
                                     End Try
 
 
@@ -427,11 +419,7 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-                                        m_ActualQuality = False
-                                        m_OPCQuality = 0
-                                        Quality = False
-                                        localQualityClientUpdate()
-                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: LongInteger: " & ex.Message)
+                                        SetAVGResultBad("LongInteger", ex)
                                     End Try
 
                                 Case DataTypeTypes.SByteInteger
@@ -472,11 +460,7 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-                                        m_ActualQuality = False
-                                        m_OPCQuality = 0
-                                        Quality = False
-                                        localQualityClientUpdate()
-                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: SByteInteger: " & ex.Message)
+                                        SetAVGResultBad("SByteInteger", ex)
                                     End Try
 
                                 Case DataTypeTypes.ShortInteger
@@ -516,11 +500,7 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-                                        m_ActualQuality = False
-                                        m_OPCQuality = 0
-                                        Quality = False
-                                        localQualityClientUpdate()
-                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: ShortInteger: " & ex.Message)
+                                        SetAVGResultBad("ShortInteger", ex)
                                     End Try
 
                                 Case DataTypeTypes.SingleFloat
@@ -602,11 +582,7 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-                                        m_ActualQuality = False
-                                        m_OPCQuality = 0
-                                        Quality = False
-                                        localQualityClientUpdate()
-                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: UIntegerNumber: " & ex.Message)
+                                        SetAVGResultBad("UIntegerNumber", ex)
                                     End Try
 
                                 Case DataTypeTypes.ULongInteger
@@ -646,11 +622,7 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-                                        m_ActualQuality = False
-                                        m_OPCQuality = 0
-                                        Quality = False
-                                        localQualityClientUpdate()
-                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: ULongInteger: " & ex.Message)
+                                        SetAVGResultBad("ULongInteger", ex)
                                     End Try
 
                                 Case DataTypeTypes.UShortInteger
@@ -690,11 +662,7 @@ Partial Class ClassParameter : Implements ISerializable
                                         End If
 
                                     Catch ex As Exception
-                                        m_ActualQuality = False
-                                        m_OPCQuality = 0
-                                        Quality = False
-                                        localQualityClientUpdate()
-                                        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: UShortInteger: " & ex.Message)
+                                        SetAVGResultBad("UShortInteger", ex)
                                     End Try
 
                             End Select
@@ -748,6 +716,17 @@ Partial Class ClassParameter : Implements ISerializable
             If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: Main Exception: " & ex.Message)
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Marks the tag bad and logs, for an average result that does not fit the tag's data type.
+    ''' </summary>
+    Private Sub SetAVGResultBad(ByVal DataTypeName As String, ByVal ex As Exception)
+        m_ActualQuality = False
+        m_OPCQuality = 0
+        Quality = False
+        localQualityClientUpdate()
+        If m_LogErrors = True Then LogError("ClassParameter: AVGUpdate: " & DataTypeName & ": " & ex.Message)
     End Sub
 
     ''' <summary>
