@@ -153,7 +153,7 @@ Partial Friend Class ClassAlarmDBConn
                             Dim OracleConnectionStringBuilder As New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder With {
                                 .UserID = If(SetDBUserName, ""),
                                 .Password = If(SetDBPassword, ""),
-                                .DataSource = SlashOracle & SetDBServerName & If(SetPortNumber <> 0, ":" & SetPortNumber.ToString, "") & "/" & SetDatabaseName
+                                .DataSource = ClassOracleDatabaseConnection_45.OracleDataSource(SlashOracle, SetDBServerName, SetPortNumber, SetDatabaseName)
                             }
                             OpenConnectionString = OracleConnectionStringBuilder.ConnectionString
 
@@ -530,7 +530,7 @@ Partial Friend Class ClassAlarmDBConn
                             Dim OracleConnectionStringBuilder As New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder With {
                                 .UserID = If(SetDBUserName, ""),
                                 .Password = If(SetDBPassword, ""),
-                                .DataSource = SlashOracle & SetDBServerName & If(SetPortNumber <> 0, ":" & SetPortNumber.ToString, "") & "/" & SetDatabaseName
+                                .DataSource = ClassOracleDatabaseConnection_45.OracleDataSource(SlashOracle, SetDBServerName, SetPortNumber, SetDatabaseName)
                             }
                             OpenConnectionString = OracleConnectionStringBuilder.ConnectionString
 

@@ -148,8 +148,7 @@ Partial Friend Class ClassDBConn
                                     Dim OracleBuilder As New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder
                                     OracleBuilder.UserID = If(SetDBUserName, "")
                                     OracleBuilder.Password = If(SetDBPassword, "")
-                                    OracleBuilder.DataSource = DoubleSlash & SetDBServerName & If(SetPortNumber <> 0, ":" &
-                                        SetPortNumber.ToString, "") & "/" & SetDatabaseName
+                                    OracleBuilder.DataSource = ClassOracleDatabaseConnection_45.OracleDataSource(DoubleSlash, SetDBServerName, SetPortNumber, SetDatabaseName)
                                     TempConnectionString = OracleBuilder.ConnectionString
                                 End If
                                 ' The SystemErrorOpenConnection1 to 4 flags pair each error entry

@@ -14,6 +14,14 @@ Public Class ClassOracleDatabaseConnection_45
     Private DBSqlCmdInsert As New Oracle.ManagedDataAccess.Client.OracleCommand
     Private DBSqlCmdInsertMult As New Oracle.ManagedDataAccess.Client.OracleCommand
 
+    ''' <summary>
+    ''' The EZConnect data source: Prefix, Server, ":" and Port, "/" and Database. Port 0 leaves
+    ''' the port out, so the default listener port applies.
+    ''' </summary>
+    Friend Shared Function OracleDataSource(ByVal Prefix As String, ByVal Server As String, ByVal Port As Integer, ByVal Database As String) As String
+        Return Prefix & Server & If(Port <> 0, ":" & Port.ToString, "") & "/" & Database
+    End Function
+
     Public Overrides Sub Connect(ByVal dbConnProps As ClassDBConnectionProperties)
 
         Try
@@ -30,7 +38,7 @@ Public Class ClassOracleDatabaseConnection_45
             Dim OracleBuilder As New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder With {
                 .UserID = If(dbConnProps.UserId, ""),
                 .Password = If(dbConnProps.Password, ""),
-                .DataSource = "//" & dbConnProps.Host & If(dbConnProps.Port <> 0, ":" & dbConnProps.Port.ToString(), "") & "/" & dbConnProps.Database
+                .DataSource = OracleDataSource("//", dbConnProps.Host, dbConnProps.Port, dbConnProps.Database)
             }
             DBConnectionString = OracleBuilder.ConnectionString
 

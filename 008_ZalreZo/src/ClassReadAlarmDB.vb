@@ -335,7 +335,7 @@ Friend Class ClassReadAlarmDB
                         If m_DBServerName = "" Then m_DBServerName = "localhost"
                         If m_DBServerName.ToLower = "localhost" Or m_DBServerName.StartsWith("//") Then slashes = ""
                         Dim builder = New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder()
-                        builder.DataSource = slashes & m_DBServerName & If(m_PortNumber <> 0, ":" & m_PortNumber.ToString, "") & "/" & m_DatabaseName
+                        builder.DataSource = ClassOracleDatabaseConnection_45.OracleDataSource(slashes, m_DBServerName, m_PortNumber, m_DatabaseName)
                         builder.UserID = If(m_DBUserName, "")
                         builder.Password = If(m_DBPassword, "")
                         ConnectionString = builder.ConnectionString

@@ -75,7 +75,7 @@ Partial Friend Class ClassReadDB
                             ' prefix.
                             If m_DBServerName.ToLower = "localhost" Or m_DBServerName.StartsWith("//") Then SlashType = ""
                             Dim ocn As New OracleConnectionStringBuilder
-                            ocn.DataSource = SlashType & m_DBServerName & If(m_PortNumber <> 0, ":" & m_PortNumber.ToString, "") & "/" & m_DatabaseName
+                            ocn.DataSource = ClassOracleDatabaseConnection_45.OracleDataSource(SlashType, m_DBServerName, m_PortNumber, m_DatabaseName)
                             ocn.UserID = If(m_DBUserName, "")
                             ocn.Password = If(m_DBPassword, "")
                             ConnectionString = ocn.ConnectionString

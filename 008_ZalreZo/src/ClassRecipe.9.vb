@@ -122,7 +122,7 @@ Partial Public Class ClassRecipe
                             DBDoubleBackSlashes = ""
                         End If
                         Dim builder = New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder With {
-                            .DataSource = DBDoubleBackSlashes & Me.m_DBServerName & If(Me.m_OraclePort <> 0, ":" & Me.m_OraclePort.ToString, "") & "/" & Me.m_DatabaseName,
+                            .DataSource = ClassOracleDatabaseConnection_45.OracleDataSource(DBDoubleBackSlashes, Me.m_DBServerName, Me.m_OraclePort, Me.m_DatabaseName),
                             .UserID = If(Me.m_DBUserName, ""),
                             .Password = If(Me.m_DBPassword, "")
                         }

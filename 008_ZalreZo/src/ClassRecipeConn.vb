@@ -645,7 +645,7 @@ Friend Class ClassRecipeConn
                     End If
                     'Data Source=//localhost:1521/service;User Id=user;Password=pass;
                     Dim OracleStrBuilder As New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder
-                    OracleStrBuilder.DataSource = LocalHostSla & ServerName & If(ServerPort <> 0, ":" & ServerPort.ToString, "") & "/" & DatabaseName
+                    OracleStrBuilder.DataSource = ClassOracleDatabaseConnection_45.OracleDataSource(LocalHostSla, ServerName, ServerPort, DatabaseName)
                     OracleStrBuilder.UserID = If(UserName, "")
                     OracleStrBuilder.Password = If(Password, "")
                     ConnectionString = OracleStrBuilder.ConnectionString

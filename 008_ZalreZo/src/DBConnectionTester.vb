@@ -561,7 +561,7 @@ Friend Module DBConnectionTester
                     ' Source=//dbhost:1521/ORCL. With server "localhost" it becomes
                     ' localhost:1521/ORCL. Port 0 leaves the port out (the default listener port).
                     Dim ecsb As New OracleConnectionStringBuilder
-                    ecsb.DataSource = orHeader & server & If(port <> 0, ":" & port.ToString(), "") & "/" & database : ecsb.UserID = If(user, "") : ecsb.Password = If(pwd, "")
+                    ecsb.DataSource = ClassOracleDatabaseConnection_45.OracleDataSource(orHeader, server, port, database) : ecsb.UserID = If(user, "") : ecsb.Password = If(pwd, "")
                     ecsb.ConnectionTimeout = timeoutSec
                     connStr = ecsb.ConnectionString
                 End If
