@@ -107,11 +107,11 @@ Partial Friend Class OASAlarmNotification
             Try
                 ' FileMode.Create truncates an existing file, so a failed Serialize can leave it
                 ' partly written.
-                Dim ANDBStream As New FileStream(ConfigurationFilePath, FileMode.Create)
+                Using ANDBStream As New FileStream(ConfigurationFilePath, FileMode.Create)
                 Dim binaryFormatter As New BinaryFormatter
                 binaryFormatter.Binder = TypeOnlyBinder.Default
                 binaryFormatter.Serialize(ANDBStream, FENREVELAlarmNotification.AlarmNotifications)
-                ANDBStream.Close()
+                End Using
                 ' Reached only when Serialize did not throw, so the last-used path never points at
                 ' a failed save.
                 m_LastUsedAlarmNotificationConfigurationFilePath = ConfigurationFilePath
@@ -246,7 +246,7 @@ Partial Friend Class OASAlarmNotification
         Dim ReturnStrings(1) As String
         Try
             Try
-                Dim ANDBStream As New FileStream(ConfigurationFilePath, FileMode.Open, FileAccess.Read)
+                Using ANDBStream As New FileStream(ConfigurationFilePath, FileMode.Open, FileAccess.Read)
                 Dim binaryFormatter As New BinaryFormatter
                 binaryFormatter.Binder = TypeOnlyBinder.Default
                 ' AlarmNotifications is replaced only after Deserialize and the cast both succeed.
@@ -255,7 +255,7 @@ Partial Friend Class OASAlarmNotification
                 ' The runtime flag is set from the current service state, not from the value
                 ' stored in the file.
                 AlarmNotifications.OPCSystemsRuntimeActive = FENREVELRuntime.m_InRuntime
-                ANDBStream.Close()
+                End Using
                 ' Recorded only after a successful load, as with a save.
                 m_LastUsedAlarmNotificationConfigurationFilePath = ConfigurationFilePath
             Catch ex As Exception
