@@ -266,7 +266,7 @@ Module FENREVELAlarmPhilosophyConfigStore
                 ' outside these ranges are never looked at.
                 Dim cell = cfg.Matrix.FirstOrDefault(Function(c) c.SeverityRank = s.Rank AndAlso c.ResponseBandRank = r.Rank)
                 If cell Is Nothing Then Return "The matrix is missing the cell for '" & s.Name & "' × '" & r.Name & "'."
-                If Not seenCell.Add(s.Rank & ":" & r.Rank) Then Return "The matrix has a duplicate cell for '" & s.Name & "' × '" & r.Name & "'."
+                If Not seenCell.Add(s.Rank & ":" & r.Rank) OrElse cfg.Matrix.Where(Function(c) c.SeverityRank = s.Rank AndAlso c.ResponseBandRank = r.Rank).Count() > 1 Then Return "The matrix has a duplicate cell for '" & s.Name & "' × '" & r.Name & "'."
                 ' Any level that is not alarm-worthy, not only rank 0, must map to -1.
                 If s.IsAlarmWorthy Then
                     If Not classRanks.Contains(cell.PriorityClassRank) Then Return "The matrix cell for '" & s.Name & "' × '" & r.Name & "' must map to a priority class."
