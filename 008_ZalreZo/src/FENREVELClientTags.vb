@@ -20,7 +20,9 @@ Friend Class FENREVELClientTags
 #Region "Client Tag Timers"
 
     Private Shared m_InProcessClientTagValues As Boolean = False
+    Private Shared ReadOnly m_InProcessClientTagValuesLock As New Object
     Private Shared m_InProcessAllClientRawValues As Boolean = False
+    Private Shared ReadOnly m_InProcessAllClientRawValuesLock As New Object
     Private Shared m_LastLogClientHostInfoTime As Date = DateTime.UtcNow.AddMinutes(1)
 
     ''' <summary>
@@ -494,7 +496,7 @@ Friend Class FENREVELClientTags
                         ElseIf ClientTagType = ClientTagValueUpdateType.ResetTimeOnAndCount Then
                             ClientTagParameterPath = referenceGroup & "." & TagNames(index) & "." & ParameterTypeStrings(index) & ".ResetTimeOnAndCount"
                         ElseIf ClientTagType = ClientTagValueUpdateType.ExecuteDeviceRead Then
-                            ClientTagParameterPath = referenceGroup & "." & TagNames(index) & "." & ParameterTypeStrings(index) & ".ExecuteDevicRead"
+                            ClientTagParameterPath = referenceGroup & "." & TagNames(index) & "." & ParameterTypeStrings(index) & ".ExecuteDeviceRead"
                         ElseIf ClientTagType = ClientTagValueUpdateType.SourceTagValueForBadQuality Then
                             ClientTagParameterPath = referenceGroup & "." & TagNames(index) & "." & ParameterTypeStrings(index) & ".SourceTagValueForBadQuality"
                         ElseIf ClientTagType = ClientTagValueUpdateType.IsOPCEnableCommTag Then
@@ -963,7 +965,7 @@ Friend Class FENREVELClientTags
                         ' During runtime, each new target is pushed the source's current value
                         ' once, immediately. Without this it would stay empty until the source
                         ' next changes.
-                        If isDBTagsParam Or isDBAlarmLogTagsParam Or isDBAlarmNotificationTagsParam Or isDBReportTagsParam Or isDBRecipeTagsParam Then
+                        If isDBTagsParam Or isDBAlarmLogTagsParam Or isDBAlarmNotificationTagsParam Or isDBReportTagsParam Or isDBRecipeTagsParam Or isDBDriverTagsParam Then
                             If RuntimeAlreadyActive Then
                                 If TagClientValue IsNot Nothing And sourceDBTagUpdateDelegate IsNot Nothing Then
                                     ' TimeStampIsUTC selects the clock for every timestamp this
@@ -1189,8 +1191,14 @@ Friend Class FENREVELClientTags
     Private Shared Sub ProcessAllClientRawValues(ByVal state As Object)
         ' This callback fires every 30 ms on the thread pool. If the previous run is still busy,
         ' the tick is skipped instead of overlapping it.
-        If m_InProcessAllClientRawValues = False Then 'this checks to make sure we are not overrunning ourself
-            m_InProcessAllClientRawValues = True
+        Dim startThisTick As Boolean = False
+        SyncLock m_InProcessAllClientRawValuesLock
+            If m_InProcessAllClientRawValues = False Then
+                m_InProcessAllClientRawValues = True
+                startThisTick = True
+            End If
+        End SyncLock
+        If startThisTick Then 'this checks to make sure we are not overrunning ourself
 
             Dim IncludeTransaction As Boolean = False
             Dim startTime As Stopwatch
@@ -2125,6 +2133,7 @@ Friend Class FENREVELClientTags
                         tmpAllTagsArray = CType(tmpObjectArray(3), String())
                         tmpIntVal = tmpObjectArray(4)
                         tmpBoolVal1 = tmpObjectArray(5)
+                        tmpBoolVal2 = False
                         If tmpObjectArray.GetLength(0) > 6 Then
                             Version = CType(tmpObjectArray(6), Integer)
                         End If
@@ -2134,7 +2143,7 @@ Friend Class FENREVELClientTags
                         hasItems = CType(tmpObjectArray(7), Boolean)
                     End If
 
-                    localRefreshClientTagData(tmpClassSetObjectWithUser.SecUserName, tmpClassSetObjectWithUser.SecPasswordEncrypted, tmpTextStr, tmpTextArray, tmpIntArray, tmpAllTagsArray, tmpIntVal, tmpBoolVal1, ArrayLength, tmpBoolVal2, Version, tmpClassSetObjectWithUser.UseProtoBuf, hasItems)
+                    localRefreshClientTagData(tmpClassSetObjectWithUser.SecUserName, tmpClassSetObjectWithUser.SecPasswordEncrypted, tmpTextStr, tmpTextArray, tmpIntArray, tmpAllTagsArray, tmpIntVal, tmpBoolVal1, ArrayLength, tmpBoolVal2, Version, tmpClassSetObjectWithUser.UseProtoBuf, False)
 
                 End If
             Next
@@ -2359,7 +2368,7 @@ Friend Class FENREVELClientTags
                             If ClientVersion >= 3 Then
                                 If Not UseProtobuf Then
 
-                                    resultObjectArray = result1
+                                    resultObjectArray = ClassByteConvert.FromByte(result2)
 
                                 End If
                             Else
@@ -2789,8 +2798,14 @@ returnHere:
     ''' </summary>
     Private Shared Sub ProcessClientTagValues(ByVal state As Object)
         If m_EnableAllInProcessValuesMaster = True Then
-            If m_InProcessClientTagValues = False Then 'this checks to make sure we are not overrunning ourself
-                m_InProcessClientTagValues = True
+            Dim startThisTick As Boolean = False
+            SyncLock m_InProcessClientTagValuesLock
+                If m_InProcessClientTagValues = False Then
+                    m_InProcessClientTagValues = True
+                    startThisTick = True
+                End If
+            End SyncLock
+            If startThisTick Then 'this checks to make sure we are not overrunning ourself
                 FENREVELProcess.ThreadCountProcessClientTagValues += 1
 
                 'Redirect the data to the Client Host for Active Connections             
