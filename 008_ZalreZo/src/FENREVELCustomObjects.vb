@@ -41,22 +41,33 @@ Class FENREVELCustomObjects
 				Dim ver As Integer = 1
 				bF.Serialize(fsC, ver)
 				SyncLock m_colCustomObjects
-					KeyCount = m_colCustomObjects.Count
+					Dim entries As New List(Of KeyValuePair(Of String, MemoryStream))
+					For Each kvp As KeyValuePair(Of String, Object) In m_colCustomObjects
+						Try
+							Dim ms As New MemoryStream()
+							bF.Serialize(ms, kvp.Value)
+							entries.Add(New KeyValuePair(Of String, MemoryStream)(kvp.Key, ms))
+						Catch ex As Exception
+							If FENREVELLogs.m_LogErrors Then
+								FENREVELLogs.LogError("ModuleCommon: localSaveCustomObjects: Object " & kvp.Key & " not saved: " & ex.Message)
+							End If
+						End Try
+					Next
+					KeyCount = entries.Count
 					bF.Serialize(fsC, KeyCount)
 					If KeyCount > 0 Then
-						For Each kvp As KeyValuePair(Of String, Object) In m_colCustomObjects
-							Try
-								bF.Serialize(fsC, kvp.Key)
-								bF.Serialize(fsC, kvp.Value)
-							Catch ex As Exception
-
-							End Try
+						For Each entry As KeyValuePair(Of String, MemoryStream) In entries
+							bF.Serialize(fsC, entry.Key)
+							entry.Value.WriteTo(fsC)
 						Next
 					End If
 					fsC.Close()
 				End SyncLock
 
 			Catch ex As Exception
+				If FENREVELLogs.m_LogErrors Then
+					FENREVELLogs.LogError("ModuleCommon: localSaveCustomObjects: Custom objects not saved: " & ex.Message)
+				End If
 				Try
 					If fsC IsNot Nothing Then
 						fsC.Close()
@@ -126,7 +137,10 @@ Class FENREVELCustomObjects
 									Dim newO As Object = bF.Deserialize(fsC)
 									m_colCustomObjects.Add(newk, newO)
 								Catch e As Exception
-
+									If FENREVELLogs.m_LogErrors Then
+										FENREVELLogs.LogError("ModuleCommon: localLoadCustomObjects: Entry " & i & " could not be read: " & e.Message)
+									End If
+									Exit Do
 								End Try
 
 								i += 1
