@@ -4,6 +4,7 @@ Partial Friend Class OASDrivers
     Friend Shared RuntimeChangedToActive As Boolean = False
     Private Shared m_DriverInterfaceConfigResponses As New Dictionary(Of String, Object)
     Private Shared ReadOnly m_DriverInterfaceConfigSignals As New Concurrent.ConcurrentDictionary(Of String, Threading.ManualResetEventSlim)
+    Private Shared ReadOnly m_DriverInterfaceConfigAbandoned As New HashSet(Of String)
     Friend Shared ModbusInts As New Dictionary(Of String, Object)
 
     ''' <summary>
@@ -12,6 +13,7 @@ Partial Friend Class OASDrivers
     ''' </summary>
     Private Shared Sub PostDriverInterfaceConfigResponse(id As String, response As ClassNameAndObject)
         SyncLock m_DriverInterfaceConfigResponses
+            If m_DriverInterfaceConfigAbandoned.Remove(id) Then Return
             m_DriverInterfaceConfigResponses(id) = response
         End SyncLock
         Dim evt As Threading.ManualResetEventSlim = Nothing
@@ -29,7 +31,12 @@ Partial Friend Class OASDrivers
             If quick IsNot Nothing Then Return quick
             ' A timeout returns Nothing. The default of 30000 ms matches
             ' DriverInterfaceConfigResponseTimeoutMs.
-            If Not evt.Wait(timeoutMs) Then Return Nothing
+            If Not evt.Wait(timeoutMs) Then
+                SyncLock m_DriverInterfaceConfigResponses
+                    If Not m_DriverInterfaceConfigResponses.Remove(localGUID) Then m_DriverInterfaceConfigAbandoned.Add(localGUID)
+                End SyncLock
+                Return Nothing
+            End If
             Return TryTakeDriverInterfaceConfigResponse(localGUID)
         Finally
             Dim removed As Threading.ManualResetEventSlim = Nothing
