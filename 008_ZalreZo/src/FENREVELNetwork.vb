@@ -232,6 +232,10 @@ Partial Class OASNetwork
                                         ' outcome, through the outer catch.
                                         If currPreferredNetwork = 2 Then
                                             'Force backup
+                                            Dim aClient As New OASTCPClient
+                                            aClient.Connect(nIPAddress, ClientBackupPortNumber)
+                                            tOPCWCF = aClient
+
                                             Dim nmem1 As New IO.MemoryStream
 
                                             Dim nVer1 As Integer = 6
