@@ -376,8 +376,9 @@ Partial Class OASOptions
                     For j = 0 To CSVStringLength - 1
                         ''Normal parse
                         If CSVStringSB(j) = delimiter Or (j = 0 And CSVStringSB(j) = Chr(34)) Then
-                            ' At position 0 no field precedes, so nothing is pushed.
-                            If j > 0 And Not OutOfString Then
+                            ' At position 0 a delimiter closes an empty first field, and an
+                            ' opening quote pushes nothing.
+                            If (j > 0 Or CSVStringSB(j) = delimiter) And Not OutOfString Then
                                 ValueArray.Add(StringBuilder.Trim)
                             End If
                             OutOfString = False
@@ -386,11 +387,11 @@ Partial Class OASOptions
                             ' character after the delimiter. When the delimiter is one of the last
                             ' two characters, the quoted scan is not tried.
                             If j + 2 < CSVStringLength Then
-                                If (j > 0 And CSVStringSB(j + 1) = Chr(34)) Or j = 0 Then
+                                If (CSVStringSB(j) = delimiter And CSVStringSB(j + 1) = Chr(34)) Or (j = 0 And CSVStringSB(j) = Chr(34)) Then
                                     ' At position 0 the opening quote itself is at j. After a
                                     ' delimiter the quote is at j + 1, so the scan starts at the
                                     ' first character inside the quotes.
-                                    If j = 0 Then
+                                    If CSVStringSB(j) = Chr(34) Then
                                         j += 1
                                     Else
                                         j += 2
@@ -447,8 +448,8 @@ Partial Class OASOptions
                                             End Try
                                         End If
                                     Next
-                                    If i = CSVStringLength - 1 Then
-                                        j = i
+                                    If i >= CSVStringLength - 1 Then
+                                        j = CSVStringLength - 1
                                     End If
                                 End If
                             ElseIf j = CSVStringLength - 1 Then
