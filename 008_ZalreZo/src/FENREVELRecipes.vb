@@ -165,15 +165,21 @@ Partial Class OASRecipes
 
                 ' The caller blocks here, polling every 50 ms, until a response stored under this
                 ' request ID appears.
+                Dim ValueValue As ClassNameAndObject = Nothing
+                Dim Found As Boolean = False
                 Do
                     Thread.Sleep(50)
-                Loop While Not (m_RecipeConfigResponses.ContainsKey(RequestID))
+                    SyncLock m_RecipeConfigResponses
+                        If m_RecipeConfigResponses.ContainsKey(RequestID) Then
+                            ' The response is read and then removed, so each one is consumed once and answered
+                            ' requests do not stay in the dictionary.
+                            ValueValue = m_RecipeConfigResponses(RequestID)
+                            m_RecipeConfigResponses.Remove(RequestID)
+                            Found = True
+                        End If
+                    End SyncLock
+                Loop While Not Found
 
-                Dim ValueValue As ClassNameAndObject
-                ' The response is read and then removed, so each one is consumed once and answered
-                ' requests do not stay in the dictionary.
-                ValueValue = m_RecipeConfigResponses(RequestID)
-                m_RecipeConfigResponses.Remove(RequestID)
                 localGetRecipeNames = ValueValue.Value
             End If
         Catch ex As Exception
@@ -274,13 +280,16 @@ Partial Class OASRecipes
                     m_RecipeConfigQueue.Enqueue(New ClassNameAndObject("localAddRecipe", RecipeName, RequestID))
                 End SyncLock
 
+                Dim ValueValue As ClassNameAndObject = Nothing
                 Do
                     Thread.Sleep(50)
-                Loop While Not (m_RecipeConfigResponses.ContainsKey(RequestID))
-
-                Dim ValueValue As ClassNameAndObject
-                ValueValue = m_RecipeConfigResponses(RequestID)
-                m_RecipeConfigResponses.Remove(RequestID)
+                    SyncLock m_RecipeConfigResponses
+                        If m_RecipeConfigResponses.ContainsKey(RequestID) Then
+                            ValueValue = m_RecipeConfigResponses(RequestID)
+                            m_RecipeConfigResponses.Remove(RequestID)
+                        End If
+                    End SyncLock
+                Loop While ValueValue Is Nothing
                 localAddRecipe = ValueValue.Value
             End If
         Catch ex As Exception
@@ -452,13 +461,16 @@ Partial Class OASRecipes
                     m_RecipeConfigQueue.Enqueue(New ClassNameAndObject("localRemoveRecipe", RecipeName, RequestID))
                 End SyncLock
 
+                Dim ValueValue As ClassNameAndObject = Nothing
                 Do
                     Thread.Sleep(50)
-                Loop While Not (m_RecipeConfigResponses.ContainsKey(RequestID))
-
-                Dim ValueValue As ClassNameAndObject
-                ValueValue = m_RecipeConfigResponses(RequestID)
-                m_RecipeConfigResponses.Remove(RequestID)
+                    SyncLock m_RecipeConfigResponses
+                        If m_RecipeConfigResponses.ContainsKey(RequestID) Then
+                            ValueValue = m_RecipeConfigResponses(RequestID)
+                            m_RecipeConfigResponses.Remove(RequestID)
+                        End If
+                    End SyncLock
+                Loop While ValueValue Is Nothing
                 localRemoveRecipe = ValueValue.Value
             End If
         Catch ex As Exception
@@ -536,13 +548,16 @@ Partial Class OASRecipes
                     m_RecipeConfigQueue.Enqueue(New ClassNameAndObject("localRemoveRecipes", RecipeNames, RequestID))
                 End SyncLock
 
+                Dim ValueValue As ClassNameAndObject = Nothing
                 Do
                     Thread.Sleep(50)
-                Loop While Not (m_RecipeConfigResponses.ContainsKey(RequestID))
-
-                Dim ValueValue As ClassNameAndObject
-                ValueValue = m_RecipeConfigResponses(RequestID)
-                m_RecipeConfigResponses.Remove(RequestID)
+                    SyncLock m_RecipeConfigResponses
+                        If m_RecipeConfigResponses.ContainsKey(RequestID) Then
+                            ValueValue = m_RecipeConfigResponses(RequestID)
+                            m_RecipeConfigResponses.Remove(RequestID)
+                        End If
+                    End SyncLock
+                Loop While ValueValue Is Nothing
                 localRemoveRecipes = ValueValue.Value
             End If
         Catch ex As Exception
@@ -642,12 +657,16 @@ Partial Class OASRecipes
                 SyncLock m_RecipeConfigQueue
                     m_RecipeConfigQueue.Enqueue(New ClassNameAndObject("localSetRecipe_Parameter_Values", Parameters, RequestID))
                 End SyncLock
+                Dim ValueValue As ClassNameAndObject = Nothing
                 Do
                     Thread.Sleep(50)
-                Loop While Not (m_RecipeConfigResponses.ContainsKey(RequestID))
-                Dim ValueValue As ClassNameAndObject
-                ValueValue = m_RecipeConfigResponses(RequestID)
-                m_RecipeConfigResponses.Remove(RequestID)
+                    SyncLock m_RecipeConfigResponses
+                        If m_RecipeConfigResponses.ContainsKey(RequestID) Then
+                            ValueValue = m_RecipeConfigResponses(RequestID)
+                            m_RecipeConfigResponses.Remove(RequestID)
+                        End If
+                    End SyncLock
+                Loop While ValueValue Is Nothing
                 localSetRecipe_Parameter_Values = ValueValue.Value
             End If
         Catch ex As Exception
