@@ -17,6 +17,10 @@ Partial Friend Class OASReports
                 m_LastUsedReportConfigurationFilePath = ConfigurationFilePath
             Catch ex As Exception
                 If FENREVELLogs.m_LogErrors Then FENREVELLogs.LogError("SaveReportConfiguration: Exception")
+                Try
+                    If m_ReportsFileStream IsNot Nothing Then m_ReportsFileStream.Close()
+                Catch ex2 As Exception
+                End Try
                 response(0) = "Error"
                 response(1) = "Error Saving Report Configuration"
                 Return response
