@@ -708,12 +708,12 @@ Partial Class OASReports
                                             Continue For
                                         Else
                                             Field &= RowStr(EndNum)
-                                            If RowStr(EndNum) = ChrW(&H22) And RowStr(EndNum + 1) = ChrW(&H22) Then
+                                            If RowStr(EndNum) = ChrW(&H22) AndAlso RowStr(EndNum + 1) = ChrW(&H22) Then
                                                 LastDouble = True
                                             End If
                                         End If
                                     Next
-                                    If EndNum = NumColumns - 1 Then RowNum = EndNum
+                                    If EndNum >= NumColumns - 1 Then RowNum = NumColumns - 1
                                 End If
                             Else
                                 ' Outside a quoted scan, a quote next to a separator or at either
@@ -732,11 +732,10 @@ Partial Class OASReports
                                 End If
                             End If
                         Next
-                        ' The last field is added only if it is non-empty. A row ending in the
-                        ' separator therefore yields one field fewer than the header and is
-                        ' reported as an error row. A blank row yields no fields and is reported
-                        ' too.
-                        If Field.Length > 0 Then
+                        ' The last field is added if it is non-empty or if the row ends in the
+                        ' separator, which gives an empty last field. A blank row yields no fields
+                        ' and is reported as an error row.
+                        If Field.Length > 0 OrElse RowStr(NumColumns - 1) = Separator Then
                             ReDim Preserve RowFields(RowFields.GetLength(0))
                             RowFields(RowFields.GetLength(0) - 1) = Field.Trim
                             Field = ""
@@ -882,16 +881,20 @@ Partial Class OASReports
                                         ReportParamValues(ExecutionTypeIdx) = ClassReport.ExecutionTypes.None
                                 End Select
                             End If
-                            If ExecutionRateIdx > -1 Then
-                                ' Convert.ToInt32 throws on an empty or non-numeric value, and
-                                ' nothing here catches it, so the exception leaves this function.
-                                ' Reports from earlier rows stay added or updated, and no summary
-                                ' is returned. The same holds for Offset Time below.
-                                ReportParamValues(ExecutionRateIdx) = System.Convert.ToInt32(RowFields(ExecutionRateCol))
-                            End If
-                            If OffsetTimeIdx > -1 Then
-                                ReportParamValues(OffsetTimeIdx) = System.Convert.ToInt32(RowFields(OffsetTimeCol))
-                            End If
+                            Dim NumberError As Boolean = False
+                            Try
+                                If ExecutionRateIdx > -1 Then
+                                    ' Convert.ToInt32 throws on an empty or non-numeric value; the
+                                    ' row is then listed as an error row and no values are set for
+                                    ' it. The same holds for Offset Time below.
+                                    ReportParamValues(ExecutionRateIdx) = System.Convert.ToInt32(RowFields(ExecutionRateCol))
+                                End If
+                                If OffsetTimeIdx > -1 Then
+                                    ReportParamValues(OffsetTimeIdx) = System.Convert.ToInt32(RowFields(OffsetTimeCol))
+                                End If
+                            Catch ex As Exception
+                                NumberError = True
+                            End Try
                             If TimeOfDayIdx > -1 Then
                                 Dim TempSpan As TimeSpan
                                 Try
@@ -953,6 +956,7 @@ Partial Class OASReports
                                     Case "PreviousYear" : ReportParamValues(FilterTypeIdx) = ClassReport.FilterTypes.PreviousYear
                                     Case "CurrentYear" : ReportParamValues(FilterTypeIdx) = ClassReport.FilterTypes.CurrentYear
                                     Case "Custom" : ReportParamValues(FilterTypeIdx) = ClassReport.FilterTypes.Custom
+                                    Case Else : ReportParamValues(FilterTypeIdx) = ClassReport.FilterTypes.None
                                 End Select
                             End If
                             '
@@ -1089,10 +1093,18 @@ Partial Class OASReports
                             ' All recognised columns are written to this report in one call. The
                             ' same name and value arrays are reused for every row, and their
                             ' length never changes after the header is read.
-                            Call SecureSetReport_Parameter_Values("", "", ReportColumns.ToArray(), ReportParamValues, ReportName, 1, True, CheckInstanceGUID)
-                            ' Only reports found on the first lookup are counted here; reports
-                            ' created by this row were already counted in AddedCount.
-                            If ExistingReport = False Then UpdateCount += 1
+                            If NumberError Then
+                                If ErrorVal = "" Then
+                                    ErrorVal &= RowCount.ToString
+                                Else
+                                    ErrorVal &= ", " + RowCount.ToString
+                                End If
+                            Else
+                                Call SecureSetReport_Parameter_Values("", "", ReportColumns.ToArray(), ReportParamValues, ReportName, 1, True, CheckInstanceGUID)
+                                ' Only reports found on the first lookup are counted here; reports
+                                ' created by this row were already counted in AddedCount.
+                                If ExistingReport = False Then UpdateCount += 1
+                            End If
                         End If
                     End If
                 End If
