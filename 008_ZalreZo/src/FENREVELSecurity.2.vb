@@ -17,15 +17,16 @@ Partial Friend Class OASSecurity
 
             m_SecurityConfigurationFilePath = FENREVELSystem.configFilesDir & IO.Path.DirectorySeparatorChar & "FENREVEL.Security"
 
-            Dim Writer As IO.FileStream = New IO.FileStream(m_SecurityConfigurationFilePath, IO.FileMode.Create)
-            Dim Serializer As New BinaryFormatter
-            Serializer.Binder = TypeOnlyBinder.Default
-            Serializer.Serialize(Writer, Securities)
-            Writer.Close()
+            Using Writer As IO.FileStream = New IO.FileStream(m_SecurityConfigurationFilePath, IO.FileMode.Create)
+                Dim Serializer As New BinaryFormatter
+                Serializer.Binder = TypeOnlyBinder.Default
+                Serializer.Serialize(Writer, Securities)
+                Writer.Close()
+            End Using
 
             Exit Sub
         Catch
-
+            If FENREVELLogs.m_LogErrors Then FENREVELLogs.LogError("SaveSecurityConfiguration: Exception")
         End Try
     End Sub
 
@@ -59,6 +60,8 @@ Partial Friend Class OASSecurity
                 Securities = Deserializer.Deserialize(Reader)
                 Reader.Close()
             Catch
+                If Reader IsNot Nothing Then Try : Reader.Close() : Catch : End Try
+                Reader = Nothing
                 Try
                     ConfigurationFilePath = FENREVELSystem.configFilesDir & IO.Path.DirectorySeparatorChar & "FENREVEL.Security"
                     Reader = New IO.FileStream(ConfigurationFilePath, IO.FileMode.Open, IO.FileAccess.Read)
