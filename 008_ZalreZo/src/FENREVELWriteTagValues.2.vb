@@ -210,17 +210,18 @@ Partial Friend Class FENREVELWriteTagValues
 
 
                                     ' The source name is the tag name plus "_OperatorEvent",
-                                    ' giving each tag its own event source. If the value is
-                                    ' Nothing, ToString throws and the empty Catch drops this
-                                    ' event without logging.
-                                    locOperatorEventAlarmToProcess = New ClassAlarmToProcess(locTagName & "_OperatorEvent", "Operator Event", "Operator Events", 0, OperatorNames(locIndex) & " requested change: " & locTagName & " : " & Values(locIndex).ToString() & " Previous Value: " & locPreviousValue, True, locAlarmValue, locTimeStamp, 0, False, True)
+                                    ' giving each tag its own event source. A Nothing value
+                                    ' appears as empty text; any exception here is logged and
+                                    ' drops only this event.
+                                    locOperatorEventAlarmToProcess = New ClassAlarmToProcess(locTagName & "_OperatorEvent", "Operator Event", "Operator Events", 0, OperatorNames(locIndex) & " requested change: " & locTagName & " : " & Convert.ToString(Values(locIndex)) & " Previous Value: " & locPreviousValue, True, locAlarmValue, locTimeStamp, 0, False, True)
                                     ' The queue is shared, so it has its own lock. Here that lock
                                     ' is taken inside the cache lock, so code taking them in the
                                     ' reverse order could deadlock against this method.
                                     SyncLock AlarmsToProcessQueue
                                         AlarmsToProcessQueue.Enqueue(locOperatorEventAlarmToProcess)
                                     End SyncLock
-                                Catch
+                                Catch ex As Exception
+                                    If m_LogErrors Then LogError("WriteTagValuesProcess: Operator event not queued Tag: " & locTagName & " : " & ex.Message)
                                 End Try
 
 
@@ -304,12 +305,14 @@ Partial Friend Class FENREVELWriteTagValues
             ' five arrays are read at that index.
             For Each locTagName In Tags
 
-                If m_TagParameterPaths.ContainsKey(locTagName) Then
-                    locBrowseParam = m_TagParameterPaths.Item(locTagName)
-                Else
-                    locBrowseParam = New ClassTagParameterPaths(locTagName)
-                    m_TagParameterPaths.Add(locTagName, locBrowseParam)
-                End If
+                SyncLock m_TagParameterPaths
+                    If m_TagParameterPaths.ContainsKey(locTagName) Then
+                        locBrowseParam = m_TagParameterPaths.Item(locTagName)
+                    Else
+                        locBrowseParam = New ClassTagParameterPaths(locTagName)
+                        m_TagParameterPaths.Add(locTagName, locBrowseParam)
+                    End If
+                End SyncLock
 
                 If locBrowseParam.IsLocal Then
                     locOK = True
@@ -326,6 +329,7 @@ Partial Friend Class FENREVELWriteTagValues
                         ' Same read-modify-write of the cached 64-bit word as in
                         ' WriteTagValuesProcess. The whole word replaces the Boolean in the
                         ' caller's Values array.
+                        Try
                         If locBrowseParam.IsBitItem Then
                             'Change to obtain INT64 bits so bits past 31 can be accessed and written
 
@@ -354,6 +358,18 @@ Partial Friend Class FENREVELWriteTagValues
                             End If
 
                         End If
+                        Catch ex As Exception
+                            If m_LogErrors Then LogError("WriteTagValuesWithGuidProcess: Bit value not valid Tag: " & locBrowseParam.FullTagPath & " : " & ex.Message)
+                            locOK = False
+                            locOPCUAWriteData = OPCUAWriteDatas(locIndex)
+                            Try
+                                If locOPCUAWriteData.okToUse Then
+                                    CType(CType(locOPCUAWriteData.transaction, TransactionHandle).Callback, WriteCompleteEventHandler).Invoke(locOPCUAWriteData.operationHandle, CType(locOPCUAWriteData.transaction, TransactionHandle).CallbackData, CType(StatusCodes.BadTypeMismatch, StatusCode), False)
+                                End If
+                            Catch
+                            End Try
+                            SetWriteTagsResult(locOPCUAWriteData.UseWriteTagsResult, locOPCUAWriteData.writeTagsGuid, locOPCUAWriteData.writeTagsIndex, SimpleEnums.WriteTagResult.Bad)
+                        End Try
 
 
                         ModuleCommon.m_LastIndexInProcessValuesStep29 = 9
@@ -439,14 +455,15 @@ Partial Friend Class FENREVELWriteTagValues
                                 End If
 
 
-                                ' If the value is Nothing, ToString throws and the empty Catch
-                                ' drops this event without logging.
-                                locOperatorEventAlarmToProcess = New ClassAlarmToProcess(locTagName & "_OperatorEvent", "Operator Event", "Operator Events", 0, OperatorNames(locIndex) & " requested change: " & locTagName & " : " & Values(locIndex).ToString() & " Previous Value: " & locPreviousValue, True, locAlarmValue, locTimeStamp, 0, False, True)
+                                ' A Nothing value appears as empty text; any exception here is logged
+                                ' and drops only this event.
+                                locOperatorEventAlarmToProcess = New ClassAlarmToProcess(locTagName & "_OperatorEvent", "Operator Event", "Operator Events", 0, OperatorNames(locIndex) & " requested change: " & locTagName & " : " & Convert.ToString(Values(locIndex)) & " Previous Value: " & locPreviousValue, True, locAlarmValue, locTimeStamp, 0, False, True)
                                 ' The queue is shared, so it is enqueued under its own lock.
                                 SyncLock AlarmsToProcessQueue
                                     AlarmsToProcessQueue.Enqueue(locOperatorEventAlarmToProcess)
                                 End SyncLock
-                            Catch
+                            Catch ex As Exception
+                                If m_LogErrors Then LogError("WriteTagValuesWithGuidProcess: Operator event not queued Tag: " & locTagName & " : " & ex.Message)
                             End Try
 
 
@@ -535,12 +552,14 @@ Partial Friend Class FENREVELWriteTagValues
             ModuleCommon.m_LastIndexInProcessValuesStep29 = 4
             For Each locTagName In Tags
 
-                If m_TagParameterPaths.ContainsKey(locTagName) Then
-                    locBrowseParam = m_TagParameterPaths.Item(locTagName)
-                Else
-                    locBrowseParam = New ClassTagParameterPaths(locTagName)
-                    m_TagParameterPaths.Add(locTagName, locBrowseParam)
-                End If
+                SyncLock m_TagParameterPaths
+                    If m_TagParameterPaths.ContainsKey(locTagName) Then
+                        locBrowseParam = m_TagParameterPaths.Item(locTagName)
+                    Else
+                        locBrowseParam = New ClassTagParameterPaths(locTagName)
+                        m_TagParameterPaths.Add(locTagName, locBrowseParam)
+                    End If
+                End SyncLock
 
                 If locBrowseParam.IsLocal Then
                     locOK = True
@@ -556,6 +575,7 @@ Partial Friend Class FENREVELWriteTagValues
                         locTagObj = m_Tags.Item(locBrowseParam.TagNameIncludingGroup)
                         ' Same read-modify-write of the cached 64-bit word. The whole word
                         ' replaces the Boolean in the caller's Values array.
+                        Try
                         If locBrowseParam.IsBitItem Then
                             'Change to obtain INT64 bits so bits past 31 can be accessed and written
 
@@ -584,6 +604,11 @@ Partial Friend Class FENREVELWriteTagValues
                             End If
 
                         End If
+                        Catch ex As Exception
+                            If m_LogErrors Then LogError("WriteTagValuesWithResultProcess: Bit value not valid Tag: " & locBrowseParam.FullTagPath & " : " & ex.Message)
+                            locOK = False
+                            SetWriteTagsResult(True, WriteTagGuids(locIndex), WriteIndexes(locIndex), SimpleEnums.WriteTagResult.Bad)
+                        End Try
 
 
                         ModuleCommon.m_LastIndexInProcessValuesStep29 = 9
@@ -654,13 +679,14 @@ Partial Friend Class FENREVELWriteTagValues
                                 End If
 
 
-                                ' If the value is Nothing, ToString throws and the empty Catch
-                                ' drops this event without logging.
-                                locOperatorEventAlarmToProcess = New ClassAlarmToProcess(locTagName & "_OperatorEvent", "Operator Event", "Operator Events", 0, OperatorNames(locIndex) & " requested change: " & locTagName & " : " & Values(locIndex).ToString() & " Previous Value: " & locPreviousValue, True, locAlarmValue, locTimeStamp, 0, False, True)
+                                ' A Nothing value appears as empty text; any exception here is logged
+                                ' and drops only this event.
+                                locOperatorEventAlarmToProcess = New ClassAlarmToProcess(locTagName & "_OperatorEvent", "Operator Event", "Operator Events", 0, OperatorNames(locIndex) & " requested change: " & locTagName & " : " & Convert.ToString(Values(locIndex)) & " Previous Value: " & locPreviousValue, True, locAlarmValue, locTimeStamp, 0, False, True)
                                 SyncLock AlarmsToProcessQueue
                                     AlarmsToProcessQueue.Enqueue(locOperatorEventAlarmToProcess)
                                 End SyncLock
-                            Catch
+                            Catch ex As Exception
+                                If m_LogErrors Then LogError("WriteTagValuesWithResultProcess: Operator event not queued Tag: " & locTagName & " : " & ex.Message)
                             End Try
 
 
@@ -879,13 +905,14 @@ Partial Friend Class FENREVELWriteTagValues
                                     End If
 
 
-                                    ' If the value is Nothing, ToString throws and the empty Catch
-                                    ' drops this event without logging.
-                                    locOperatorEventAlarmToProcess = New ClassAlarmToProcess(locTagName & "_OperatorEvent", "Operator Event", "Operator Events", 0, OperatorNames(locIndex) & " requested change: " & locTagName & " : " & Values(locIndex).ToString() & " Previous Value: " & locPreviousValue, True, locAlarmValue, TimeStamps(locIndex), 0, False, True)
+                                    ' A Nothing value appears as empty text; any exception here is logged
+                                    ' and drops only this event.
+                                    locOperatorEventAlarmToProcess = New ClassAlarmToProcess(locTagName & "_OperatorEvent", "Operator Event", "Operator Events", 0, OperatorNames(locIndex) & " requested change: " & locTagName & " : " & Convert.ToString(Values(locIndex)) & " Previous Value: " & locPreviousValue, True, locAlarmValue, TimeStamps(locIndex), 0, False, True)
                                     SyncLock AlarmsToProcessQueue
                                         AlarmsToProcessQueue.Enqueue(locOperatorEventAlarmToProcess)
                                     End SyncLock
-                                Catch
+                                Catch ex As Exception
+                                    If m_LogErrors Then LogError("WriteTagValuesProcess: Operator event not queued Tag: " & locTagName & " : " & ex.Message)
                                 End Try
                             End If
                         End If

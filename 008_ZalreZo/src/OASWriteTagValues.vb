@@ -168,16 +168,17 @@ Partial Friend Class FENREVELWriteTagValues
                                     NewDouble = 0
                                 End If
 
-                                ' A Nothing value throws in ToString and the empty Catch swallows
-                                ' it, so no event is queued for that item.
-                                Dim newAlarmToProcess As New ClassAlarmToProcess(TagNameInArray + "_OperatorEvent", "Operator Event", "Operator Events", 0, OperatorNames(CurrentIndex) + " requested change: " + TagNameInArray + " : " + Values(CurrentIndex).ToString + " Previous Value: " + PreviousValue, True, NewDouble, CurrentDateTime, 0, False, True)
+                                ' A Nothing value appears as empty text; any exception here is
+                                ' logged and drops only this event.
+                                Dim newAlarmToProcess As New ClassAlarmToProcess(TagNameInArray + "_OperatorEvent", "Operator Event", "Operator Events", 0, OperatorNames(CurrentIndex) + " requested change: " + TagNameInArray + " : " + Convert.ToString(Values(CurrentIndex)) + " Previous Value: " + PreviousValue, True, NewDouble, CurrentDateTime, 0, False, True)
 
                                 ' The alarm queue is shared with other threads, so it is locked
                                 ' while enqueuing.
                                 SyncLock OASAlarms.AlarmsToProcessQueue
                                     OASAlarms.AlarmsToProcessQueue.Enqueue(newAlarmToProcess)
                                 End SyncLock
-                            Catch
+                            Catch ex As Exception
+                                If OASLogs.m_LogErrors Then OASLogs.LogError("WriteTagValuesWithResultWithTimestampsProcess: Operator event not queued Tag: " + TagNameInArray + " : " + ex.Message)
                             End Try
 
                         End If
