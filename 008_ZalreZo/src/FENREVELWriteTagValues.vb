@@ -265,6 +265,7 @@ Partial Class FENREVELWriteTagValues
                                               , ByVal Values() As Object _
                                               , Optional ByVal ResultForEveryTag As Boolean = False) As Integer()
 
+        Dim WriteResultsGuidS As String = Nothing
         Try
 
             If Not FENREVELRuntime.m_InRuntime Then
@@ -282,7 +283,7 @@ Partial Class FENREVELWriteTagValues
             ' A fresh Guid string keys this call's entry, so concurrent calls never share or
             ' overwrite each other's results.
             Dim WriteResultsGuid As Guid = System.Guid.NewGuid()
-            Dim WriteResultsGuidS As String = WriteResultsGuid.ToString
+            WriteResultsGuidS = WriteResultsGuid.ToString
             Dim WriteTagsResultEntry As New ModuleCommon.ClassWriteTagsResultEntry(Tags.Length)
             ' The entry is registered under its Guid before anything is queued, so a result
             ' reported for a queued item can always find it. It is removed again after the wait.
@@ -385,8 +386,17 @@ Partial Class FENREVELWriteTagValues
             Return returnResults
 
         Catch ex As Exception
-            ' When Tags is set, every slot gets code 10 and the error is not logged. The log line
-            ' below runs only when Tags is Nothing, and the function then ends returning Nothing.
+            If FENREVELLogs.m_LogErrors Then FENREVELLogs.LogError("ModuleCommon: WriteTagsWithResults: Main Exception: " + ex.Message)
+            If WriteResultsGuidS IsNot Nothing Then
+                SyncLock ModuleCommon.ColWriteTagsWithResults
+                    Try
+                        ModuleCommon.ColWriteTagsWithResults.Remove(WriteResultsGuidS)
+                    Catch
+                    End Try
+                End SyncLock
+            End If
+            ' When Tags is set, every slot gets code 10. When Tags is Nothing, the function
+            ' ends returning Nothing.
             If Tags IsNot Nothing Then
                 Dim returnValues(Tags.Length - 1) As Integer
                 For ii = 0 To Tags.Length - 1
@@ -394,7 +404,6 @@ Partial Class FENREVELWriteTagValues
                 Next
                 Return returnValues
             End If
-            If FENREVELLogs.m_LogErrors Then FENREVELLogs.LogError("ModuleCommon: WriteTagsWithResults: Main Exception: " + ex.Message)
         End Try
 
     End Function
