@@ -138,6 +138,7 @@ Class JalbeRaVersion
 	End Function
 
 	Private Shared m_DownloadInProgress As Boolean = False
+	Private Shared ReadOnly m_DownloadLock As New Object
 
 	' A pre-release key is 32 letters and digits, as given in the pre-release email.
 	Private Shared ReadOnly PrereleaseKeyRegex As New Regex("^[0-9a-f]{32}$")
@@ -292,7 +293,10 @@ Class JalbeRaVersion
 			Return {"Error", "Maintenance has expired; update not allowed."}
 		End If
 
-		If UpdateInProgress OrElse m_DownloadInProgress Then Return {"Error", "Update is already in progress."}
+		SyncLock m_DownloadLock
+			If UpdateInProgress OrElse m_DownloadInProgress Then Return {"Error", "Update is already in progress."}
+			m_DownloadInProgress = True
+		End SyncLock
 
 		' URL paths, mirroring the layout of oas-versions.txt / oas-update-versions.txt,
 		' resolved for the public release or a pre-release key.
@@ -315,14 +319,15 @@ Class JalbeRaVersion
 				' Pre-release: the engine and its matching update both come from the key's
 				' own manifests.
 				Dim resolveError As String = ResolvePrerelease(prereleaseKeyValue, OASVersionPath, updateHttpBase, UpdateVersionPath)
-				If resolveError <> "" Then Return {"Error", resolveError}
+				If resolveError <> "" Then m_DownloadInProgress = False : Return {"Error", resolveError}
 			End If
 
-			If OASVersionPath = "" OrElse UpdateVersionPath = "" Then Return {"Error", "Could not determine the latest version from the download server."}
+			If OASVersionPath = "" OrElse UpdateVersionPath = "" Then m_DownloadInProgress = False : Return {"Error", "Could not determine the latest version from the download server."}
 
 			httpBase = httpBase & OASSubPath & OASVersionPath & "/" & OASZipName
 			updateHttpBase = updateHttpBase & UpdateSubPath & UpdateVersionPath & "/" & UpdateZipName
 		Catch ex As Exception
+			m_DownloadInProgress = False
 			Return {"Error", "Could not reach the OAS download server: " & ex.Message}
 		End Try
 
@@ -344,7 +349,11 @@ Class JalbeRaVersion
 						 End Using
 
 						 ' The same updater path a file transfer takes.
-						 SecureUpdateOASVersion(userName, passwordEncrypted, {1, OASVersionBytes, UpdateVersionBytes, OASZipSubDirectoryValue, UpdateZipSubDirectoryValue})
+						 Dim stageResult() As Object = SecureUpdateOASVersion(userName, passwordEncrypted, {1, OASVersionBytes, UpdateVersionBytes, OASZipSubDirectoryValue, UpdateZipSubDirectoryValue})
+						 If stageResult IsNot Nothing AndAlso stageResult.Length > 1 AndAlso CStr(stageResult(0)) = "Error" Then
+							 If OASLogs.m_LogErrors = True Then OASLogs.LogError("SecureDownloadAndUpdateOASVersion (background): " & CStr(stageResult(1)))
+							 OASLogs.LogSystemError(0, True, "Update Version", "Download", "Processing", 1, "Failed to stage the update: " & CStr(stageResult(1)), False, False, "")
+						 End If
 					 Catch ex As Exception
 						 If OASLogs.m_LogErrors = True Then OASLogs.LogError("SecureDownloadAndUpdateOASVersion (background): " & ex.Message)
 						 OASLogs.LogSystemError(0, True, "Update Version", "Download", "Processing", 1, "Failed to download/stage the update: " & ex.Message, False, False, "")
