@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Linq
 Imports System.Threading
 Imports Microsoft.AspNetCore.Http
 Imports Newtonsoft.Json.Linq
@@ -51,6 +52,24 @@ Friend Class MCPDebugLogger
         End Try
     End Function
 
+    Private Shared Function FormatRequestBody(json As String) As String
+        Try
+            If String.IsNullOrWhiteSpace(json) Then Return "(empty)"
+            Dim obj = JToken.Parse(json)
+            Dim container = TryCast(TryCast(obj, JObject)?("params"), JContainer)
+            If container IsNot Nothing Then
+                For Each v In container.Descendants().OfType(Of JValue)().ToList()
+                    Dim prop = TryCast(v.Parent, JProperty)
+                    Dim isToolName = prop IsNot Nothing AndAlso prop.Name = "name" AndAlso prop.Parent Is container
+                    If v.Type = JTokenType.String AndAlso Not isToolName Then v.Value = "***"
+                Next
+            End If
+            Return obj.ToString(Newtonsoft.Json.Formatting.Indented)
+        Catch
+            Return $"(unparsed body, {json.Length} chars)"
+        End Try
+    End Function
+
     ''' <summary>
     ''' Log an incoming HTTP request with full details
     ''' </summary>
@@ -92,7 +111,7 @@ Friend Class MCPDebugLogger
 
         WriteLine("")
         WriteLine("BODY:")
-        WriteLine(FormatJson(body))
+        WriteLine(FormatRequestBody(body))
 
         ' Try to extract and log the MCP method
         Try
