@@ -1,4 +1,5 @@
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports Newtonsoft.Json.Linq
 
 ''' <summary>
@@ -50,7 +51,9 @@ Friend Class MCPPromptHandlers
                 Dim tagName As String = entry.Key.ToString()
 
                 ' Simple wildcard matching
-                If tagPattern = "*" OrElse tagName.Contains(tagPattern, StringComparison.OrdinalIgnoreCase) Then
+                If tagPattern = "*" OrElse If(tagPattern.Contains("*"),
+                        Regex.IsMatch(tagName, "^" & Regex.Escape(tagPattern).Replace("\*", ".*") & "$", RegexOptions.IgnoreCase),
+                        tagName.Contains(tagPattern, StringComparison.OrdinalIgnoreCase)) Then
                     ' Only names the user may browse are listed. session must not be Nothing once
                     ' any tag name matches.
                     If OASSecurity.Securities.CheckIfOKToBrowse(session.Username, session.EncryptedPassword, tagName, False) Then
