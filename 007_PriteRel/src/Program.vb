@@ -470,6 +470,8 @@ Module Program
             ' buffer.Length.
             Dim buffer(8192) As Byte
             Dim sb As New StringBuilder()
+            Dim utf8Decoder As Decoder = Encoding.UTF8.GetDecoder()
+            Dim charBuffer(Encoding.UTF8.GetMaxCharCount(buffer.Length)) As Char
 
             While Not _cts.Token.IsCancellationRequested
                 ' First, flush any pending queued messages
@@ -517,10 +519,12 @@ Module Program
                         ' The partial line belongs to the dead connection and must not be prefixed
                         ' to data from the next one.
                         sb.Clear()
+                        utf8Decoder.Reset()
                         Continue While
                     End If
 
-                    sb.Append(Encoding.UTF8.GetString(buffer, 0, bytesRead))
+                    Dim charCount = utf8Decoder.GetChars(buffer, 0, bytesRead, charBuffer, 0)
+                    sb.Append(charBuffer, 0, charCount)
 
                     ' Process complete lines
                     Dim data = sb.ToString()
@@ -567,14 +571,17 @@ Module Program
                 Catch ex As ObjectDisposedException
                     DebugLog("Reader: Stream disposed, will reconnect")
                     sb.Clear()
+                    utf8Decoder.Reset()
                 Catch ex As IOException
                     DebugLog($"Reader: IO error: {ex.Message}")
                     MarkConnectionFailed()
                     sb.Clear()
+                    utf8Decoder.Reset()
                 Catch ex As Exception
                     DebugLog($"Reader error: {ex.Message}")
                     MarkConnectionFailed()
                     sb.Clear()
+                    utf8Decoder.Reset()
                 End Try
             End While
 

@@ -123,9 +123,11 @@ Friend Class MCPServerHost
     ''' Main listener loop - accepts incoming connections
     ''' </summary>
     Private Shared Sub ListenerLoop()
+        Dim listener As TcpListener = Nothing
         Try
-            _listener = New TcpListener(IPAddress.Any, MCPPortNumber)
-            _listener.Start()
+            listener = New TcpListener(IPAddress.Any, MCPPortNumber)
+            _listener = listener
+            listener.Start()
 
             While _isRunning AndAlso Not _cancellationTokenSource.Token.IsCancellationRequested
                 Try
@@ -143,6 +145,10 @@ Friend Class MCPServerHost
             If _isRunning Then
                 LogError("MCP Server: Listener error - " & ex.Message)
             End If
+        Finally
+            If Not _isRunning Then
+                Try : listener?.Stop() : Catch : End Try
+            End If
         End Try
     End Sub
 
@@ -152,9 +158,11 @@ Friend Class MCPServerHost
     ''' passed to StartClient, so accepting further connections is never blocked.
     ''' </summary>
     Private Shared Sub SecureListenerLoop()
+        Dim listener As TcpListener = Nothing
         Try
-            _secureListener = New TcpListener(IPAddress.Any, SecureMcpPort)
-            _secureListener.Start()
+            listener = New TcpListener(IPAddress.Any, SecureMcpPort)
+            _secureListener = listener
+            listener.Start()
 
             While _isRunning AndAlso Not _cancellationTokenSource.Token.IsCancellationRequested
                 Try
@@ -176,6 +184,10 @@ Friend Class MCPServerHost
         Catch ex As Exception
             If _isRunning Then
                 LogError("MCP Server: Secure listener error - " & ex.Message)
+            End If
+        Finally
+            If Not _isRunning Then
+                Try : listener?.Stop() : Catch : End Try
             End If
         End Try
     End Sub
@@ -237,6 +249,8 @@ Friend Class MCPServerHost
     Private Shared Sub HandleClient(client As MCPClientConnection)
         Dim buffer(8192) As Byte
         Dim messageBuffer As New StringBuilder()
+        Dim utf8Decoder As Decoder = Encoding.UTF8.GetDecoder()
+        Dim charBuffer(Encoding.UTF8.GetMaxCharCount(buffer.Length)) As Char
 
         Try
             Dim stream As IO.Stream = client.Stream
@@ -247,7 +261,8 @@ Friend Class MCPServerHost
                     If client.DataAvailable Then
                         Dim bytesRead = stream.Read(buffer, 0, buffer.Length)
                         If bytesRead > 0 Then
-                            messageBuffer.Append(Encoding.UTF8.GetString(buffer, 0, bytesRead))
+                            Dim charCount = utf8Decoder.GetChars(buffer, 0, bytesRead, charBuffer, 0)
+                            messageBuffer.Append(charBuffer, 0, charCount)
 
                             ' Process complete messages (newline-delimited JSON)
                             Dim completeMessages = ExtractCompleteMessages(messageBuffer)
