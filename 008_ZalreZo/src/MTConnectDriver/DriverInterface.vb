@@ -92,7 +92,7 @@ Public Class DriverInterface
     ''' </summary>
     Private m_Interval As Double = 0.5
     ''' <summary>
-    ''' Milliseconds; Connect raises it to at least three intervals.
+    ''' Milliseconds; Connect gives the client at least three intervals.
     ''' </summary>
     Private m_Timeout As Integer = 5000
     ''' <summary>
@@ -391,6 +391,7 @@ Public Class DriverInterface
 
     Private client As MTConnectHttpClient = Nothing
     Private m_InTimerRoutine As Boolean = False
+    Private ReadOnly m_TimerRoutineLock As New Object
     Private m_DriverInterfaceParameterHasChanged As Boolean
     Private m_DriverInterfaceParameterHaveBeenSetOnce As Boolean
     Private m_HasBeenShutdown As Boolean
@@ -406,6 +407,7 @@ Public Class DriverInterface
     ''' </summary>
     Dim m_AddressesAndDelegates As New Dictionary(Of String, Object)
     Dim m_DataQueue As New ConcurrentQueue(Of Object)
+    Private ReadOnly m_DataQueueLock As New Object
     ''' <summary>
     ''' Last TagClass per Id; cleared when tags are marked bad.
     ''' </summary>
@@ -548,7 +550,7 @@ Public Class DriverInterface
         End If
         Try
 
-            SyncLock m_DataQueue
+            SyncLock m_DataQueueLock
                 For Each deviceStream As MTConnect.Streams.IDeviceStream In document.Streams
 
                     ' Conditions, events and samples each queue one entry per value. An
@@ -1275,6 +1277,7 @@ Public Class DriverInterface
 
                 ' The map is rebuilt from scratch, so tags removed from the configuration stop
                 ' receiving values.
+                SyncLock m_AddressesAndDelegates
                 m_AddressesAndDelegates.Clear()
 
                 Step1 = 10
@@ -1350,6 +1353,7 @@ Public Class DriverInterface
                     End Try
 
                 Next
+                End SyncLock
 
                 Step1 = 28
                 Step1 = 29
@@ -1412,8 +1416,14 @@ Public Class DriverInterface
         ' A tick that finds the previous one still running returns at once instead of doing the
         ' work twice. The flag is cleared after the Try, so an exception inside still lets the
         ' next tick run.
-        If m_InTimerRoutine = False Then
-            m_InTimerRoutine = True
+        Dim EnterRoutine As Boolean = False
+        SyncLock m_TimerRoutineLock
+            If m_InTimerRoutine = False Then
+                m_InTimerRoutine = True
+                EnterRoutine = True
+            End If
+        End SyncLock
+        If EnterRoutine Then
 
             Try
 
@@ -1527,7 +1537,7 @@ Public Class DriverInterface
                         'When first starting it is possible that timer min reconnect time has not been satisfied and yet we have parameter changed.
                         'This guarantees that we will start with the best address if min reconnect time has not been met.
                         m_UseFailoverSettings = False
-                        m_LastReconnectTime = Date.UtcNow
+                        m_LastReconnectTime = dt
                         m_LastFailoverMode = FailOverState.Primary
                     End If
 
@@ -1537,7 +1547,7 @@ Public Class DriverInterface
                     If m_ForceFailover AndAlso m_EnableFailover AndAlso m_UseFailoverSettings = False Then
                         'Do this in case failover settings changed.
                         m_UseFailoverSettings = True
-                        m_LastFailoverReconnectTime = Date.UtcNow
+                        m_LastFailoverReconnectTime = dt
                         m_LastFailoverMode = FailOverState.Failover
                     End If
                     ' This is cleared before Connect, not after, because Connect sets it again on
@@ -1563,10 +1573,10 @@ Public Class DriverInterface
 
                 ' Tags stays empty when nothing arrived, which skips the routing block below.
                 Dim Tags() As TagClass = {}
-                SyncLock m_DataQueue
+                SyncLock m_DataQueueLock
                     ' The array is sized from Count and filled by CopyTo, then the queue is
                     ' replaced rather than drained. StreamsSuccessful enqueues inside a SyncLock
-                    ' on this same field, so the copy and swap do not overlap a document being
+                    ' on this same lock object, so the copy and swap do not overlap a document being
                     ' unpacked into the queue being replaced.
                     If m_DataQueue.Count > 0 Then
                         ReDim Tags(m_DataQueue.Count - 1)
@@ -1739,8 +1749,10 @@ Public Class DriverInterface
                     End SyncLock
                 End SyncLock
 
-            Catch
-                'Nothing to do here!
+            Catch ex As Exception
+                ' The latch is released so a later call marks the tags bad again.
+                m_BadSet = False
+                If m_LogTransactionsMTConnect Then LogTransaction("*** Driver Interface: " & m_Name & " SetAllAsBadQuality: Exception: " & ex.Message)
             End Try
 
         End If
@@ -1804,14 +1816,15 @@ Public Class DriverInterface
                     End If
 
 
-                    ' The timeout is raised to at least three polling intervals, and the raised
-                    ' value is stored back. An interval of 0.5 s gives a floor of 1500 ms, so the
-                    ' default 5000 stays. An interval of 2 s gives 6000 ms, which replaces 5000.
-                    If m_Timeout < m_Interval * 1000.0R * 3.0R Then
-                        m_Timeout = CInt(m_Interval * 1000.0R * 3.0R)
+                    ' The client timeout is raised to at least three polling intervals, and the
+                    ' configured value is kept. An interval of 0.5 s gives a floor of 1500 ms, so the
+                    ' default 5000 is used. An interval of 2 s gives 6000 ms, which is used instead of 5000.
+                    Dim useTimeout As Integer = m_Timeout
+                    If useTimeout < m_Interval * 1000.0R * 3.0R Then
+                        useTimeout = CInt(m_Interval * 1000.0R * 3.0R)
                     End If
 
-                    client.Timeout = m_Timeout
+                    client.Timeout = useTimeout
                     ' m_Interval is in seconds and the client takes milliseconds: 0.5 becomes 500.
                     client.Interval = CInt(m_Interval * 1000.0R)
                     client.MaximumSampleCount = 10000
