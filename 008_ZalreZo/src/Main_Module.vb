@@ -54,6 +54,7 @@ Friend Module ModuleOPCSystems_45
     ''' </summary>
     Private m_ProcessDatabasesTimer_45 As New System.Threading.Timer(AddressOf ProcessDatabases_45, Nothing, 30, 30)
     Private m_InProcessDatabase_45 As Boolean = False
+    Private ReadOnly m_ProcessDatabasesLock_45 As New Object
     Private m_ProcessDatabasesCount_45 As Integer = 0
     Private m_ProcessDatabasesTarget_45 As Integer = 1000
     Friend ProcessDataLoggingCountSinceDelete_45 As Integer = 0
@@ -62,8 +63,10 @@ Friend Module ModuleOPCSystems_45
 
 
     Private Sub ProcessDatabases_45(state As Object)
-        If m_InProcessDatabase_45 Then Exit Sub
-        m_InProcessDatabase_45 = True
+        SyncLock m_ProcessDatabasesLock_45
+            If m_InProcessDatabase_45 Then Exit Sub
+            m_InProcessDatabase_45 = True
+        End SyncLock
         Try
             If RuntimeStarted Then
                 ' The counter stops at 1000 so it cannot overflow. At 30 ms per tick, it reaches
@@ -78,19 +81,19 @@ Friend Module ModuleOPCSystems_45
                             Dim mDelete As ClassDBDelete_45
                             Dim tObject As Object = Nothing
                             ' At most one entry is taken per tick. If the dequeue fails, mDelete
-                            ' is Nothing and the exception from the next lines is swallowed by the
-                            ' empty Catch.
+                            ' is Nothing and the exception from the next lines is caught and logged
+                            ' by the Catch below.
                             DatebaseDeleteQueue_45.TryDequeue(tObject)
                             mDelete = tObject
                             m_DBConnDelete_45 = Nothing
                             ' The group name is recorded before the delete connection object is
-                            ' created. It therefore still names this group if the constructor
-                            ' throws.
+                            ' created. It is cleared again if the constructor throws.
                             DatabaseDeletePendingName_45 = mDelete.GroupName
                             m_DBConnDelete_45 = New ClassDBConnDelete_45(mDelete.GroupName, mDelete.DbName, mDelete.ConnectionString, mDelete.Provider, mDelete.DeleteString, mDelete.MongoDBSrv, mDelete.EnableSSL, mDelete.SSLCertificate, mDelete.SSLKey)
                         End If
                     Catch ex As Exception
-
+                        DatabaseDeletePendingName_45 = ""
+                        If m_LogErrors Then LogError("OPCSystemsDatabase:ModuleOPCSystems: ProcessDatabases_45: Delete Exception: " & ex.Message)
                     End Try
                 End If
             End If
@@ -228,7 +231,7 @@ Friend Class OASGUID
                         File.Exists(configFilesDir + Path.DirectorySeparatorChar + OEM_Short_Product_Name + ".GUID") Then configFileFound = True
                     If Not configFileFound Then
                         If Directory.Exists(WinUsersGUIDFolder) Then
-                            If File.Exists(WinUsersGUIDFolder + Path.DirectorySeparatorChar + "OPCSystems.GUID") Then
+                            If File.Exists(WinUsersGUIDFolder + Path.DirectorySeparatorChar + OEM_Short_Product_Name + ".GUID") Then
                                 MoveGUIDFile = True
 
                             End If
