@@ -318,6 +318,13 @@ Class ClassRecipes
                     Return
                 End Try
 
+                If NewRecipeName <> OldRecipeName AndAlso colRecipes.ContainsKey(NewRecipeName) Then
+                    If m_LogErrors Then LogError("ClassRecipes: ChangeRecipeName: Recipe Already Exists: Name: " & NewRecipeName)
+                    ' The caller has already set the new name, so the recipe keeps its old one.
+                    objRecipe.Name = OldRecipeName
+                    Return
+                End If
+
                 ' The recipe is stopped while it still has its old name and restarted under
                 ' the new one. Only after that is it re-keyed in the list.
                 objRecipe.Shutdown()
@@ -355,10 +362,10 @@ Class ClassRecipes
 
             Dim blnReturn As Boolean = True
 
-            SyncLock RecipeConnsTurnOff_45
-                SyncLock RecipeConnsTurnOff_Local
+            SyncLock colRecipes
+                SyncLock RecipeConnsTurnOff_45
 
-                    SyncLock colRecipes
+                    SyncLock RecipeConnsTurnOff_Local
 
                         For Each strName In RecipeNames
                             ' A missing name makes the result False, but the remaining names
@@ -368,6 +375,7 @@ Class ClassRecipes
                                 blnReturn = False
                             Else
                                 Try
+                                    CType(colRecipes(strName), ClassRecipe).Shutdown()
                                     strGUID = CType(colRecipes(strName), ClassRecipe).RecipeConnInstanceGUID
                                     colRecipes.Remove(strName)
                                     If RecipeConnsTurnOff_45.ContainsKey(strGUID) = False Then
