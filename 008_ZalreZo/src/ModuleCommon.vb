@@ -173,7 +173,7 @@ Partial Module ModuleCommon
         End If
 
 #If Not DEBUG Then
-        ' Release builds swallow everything here. DEBUG builds have no outer handler, so an
+        ' Release builds catch and log everything here. DEBUG builds have no outer handler, so an
         ' exception thrown before the inner Try escapes the timer callback without reaching the
         ' flag reset at the end.
         Try
@@ -676,6 +676,9 @@ Partial Module ModuleCommon
                             Next
 
                         Catch exp As Exception
+                            If m_LogErrors = True Then
+                                LogError("ModuleCommon: ProcessValuesMaster: Set Tag Parameter Exception: " & exp.Message)
+                            End If
                         End Try
 
                         OASClientTags.SetTagFromSingleRequestForProcessAllClientRawValues = False
@@ -784,6 +787,10 @@ Partial Module ModuleCommon
 
                         Next
 
+                        AddTagWithParametersProcessAllClientRawValues = False
+                        OKToAddTagWithParametersForProcessAllClientRawValues = False
+                        m_Ev_AddTWPAllClr.Set()
+
                     End If
                     ' The flag is cleared even when SaveTagConfigurationOnWriteToValues is False,
                     ' so that save request is dropped rather than kept for later.
@@ -884,6 +891,9 @@ Partial Module ModuleCommon
 
 #If Not DEBUG Then
         Catch ex As Exception
+            If m_LogErrors = True Then
+                LogError("ModuleCommon: ProcessValuesMaster: Outer Exception: Step: " & ProcessValuesMasterStep.ToString & " Exception: " & ex.Message)
+            End If
         End Try
 #End If
 
