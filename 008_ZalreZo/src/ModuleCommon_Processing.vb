@@ -242,12 +242,13 @@ Module ModuleCommon_Processing
                         'Get the Batch information for processing the responses
                         'Driver Version
                         'Number Of Tag entries reported on
+                        BatchLength = 0
                         If Vals.GetLength(0) >= 3 Then
 
                             'Get the Length of this bunch of read values
                             If CType(Vals(0), Integer) >= 1 Then
 
-                                BatchLength = CType(Vals(2), Integer)
+                                BatchLength = Math.Min(CType(Vals(2), Integer), (Vals.GetLength(0) - 3) \ 5)
 
                             End If
 
@@ -349,7 +350,7 @@ Module ModuleCommon_Processing
                         ' last received before 12:00:20 is sent a bad signal. The comparison
                         ' always uses the UTC ReceivedDate, whatever TimeStampIsUTC is set to.
                         If clientvalue.LastUDPRecieveTime < ReceivedDate.AddSeconds(-OASUDPReceive.m_UDPReceive.WatchdogRate) _
-                            Or LastUDPReceiveTime > ReceivedDate Then 'this is old and failed so lets send a bad signal
+                            Or clientvalue.LastUDPRecieveTime > ReceivedDate Then 'this is old and failed so lets send a bad signal
 
                             ' Moving the receive time to now means a silent tag is signalled once
                             ' per watchdog period, not on every cycle. With WatchdogRate 10 that
@@ -1128,6 +1129,7 @@ Module ModuleCommon_Processing
                     ReDim arrayQualities(count - 1)
                     ReDim arrayTagTimeStamps(count - 1)
 
+                    Dim arrayHasTimeStamp(count - 1) As Boolean
                     ReDim arrayEventDescriptions(count - 1)
                     ReDim arrayEventSeverities(count - 1)
                     ReDim arrayEventGroups(count - 1)
@@ -1139,7 +1141,7 @@ Module ModuleCommon_Processing
                         arrayTagValues(iReadWriteIndex) = arrayofRetValues(iReadWriteIndex).Value
                         arrayincludeQuality(iReadWriteIndex) = arrayofRetValues(iReadWriteIndex).IncludeQuality
                         arrayQualities(iReadWriteIndex) = arrayofRetValues(iReadWriteIndex).OPCQuality
-                        arrayincludeQuality(iReadWriteIndex) = arrayofRetValues(iReadWriteIndex).HasTimeStamp
+                        arrayHasTimeStamp(iReadWriteIndex) = arrayofRetValues(iReadWriteIndex).HasTimeStamp
                         arrayTagTimeStamps(iReadWriteIndex) = arrayofRetValues(iReadWriteIndex).TimeStamp
 
                         arrayEventDescriptions(iReadWriteIndex) = arrayofRetValues(iReadWriteIndex).EventDescription
@@ -1152,7 +1154,7 @@ Module ModuleCommon_Processing
 
                     'Call the Tag Write Process
                     SyncLock DriverInterfaceManager.Instance.DriverInterfaceWriteQueue
-                        FENREVELWriteTagValues.WriteTagValuesProcess(arrayOperatorNames, arrayTagNames, arrayTagValues, arrayincludeQuality, arrayTagTimeStamps, arrayEventDescriptions, arrayEventSeverities, arrayEventGroups, arrayincludeQuality, arrayQualities, False)
+                        FENREVELWriteTagValues.WriteTagValuesProcess(arrayOperatorNames, arrayTagNames, arrayTagValues, arrayHasTimeStamp, arrayTagTimeStamps, arrayEventDescriptions, arrayEventSeverities, arrayEventGroups, arrayincludeQuality, arrayQualities, False)
                     End SyncLock
 
 
