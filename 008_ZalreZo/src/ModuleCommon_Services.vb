@@ -101,7 +101,7 @@ Module ModuleCommon_Services
                     End If
 
                 Catch ex As Exception
-
+                    If m_LogErrors Then OASLogs.LogError("ModuleCommon: ProcessCheckChartPointsRefresh: Exception: " & ex.Message)
                 End Try
                 m_LastIndexInCheckChartPointsRefresh = 19
                 m_LastIndexInCheckChartPointsRefresh = 26
@@ -251,7 +251,7 @@ Module ModuleCommon_Services
 
 
                                             Catch ex As Exception
-
+                                                If m_LogErrors Then OASLogs.LogError("ProcessTagsToRefresh Refresh Exception: " & lTagStripped & ": " & ex.Message)
                                             End Try
                                         ElseIf lTag.StartsWith("DirectOPC:") = False Then
                                             'Just ignore -- either a parameter, or we're intentionally not collecting the value from OPC
