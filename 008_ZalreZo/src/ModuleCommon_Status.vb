@@ -788,8 +788,8 @@ Module ModuleCommon_Status
             End If
 
             If OASStoreAndForward.StoreDataLogBufferToDisk Then
-                alStatus.Add("Data Logging is Buffered to Disk at " & OASStoreAndForward.StoreDataLogBufferPath & " with limit of " & LimitDiskBufferingTime.ToString & " hours")
-                alData_AlarmLogging.Add("Data Logging is Buffered to Disk at " & OASStoreAndForward.StoreDataLogBufferPath & " with limit of " & LimitDiskBufferingTime.ToString & " hours")
+                alStatus.Add("Data Logging is Buffered to Disk at " & OASStoreAndForward.StoreDataLogBufferPath)
+                alData_AlarmLogging.Add("Data Logging is Buffered to Disk at " & OASStoreAndForward.StoreDataLogBufferPath)
                 If LimitDiskBuffering Then
                     alStatus.Add("Disk buffering is limited to " & LimitDiskBufferingTime.ToString & " hours")
                     alData_AlarmLogging.Add("Disk buffering is limited to " & LimitDiskBufferingTime.ToString & " hours")
