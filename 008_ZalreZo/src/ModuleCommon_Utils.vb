@@ -581,12 +581,12 @@ Module ModuleCommon_Utils
 		Dim returnArray() As Integer
 
 		Try
-			' Empty or Nothing input returns Nothing, not an empty array. Only the outer catch
-			' returns an empty array.
+			' Empty or Nothing input returns Nothing, not an empty array. A failure returns an
+			' empty array.
 			If localString = "" Then Return Nothing
 			Dim tempSplit() As String = localString.Split("|", StringSplitOptions.None)
-			' A bad element stops conversion, and the array is still returned with the remaining
-			' slots at 0. "1|x|3" gives {1, 0, 0}, and "1||3" gives the same.
+			' A bad element stops conversion, is logged, and an empty array is returned.
+			' "1|x|3" gives an empty array, and "1||3" gives the same.
 			Try
 				If tempSplit IsNot Nothing Then
 					ReDim returnArray(tempSplit.GetLength(0) - 1)
@@ -595,6 +595,8 @@ Module ModuleCommon_Utils
 					Next index
 				End If
 			Catch ex As System.Exception
+				If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleOPCSystems: GetIntArrayFromString: Conversion Exception: " & ex.Message)
+				Return Array.Empty(Of Integer)
 			End Try
 			Return returnArray
 		Catch ex As System.Exception
