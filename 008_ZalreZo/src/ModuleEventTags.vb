@@ -303,7 +303,7 @@ Friend Class OASEventTags
                                     tagName = EventTag.TargetName
                                     Idx = 5
                                     ' Every pruning pass marks target names of 41 characters or
-                                    ' fewer for removal, whatever their prefix. Longer names carry
+                                    ' fewer that start with its class prefix for removal. Longer names carry
                                     ' the class name from index 41 on, so a 45-character name
                                     ' yields its last 4 characters as the class name.
                                     If tagName.Length > 41 Then
@@ -324,7 +324,7 @@ Friend Class OASEventTags
                                                 If OASLogs.m_LogErrors Then OASLogs.LogError("ProcessEventTags OPCSystemsClassDB Exception: " & ex.Message)
                                             End Try
                                         End If
-                                    Else
+                                    ElseIf tagName.StartsWith("OPCSystemsClassDB", StringComparison.Ordinal) Then
                                         Idx = 11
                                         EventTag.Remove()
                                     End If
@@ -367,7 +367,7 @@ Friend Class OASEventTags
                                                 If OASLogs.m_LogErrors Then OASLogs.LogError("ProcessEventTags OPCSystemsClassAlarmDB Exception: " & ex.Message)
                                             End Try
                                         End If
-                                    Else
+                                    ElseIf tagName.StartsWith("OPCSystemsClassAlarmDB", StringComparison.Ordinal) Then
                                         Idx = 23
                                         EventTag.Remove()
                                     End If
@@ -409,7 +409,7 @@ Friend Class OASEventTags
                                                 If OASLogs.m_LogErrors Then OASLogs.LogError("ProcessEventTags OPCSystemsClassAlarmNotification Exception: " & ex.Message)
                                             End Try
                                         End If
-                                    Else
+                                    ElseIf tagName.StartsWith("OPCSystemsClassAlarmNotification", StringComparison.Ordinal) Then
                                         Idx = 35
                                         m_LastIndexInProcessEventTags = 6
                                         EventTag.Remove()
@@ -452,7 +452,7 @@ Friend Class OASEventTags
                                                 If OASLogs.m_LogErrors Then OASLogs.LogError("ProcessEventTags OPCSystemsClassReport Exception: " & ex.Message)
                                             End Try
                                         End If
-                                    Else
+                                    ElseIf tagName.StartsWith("OPCSystemsClassReport", StringComparison.Ordinal) Then
                                         Idx = 47
                                         EventTag.Remove()
                                     End If
@@ -494,7 +494,7 @@ Friend Class OASEventTags
                                                 If OASLogs.m_LogErrors Then OASLogs.LogError("ProcessEventTags OPCSystemsClassRecipe Exception: " & ex.Message)
                                             End Try
                                         End If
-                                    Else
+                                    ElseIf tagName.StartsWith("OPCSystemsClassRecipe", StringComparison.Ordinal) Then
                                         Idx = 59
                                         EventTag.Remove()
                                     End If
