@@ -213,6 +213,7 @@ Friend Class OASRetainShelves
     Friend Shared RetainShelvesFilePath As String = "\RetainValues" & Path.DirectorySeparatorChar & OEMSettings.OEM_Short_Product_Name & ".ShelvedAlarms"
 
     Private Shared ReadOnly _lock As New Object()
+    Private Shared ReadOnly _fileLock As New Object()
     ''' <summary>
     ''' Snapshot hands out copies of this list, so readers never hold the instance that
     ''' SaveShelves or LoadShelves replaces.
@@ -277,6 +278,7 @@ Friend Class OASRetainShelves
         If EnableRetainShelvesFile = False Then Exit Sub
         CheckIfDirectoryExists()
 
+        SyncLock _fileLock
         Dim fs As FileStream = Nothing
         Try
             ' Serializes a copy so the lock is not held during file I/O.
@@ -310,6 +312,7 @@ Friend Class OASRetainShelves
                 If fs IsNot Nothing Then fs.Close()
             Catch : End Try
         End Try
+        End SyncLock
     End Sub
 
     ' 3) Load on startup
