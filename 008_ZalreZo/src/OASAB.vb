@@ -161,7 +161,11 @@ Friend Class OASAB
                 SB.AppendLine($"  Driver Name: {ControllerName}")
                 SB.AppendLine($"  IP Address: {ServerAddress}")
                 SB.AppendLine($"  Connection String: {ConnectionString}")
-                SB.AppendLine($"  Cache contains driver: {m_ABBrowseByDriver.ContainsKey(ControllerName).ToString()}")
+                Dim CacheHasDriver As Boolean
+                SyncLock m_ABBrowseByDriver
+                    CacheHasDriver = m_ABBrowseByDriver.ContainsKey(ControllerName)
+                End SyncLock
+                SB.AppendLine($"  Cache contains driver: {CacheHasDriver.ToString()}")
                 OASLogs.LogTransaction(SB.ToString)
             End If
 
@@ -199,11 +203,14 @@ Friend Class OASAB
                         If OASLogs.m_LogTransactionsABandSiemens Then
                             OASLogs.LogTransaction($"ABBrowse: GetPLCPrograms requested - creating fresh instance")
                         End If
-                        Try
-                            CachedEntry.Browse.Close()
-                        Catch
-                            ' Ignore close errors
-                        End Try
+                        ' Waits for any tag browse still running on this instance.
+                        SyncLock CachedEntry.Browse
+                            Try
+                                CachedEntry.Browse.Close()
+                            Catch
+                                ' Ignore close errors
+                            End Try
+                        End SyncLock
                         m_ABBrowseByDriver.Remove(ControllerName)
                         NeedNewInstance = True
 
@@ -253,6 +260,9 @@ Friend Class OASAB
                     m_ABBrowseByDriver(ControllerName) = New BrowseCacheEntry(Browse, ConnectionString)
                 End If
 
+                ' A tag browse holds the instance so it is not closed while in use.
+                If GetVariables Then System.Threading.Monitor.Enter(Browse)
+
             End SyncLock
 
             ' Execute the browse operation
@@ -265,7 +275,11 @@ Friend Class OASAB
             ' Browse is never Nothing here, because every path through the lock above either
             ' assigns it or returns.
             If GetVariables Then
-                BrowseResult = Browse.GetTags(ProgramName, UseProtobuf)
+                Try
+                    BrowseResult = Browse.GetTags(ProgramName, UseProtobuf)
+                Finally
+                    System.Threading.Monitor.Exit(Browse)
+                End Try
             Else
                 BrowseResult = Browse.GetPLCPrograms(UseProtobuf)
 
@@ -277,7 +291,7 @@ Friend Class OASAB
                 ' a new instance instead of reusing this one.
                 If Not Browse.BrowseSucceeded Then
                     SyncLock m_ABBrowseByDriver
-                        If m_ABBrowseByDriver.ContainsKey(ControllerName) Then
+                        If m_ABBrowseByDriver.ContainsKey(ControllerName) AndAlso CType(m_ABBrowseByDriver(ControllerName), BrowseCacheEntry).Browse Is Browse Then
                             Try
                                 Browse.Close()
                             Catch
