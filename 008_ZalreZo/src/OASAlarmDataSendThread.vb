@@ -353,7 +353,9 @@ Public Class ClassAlarmDataSendThread
                                 alarmDataObject.AckedDateIncluded = True
                                 alarmDataObject.AckedDateTime = CType(rawAlarmData(Ind + 12), Date)
                             End If
-                            alarmDataObject.AckedUser = CType(rawAlarmData(Ind + 13), String)
+                            If httpVersion > 1 Then
+                                alarmDataObject.AckedUser = CType(rawAlarmData(Ind + 13), String)
+                            End If
                             If httpVersion >= 4 Then
                                 alarmDataObject.Units = CType(rawAlarmData(Ind + 14), String)
                             End If
@@ -554,7 +556,9 @@ Public Class ClassAlarmDataSendThread
                             tmpData.Add(rawAlarmData(Ind + 10)) 'AlarmDateTime
                             tmpData.Add(rawAlarmData(Ind + 11)) 'ClearedDateTime
                             tmpData.Add(rawAlarmData(Ind + 12)) 'AckedDateTime
-                            tmpData.Add(rawAlarmData(Ind + 13)) 'AckUser
+                            If httpVersion > 1 Then
+                                tmpData.Add(rawAlarmData(Ind + 13)) 'AckUser
+                            End If
                             If httpVersion >= 4 Then
                                 tmpData.Add(rawAlarmData(Ind + 14))
                             End If
