@@ -32,6 +32,7 @@ Partial Class OASAlarmLog
             Dim AlarmDBConfigQueueCount As Integer
             Dim AlarmDBConfigItems() As ClassNameAndObject = Array.Empty(Of ClassNameAndObject)
             Dim localAlarmDBConfigItem As ClassNameAndObject
+            Dim ItemFailed As Boolean = False
             ' The marker records which branch a pass last entered, so a hang or fault can be
             ' traced to a step. localGetAlarmLogProperties and localTestWebhookAlarmNotification
             ' do not set it and keep the previous value. Steps 35 and 36 are each shared by two
@@ -60,6 +61,7 @@ Partial Class OASAlarmLog
             ' notification test delays every request behind it in this batch.
             For lvi = 0 To AlarmDBConfigQueueCount - 1
                 localAlarmDBConfigItem = AlarmDBConfigItems(lvi)
+                Try
 
                 ' A name that matches no case is skipped without an answer, so a caller waiting on
                 ' its Id gets nothing.
@@ -69,13 +71,13 @@ Partial Class OASAlarmLog
                         Dim tempClassNameAndObject As New ClassNameAndObject(localAlarmDBConfigItem.Name, localGetAlarmDBNamesProcess, localAlarmDBConfigItem.Id)
 
                         ' Dictionary.Add throws on an Id that already has an answer. The exception
-                        ' leaves the loop, so the rest of this snapshot is neither answered nor
-                        ' requeued. Each request Id must be unique until its answer is taken out.
+                        ' is logged and that request gets no answer, while the rest of this snapshot
+                        ' still runs. Each request Id must be unique until its answer is taken out.
                         m_AlarmDBConfigResponses.Add(localAlarmDBConfigItem.Id, tempClassNameAndObject)
                     Case "localGetAlarmDB_Parameter_Values"
                         m_LastProcessAlarmCountStep1005Step = 4
                         ' Value must be an Object array with at least four elements, or indexing
-                        ' throws and the rest of the batch is lost.
+                        ' throws and this request gets no answer.
                         Dim localParams() As Object = localAlarmDBConfigItem.Value
                         Dim tempClassNameAndObject As New ClassNameAndObject(localAlarmDBConfigItem.Name, localGetAlarmDB_Parameter_ValuesProcess(localParams(0), localParams(1), localParams(2), localParams(3)), localAlarmDBConfigItem.Id)
 
@@ -282,12 +284,18 @@ Partial Class OASAlarmLog
                         m_AlarmDBConfigResponses.Add(localAlarmDBConfigItem.Id, tempClassNameAndObject)
 
                 End Select
+                Catch itemEx As Exception
+                    OASLogs.LogSystemErrorWithStack(0, True, "Service", "AlarmConfig", "ProcessAlarmsDBConfigs", 1, "ProcessAlarmsDBConfigs Item Exception: " + itemEx.Message, False, False, "", New StackFrame(0, True))
+                    ItemFailed = True
+                End Try
             Next
 
-            ' The flag is set only by the catch below. The first later pass that gets through its
-            ' whole batch logs a single "OK" entry, so a failure is followed by exactly one
-            ' recovery message rather than one per pass.
-            If m_SystemErrorProcessAlarmDBConfigs Then
+            ' The flag is set by a failed request in this pass or by the catch below. The first
+            ' later pass that gets through its whole batch logs a single "OK" entry, so a failure
+            ' is followed by exactly one recovery message rather than one per pass.
+            If ItemFailed Then
+                m_SystemErrorProcessAlarmDBConfigs = True
+            ElseIf m_SystemErrorProcessAlarmDBConfigs Then
                 m_SystemErrorProcessAlarmDBConfigs = False
                 OASLogs.LogSystemError(0, False, "Service", "AlarmConfig", "ProcessAlarmsDBConfigs", 1, "ProcessAlarmsDBConfigs Main OK", False, False, "")
             End If
