@@ -405,13 +405,14 @@ Partial Friend Class OASAlarmLog
         Dim localStringArray(1) As String
         Try
             Try
-                Dim file As New FileStream(ConfigurationFilePath, FileMode.Create)
+                Using file As New FileStream(ConfigurationFilePath, FileMode.Create)
                 Dim bin As New BinaryFormatter() With {
                 .Binder = TypeOnlyBinder.Default
             }
                 bin.Serialize(file, AlarmDBs)
                 file.Close()
                 m_LastUsedAlarmDBConfigurationFilePath = ConfigurationFilePath
+                End Using
 
             Catch ex As Exception
                 If OASLogs.m_LogErrors Then OASLogs.LogError("SaveAlarmDBConfiguration: Exception: " & ex.Message)
@@ -506,7 +507,7 @@ Partial Friend Class OASAlarmLog
         Dim localStringArray(1) As String
         Try
             Try
-                Dim file As New FileStream(ConfigurationFilePath, FileMode.Open, FileAccess.Read)
+                Using file As New FileStream(ConfigurationFilePath, FileMode.Open, FileAccess.Read)
                 Dim bin As New BinaryFormatter() With {
                 .Binder = TypeOnlyBinder.Default
             }
@@ -522,6 +523,7 @@ Partial Friend Class OASAlarmLog
                         localSaveAlarmDBConfigurationProcess(ConfigurationFilePath)
                     End If
                 End If
+                End Using
 
             Catch ex As Exception
                 If OASLogs.m_LogErrors Then OASLogs.LogError("LoadAlarmDBConfiguration: Exception")
