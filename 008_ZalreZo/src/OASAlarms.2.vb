@@ -593,7 +593,7 @@ Partial Class OASAlarms
                     m_NewAlarmData(0) = 1
                     m_NewAlarmDataWithUser(0) = 2
                     m_NewAlarmDataWithUnits(0) = 4
-                    m_NewAlarmDataWithLimitDocumentAndComment(0) = 5
+                    m_NewAlarmDataWithLimitDocumentAndComment(0) = 7
 
                     ' The index repeats the current value unchanged, because nothing advanced it
                     ' in this pass.
