@@ -458,11 +458,13 @@ Partial Friend Class OASAlarms
 
     Private Shared Sub ProcessDeleteAlarms()
         Try
-            ' Outside runtime, pending deletions are thrown away by replacing the queue instead of
+            ' Outside runtime, pending deletions are thrown away by emptying the queue instead of
             ' being processed.
             If OASRuntime.m_InRuntime = False Then
                 SyncLock colAlarmToDeleteQueue
-                    colAlarmToDeleteQueue = New ConcurrentQueue(Of Object)
+                    Dim DiscardObj As Object = Nothing
+                    Do While colAlarmToDeleteQueue.TryDequeue(DiscardObj)
+                    Loop
                 End SyncLock
                 Exit Sub
             End If
@@ -625,7 +627,7 @@ Partial Friend Class OASAlarms
             End If
 
             ' The queue is locked even though it is concurrent, so this enqueue cannot run while
-            ' ProcessDeleteAlarms is draining or replacing it.
+            ' ProcessDeleteAlarms is draining or emptying it.
             SyncLock colAlarmToDeleteQueue
                 colAlarmToDeleteQueue.Enqueue(AlarmID)
             End SyncLock
