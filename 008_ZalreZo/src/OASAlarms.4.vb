@@ -54,12 +54,9 @@ Partial Friend Class OASAlarms
                 End If
 
                 'Process the acknowledgements
-                If colAlarmAcksQueue.Count < 1 Then
-                    ' Exit Try leaves the whole Try block, so the OPC UA AE forwarding below is
-                    ' also skipped on any runtime pass with no queued acks. Its IDs stay queued
-                    ' until a pass that reaches it.
-                    Exit Try
-                End If
+                ' Only the ack processing below is skipped on a runtime pass with no queued acks;
+                ' the OPC UA AE forwarding after it still runs.
+                If colAlarmAcksQueue.Count > 0 Then
 
                 ' This is keyed by AlarmID, so an alarm acked several times in one pass ends with
                 ' one entry holding its last Acked value, and its tag is written once.
@@ -202,6 +199,7 @@ Partial Friend Class OASAlarms
                             End Try
                         Next
                     End SyncLock
+                End If
                 End If
 
             End If
