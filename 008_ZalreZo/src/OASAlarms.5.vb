@@ -20,10 +20,14 @@ Partial Friend Class OASAlarms
                     ' ClassAlarmIDsAndUser. A different type fails the copy, and the whole batch
                     ' goes to the outer Catch.
                     m_AckAlarmsWithUserToRemoteServicesQueue.CopyTo(AckAlarmsWithUserArray, 0)
-                    ' The queue is copied and then replaced while its lock is held, so each item
-                    ' is sent in exactly one batch. Every enqueuer locks this same field before
-                    ' adding, which keeps the copy and the swap atomic against them.
-                    m_AckAlarmsWithUserToRemoteServicesQueue = New ConcurrentQueue(Of Object)
+                    ' The queue is copied and the copied items are then dequeued while its lock is
+                    ' held, so each item is sent in exactly one batch. Every enqueuer locks this
+                    ' same field before adding, which keeps the copy and the removal atomic
+                    ' against them.
+                    For ackIndex As Integer = 0 To AckAlarmsWithUserArray.Length - 1
+                        Dim removedAck As Object = Nothing
+                        m_AckAlarmsWithUserToRemoteServicesQueue.TryDequeue(removedAck)
+                    Next
                 End If
             End SyncLock
 
