@@ -348,7 +348,7 @@ Partial Class OASAlarms
                                         colNewAlarms(Alarm.AlarmID) = Alarm
                                     End If
                                 End If
-                            Else
+                            ElseIf Alarm IsNot Nothing Then
 
                                 ' Process an Existing Alarm AND Process a Delete Alarm
 
@@ -522,9 +522,10 @@ Partial Class OASAlarms
                         m_LastProcessAlarmCountStep = 2025
                         ' The dictionary cannot change while it is enumerated, so due keys are
                         ' collected in NewAlarmIDsToAdd and removed after the loop. An exception
-                        ' anywhere in this stage is swallowed by the handler below, ending the
-                        ' stage for this pass.
+                        ' for one entry is logged and that entry is skipped, and the rest still
+                        ' run.
                         For Each AlarmYetToProcessKVP In colAlarmsNotYetProcessed
+                            Try
 
                             AlarmYetToProcess = AlarmYetToProcessKVP.Value
 
@@ -605,8 +606,8 @@ Partial Class OASAlarms
                                             ' Alarm.Acked.
                                             Alarm = New ClassAlarm(AlarmYetToProcess.AlarmID, AlarmYetToProcess.AlarmType, AlarmYetToProcess.Group, AlarmYetToProcess.Priority,
                                                                AlarmYetToProcess.Text, AlarmYetToProcess.Units, AlarmYetToProcess.Active, AlarmYetToProcess.Value,
-                                                               AlarmYetToProcess.GetDateTime, AlarmYetToProcess.TimeDelay,
-                                                               AlarmYetToProcess.AckDirectly, AlarmYetToProcess.Value, ModuleCommon_Utils.AddHoursToDate(AlarmYetToProcess.GetDateTime, AlarmYetToProcess.TimeStampOffsetHours), AlarmYetToProcess.GetDateTime, "",
+                                                               ModuleCommon_Utils.AddHoursToDate(AlarmYetToProcess.GetDateTime, AlarmYetToProcess.TimeStampOffsetHours), AlarmYetToProcess.TimeDelay,
+                                                               AlarmYetToProcess.AckDirectly, AlarmYetToProcess.Value, If(AlarmYetToProcess.Active, New DateTime, ModuleCommon_Utils.AddHoursToDate(AlarmYetToProcess.GetDateTime, AlarmYetToProcess.TimeStampOffsetHours)), ModuleCommon_Utils.AddHoursToDate(AlarmYetToProcess.GetDateTime, AlarmYetToProcess.TimeStampOffsetHours), "",
                                                                AlarmYetToProcess.AdditionalAlarmLogDataInteger01,
                                                                AlarmYetToProcess.AdditionalAlarmLogDataInteger02,
                                                                AlarmYetToProcess.AdditionalAlarmLogDataInteger03,
@@ -732,7 +733,7 @@ Partial Class OASAlarms
                                             End If
                                         End If
 
-                                    Else
+                                    ElseIf Alarm IsNot Nothing Then
                                         ' Process an Existing Alarm AND Process a Delete Alarm
 
                                         m_LastProcessAlarmCountStep = 2029
@@ -829,6 +830,9 @@ Partial Class OASAlarms
                                 NewAlarmTagsWithTimeDelayRemainingToUpdate.Add(AlarmYetToProcess.AlarmID, TimeDiffAfterTimeDelayTotalSeconds)
                             End If
 
+                            Catch ex As Exception
+                                If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleCommon: ProcessAlarms: Time Delay Exception: " & ex.Message)
+                            End Try
                         Next
 
                         ' Remove Item from the Time Delayed Alarms Queue
@@ -846,8 +850,9 @@ Partial Class OASAlarms
 
                     End SyncLock
 
-                Catch
+                Catch ex As Exception
                     'Just incase interator gets modified...
+                    If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleCommon: ProcessAlarms: Time Delay Exception: " & ex.Message)
                 End Try
 
             End If ' If colAlarmsNotYetProcessed.Count > 0 Then
@@ -988,9 +993,8 @@ Partial Class OASAlarms
                                     m_LastProcessAlarmCountStep = 4007
 
                                     ' An active alarm with RetainAllRealtimeAlarms is removed
-                                    ' under its plain ID. Exit For then ends the scan, so the
-                                    ' alarms after it are only checked on a later pass that
-                                    ' reaches this step.
+                                    ' under its plain ID, and the scan goes on to the next
+                                    ' alarm.
                                     If Alarm.Active = True Then
 
                                         m_LastProcessAlarmCountStep = 4008
@@ -1007,7 +1011,7 @@ Partial Class OASAlarms
                                             Alarm.Text = "DELETEALARM"
                                             colNewAlarms.Add(Alarm.AlarmID, Alarm)
                                         End If
-                                        Exit For
+                                        Continue For
 
                                     Else
                                         m_LastProcessAlarmCountStep = 4009
