@@ -165,7 +165,7 @@ Partial Class OASAlarmLog
                     Case "localSyncHistoryAlarmDataWithStringsAndUser"
                         m_LastProcessAlarmCountStep1005Step = 19
                         Dim localParams() As Object = localAlarmDBConfigItem.Value
-                        OASAlarms.localSyncHistoryAlarmDataWithStringsAndUserProcess(localParams(0), localParams(1), localParams(2), localParams(3), localParams(4), localParams(5), False)
+                        OASAlarms.localSyncHistoryAlarmDataWithStringsAndUserProcess(localParams(0), localParams(1), localParams(2), localParams(3), localParams(4), localParams(5), localParams(6))
 
                     Case "localSyncHistoryAlarmDataWithStringsAndUserAndFilter"
                         m_LastProcessAlarmCountStep1005Step = 20

@@ -468,11 +468,13 @@ TryAgainToGetAllAlarms:
                         Dim localAlarmGroups As New List(Of String)
                         If FriendlyAlarmGroupList.GetLength(0) < 1 Then
                             ' An empty group request under include-only mode becomes the
-                            ' user's include list. If that list is Nothing, the request stays
-                            ' empty.
+                            ' user's include list. If that list is Nothing or empty, it becomes
+                            ' only the fixed string below.
                             If DisableAllGroupsFilter Then
-                                If IncludeAllGroups IsNot Nothing Then
+                                If IncludeAllGroups IsNot Nothing AndAlso IncludeAllGroups.GetLength(0) > 0 Then
                                     FriendlyAlarmGroupList = IncludeAllGroups
+                                Else
+                                    FriendlyAlarmGroupList = New String() {"cvasdf3ht3HNFh257NFEh4"}
                                 End If
                             Else
                                 ' An empty group request under exclude mode becomes every

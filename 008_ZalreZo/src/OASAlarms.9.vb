@@ -81,14 +81,15 @@ Partial Friend Class OASAlarms
             If CallDirectly Or OASRuntime.m_Stopped Then
                 localSyncHistoryAlarmDataWithStringsAndUserProcess(SecUserName, SecPasswordEncrypted, AlarmInstanceGUID, StartDateTime, EndDateTime, HistoryMatchingIndex, FromWebAlarm)
             Else
-                ' The six values here are indexed in parameter order for the queue reader.
-                Dim p(5) As Object
+                ' The seven values here are indexed in parameter order for the queue reader.
+                Dim p(6) As Object
                 p(0) = SecUserName
                 p(1) = SecPasswordEncrypted
                 p(2) = AlarmInstanceGUID
                 p(3) = StartDateTime
                 p(4) = EndDateTime
                 p(5) = HistoryMatchingIndex
+                p(6) = FromWebAlarm
 
                 Dim myNewID As String = Guid.NewGuid.ToString
                 SyncLock OASAlarmLog.m_AlarmDBConfigQueue
@@ -213,13 +214,16 @@ Partial Friend Class OASAlarms
                         If AlarmGroups Is Nothing Then AlarmGroups = New String() {}
                         Dim outList As New List(Of String)
                         ' An empty request resolves from the user's lists. With
-                        ' AlarmHistoryGroupsDisableAll set, it becomes the include list. Without
+                        ' AlarmHistoryGroupsDisableAll set, it becomes the include list, or only the
+                        ' fixed string below when that list is missing or empty. Without
                         ' it, it becomes every known group not in the disable list. If neither
                         ' applies, it stays empty.
                         If AlarmGroups.GetLength(0) < 1 Then
                             If AllowAllAlarmHistoryGroups Then
-                                If AllowAlarmHistoryGroups IsNot Nothing Then
+                                If AllowAlarmHistoryGroups IsNot Nothing AndAlso AllowAlarmHistoryGroups.GetLength(0) > 0 Then
                                     AlarmGroups = AllowAlarmHistoryGroups
+                                Else
+                                    AlarmGroups = New String() {"cvasdf3ht3HNFh257NFEh4"}
                                 End If
 
                             ElseIf DisableAlarmHistoryGroups IsNot Nothing AndAlso DisableAlarmHistoryGroups.GetLength(0) > 0 Then
@@ -447,8 +451,8 @@ Partial Friend Class OASAlarms
                         RealAlarmsFilePath = RetainAlarmsFilePath
                     End If
 
-                    ' FileMode.Create truncates any existing file. A failure partway through
-                    ' leaves a partial file, and the catch below only closes the stream.
+                    ' FileMode.Create truncates any existing file. A failure partway through is
+                    ' logged, and the catch below closes the stream and removes the partial file.
                     myStream = New FileStream(RealAlarmsFilePath, FileMode.Create)
                     Dim myFormatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
                     myFormatter.Binder = TypeOnlyBinder.Default
@@ -466,8 +470,12 @@ Partial Friend Class OASAlarms
                     myStream.Close()
 
                 Catch ex As Exception
+                    If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleCommon: StoreRealTimeAlarms: Exception: " & ex.Message)
                     Try
-                        If myStream IsNot Nothing Then myStream.Close()
+                        If myStream IsNot Nothing Then
+                            myStream.Close()
+                            File.Delete(myStream.Name)
+                        End If
                     Catch
                     End Try
                 End Try
