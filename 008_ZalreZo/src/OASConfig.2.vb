@@ -2134,13 +2134,13 @@ Partial Class OASConfig
 
                         Case Else
                             ' For an unlisted config type, a legacy request is answered "Name is
-                            ' blank" only when slot 1 of the payload converts to "". Otherwise it
+                            ' blank" only when slot 0 of the payload converts to "". Otherwise it
                             ' falls through to "Request Name Not Found", and a failed conversion
                             ' goes to the outer Catch.
                             If Not UseProtobuf Then
                                 Dim temp() As Object = CType(AC_OAG(2), Object())
 
-                                If CStr(temp(1)) = "" Then
+                                If CStr(temp(0)) = "" Then
                                     RReturn(0) = "Error" : RReturn(1) = "Name is blank"
                                     Return RReturn
                                 End If
