@@ -124,7 +124,7 @@ Partial Friend Class OASConfig
     row.Description, "", "", AuditCategory.ConfigCrud)
             ' Marking after the Add row means a Set* on the same record within 30 seconds records
             ' one "Initial property values" row instead of per-property changes.
-            MarkRecentlyAdded(row.ConfigType, row.Name)
+            MarkRecentlyAdded(If(row.ConfigType = "Tags", "Tag", row.ConfigType), row.Name)
         End If
         ' Cancelled: silent drop. No audit trace; the attempt rows stand on their own.
     End Sub
