@@ -164,8 +164,8 @@ Partial Friend Class OASConfig
     '''   2. Name-shape heuristic — case-insensitive match on common secret
     '''      keywords (password, secret, token, privatekey, sharedaccesskey,
     '''      apikey, clientsecret, passphrase, or a name ending in accesskey
-    '''      or secretkey). Names starting with use, require, has, show,
-    '''      auto, is or enable are treated as toggles and never flagged.
+    '''      or secretkey). Names starting with the word use, require, has,
+    '''      show, auto, is or enable are treated as toggles and never flagged.
     ''' </summary>
     Private Shared Function IsSensitiveProperty(ByVal propName As String) As Boolean
         If String.IsNullOrEmpty(propName) Then Return False
@@ -174,13 +174,12 @@ Partial Friend Class OASConfig
         If s_sensitivePropertyNames.Contains(propName) Then Return True
         Dim lower As String = propName.ToLowerInvariant()
         ' Exclude boolean/toggle-style names up front.
-        If lower.StartsWith("use") OrElse lower.StartsWith("require") _
-           OrElse lower.StartsWith("has") OrElse lower.StartsWith("show") _
-           OrElse lower.StartsWith("auto") OrElse lower.StartsWith("is") _
-           OrElse lower.StartsWith("enable") Then
-            ' This is a plain prefix test, so any name starting with these letters (for example
-            ' "IssuerSecret") is never flagged unless it is in s_sensitivePropertyNames, which is
-            ' checked first.
+        If StartsWithToggleWord(propName, "use") OrElse StartsWithToggleWord(propName, "require") _
+           OrElse StartsWithToggleWord(propName, "has") OrElse StartsWithToggleWord(propName, "show") _
+           OrElse StartsWithToggleWord(propName, "auto") OrElse StartsWithToggleWord(propName, "is") _
+           OrElse StartsWithToggleWord(propName, "enable") Then
+            ' The prefix must be a whole word (followed by an uppercase letter), so names such as
+            ' "UserPassword" or "IssuerSecret" still reach the keyword test below.
             Return False
         End If
         ' Substring hit on any secret keyword → sensitive.
@@ -192,6 +191,12 @@ Partial Friend Class OASConfig
             Return True
         End If
         Return False
+    End Function
+
+    Private Shared Function StartsWithToggleWord(name As String, prefix As String) As Boolean
+        If name.Length <= prefix.Length Then Return False
+        If Not name.StartsWith(prefix, StringComparison.OrdinalIgnoreCase) Then Return False
+        Return Char.IsUpper(name(prefix.Length))
     End Function
 
     ''' <summary>
