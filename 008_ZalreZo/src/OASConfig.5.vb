@@ -109,6 +109,8 @@ Partial Friend Class OASConfig
                     ' Comparison is ordinal, so a change in case alone counts as a modification.
                     If Not String.Equals(ov, nv, StringComparison.Ordinal) Then
                         diffs.Add(label & ": " & ov & " → " & nv)
+                        oldText = If(oldText Is Nothing, "", oldText & "; ") & label & "=" & ov
+                        newText = If(newText Is Nothing, "", newText & "; ") & label & "=" & nv
                     End If
                 End Sub
 
