@@ -262,11 +262,11 @@ Partial Friend Class OASDataLog
                                             End Try
                                         End If
                                         ' A row with fewer than TagSpot + 1 fields, including an
-                                        ' empty line, throws here. The catch at the end of the
-                                        ' group then skips every later row, and this group's tag
-                                        ' list is not assigned.
+                                        ' empty line, is skipped. A row without an alias cell
+                                        ' uses the tag as its alias.
+                                        If Headers.Count <= TagSpot Then Continue For
                                         TagName = CStr(Headers(TagSpot))
-                                        If AliasSpot > -1 Then
+                                        If AliasSpot > -1 AndAlso AliasSpot < Headers.Count Then
                                             AliasTagName = CStr(Headers(AliasSpot))
                                         Else
                                             AliasTagName = TagName
@@ -419,9 +419,10 @@ Partial Friend Class OASDataLog
                                             Catch ex As Exception
                                             End Try
                                         End If
+                                        If Headers.Count <= TagSpot Then Continue For
                                         TagName = CStr(Headers(TagSpot))
                                         AliasTagName = ""
-                                        If FieldNameSpot > -1 Then
+                                        If FieldNameSpot > -1 AndAlso FieldNameSpot < Headers.Count Then
                                             AliasTagName = CStr(Headers(FieldNameSpot))
                                         End If
                                         ' The field name comes from the "Field Name" column when
@@ -446,11 +447,11 @@ Partial Friend Class OASDataLog
                                         Else
                                             TextLength = 100
                                         End If
-                                        If DataTypeSpot > -1 Then
+                                        If DataTypeSpot > -1 AndAlso DataTypeSpot < Headers.Count Then
                                             ' Matching ignores case. CHAR maps to the same type as
                                             ' STRING, and an unknown or absent type becomes
-                                            ' DoubleFloatData. A row too short for this column
-                                            ' throws, and the rest of the group is skipped.
+                                            ' DoubleFloatData, as does a row too short for this
+                                            ' column.
                                             Select Case CStr(Headers(DataTypeSpot)).ToUpper
                                                 Case "BOOLEAN"
                                                     DataTypeDB = ClassOASProperties.DataTypeDBTypes.BooleanData
@@ -484,7 +485,7 @@ Partial Friend Class OASDataLog
                                         Else
                                             DataTypeDB = ClassOASProperties.DataTypeDBTypes.DoubleFloatData
                                         End If
-                                        If InsertOnlySpotD > -1 Then
+                                        If InsertOnlySpotD > -1 AndAlso InsertOnlySpotD < Headers.Count Then
                                             ' Text that CBool cannot convert throws here, and the
                                             ' rest of the group is skipped.
                                             If CBool(Headers(InsertOnlySpotD)) = True Then
