@@ -1480,7 +1480,7 @@ Partial Friend Class OASDataLog
                                         ' Inside quoted mode, separators and quotes that do not
                                         ' close the field are appended as ordinary text.
                                         CSVColumn &= CStr(DBString0(InnerIndex))
-                                        If DBString0(InnerIndex) = """"c And DBString0(InnerIndex + 1) = """"c Then DoubleQuotesAreEscaped = True
+                                        If DBString0(InnerIndex) = """"c AndAlso DBString0(InnerIndex + 1) = """"c Then DoubleQuotesAreEscaped = True
                                     Next
                                     If InnerIndex = CommaDelimitedRowCount - 1 Then CharIndex = InnerIndex
                                 End If
@@ -1852,16 +1852,21 @@ Partial Friend Class OASDataLog
                             If UseTagQueryVal > -1 Then CSVValues(UseTagQueryVal) = CommaDelimitedRow(UseTagQueryCol)
                             If TagQueryVal > -1 Then CSVValues(TagQueryVal) = CommaDelimitedRow(TagQueryCol)
                             If CreateTableVal > -1 Then CSVValues(CreateTableVal) = CommaDelimitedRow(CreateTableCol)
-                            If MongoDBPortVal > -1 Then CSVValues(MongoDBPortVal) = Convert.ToInt32(CommaDelimitedRow(MongoDBPortCol))
-                            If CassandraPortVal > -1 Then CSVValues(CassandraPortVal) = Convert.ToInt32(CommaDelimitedRow(CassandraPortCol))
-                            If PostgreSQLPortVal > -1 Then CSVValues(PostgreSQLPortVal) = Convert.ToInt32(CommaDelimitedRow(PostgreSQLPortCol))
-                            If SQLServerPortVal > -1 Then CSVValues(SQLServerPortVal) = Convert.ToInt32(CommaDelimitedRow(SQLServerPortCol))
-                            If OraclePortVal > -1 Then CSVValues(OraclePortVal) = Convert.ToInt32(CommaDelimitedRow(OraclePortCol))
-                            If OracleTNSFileVal > -1 Then CSVValues(OracleTNSFileVal) = CommaDelimitedRow(OracleTNSFileCol)
-                            If OracleTNSFolderVal > -1 Then CSVValues(OracleTNSFolderVal) = CommaDelimitedRow(OracleTNSFolderCol)
-                            If MySQLPortVal > -1 Then CSVValues(MySQLPortVal) = Convert.ToInt32(CommaDelimitedRow(MySQLPortCol))
-                            If MariaDBPortVal > -1 Then CSVValues(MariaDBPortVal) = Convert.ToInt32(CommaDelimitedRow(MariaDBPortCol))
-                            If InfluxDBPortVal > -1 Then CSVValues(InfluxDBPortVal) = Convert.ToInt32(CommaDelimitedRow(InfluxDBPortCol))
+                            Dim PortCellInvalid As Boolean = False
+                            Try
+                                If MongoDBPortVal > -1 Then CSVValues(MongoDBPortVal) = Convert.ToInt32(CommaDelimitedRow(MongoDBPortCol))
+                                If CassandraPortVal > -1 Then CSVValues(CassandraPortVal) = Convert.ToInt32(CommaDelimitedRow(CassandraPortCol))
+                                If PostgreSQLPortVal > -1 Then CSVValues(PostgreSQLPortVal) = Convert.ToInt32(CommaDelimitedRow(PostgreSQLPortCol))
+                                If SQLServerPortVal > -1 Then CSVValues(SQLServerPortVal) = Convert.ToInt32(CommaDelimitedRow(SQLServerPortCol))
+                                If OraclePortVal > -1 Then CSVValues(OraclePortVal) = Convert.ToInt32(CommaDelimitedRow(OraclePortCol))
+                                If OracleTNSFileVal > -1 Then CSVValues(OracleTNSFileVal) = CommaDelimitedRow(OracleTNSFileCol)
+                                If OracleTNSFolderVal > -1 Then CSVValues(OracleTNSFolderVal) = CommaDelimitedRow(OracleTNSFolderCol)
+                                If MySQLPortVal > -1 Then CSVValues(MySQLPortVal) = Convert.ToInt32(CommaDelimitedRow(MySQLPortCol))
+                                If MariaDBPortVal > -1 Then CSVValues(MariaDBPortVal) = Convert.ToInt32(CommaDelimitedRow(MariaDBPortCol))
+                                If InfluxDBPortVal > -1 Then CSVValues(InfluxDBPortVal) = Convert.ToInt32(CommaDelimitedRow(InfluxDBPortCol))
+                            Catch ex As Exception
+                                PortCellInvalid = True
+                            End Try
                             If InfluxIndexedVal > -1 Then CSVValues(InfluxIndexedVal) = CommaDelimitedRow(InfluxIndexedCol)
                             If InfluxRetentionVal > -1 Then CSVValues(InfluxRetentionVal) = CommaDelimitedRow(InfluxRetentionCol)
 
@@ -1882,7 +1887,11 @@ Partial Friend Class OASDataLog
                             If SSLCertificateVal > -1 Then CSVValues(SSLCertificateVal) = CommaDelimitedRow(SSLCertificateCol)
                             If SSLKeyVal > -1 Then CSVValues(SSLKeyVal) = CommaDelimitedRow(SSLKeyCol)
 
-                            If RedshiftPortVal > -1 Then CSVValues(RedshiftPortVal) = Convert.ToInt32(CommaDelimitedRow(RedshiftPortCol))
+                            Try
+                                If RedshiftPortVal > -1 Then CSVValues(RedshiftPortVal) = Convert.ToInt32(CommaDelimitedRow(RedshiftPortCol))
+                            Catch ex As Exception
+                                PortCellInvalid = True
+                            End Try
                             If AmazonRegionVal > -1 Then CSVValues(AmazonRegionVal) = CommaDelimitedRow(AmazonRegionCol)
 
                             If UrlVal > -1 Then CSVValues(UrlVal) = CommaDelimitedRow(UrlCol)
@@ -1890,12 +1899,20 @@ Partial Friend Class OASDataLog
                             If MongoDBSrvVal > -1 Then CSVValues(MongoDBSrvVal) = CommaDelimitedRow(MongoDBSrvCol)
 
                             'Apply the logging group properties
-                            SecureSetDB_Parameter_Values("", "", CSVColumnsdas.ToArray, CSVValues, NewLogGroupName, 1, False, True, True)
+                            If PortCellInvalid Then
+                                If ErrorMessage = "" Then
+                                    ErrorMessage &= RowCounter.ToString
+                                Else
+                                    ErrorMessage &= ", " & RowCounter.ToString
+                                End If
+                            Else
+                                SecureSetDB_Parameter_Values("", "", CSVColumnsdas.ToArray, CSVValues, NewLogGroupName, 1, False, True, True)
 
-                            ' The parameter names and values have just been sent together for this
-                            ' group, matched by index. A group that existed before this row counts
-                            ' as updated; one created by this row counts only as added.
-                            If Not DBAdded Then UpdatedCount += 1
+                                ' The parameter names and values have just been sent together for this
+                                ' group, matched by index. A group that existed before this row counts
+                                ' as updated; one created by this row counts only as added.
+                                If Not DBAdded Then UpdatedCount += 1
+                            End If
 
 
                         End If
