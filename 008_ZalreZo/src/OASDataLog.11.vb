@@ -1878,10 +1878,24 @@ Partial Friend Class OASDataLog
                             If InfluxBucketVal > -1 Then CSVValues(InfluxBucketVal) = CommaDelimitedRow(InfluxBucketCol)
                             If InfluxOrgVal > -1 Then CSVValues(InfluxOrgVal) = CommaDelimitedRow(InfluxOrgCol)
                             If InfluxUrlVal > -1 Then CSVValues(InfluxUrlVal) = CommaDelimitedRow(InfluxUrlCol)
-                            If InfluxTokenVal > -1 Then CSVValues(InfluxTokenVal) = CommaDelimitedRow(InfluxTokenCol)
+                            If InfluxTokenVal > -1 Then
+                                'Keep the existing value when the column is blank, as for the password
+                                If CommaDelimitedRow(InfluxTokenCol) = "" Then
+                                    CSVValues(InfluxTokenVal) = NewDB.InfluxDBToken
+                                Else
+                                    CSVValues(InfluxTokenVal) = CommaDelimitedRow(InfluxTokenCol)
+                                End If
+                            End If
                             If ClusterVal > -1 Then CSVValues(ClusterVal) = CommaDelimitedRow(ClusterCol)
                             If AccessKeyVal > -1 Then CSVValues(AccessKeyVal) = CommaDelimitedRow(AccessKeyCol)
-                            If SecretKeyVal > -1 Then CSVValues(SecretKeyVal) = CommaDelimitedRow(SecretKeyCol)
+                            If SecretKeyVal > -1 Then
+                                'Keep the existing value when the column is blank, as for the password
+                                If CommaDelimitedRow(SecretKeyCol) = "" Then
+                                    CSVValues(SecretKeyVal) = NewDB.SecretKey
+                                Else
+                                    CSVValues(SecretKeyVal) = CommaDelimitedRow(SecretKeyCol)
+                                End If
+                            End If
 
                             If EnableSSLVal > -1 Then CSVValues(EnableSSLVal) = CommaDelimitedRow(EnableSSLCol)
                             If SSLCertificateVal > -1 Then CSVValues(SSLCertificateVal) = CommaDelimitedRow(SSLCertificateCol)

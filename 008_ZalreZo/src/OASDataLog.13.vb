@@ -420,7 +420,10 @@ Partial Class OASDataLog
                         OutString = OutString & FullConvertForExcel(thisDB.InfluxDBBucket) & CSVDelimiter
                         OutString = OutString & FullConvertForExcel(thisDB.InfluxDBOrg) & CSVDelimiter
                         OutString = OutString & FullConvertForExcel(thisDB.InfluxDBUrl) & CSVDelimiter
-                        OutString = OutString & FullConvertForExcel(thisDB.InfluxDBToken) & CSVDelimiter
+                        If IncludePassword Then
+                            OutString = OutString & FullConvertForExcel(thisDB.InfluxDBToken)
+                        End If
+                        OutString = OutString & CSVDelimiter
                         OutString = OutString & FullConvertForExcel(thisDB.Url) & CSVDelimiter
                         OutString = OutString & FullConvertForExcel(thisDB.DBServerName) & CSVDelimiter
                         If thisDB.UseTagValueForDBServerName Then
@@ -439,7 +442,10 @@ Partial Class OASDataLog
                         OutString = OutString & FullConvertForExcel(thisDB.AmazonRegion) & CSVDelimiter
                         OutString = OutString & FullConvertForExcel(thisDB.Cluster) & CSVDelimiter
                         OutString = OutString & FullConvertForExcel(thisDB.AccessKey) & CSVDelimiter
-                        OutString = OutString & FullConvertForExcel(thisDB.SecretKey) & CSVDelimiter
+                        If IncludePassword Then
+                            OutString = OutString & FullConvertForExcel(thisDB.SecretKey)
+                        End If
+                        OutString = OutString & CSVDelimiter
                         If thisDB.EnableSSL Then
                             OutString = OutString & "1"
                         Else
