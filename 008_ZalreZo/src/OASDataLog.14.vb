@@ -45,11 +45,11 @@ Partial Friend Class OASDataLog
 
         Try
 
-            Dim DBConfigurationFile As New IO.FileStream(ConfigurationFilePath, IO.FileMode.Create)
-            Dim DataFormatter As New BinaryFormatter
-            DataFormatter.Binder = TypeOnlyBinder.Default
-            DataFormatter.Serialize(DBConfigurationFile, DBs)
-            DBConfigurationFile.Close()
+            Using DBConfigurationFile As New IO.FileStream(ConfigurationFilePath, IO.FileMode.Create)
+                Dim DataFormatter As New BinaryFormatter
+                DataFormatter.Binder = TypeOnlyBinder.Default
+                DataFormatter.Serialize(DBConfigurationFile, DBs)
+            End Using
 
             m_LastUsedDBConfigurationFilePath = ConfigurationFilePath
 
@@ -178,7 +178,7 @@ Partial Friend Class OASDataLog
             Catch exCLoose As Exception
             End Try
 
-            If OASLogs.m_LogErrors Then OASLogs.LogError("LoadDBConfiguration: Exception") 'Skip logging
+            If OASLogs.m_LogErrors Then OASLogs.LogError("LoadDBConfiguration: Exception: " & ex.Message) 'Skip logging
             Responses(0) = "Error"
             Responses(1) = "Error Loading Data Logging Configuration"
             Return Responses
