@@ -591,6 +591,7 @@ Partial Class OASDataLog
                         Dim intNumberOfRecordsToProcess As Integer = ObjectsArray.GetLength(0)
                         ' if object(0) is not 1 then a header is included in this data (currently, it wont be other than 1 or a header array
                         If LogArray.Count < 1 Then
+                            intCount = intNumberOfRecordsToProcess
                             LogArray.Add(1)        ' 1 for success and 0 for failure
                             LogArray.Add(intNumberOfRecordsToProcess)        ' number of entries in the queue
                             For intRecord As Integer = 0 To intNumberOfRecordsToProcess - 1
@@ -638,8 +639,8 @@ Partial Class OASDataLog
                 End Try
             End If
 
-            ' intCount is only advanced in the live queue branch. Its value is written into the
-            ' count slot of any reply that has one.
+            ' intCount holds the record count of the disk buffer or live queue reply. Its value is
+            ' written into the count slot of any reply that has one.
             If LogArray.Count > 1 Then LogArray(1) = intCount
             Return LogArray.ToArray
 
