@@ -70,6 +70,7 @@ Partial Public Class ClassDB
             FENREVELLogs.LogSystemErrorWithStack(0, True, "DataLog", m_Name, "Process - 005", 5, "ClassDB: DBFields: Main Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
             ' This marks the error so that the next successful call logs the recovery.
             m_SystemErrorProcess5 = True
+            Throw
         End Try
 
     End Sub
@@ -129,6 +130,7 @@ Partial Public Class ClassDB
 
             FENREVELLogs.LogSystemErrorWithStack(0, True, "DataLog", m_Name, "Process - 005", 5, "ClassDB: DBFields: Main Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
             m_SystemErrorProcess5 = True
+            Throw
         End Try
 
     End Sub
@@ -184,6 +186,7 @@ Partial Public Class ClassDB
 
             FENREVELLogs.LogSystemErrorWithStack(0, True, "DataLog", m_Name, "Process - 005", 5, "ClassDB: DBFields: Main Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
             m_SystemErrorProcess5 = True
+            Throw
         End Try
 
     End Sub
@@ -245,6 +248,7 @@ Partial Public Class ClassDB
 
             FENREVELLogs.LogSystemErrorWithStack(0, True, "DataLog", m_Name, "Process - 005", 5, "ClassDB: DBFields: Main Exception: " & ex.Message, False, False, "", New StackFrame(0, True))
             m_SystemErrorProcess5 = True
+            Throw
         End Try
     End Sub
 

@@ -266,8 +266,8 @@ Partial Friend Class OASDataLog
                 localAddDataLoggingFieldProcess = ReturnValue
                 Exit Function
             End Try
-            ' AddDataLoggingField logs and swallows its own exceptions, so Success below means
-            ' only that the group was found, not that the field was added.
+            ' AddDataLoggingField logs and passes on its own exceptions, so Success below means
+            ' the field was added.
             AddDataLoggingField(FieldName, TagName, DataType, StringLength, DB, True)
             ReDim ReturnValue(0)
             ReturnValue(0) = "Success"
@@ -304,6 +304,7 @@ Partial Friend Class OASDataLog
             DB.AddDataLoggingField(FieldName, TagName, MyType, StringLength)
         Catch ex As Exception
             If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleCommon: AddDataLoggingField: Main Exception: " & ex.Message)
+            Throw
         End Try
     End Sub
     Friend Shared Function localAddDataLoggingFields(ByVal FieldNames() As String, ByVal TagNames() As String, ByVal DataTypes() As String, ByVal StringLengths() As Integer, ByVal DBName As String, ByVal CallDirectly As Boolean) As String()
@@ -353,8 +354,8 @@ Partial Friend Class OASDataLog
                 localAddDataLoggingFieldsProcess = ReturnValue
                 Exit Function
             End Try
-            ' Errors inside AddDataLoggingFields are only logged, so Success means only that the
-            ' group exists.
+            ' Errors inside AddDataLoggingFields are logged and passed on, so Success means the
+            ' fields were added.
             AddDataLoggingFields(FieldNames, TagNames, DataTypes, StringLengths, DB, True)
             ReDim ReturnValue(0)
             ReturnValue(0) = "Success"
@@ -369,7 +370,7 @@ Partial Friend Class OASDataLog
     End Function
     ''' <summary>
     ''' The arrays are parallel: entry i of each describes one field. MyTypes is sized from
-    ''' DataTypes, and a Nothing DataTypes throws and is only logged.
+    ''' DataTypes, and a Nothing DataTypes throws, is logged and is passed on.
     ''' </summary>
     Private Shared Sub AddDataLoggingFields(ByVal FieldNames() As String, ByVal TagNames() As String, ByVal DataTypes() As String, ByVal StringLengths() As Integer, ByRef DB As ClassDB, ByVal CallDirectly As Boolean)
         Try
@@ -396,6 +397,7 @@ Partial Friend Class OASDataLog
             DB.AddDataLoggingFields(FieldNames, TagNames, MyTypes, StringLengths)
         Catch ex As Exception
             If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleCommon: AddDataLoggingFields: Main Exception: " & ex.Message)
+            Throw
         End Try
     End Sub
     Friend Shared Function localAddDataLoggingTagAlias(ByVal TagName As String, ByVal TagAlias As String, ByVal DBName As String, ByVal CallDirectly As Boolean) As String()
@@ -443,8 +445,8 @@ Partial Friend Class OASDataLog
                 localAddDataLoggingTagAliasProcess = ReturnValue
                 Exit Function
             End Try
-            ' Errors inside AddDataLoggingTagAlias are only logged, so Success means only that the
-            ' group exists.
+            ' Errors inside AddDataLoggingTagAlias are logged and passed on, so Success means the
+            ' alias was added.
             AddDataLoggingTagAlias(TagName, TagAlias, DB, True)
             ReDim ReturnValue(0)
             ReturnValue(0) = "Success"
@@ -462,6 +464,7 @@ Partial Friend Class OASDataLog
             DB.AddDataLoggingTagAlias(TagName, TagAlias)
         Catch ex As Exception
             If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleCommon: AddDataLoggingTagAlias: Main Exception: " & ex.Message)
+            Throw
         End Try
     End Sub
     Friend Shared Function localAddDataLoggingTagAliases(ByVal TagNames() As String, ByVal TagAliases() As String, ByVal DBName As String, ByVal CallDirectly As Boolean) As String()
@@ -510,8 +513,8 @@ Partial Friend Class OASDataLog
                 localAddDataLoggingTagAliasesProcess = ReturnValue
                 Exit Function
             End Try
-            ' Errors inside AddDataLoggingTagAliases are only logged, so Success means only that
-            ' the group exists.
+            ' Errors inside AddDataLoggingTagAliases are logged and passed on, so Success means
+            ' the aliases were added.
             AddDataLoggingTagAliases(TagNames, TagAliases, DB, True)
             ReDim ReturnValue(0)
             ReturnValue(0) = "Success"

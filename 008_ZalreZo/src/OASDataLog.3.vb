@@ -3,14 +3,15 @@ Imports BrilaRel
 Partial Class OASDataLog
 
     ''' <summary>
-    ''' Exceptions are logged when error logging is on and then dropped, so the caller gets no
-    ''' failure signal.
+    ''' Exceptions are logged when error logging is on and then passed on, so the caller reports
+    ''' the failure.
     ''' </summary>
     Private Shared Sub AddDataLoggingTagAliases(TagNames() As String, TagAliases() As String, ByRef DB As ClassDB, CallDirectly As Boolean)
         Try
             DB.AddDataLoggingTagAliases(TagNames, TagAliases)
         Catch ex As Exception
             If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleCommon: AddDataLoggingTagAliases: Main Exception: " & ex.Message)
+            Throw
         End Try
     End Sub
 
