@@ -125,9 +125,15 @@ Partial Friend Class OASDataLog
                                     If OASStoreAndForward.StoreDataLogBufferToDisk And TempClassDataLogSendThread.queueSyncMessages.Count > 60 Then
                                         Dim bf As System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
                                         Dim fs As FileStream = Nothing
-                                        Dim strFileName As String = NetworkGUID & DateTime.UtcNow.ToString("yyyyMMddHHmmss") & ".dlb"
+                                        Dim strTimeStamp As String = DateTime.UtcNow.ToString("yyyyMMddHHmmss")
+                                        Dim strFileName As String = NetworkGUID & strTimeStamp & ".dlb"
                                         Try
                                             Dim StoreDataLogBufferPathToUse As String = OASStoreAndForward.StoreDataLogBufferPathToUse
+                                            Dim FileIndex As Integer = 0
+                                            While File.Exists(StoreDataLogBufferPathToUse & strFileName)
+                                                FileIndex += 1
+                                                strFileName = NetworkGUID & strTimeStamp & "_" & FileIndex & ".dlb"
+                                            End While
                                             ' The name is appended directly to the buffer path, so
                                             ' that path must already end with a directory
                                             ' separator.
@@ -144,10 +150,10 @@ Partial Friend Class OASDataLog
                                             ' and the clear.
                                             Dim QueueToDisk(TempClassDataLogSendThread.queueSyncMessages.Count - 1) As Object
                                             TempClassDataLogSendThread.queueSyncMessages.CopyTo(QueueToDisk, 0)
-                                            TempClassDataLogSendThread.queueSyncMessages.Clear()
 
                                             bf.Serialize(fs, QueueToDisk)
                                             fs.Close()
+                                            TempClassDataLogSendThread.queueSyncMessages.Clear()
                                             ' The file is registered for forwarding only after it
                                             ' has been closed. A file whose write fails is never
                                             ' registered.
@@ -159,6 +165,11 @@ Partial Friend Class OASDataLog
                                                 If fs IsNot Nothing Then
                                                     fs.Close()
                                                 End If
+                                            Catch ex2 As Exception
+                                            End Try
+                                            ' The queue is kept for the next try, so the partial file is removed.
+                                            Try
+                                                If fs IsNot Nothing Then File.Delete(OASStoreAndForward.StoreDataLogBufferPathToUse & strFileName)
                                             Catch ex2 As Exception
                                             End Try
                                         End Try
