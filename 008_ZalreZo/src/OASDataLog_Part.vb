@@ -558,8 +558,8 @@ Partial Class OASDataLog
                     Return ReturnValue
                 End If
                 ' Only these exact strings require an event tag. The "EventDriven" and
-                ' "EventDrivenNarrow" spellings accepted below are not checked here.
-                If (LoggingType = "Event Driven" Or LoggingType = "Event Driven Narrow" Or LoggingType = "Snapshot") AndAlso TagForEventDrivenLogging = "" Then
+                ' "EventDrivenNarrow" spellings accepted below are checked here too.
+                If (LoggingType = "Event Driven" Or LoggingType = "Event Driven Narrow" Or LoggingType = "EventDriven" Or LoggingType = "EventDrivenNarrow" Or LoggingType = "Snapshot") AndAlso TagForEventDrivenLogging = "" Then
                     ReturnValue(0) = "Error"
                     ReturnValue(1) = "Event Driven Logging Needs Tag Name Specified"
                     Return ReturnValue
