@@ -132,14 +132,14 @@ Partial Friend Class OASDataRoute
 
         Try
             ' FileMode.Create truncates an existing file before the serializer writes to it.
-            Dim strmSave As New FileStream(ConfigurationFilePath, FileMode.Create)
-            Dim bnfSave As New BinaryFormatter
+            Using strmSave As New FileStream(ConfigurationFilePath, FileMode.Create)
+                Dim bnfSave As New BinaryFormatter
 
-            ' tell the formatter which types may be referenced in this serialization
-            bnfSave.Binder = TypeOnlyBinder.Default
+                ' tell the formatter which types may be referenced in this serialization
+                bnfSave.Binder = TypeOnlyBinder.Default
 
-            bnfSave.Serialize(strmSave, DataRoutes)
-            strmSave.Close()
+                bnfSave.Serialize(strmSave, DataRoutes)
+            End Using
 
             'Save the last used data route configuration
             m_LastUsedDataRouteConfigurationFilePath = ConfigurationFilePath
