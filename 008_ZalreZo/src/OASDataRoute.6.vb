@@ -156,6 +156,7 @@ Partial Class OASDataRoute
                                     rowValue = columnNames(r)
                                     myFields.Clear()
                                     rowLen = rowValue.Length
+                                    If rowLen = 0 Then Continue For
                                     locError = ""
 
                                     If rowLen > 0 Then
@@ -167,17 +168,17 @@ Partial Class OASDataRoute
                                                 ' A field boundary is either a delimiter or an
                                                 ' opening quote in the first position.
                                                 If rowValue(z) = CSVFieldDelimiter Or (z = 0 And rowValue(z) = Chr(34)) Then
-                                                    If z > 0 And DoubleDoubleQuotes = False Then myFields.Add(locError.Trim)
+                                                    If (z > 0 Or rowValue(z) = CSVFieldDelimiter) And DoubleDoubleQuotes = False Then myFields.Add(locError.Trim)
                                                     DoubleDoubleQuotes = False
                                                     locError = ""
 
                                                     If z + 2 < rowLen Then
                                                         ' VB's And binds tighter than Or, so this reads as
-                                                        ' (z > 0 And next is a quote) Or z = 0. z then moves
-                                                        ' past the opening quote, and past the delimiter too
-                                                        ' when z > 0.
-                                                        If z > 0 And rowValue(z + 1) = Chr(34) Or z = 0 Then
-                                                            If z = 0 Then
+                                                        ' (delimiter And next is a quote) Or a quote at z. z
+                                                        ' then moves past the opening quote, and past the
+                                                        ' delimiter too when there is one.
+                                                        If rowValue(z) = CSVFieldDelimiter And rowValue(z + 1) = Chr(34) Or rowValue(z) = Chr(34) Then
+                                                            If rowValue(z) = Chr(34) Then
                                                                 z += 1
                                                             Else
                                                                 z += 2
