@@ -242,10 +242,17 @@ Partial Friend Class OASDataRoute
 
                         'Regular Processing
                         For charIndex = 0 To maxStringIndex - 1
-                            If Str(charIndex) = Delimiter Then
-                                ReDim Preserve DataValues(DataValues.GetLength(0))
-                                DataValues(DataValues.GetLength(0) - 1) = scanString.Trim()
-                                scanString = ""
+                            Dim leadFence As Boolean = (charIndex = 0 AndAlso maxStringIndex > 1 AndAlso Str(0) = Chr(34))
+                            If leadFence OrElse Str(charIndex) = Delimiter Then
+                                If leadFence Then
+                                    ' A quote opening the line fences the first value, as if a
+                                    ' delimiter stood before it.
+                                    charIndex = -1
+                                Else
+                                    ReDim Preserve DataValues(DataValues.GetLength(0))
+                                    DataValues(DataValues.GetLength(0) - 1) = scanString.Trim()
+                                    scanString = ""
+                                End If
 
                                 '================================================================================
                                 ' Search for double quote fences
@@ -287,7 +294,7 @@ Partial Friend Class OASDataRoute
                                             scanString = scanString & Str(scanIndex)
 
                                             'Two quotes
-                                            If Str(scanIndex) = Chr(34) And Str(scanIndex + 1) = Chr(34) Then
+                                            If Str(scanIndex) = Chr(34) AndAlso Str(scanIndex + 1) = Chr(34) Then
                                                 doNotAppend = True
                                             End If
                                         End If
@@ -310,8 +317,8 @@ Partial Friend Class OASDataRoute
                                     End If
                                 Else
                                     ' A quote as the first or last character of the line is
-                                    ' dropped. Fences are only detected after a delimiter, so this
-                                    ' is also how a leading quote on the first value is removed.
+                                    ' dropped. A leading quote only reaches here on a
+                                    ' one-character line.
                                     If Not Str(charIndex) = Chr(34) Then
                                         scanString = scanString & Str(charIndex)
                                     End If
