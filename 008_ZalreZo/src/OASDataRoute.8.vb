@@ -164,12 +164,16 @@ Partial Friend Class OASDataRoute
     End Sub
 #End Region
 
+    Private Shared ReadOnly m_InProcessDataRouteConfigsLock As New Object
+
     Private Shared Sub ProcessDataRouteConfigsForTimer(state As Object)
         ' Skips the tick while the master process is stopped or the previous tick is still
         ' running, so ticks never overlap.
-        If OASProcess.m_ProcessValuesMasterShouldBeRunning = False OrElse m_InProcessDataRouteConfigs Then Exit Sub
+        SyncLock m_InProcessDataRouteConfigsLock
+            If OASProcess.m_ProcessValuesMasterShouldBeRunning = False OrElse m_InProcessDataRouteConfigs Then Exit Sub
 
-        m_InProcessDataRouteConfigs = True
+            m_InProcessDataRouteConfigs = True
+        End SyncLock
 
         ' Queued requests are applied first, then route configs are processed, and values are
         ' routed last, only when routing is enabled.
