@@ -2,7 +2,7 @@ Partial Friend Class OASDataRoute
 
     ''' <summary>
     ''' Converts the source type names to route data types and adds the fields to the given route.
-    ''' Failures are only logged, so the caller gets no sign that the fields were not added.
+    ''' Failures are logged and rethrown, so the caller can tell that the fields were not added.
     ''' </summary>
     Private Shared Sub AddDataRouteFields(ByVal DestinationTags() As String, ByVal UseSourceTags() As Boolean, ByVal SourceTags() As String, ByVal SourceDataTypes() As String, ByVal SourceValues() As Object, ByVal DelayTimes() As Double, ByRef DataRoute As ClassDataRoute, ByVal CallDirectly As Boolean)
         Try
@@ -47,6 +47,7 @@ Partial Friend Class OASDataRoute
 
         Catch ex As Exception
             If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleCommon: AddDataRouteFields: Main Exception: " & ex.Message)
+            Throw
         End Try
     End Sub
 

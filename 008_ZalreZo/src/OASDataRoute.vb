@@ -392,8 +392,8 @@ Partial Friend Class OASDataRoute
 
             'Set Return Value for Success
             ReDim ReturnValue(0)
-            ' AddDataRouteField logs and swallows its own exceptions, so "Success" here only means
-            ' that the group was found.
+            ' AddDataRouteField logs and rethrows its own exceptions, so "Success" here means the
+            ' group was found and the field was added.
             ReturnValue(0) = "Success"
             Return ReturnValue
 
@@ -456,8 +456,9 @@ Partial Friend Class OASDataRoute
             DataRoute.AddDataRouteField(DestinationTag, UseSourceTag, SourceTag, LocalSourceDataType, SourceValue, DelayTime)
 
         Catch ex As Exception
-            ' The exception is not rethrown, so callers cannot tell that this field was not added.
+            ' The exception is rethrown, so callers can tell that this field was not added.
             If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleCommon: AddDataRouteField: Main Exception: " & ex.Message)
+            Throw
         End Try
 
     End Sub
@@ -569,8 +570,8 @@ Partial Friend Class OASDataRoute
 
             'Set Return Value for Success
             ReDim ReturnValue(0)
-            ' As in the single-field case, "Success" is returned once the group is found, because
-            ' the call above does not report failures back to this method.
+            ' As in the single-field case, "Success" here means the group was found and the
+            ' fields were added.
             ReturnValue(0) = "Success"
             Return ReturnValue
 
