@@ -169,7 +169,9 @@ Partial Class ClassDriverInterface
 
             Case "Connection"
                 ' No spaced or _X_ aliases exist here. Unrecognized text leaves m_Connection as it
-                ' was, unless the check below matches.
+                ' was, unless the check below matches. A value sent as the enum is matched by its
+                ' name.
+                If Value IsNot Nothing AndAlso Not TypeOf Value Is String Then Value = CType(Value, ClassOASProperties.ConnectionTypes).ToString
                 Select Case CStr(Value).ToUpper
                     Case "ETHERNET"
                         m_Connection = ConnectionTypes.Ethernet

@@ -204,10 +204,10 @@ Partial Friend Class OASDrivers
                         ProposedDriverInterfaceName = PropertyValues(i)
                     Case "Connection"
                         serialcheck = True
-                        ' From sent version 2 the connection arrives as the enum. Earlier
-                        ' senders pass text, matched regardless of case. An unmatched value
-                        ' leaves ConnectionType at its default.
-                        If Versionsent >= 2 Then
+                        ' From sent version 2, or whenever it is not text, the connection
+                        ' arrives as the enum. Text is matched regardless of case. An
+                        ' unmatched value leaves ConnectionType at its default.
+                        If Versionsent >= 2 OrElse Not TypeOf PropertyValues(i) Is String Then
                             Select Case CType(PropertyValues(i), ClassOASProperties.ConnectionTypes)
                                 Case ClassOASProperties.ConnectionTypes.Ethernet
                                     ConnectionType = ConnectionTypes.Ethernet
@@ -564,7 +564,7 @@ Partial Friend Class OASDrivers
         Dim ReturnValues(1) As String
         Try
 
-            Dim httpClient As New System.Net.Http.HttpClient()
+            Using httpClient As New System.Net.Http.HttpClient()
             ' The 10-second limit is repeated in the timeout message below. Change both
             ' together.
             httpClient.Timeout = TimeSpan.FromSeconds(10)
@@ -585,7 +585,7 @@ Partial Friend Class OASDrivers
             Dim task As System.Threading.Tasks.Task(Of System.Net.Http.HttpResponseMessage) = httpClient.GetAsync(testUrl)
             ' Result blocks until the reply or the timeout. Failures come wrapped in an
             ' AggregateException, which is why the first catch tests InnerException.
-            Dim response As System.Net.Http.HttpResponseMessage = task.Result
+            Using response As System.Net.Http.HttpResponseMessage = task.Result
 
             If response.IsSuccessStatusCode Then
                 ReturnValues(0) = "ok"
@@ -596,11 +596,13 @@ Partial Friend Class OASDrivers
                 ReturnValues(1) = $"Failed to connect to Schema Registry. Status: {response.StatusCode}, Reason: {response.ReasonPhrase}"
                 Return ReturnValues
             End If
+            End Using
+            End Using
 
         Catch ex As System.AggregateException When TypeOf ex.InnerException Is System.Net.Http.HttpRequestException
             ReturnValues(0) = "error"
             ReturnValues(1) = $"Network error connecting to Schema Registry: {ex.InnerException.Message}"
-        Catch ex As System.Threading.Tasks.TaskCanceledException
+        Catch ex As System.AggregateException When TypeOf ex.InnerException Is System.Threading.Tasks.TaskCanceledException
             ReturnValues(0) = "error"
             ReturnValues(1) = "Schema Registry connection timed out after 10 seconds"
         Catch ex As Exception
