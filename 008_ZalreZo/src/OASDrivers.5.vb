@@ -71,6 +71,7 @@ Partial Friend Class OASDrivers
                         End If
                     Else
                         DelegateForValueUpdate = Nothing
+                        Continue For
                     End If
                     'we have to create the correct array for each parameter type.
                     'Finally we have to create the structures with the new information in it.
