@@ -82,7 +82,7 @@ Partial Class OASDrivers
                                     ReceivedDriverDefaultProperties(7) = UDI_Properties.InputTypes
                                     ReceivedDriverDefaultProperties(8) = UDI_Properties.Bindings
                                     Dim TRawValues(UDI_Properties.OASValues.Length - 1) As Object
-                                    For j As Integer = 0 To UDI_Properties.RawOASValues.Length - 1
+                                    For j As Integer = 0 To Math.Min(UDI_Properties.OASValues.Length, UDI_Properties.RawOASValues.Length) - 1
                                         TRawValues(j) = UDI_Properties.RawOASValues(j).GetValue
                                     Next
                                     ReceivedDriverDefaultProperties(9) = TRawValues
@@ -104,7 +104,7 @@ Partial Class OASDrivers
                                     ReceivedTagDefaultProperties(7) = UDI_Properties.InputTypes
                                     ReceivedTagDefaultProperties(8) = UDI_Properties.Bindings
                                     Dim TRawValues(UDI_Properties.OASValues.Length - 1) As Object
-                                    For j As Integer = 0 To UDI_Properties.RawOASValues.Length - 1
+                                    For j As Integer = 0 To Math.Min(UDI_Properties.OASValues.Length, UDI_Properties.RawOASValues.Length) - 1
                                         TRawValues(j) = UDI_Properties.RawOASValues(j).GetValue
                                     Next
                                     ReceivedTagDefaultProperties(9) = TRawValues
