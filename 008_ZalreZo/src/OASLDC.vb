@@ -470,7 +470,7 @@ Friend Class OASLDC
                 CurrentNode = DirectCast(RemoteSCADAHostingNodesThatAreTryingKVP.Value, ClassRemoteSCADAHostingNode)
 
                 'This is not the best fix, but the PLC stops running and comes back at about a 10,000 hour run time on the internal clock.
-                If CurrentTime.AddMinutes(1) < CurrentNode.LastTimeAccessed Or CurrentTime.AddMinutes(-1) > CurrentNode.LastTimeAccessed Then
+                If CurrentTime.AddMinutes(10) < CurrentNode.LastTimeAccessed Or CurrentTime.AddMinutes(-10) > CurrentNode.LastTimeAccessed Then
                     CurrentNode.LastTimeAccessed = CurrentTime
                 End If
 
@@ -932,7 +932,7 @@ Friend Class OASLDC
                                                         SkipNext = False
                                                     Else
                                                         RemoteSCADARecordField &= Line.Substring(j, 1)
-                                                        If Line(j) = """"c And Line(j + 1) = """"c Then SkipNext = True
+                                                        If Line(j) = """"c AndAlso Line(j + 1) = """"c Then SkipNext = True
                                                     End If
                                                 Next
                                                 If j = RemoteSCADARecordFieldLength - 1 Then i = j
@@ -1038,7 +1038,7 @@ Friend Class OASLDC
 
     Friend Shared Function localRemoteSCADAHostServersCSVHeaderString() As String
         ' These column names must match the ones the import looks for.
-        Return "Server Node Name" & ModuleCommon.CSVDelimiter & "Remote SCADA Hosting Name" & ModuleCommon.CSVDelimiter & "Enable Hosting,Last Column"
+        Return "Server Node Name" & ModuleCommon.CSVDelimiter & "Remote SCADA Hosting Name" & ModuleCommon.CSVDelimiter & "Enable Hosting" & ModuleCommon.CSVDelimiter & "Last Column"
     End Function
 
     ''' <summary>
