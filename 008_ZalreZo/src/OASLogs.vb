@@ -290,14 +290,35 @@ Public Class OASLogs
 
     Try
       SyncLock m_SystemErrors
-        If m_SystemErrors.ContainsKey(type) Then
-          Dim TypeErrors As Dictionary(Of String, Dictionary(Of String, ClassSystemError)) = m_SystemErrors(type)
-          If TypeErrors.ContainsKey(group) Then
-            ' Removes the group's stored categories only. The counts dictionaries are not touched
-            ' here.
-            TypeErrors.Remove(group)
-          End If
-        End If
+        SyncLock m_SystemErrorCounts
+          SyncLock m_SystemGroupErrorCounts
+            If m_SystemErrors.ContainsKey(type) Then
+              Dim TypeErrors As Dictionary(Of String, Dictionary(Of String, ClassSystemError)) = m_SystemErrors(type)
+              If TypeErrors.ContainsKey(group) Then
+                ' Removes the group's stored categories and takes the group's active count off
+                ' the system count.
+                TypeErrors.Remove(group)
+                If m_SystemGroupErrorCounts.ContainsKey(type) AndAlso m_SystemGroupErrorCounts(type).ContainsKey(group) Then
+                  Dim GroupCount As Integer = m_SystemGroupErrorCounts(type)(group)
+                  m_SystemGroupErrorCounts(type)(group) = 0
+                  If m_SystemErrorCounts.ContainsKey(type) Then
+                    m_SystemErrorCounts(type) = Math.Max(0, m_SystemErrorCounts(type) - GroupCount)
+                  End If
+                  Dim ErrorsOutstanding As Boolean = False
+                  For Each intCount As Integer In m_SystemErrorCounts.Values
+                    If intCount > 0 Then
+                      ErrorsOutstanding = True
+                      Exit For
+                    End If
+                  Next
+                  If Not ErrorsOutstanding Then
+                    SystemErrorExists = False
+                  End If
+                End If
+              End If
+            End If
+          End SyncLock
+        End SyncLock
       End SyncLock
     Catch ex As Exception
 
@@ -646,6 +667,10 @@ Public Class OASLogs
 
       ' Dropping everything after the last separator turns the file-name prefix into its
       ' directory, e.g. "C:\Data\Log\OASErrors" becomes "C:\Data\Log".
+      If LogPath.StartsWith("\") AndAlso Not LogPath.StartsWith("\\") Then
+        LogPath = OASSystem.baseDir & LogPath.Remove(0, 1)
+      End If
+
       Dim Index As Integer = LogPath.LastIndexOf(System.IO.Path.DirectorySeparatorChar)
 
       If Index > 0 Then
@@ -1802,7 +1827,7 @@ Public Class OASLogs
           End If
         End If
 
-        If DeleteLogOPCErrors And m_LogOPCErrorsPath <> "" Then
+        If DeleteLogOPCErrors And m_LogOPCErrorsPath <> "" And m_LogOPCErrorsPath.ToLower <> "console" Then
           Dim tempOPCErrorLogPath As String
 
           If m_LogOPCErrorsPath.StartsWith("\") AndAlso Not m_LogOPCErrorsPath.StartsWith("\\") Then
@@ -1837,7 +1862,7 @@ Public Class OASLogs
           End Try
         End If
 
-        If DeleteLogTransactions And m_LogTransactionsPath <> "" Then
+        If DeleteLogTransactions And m_LogTransactionsPath <> "" And m_LogTransactionsPath.ToLower <> "console" Then
           Dim tempTransactionsLogPath As String
 
           If m_LogTransactionsPath.StartsWith("\") AndAlso Not m_LogTransactionsPath.StartsWith("\\") Then
