@@ -24,7 +24,7 @@ Friend Class OASMTConnect
             .Add("CONCENTRATION")
             .Add("CONDUCTIVITY")
             .Add("DISPLACEMENT")
-            .Add("ELECTRICAL_ENERGY ")
+            .Add("ELECTRICAL_ENERGY")
             .Add("EQUIPMENT_TIMER")
             .Add("FILL_LEVEL")
             .Add("FLOW")
