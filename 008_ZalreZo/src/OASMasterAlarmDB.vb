@@ -239,7 +239,7 @@ Module OASMasterAlarmDB
         End If
         If Not EnsureReady(errMsg) Then Return False
         Dim allowed = AllowedColumns()
-        Dim cleaned As New Dictionary(Of String, Object)
+        Dim cleaned As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         For Each kvp In row
             ' Unknown columns are dropped without an error, so a typo in a field name is lost
             ' silently.
