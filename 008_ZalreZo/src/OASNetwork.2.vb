@@ -70,7 +70,7 @@ Partial Class OASNetwork
 								' name is peeled off here. The rest of the chain travels on in
 								' LDCHost for the next node to handle.
 								While RemoteSCADAHostingNodeName.ToUpper().Contains("_SUBNODE_")
-									Dim NodeIndex As Integer = RemoteSCADAHostingNodeName.IndexOf("_SUBNODE_")
+									Dim NodeIndex As Integer = RemoteSCADAHostingNodeName.IndexOf("_SUBNODE_", StringComparison.OrdinalIgnoreCase)
 									Dim RemoteNodeName As String = RemoteSCADAHostingNodeName.Substring(0, NodeIndex).Replace("<dot>", ".").Replace("<DOT>", ".")
 									' 9 is the length of "_SUBNODE_". For
 									' "nodeA_SUBNODE_nodeB_SUBNODE_nodeC", the target is "nodeA"
@@ -116,17 +116,17 @@ Partial Class OASNetwork
 								ProtoBuf.Serializer.Serialize(Of BrilaRel.OASPacket)(mStream, OPCItem)
 								Dim packet() As Byte = mStream.ToArray()
 
-								' The send queue is shared with other threads, so it is only
-								' touched under its own lock.
-								SyncLock OASLDC.RemoteSCADAHostingSendQueue
-									OASLDC.RemoteSCADAHostingSendQueue.Enqueue(New ClassRemoteSCADASend(RemoteSCADAHostingNodeName, FunctionName, packet, False))
-								End SyncLock
-
 								' Each request gets its own event under its own GUID, so
 								' concurrent requests never wake each other.
 								Dim localMRE As New ManualResetEventSlim(False)
 								SyncLock m_RemoteSCADAMREs
 									m_RemoteSCADAMREs(FunctionName) = localMRE
+								End SyncLock
+
+								' The send queue is shared with other threads, so it is only
+								' touched under its own lock.
+								SyncLock OASLDC.RemoteSCADAHostingSendQueue
+									OASLDC.RemoteSCADAHostingSendQueue.Enqueue(New ClassRemoteSCADASend(RemoteSCADAHostingNodeName, FunctionName, packet, False))
 								End SyncLock
 
 								' We will wait for 60 times the WatchDogRate.
@@ -164,8 +164,9 @@ Partial Class OASNetwork
 
 
 						End If
-					Catch
-						' Any failure while relaying or waiting returns Nothing without logging.
+					Catch ex As Exception
+						' Any failure while relaying or waiting is logged and returns Nothing.
+						If OASLogs.m_LogErrors Then OASLogs.LogError("SecureWCFOPCSystems: Live Data Cloud relay failed. Exception: " & ex.Message)
 						Return Nothing
 
 					End Try
@@ -218,7 +219,7 @@ Partial Class OASNetwork
 							Dim WatchDogTime As DateTime = DateTime.UtcNow
 							If IsSubNode Then
 								While RemoteSCADAHostingNodeName.ToUpper.Contains("_SUBNODE_")
-									Dim NodeIndex As Integer = RemoteSCADAHostingNodeName.IndexOf("_SUBNODE_")
+									Dim NodeIndex As Integer = RemoteSCADAHostingNodeName.IndexOf("_SUBNODE_", StringComparison.OrdinalIgnoreCase)
 									Dim RemoteNodeName As String = RemoteSCADAHostingNodeName.Substring(0, NodeIndex).Replace("<dot>", ".").Replace("<DOT>", ".")
 									RemoteSCADAHostingNodeName = RemoteSCADAHostingNodeName.Remove(0, NodeIndex + 9)
 
@@ -261,13 +262,13 @@ Partial Class OASNetwork
 							Else
 								Dim packet() As Byte = ClassByteConvert.ToByte(objects)
 
-								SyncLock OASLDC.RemoteSCADAHostingSendQueue
-									OASLDC.RemoteSCADAHostingSendQueue.Enqueue(New ClassRemoteSCADASend(RemoteSCADAHostingNodeName, FunctionName, packet, True))
-								End SyncLock
-
 								Dim localMRE As New ManualResetEventSlim(False)
 								SyncLock m_RemoteSCADAMREs
 									m_RemoteSCADAMREs(FunctionName) = localMRE
+								End SyncLock
+
+								SyncLock OASLDC.RemoteSCADAHostingSendQueue
+									OASLDC.RemoteSCADAHostingSendQueue.Enqueue(New ClassRemoteSCADASend(RemoteSCADAHostingNodeName, FunctionName, packet, True))
 								End SyncLock
 
 								' We will wait for 60 times the WatchDogRate.
@@ -298,7 +299,8 @@ Partial Class OASNetwork
 
 
 						End If
-					Catch
+					Catch ex As Exception
+						If OASLogs.m_LogErrors Then OASLogs.LogError("SecureWCFOPCSystems: Live Data Cloud relay failed. Exception: " & ex.Message)
 						Return Nothing
 					End Try
 
