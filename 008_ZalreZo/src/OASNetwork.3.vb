@@ -344,6 +344,7 @@ Partial Friend Class OASNetwork
 
             End Select
         Catch ex As Exception
+            If OASLogs.m_LogErrors = True Then OASLogs.LogError("ModuleCommon: SecureSetAndGetOPCSystemsObject: " + ObjectName + ": Exception: " + ex.Message)
             Return Nothing
         End Try
 
