@@ -624,11 +624,15 @@ Partial Class OASNetwork
                             Return RetStr
                         End If
                         Dim ServerNodeName As String = CType(ObjArray(1), String)
+                        Dim delHostResult As String()
+                        delHostResult = OASLDC.localDeleteRemoteSCADAHostServer(SecUserName, SecPasswordEncrypted, ServerNodeName)
                         Try
-                            OASConfig.EmitDeleteAttempt(SecUserName, True, "Live Data Cloud Servers", New String() {ServerNodeName})
+                            If delHostResult IsNot Nothing AndAlso delHostResult.Length > 0 AndAlso delHostResult(0) = "Success" Then
+                                OASConfig.EmitDeleteAttempt(SecUserName, True, "Live Data Cloud Servers", New String() {ServerNodeName})
+                            End If
                         Catch
                         End Try
-                        Return OASLDC.localDeleteRemoteSCADAHostServer(SecUserName, SecPasswordEncrypted, ServerNodeName)
+                        Return delHostResult
 
                     Case "DeleteAEOPCServer" 'Delete AE OPC Server
                         Dim ObjArray() As Object
@@ -641,11 +645,15 @@ Partial Class OASNetwork
                         Dim rowid As Integer = CType(ObjArray(0), Integer)
                         Dim ServerNodeName As String = CType(ObjArray(1), String)
                         ServerNodeName = CType(ObjArray(1), String)
+                        Dim delAEResult As String()
+                        delAEResult = OASAEOPC.localDeleteAEOPCServer(SecUserName, SecPasswordEncrypted, ServerNodeName)
                         Try
-                            OASConfig.EmitDeleteAttempt(SecUserName, True, "Alarm And Event OPC Servers", New String() {ServerNodeName})
+                            If delAEResult IsNot Nothing AndAlso delAEResult.Length > 0 AndAlso delAEResult(0) = "Success" Then
+                                OASConfig.EmitDeleteAttempt(SecUserName, True, "Alarm And Event OPC Servers", New String() {ServerNodeName})
+                            End If
                         Catch
                         End Try
-                        Return OASAEOPC.localDeleteAEOPCServer(SecUserName, SecPasswordEncrypted, ServerNodeName)
+                        Return delAEResult
 
                     Case "DeleteAllRemoteSCADAHostServer" 'Delete All Remote SCADA Host Server
                         Dim RetMsg = ""
@@ -658,6 +666,9 @@ Partial Class OASNetwork
                         Dim delCount As Integer = 0
                         SyncLock OASLDC.RemoteSCADAHostServers
                             delCount = OASLDC.RemoteSCADAHostServers.Count
+                            For Each oldHostServer As ClassRemoteSCADAHostServer In OASLDC.RemoteSCADAHostServers.Values
+                                oldHostServer.Kill()
+                            Next
                             OASLDC.RemoteSCADAHostServers.Clear()
                         End SyncLock
                         Try
@@ -798,6 +809,9 @@ Partial Class OASNetwork
                                 Return RetStr
                             End If
                             Dim RecordCount As Integer = CType(ObjArray(0), Integer)
+                            For Each HostServer In OASLDC.RemoteSCADAHostServers.Values
+                                HostServer.Kill()
+                            Next
                             OASLDC.RemoteSCADAHostServers.Clear()
                             Dim i As Integer
 
@@ -1239,6 +1253,12 @@ Partial Class OASNetwork
                         Return delDriverResult
 
                     Case "CustomObjectSetValue"
+                        Dim RetMsg As String = ""
+                        If OASSecurity.Securities.CheckIfValidUser(SecUserName, SecPasswordEncrypted) = False AndAlso OASUsers.ValidUserID(SecUserName, SecPasswordEncrypted, "SaveOptions", RetMsg, False) = False Then
+                            RetStr(0) = "Error"
+                            RetStr(1) = "Invalid Security Access for Setting Custom Objects" & vbCrLf & vbCrLf & RetMsg
+                            Return RetStr
+                        End If
                         Dim keyName As String
                         Dim val As Object
                         Dim obj As Object()
@@ -1265,6 +1285,12 @@ Partial Class OASNetwork
 
 
                     Case "CustomObjectClear"
+                        Dim RetMsg As String = ""
+                        If OASSecurity.Securities.CheckIfValidUser(SecUserName, SecPasswordEncrypted) = False AndAlso OASUsers.ValidUserID(SecUserName, SecPasswordEncrypted, "SaveOptions", RetMsg, False) = False Then
+                            RetStr(0) = "Error"
+                            RetStr(1) = "Invalid Security Access for Clearing Custom Objects" & vbCrLf & vbCrLf & RetMsg
+                            Return RetStr
+                        End If
                         SyncLock OASCustomObjects.m_colCustomObjects
                             OASCustomObjects.m_colCustomObjects.Clear()
                         End SyncLock
@@ -1283,6 +1309,12 @@ Partial Class OASNetwork
 
 
                     Case "CustomObjectDeleteValue"
+                        Dim RetMsg As String = ""
+                        If OASSecurity.Securities.CheckIfValidUser(SecUserName, SecPasswordEncrypted) = False AndAlso OASUsers.ValidUserID(SecUserName, SecPasswordEncrypted, "SaveOptions", RetMsg, False) = False Then
+                            RetStr(0) = "Error"
+                            RetStr(1) = "Invalid Security Access for Deleting Custom Objects" & vbCrLf & vbCrLf & RetMsg
+                            Return RetStr
+                        End If
                         Dim key As String
                         SyncLock OASCustomObjects.m_colCustomObjects
                             key = CType(Value, String)
@@ -1643,12 +1675,20 @@ Partial Class OASNetwork
                         Return OASLicense.localMaintenanceUpdate(SecUserName, SecPasswordEncrypted, Value)
                     Case "HistoryChartDataWithCustomFields"
                         OASTrends.HistoryChartDataWithCustomFields(SecUserName, SecPasswordEncrypted, Value, False)
+                        RetStr2(0) = "Success"
+                        Return RetStr2
                     Case "HistoryAlarmDataWithCustomFields"
                         OASAlarms.HistoryAlarmDataWithCustomFields(SecUserName, SecPasswordEncrypted, Value, 0, False, False, False, False)
+                        RetStr2(0) = "Success"
+                        Return RetStr2
                     Case "HistoryAlarmDataWithCustomFieldsAndUser"
                         OASAlarms.HistoryAlarmDataWithCustomFields(SecUserName, SecPasswordEncrypted, Value, 1, False, False, False, False)
+                        RetStr2(0) = "Success"
+                        Return RetStr2
                     Case "HistoryAlarmDataWithCustomFieldsAndUserAndFilter"
                         OASAlarms.HistoryAlarmDataWithCustomFields(SecUserName, SecPasswordEncrypted, Value, 2, False, False, False, False)
+                        RetStr2(0) = "Success"
+                        Return RetStr2
                     Case "ClearHiAndLoAlarms"
                         Dim RetMsg As String = ""
                         If OASUsers.ValidUserID(SecUserName, SecPasswordEncrypted, "SetOptionsClearHiAndLoAlarms", RetMsg, False) = False Then
@@ -1995,6 +2035,12 @@ Partial Class OASNetwork
                         Return RetStr2
 
                     Case "WebsocketUpdateRate"
+                        Dim RetMsg As String = ""
+                        If OASUsers.ValidUserID(SecUserName, SecPasswordEncrypted, "SetOptionsClientPacketRate", RetMsg, False) = False Then
+                            RetStr(0) = "Error"
+                            RetStr(1) = "Invalid Security Access for Setting Websocket Update Rate" & vbCrLf & vbCrLf & RetMsg
+                            Return RetStr
+                        End If
                         WebsocketUpdateRate = Convert.ToInt32(Value)
                         If WebsocketUpdateRate < 0 Then
                             WebsocketUpdateRate = 0
