@@ -305,7 +305,6 @@ Partial Friend Class OASNetwork
       If DBConnWriteValuesAvailable_45 Then
         DBConnWriteValuesAvailable_45 = False
         Step1 = 9
-        ReturnObject.Add("DBConnWriteValues")
         ToolBoxObject = New List(Of Object)
         Dim objDBConnWriteValues As Object
         Do While DBConnWriteValuesQueue_45.TryDequeue(objDBConnWriteValues)
@@ -313,6 +312,7 @@ Partial Friend Class OASNetwork
         Loop
         Dim DBConnWriteValuesArray() As Object = ToolBoxObject.ToArray
         If DBConnWriteValuesArray.Length > 0 Then
+          ReturnObject.Add("DBConnWriteValues")
           ReturnObject.Add(DBConnWriteValuesArray)
         End If
       End If
@@ -339,7 +339,6 @@ Partial Friend Class OASNetwork
       Step1 = 12
       If AlarmDBConnWriteValuesAvailable_45 Then
         AlarmDBConnWriteValuesAvailable_45 = False
-        ReturnObject.Add("AlarmDBConnWriteValues")
         ToolBoxObject = New List(Of Object)
         Dim objAlarmDBConnWriteValues As Object
         Do While AlarmDBConnWriteValuesQueue_45.TryDequeue(objAlarmDBConnWriteValues)
@@ -347,6 +346,7 @@ Partial Friend Class OASNetwork
         Loop
         Dim AlarmDBConnWriteValuesArray() As Object = ToolBoxObject.ToArray
         If AlarmDBConnWriteValuesArray.Length > 0 Then
+          ReturnObject.Add("AlarmDBConnWriteValues")
           ReturnObject.Add(AlarmDBConnWriteValuesArray)
         End If
       End If
@@ -434,7 +434,6 @@ Partial Friend Class OASNetwork
       If ColToolBoxObject.Count > 0 Then
         ReturnObject.Add("AWSIoTGatewayWriteValues")
         ReturnObject.Add(ColToolBoxObject.ToArray)
-        AWSIoTGatewayWriteValuesQueue.Clear()
       End If
 
       ' On a send-all call, MQTT write values are held back and stay queued for a later call; the
