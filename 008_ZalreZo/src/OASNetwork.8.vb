@@ -45,6 +45,7 @@ Partial Class OASNetwork
                     ii = 0
                     For i = 0 To NewCount - 1
                         Try
+                            ii = i * 2
                             ItemName = ItemList(ii)
                             ii = ii + 1
                             Select Case ItemName
