@@ -36,6 +36,8 @@ Partial Class OASNetwork
     Private Shared ProcessSocketCheckTimer As New Threading.Timer(AddressOf ProcessSocketCheck, Nothing, 100, 100)
     Private Shared m_SocketNodesToCheck As New Dictionary(Of String, Object)
     Private Shared m_SocketNodesResults As New Dictionary(Of String, Object)
+    'GUIDs whose waiter stopped waiting before the probe finished; guarded by the m_SocketNodesResults lock
+    Private Shared m_SocketNodesAbandoned As New HashSet(Of String)
     Private Shared m_SocketNodesMREs As New Dictionary(Of String, System.Threading.ManualResetEventSlim)
     Private Shared m_RemoteSCADAMREs As New Dictionary(Of String, System.Threading.ManualResetEventSlim)
     Friend Shared m_ChartInstanceMREs As New Dictionary(Of String, System.Threading.ManualResetEventSlim)
@@ -68,7 +70,10 @@ Partial Class OASNetwork
     'True when the plaintext binary listeners (primary/backup) must not run - the secure binary
     '  transport is enabled AND required
     Friend Shared Function PlaintextBinaryDisabled() As Boolean
-        Return RequireSecureBinary AndAlso SecureBinaryEnabled
+        Dim enabled As Boolean
+        Dim mtls As Boolean
+        ReadSecureBinaryConfig(enabled, mtls)
+        Return RequireSecureBinary AndAlso enabled
     End Function
 
     'True when the plaintext MCP listener must not run (secure MCP enabled AND required)
@@ -148,8 +153,8 @@ Partial Class OASNetwork
             Dim secureMtls As Boolean
             ReadSecureBinaryConfig(secureEnabled, secureMtls)
             ' Only the mTLS flag is written back, and this happens even when the transport turns
-            ' out disabled. SecureBinaryEnabled keeps its stored value, so PlaintextBinaryDisabled
-            ' does not see an OAS_SECURE_BINARY override.
+            ' out disabled. SecureBinaryEnabled keeps its stored value; PlaintextBinaryDisabled
+            ' reads the OAS_SECURE_BINARY override itself.
             SecureBinaryMTLS = secureMtls
             If secureEnabled = False Then
                 Return 'secure binary transport is not enabled
@@ -443,7 +448,11 @@ Partial Class OASNetwork
         End SyncLock
         AddSocketNodeToCheck(NetworkNode, port, guid, True)
         guidMREs.Wait(10000)
-        Dim Result As Integer = CheckForSocketResult(guid)
+        Dim Result As Integer
+        SyncLock m_SocketNodesResults
+            Result = CheckForSocketResult(guid)
+            If Result = 0 Then m_SocketNodesAbandoned.Add(guid)
+        End SyncLock
         SyncLock m_SocketNodesMREs
             m_SocketNodesMREs.Remove(guid)
         End SyncLock
@@ -514,9 +523,9 @@ Partial Class OASNetwork
     End Function
 
     ''' <summary>
-    ''' Keyed by node name, so concurrent checks of one node share a single probe. Each caller's
-    ''' GUID is added to the entry and all of them get the same result. An entry already queued
-    ''' keeps its original port, and a later request only adds its GUID and replaces the priority.
+    ''' Keyed by node name and port, so concurrent checks of one node on one port share a single
+    ''' probe. Each caller's GUID is added to the entry and all of them get the same result. A later
+    ''' request for a queued node and port only adds its GUID and replaces the priority.
     ''' </summary>
     Friend Shared Sub AddSocketNodeToCheck(ByVal NodeName As String, ByVal PortNumber As Integer, ByVal GUID As String, ByVal ImmediateProcess As Boolean)
         ' An empty node name is probed as localhost, so "" and "localhost" share one queue entry.
@@ -533,7 +542,7 @@ Partial Class OASNetwork
                 If m_SocketNodesToCheck.Count > 0 Then
                     For Each sn2 In m_SocketNodesToCheck.Values
                         If sn2.Priority < 0 Then
-                            If sn2.NetworkNode = NodeName Then
+                            If sn2.NetworkNode = NodeName AndAlso sn2.PortNumber = PortNumber Then
                                 nextPriority = sn2.Priority
                                 Exit For
                             End If
@@ -551,7 +560,7 @@ Partial Class OASNetwork
                 nextPriority = 100000
                 If m_SocketNodesToCheck.Count > 0 Then
                     For Each sn2 In m_SocketNodesToCheck.Values
-                        If sn2.NetworkNode = NodeName Then
+                        If sn2.NetworkNode = NodeName AndAlso sn2.PortNumber = PortNumber Then
                             nextPriority = sn2.Priority
                             Exit For
                         End If
@@ -560,12 +569,13 @@ Partial Class OASNetwork
                 End If
                 If nextPriority + 1 = Int32.MaxValue Then nextPriority = 100000
             End If
-            If m_SocketNodesToCheck.ContainsKey(NodeName) Then
-                sn2 = CType(m_SocketNodesToCheck(NodeName), ClassSocketNode)
+            Dim nodeKey As String = NodeName & "|" & PortNumber.ToString
+            If m_SocketNodesToCheck.ContainsKey(nodeKey) Then
+                sn2 = CType(m_SocketNodesToCheck(nodeKey), ClassSocketNode)
                 sn2.GUIDs.Add(GUID)
                 sn2.Priority = nextPriority
             Else
-                m_SocketNodesToCheck.Add(NodeName, New ClassSocketNode(NodeName, PortNumber, GUID, nextPriority))
+                m_SocketNodesToCheck.Add(nodeKey, New ClassSocketNode(NodeName, PortNumber, GUID, nextPriority))
             End If
         End SyncLock
     End Sub
@@ -582,6 +592,7 @@ Partial Class OASNetwork
         Dim GotANodeToProcess As Boolean = False
         Dim sn As ClassSocketNode
         Dim NodeToProcess As String = Nothing
+        Dim KeyToProcess As String = Nothing
         Dim portNumber As Integer = 58724
 
         Dim GUIDs() As String
@@ -593,7 +604,8 @@ Partial Class OASNetwork
                     sn = CType(kvp.Value, ClassSocketNode)
                     If sn.Priority < nextPriority Then
                         nextPriority = sn.Priority
-                        NodeToProcess = kvp.Key
+                        KeyToProcess = kvp.Key
+                        NodeToProcess = sn.NetworkNode
                         portNumber = sn.PortNumber
                         ' The GUIDs are copied inside the lock because new requests can add to
                         ' this entry's list once it is released.
@@ -601,7 +613,7 @@ Partial Class OASNetwork
                         sn.GUIDs.CopyTo(GUIDs, 0)
                     End If
                 Next
-                m_SocketNodesToCheck.Remove(NodeToProcess)
+                m_SocketNodesToCheck.Remove(KeyToProcess)
             End If
         End SyncLock
         If GotANodeToProcess Then
@@ -648,7 +660,7 @@ Partial Class OASNetwork
             ' its result in CheckForSocketResult.
             SyncLock m_SocketNodesResults
                 For Each GUID As String In GUIDs
-                    m_SocketNodesResults.Add(GUID, Result)
+                    If Not m_SocketNodesAbandoned.Remove(GUID) Then m_SocketNodesResults.Add(GUID, Result)
                 Next
             End SyncLock
 
