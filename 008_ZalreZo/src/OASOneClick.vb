@@ -141,7 +141,7 @@ Friend Class OASOneClick
             Dim r1() As String = OASTags.SecureCSVImport(SecUserName, SecPasswordEncrypted, s1)
             If r1(0) <> "Success" Then
                 ReturnArray(0) = "Error"
-                ReturnArray(1) = rv1
+                ReturnArray(1) = r1(1)
             Else
                 ReturnArray(0) = "Success"
                 ReturnArray(1) = ""
