@@ -1081,12 +1081,14 @@ Partial Friend Class OASOptions
                             ReDim MQTTBroker_Topics_And_Tags(NumTopics - 1)
                             Dim tTopic As String
                             Dim tAlias As String
+                            MQTTBrokerTopicAliases.Clear()
+                            MQTTBrokerTagAliases.Clear()
                             For j As Integer = 0 To NumTopics - 1
                                 tTopic = b1.Deserialize(fin)
                                 tAlias = b1.Deserialize(fin)
                                 MQTTBroker_Topics_And_Tags(j) = New ClassTagNamesWithAlias(tTopic, tAlias)
-                                ' Neither lookup is cleared before this loop, so keys already
-                                ' present are kept. Among duplicates in the file, the first alias
+                                ' Both lookups are cleared before this loop, so they match the
+                                ' rebuilt array. Among duplicates in the file, the first alias
                                 ' per topic and the first topic per alias win.
                                 If MQTTBrokerTopicAliases.ContainsKey(tAlias) = False Then
                                     MQTTBrokerTopicAliases.Add(tAlias, tTopic)
