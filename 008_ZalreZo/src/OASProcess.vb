@@ -1160,7 +1160,7 @@ Friend Class OASProcess
                 ' longer incremented or reset here. Each further quiet tick reports and flushes
                 ' the logs again until the master counter moves.
                 If m_ThreadWatchCountProcessValuesMaster > 10 Then
-                    If ModuleCommon.m_LastIndexInProcessValuesMaster = 1000 Then
+                    If ModuleCommon.m_LastIndexInProcessValuesMaster <> 1000 Then
                         If ModuleCommon.m_LastIndexInProcessValuesMaster = 17 Then
                             OASLogs.LogSystemErrorWithStack(0, True, "Service", "Thread", "ProcessValuesMaster", 1, "ProcessValuesMaster Thread Stopped with Last Step at " & ModuleCommon.m_LastIndexInProcessValuesMaster.ToString & " and ProcessEventTag Step : " & OASEventTags.m_LastIndexInProcessEventTags.ToString, False, False, "", New StackFrame(0, True))
                         ElseIf ModuleCommon.m_LastIndexInProcessValuesMaster = 16 Then
