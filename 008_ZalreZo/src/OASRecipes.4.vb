@@ -13,11 +13,11 @@ Partial Class OASRecipes
 
             Try
 
-                Dim fsSave As New System.IO.FileStream(ConfigurationFilePath, IO.FileMode.Create)
-                Dim bfSave As New BinaryFormatter()
-                bfSave.Binder = TypeOnlyBinder.Default
-                bfSave.Serialize(fsSave, Recipes)
-                fsSave.Close()
+                Using fsSave As New System.IO.FileStream(ConfigurationFilePath, IO.FileMode.Create)
+                    Dim bfSave As New BinaryFormatter()
+                    bfSave.Binder = TypeOnlyBinder.Default
+                    bfSave.Serialize(fsSave, Recipes)
+                End Using
 
                 m_LastUsedRecipeConfigurationFilePath = ConfigurationFilePath
 
