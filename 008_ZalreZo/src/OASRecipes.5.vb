@@ -840,12 +840,12 @@ Partial Class OASRecipes
                                                             bSkipNext = True
                                                         End If
                                                     Catch ex As Exception
-                                                        If strErrors = "" Then strErrors &= I.ToString Else strErrors &= ", " & I.ToString
+                                                        If strErrors = "" Then strErrors &= (I + 1).ToString Else strErrors &= ", " & (I + 1).ToString
                                                         bSkipNext = True
 
                                                     End Try
                                                 Next
-                                                If k = intStrLength - 1 Then j = k
+                                                If k >= intStrLength - 1 Then j = intStrLength - 1
 
                                             End If
                                         Else
@@ -893,7 +893,7 @@ Partial Class OASRecipes
                                     sColString = ""
                                 End If
                             Catch ex As Exception
-                                If strErrors = "" Then strErrors &= I.ToString Else strErrors &= ", " & I.ToString
+                                If strErrors = "" Then strErrors &= (I + 1).ToString Else strErrors &= ", " & (I + 1).ToString
 
                             End Try
                         End If
