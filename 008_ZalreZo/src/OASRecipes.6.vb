@@ -326,12 +326,11 @@ Partial Friend Class OASRecipes
                                         End Try
                                     End If
                                     ' A row with no value at the Tag position, including an empty
-                                    ' line, raises here. That ends processing for this whole
-                                    ' recipe in the outer Catch, and the recipe keeps its old
-                                    ' DBFields.
+                                    ' line, is skipped and the remaining rows are still read.
+                                    If DBFieldArray.Count <= TagFieldPosn Then Continue For
                                     TagValue = DBFieldArray(TagFieldPosn)
                                     TagName = ""
-                                    If FieldNamePosn > -1 Then
+                                    If FieldNamePosn > -1 AndAlso FieldNamePosn < DBFieldArray.Count Then
                                         TagName = DBFieldArray(FieldNamePosn)
                                     End If
                                     ' Without a Field Name column, or with an empty value in it,
@@ -353,7 +352,7 @@ Partial Friend Class OASRecipes
                                     Else
                                         locDataLength = 100
                                     End If
-                                    If DataTypePosn > -1 Then
+                                    If DataTypePosn > -1 AndAlso DataTypePosn < DBFieldArray.Count Then
                                         ' Matching is case-insensitive. CHAR maps to StringData,
                                         ' not NChar. Unknown or missing types become
                                         ' DoubleFloatData.
