@@ -305,6 +305,7 @@ Partial Class OASRecipes
         Loop Until m_RecipeConfigResponses.ContainsKey(id)
         Dim returnObject As ClassNameAndObject = m_RecipeConfigResponses(id)
         m_RecipeConfigResponses.Remove(id)
+        If TypeOf returnObject.Value Is Exception Then Throw DirectCast(returnObject.Value, Exception)
 
         Return returnObject.Value
 
@@ -408,15 +409,19 @@ Partial Class OASRecipes
         Dim tasks() As ClassNameAndObject = System.Array.Empty(Of ClassNameAndObject)
 
         SyncLock (m_RecipeConfigQueue)
-            qlen = m_RecipeConfigQueue.Count
+            Dim queued As New List(Of ClassNameAndObject)
+            Dim queuedItem As Object = Nothing
+            While m_RecipeConfigQueue.TryDequeue(queuedItem)
+                queued.Add(DirectCast(queuedItem, ClassNameAndObject))
+            End While
+            qlen = queued.Count
             If qlen < 1 Then Exit Sub
-            ReDim tasks(qlen - 1)
-            m_RecipeConfigQueue.CopyTo(tasks, 0)
-            m_RecipeConfigQueue = New ConcurrentQueue(Of Object)
+            tasks = queued.ToArray
         End SyncLock
 
         For i = 0 To qlen - 1
             Dim task As ClassNameAndObject = tasks(i)
+            Try
 
             Select Case task.Name
                 Case "localSaveRecipeConfiguration"
@@ -467,6 +472,12 @@ Partial Class OASRecipes
                     Dim newConfig As New ClassNameAndObject(task.Name, localGetCSVRecipeStringsProcess(), task.Id)
                     m_RecipeConfigResponses.Add(task.Id, newConfig)
             End Select
+            Catch ex As Exception
+                If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleCommon: ProcessRecipeConfigs: " & task.Name & ": Exception: " & ex.Message)
+                If Not m_RecipeConfigResponses.ContainsKey(task.Id) Then
+                    m_RecipeConfigResponses.Add(task.Id, New ClassNameAndObject(task.Name, ex, task.Id))
+                End If
+            End Try
 
         Next
     End Sub
