@@ -77,22 +77,11 @@ Partial Class OASRecipes
                     m_RecipeConfigQueue.Enqueue(New ClassNameAndObject("localGetRecipe_Parameter_Values", New Object() {RecipeName, Version, ConvertPropertiesVersion, UseProtobuf}, id))
                 End SyncLock
 
-                Dim cno As ClassNameAndObject = Nothing
                 'Wait for response
-                Do
-                    ' Polls every 50 ms until the reply for this id appears. The call blocks for
-                    ' as long as the queue takes to answer.
-                    Thread.Sleep(50)
-                    SyncLock m_RecipeConfigResponses
-                        If m_RecipeConfigResponses.ContainsKey(id) Then
-                            ' The reply's Value is already the two-element result built by the process
-                            ' function, so it is returned as is.
-                            cno = CType(m_RecipeConfigResponses.Item(id), ClassNameAndObject)
-                            ' Removing the reply right after reading it keeps each id a one-time entry.
-                            m_RecipeConfigResponses.Remove(id)
-                        End If
-                    End SyncLock
-                Loop Until cno IsNot Nothing
+                ' Polls every 50 ms until the reply for this id appears. The call blocks for as
+                ' long as the queue takes to answer. The reply's Value is already the two-element
+                ' result built by the process function, so it is returned as is.
+                Dim cno As ClassNameAndObject = TakeRecipeConfigResponse(id)
                 Return cno.Value
             End If
 
@@ -689,18 +678,9 @@ Partial Class OASRecipes
                     m_RecipeConfigQueue.Enqueue(New ClassNameAndObject("localSaveRecipeConfiguration", ConfigurationFilePath, id))
                 End SyncLock
 
-                Dim cno As ClassNameAndObject = Nothing
                 'Wait for response
-                Do
-                    ' Polls every 50 ms until the reply for this id is present.
-                    Thread.Sleep(50)
-                    SyncLock m_RecipeConfigResponses
-                        If m_RecipeConfigResponses.ContainsKey(id) Then
-                            cno = CType(m_RecipeConfigResponses.Item(id), ClassNameAndObject)
-                            m_RecipeConfigResponses.Remove(id)
-                        End If
-                    End SyncLock
-                Loop Until cno IsNot Nothing
+                ' Polls every 50 ms until the reply for this id is present.
+                Dim cno As ClassNameAndObject = TakeRecipeConfigResponse(id)
                 ' The reply value must be a String array. Any other type throws, and the catch
                 ' below returns the error pair.
                 Return CType(cno.Value, String())

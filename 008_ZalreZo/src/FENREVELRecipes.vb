@@ -165,21 +165,7 @@ Partial Class OASRecipes
 
                 ' The caller blocks here, polling every 50 ms, until a response stored under this
                 ' request ID appears.
-                Dim ValueValue As ClassNameAndObject = Nothing
-                Dim Found As Boolean = False
-                Do
-                    Thread.Sleep(50)
-                    SyncLock m_RecipeConfigResponses
-                        If m_RecipeConfigResponses.ContainsKey(RequestID) Then
-                            ' The response is read and then removed, so each one is consumed once and answered
-                            ' requests do not stay in the dictionary.
-                            ValueValue = m_RecipeConfigResponses(RequestID)
-                            m_RecipeConfigResponses.Remove(RequestID)
-                            Found = True
-                        End If
-                    End SyncLock
-                Loop While Not Found
-
+                Dim ValueValue As ClassNameAndObject = TakeRecipeConfigResponse(RequestID)
                 localGetRecipeNames = ValueValue.Value
             End If
         Catch ex As Exception
@@ -280,16 +266,7 @@ Partial Class OASRecipes
                     m_RecipeConfigQueue.Enqueue(New ClassNameAndObject("localAddRecipe", RecipeName, RequestID))
                 End SyncLock
 
-                Dim ValueValue As ClassNameAndObject = Nothing
-                Do
-                    Thread.Sleep(50)
-                    SyncLock m_RecipeConfigResponses
-                        If m_RecipeConfigResponses.ContainsKey(RequestID) Then
-                            ValueValue = m_RecipeConfigResponses(RequestID)
-                            m_RecipeConfigResponses.Remove(RequestID)
-                        End If
-                    End SyncLock
-                Loop While ValueValue Is Nothing
+                Dim ValueValue As ClassNameAndObject = TakeRecipeConfigResponse(RequestID)
                 localAddRecipe = ValueValue.Value
             End If
         Catch ex As Exception
@@ -461,16 +438,7 @@ Partial Class OASRecipes
                     m_RecipeConfigQueue.Enqueue(New ClassNameAndObject("localRemoveRecipe", RecipeName, RequestID))
                 End SyncLock
 
-                Dim ValueValue As ClassNameAndObject = Nothing
-                Do
-                    Thread.Sleep(50)
-                    SyncLock m_RecipeConfigResponses
-                        If m_RecipeConfigResponses.ContainsKey(RequestID) Then
-                            ValueValue = m_RecipeConfigResponses(RequestID)
-                            m_RecipeConfigResponses.Remove(RequestID)
-                        End If
-                    End SyncLock
-                Loop While ValueValue Is Nothing
+                Dim ValueValue As ClassNameAndObject = TakeRecipeConfigResponse(RequestID)
                 localRemoveRecipe = ValueValue.Value
             End If
         Catch ex As Exception
@@ -548,16 +516,7 @@ Partial Class OASRecipes
                     m_RecipeConfigQueue.Enqueue(New ClassNameAndObject("localRemoveRecipes", RecipeNames, RequestID))
                 End SyncLock
 
-                Dim ValueValue As ClassNameAndObject = Nothing
-                Do
-                    Thread.Sleep(50)
-                    SyncLock m_RecipeConfigResponses
-                        If m_RecipeConfigResponses.ContainsKey(RequestID) Then
-                            ValueValue = m_RecipeConfigResponses(RequestID)
-                            m_RecipeConfigResponses.Remove(RequestID)
-                        End If
-                    End SyncLock
-                Loop While ValueValue Is Nothing
+                Dim ValueValue As ClassNameAndObject = TakeRecipeConfigResponse(RequestID)
                 localRemoveRecipes = ValueValue.Value
             End If
         Catch ex As Exception
@@ -657,16 +616,7 @@ Partial Class OASRecipes
                 SyncLock m_RecipeConfigQueue
                     m_RecipeConfigQueue.Enqueue(New ClassNameAndObject("localSetRecipe_Parameter_Values", Parameters, RequestID))
                 End SyncLock
-                Dim ValueValue As ClassNameAndObject = Nothing
-                Do
-                    Thread.Sleep(50)
-                    SyncLock m_RecipeConfigResponses
-                        If m_RecipeConfigResponses.ContainsKey(RequestID) Then
-                            ValueValue = m_RecipeConfigResponses(RequestID)
-                            m_RecipeConfigResponses.Remove(RequestID)
-                        End If
-                    End SyncLock
-                Loop While ValueValue Is Nothing
+                Dim ValueValue As ClassNameAndObject = TakeRecipeConfigResponse(RequestID)
                 localSetRecipe_Parameter_Values = ValueValue.Value
             End If
         Catch ex As Exception

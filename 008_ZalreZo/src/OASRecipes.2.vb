@@ -174,19 +174,9 @@ Partial Class OASRecipes
                 End SyncLock
 
                 ' Polls every 50 ms and leaves only once the worker has posted an entry under this
-                ' ID.
-                Dim ResponseVals As ClassNameAndObject = Nothing
-                Do
-                    Thread.Sleep(50)
-                    SyncLock m_RecipeConfigResponses
-                        If m_RecipeConfigResponses.ContainsKey(ID) Then
-                            ResponseVals = m_RecipeConfigResponses(ID)
-                            ' Removing the entry once read keeps answered requests from piling up in the
-                            ' response dictionary.
-                            m_RecipeConfigResponses.Remove(ID)
-                        End If
-                    End SyncLock
-                Loop Until ResponseVals IsNot Nothing
+                ' ID. Removing the entry once read keeps answered requests from piling up in the
+                ' response dictionary.
+                Dim ResponseVals As ClassNameAndObject = TakeRecipeConfigResponse(ID)
                 ' The worker's reply must hold an Object() in Value; any other type throws and
                 ' falls to the Catch below.
                 Return CType(ResponseVals.Value, Object())

@@ -117,16 +117,8 @@ Partial Class OASRecipes
                 m_RecipeConfigQueue.Enqueue(New ClassNameAndObject("localLoadRecipeConfiguration", ConfigurationFilePath, UniqueID))
             End SyncLock
 
-            'Loop while waiting for a response
-            Do
-                System.Threading.Thread.Sleep(50)
-            Loop While m_RecipeConfigResponses.ContainsKey(UniqueID) = False
-
-            'Get the response
-            Dim CNao As ClassNameAndObject = CType(m_RecipeConfigResponses.Item(UniqueID), ClassNameAndObject)
-
-            'Remove the item from the response queue
-            m_RecipeConfigResponses.Remove(UniqueID)
+            'Wait for the response and remove it from the response queue
+            Dim CNao As ClassNameAndObject = TakeRecipeConfigResponse(UniqueID)
 
             'Return the result provided
             Return CType(CNao.Value, String())
@@ -242,16 +234,8 @@ Partial Class OASRecipes
                 m_RecipeConfigQueue.Enqueue(New ClassNameAndObject("localCSVImportRecipes", RecipeStrings, UniqueID))
             End SyncLock
 
-            'Loop while waiting for a response
-            Do
-                System.Threading.Thread.Sleep(50)
-            Loop While m_RecipeConfigResponses.ContainsKey(UniqueID) = False
-
-            'Get the response
-            Dim CNao As ClassNameAndObject = CType(m_RecipeConfigResponses.Item(UniqueID), ClassNameAndObject)
-
-            'Remove the item from the response queue
-            m_RecipeConfigResponses.Remove(UniqueID)
+            'Wait for the response and remove it from the response queue
+            Dim CNao As ClassNameAndObject = TakeRecipeConfigResponse(UniqueID)
 
             'Return the result provided
             Return CType(CNao.Value, String())

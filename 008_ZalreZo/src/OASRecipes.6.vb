@@ -60,14 +60,9 @@ Partial Friend Class OASRecipes
             ' Blocks the caller, polling every 50 ms, until the queue consumer posts a response
             ' under this GUID. There is no timeout, so this waits as long as the queue is not
             ' drained.
-            Do
-                Threading.Thread.Sleep(50)
-            Loop Until m_RecipeConfigResponses.ContainsKey(newGuid)
-            Dim response As ClassNameAndObject
-            response = m_RecipeConfigResponses.Item(newGuid)
             ' Removing the entry keeps responses from accumulating and lets each GUID be read
             ' once.
-            m_RecipeConfigResponses.Remove(newGuid)
+            Dim response As ClassNameAndObject = TakeRecipeConfigResponse(newGuid)
             Return response.Value
         End If
 
@@ -561,12 +556,7 @@ Partial Friend Class OASRecipes
                     m_RecipeConfigQueue.Enqueue(linkVariables)
                 End SyncLock
                 ' Blocks, polling every 50 ms, until the response for this GUID is posted.
-                Do
-                    Threading.Thread.Sleep(50)
-                Loop Until m_RecipeConfigResponses.ContainsKey(newGuid)
-                Dim response As ClassNameAndObject
-                response = m_RecipeConfigResponses.Item(newGuid)
-                m_RecipeConfigResponses.Remove(newGuid)
+                Dim response As ClassNameAndObject = TakeRecipeConfigResponse(newGuid)
                 Return response.Value
             End If
 

@@ -300,12 +300,7 @@ Partial Class OASRecipes
         SyncLock m_RecipeConfigQueue
             m_RecipeConfigQueue.Enqueue(New ClassNameAndObject("localGetCSVRecipeStringsWithFields", UseProtobuf, id))
         End SyncLock
-        Do
-            Thread.Sleep(50)
-        Loop Until m_RecipeConfigResponses.ContainsKey(id)
-        Dim returnObject As ClassNameAndObject = m_RecipeConfigResponses(id)
-        m_RecipeConfigResponses.Remove(id)
-        If TypeOf returnObject.Value Is Exception Then Throw DirectCast(returnObject.Value, Exception)
+        Dim returnObject As ClassNameAndObject = TakeRecipeConfigResponse(id)
 
         Return returnObject.Value
 
@@ -421,64 +416,73 @@ Partial Class OASRecipes
 
         For i = 0 To qlen - 1
             Dim task As ClassNameAndObject = tasks(i)
+            Dim newConfig As ClassNameAndObject = Nothing
             Try
 
             Select Case task.Name
                 Case "localSaveRecipeConfiguration"
-                    Dim newConfig As New ClassNameAndObject(task.Name, localSaveRecipeConfigurationProcess(CStr(task.Value)), task.Id)
-                    m_RecipeConfigResponses.Add(task.Id, newConfig)
+                    newConfig = New ClassNameAndObject(task.Name, localSaveRecipeConfigurationProcess(CStr(task.Value)), task.Id)
                 Case "localLoadRecipeConfiguration"
-                    Dim newConfig As New ClassNameAndObject(task.Name, localLoadRecipeConfigurationProcess(CStr(task.Value)), task.Id)
-                    m_RecipeConfigResponses.Add(task.Id, newConfig)
+                    newConfig = New ClassNameAndObject(task.Name, localLoadRecipeConfigurationProcess(CStr(task.Value)), task.Id)
                 Case "localAddRecipe"
-                    Dim newConfig As New ClassNameAndObject(task.Name, localAddRecipeProcess(CStr(task.Value)), task.Id)
-                    m_RecipeConfigResponses.Add(task.Id, newConfig)
+                    newConfig = New ClassNameAndObject(task.Name, localAddRecipeProcess(CStr(task.Value)), task.Id)
                 Case "localRemoveRecipe"
-                    Dim newConfig As New ClassNameAndObject(task.Name, localRemoveRecipeProcess(CStr(task.Value)), task.Id)
-                    m_RecipeConfigResponses.Add(task.Id, newConfig)
+                    newConfig = New ClassNameAndObject(task.Name, localRemoveRecipeProcess(CStr(task.Value)), task.Id)
                 Case "localRemoveRecipes"
-                    Dim newConfig As New ClassNameAndObject(task.Name, localRemoveRecipesProcess(task.Value), task.Id)
-                    m_RecipeConfigResponses.Add(task.Id, newConfig)
+                    newConfig = New ClassNameAndObject(task.Name, localRemoveRecipesProcess(task.Value), task.Id)
                 Case "localGetRecipeNames"
-                    Dim newConfig As New ClassNameAndObject(task.Name, localGetRecipeNamesProcess, task.Id)
-                    m_RecipeConfigResponses.Add(task.Id, newConfig)
+                    newConfig = New ClassNameAndObject(task.Name, localGetRecipeNamesProcess, task.Id)
                 Case "localSetRecipe_Parameter_Values"
                     Dim parms() As Object = task.Value
-                    Dim newConfig As New ClassNameAndObject(task.Name, localSetRecipe_Parameter_ValuesProcess(parms(0), parms(1), parms(2), parms(3)), task.Id)
-                    m_RecipeConfigResponses.Add(task.Id, newConfig)
+                    newConfig = New ClassNameAndObject(task.Name, localSetRecipe_Parameter_ValuesProcess(parms(0), parms(1), parms(2), parms(3)), task.Id)
                 Case "localSetRecipe_Parameter_Value"
                     Dim parms() As Object = task.Value
-                    Dim newConfig As New ClassNameAndObject(task.Name, localSetRecipe_Parameter_ValueProcess(parms(0), parms(1), parms(2), parms(3)), task.Id)
-                    m_RecipeConfigResponses.Add(task.Id, newConfig)
+                    newConfig = New ClassNameAndObject(task.Name, localSetRecipe_Parameter_ValueProcess(parms(0), parms(1), parms(2), parms(3)), task.Id)
                 Case "localGetRecipe_Parameter_Value"
                     Dim parms() As Object = task.Value
-                    Dim newConfig As New ClassNameAndObject(task.Name, localGetRecipe_Parameter_ValueProcess(parms(0), parms(1)), task.Id)
-                    m_RecipeConfigResponses.Add(task.Id, newConfig)
+                    newConfig = New ClassNameAndObject(task.Name, localGetRecipe_Parameter_ValueProcess(parms(0), parms(1)), task.Id)
                 Case "localGetRecipe_Parameter_Values"
                     Dim parms() As Object = task.Value
-                    Dim newConfig As New ClassNameAndObject(task.Name, localGetRecipe_Parameter_ValuesProcess(parms(0), parms(1), parms(2), parms(3)), task.Id)
-                    m_RecipeConfigResponses.Add(task.Id, newConfig)
+                    newConfig = New ClassNameAndObject(task.Name, localGetRecipe_Parameter_ValuesProcess(parms(0), parms(1), parms(2), parms(3)), task.Id)
                 Case "localGetCSVRecipeStringsWithFields"
-                    Dim newConfig As New ClassNameAndObject(task.Name, localGetCSVRecipeStringsWithFieldsProcess(task.Value), task.Id)
-                    m_RecipeConfigResponses.Add(task.Id, newConfig)
+                    newConfig = New ClassNameAndObject(task.Name, localGetCSVRecipeStringsWithFieldsProcess(task.Value), task.Id)
                 Case "localCSVImportRecipes"
-                    Dim newConfig As New ClassNameAndObject(task.Name, localCSVImportRecipesProcess(task.Value), task.Id)
-                    m_RecipeConfigResponses.Add(task.Id, newConfig)
+                    newConfig = New ClassNameAndObject(task.Name, localCSVImportRecipesProcess(task.Value), task.Id)
                 Case "localCSVImportRecipesWithFields"
                     Dim parms() As Object = task.Value
-                    Dim newConfig As New ClassNameAndObject(task.Name, localCSVImportRecipesWithFieldsProcess(parms(0), parms(1), parms(2)), task.Id)
-                    m_RecipeConfigResponses.Add(task.Id, newConfig)
+                    newConfig = New ClassNameAndObject(task.Name, localCSVImportRecipesWithFieldsProcess(parms(0), parms(1), parms(2)), task.Id)
                 Case "localGetCSVRecipeStrings"
-                    Dim newConfig As New ClassNameAndObject(task.Name, localGetCSVRecipeStringsProcess(), task.Id)
-                    m_RecipeConfigResponses.Add(task.Id, newConfig)
+                    newConfig = New ClassNameAndObject(task.Name, localGetCSVRecipeStringsProcess(), task.Id)
             End Select
             Catch ex As Exception
                 If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleCommon: ProcessRecipeConfigs: " & task.Name & ": Exception: " & ex.Message)
-                If Not m_RecipeConfigResponses.ContainsKey(task.Id) Then
-                    m_RecipeConfigResponses.Add(task.Id, New ClassNameAndObject(task.Name, ex, task.Id))
-                End If
+                newConfig = New ClassNameAndObject(task.Name, ex, task.Id)
             End Try
+            ' The waiters take their replies out under this lock (TakeRecipeConfigResponse).
+            If newConfig IsNot Nothing Then
+                SyncLock m_RecipeConfigResponses
+                    m_RecipeConfigResponses.Add(task.Id, newConfig)
+                End SyncLock
+            End If
 
         Next
     End Sub
+
+    ''' <summary>
+    ''' Polls every 50 ms, with no upper bound, until ProcessRecipeConfigs has stored the reply to
+    ''' request id, and takes it out of m_RecipeConfigResponses under the lock it is stored under.
+    ''' A request whose processing threw is thrown again here.
+    ''' </summary>
+    Private Shared Function TakeRecipeConfigResponse(ByVal id As String) As ClassNameAndObject
+        Dim response As Object = Nothing
+        Do
+            Thread.Sleep(50)
+            SyncLock m_RecipeConfigResponses
+                If m_RecipeConfigResponses.TryGetValue(id, response) Then m_RecipeConfigResponses.Remove(id)
+            End SyncLock
+        Loop While response Is Nothing
+        Dim reply As ClassNameAndObject = CType(response, ClassNameAndObject)
+        If TypeOf reply.Value Is Exception Then Throw DirectCast(reply.Value, Exception)
+        Return reply
+    End Function
 End Class

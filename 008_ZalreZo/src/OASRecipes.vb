@@ -22,14 +22,9 @@ Partial Friend Class OASRecipes
                     m_RecipeConfigQueue.Enqueue(New ClassNameAndObject("localSetRecipe_Parameter_Value", objParameters, strGUID))
                 End SyncLock
                 ' Polls every 50 ms and leaves only once a reply stored under this GUID appears.
-                ' There is no upper bound on the wait.
-                Do
-                    Threading.Thread.Sleep(50)
-                Loop Until m_RecipeConfigResponses.ContainsKey(strGUID)
-                Dim objTemp As ClassNameAndObject = CType(m_RecipeConfigResponses(strGUID), ClassNameAndObject)
-                ' Each reply is read once and then dropped, so the response dictionary does not
-                ' keep growing.
-                m_RecipeConfigResponses.Remove(strGUID)
+                ' There is no upper bound on the wait. Each reply is read once and then dropped, so
+                ' the response dictionary does not keep growing.
+                Dim objTemp As ClassNameAndObject = TakeRecipeConfigResponse(strGUID)
 
                 Return CType(objTemp.Value, String())
 
