@@ -1757,7 +1757,7 @@ Friend Class OASRuntime
                                                             colDriverInterfaceRowNames.Add("LowAlarmLimit")
                                                         End If
                                                         '-alarm limits
-                                                        If LoopTag.LowAlarmLimit.ParameterSource = ClassParameter.ParameterSourceType.Tag Then
+                                                        If LoopTag.LowAlarmLimit.ParameterSource = ClassParameter.ParameterSourceType.Tag And Not LoopTag.LowAlarmLimit.TagClientItem = "" Then
                                                             'we can add Tag SourceTagbut it must stop runtime since it may have a value when starting
                                                             NumberOfclientTagItems += 1
                                                             colOPCItemsTagClientItems.Add(LoopTag.LowAlarmLimit.TagClientItem)
