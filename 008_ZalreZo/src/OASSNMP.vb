@@ -201,7 +201,11 @@ Friend Class OASSNMP
                 If client.Version = VersionCode.V1 AndAlso r.ErrorStatus = 2 Then Exit Do
                 ' Otherwise it is a real error. If we already collected values, end
                 ' gracefully with what we have rather than throwing it all away.
-                If found.Count <> 0 Then Exit Do
+                If found.Count <> 0 Then
+                    truncated = True
+                    message = "The agent answered " & r.Message & " after " & found.Count.ToString() & " values; the walk was stopped."
+                    Exit Do
+                End If
                 Return "The agent answered " & r.Message & "."
             End If
 
