@@ -143,8 +143,9 @@ Partial Friend Class OASSecurity
             SetSecurity_Parameter_Value = ReNameUsers
             Exit Function
         Catch ex As Exception
-            ' An exception also returns False and leaves idError as it was, so for parameters
-            ' other than the name the caller cannot tell it from a normal assignment.
+            ' An exception also returns False and puts the exception message in idError, so the
+            ' caller can tell it from a normal assignment.
+            idError = ex.Message
             SetSecurity_Parameter_Value = False
         End Try
     End Function
@@ -247,9 +248,9 @@ Partial Friend Class OASSecurity
                     If SetSecurity_Parameter_Value(ParameterTypes(Count), Values(Count), localSecurity, Version, error2) Then
                         ReCheckIncludeLists = True
                     Else
-                        ' Only a failed name change is reported. For any other parameter a False
-                        ' return is the normal result and is not an error.
-                        If ParameterTypes(Count) = "GroupName" Or ParameterTypes(Count) = "Name" Then
+                        ' A failed name change or a failed assignment (error2 set) is reported. For
+                        ' any other parameter a False return with no error2 is the normal result.
+                        If ParameterTypes(Count) = "GroupName" Or ParameterTypes(Count) = "Name" Or error2 <> "" Then
                             If error2 <> "Success" Then
                                 Success = False
                                 ErrorMsg &= "Error Setting Security Parameter, Error: " & error2 & vbNewLine
