@@ -81,7 +81,7 @@ Friend Class OASTCPClient
   End Sub
 
   Protected Function SendData(ByVal sdata As Byte(), ByVal startHeader As Integer, ByVal A As String, ByVal B As String, ByVal IsLDC As Boolean) As Byte()
-    Dim x As Long = m_msgStartCount : m_msgStartCount += 1 : Do While x > m_msgCompleteCount : System.Threading.Thread.Sleep(100) : Loop
+    Dim x As Long = System.Threading.Interlocked.Increment(m_msgStartCount) - 1 : Do While x > m_msgCompleteCount : System.Threading.Thread.Sleep(100) : Loop
 
     If CheckAB(A, B, IsLDC) = False Then m_msgCompleteCount += 1 : Throw New ApplicationException("Network Error")
 
@@ -108,7 +108,7 @@ Friend Class OASTCPClient
       Dim messageLenExpected As Double = 0
 
       'Read can return anything from 0 to numBytesToRead.
-      bytesRead = nstream.Read(bytesToRead, 0, bytesToRead.Length)
+      bytesRead = ReadHeader(nstream, bytesToRead)
 
       While bytesRead > 0
         Dim copyStart As Integer = 0
@@ -169,10 +169,10 @@ Friend Class OASTCPClient
           Exit While
         End If
       End While
-      m_msgCompleteCount += 1
       If CheckAB(A, B, IsLDC) = False Then
         Throw New ApplicationException("Network Error")
       End If
+      m_msgCompleteCount += 1
 
       Return output.ToArray
 
@@ -182,7 +182,7 @@ Friend Class OASTCPClient
     End Try
   End Function
   Protected Function SendDataWithProgress(ByVal sdata As Byte(), ByVal startHeader As Integer, ByVal A As String, ByVal B As String, ByVal IsLDC As Boolean, ByVal progressCallback As Action(Of Integer, Integer)) As Byte()
-    Dim x As Long = m_msgStartCount : m_msgStartCount += 1 : Do While x > m_msgCompleteCount : System.Threading.Thread.Sleep(100) : Loop
+    Dim x As Long = System.Threading.Interlocked.Increment(m_msgStartCount) - 1 : Do While x > m_msgCompleteCount : System.Threading.Thread.Sleep(100) : Loop
     If CheckAB(A, B, IsLDC) = False Then m_msgCompleteCount += 1 : Throw New ApplicationException("Network Error")
 
     Try
@@ -222,7 +222,7 @@ Friend Class OASTCPClient
       Dim messageLenExpected As Double = 0
 
       'Read can return anything from 0 to numBytesToRead.
-      bytesRead = nstream.Read(bytesToRead, 0, bytesToRead.Length)
+      bytesRead = ReadHeader(nstream, bytesToRead)
 
       While bytesRead > 0
         Dim copyStart As Integer = 0
@@ -283,10 +283,10 @@ Friend Class OASTCPClient
           Exit While
         End If
       End While
-      m_msgCompleteCount += 1
       If CheckAB(A, B, IsLDC) = False Then
         Throw New ApplicationException("Network Error")
       End If
+      m_msgCompleteCount += 1
       Return output.ToArray
 
     Catch ex As Exception
@@ -558,6 +558,27 @@ Friend Class OASTCPClient
 
       Return output
     End If
+  End Function
+
+  Private Function ReadHeader(ByVal nstream As Net.Sockets.NetworkStream, ByRef buffer As Byte()) As Integer
+    Dim have As Integer = nstream.Read(buffer, 0, buffer.Length)
+    If have <= 0 Then Return have
+    have = ReadUpTo(nstream, buffer, have, 8)
+    If have >= 8 AndAlso BitConverter.ToDouble(buffer, 0) = 1 Then
+      have = ReadUpTo(nstream, buffer, have, 12)
+      If have >= 12 Then have = ReadUpTo(nstream, buffer, have, 12 + BitConverter.ToInt32(buffer, 8))
+    End If
+    Return have
+  End Function
+
+  Private Function ReadUpTo(ByVal nstream As Net.Sockets.NetworkStream, ByRef buffer As Byte(), ByVal have As Integer, ByVal need As Integer) As Integer
+    If buffer.Length < need Then Array.Resize(buffer, need)
+    Do While have < need
+      Dim n As Integer = nstream.Read(buffer, have, need - have)
+      If n <= 0 Then Exit Do
+      have += n
+    Loop
+    Return have
   End Function
 #End Region
 
