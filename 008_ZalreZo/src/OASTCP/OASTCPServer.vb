@@ -130,6 +130,10 @@ Friend Class OASTCPServer
         If tc Is Nothing Then Return
         Dim v As Boolean
         m_activeClients.TryRemove(tc, v)
+        Try
+            tc.Close()
+        Catch
+        End Try
     End Sub
 
     Public Sub CloseActiveConnections()
@@ -287,7 +291,7 @@ Friend Class OASTCPServer
                     LogThreads() '2024.02.12
 
                 Catch
-
+                    UntrackClient(state.Client)
                 End Try
             End Sub)
 
@@ -295,8 +299,8 @@ Friend Class OASTCPServer
 
     Private Async Function AcceptConnection(ByVal listener As OASTCPListener) As Task
         If listener IsNot Nothing AndAlso listener.IsActive Then
+            Dim tc As TcpClient = Nothing
             Try
-                Dim tc As TcpClient
                 tc = Await listener.AcceptTcpClientAsync()
                 Try
                     Dim rawTcpNoDelay As String = Environment.GetEnvironmentVariable("OAS_TCP_NODELAY_REMOTE")
@@ -318,7 +322,8 @@ Friend Class OASTCPServer
                 End If
 
             Catch ex As Exception
-                '2024.02.12 Do nothing
+                '2024.02.12 Resume accepting if the accept itself failed
+                If tc Is Nothing Then Task.Delay(100).ContinueWith(Sub(t) AcceptConnection(listener))
             End Try
         End If
     End Function
@@ -342,6 +347,7 @@ Friend Class OASTCPServer
                 If secureStream IsNot Nothing Then secureStream.Dispose()
             Catch
             End Try
+            UntrackClient(tc)
             Try
                 tc.Close()
             Catch
