@@ -825,7 +825,7 @@ Partial Class OASTags
                                     nReturn(2) = OASTime.dt1970
 
                                     Return nReturn
-                                Case "DriverEnableDeviceRead"
+                                Case "DriverEnableDeviceRead", "DriverInterfaceEnableDeviceRead"
                                     nReturn(0) = "Success"
                                     nReturn(1) = False
                                     nReturn(2) = OASTime.dt1970
@@ -1845,13 +1845,13 @@ Partial Class OASTags
                         Case "TimeStampPolled", "TimestampPolled"
                             nCurrentParameterValue = nParameter.TimeStampPolled
                             nCurrentTimeStamp = nParameter.TimeStampPolled
-                        Case "TimestampPolledString"
+                        Case "TimestampPolledString", "TimeStampPolledString"
                             nCurrentParameterValue = nParameter.TimeStampPolled.ToShortDateString & " " & nParameter.TimeStampPolled.ToString("HH:mm:ss")
                             nCurrentTimeStamp = nParameter.TimeStampPolled
-                        Case "TimestampPolledTicks"
+                        Case "TimestampPolledTicks", "TimeStampPolledTicks"
                             nCurrentParameterValue = nParameter.TimeStampPolled.Ticks
                             nCurrentTimeStamp = nParameter.TimeStampPolled
-                        Case "TimestampPolledUNIX"
+                        Case "TimestampPolledUNIX", "TimeStampPolledUNIX"
                             nCurrentParameterValue = nParameter.TimeStampPolled.Subtract(OASTime.dt1970).TotalSeconds
                             nCurrentTimeStamp = nParameter.TimeStampPolled
                         Case "PreviousTimestamp"
