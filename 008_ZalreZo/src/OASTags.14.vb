@@ -91,9 +91,8 @@ Partial Friend Class OASTags
             End Select
 
             ' Only the six alarm-limit names reach this block, and only when the tag's flag for
-            ' that limit is off. The Select below still runs for that name and writes slots 1 to
-            ' 16 again from the limit object; if reading that object throws, the Catch returns
-            ' Error with these defaults still in slots 2 to 16.
+            ' that limit is off. These defaults are returned at once; the limit object is not
+            ' read.
             If (Not AvailableParameter) AndAlso (Parameter = "HighHighAlarmLimit" Or Parameter = "HighAlarmLimit" _
                 Or Parameter = "LowAlarmLimit" Or Parameter = "LowLowAlarmLimit" Or Parameter = "DigitalAlarmLimit" _
                 Or Parameter = "ROCAlarmLimit") Then
@@ -124,6 +123,7 @@ Partial Friend Class OASTags
                 Catch ex As Exception
 
                 End Try
+                Return Response
             End If
 
             Try
