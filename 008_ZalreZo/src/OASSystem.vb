@@ -111,6 +111,7 @@ Friend Class OASSystem
                 Try
                     ' Fast path through the value reference dictionary; any exception here is
                     ' ignored and the tag dictionary below is used instead.
+                    SyncLock OASTags.m_TagReferencesForValues
                     If OASTags.m_TagReferencesForValues.ContainsKey(fullPathTagName) Then
                         Dim TagParam As ClassParameter = CType(OASTags.m_TagReferencesForValues.Item(fullPathTagName), ClassParameter)
                         ' Check for "alternate" name being in here
@@ -122,6 +123,7 @@ Friend Class OASSystem
                             TagTimeStamp = TagParam.TimeStamp.ToString("yyyy-MM-dd HH:mm:ss.fffffff")
                         End If
                     End If
+                    End SyncLock
                 Catch
                 End Try
 

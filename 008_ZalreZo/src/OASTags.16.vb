@@ -223,6 +223,7 @@ Partial Friend Class OASTags
                         ' The cache entry is used only when its FullTagPath equals the
                         ' requested name. Otherwise Value stays Nothing and m_Tags is
                         ' searched.
+                        SyncLock m_TagReferencesForValues
                         If (m_TagReferencesForValues.ContainsKey(TagName) = True) Then
 
                             TagParameter = m_TagReferencesForValues.Item(TagName)
@@ -238,6 +239,7 @@ Partial Friend Class OASTags
                             End If
 
                         End If
+                        End SyncLock
 
                     Catch
 
