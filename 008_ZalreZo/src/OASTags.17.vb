@@ -771,7 +771,7 @@ Partial Class OASTags
 
                 Next
 
-                locReturnList(locIndex) = locCount
+                locReturnList(1) = locCount
 
             End SyncLock
 
