@@ -153,8 +153,14 @@ Partial Friend Class OASTags
                         Parameters(CountPropertyName) = "DigitalAlarmLimit"
                     Case "ROC"
                         Parameters(CountPropertyName) = "ROCAlarmLimit"
+                    Case Else
+                        Parameters(CountPropertyName) = "Value"
                 End Select
-                Property_s(CountPropertyName) = PropertyNames(CountPropertyName).Remove(0, StringArray(0).Length + 1)
+                If Parameters(CountPropertyName) = "Value" AndAlso StringArray(0) <> "Value" Then
+                    Property_s(CountPropertyName) = PropertyNames(CountPropertyName)
+                Else
+                    Property_s(CountPropertyName) = PropertyNames(CountPropertyName).Remove(0, StringArray(0).Length + 1)
+                End If
             Else
                 Parameters(CountPropertyName) = "Value"
                 Property_s(CountPropertyName) = PropertyNames(CountPropertyName)
