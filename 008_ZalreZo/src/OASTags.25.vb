@@ -191,14 +191,14 @@ Partial Friend Class OASTags
 
             If OldVersion Then
                 Try
-                    Dim fstream As FileStream
-                    fstream = New FileStream(ConfigurationFilePath, FileMode.Create)
+                    Using fstream As New FileStream(ConfigurationFilePath, FileMode.Create)
                     ' Construct a BinaryFormatter and use it to serialize the data
                     With New BinaryFormatter
                         .Binder = TypeOnlyBinder.Default
                         .Serialize(fstream, OASTags.BaseGroup)
                     End With
                     fstream.Close()
+                    End Using
                     m_LastUsedTagConfigurationFilePath = ConfigurationFilePath
                     File.Copy(ConfigurationFilePath, ConfigurationFilePath & "_Backup", True)
                 Catch ex As Exception
