@@ -41,6 +41,7 @@ Partial Friend Class OASTags
 
         Try
 
+            SyncLock m_TagConfigResponses
             For I% = 0 To NumberOfConfigTagValuesRequests - 1
 
                 Dim TagConfigRequestCNO As ClassNameAndObject = TagConfigRequestArray(I%)
@@ -121,6 +122,7 @@ Partial Friend Class OASTags
                 End Select
 
             Next
+            End SyncLock
 
         Catch ex As Exception
             ' Any exception, including a duplicate Id on Add, ends the loop. Later requests in the

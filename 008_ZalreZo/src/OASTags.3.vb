@@ -436,11 +436,18 @@ Partial Friend Class OASTags 'instance value for OAS tags that will behave somew
             ' This polls every 50 ms with no timeout and blocks until a response keyed by
             ' uniqueGUID appears in m_TagConfigResponses. The entry is removed after reading, so
             ' each response is taken once.
+            Dim returnArray As ClassNameAndObject = Nothing
+            Dim responseFound As Boolean = False
             Do 'wait for response
                 Threading.Thread.Sleep(50)
-            Loop While m_TagConfigResponses.ContainsKey(uniqueGUID) = False
-            Dim returnArray As ClassNameAndObject = m_TagConfigResponses(uniqueGUID)
-            m_TagConfigResponses.Remove(uniqueGUID)
+                SyncLock m_TagConfigResponses
+                    If m_TagConfigResponses.ContainsKey(uniqueGUID) Then
+                        returnArray = m_TagConfigResponses(uniqueGUID)
+                        m_TagConfigResponses.Remove(uniqueGUID)
+                        responseFound = True
+                    End If
+                End SyncLock
+            Loop While responseFound = False
 
             Return returnArray.Value
 
