@@ -69,6 +69,11 @@ Partial Friend Class OASTags
                 ReturnArray(1) = "There were no Items to add"
                 Return ReturnArray
             End If
+            If Array.IndexOf(ListOfFields, "Tag") < 0 Then
+                ReturnArray(0) = "Error"
+                ReturnArray(1) = "Tag parameter was not defined"
+                Return ReturnArray
+            End If
             ' Each of these arrays has one slot fewer than ListOfFields, which assumes exactly one
             ' column is named "Tag". With 5 fields they hold 4 entries, indexes 0 to 3.
             Dim NewListOfFields((ListOfFields.GetLength(0) - 2)) As String
@@ -191,7 +196,6 @@ Partial Friend Class OASTags
             Dim TagsAdded As Integer = 0
             Dim TagsUpdated As Integer = 0
             Dim stbTagName As New StringBuilder
-            ' This check runs after the field loop, which has already filled the arrays.
             If TagNameIndex < 0 Then
                 ReturnArray(0) = "Error"
                 ReturnArray(1) = "Tag parameter was not defined"
