@@ -202,6 +202,11 @@ Partial Friend Class OASTags
                         P = BaseGroup
                     Else
                         P = OASTagGroups.GetGroupFromBase(ParentGroup)
+                        If P Is Nothing Then
+                            ' The parent group does not exist yet, so full paths are built from the base group.
+                            ParentGroup = ""
+                            P = BaseGroup
+                        End If
                     End If
 
                     For Each r In ReferenceToSubTags
