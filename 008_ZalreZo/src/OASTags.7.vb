@@ -1238,9 +1238,9 @@ Partial Friend Class OASTags
                                                                 arrDriverInterfaceItemType.Add("LowAlarmLimit")
                                                             End If
                                                         End If
-                                                        ' This adds a row for any low-limit Tag source, and
-                                                        ' the TagClientItem is taken as it stands.
-                                                        If temp.LowAlarmLimit.ParameterSource = ClassParameter.ParameterSourceType.Tag Then
+                                                        ' This adds a row for a low-limit Tag source that
+                                                        ' names a non-empty TagClientItem.
+                                                        If temp.LowAlarmLimit.ParameterSource = ClassParameter.ParameterSourceType.Tag And temp.LowAlarmLimit.TagClientItem <> "" Then
                                                             numClientTagItems += 1
                                                             arrClientTagItemsToAdd.Add(temp.LowAlarmLimit.TagClientItem)
                                                             arrClientTagParamNames.Add(temp.Name)
@@ -1990,6 +1990,7 @@ Partial Friend Class OASTags
             OASMQTT.AddMQTTBrokerTags(arrDriverInterfaceItemsReferencePathAdd.ToArray)
         Catch ex As Exception
 
+            If OASLogs.m_LogErrors Then OASLogs.LogError("ActivateRuntimeTags Exception: " & ex.Message)
         End Try
     End Sub
 
