@@ -565,7 +565,7 @@ Public Class ClassTimeOnAndCountForStoring
                 TimeStarted = info.GetDateTime("TimeStarted" & localName)
                 CurrentDayTimeStarted = info.GetDateTime("CurrentDayTimeStarted" & localName)
                 LastCurrentDayResetDay = info.GetInt32("LastCurrentDayResetDay" & localName)
-                Dim localArrayList As ArrayList = info.GetValue("CurrentDayTimeOnArray" & localName, GetType(ArrayList))
+                Dim localArrayList As System.Collections.IEnumerable = info.GetValue("CurrentDayTimeOnArray" & localName, GetType(Object))
                 CurrentDayTimeOnArray = New List(Of Object)
                 ' A stored Nothing gives an empty list, so none of the three lists is ever
                 ' Nothing after restore.
@@ -575,7 +575,7 @@ Public Class ClassTimeOnAndCountForStoring
                     Next
                 End If
                 CurrentDayTimeOnTotal = info.GetDouble("CurrentDayTimeOnTotal" & localName)
-                Dim localArrayList2 As ArrayList = info.GetValue("Period1TimeOnArray" & localName, GetType(ArrayList))
+                Dim localArrayList2 As System.Collections.IEnumerable = info.GetValue("Period1TimeOnArray" & localName, GetType(Object))
                 Period1TimeOnArray = New List(Of Object)
                 If localArrayList2 IsNot Nothing Then
                     For Each value In localArrayList2
@@ -585,7 +585,7 @@ Public Class ClassTimeOnAndCountForStoring
                 Period1TimeOnTotal = info.GetDouble("Period1TimeOnTotal" & localName)
                 Period1TimeOnFirstStartTimeInQueue = info.GetDateTime("Period1TimeOnFirstStartTimeInQueue" & localName)
                 Period1TimeOnFirstEndTimeInQueue = info.GetDateTime("Period1TimeOnFirstEndTimeInQueue" & localName)
-                Dim localArrayList3 As ArrayList = info.GetValue("Period2TimeOnArray" & localName, GetType(ArrayList))
+                Dim localArrayList3 As System.Collections.IEnumerable = info.GetValue("Period2TimeOnArray" & localName, GetType(Object))
                 Period2TimeOnArray = New List(Of Object)
                 If localArrayList3 IsNot Nothing Then
                     For Each value In localArrayList3
