@@ -140,9 +140,7 @@ Friend Class OASTimeOnAndCounts
                     baseTimeOnAndCountFile = TimeOnAndCountFilePath
                 End If
 
-                ' FileMode.Create truncates any existing file, so the previous contents are gone
-                ' once this open succeeds.
-                fs = New FileStream(baseTimeOnAndCountFile, FileMode.Create)
+                Dim ms As New MemoryStream
                 Dim formatter As New BinaryFormatter
                 formatter.Binder = TypeOnlyBinder.Default
 
@@ -150,14 +148,20 @@ Friend Class OASTimeOnAndCounts
                 Dim version As Integer = 1
                 ' The version integer is written first and the list second. LoadTimeAndCounts
                 ' deserializes them in the same order.
-                formatter.Serialize(fs, version)
+                formatter.Serialize(ms, version)
 
                 'Serialize all objects
-                formatter.Serialize(fs, ToSerializeObjects)
+                formatter.Serialize(ms, ToSerializeObjects)
+
+                ' FileMode.Create truncates any existing file, so the previous contents are gone
+                ' once this open succeeds.
+                fs = New FileStream(baseTimeOnAndCountFile, FileMode.Create)
+                ms.WriteTo(fs)
 
                 fs.Close()
 
             Catch ex As Exception
+                If OASLogs.m_LogErrors = True Then OASLogs.LogError("ModuleCommon: StoreTimeAndCounts: Exception: " & ex.Message)
                 Try
                     If fs IsNot Nothing Then fs.Close()
                 Catch : End Try
