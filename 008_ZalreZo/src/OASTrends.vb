@@ -621,7 +621,10 @@ Friend Class OASTrends
                     returnValue(1) = "Value returned was null."
                     Return returnValue
                 Else
-                    If ReturnedValue.GetLength(0) < 4 Then
+                    If ReturnedValue.GetLength(0) = 2 AndAlso CStr(ReturnedValue(0)) = "Error" Then
+                        ' An early failure of localGetDataLoggingData posts {"Error", message}.
+                        Return ReturnedValue
+                    ElseIf ReturnedValue.GetLength(0) < 4 Then
                         returnValue(0) = "Error"
                         returnValue(1) = "Value array was an invalid length."
                         Return returnValue
@@ -716,6 +719,16 @@ Friend Class OASTrends
             Dim FullTagPaths() As String = fields.ToArray
             Dim StatProcessing(FullTagPaths.Length - 1) As Integer
             OASSecurity.Securities.CheckTrendHistoryTags(SecUserName, SecPasswordEncrypted, FullTagPaths, FullTagPaths, StatProcessing)
+            If FullTagPaths Is Nothing OrElse FullTagPaths.GetLength(0) < 1 Then
+                SyncLock m_colGetDatabaseDataValues
+                    If Not m_colGetDatabaseDataValues.ContainsKey(ChartInstanceGUID) Then
+                        Dim returnValue(1) As Object
+                        returnValue(0) = "Error"
+                        returnValue(1) = "Invalid Security Access for the Data Logging Group fields"
+                        m_colGetDatabaseDataValues.Add(ChartInstanceGUID, returnValue)
+                    End If
+                End SyncLock
+            End If
             If FullTagPaths Is Nothing Then Exit Sub
             If FullTagPaths.GetLength(0) < 1 Then Exit Sub
 
