@@ -194,12 +194,13 @@ Friend Class OASUDPReceive
 
 			Try
 
-				Dim mFileStream As New IO.FileStream(ConfigurationFilePath, IO.FileMode.Create)
-				Dim mBinaryFormatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter With {.Binder = TypeOnlyBinder.Default}
+				Using mFileStream As New IO.FileStream(ConfigurationFilePath, IO.FileMode.Create)
+					Dim mBinaryFormatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter With {.Binder = TypeOnlyBinder.Default}
 
-				mBinaryFormatter.Serialize(mFileStream, m_UDPReceive)
+					mBinaryFormatter.Serialize(mFileStream, m_UDPReceive)
 
-				mFileStream.Close()
+					mFileStream.Close()
+				End Using
 
 				m_LastUsedUDPReceiveConfigurationFilePath = ConfigurationFilePath
 			Catch ex As Exception
