@@ -248,6 +248,8 @@ Friend Class OASUsers
                 End Select
             Catch ex As Exception
                 If OASLogs.m_LogErrors Then OASLogs.LogError("SetUser_Parameter_Value: ParameterType: " & ParameterType & " Exception: " & ex.Message)
+                idError = "Exception: " & ex.Message
+                Return False
             End Try
             Return ValueChanged
         Catch ex2 As Exception
@@ -751,8 +753,23 @@ Friend Class OASUsers
                                 UserValueObjects(ColNumField4) = ParameterStrings(UserField4Index)
                             End If
 
-                            SecureSetUser_Parameter_Values(SecUserName, SecPasswordEncrypted, UserParameters.ToArray, UserValueObjects, UserName, 1)
-                            If Not UserUpdated Then NumUpdated += 1
+                            ' The export leaves the password blank: a blank password keeps the stored one.
+                            Dim RowParameters As New List(Of String)(UserParameters)
+                            Dim RowValueObjects As New List(Of Object)(UserValueObjects)
+                            If ColNumPassword > -1 AndAlso CStr(UserValueObjects(ColNumPassword)) = "" Then
+                                RowParameters.RemoveAt(ColNumPassword)
+                                RowValueObjects.RemoveAt(ColNumPassword)
+                            End If
+                            ReturnStrings = SecureSetUser_Parameter_Values(SecUserName, SecPasswordEncrypted, RowParameters.ToArray, RowValueObjects.ToArray, UserName, 1)
+                            If ReturnStrings Is Nothing OrElse ReturnStrings(0) <> "Success" Then
+                                If ReturnErrorRows = "" Then
+                                    ReturnErrorRows &= RowCount.ToString
+                                Else
+                                    ReturnErrorRows &= ", " & RowCount.ToString
+                                End If
+                            ElseIf Not UserUpdated Then
+                                NumUpdated += 1
+                            End If
                         End If
                     End If
                 End If
