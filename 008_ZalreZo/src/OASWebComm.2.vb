@@ -5,6 +5,8 @@ Imports BrilaRel
 
 Partial Friend Class OASWebComm
 
+    Private Shared ReadOnly m_HistoryMatchingIndexLock As New Object
+
     ''' <summary>
     ''' Builds chart data for the web trend screen. RefreshAllData and HistoryRequest only start
     ''' work on the local and remote nodes. NewData and HistoryData read back values and times,
@@ -156,7 +158,7 @@ Partial Friend Class OASWebComm
                                         x.UserName = localUserName
                                         x.EncryptedPassword = localEncrPassword
                                     Else
-                                        If localremotescadhost <> "" Then
+                                        If currentnetworknodeandremotescadahostandtag.RemoteSCADAHostName <> "" Then
                                             x.UserName = ""
                                             x.EncryptedPassword = ABFunctions.ComputeABAsString(localUserName, localEncrPassword)
                                         End If
@@ -183,10 +185,10 @@ Partial Friend Class OASWebComm
                                     ' A remote SCADA host switches the packet to version 2
                                     ' with LDCMode 1 and LDCHost set. Otherwise it is version
                                     ' 1 with no host.
-                                    If localremotescadhost <> "" Then
+                                    If currentnetworknodeandremotescadahostandtag.RemoteSCADAHostName <> "" Then
                                         p.Version = 2
                                         p.LDCMode = 1
-                                        p.LDCHost = localremotescadhost
+                                        p.LDCHost = currentnetworknodeandremotescadahostandtag.RemoteSCADAHostName
                                     Else
                                         p.Version = 1
                                     End If
@@ -209,7 +211,7 @@ Partial Friend Class OASWebComm
                                         ' LockList keeps calls on one node's OPCWCF client one
                                         ' at a time across concurrent requests.
                                         SyncLock nodestatus.LockList
-                                            result = nodestatus.OPCWCF.SecureBrilaRel(workBytes2, localUserName, localEncrPassword, localremotescadhost <> "")
+                                            result = nodestatus.OPCWCF.SecureBrilaRel(workBytes2, localUserName, localEncrPassword, currentnetworknodeandremotescadahostandtag.RemoteSCADAHostName <> "")
                                         End SyncLock
                                     End If
 
@@ -425,10 +427,14 @@ Partial Friend Class OASWebComm
                 ' Each HistoryRequest takes a new matching index, passed to
                 ' RequestHistoryWithJustTagNames for local groups. It wraps to 1 once it
                 ' reaches Integer.MaxValue, so the next increment cannot overflow.
-                m_LastHistoryMatchingIndexForWebTrend += 1
-                If m_LastHistoryMatchingIndexForWebTrend = Integer.MaxValue Then
-                    m_LastHistoryMatchingIndexForWebTrend = 1
-                End If
+                Dim localHistoryMatchingIndex As Integer
+                SyncLock m_HistoryMatchingIndexLock
+                    m_LastHistoryMatchingIndexForWebTrend += 1
+                    If m_LastHistoryMatchingIndexForWebTrend = Integer.MaxValue Then
+                        m_LastHistoryMatchingIndexForWebTrend = 1
+                    End If
+                    localHistoryMatchingIndex = m_LastHistoryMatchingIndexForWebTrend
+                End SyncLock
 
                 'get the tags in groups of networknodes/scada hosts
                 Dim NodeWithHistoryTags As Boolean = False
@@ -447,7 +453,7 @@ Partial Friend Class OASWebComm
                 Dim Num_Of_Tag_Names As Integer
                 If NodeWithHistoryTags Then
                     Num_Of_Tag_Names = localHistoryTags.GetLength(0)
-                Else
+                ElseIf localTagNames IsNot Nothing Then
                     Num_Of_Tag_Names = localTagNames.GetLength(0)
                 End If
                 Dim DictOfStandAlone_Node_RemoteSCADA_Tag_And_ProcessingType As New Dictionary(Of String, Object)
@@ -548,7 +554,7 @@ Partial Friend Class OASWebComm
                             End If
                             OASTrends.RequestHistoryWithJustTagNames(localUserName, ppw,
                                                        localChartInstanceGUID, currStand_Node_RemoteSCADA_Tag_And_ProcessingType.ListOfTags.ToArray,
-                                                       HistoryStartDate, HistoryEndDate, m_LastHistoryMatchingIndexForWebTrend,
+                                                       HistoryStartDate, HistoryEndDate, localHistoryMatchingIndex,
                                                        NodeWithHistoryTags, ReturnAllDataWithTimes, localbStatTypes, False)
                         Else
 
@@ -570,7 +576,8 @@ Partial Friend Class OASWebComm
                             If m_NetworkNodesForWebTrend.ContainsKey(network_node_remote_scada_host_and_tag) Then
                                 nodestatus = DirectCast(m_NetworkNodesForWebTrend(network_node_remote_scada_host_and_tag), ClassNetworkNodeStatus)
                             Else
-                                nodestatus = New ClassNetworkNodeStatus(network_node_remote_scada_host_and_tag, localStandAloneNetworknode, localStandAloneRemoteScadaHost)
+                                nodestatus = New ClassNetworkNodeStatus(network_node_remote_scada_host_and_tag, currStand_Node_RemoteSCADA_Tag_And_ProcessingType.NetworkNode,
+                                currStand_Node_RemoteSCADA_Tag_And_ProcessingType.RemoteSCADAHostName)
                                 m_NetworkNodesForWebTrend.Add(network_node_remote_scada_host_and_tag, nodestatus)
                             End If
                         End SyncLock
@@ -599,7 +606,7 @@ Partial Friend Class OASWebComm
                                         x.UserName = localUserName
                                         x.EncryptedPassword = localEncrPassword
                                     Else
-                                        If localStandAloneRemoteScadaHost <> "" Then
+                                        If currStand_Node_RemoteSCADA_Tag_And_ProcessingType.RemoteSCADAHostName <> "" Then
                                             x.UserName = ""
                                             x.EncryptedPassword = ABFunctions.ComputeABAsString(localUserName, localEncrPassword)
                                         End If
@@ -623,10 +630,10 @@ Partial Friend Class OASWebComm
 
                                     Dim msp = New MemoryStream
                                     Dim p = New OASPacket
-                                    If localStandAloneRemoteScadaHost <> "" Then
+                                    If currStand_Node_RemoteSCADA_Tag_And_ProcessingType.RemoteSCADAHostName <> "" Then
                                         p.Version = 2
                                         p.LDCMode = 1
-                                        p.LDCHost = localStandAloneRemoteScadaHost
+                                        p.LDCHost = currStand_Node_RemoteSCADA_Tag_And_ProcessingType.RemoteSCADAHostName
                                     Else
                                         p.Version = 1
                                     End If
@@ -640,7 +647,7 @@ Partial Friend Class OASWebComm
                                         result = OASNetwork.SecureWCFOPCSystems(workBytes2, True, False, True, localUserName, localEncrPassword, "")
                                     Else
                                         SyncLock nodestatus.LockList
-                                            result = nodestatus.OPCWCF.SecureBrilaRel(workBytes2, localUserName, localEncrPassword, localStandAloneRemoteScadaHost <> "")
+                                            result = nodestatus.OPCWCF.SecureBrilaRel(workBytes2, localUserName, localEncrPassword, currStand_Node_RemoteSCADA_Tag_And_ProcessingType.RemoteSCADAHostName <> "")
                                         End SyncLock
                                     End If
 
@@ -818,6 +825,8 @@ Partial Friend Class OASWebComm
                         If Not UseProtobuf Then
                             ret(5) = "No tags or history tags were specified."
                         End If
+                        GetWebTrendData = ret
+                        Return GetWebTrendData
                     End If
 
                     Dim NodeWithHistoryTags As Boolean = False
@@ -833,7 +842,7 @@ Partial Friend Class OASWebComm
                     Dim Num_Of_Tag_Names As Integer
                     If NodeWithHistoryTags Then
                         Num_Of_Tag_Names = localHistoryTags.GetLength(0)
-                    Else
+                    ElseIf localTagNames IsNot Nothing Then
                         Num_Of_Tag_Names = localTagNames.GetLength(0)
                     End If
                     Dim DictOfStandAlone_Node_RemoteSCADA_Tag As New Dictionary(Of String, Object)
@@ -1046,7 +1055,7 @@ Partial Friend Class OASWebComm
                                 If m_NetworkNodesForWebTrend.ContainsKey(network_node_remote_scada_host_and_tag) Then
                                     nodestatus = DirectCast(m_NetworkNodesForWebTrend(network_node_remote_scada_host_and_tag), ClassNetworkNodeStatus)
                                 Else
-                                    nodestatus = New ClassNetworkNodeStatus(network_node_remote_scada_host_and_tag, localStandAloneNetworknode, localStandAloneRemoteScadaHost)
+                                    nodestatus = New ClassNetworkNodeStatus(network_node_remote_scada_host_and_tag, currStand_Node_RemoteSCADA_Tag.NetworkNode, currStand_Node_RemoteSCADA_Tag.RemoteSCADAHostName)
                                     m_NetworkNodesForWebTrend.Add(network_node_remote_scada_host_and_tag, nodestatus)
                                 End If
                             End SyncLock
@@ -1074,7 +1083,7 @@ Partial Friend Class OASWebComm
                                                             x.UserName = localUserName
                                                             x.EncryptedPassword = localEncrPassword
                                                         Else
-                                                            If localStandAloneRemoteScadaHost <> "" Then
+                                                            If currStand_Node_RemoteSCADA_Tag.RemoteSCADAHostName <> "" Then
                                                                 x.UserName = ""
                                                                 x.EncryptedPassword = ABFunctions.ComputeABAsString(localUserName, localEncrPassword)
                                                             End If
@@ -1092,10 +1101,10 @@ Partial Friend Class OASWebComm
 
                                                         Dim msp = New MemoryStream
                                                         Dim p = New OASPacket
-                                                        If localStandAloneRemoteScadaHost <> "" Then
+                                                        If currStand_Node_RemoteSCADA_Tag.RemoteSCADAHostName <> "" Then
                                                             p.Version = 2
                                                             p.LDCMode = 1
-                                                            p.LDCHost = localStandAloneRemoteScadaHost
+                                                            p.LDCHost = currStand_Node_RemoteSCADA_Tag.RemoteSCADAHostName
                                                         Else
                                                             p.Version = 1
                                                         End If
@@ -1109,7 +1118,7 @@ Partial Friend Class OASWebComm
                                                             result = OASNetwork.SecureWCFOPCSystems(workBytes2, True, False, True, localUserName, localEncrPassword, "")
                                                         Else
                                                             SyncLock nodestatus.LockList
-                                                                result = nodestatus.OPCWCF.SecureBrilaRel(workBytes2, localUserName, localEncrPassword, localStandAloneRemoteScadaHost <> "")
+                                                                result = nodestatus.OPCWCF.SecureBrilaRel(workBytes2, localUserName, localEncrPassword, currStand_Node_RemoteSCADA_Tag.RemoteSCADAHostName <> "")
                                                             End SyncLock
                                                         End If
 
@@ -1247,10 +1256,10 @@ Partial Friend Class OASWebComm
 
                                         Dim mspbc = New MemoryStream
                                         Dim pbc = New OASPacket
-                                        If localStandAloneRemoteScadaHost <> "" Then
+                                        If currStand_Node_RemoteSCADA_Tag.RemoteSCADAHostName <> "" Then
                                             pbc.Version = 2
                                             pbc.LDCMode = 1
-                                            pbc.LDCHost = localStandAloneRemoteScadaHost
+                                            pbc.LDCHost = currStand_Node_RemoteSCADA_Tag.RemoteSCADAHostName
                                         Else
                                             pbc.Version = 1
                                         End If
