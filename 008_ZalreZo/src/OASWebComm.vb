@@ -107,7 +107,7 @@ Partial Class OASWebComm
             PrefixLocalHost = "\\" & NetworkNode & ".RemoteSCADAHosting." & RemoteSCADAHostingNode
             IsLocalHost = True
         Else
-            Prefix = "RemoteSCADAHosting." & RemoteSCADAHostingNode
+            Prefix = "\\" & NetworkNode & "\RemoteSCADAHosting." & RemoteSCADAHostingNode
         End If
 
         SyncLock UserListForWebClientTagValues
