@@ -64,12 +64,14 @@ Partial Friend Class FENREVELWriteTagValues
 
             m_LastIndexInProcessValuesStep29 = 4
             For Each TagNameInArray In Tags
-                If m_TagParameterPaths.ContainsKey(TagNameInArray) = True Then
-                    TagParameterPaths = m_TagParameterPaths(TagNameInArray)
-                Else
-                    TagParameterPaths = New ClassTagParameterPaths(TagNameInArray)
-                    m_TagParameterPaths.Add(TagNameInArray, TagParameterPaths)
-                End If
+                SyncLock m_TagParameterPaths
+                    If m_TagParameterPaths.ContainsKey(TagNameInArray) = True Then
+                        TagParameterPaths = m_TagParameterPaths(TagNameInArray)
+                    Else
+                        TagParameterPaths = New ClassTagParameterPaths(TagNameInArray)
+                        m_TagParameterPaths.Add(TagNameInArray, TagParameterPaths)
+                    End If
+                End SyncLock
                 If TagParameterPaths.IsLocal = True Then
                     TagIsLocal = True
                     Dim PreviousValue As String = "Unknown"
@@ -271,7 +273,7 @@ Partial Friend Class FENREVELWriteTagValues
 
                         ' No write is made here for direct OPC items.
                         If TagParameterPaths.IsDirectOPC = True Then
-
+                            TagIsLocal = False
                         Else
 
                             If OASTags.m_Tags.ContainsKey(TagParameterPaths.TagNameIncludingGroup) = True Then
