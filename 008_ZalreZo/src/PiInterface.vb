@@ -127,7 +127,9 @@ Friend Class PiInterface
             If m_TagsHaveChanged = True Then
                 'setup new criteria
                 m_TagsHaveChanged = False
-                SetupTagDelegatesInGroup()
+                SyncLock m_PinsOpened
+                    SetupTagDelegatesInGroup()
+                End SyncLock
             End If
 
             Dim sbInfo As StringBuilder
@@ -195,8 +197,10 @@ Friend Class PiInterface
                                     ' Output pins are opened on first write and stay open as
                                     ' Output from then on.
                                     If m_controller.IsPinModeSupported(pin, PinMode.Output) = True Then
-                                        m_PinsOpened.Add(pin.ToString, PinMode.Output)
-                                        m_controller.OpenPin(pin, PinMode.Output)
+                                        SyncLock m_PinsOpened
+                                            m_PinsOpened.Add(pin.ToString, PinMode.Output)
+                                            m_controller.OpenPin(pin, PinMode.Output)
+                                        End SyncLock
                                         ControllerOK = True
                                     Else
                                         SyncLock m_SystemErrorPins
@@ -430,6 +434,7 @@ Friend Class PiInterface
 
                     End Try
                 Next
+                m_PinsOpened.Clear()
             End SyncLock
 
             Dim strItem As String
