@@ -59,7 +59,7 @@ Friend NotInheritable Class SNMPMibImport
     Private Shared ReadOnly s_BaseTypes As New Dictionary(Of String, String)(StringComparer.Ordinal) From {
         {"INTEGER", "INTEGER"}, {"Integer32", "Integer32"},
         {"Unsigned32", "Unsigned32"}, {"Gauge32", "Gauge32"}, {"Gauge", "Gauge32"},
-        {"Counter32", "Counter32"}, {"Counter", "Counter"}, {"Counter64", "Counter64"},
+        {"Counter32", "Counter32"}, {"Counter", "Counter32"}, {"Counter64", "Counter64"},
         {"TimeTicks", "TimeTicks"}, {"OCTET STRING", "OCTET STRING"},
         {"OBJECT IDENTIFIER", "OBJECT IDENTIFIER"}, {"IpAddress", "IpAddress"},
         {"NetworkAddress", "IpAddress"}, {"Opaque", "Opaque"}, {"BITS", "Bits"}}
