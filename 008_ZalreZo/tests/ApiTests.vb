@@ -73,6 +73,26 @@ Public Class ApiTests
         Assert.Contains("set over tcp", JsonConvert.SerializeObject(Tcp("SecureGetTagProperties", 1, "apitcp", pw, Nothing, Nothing, New String() {"ApiTcp1"}, True)))
     End Sub
 
+    ''' <summary>The tags-and-parameters reply opens with "Success" and then the number of tags it lists.</summary>
+    <Fact>
+    Public Sub TagsAndParametersReplyStartsWithSuccessAndTheTagCount()
+        Dim pw = AdminCredential()
+        Assert.Equal("Success", AddTag("ApiGtp1"))
+        Dim reply = OASTags.localGetTagsAndParameters("apitcp", pw, New Object() {1, "", New String() {"Tag"}}, True)
+        Assert.Equal("Success", CStr(reply(0)))
+        Assert.Equal(reply.Length - 2, CInt(reply(1)))
+        Assert.Contains(CObj("ApiGtp1"), reply)
+    End Sub
+
+    ''' <summary>A set by property name takes a Value property whose own name has an underscore (Total_Enable).</summary>
+    <Fact>
+    Public Sub SetTagPropertiesTakesAnUnderscoredValueProperty()
+        Dim pw = AdminCredential()
+        Assert.Equal("Success", AddTag("ApiTotal1"))
+        Assert.Equal("Success", OASTags.OrganizeSetTagProperties("apitcp", pw, New String() {"Total_Enable"}, New Object() {True}, "ApiTotal1", Date.Now)(0))
+        Assert.True(EngineFixture.WaitFor(Function() CType(OASTags.m_Tags("ApiTotal1"), ClassTag).Value.Total_Enable, 10))
+    End Sub
+
     <Fact>
     Public Sub TcpApiRefusesBadCredentialsUnknownCommandsAndWrongSeal()
         Dim pw = AdminCredential()
@@ -249,5 +269,14 @@ Public Class ApiTests
                 Tcp("SecureSetUDPBroadcastProperties", 1, "apitcp", pw, New String() {"EnableUDPBroadcast", "ClientIPsAndPorts"}, New Object() {False, New Object() {New String() {}, New Integer() {}}})
             End Try
         End Using
+    End Sub
+
+    ''' <summary>A history request with custom fields, sent through the TCP API, is queued and answered Success.</summary>
+    <Fact>
+    Public Sub HistoryRequestsWithCustomFieldsAreAnsweredSuccess()
+        Dim pw = AdminCredential()
+        For Each request In {"HistoryChartDataWithCustomFields", "HistoryAlarmDataWithCustomFields"}
+            Assert.Equal(request & ": Success", request & ": " & CStr(Tcp("SecureSetOPCSystemsObject", 1, "apitcp", pw, request, New Object() {1, Guid.NewGuid().ToString()})(0)))
+        Next
     End Sub
 End Class

@@ -188,4 +188,26 @@ Public Class ConfigTests
                             End Sub)
         Assert.False(IO.File.Exists(file))
     End Sub
+
+    ' A recipe's database field list ending in a blank line, as a CSV file often does, is imported
+    ' with its rows; the blank line is passed over.
+    <Fact>
+    Public Sub RecipeFieldListWithATrailingBlankLineIsImported()
+        Dim name = "CfgRcp" & Id
+        Assert.Equal("Success", OASRecipes.SecureAddRecipe("", "", name, True, True)(0))
+        WithSecurity(True, Sub()
+                               Try
+                                   Dim export = CType(OASRecipes.SecureGetCSVRecipeStringsWithFields("cfgadmin", AdminPassword, True, False), Object())
+                                   Assert.Equal("Success", CStr(export(0)))
+                                   Dim fields As String() = {"Tag,Field Name,Data Type,Text Length", "Ramp.Value,RampField,Double,100", ""}
+                                   Dim rows = CType(export(1), String()).Skip(1).ToArray() ' the export's rows follow its "Success"
+                                   Assert.Equal("Success", OASRecipes.SecureCSVImportRecipesWithFields("cfgadmin", AdminPassword, New Object() {rows, name, fields}, True, Nothing, False)(0))
+                                   Dim recipe = OASRecipes.Recipes.GetRecipe(name)
+                                   Assert.Single(recipe.DBFields)
+                                   Assert.Equal({"Ramp.Value"}, recipe.DBFields(0).Tags)
+                               Finally
+                                   OASRecipes.SecureRemoveRecipe("cfgadmin", AdminPassword, name, True)
+                               End Try
+                           End Sub)
+    End Sub
 End Class

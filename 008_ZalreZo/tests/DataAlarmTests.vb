@@ -291,6 +291,104 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 35: the data logging groups' CSV import, as the REST import calls it, goes on past a row
+    ' whose port cell is empty and a quoted last cell followed by a space; the later rows are applied.
+    <Fact>
+    Public Sub DataLogCsvImportGoesOnPastAnEmptyPortCell()
+        Dim id = Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim names = {"DAT_ImpA_" & id, "DAT_ImpB_" & id, "DAT_ImpC_" & id}
+        Dim old = OASSecurity.Securities
+        Try
+            OASSecurity.Securities = New ClassSecurities
+            OASSecurity.Securities.SetAdminUser("datimp", "DatImp-1")
+            Dim pw = OASSecurity.Securities.GetEncryptedPasswordForUser("datimp")
+            Dim lines = {"Logging Group Name,SQL Server Port,Database Name", names(0) & ",,dbA", names(1) & ",1434,""dbB"" ", names(2) & ",1435,dbC"}
+            Dim result = OASDataLog.SecureCSVImportDBs("datimp", pw, lines, True)
+            Assert.StartsWith("Errors in Rows:1" & vbCrLf, result(1))
+            Assert.NotNull(OASDataLog.DBs.GetDB(names(1)))
+            Assert.Equal(1435, OASDataLog.DBs.GetDB(names(2)).SQLServerPort)
+            Assert.Equal("dbC", OASDataLog.DBs.GetDB(names(2)).DatabaseName)
+        Finally
+            OASSecurity.Securities = old
+            For Each name In names
+                OASDataLog.DBs.RemoveDB(name)
+            Next
+        End Try
+    End Sub
+
+    ' Job 35: the tag block of a narrow group in the CSV import with fields ends in a blank line, as a
+    ' file's trailing newline gives; the group still gets its tags.
+    <Fact>
+    Public Sub DataLogCsvImportTakesTagBlockEndingInBlankLine()
+        Dim name = "DAT_ImpTags_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim old = OASSecurity.Securities
+        Try
+            OASSecurity.Securities = New ClassSecurities
+            OASSecurity.Securities.SetAdminUser("datimp", "DatImp-1")
+            Dim pw = OASSecurity.Securities.GetEncryptedPasswordForUser("datimp")
+            Dim values As Object() = {New String() {"Logging Group Name,Logging Type", name & ",DataChangeNarrow"}, name, New String() {"Tag,Alias", "Plant.Flow.Value,Flow", ""}}
+            Assert.Equal("Success", OASDataLog.SecureCSVImportDBsWithFields("datimp", pw, values, True, Nothing, False)(0))
+            Assert.Equal({"Plant.Flow.Value", "Flow"}, OASDataLog.DBs.GetDB(name).DataChangeTagsWithAlias)
+        Finally
+            OASSecurity.Securities = old
+            OASDataLog.DBs.RemoveDB(name)
+        End Try
+    End Sub
+
+    ' Job 35: adding several fields to a data logging group with fewer tag names than field names
+    ' is reported as an error, not as a success.
+    <Fact>
+    Public Sub AddingFieldsWithTooFewTagNamesIsAnError()
+        Dim name = "DAT_Fields_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Assert.Equal("Success", OASDataLog.SecureAddDB("", "", name, True, True)(0))
+        Try
+            Assert.Equal("Error", OASDataLog.localAddDataLoggingFields({"Flow", "Level"}, {"Plant.Flow.Value"}, {"Double", "Double"}, {0, 0}, name, True)(0))
+        Finally
+            OASDataLog.DBs.RemoveDB(name)
+        End Try
+    End Sub
+
+    ' Job 38: a data logging read by a caller whom no field's trend history is open to (security not
+    ' set up yet) is answered at once with the access error, not after the read's 10-minute wait.
+    <Fact>
+    Public Sub DataLoggingReadWithoutTrendAccessIsAnsweredWithTheAccessError()
+        Dim name = "DAT_Read_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim old = OASSecurity.Securities
+        Assert.Equal("Success", OASDataLog.SecureAddDB("", "", name, True, True)(0))
+        Try
+            OASSecurity.Securities = New ClassSecurities
+            Dim read = Task.Run(Function() OASTrends.SecureGetDataLoggingData("", "", name, Date.Now.AddHours(-1), Date.Now))
+            Assert.True(read.Wait(TimeSpan.FromSeconds(60)))
+            Assert.Equal(New Object() {"Error", "Invalid Security Access for the Data Logging Group fields"}, read.Result)
+        Finally
+            OASSecurity.Securities = old
+            OASDataLog.DBs.RemoveDB(name)
+        End Try
+    End Sub
+
+    ' Job 45: the users CSV as the export writes it (password left blank) imports back; a row whose
+    ' security group the engine refuses is listed as an error row and not counted as updated.
+    <Fact>
+    Public Sub UsersCsvImportListsARowWhoseValueIsRefused()
+        Dim file = Path.Combine(OASSystem.configFilesDir, "FENREVEL.Security")
+        Dim kept = If(IO.File.Exists(file), IO.File.ReadAllBytes(file), Nothing)
+        Dim old = OASSecurity.Securities
+        Try
+            OASSecurity.Securities = New ClassSecurities
+            OASSecurity.Securities.SetAdminUser("datcsv", "DatCsv-1")
+            Dim pw = OASSecurity.Securities.GetEncryptedPasswordForUser("datcsv")
+            Assert.Equal("Success", OASUsers.SecureAddUser("datcsv", pw, "datcsvop")(0))
+            Dim rows = OASUsers.SecureGetCSVUserStrings("datcsv", pw)
+            Assert.Equal("Success", rows(0))
+            Dim lines = {OASUsers.CSVUserHeaderString(), rows.Single(Function(r) r.StartsWith("datcsv,")), "datcsvop,,Bad*Group,,,,,Last Column"}
+            Assert.Equal({"Error", "Errors in Rows:2" & vbCrLf & "0 Security Users Added " & vbCrLf & "1 Security Users Updated"},
+                         OASUsers.SecureCSVImportUsers("datcsv", pw, lines))
+        Finally
+            OASSecurity.Securities = old
+            If kept Is Nothing Then IO.File.Delete(file) Else IO.File.WriteAllBytes(file, kept)
+        End Try
+    End Sub
+
     ' Job 37: data route is behind the licence: once a route group is configured, the engine's
     ' routing pass reports it is not licensed and leaves the source values queued.
     <Fact>
@@ -306,6 +404,52 @@ Public Class DataAlarmTests
         Finally
             OASDataRoute.DataRoutes.RemoveDataRoute(name)
             OASDataRoute.DataRoutes.ProcessValues(True)
+        End Try
+    End Sub
+
+    ' Job 37: a route group whose name holds the CSV delimiter is exported quoted, and importing
+    ' that export finds the group again instead of splitting its name.
+    <Fact>
+    Public Sub DataRouteCsvImportTakesQuotedGroupName()
+        Dim name = "DAT_Route_" & Guid.NewGuid().ToString("N").Substring(0, 8) & ModuleCommon.CSVDelimiter & " Tank A"
+        Dim old = OASSecurity.Securities
+        Assert.Equal("Success", OASDataRoute.SecureAddDataRoute("", "", name, True, True)(0))
+        Try
+            OASSecurity.Securities = New ClassSecurities
+            OASSecurity.Securities.SetAdminUser("datroute", "DatRoute-1")
+            Dim pw = OASSecurity.Securities.GetEncryptedPasswordForUser("datroute")
+            Dim export = OASDataRoute.SecureGetCSVDataRouteStrings("datroute", pw, True)
+            Assert.Equal("Success", export(0))
+            Dim row = export.Skip(1).Single(Function(l) l.Contains(name))
+            Assert.Equal("Success", OASDataRoute.SecureCSVImportDataRoutes("datroute", pw, {OASDataRoute.CSVDataRouteHeaderString(), row}, True)(0))
+        Finally
+            OASSecurity.Securities = old
+            OASDataRoute.DataRoutes.RemoveDataRoute(name)
+        End Try
+    End Sub
+
+    ' Job 37: the field rows of a route group are imported when the lines end with a blank line,
+    ' and a row whose first field is empty brings in no field.
+    <Fact>
+    Public Sub DataRouteCsvImportWithFieldsTakesRowsAroundBlankLine()
+        Dim name = "DAT_Route_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim old = OASSecurity.Securities
+        Assert.Equal("Success", OASDataRoute.SecureAddDataRoute("", "", name, True, True)(0))
+        Try
+            OASSecurity.Securities = New ClassSecurities
+            OASSecurity.Securities.SetAdminUser("datroute", "DatRoute-1")
+            Dim pw = OASSecurity.Securities.GetEncryptedPasswordForUser("datroute")
+            Dim fields As String() = {"Destination Tag,Use Source Tag,Source Tag,Source Value,Source Value Data Type,Delay Time",
+                                      "DAT.Dest.Value,1,DAT.Src.Value,0,Double,0",
+                                      ",1,DAT.Other.Value,0,Double,0",
+                                      ""}
+            OASDataRoute.SecureCSVImportDataRoutesWithFields("datroute", pw, New Object() {New String() {OASDataRoute.CSVDataRouteHeaderString()}, name, fields}, True, Nothing, False)
+            Dim field = Assert.Single(OASDataRoute.DataRoutes.GetDataRoute(name).DataRouteFields)
+            Assert.Equal("DAT.Dest.Value", field.DestinationTag)
+            Assert.Equal("DAT.Src.Value", field.SourceTag)
+        Finally
+            OASSecurity.Securities = old
+            OASDataRoute.DataRoutes.RemoveDataRoute(name)
         End Try
     End Sub
 
@@ -338,6 +482,47 @@ Public Class DataAlarmTests
             OASReports.SecureSetReport_Parameter_Values("", "", {"Name"}, {names(1)}, names(0), 2, True, ModuleCommon.NewStartInstanceGUID)
             Assert.Equal(names(0), OASReports.Reports.GetReport(names(0)).Name)
             Assert.Equal(names(1), OASReports.Reports.GetReport(names(1)).Name)
+        Finally
+            OASReports.Reports.RemoveReports(names)
+        End Try
+    End Sub
+
+    ' Job 39: renaming a recipe to the name of another recipe is refused; both stay under their own names.
+    <Fact>
+    Public Sub RenamingARecipeToAnExistingNameKeepsIt()
+        Dim id = Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim names = {"DAT_RecA_" & id, "DAT_RecB_" & id}
+        Try
+            For Each name In names
+                Assert.Equal("Success", OASRecipes.SecureAddRecipe("", "", name, True, True)(0))
+            Next
+            OASRecipes.SecureSetRecipe_Parameter_Values("", "", {"Name"}, {names(1)}, names(0), 2, True, True)
+            Assert.Equal(names(0), OASRecipes.Recipes.GetRecipe(names(0)).Name)
+            Assert.Equal(names(1), OASRecipes.Recipes.GetRecipe(names(1)).Name)
+        Finally
+            OASRecipes.Recipes.RemoveRecipes(names)
+        End Try
+    End Sub
+
+    ' Job 40: a CSV import of reports lists a row with an empty Execution Rate as an error row and
+    ' goes on; a row whose last column is empty is imported with that column empty.
+    <Fact>
+    Public Sub ReportCsvImportGoesOnPastAnEmptyExecutionRate()
+        OASSecurity.Securities.SetAdminUser("repadmin", "RepAdmin1")
+        Dim pw = OASSecurity.Securities.GetEncryptedPasswordForUser("repadmin")
+        Dim id = Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim names = {"DAT_CsvA_" & id, "DAT_CsvB_" & id, "DAT_CsvC_" & id}
+        Try
+            Dim result = OASReports.SecureCSVImportReports("repadmin", pw, {"Report Name,Execution Rate,Filter Type",
+                                                                           names(0) & ",30,CurrentDay",
+                                                                           names(1) & ",,CurrentDay",
+                                                                           names(2) & ",60,"}, ModuleCommon.NewStartInstanceGUID)
+            Assert.Equal("Error", result(0))
+            Assert.StartsWith("Errors in Rows:2" & vbCrLf, result(1))
+            Assert.Equal(30, OASReports.Reports.GetReport(names(0)).ExecutionRate)
+            Dim last = OASReports.Reports.GetReport(names(2))
+            Assert.Equal(60, last.ExecutionRate)
+            Assert.Equal(ClassReport.FilterTypes.None, last.FilterType)
         Finally
             OASReports.Reports.RemoveReports(names)
         End Try
@@ -432,6 +617,66 @@ Public Class DataAlarmTests
             Assert.Contains(csr.SubjectName.EnumerateRelativeDistinguishedNames(), Function(r) r.GetSingleElementType().Value = "2.5.4.10" AndAlso r.GetSingleElementValue() = "Acme, Inc.")
         Finally
             OASSecurity.Securities = old
+        End Try
+    End Sub
+
+    ' Job 41: a version 1 alarm packet (13 entries an alarm) reaches a client in either format with
+    ' every alarm whole, and no acknowledging user read from the next alarm.
+    <Fact>
+    Public Sub Version1AlarmPacketReachesClientWhole()
+        Dim packet As New List(Of Object) From {1, "0", 0, 2, 0}
+        For Each id In {"DAT_V1_A", "DAT_V1_B"}
+            packet.AddRange(New Object() {id, "High", "Plant", 10, "level high", True, False, 0, 5.0, Nothing, Date.Now, Nothing, Nothing})
+        Next
+        For Each binary In {True, False}
+            Dim client As New ClassAlarmDataSendThread With {.UseProtobuf = binary}
+            client.SetAlarmTypes({"High"})
+            client.SetUser("", True)
+            client.AddRawData(packet.ToArray())
+            Dim sent As Object = Nothing
+            Assert.True(client.queueSyncMessages.TryDequeue(sent))
+            If binary Then
+                Dim alarms = CType(sent, BrilaRel.Alarm_Packet).Alarms
+                Assert.Equal({"DAT_V1_A", "DAT_V1_B"}, alarms.Select(Function(a) a.AlarmID))
+                Assert.All(alarms, Sub(a) Assert.True(String.IsNullOrEmpty(a.AckedUser)))
+            Else
+                Dim rows = CType(sent, Object())
+                Assert.Equal(2, CInt(rows(3)))
+                Assert.Equal("DAT_V1_A", CStr(rows(5)))
+                Assert.Equal("DAT_V1_B", CStr(rows(5 + 13)))
+            End If
+        Next
+    End Sub
+
+    ' Job 41: an active alarm with a time delay, acknowledged directly and with a time stamp offset of
+    ' two hours, is raised once its delay is over with the offset in its time and no cleared time.
+    <Fact>
+    Public Sub DelayedDirectlyAckedAlarmTakesTimeStampOffset()
+        Dim id = "DAT_Delay_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim MakeEvent = Function(active As Boolean) New ClassAlarmToProcess(id, "High", "Plant", 10, "level high", "", active, 5.0, Date.Now, 1, True, False,
+                                                                            0, 0, 0, 0, 0, 0, 0, 0, "", "", "", 2, 4.0, "", "", False, Date.Now)
+        Assert.True(EngineFixture.WaitFor(Function() OASRuntime.StartDelayCount > OASRuntime.StartDelayTarget, 60))
+        Dim delayed = MakeEvent(True)
+        SyncLock OASAlarms.AlarmsToProcessQueue
+            OASAlarms.AlarmsToProcessQueue.Enqueue(delayed)
+        End SyncLock
+        Try
+            Assert.True(EngineFixture.WaitFor(Function()
+                                                  SyncLock OASAlarms.colAlarms
+                                                      Return OASAlarms.colAlarms.ContainsKey(id)
+                                                  End SyncLock
+                                              End Function, 30))
+            Dim alarm As ClassAlarm
+            SyncLock OASAlarms.colAlarms
+                alarm = CType(OASAlarms.colAlarms(id), ClassAlarm)
+            End SyncLock
+            Assert.True(alarm.Active)
+            Assert.Equal(delayed.GetDateTime.AddHours(2), alarm.AlarmDateTime)
+            Assert.Equal(New DateTime, alarm.ClearedDateTime)
+        Finally
+            SyncLock OASAlarms.AlarmsToProcessQueue
+                OASAlarms.AlarmsToProcessQueue.Enqueue(MakeEvent(False))
+            End SyncLock
         End Try
     End Sub
 

@@ -230,6 +230,21 @@ Public Class DriverTestsA
         End Try
     End Sub
 
+    ' Job 17: a client that sends the connection as the enum gets a serial Modbus driver, so a
+    ' second Modbus driver on the same serial port is refused.
+    <Fact>
+    Public Sub SerialPortInUseIsRefusedWhenConnectionComesAsEnum()
+        Dim names = {"Driver", "Connection", "ModbusType", "SerialPortNumber", "SerialPortName", "Enable"}
+        Dim values As Object() = {"Modbus", ClassOASProperties.ConnectionTypes.Serial, "Master", 7, "/dev/ttyDrvAShared", False}
+        Try
+            Assert.Equal("Success", AddDriver("DrvA_Serial1", names, values)(0))
+            Assert.Equal({"Error", "Serial Port Is already In use In Device Interface DrvA_Serial1"}, AddDriver("DrvA_Serial2", names, values))
+        Finally
+            RemoveDriver("DrvA_Serial1")
+            RemoveDriver("DrvA_Serial2")
+        End Try
+    End Sub
+
     <Fact>
     Public Sub RuntimesFollowTheDriverConfigOnlyWhileRuntimeIsOn()
         Dim all = OASDrivers.m_DriverInterfacesRuntimeAll

@@ -171,4 +171,25 @@ Public Class RuntimeTests
             Assert.True(WaitRunning())
         End Try
     End Sub
+
+    ''' <summary>Tags added with parameters release the raw-values gate once they are in.</summary>
+    <Fact>
+    Public Sub AddingTagsWithParametersReleasesTheValueGate()
+        OASSecurity.Securities.SetAdminUser("rtjobatwp", "RtJobAtwp1")
+        Dim pw = OASSecurity.Securities.GetEncryptedPasswordForUser("rtjobatwp")
+        Dim add = Task.Run(Function() OASTags.localAddTagsWithParameters(New Object() {1, "rtjobatwp", pw, "", True, New String() {"Tag", "Value - Source"}, 1, New Object() {New Object() {"RtJobAtwp"}, New Object() {"Value"}}}))
+        Assert.True(add.Wait(30000))
+        Assert.Equal("Success", add.Result(0))
+        Assert.True(EngineFixture.WaitFor(Function() Not FENREVELClientTags.AddTagWithParametersProcessAllClientRawValues, 5))
+    End Sub
+
+    ''' <summary>An event tag of a short name outlives the pruning a renamed data logging group asks for.</summary>
+    <Fact>
+    Public Sub ShortEventTagOutlivesClassPruning()
+        OASEventTags.AddEventTag("RtJobEvt", "RtJobA.Value")
+        Assert.True(EngineFixture.WaitFor(Function() Not CType(ModuleCommon.colEventTags("RtJobEvt"), ClassEventTag).Added, 15))
+        ModuleCommon.RemoveEventTagsOfUnusedClassDBs = True
+        Assert.True(EngineFixture.WaitFor(Function() Not ModuleCommon.RemoveEventTagsOfUnusedClassDBs, 15))
+        Assert.False(CType(ModuleCommon.colEventTags("RtJobEvt"), ClassEventTag).RemoveNeeded)
+    End Sub
 End Class
