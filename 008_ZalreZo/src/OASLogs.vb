@@ -304,16 +304,7 @@ Public Class OASLogs
                   If m_SystemErrorCounts.ContainsKey(type) Then
                     m_SystemErrorCounts(type) = Math.Max(0, m_SystemErrorCounts(type) - GroupCount)
                   End If
-                  Dim ErrorsOutstanding As Boolean = False
-                  For Each intCount As Integer In m_SystemErrorCounts.Values
-                    If intCount > 0 Then
-                      ErrorsOutstanding = True
-                      Exit For
-                    End If
-                  Next
-                  If Not ErrorsOutstanding Then
-                    SystemErrorExists = False
-                  End If
+                  ClearSystemErrorExistsIfNoneOutstanding()
                 End If
               End If
             End If
@@ -324,6 +315,16 @@ Public Class OASLogs
 
     End Try
 
+  End Sub
+
+  ''' <summary>
+  ''' Clears SystemErrorExists when no system has an active error count left.
+  ''' </summary>
+  Private Shared Sub ClearSystemErrorExistsIfNoneOutstanding()
+    For Each intCount As Integer In m_SystemErrorCounts.Values
+      If intCount > 0 Then Return
+    Next
+    SystemErrorExists = False
   End Sub
 
   Friend Shared Function GetEnabledTransactionLogs() As List(Of String)
@@ -1288,16 +1289,7 @@ Public Class OASLogs
                                                 ' also zero.
                                                 If ErrorCount = 0 Then
                                                     ' check to see if there are no other errors outstanding, and reset the overall macine error if they have
-                                                    Dim ErrorsOutstanding As Boolean = False
-                                                    For Each intCount As Integer In m_SystemErrorCounts.Values
-                                                        If intCount > 0 Then
-                                                            ErrorsOutstanding = True
-                                                            Exit For
-                                                        End If
-                                                    Next
-                                                    If Not ErrorsOutstanding Then
-                                                        SystemErrorExists = False
-                                                    End If
+                                                    ClearSystemErrorExistsIfNoneOutstanding()
                                                 End If
                                             End If
 
