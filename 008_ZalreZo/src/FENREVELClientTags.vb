@@ -2085,7 +2085,6 @@ Friend Class FENREVELClientTags
             Dim tmpListToPost As New List(Of ClassSetObjectWithUser)
             Dim tmpClientPosts As ClassSetObjectWithUser
 
-            Dim hasItems As Boolean
             Dim tmpClassSetObjectWithUser As ClassSetObjectWithUser
             Dim tmpClassSetObjectWithUserArray As ClassSetObjectWithUser()
             Dim tmpObjectArray As Object()
@@ -2111,7 +2110,6 @@ Friend Class FENREVELClientTags
 
             tmpClassSetObjectWithUserArray = tmpListToPost.ToArray
 
-            hasItems = False
             For Each tmpClassSetObjectWithUser In tmpClassSetObjectWithUserArray
                 Version = 1
                 tmpObjectArray = CType(tmpClassSetObjectWithUser.Value, Object())
@@ -2137,10 +2135,6 @@ Friend Class FENREVELClientTags
                         If tmpObjectArray.GetLength(0) > 6 Then
                             Version = CType(tmpObjectArray(6), Integer)
                         End If
-                    End If
-
-                    If tmpObjectArray.Length > 7 Then
-                        hasItems = CType(tmpObjectArray(7), Boolean)
                     End If
 
                     localRefreshClientTagData(tmpClassSetObjectWithUser.SecUserName, tmpClassSetObjectWithUser.SecPasswordEncrypted, tmpTextStr, tmpTextArray, tmpIntArray, tmpAllTagsArray, tmpIntVal, tmpBoolVal1, ArrayLength, tmpBoolVal2, Version, tmpClassSetObjectWithUser.UseProtoBuf, False)
