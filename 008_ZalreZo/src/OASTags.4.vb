@@ -196,11 +196,6 @@ Partial Friend Class OASTags
             Dim TagsAdded As Integer = 0
             Dim TagsUpdated As Integer = 0
             Dim stbTagName As New StringBuilder
-            If TagNameIndex < 0 Then
-                ReturnArray(0) = "Error"
-                ReturnArray(1) = "Tag parameter was not defined"
-                Return ReturnArray
-            End If
             Dim CurrentTimeStamp As DateTime
             ' One timestamp is taken for the whole import, so every row's parameters share it.
             If TimeStampIsUTC Then
