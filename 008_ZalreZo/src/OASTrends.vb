@@ -728,9 +728,8 @@ Friend Class OASTrends
                         m_colGetDatabaseDataValues.Add(ChartInstanceGUID, returnValue)
                     End If
                 End SyncLock
+                Exit Sub
             End If
-            If FullTagPaths Is Nothing Then Exit Sub
-            If FullTagPaths.GetLength(0) < 1 Then Exit Sub
 
 
             ' The fields are stored before the GUID is registered and the query issued, so they
