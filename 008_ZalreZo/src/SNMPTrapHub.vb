@@ -83,6 +83,9 @@ Friend NotInheritable Class SNMPTrapHub
     ''' <summary>Number of discovery reports sent (usmStatsUnknownEngineIDs).</summary>
     Private Shared s_UnknownEngineIds As Integer = 0
 
+    ''' <summary>Number of informs refused outside the time window (usmStatsNotInTimeWindows).</summary>
+    Private Shared s_NotInTimeWindows As Integer = 0
+
     ''' <summary>One listener per UDP port, access only while holding <see cref="s_Lock" />.</summary>
     Private Shared ReadOnly s_Listeners As Dictionary(Of Integer, Listener) = New Dictionary(Of Integer, Listener)()
 
@@ -188,14 +191,48 @@ Friend NotInheritable Class SNMPTrapHub
         ''' <summary>Keys of the warnings already logged - each is logged once.</summary>
         Private ReadOnly m_Warned As ConcurrentDictionary(Of String, Byte) = New ConcurrentDictionary(Of String, Byte)(StringComparer.Ordinal)
 
+        ''' <summary>Boots, latest time and local clock second of each authenticated remote
+        ''' engine, access only while holding <see cref="s_RemoteLock" />.</summary>
+        Private Shared ReadOnly s_RemoteEngines As Dictionary(Of String, Tuple(Of Integer, Integer, Long)) = New Dictionary(Of String, Tuple(Of Integer, Integer, Long))(StringComparer.Ordinal)
+
+        Private Shared ReadOnly s_RemoteLock As Object = New Object()
+
+        ''' <summary>True if the authenticated message lies in the time window of its
+        ''' authoritative engine.</summary>
+        Private Shared Function InTimeWindow(msg As ISnmpMessage) As Boolean
+            Dim boots = msg.Parameters.EngineBoots.ToInt32()
+            Dim time = msg.Parameters.EngineTime.ToInt32()
+            If TypeOf msg Is InformRequestMessage Then
+                ' This receiver is authoritative for an inform.
+                Return boots = s_EngineBoots AndAlso Math.Abs(CLng(time) - EngineTime) <= 150
+            End If
+            Dim key = Convert.ToHexString(msg.Parameters.EngineId.GetRaw())
+            Dim now = CLng(s_EngineClock.Elapsed.TotalSeconds)
+            SyncLock s_RemoteLock
+                Dim c As Tuple(Of Integer, Integer, Long) = Nothing
+                If s_RemoteEngines.TryGetValue(key, c) Then
+                    Dim cachedTime = c.Item2 + (now - c.Item3)
+                    If boots = Integer.MaxValue OrElse boots < c.Item1 OrElse (boots = c.Item1 AndAlso time < cachedTime - 150) Then Return False
+                    If boots = c.Item1 AndAlso time <= cachedTime Then Return True
+                End If
+                s_RemoteEngines(key) = Tuple.Create(boots, time, now)
+            End SyncLock
+            Return True
+        End Function
+
         Friend Sub New(port As Integer)
             m_Port = port
             ' IPv4 only. Handle still maps an IPv4-mapped IPv6 source.
             m_Udp = New UdpClient(AddressFamily.InterNetwork)
-            ' Without address reuse, a port held by another program makes Bind fail with
-            ' AddressAlreadyInUse, which Subscribe turns into its message.
-            m_Udp.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, False)
-            m_Udp.Client.Bind(New IPEndPoint(IPAddress.Any, port))
+            Try
+                ' Without address reuse, a port held by another program makes Bind fail with
+                ' AddressAlreadyInUse, which Subscribe turns into its message.
+                m_Udp.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, False)
+                m_Udp.Client.Bind(New IPEndPoint(IPAddress.Any, port))
+            Catch
+                m_Udp.Close()
+                Throw
+            End Try
             If OperatingSystem.IsWindows() Then
                 Try
                     ' Stops Windows from reporting ICMP port unreachable as a receive error
@@ -333,9 +370,10 @@ Friend NotInheritable Class SNMPTrapHub
                 ' An inform is answered only if at least one subscriber accepted it with
                 ' matching credentials. Otherwise the sender gets no response.
                 Dim acknowledged = False
+                Dim outOfWindow = False
                 For Each s In subs
                     If s.Accepts(sender, addr) Then
-                        If Not CredentialsMatch(s, msg, bytes) Then
+                        If Not CredentialsMatch(s, msg, bytes, outOfWindow) Then
                             ' Logged once per driver and sender, whatever the reason of the
                             ' failure.
                             WarnOnce("cred " & s.DriverName & " " & sender.ToString(),
@@ -351,6 +389,11 @@ Friend NotInheritable Class SNMPTrapHub
                         acknowledged = True
                     End If
                 Next
+
+                ' An authenticated inform outside the time window gets an authenticated report of
+                ' the boots and time of this receiver, so a sender that missed a restart can
+                ' send it again.
+                If inform AndAlso Not acknowledged AndAlso outOfWindow Then SendNotInTimeWindowReport(msg, remote, reg)
 
                 If inform AndAlso acknowledged Then
                     Dim response As Byte()
@@ -390,8 +433,24 @@ Friend NotInheritable Class SNMPTrapHub
             m_Udp.Send(response, response.Length, remote)
         End Sub
 
-        ''' <summary>True if the message credentials are correct against the subscriber.</summary>
-        Private Shared Function CredentialsMatch(s As SNMPTrapSubscription, msg As ISnmpMessage, raw As Byte()) As Boolean
+        ''' <summary>Tells an SNMPv3 inform sender, authenticated, the boots and time of this receiver.</summary>
+        Private Sub SendNotInTimeWindowReport(request As ISnmpMessage, remote As IPEndPoint, reg As UserRegistry)
+            Dim userPair = reg.Find(request.Parameters.UserName)
+            If userPair Is Nothing Then Return
+            Dim count = Interlocked.Increment(s_NotInTimeWindows)
+            Dim response = New ReportMessage(VersionCode.V3,
+                New Header(New Integer32(request.MessageId), New Integer32(Messenger.MaxMessageSize), Levels.Authentication),
+                New SecurityParameters(s_EngineId, New Integer32(s_EngineBoots), New Integer32(EngineTime), request.Parameters.UserName, userPair.AuthenticationProvider.CleanDigest, OctetString.Empty),
+                New Scope(s_EngineId, request.Scope.ContextName,
+                    New ReportPdu(request.RequestId(), ErrorCode.NoError, 0, New List(Of Variable) From {
+                        New Variable(Messenger.NotInTimeWindow, New Counter32(CUInt(count)))})),
+                userPair, Nothing).ToBytes()
+            m_Udp.Send(response, response.Length, remote)
+        End Sub
+
+        ''' <summary>True if the message credentials are correct against the subscriber.
+        ''' <paramref name="outOfWindow" /> is set when only the time window fails.</summary>
+        Private Shared Function CredentialsMatch(s As SNMPTrapSubscription, msg As ISnmpMessage, raw As Byte(), ByRef outOfWindow As Boolean) As Boolean
             If msg.Version = VersionCode.V3 Then
                 ' The message's user name must equal V3User exactly. A v1/v2c subscriber
                 ' refuses every v3 message.
@@ -405,6 +464,10 @@ Friend NotInheritable Class SNMPTrapHub
                 ' the subscriber requires none. With no protocol configured, DigestValid
                 ' returns False, so such messages are refused.
                 If (l And Levels.Authentication) <> Levels.None AndAlso Not DigestValid(raw, msg, s) Then Return False
+                If (l And Levels.Authentication) <> Levels.None AndAlso Not InTimeWindow(msg) Then
+                    outOfWindow = True
+                    Return False
+                End If
                 Return True
             End If
             ' A v3 subscriber refuses v1/v2c messages whatever their community.
