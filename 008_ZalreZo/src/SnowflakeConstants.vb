@@ -5,7 +5,7 @@
 Friend NotInheritable Class SnowflakeConstants
 
 #Region "Partner identification"
-    Friend Const PartnerCsid As String = "YOUR_PARTNER_CSID"
+    Friend Const PartnerCsid As String = "YOUR_PARTNER_CSID-PLACEHOLDER-DO-NOT-SHIP"
     Friend Const CsidPlaceholderMarker As String = "PLACEHOLDER-DO-NOT-SHIP"
 #End Region
 
