@@ -275,12 +275,13 @@ Module TestInstrumentation
 
         ' Thread count, working set and total CPU consumed by the process.
         Try
-            Dim p = Process.GetCurrentProcess()
-            d("proc_threadCount") = CLng(p.Threads.Count)
-            d("proc_workingSetMB") = p.WorkingSet64 \ (1024L * 1024L)
-            ' Total CPU time across all threads since the process started, truncated to whole
-            ' milliseconds.
-            d("proc_cpuMs") = CLng(p.TotalProcessorTime.TotalMilliseconds)
+            Using p = Process.GetCurrentProcess()
+                d("proc_threadCount") = CLng(p.Threads.Count)
+                d("proc_workingSetMB") = p.WorkingSet64 \ (1024L * 1024L)
+                ' Total CPU time across all threads since the process started, truncated to whole
+                ' milliseconds.
+                d("proc_cpuMs") = CLng(p.TotalProcessorTime.TotalMilliseconds)
+            End Using
         Catch
         End Try
 
