@@ -334,8 +334,9 @@ Friend Class OASUDPBroadcast
             End If
 
 
+            Dim m_UDPBroadcastFile As FileStream = Nothing
             Try
-                Dim m_UDPBroadcastFile As FileStream = New FileStream(ConfigurationFilePath, FileMode.Create)
+                m_UDPBroadcastFile = New FileStream(ConfigurationFilePath, FileMode.Create)
                 Dim formatter As BinaryFormatter = New BinaryFormatter()
                 formatter.Binder = TypeOnlyBinder.Default
                 formatter.Serialize(m_UDPBroadcastFile, m_UDPBroadcast)
@@ -344,6 +345,12 @@ Friend Class OASUDPBroadcast
                 m_LastUsedUDPBroadcastConfigurationFilePath = ConfigurationFilePath
             Catch UDPBroadcastFileException As Exception
                 If FENREVELLogs.m_LogErrors = True Then FENREVELLogs.LogError("SaveUDPBroadcastConfiguration: Exception")
+                Try
+                    If m_UDPBroadcastFile IsNot Nothing Then
+                        m_UDPBroadcastFile.Close()
+                    End If
+                Catch
+                End Try
                 ReturnVal(0) = "Error"
                 ReturnVal(1) = "Error Saving UDP Broadcast File " & ConfigurationFilePath
                 Return ReturnVal
@@ -581,7 +588,7 @@ Public Class ClassUDPTransmitMessage
                 localIndividualDataLength = m_IndividualMessageSize
             End If
             ' end find local message length
-            Dim localUDPBroadcast(m_HeaderSize + localIndividualDataLength) As Byte
+            Dim localUDPBroadcast(m_HeaderSize + localIndividualDataLength - 1) As Byte
 
             ' start assemble header
             ' uint - header type
