@@ -85,6 +85,7 @@ Friend Module UDPCrypto
 		Try
 			IO.File.WriteAllText(ConfigPath(), "enabled=" & If(enabled, "1", "0") & Environment.NewLine & "passphrase=" & passphrase & Environment.NewLine)
 		Catch
+			Throw
 		End Try
 		Reload()
 
