@@ -306,10 +306,10 @@ Public Class WebRESTSession
 
     Private Sub SetUserToken(un As String, pw As String)
         Dim enc As New ClassSecEncrypt(ClassSecurities.PasswordEncryptionKey)
-        CryptPassword = enc.EncryptData(Password)
+        CryptPassword = enc.EncryptData(pw)
         CryptPWforLocal = CryptPassword
-        CryptPassword = BrilaRel.ABFunctions.ComputeABAsString(Username, CryptPassword)
-        If (FENREVELSecurity.Securities.CheckIfValidUser(Username, CryptPassword) = False) Then
+        CryptPassword = BrilaRel.ABFunctions.ComputeABAsString(un, CryptPassword)
+        If (FENREVELSecurity.Securities.CheckIfValidUser(un, CryptPassword) = False) Then
             Valid = False
             If (Not String.IsNullOrWhiteSpace(un) AndAlso Not String.IsNullOrWhiteSpace(pw)) Then
                 SetUserToken("", "")
