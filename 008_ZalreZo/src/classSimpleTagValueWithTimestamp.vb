@@ -40,7 +40,7 @@ Public Class ClassSimpleTagValueWithTimestamp
 
             'fix the date strings when coming form stored tabs
             'this is not the best spot for this but this code needs serious rework, anywaym then 20190205
-            If (m_PropertyName = "DateRangeDisableStart" Or m_PropertyName = "DateRangeDisableStart") AndAlso m_TagValue.GetType Is GetType(String) Then
+            If (m_PropertyName = "DateRangeDisableStart" Or m_PropertyName = "DateRangeDisableEnd") AndAlso m_TagValue.GetType Is GetType(String) Then
                 'the value is a string, convert to datetime
                 m_TagValue = Convert.ToDateTime(m_TagValue)
             End If
@@ -61,7 +61,7 @@ Public Class ClassSimpleTagValueWithTimestamp
 
             ' Applies the same string-to-date conversion as the constructor. It uses the current
             ' culture's date format and throws on text it cannot parse.
-            If (m_PropertyName = "DateRangeDisableStart" Or m_PropertyName = "DateRangeDisableStart") AndAlso value.GetType Is GetType(String) Then
+            If (m_PropertyName = "DateRangeDisableStart" Or m_PropertyName = "DateRangeDisableEnd") AndAlso value.GetType Is GetType(String) Then
                 'the value is a string, convert to datetime
                 value = Convert.ToDateTime(value)
             End If
