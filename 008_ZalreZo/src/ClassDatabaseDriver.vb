@@ -1098,7 +1098,7 @@ Public Class ClassDatabaseDriver
                                     ' Oracle gets ROWNUM = 1 only when a WHERE clause exists and
                                     ' does not already mention ROWNUM.
                                     If m_DBProvider = ClassFENREVELProperties.DriverDBProviderTypes.Oracle Then
-                                        If Not FieldDBFieldWhere.ToUpper.Contains(" ROWNUM ") Then WhereString = WhereString & " AND ROWNUM = 1"
+                                        If Not FieldDBFieldWhere.ToUpper.Contains(" ROWNUM ") Then WhereString = " WHERE (" & WhereString.Trim.Substring(5) & ") AND ROWNUM = 1"
                                     End If
                                 End If
 

@@ -210,7 +210,7 @@ Public Class ClassDatabaseRecord
                     If m_WhereClause = "" Then
                         endOfCmd = " WHERE ROWNUM = 1"
                     Else
-                        endOfCmd = m_WhereClause & " AND ROWNUM = 1"
+                        endOfCmd = " WHERE (" & m_WhereClause.Trim.Substring(5) & ") AND ROWNUM = 1"
                     End If
                 End If
             ' The check on " LIMIT " keeps a user-written limit from being doubled. The spaces
