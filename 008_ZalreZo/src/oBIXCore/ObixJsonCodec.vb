@@ -455,15 +455,16 @@ Namespace oBIXCore
             writer.WriteString("val", text)
         End Sub
 
-        'A reference-id is written as a JSON number when it parses as an Integer, as a
-        'string otherwise.
+        'A reference-id is written as a JSON number when it is an Integer's plain invariant
+        'text, as a string otherwise.
         Private Shared Sub WriteRid(writer As Utf8JsonWriter, rid As String)
             If rid Is Nothing Then Return
             Dim [integer] As Integer
             ' Only a leading sign is allowed. Text with spaces, a thousands separator or a value
             ' outside Integer range stays a string.
             If Integer.TryParse(rid, Globalization.NumberStyles.AllowLeadingSign,
-                    Globalization.CultureInfo.InvariantCulture, [integer]) Then
+                    Globalization.CultureInfo.InvariantCulture, [integer]) AndAlso
+                    [integer].ToString(Globalization.CultureInfo.InvariantCulture) = rid Then
                 writer.WriteNumber("rid", [integer])
             Else
                 writer.WriteString("rid", rid)
