@@ -93,8 +93,9 @@ Public Module ObixNegotiation
                      ByRef specificity As Integer, ByRef quality As Double)
         specificity = -1
         quality = 0.0
-        For Each range As MediaRange In ranges
-            For Each mediaType As String In types
+        For Each mediaType As String In types
+            Dim typeSpecificity As Integer = -1, typeQuality As Double = 0.0
+            For Each range As MediaRange In ranges
                 Dim slash As Integer = mediaType.IndexOf("/"c)
                 Dim typeMatch As Boolean = False, subtypeMatch As Boolean = False
                 If range.Type = "*" Then
@@ -122,13 +123,18 @@ Public Module ObixNegotiation
                     Continue For
                 End If
 
-                If matchSpecificity > specificity Then
-                    specificity = matchSpecificity
-                    quality = range.Quality
-                ElseIf matchSpecificity = specificity Then
-                    quality = Math.Max(quality, range.Quality)
+                If matchSpecificity > typeSpecificity Then
+                    typeSpecificity = matchSpecificity
+                    typeQuality = range.Quality
+                ElseIf matchSpecificity = typeSpecificity Then
+                    typeQuality = Math.Max(typeQuality, range.Quality)
                 End If
             Next
+            If typeSpecificity >= 0 AndAlso (specificity < 0 OrElse typeQuality > quality OrElse
+               (typeQuality = quality AndAlso typeSpecificity > specificity)) Then
+                specificity = typeSpecificity
+                quality = typeQuality
+            End If
         Next
     End Sub
 
