@@ -421,7 +421,8 @@ Namespace oBIXDriver
 
 		''' <summary>
 		''' One polled query. Its records are applied to the tracker, and the next
-		''' query follows after the five second interval.
+		''' query follows after the five second interval, or after the retry back-off
+		''' when the read failed.
 		''' </summary>
 		Private Async Function PollAsync(subject As ObixAlarmSubject, ct As CancellationToken) As Task
 			Dim read As QueryResult = Await QueryAsync(subject, PollStart(m_Now()), Nothing, MaxRecords, True, ct).ConfigureAwait(False)
@@ -430,8 +431,9 @@ Namespace oBIXDriver
 				If Volatile.Read(m_Stopped) Then Return
 				m_Tracker.Apply(record, subject.Source)
 			Next
+			Dim wait As Long = If(read.Failure Is Nothing, PollMs, Math.Max(PollMs, m_RetryMs.Invoke()))
 			SyncLock m_Lock
-				m_NextRead = m_Clock() + PollMs
+				m_NextRead = m_Clock() + wait
 			End SyncLock
 			Note(read)
 		End Function
