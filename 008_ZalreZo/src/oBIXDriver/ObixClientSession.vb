@@ -1346,7 +1346,12 @@ Friend NotInheritable Class ObixClientSession
 
         Dim socket As ObixWsSession = Nothing
         If discovery.Lobby.Binding = ClassFENREVELProperties.oBIXBindings.WebSocket Then
-            socket = Await OpenSocketAsync(sessionSettings, discovery.Lobby, station, index, ct).ConfigureAwait(False)
+            Try
+                socket = Await OpenSocketAsync(sessionSettings, discovery.Lobby, station, index, ct).ConfigureAwait(False)
+            Catch
+                session.Dispose()
+                Throw
+            End Try
             ' A failed upgrade ends the try of this Lobby, and the http session is disposed as
             ' well.
             If socket Is Nothing Then
