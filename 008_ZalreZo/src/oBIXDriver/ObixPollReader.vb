@@ -525,6 +525,7 @@ Namespace oBIXDriver
 			End If
 			SyncLock m_Lock
 				item.LastError = ""
+				g.LastError = ""
 			End SyncLock
 			Await Deliver(g, item, reply.Document.Root, reply.Document.Root, ObixReplies.BaseOf(reply)).ConfigureAwait(False)
 		End Function
