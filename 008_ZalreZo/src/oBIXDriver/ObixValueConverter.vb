@@ -279,8 +279,8 @@ Namespace oBIXDriver
                 Case DataType.Double_x_Float : Return ObixValue.Ok(CDbl(n))
                 Case DataType.Single_x_Float : Return ObixValue.Ok(CSng(n))
                 Case DataType.Boolean : Return ObixValue.Ok(n <> 0)
-                Case DataType.String, DataType.Object : Return ObixValue.Ok(n)
-                Case DataType.JSON : Return ObixValue.Ok(n.ToString(Globalization.CultureInfo.InvariantCulture))
+                Case DataType.Object : Return ObixValue.Ok(n)
+                Case DataType.String, DataType.JSON : Return ObixValue.Ok(n.ToString(Globalization.CultureInfo.InvariantCulture))
             End Select
             Dim fitted As Object = FitLong(n, type)
             If fitted Is Nothing Then Return MismatchOf(obj, type, If(text, n.ToString(Globalization.CultureInfo.InvariantCulture)))
