@@ -189,11 +189,15 @@ Namespace oBIXDriver
             ' This always reads the hrefs, even the ones cached, and Keep replaces the cached
             ' targets with what is read now.
             Dim keys(hrefs.Count - 1) As String
+            Dim wrong(hrefs.Count - 1) As ObixWriteAction
             Dim unknown As New Dictionary(Of String, Uri)(StringComparer.Ordinal)
             For i = 0 To hrefs.Count - 1
-                Dim uri As Uri = ObixHrefs.Resolve(Me.m_Lobby.LobbyUri, hrefs(i))
-                keys(i) = ObixReplies.KeyOf(uri)
-                unknown(keys(i)) = uri
+                Dim uri As Uri = Nothing
+                wrong(i) = Me.CheckHref(hrefs(i), uri)
+                If wrong(i) Is Nothing Then
+                    keys(i) = ObixReplies.KeyOf(uri)
+                    unknown(keys(i)) = uri
+                End If
             Next
             Dim found As New Dictionary(Of String, ObixWriteTarget)(StringComparer.Ordinal)
             Dim failed As New Dictionary(Of String, ObixWriteAction)(StringComparer.Ordinal)
@@ -201,10 +205,14 @@ Namespace oBIXDriver
             Dim readbacks(hrefs.Count - 1) As ObixWriteReadback
             For i = 0 To hrefs.Count - 1
                 Dim target As ObixWriteTarget = Nothing
-                ' The failed lookup relies on every key landing in found or in failed.
-                readbacks(i) = If(found.TryGetValue(keys(i), target),
-                                  New ObixWriteReadback With {.Target = target},
-                                  New ObixWriteReadback With {.Reason = failed(keys(i)).Reason})
+                If wrong(i) IsNot Nothing Then
+                    readbacks(i) = New ObixWriteReadback With {.Reason = wrong(i).Reason}
+                Else
+                    ' The failed lookup relies on every key landing in found or in failed.
+                    readbacks(i) = If(found.TryGetValue(keys(i), target),
+                                      New ObixWriteReadback With {.Target = target},
+                                      New ObixWriteReadback With {.Reason = failed(keys(i)).Reason})
+                End If
             Next
             Return readbacks
         End Function
