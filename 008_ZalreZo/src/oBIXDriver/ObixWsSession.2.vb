@@ -605,6 +605,7 @@ Implements IDisposable, IObixTransport
 		Try
 			Await link.Socket.CloseAsync(code, reason, CancellationToken.None).WaitAsync(TimeSpan.FromMilliseconds(Math.Max(1, m_Settings.TimeoutMs))).ConfigureAwait(False)
 		Catch ex As TimeoutException
+		Catch ex As Exception
 		End Try
 	End Function
 
@@ -902,6 +903,7 @@ Implements IDisposable, IObixTransport
 					End Try
 				End If
 			Catch ex As TimeoutException
+			Catch ex As Exception
 			End Try
 		End If
 
