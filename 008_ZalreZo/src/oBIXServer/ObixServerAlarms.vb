@@ -213,7 +213,7 @@ Namespace oBIXServer
                         Dim count As Integer = 0
                         ' Without a point, every alarm of the user is counted.
                         For Each alarm As ObixServerAlarm In engine.Alarms(request.User)
-                            If tagName Is Nothing OrElse alarm.SourceTag = tagName Then count += 1
+                            If alarm IsNot Nothing AndAlso (tagName Is Nothing OrElse alarm.SourceTag = tagName) Then count += 1
                         Next
                         Return ObixServerHandler.ObjectAnswer(Subject(href, count), target.Version, encoding)
                     Case ObixServerTargetKind.AlarmSubjectMember
