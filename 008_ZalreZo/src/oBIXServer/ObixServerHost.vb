@@ -60,6 +60,12 @@ Namespace oBIXServer
         Private Shared ReadOnly _hosts As New List(Of WebApplication)
 
         ''' <summary>
+        ''' Certificates loaded from the Certificate File for the running hosts.
+        ''' They are disposed once those hosts have stopped.
+        ''' </summary>
+        Private Shared ReadOnly _fileCerts As New List(Of X509Certificate2)
+
+        ''' <summary>
         ''' How often the watch sweep wakes to find expired leases.
         ''' </summary>
         Friend Shared ReadOnly SweepPeriod As TimeSpan = TimeSpan.FromSeconds(5)
@@ -275,11 +281,13 @@ Namespace oBIXServer
 
                 For Each listener As ObixServerListener In listeners
                     Dim httpsCert As X509Certificate2 = Nothing
+                    Dim certFromFile As Boolean = False
                     If listener.Https Then
                         ' The certificate is chosen anew on every Start, so a changed file or
                         ' password takes effect on restart. certState stays Nothing when the plan
                         ' has no HTTPS listener.
-                        Dim chosen As ObixServerCertChoice = ChooseCertificate(oBIXServerCertFile, oBIXServerCertPassword, AddressOf ZalreZo.CalraRen.RESTAPI.GetNodeServerCert)
+                        Dim certFile As String = oBIXServerCertFile
+                        Dim chosen As ObixServerCertChoice = ChooseCertificate(certFile, oBIXServerCertPassword, AddressOf ZalreZo.CalraRen.RESTAPI.GetNodeServerCert)
                         certState = ObixServerCertState.Of(chosen)
                         If chosen.Certificate Is Nothing Then
                             ' The log text adds the port. The port state below keeps only the bare
@@ -291,6 +299,7 @@ Namespace oBIXServer
                             Continue For
                         End If
                         httpsCert = chosen.Certificate
+                        certFromFile = If(certFile, "").Trim().Length > 0
                     End If
 
                     Dim appHost As WebApplication = Nothing
@@ -300,6 +309,7 @@ Namespace oBIXServer
                         appHost = BuildHost(listener, httpsCert)
                         appHost.StartAsync().GetAwaiter().GetResult()
                         _hosts.Add(appHost)
+                        If certFromFile Then _fileCerts.Add(httpsCert)
                         portStates.Add(New ObixServerPortState(listener.Port, listener.Https, True, ""))
                         If FENREVELLogs.m_LogTransactionsoBIXServer Then FENREVELLogs.LogTransaction("oBIX Server: listening on " & listener.Name)
                     Catch ex As Exception
@@ -312,6 +322,7 @@ Namespace oBIXServer
                             Catch
                             End Try
                         End If
+                        If certFromFile AndAlso Not httpsCert Is Nothing AndAlso Not _fileCerts.Contains(httpsCert) Then httpsCert.Dispose()
                         Dim bindProblem As String = "oBIX Server could not listen on " & listener.Name &
                                                     ": " & BindFailureText(ex)
                         FENREVELLogs.LogSystemError(0, True, LogArea, LogGroup, "Error", 1, bindProblem, False, False, "")
@@ -358,6 +369,7 @@ Namespace oBIXServer
             ' The lock covers only the state change. The slow host shutdown below runs outside it,
             ' so IsRunning does not block for the stop waits.
             Dim stopping As List(Of WebApplication)
+            Dim releasing As List(Of X509Certificate2)
             SyncLock _gate
                 ' Record the stopped state before any socket closes.
                 ZalreZo.oBIXServer.ObixServerDiagnostics.Live.Stopped()
@@ -371,6 +383,8 @@ Namespace oBIXServer
                 ' Take the hosts out of _hosts so the server reads as stopped as the hosts come down.
                 stopping = New List(Of WebApplication)(_hosts)
                 _hosts.Clear()
+                releasing = New List(Of X509Certificate2)(_fileCerts)
+                _fileCerts.Clear()
             End SyncLock
 
             Try
@@ -379,6 +393,9 @@ Namespace oBIXServer
 
                 ' Each host gets up to 10 seconds to stop and 5 to dispose.
                 StopHosts(stopping)
+                For Each fileCert As X509Certificate2 In releasing
+                    fileCert.Dispose()
+                Next fileCert
             Finally
                 ' Now that the hosts are down, drop the watches and alarm subscriptions.
                 Dim engine As ObixServerEngine = ObixServerEngine.Live
