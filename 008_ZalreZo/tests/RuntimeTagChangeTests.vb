@@ -73,6 +73,16 @@ Public Class RuntimeTagChangeTests
         End Try
     End Sub
 
+    ' A UDP broadcast packet is its 32-byte header and the data length the header states.
+    <Fact>
+    Public Sub UdpBroadcastPacketIsHeaderAndData()
+        Dim message As New ClassUDPTransmitMessage()
+        message.SendNewMessage(New Byte() {1, 2, 3}, 0.5)
+        Dim packet = message.GetMessageToTransmit(Date.UtcNow)
+        Assert.Equal(3, BitConverter.ToInt32(packet, 20))
+        Assert.Equal(32 + 3, packet.Length)
+    End Sub
+
     ' The engine's UDP broadcast sets a UDP-sourced tag added while runtime runs,
     ' in the clear and with the secure-UDP passphrase.
     <Fact>
