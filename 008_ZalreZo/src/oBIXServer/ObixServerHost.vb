@@ -286,8 +286,7 @@ Namespace oBIXServer
                         ' The certificate is chosen anew on every Start, so a changed file or
                         ' password takes effect on restart. certState stays Nothing when the plan
                         ' has no HTTPS listener.
-                        Dim certFile As String = oBIXServerCertFile
-                        Dim chosen As ObixServerCertChoice = ChooseCertificate(certFile, oBIXServerCertPassword, AddressOf ZalreZo.CalraRen.RESTAPI.GetNodeServerCert)
+                        Dim chosen As ObixServerCertChoice = ChooseCertificate(oBIXServerCertFile, oBIXServerCertPassword, AddressOf ZalreZo.CalraRen.RESTAPI.GetNodeServerCert)
                         certState = ObixServerCertState.Of(chosen)
                         If chosen.Certificate Is Nothing Then
                             ' The log text adds the port. The port state below keeps only the bare
@@ -299,7 +298,7 @@ Namespace oBIXServer
                             Continue For
                         End If
                         httpsCert = chosen.Certificate
-                        certFromFile = If(certFile, "").Trim().Length > 0
+                        certFromFile = chosen.FromFile
                     End If
 
                     Dim appHost As WebApplication = Nothing
@@ -322,7 +321,7 @@ Namespace oBIXServer
                             Catch
                             End Try
                         End If
-                        If certFromFile AndAlso Not httpsCert Is Nothing AndAlso Not _fileCerts.Contains(httpsCert) Then httpsCert.Dispose()
+                        If certFromFile AndAlso Not _fileCerts.Contains(httpsCert) Then httpsCert.Dispose()
                         Dim bindProblem As String = "oBIX Server could not listen on " & listener.Name &
                                                     ": " & BindFailureText(ex)
                         FENREVELLogs.LogSystemError(0, True, LogArea, LogGroup, "Error", 1, bindProblem, False, False, "")
