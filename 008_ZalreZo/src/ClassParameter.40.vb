@@ -401,7 +401,7 @@ Partial Friend Class ClassParameter
                                                                0, _
                                                                0, _
                                                                False, _
-                                                               "", _
+                                                               value, _
                                                                "", _
                                                                0, _
                                                                False, _
@@ -420,7 +420,6 @@ Partial Friend Class ClassParameter
                                                                "", _
                                                                False, _
                                                                False)
-                    m_ParameterAlarm.m_AlarmAckGroups = value
                 End If
             End If
             Dim valueToUse As String

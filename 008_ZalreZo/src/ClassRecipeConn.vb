@@ -312,14 +312,6 @@ Friend Class ClassRecipeConn
                             Catch ex As Exception
                                 If m_LogRecipes Then LogCustom("Recipe-" & m_Name, "****  Error: SuccessDownload Error:" & ex.Message)
                                 If m_LogErrors Then LogError("****  Error: Recipe: Name: " & m_Name & " SuccessDownload Error:" & ex.Message)
-                                If TimeStampIsUTC Then
-                                    DeleteAlarm = New ClassAlarmToProcess(m_Name & "_Recipe_QueueDelete", "System", "System", 0, m_Name & " Recipe Cannot Delete Queued Table, must have Primary Index", True, 0, Date.UtcNow, 0, False, False)
-                                Else
-                                    DeleteAlarm = New ClassAlarmToProcess(m_Name & "_Recipe_QueueDelete", "System", "System", 0, m_Name & " Recipe Cannot Delete Queued Table, must have Primary Index", True, 0, Date.Now, 0, False, False)
-                                End If
-                                SyncLock OASAlarms.AlarmsToProcessQueue
-                                    OASAlarms.AlarmsToProcessQueue.Enqueue(DeleteAlarm)
-                                End SyncLock
                                 Throw
                             End Try
                         Else

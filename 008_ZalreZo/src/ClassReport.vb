@@ -1337,10 +1337,7 @@ Public Class ClassReport
 
                     RemoveEventTagsOfUnusedClassReports = True
 
-                    ProcessTagValueForEMailToAddress()
-                    ProcessTagValueForExecution()
-                    ProcessTagValueForOutputPath()
-                    ProcessTagValueForQueryString()
+                    Startup()
 
                 Case "XMLFile"
                     'XML File Changed

@@ -334,7 +334,6 @@ Class JalbeRaVersion
 		' Captured by the background thread.
 		Dim OASZipSubDirectoryValue As String = OASZipName.Substring(0, OASZipName.Length - 4)
 		Dim UpdateZipSubDirectoryValue As String = UpdateZipName.Substring(0, UpdateZipName.Length - 4)
-		m_DownloadInProgress = True
 
 		Task.Run(Sub()
 					 Try

@@ -23,7 +23,7 @@ Partial Class OASAlarmLog
             End If
             '----------------------------------------------------------------------
 
-            If CallDirectly Then
+            If CallDirectly Or OASRuntime.m_Stopped Then
                 Return localGetAlarmLogPropertiesProcess(GroupName, Version, ConvertPropertiesVersion, ReturnAllGroups)
             End If
             Return localGetAlarmLogProperties(GroupName, Version, ConvertPropertiesVersion, ReturnAllGroups)
@@ -36,9 +36,6 @@ Partial Class OASAlarmLog
 
     Private Shared Function localGetAlarmLogProperties(ByVal Name As String, ByVal Version As Integer, ByVal ConvertPropertiesVersion As Integer, ByVal ReturnAllGroups As Boolean) As Object()
         Try
-            If OASRuntime.m_Stopped Then
-                Return localGetAlarmLogPropertiesProcess(Name, Version, ConvertPropertiesVersion, ReturnAllGroups)
-            End If
             ' A fresh GUID per request keys the reply, so concurrent callers each pick up only
             ' their own result from the shared response dictionary.
             Dim ID As String = Guid.NewGuid.ToString

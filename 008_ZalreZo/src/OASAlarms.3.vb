@@ -462,9 +462,7 @@ Partial Friend Class OASAlarms
             ' being processed.
             If OASRuntime.m_InRuntime = False Then
                 SyncLock colAlarmToDeleteQueue
-                    Dim DiscardObj As Object = Nothing
-                    Do While colAlarmToDeleteQueue.TryDequeue(DiscardObj)
-                    Loop
+                    colAlarmToDeleteQueue.Clear()
                 End SyncLock
                 Exit Sub
             End If

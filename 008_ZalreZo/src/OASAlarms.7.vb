@@ -604,10 +604,11 @@ Partial Class OASAlarms
                                             ' An AckDirectly alarm is reported to the tag as
                                             ' acknowledged (True) directly, without reading
                                             ' Alarm.Acked.
+                                            Dim AlarmTimeStamp As DateTime = ModuleCommon_Utils.AddHoursToDate(AlarmYetToProcess.GetDateTime, AlarmYetToProcess.TimeStampOffsetHours)
                                             Alarm = New ClassAlarm(AlarmYetToProcess.AlarmID, AlarmYetToProcess.AlarmType, AlarmYetToProcess.Group, AlarmYetToProcess.Priority,
                                                                AlarmYetToProcess.Text, AlarmYetToProcess.Units, AlarmYetToProcess.Active, AlarmYetToProcess.Value,
-                                                               ModuleCommon_Utils.AddHoursToDate(AlarmYetToProcess.GetDateTime, AlarmYetToProcess.TimeStampOffsetHours), AlarmYetToProcess.TimeDelay,
-                                                               AlarmYetToProcess.AckDirectly, AlarmYetToProcess.Value, If(AlarmYetToProcess.Active, New DateTime, ModuleCommon_Utils.AddHoursToDate(AlarmYetToProcess.GetDateTime, AlarmYetToProcess.TimeStampOffsetHours)), ModuleCommon_Utils.AddHoursToDate(AlarmYetToProcess.GetDateTime, AlarmYetToProcess.TimeStampOffsetHours), "",
+                                                               AlarmTimeStamp, AlarmYetToProcess.TimeDelay,
+                                                               AlarmYetToProcess.AckDirectly, AlarmYetToProcess.Value, If(AlarmYetToProcess.Active, New DateTime, AlarmTimeStamp), AlarmTimeStamp, "",
                                                                AlarmYetToProcess.AdditionalAlarmLogDataInteger01,
                                                                AlarmYetToProcess.AdditionalAlarmLogDataInteger02,
                                                                AlarmYetToProcess.AdditionalAlarmLogDataInteger03,

@@ -105,7 +105,7 @@ Partial Friend Class OASDataLog
                 Return New Object() {"Error", "Invalid Security Access for Obtaining Data Logging Parameters" & vbCrLf & vbCrLf & ErrorMessage}
             End If
 
-            If CallDirectly Then Return localGetDataLogPropertiesProcess(GroupName, Version, ConvertPropertiesVersion, ReturnAllGroups)
+            If CallDirectly Or OASRuntime.m_Stopped Then Return localGetDataLogPropertiesProcess(GroupName, Version, ConvertPropertiesVersion, ReturnAllGroups)
             Return localGetDataLogProperties(GroupName, Version, ConvertPropertiesVersion, ReturnAllGroups)
 
         Catch ex As Exception
@@ -119,7 +119,6 @@ Partial Friend Class OASDataLog
         Try
             ' A fresh GUID keys each request, so concurrent callers waiting on m_DBConfigResponses
             ' only ever pick up their own reply.
-            If OASRuntime.m_Stopped Then Return localGetDataLogPropertiesProcess(Name, Version, ConvertPropertiesVersion, ReturnAllGroups)
             Dim DataReferenceID As String = Guid.NewGuid.ToString
 
             SyncLock m_DBConfigQueue

@@ -43,7 +43,6 @@ Partial Class OASTags
             ' The list holds mixed types (strings, numbers, booleans, dates and Nothing). The
             ' reply is therefore an Object array whose entries a client must cast by position.
             Dim locReturnList As New List(Of Object)
-            Dim locIndex As Integer
             Dim locCount As Integer
 
             Dim locName As String

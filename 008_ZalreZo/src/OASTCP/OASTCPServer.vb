@@ -348,10 +348,6 @@ Friend Class OASTCPServer
             Catch
             End Try
             UntrackClient(tc)
-            Try
-                tc.Close()
-            Catch
-            End Try
         End Try
     End Function
 
