@@ -36,6 +36,11 @@ Public Class StandInJobTests
             Assert.Same(online.Task, Await Task.WhenAny(online.Task, Task.Delay(20000)))
             Assert.True(online.Task.Result.Retain)
             Assert.True(CBool(Newtonsoft.Json.Linq.JObject.Parse(online.Task.Result.ConvertPayloadToString())("online")))
+            ' The managed client may send the second subscription after the online message.
+            Dim waited = Stopwatch.StartNew()
+            Do While subscribed.Count < 2 AndAlso waited.ElapsedMilliseconds < 20000
+                Await Task.Delay(50)
+            Loop
             Assert.Equal({"spBv1.0/#", "spBv1.0/STATE/SJ_Host"}, subscribed.Order())
         Finally
             OASDrivers.localRemoveDriverInterface("SJ_SpB")
