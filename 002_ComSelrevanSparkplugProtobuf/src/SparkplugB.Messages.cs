@@ -9,7 +9,7 @@ using pb = global::Google.Protobuf;
 using pbc = global::Google.Protobuf.Collections;
 using pbr = global::Google.Protobuf.Reflection;
 using scg = global::System.Collections.Generic;
-namespace Com.Selrevan.Sparkplug.Protobuf {
+namespace Com.Cirruslink.Sparkplug.Protobuf {
 
   #region Messages
   [global::System.Diagnostics.DebuggerDisplayAttribute("{ToString(),nq}")]
@@ -30,7 +30,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
     [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
     public static pbr::MessageDescriptor Descriptor {
-      get { return global::Com.Selrevan.Sparkplug.Protobuf.SparkplugBReflection.Descriptor.MessageTypes[0]; }
+      get { return global::Com.Cirruslink.Sparkplug.Protobuf.SparkplugBReflection.Descriptor.MessageTypes[0]; }
     }
 
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -95,12 +95,12 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
 
     /// <summary>Field number for the "metrics" field.</summary>
     public const int MetricsFieldNumber = 2;
-    private static readonly pb::FieldCodec<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric> _repeated_metrics_codec
-        = pb::FieldCodec.ForMessage(18, global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.Parser);
-    private readonly pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric> metrics_ = new pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric>();
+    private static readonly pb::FieldCodec<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric> _repeated_metrics_codec
+        = pb::FieldCodec.ForMessage(18, global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.Parser);
+    private readonly pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric> metrics_ = new pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric>();
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
     [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric> Metrics {
+    public pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric> Metrics {
       get { return metrics_; }
     }
 
@@ -473,7 +473,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
         public static pbr::MessageDescriptor Descriptor {
-          get { return global::Com.Selrevan.Sparkplug.Protobuf.Payload.Descriptor.NestedTypes[0]; }
+          get { return global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Descriptor.NestedTypes[0]; }
         }
 
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -537,23 +537,23 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
 
         /// <summary>Field number for the "metrics" field.</summary>
         public const int MetricsFieldNumber = 2;
-        private static readonly pb::FieldCodec<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric> _repeated_metrics_codec
-            = pb::FieldCodec.ForMessage(18, global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.Parser);
-        private readonly pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric> metrics_ = new pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric>();
+        private static readonly pb::FieldCodec<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric> _repeated_metrics_codec
+            = pb::FieldCodec.ForMessage(18, global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.Parser);
+        private readonly pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric> metrics_ = new pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric>();
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-        public pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric> Metrics {
+        public pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric> Metrics {
           get { return metrics_; }
         }
 
         /// <summary>Field number for the "parameters" field.</summary>
         public const int ParametersFieldNumber = 3;
-        private static readonly pb::FieldCodec<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter> _repeated_parameters_codec
-            = pb::FieldCodec.ForMessage(26, global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Parser);
-        private readonly pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter> parameters_ = new pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter>();
+        private static readonly pb::FieldCodec<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter> _repeated_parameters_codec
+            = pb::FieldCodec.ForMessage(26, global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Parser);
+        private readonly pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter> parameters_ = new pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter>();
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-        public pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter> Parameters {
+        public pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter> Parameters {
           get { return parameters_; }
         }
 
@@ -888,7 +888,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
             [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
             [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
             public static pbr::MessageDescriptor Descriptor {
-              get { return global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template.Descriptor.NestedTypes[0]; }
+              get { return global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template.Descriptor.NestedTypes[0]; }
             }
 
             [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -1157,8 +1157,8 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
             public const int ExtensionValueFieldNumber = 9;
             [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
             [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-            public global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Types.ParameterValueExtension ExtensionValue {
-              get { return valueCase_ == ValueOneofCase.ExtensionValue ? (global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Types.ParameterValueExtension) value_ : null; }
+            public global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Types.ParameterValueExtension ExtensionValue {
+              get { return valueCase_ == ValueOneofCase.ExtensionValue ? (global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Types.ParameterValueExtension) value_ : null; }
               set {
                 value_ = value;
                 valueCase_ = value == null ? ValueOneofCase.None : ValueOneofCase.ExtensionValue;
@@ -1409,7 +1409,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                   break;
                 case ValueOneofCase.ExtensionValue:
                   if (ExtensionValue == null) {
-                    ExtensionValue = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Types.ParameterValueExtension();
+                    ExtensionValue = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Types.ParameterValueExtension();
                   }
                   ExtensionValue.MergeFrom(other.ExtensionValue);
                   break;
@@ -1467,7 +1467,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                     break;
                   }
                   case 74: {
-                    global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Types.ParameterValueExtension subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Types.ParameterValueExtension();
+                    global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Types.ParameterValueExtension subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Types.ParameterValueExtension();
                     if (valueCase_ == ValueOneofCase.ExtensionValue) {
                       subBuilder.MergeFrom(ExtensionValue);
                     }
@@ -1527,7 +1527,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                     break;
                   }
                   case 74: {
-                    global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Types.ParameterValueExtension subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Types.ParameterValueExtension();
+                    global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Types.ParameterValueExtension subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Types.ParameterValueExtension();
                     if (valueCase_ == ValueOneofCase.ExtensionValue) {
                       subBuilder.MergeFrom(ExtensionValue);
                     }
@@ -1562,7 +1562,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                 [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
                 [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
                 public static pbr::MessageDescriptor Descriptor {
-                  get { return global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Descriptor.NestedTypes[0]; }
+                  get { return global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template.Types.Parameter.Descriptor.NestedTypes[0]; }
                 }
 
                 [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -1779,7 +1779,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
         public static pbr::MessageDescriptor Descriptor {
-          get { return global::Com.Selrevan.Sparkplug.Protobuf.Payload.Descriptor.NestedTypes[1]; }
+          get { return global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Descriptor.NestedTypes[1]; }
         }
 
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -1865,12 +1865,12 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
 
         /// <summary>Field number for the "rows" field.</summary>
         public const int RowsFieldNumber = 4;
-        private static readonly pb::FieldCodec<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.Row> _repeated_rows_codec
-            = pb::FieldCodec.ForMessage(34, global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.Row.Parser);
-        private readonly pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.Row> rows_ = new pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.Row>();
+        private static readonly pb::FieldCodec<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.Row> _repeated_rows_codec
+            = pb::FieldCodec.ForMessage(34, global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.Row.Parser);
+        private readonly pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.Row> rows_ = new pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.Row>();
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-        public pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.Row> Rows {
+        public pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.Row> Rows {
           get { return rows_; }
         }
 
@@ -2119,7 +2119,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
             [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
             [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
             public static pbr::MessageDescriptor Descriptor {
-              get { return global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Descriptor.NestedTypes[0]; }
+              get { return global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Descriptor.NestedTypes[0]; }
             }
 
             [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -2332,8 +2332,8 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
             public const int ExtensionValueFieldNumber = 7;
             [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
             [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-            public global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Types.DataSetValueExtension ExtensionValue {
-              get { return valueCase_ == ValueOneofCase.ExtensionValue ? (global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Types.DataSetValueExtension) value_ : null; }
+            public global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Types.DataSetValueExtension ExtensionValue {
+              get { return valueCase_ == ValueOneofCase.ExtensionValue ? (global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Types.DataSetValueExtension) value_ : null; }
               set {
                 value_ = value;
                 valueCase_ = value == null ? ValueOneofCase.None : ValueOneofCase.ExtensionValue;
@@ -2552,7 +2552,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                   break;
                 case ValueOneofCase.ExtensionValue:
                   if (ExtensionValue == null) {
-                    ExtensionValue = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Types.DataSetValueExtension();
+                    ExtensionValue = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Types.DataSetValueExtension();
                   }
                   ExtensionValue.MergeFrom(other.ExtensionValue);
                   break;
@@ -2602,7 +2602,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                     break;
                   }
                   case 58: {
-                    global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Types.DataSetValueExtension subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Types.DataSetValueExtension();
+                    global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Types.DataSetValueExtension subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Types.DataSetValueExtension();
                     if (valueCase_ == ValueOneofCase.ExtensionValue) {
                       subBuilder.MergeFrom(ExtensionValue);
                     }
@@ -2654,7 +2654,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                     break;
                   }
                   case 58: {
-                    global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Types.DataSetValueExtension subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Types.DataSetValueExtension();
+                    global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Types.DataSetValueExtension subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Types.DataSetValueExtension();
                     if (valueCase_ == ValueOneofCase.ExtensionValue) {
                       subBuilder.MergeFrom(ExtensionValue);
                     }
@@ -2689,7 +2689,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                 [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
                 [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
                 public static pbr::MessageDescriptor Descriptor {
-                  get { return global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Descriptor.NestedTypes[0]; }
+                  get { return global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Descriptor.NestedTypes[0]; }
                 }
 
                 [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -2900,7 +2900,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
             [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
             [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
             public static pbr::MessageDescriptor Descriptor {
-              get { return global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Descriptor.NestedTypes[1]; }
+              get { return global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Descriptor.NestedTypes[1]; }
             }
 
             [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -2933,12 +2933,12 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
 
             /// <summary>Field number for the "elements" field.</summary>
             public const int ElementsFieldNumber = 1;
-            private static readonly pb::FieldCodec<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue> _repeated_elements_codec
-                = pb::FieldCodec.ForMessage(10, global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Parser);
-            private readonly pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue> elements_ = new pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue>();
+            private static readonly pb::FieldCodec<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue> _repeated_elements_codec
+                = pb::FieldCodec.ForMessage(10, global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue.Parser);
+            private readonly pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue> elements_ = new pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue>();
             [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
             [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-            public pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue> Elements {
+            public pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet.Types.DataSetValue> Elements {
               get { return elements_; }
             }
 
@@ -3136,7 +3136,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
         public static pbr::MessageDescriptor Descriptor {
-          get { return global::Com.Selrevan.Sparkplug.Protobuf.Payload.Descriptor.NestedTypes[2]; }
+          get { return global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Descriptor.NestedTypes[2]; }
         }
 
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -3412,8 +3412,8 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
         public const int PropertysetValueFieldNumber = 9;
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-        public global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet PropertysetValue {
-          get { return valueCase_ == ValueOneofCase.PropertysetValue ? (global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet) value_ : null; }
+        public global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet PropertysetValue {
+          get { return valueCase_ == ValueOneofCase.PropertysetValue ? (global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet) value_ : null; }
           set {
             value_ = value;
             valueCase_ = value == null ? ValueOneofCase.None : ValueOneofCase.PropertysetValue;
@@ -3424,8 +3424,8 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
         public const int PropertysetsValueFieldNumber = 10;
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-        public global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySetList PropertysetsValue {
-          get { return valueCase_ == ValueOneofCase.PropertysetsValue ? (global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySetList) value_ : null; }
+        public global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySetList PropertysetsValue {
+          get { return valueCase_ == ValueOneofCase.PropertysetsValue ? (global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySetList) value_ : null; }
           set {
             value_ = value;
             valueCase_ = value == null ? ValueOneofCase.None : ValueOneofCase.PropertysetsValue;
@@ -3436,8 +3436,8 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
         public const int ExtensionValueFieldNumber = 11;
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-        public global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertyValue.Types.PropertyValueExtension ExtensionValue {
-          get { return valueCase_ == ValueOneofCase.ExtensionValue ? (global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertyValue.Types.PropertyValueExtension) value_ : null; }
+        public global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertyValue.Types.PropertyValueExtension ExtensionValue {
+          get { return valueCase_ == ValueOneofCase.ExtensionValue ? (global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertyValue.Types.PropertyValueExtension) value_ : null; }
           set {
             value_ = value;
             valueCase_ = value == null ? ValueOneofCase.None : ValueOneofCase.ExtensionValue;
@@ -3716,19 +3716,19 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
               break;
             case ValueOneofCase.PropertysetValue:
               if (PropertysetValue == null) {
-                PropertysetValue = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet();
+                PropertysetValue = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet();
               }
               PropertysetValue.MergeFrom(other.PropertysetValue);
               break;
             case ValueOneofCase.PropertysetsValue:
               if (PropertysetsValue == null) {
-                PropertysetsValue = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySetList();
+                PropertysetsValue = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySetList();
               }
               PropertysetsValue.MergeFrom(other.PropertysetsValue);
               break;
             case ValueOneofCase.ExtensionValue:
               if (ExtensionValue == null) {
-                ExtensionValue = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertyValue.Types.PropertyValueExtension();
+                ExtensionValue = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertyValue.Types.PropertyValueExtension();
               }
               ExtensionValue.MergeFrom(other.ExtensionValue);
               break;
@@ -3786,7 +3786,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                 break;
               }
               case 74: {
-                global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet();
+                global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet();
                 if (valueCase_ == ValueOneofCase.PropertysetValue) {
                   subBuilder.MergeFrom(PropertysetValue);
                 }
@@ -3795,7 +3795,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                 break;
               }
               case 82: {
-                global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySetList subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySetList();
+                global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySetList subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySetList();
                 if (valueCase_ == ValueOneofCase.PropertysetsValue) {
                   subBuilder.MergeFrom(PropertysetsValue);
                 }
@@ -3804,7 +3804,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                 break;
               }
               case 90: {
-                global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertyValue.Types.PropertyValueExtension subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertyValue.Types.PropertyValueExtension();
+                global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertyValue.Types.PropertyValueExtension subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertyValue.Types.PropertyValueExtension();
                 if (valueCase_ == ValueOneofCase.ExtensionValue) {
                   subBuilder.MergeFrom(ExtensionValue);
                 }
@@ -3864,7 +3864,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                 break;
               }
               case 74: {
-                global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet();
+                global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet();
                 if (valueCase_ == ValueOneofCase.PropertysetValue) {
                   subBuilder.MergeFrom(PropertysetValue);
                 }
@@ -3873,7 +3873,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                 break;
               }
               case 82: {
-                global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySetList subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySetList();
+                global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySetList subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySetList();
                 if (valueCase_ == ValueOneofCase.PropertysetsValue) {
                   subBuilder.MergeFrom(PropertysetsValue);
                 }
@@ -3882,7 +3882,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                 break;
               }
               case 90: {
-                global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertyValue.Types.PropertyValueExtension subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertyValue.Types.PropertyValueExtension();
+                global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertyValue.Types.PropertyValueExtension subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertyValue.Types.PropertyValueExtension();
                 if (valueCase_ == ValueOneofCase.ExtensionValue) {
                   subBuilder.MergeFrom(ExtensionValue);
                 }
@@ -3917,7 +3917,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
             [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
             [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
             public static pbr::MessageDescriptor Descriptor {
-              get { return global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertyValue.Descriptor.NestedTypes[0]; }
+              get { return global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertyValue.Descriptor.NestedTypes[0]; }
             }
 
             [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -4128,7 +4128,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
         public static pbr::MessageDescriptor Descriptor {
-          get { return global::Com.Selrevan.Sparkplug.Protobuf.Payload.Descriptor.NestedTypes[3]; }
+          get { return global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Descriptor.NestedTypes[3]; }
         }
 
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -4173,12 +4173,12 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
 
         /// <summary>Field number for the "values" field.</summary>
         public const int ValuesFieldNumber = 2;
-        private static readonly pb::FieldCodec<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertyValue> _repeated_values_codec
-            = pb::FieldCodec.ForMessage(18, global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertyValue.Parser);
-        private readonly pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertyValue> values_ = new pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertyValue>();
+        private static readonly pb::FieldCodec<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertyValue> _repeated_values_codec
+            = pb::FieldCodec.ForMessage(18, global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertyValue.Parser);
+        private readonly pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertyValue> values_ = new pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertyValue>();
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-        public pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertyValue> Values {
+        public pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertyValue> Values {
           get { return values_; }
         }
 
@@ -4386,7 +4386,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
         public static pbr::MessageDescriptor Descriptor {
-          get { return global::Com.Selrevan.Sparkplug.Protobuf.Payload.Descriptor.NestedTypes[4]; }
+          get { return global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Descriptor.NestedTypes[4]; }
         }
 
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -4419,12 +4419,12 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
 
         /// <summary>Field number for the "propertyset" field.</summary>
         public const int PropertysetFieldNumber = 1;
-        private static readonly pb::FieldCodec<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet> _repeated_propertyset_codec
-            = pb::FieldCodec.ForMessage(10, global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet.Parser);
-        private readonly pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet> propertyset_ = new pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet>();
+        private static readonly pb::FieldCodec<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet> _repeated_propertyset_codec
+            = pb::FieldCodec.ForMessage(10, global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet.Parser);
+        private readonly pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet> propertyset_ = new pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet>();
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-        public pbc::RepeatedField<global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet> Propertyset {
+        public pbc::RepeatedField<global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet> Propertyset {
           get { return propertyset_; }
         }
 
@@ -4619,7 +4619,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
         public static pbr::MessageDescriptor Descriptor {
-          get { return global::Com.Selrevan.Sparkplug.Protobuf.Payload.Descriptor.NestedTypes[5]; }
+          get { return global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Descriptor.NestedTypes[5]; }
         }
 
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -5236,7 +5236,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
         public static pbr::MessageDescriptor Descriptor {
-          get { return global::Com.Selrevan.Sparkplug.Protobuf.Payload.Descriptor.NestedTypes[6]; }
+          get { return global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Descriptor.NestedTypes[6]; }
         }
 
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -5498,10 +5498,10 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
 
         /// <summary>Field number for the "metadata" field.</summary>
         public const int MetadataFieldNumber = 8;
-        private global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.MetaData metadata_;
+        private global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.MetaData metadata_;
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-        public global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.MetaData Metadata {
+        public global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.MetaData Metadata {
           get { return metadata_; }
           set {
             metadata_ = value;
@@ -5510,10 +5510,10 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
 
         /// <summary>Field number for the "properties" field.</summary>
         public const int PropertiesFieldNumber = 9;
-        private global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet properties_;
+        private global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet properties_;
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-        public global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet Properties {
+        public global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet Properties {
           get { return properties_; }
           set {
             properties_ = value;
@@ -5706,8 +5706,8 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
         public const int DatasetValueFieldNumber = 17;
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-        public global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet DatasetValue {
-          get { return valueCase_ == ValueOneofCase.DatasetValue ? (global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet) value_ : null; }
+        public global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet DatasetValue {
+          get { return valueCase_ == ValueOneofCase.DatasetValue ? (global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet) value_ : null; }
           set {
             value_ = value;
             valueCase_ = value == null ? ValueOneofCase.None : ValueOneofCase.DatasetValue;
@@ -5718,8 +5718,8 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
         public const int TemplateValueFieldNumber = 18;
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-        public global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template TemplateValue {
-          get { return valueCase_ == ValueOneofCase.TemplateValue ? (global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template) value_ : null; }
+        public global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template TemplateValue {
+          get { return valueCase_ == ValueOneofCase.TemplateValue ? (global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template) value_ : null; }
           set {
             value_ = value;
             valueCase_ = value == null ? ValueOneofCase.None : ValueOneofCase.TemplateValue;
@@ -5730,8 +5730,8 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
         public const int ExtensionValueFieldNumber = 19;
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
         [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-        public global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.Types.MetricValueExtension ExtensionValue {
-          get { return valueCase_ == ValueOneofCase.ExtensionValue ? (global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.Types.MetricValueExtension) value_ : null; }
+        public global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.Types.MetricValueExtension ExtensionValue {
+          get { return valueCase_ == ValueOneofCase.ExtensionValue ? (global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.Types.MetricValueExtension) value_ : null; }
           set {
             value_ = value;
             valueCase_ = value == null ? ValueOneofCase.None : ValueOneofCase.ExtensionValue;
@@ -6111,13 +6111,13 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
           }
           if (other.metadata_ != null) {
             if (metadata_ == null) {
-              Metadata = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.MetaData();
+              Metadata = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.MetaData();
             }
             Metadata.MergeFrom(other.Metadata);
           }
           if (other.properties_ != null) {
             if (properties_ == null) {
-              Properties = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet();
+              Properties = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet();
             }
             Properties.MergeFrom(other.Properties);
           }
@@ -6145,19 +6145,19 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
               break;
             case ValueOneofCase.DatasetValue:
               if (DatasetValue == null) {
-                DatasetValue = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet();
+                DatasetValue = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet();
               }
               DatasetValue.MergeFrom(other.DatasetValue);
               break;
             case ValueOneofCase.TemplateValue:
               if (TemplateValue == null) {
-                TemplateValue = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template();
+                TemplateValue = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template();
               }
               TemplateValue.MergeFrom(other.TemplateValue);
               break;
             case ValueOneofCase.ExtensionValue:
               if (ExtensionValue == null) {
-                ExtensionValue = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.Types.MetricValueExtension();
+                ExtensionValue = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.Types.MetricValueExtension();
               }
               ExtensionValue.MergeFrom(other.ExtensionValue);
               break;
@@ -6212,14 +6212,14 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
               }
               case 66: {
                 if (metadata_ == null) {
-                  Metadata = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.MetaData();
+                  Metadata = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.MetaData();
                 }
                 input.ReadMessage(Metadata);
                 break;
               }
               case 74: {
                 if (properties_ == null) {
-                  Properties = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet();
+                  Properties = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet();
                 }
                 input.ReadMessage(Properties);
                 break;
@@ -6253,7 +6253,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                 break;
               }
               case 138: {
-                global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet();
+                global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet();
                 if (valueCase_ == ValueOneofCase.DatasetValue) {
                   subBuilder.MergeFrom(DatasetValue);
                 }
@@ -6262,7 +6262,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                 break;
               }
               case 146: {
-                global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template();
+                global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template();
                 if (valueCase_ == ValueOneofCase.TemplateValue) {
                   subBuilder.MergeFrom(TemplateValue);
                 }
@@ -6271,7 +6271,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                 break;
               }
               case 154: {
-                global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.Types.MetricValueExtension subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.Types.MetricValueExtension();
+                global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.Types.MetricValueExtension subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.Types.MetricValueExtension();
                 if (valueCase_ == ValueOneofCase.ExtensionValue) {
                   subBuilder.MergeFrom(ExtensionValue);
                 }
@@ -6328,14 +6328,14 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
               }
               case 66: {
                 if (metadata_ == null) {
-                  Metadata = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.MetaData();
+                  Metadata = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.MetaData();
                 }
                 input.ReadMessage(Metadata);
                 break;
               }
               case 74: {
                 if (properties_ == null) {
-                  Properties = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet();
+                  Properties = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet();
                 }
                 input.ReadMessage(Properties);
                 break;
@@ -6369,7 +6369,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                 break;
               }
               case 138: {
-                global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.DataSet();
+                global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.DataSet();
                 if (valueCase_ == ValueOneofCase.DatasetValue) {
                   subBuilder.MergeFrom(DatasetValue);
                 }
@@ -6378,7 +6378,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                 break;
               }
               case 146: {
-                global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Template();
+                global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Template();
                 if (valueCase_ == ValueOneofCase.TemplateValue) {
                   subBuilder.MergeFrom(TemplateValue);
                 }
@@ -6387,7 +6387,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
                 break;
               }
               case 154: {
-                global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.Types.MetricValueExtension subBuilder = new global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.Types.MetricValueExtension();
+                global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.Types.MetricValueExtension subBuilder = new global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.Types.MetricValueExtension();
                 if (valueCase_ == ValueOneofCase.ExtensionValue) {
                   subBuilder.MergeFrom(ExtensionValue);
                 }
@@ -6422,7 +6422,7 @@ namespace Com.Selrevan.Sparkplug.Protobuf {
             [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
             [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
             public static pbr::MessageDescriptor Descriptor {
-              get { return global::Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.Descriptor.NestedTypes[0]; }
+              get { return global::Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.Descriptor.NestedTypes[0]; }
             }
 
             [global::System.Diagnostics.DebuggerNonUserCodeAttribute]

@@ -12,9 +12,6 @@ cat > "$tmp/p.csproj" <<'X'
 X
 dotnet restore "$tmp/p.csproj" --packages "$tmp/pkg" >/dev/null
 protoc="$tmp/pkg/google.protobuf.tools/3.36.2/tools/linux_x64/protoc"; chmod +x "$protoc"
-# The descriptor has no C# namespace option; the project's namespace is set on a copy only.
-sed 's/^option java_outer_classname.*/&\noption csharp_namespace = "Com.Selrevan.Sparkplug.Protobuf";/' \
-  SparkplugB.proto > "$tmp/SparkplugB.proto"
-"$protoc" --proto_path="$tmp" --csharp_out="$tmp" "$tmp/SparkplugB.proto"
+"$protoc" --proto_path=. --csharp_out="$tmp" SparkplugB.proto
 awk '/Holder for reflection information/{skip=1} /#region Messages/{skip=0} !skip' \
   "$tmp/SparkplugB.cs" > SparkplugB.Messages.cs

@@ -1,10 +1,10 @@
 using Google.Protobuf;
 using Xunit;
-using Metric = Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric;
-using PropertySet = Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet;
-using PropertyValue = Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertyValue;
+using Metric = Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric;
+using PropertySet = Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet;
+using PropertyValue = Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertyValue;
 
-namespace Com.Selrevan.Sparkplug.Protobuf.Tests
+namespace Com.Cirruslink.Sparkplug.Protobuf.Tests
 {
     public class PayloadTests
     {

@@ -249,13 +249,13 @@ Partial Public Class ClassDriverInterfaceRuntime
                                 ' too, but only while bDataCanSend allows it. Until then the flag
                                 ' stays set and is picked up on a later scan.
                                 topicObj.NeedsPublish = True 'sets the BIRTH topic to be published later in the loop.
-                                Dim jsonMetricArray As New Google.Protobuf.Collections.RepeatedField(Of Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric)
+                                Dim jsonMetricArray As New Google.Protobuf.Collections.RepeatedField(Of Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric)
                                 ' Metrics are rebuilt only when flagged. Otherwise the list built
                                 ' on an earlier scan is reused as it is.
                                 If topicObj.NeedsMetricUpdate Then
                                     For Each lMetric As KeyValuePair(Of String, Object) In topicObj.MetricsList
                                         Dim oVal As SpBValue = CType(lMetric.Value, SpBValue)
-                                        Dim lPayloadMetric As New Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric
+                                        Dim lPayloadMetric As New Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
                                         lPayloadMetric.Datatype = oVal.DataType
                                         lPayloadMetric.Name = lMetric.Key
                                         ' Each metric keeps its own value timestamp; only the
@@ -338,7 +338,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                     jsonMetricArray = topicObj.Metrics
                                 End If
                                 'Add bdSeq and Node Control/Rebirth to the list.
-                                Dim b As New Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric
+                                Dim b As New Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
                                 ' Datatype 4 is the Int64 code from the type switch above. bdSeq
                                 ' carries m_MQTTChannel.SpBWillSeq stamped with
                                 ' m_MQTTChannel.m_SpBConnectTime, not with the scan time.
@@ -348,7 +348,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                 b.LongValue = m_MQTTChannel.SpBWillSeq
                                 b.IsNull = False
                                 jsonMetricArray.Add(b)
-                                Dim n As New Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric
+                                Dim n As New Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
                                 ' Datatype 11 is the Boolean code from the type switch above;
                                 ' Rebirth is published as False on every birth built here.
                                 n.Datatype = 11
@@ -359,7 +359,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                 jsonMetricArray.Add(n)
                                 'Add the metrics to the BIRTH
                                 'All the required values are on the topic we are sorting through.
-                                Dim BirthPayload As New Com.Selrevan.Sparkplug.Protobuf.Payload
+                                Dim BirthPayload As New Com.Cirruslink.Sparkplug.Protobuf.Payload
                                 BirthPayload.Timestamp = millisecondsSince1970
                                 ' Adding a sequence appends each metric into the payload's own
                                 ' list; the metric objects themselves are shared with
@@ -397,15 +397,15 @@ Partial Public Class ClassDriverInterfaceRuntime
                         Else
                             'This is where we need to publish a basic DBIRTH for a node as write values may have been queued before the devicebirth was ever published.
                             If Not m_ValuesPublishedOnce OrElse state.BirthTopicsToSend.ContainsKey(strBirthTopicNode) Then
-                                Dim jsonMetricArray As New Google.Protobuf.Collections.RepeatedField(Of Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric)
-                                Dim b As New Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric
+                                Dim jsonMetricArray As New Google.Protobuf.Collections.RepeatedField(Of Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric)
+                                Dim b As New Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
                                 b.Datatype = 4
                                 b.Name = "bdSeq"
                                 b.Timestamp = m_MQTTChannel.m_SpBConnectTime
                                 b.LongValue = m_MQTTChannel.SpBWillSeq
                                 b.IsNull = False
                                 jsonMetricArray.Add(b)
-                                Dim n As New Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric
+                                Dim n As New Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
                                 n.Datatype = 11
                                 n.Name = "Node Control/Rebirth"
                                 n.Timestamp = millisecondsSince1970
@@ -413,7 +413,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                 n.IsNull = False
                                 jsonMetricArray.Add(n)
                                 'Publish a DBIRTH with just the bdSeq and Rebirth values.
-                                Dim BirthPayload As New Com.Selrevan.Sparkplug.Protobuf.Payload
+                                Dim BirthPayload As New Com.Cirruslink.Sparkplug.Protobuf.Payload
                                 BirthPayload.Timestamp = millisecondsSince1970
                                 BirthPayload.Metrics.Add(jsonMetricArray)
                                 BirthPayload.Seq = 0
@@ -457,11 +457,11 @@ Partial Public Class ClassDriverInterfaceRuntime
                                 'See if we are publishing all topics or if the state has selected just this one to publish.
                                 If Not m_ValuesPublishedOnce OrElse state.BirthTopicsToSend.ContainsKey(lTopic) Then
                                     topicObj.NeedsPublish = True 'sets the BIRTH topic to be published later in the loop.
-                                    Dim jsonMetricArray As New Google.Protobuf.Collections.RepeatedField(Of Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric)
+                                    Dim jsonMetricArray As New Google.Protobuf.Collections.RepeatedField(Of Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric)
                                     If topicObj.NeedsMetricUpdate Then
                                         For Each lMetric As KeyValuePair(Of String, Object) In topicObj.MetricsList
                                             Dim oVal As SpBValue = CType(lMetric.Value, SpBValue)
-                                            Dim lPayloadMetric As New Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric
+                                            Dim lPayloadMetric As New Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
                                             lPayloadMetric.Datatype = oVal.DataType
                                             lPayloadMetric.Name = lMetric.Key
                                             lPayloadMetric.Timestamp = oVal.ULongTimestamp
@@ -524,7 +524,7 @@ Partial Public Class ClassDriverInterfaceRuntime
 
                                     'Add the metrics to the BIRTH
                                     'All the required values are on the topic we are sorting through.
-                                    Dim BirthPayload As New Com.Selrevan.Sparkplug.Protobuf.Payload
+                                    Dim BirthPayload As New Com.Cirruslink.Sparkplug.Protobuf.Payload
                                     BirthPayload.Timestamp = millisecondsSince1970
                                     BirthPayload.Metrics.Add(jsonMetricArray)
                                     ' A device birth does not reset the sequence; it takes the
@@ -563,7 +563,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                 'This is where we need to publish a basic DBIRTH for a device as write values may have been queued before the devicebirth was ever published.
                                 If Not m_ValuesPublishedOnce OrElse state.BirthTopicsToSend.ContainsKey(strBirthTopicNode) Then
                                     'Publish a DBIRTH without metrics.
-                                    Dim BirthPayload As New Com.Selrevan.Sparkplug.Protobuf.Payload
+                                    Dim BirthPayload As New Com.Cirruslink.Sparkplug.Protobuf.Payload
                                     ' This bare device birth carries no metrics at all, unlike the
                                     ' bare node birth, which still has bdSeq and Rebirth.
                                     BirthPayload.Timestamp = millisecondsSince1970
@@ -628,12 +628,12 @@ Partial Public Class ClassDriverInterfaceRuntime
                             ' Data goes to the topic's data Topic, while births used its
                             ' BirthTopic; the sequence counter is still the node's.
                             Dim strTopic As String = KVP2.Topic
-                            Dim jsonMetricArray As New Google.Protobuf.Collections.RepeatedField(Of Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric)
+                            Dim jsonMetricArray As New Google.Protobuf.Collections.RepeatedField(Of Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric)
 
                             If KVP2.NeedsMetricUpdate Then
                                 For Each lMetric As KeyValuePair(Of String, Object) In KVP2.MetricsList
                                     Dim oVal As SpBValue = CType(lMetric.Value, SpBValue)
-                                    Dim lPayloadMetric As New Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric
+                                    Dim lPayloadMetric As New Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
                                     lPayloadMetric.Datatype = oVal.DataType
                                     lPayloadMetric.Name = lMetric.Key
                                     lPayloadMetric.Timestamp = oVal.ULongTimestamp
@@ -698,7 +698,7 @@ Partial Public Class ClassDriverInterfaceRuntime
 
 
                             'Payload Object
-                            Dim DataPayload As New Com.Selrevan.Sparkplug.Protobuf.Payload
+                            Dim DataPayload As New Com.Cirruslink.Sparkplug.Protobuf.Payload
                             DataPayload.Timestamp = millisecondsSince1970
                             DataPayload.Metrics.Add(jsonMetricArray)
                             Dim seq As ULong = 0

@@ -1444,7 +1444,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                     m_SpBBirthActive.Remove(MyBirthTopic)
                     Dim MyNodeBirthTopic As String = CStr(DeathTopic.Value)
                     Dim ptrSeq As ULong = 0 'Using 0 as 255+1 = 0 so it is the same as 255 tp strt over
-                    Dim MyPayload As New Com.Selrevan.Sparkplug.Protobuf.Payload()
+                    Dim MyPayload As New Com.Cirruslink.Sparkplug.Protobuf.Payload()
                     MyPayload.Timestamp = CurrentTimeStampInMilliseconds
                     ptrSeq = 0
                     If (m_SpBNodeSeq.ContainsKey(MyNodeBirthTopic)) Then

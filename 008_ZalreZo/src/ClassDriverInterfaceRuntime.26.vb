@@ -989,8 +989,8 @@ Partial Public Class ClassDriverInterfaceRuntime
                         ' Publish a message
                         tempPackageTypeC = OptimizeTagObject(2)
 
-                        Dim returnMetricList As Google.Protobuf.Collections.RepeatedField(Of Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric) = New Google.Protobuf.Collections.RepeatedField(Of Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric)
-                        Dim newMetric As New Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric
+                        Dim returnMetricList As Google.Protobuf.Collections.RepeatedField(Of Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric) = New Google.Protobuf.Collections.RepeatedField(Of Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric)
+                        Dim newMetric As New Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
 
                         tempDeviceName = OptimizeTagObject(3)
 
@@ -1095,7 +1095,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                         ' metric timestamp.
                         returnMetricList.Add(newMetric)
 
-                        Dim newPayload As New Com.Selrevan.Sparkplug.Protobuf.Payload
+                        Dim newPayload As New Com.Cirruslink.Sparkplug.Protobuf.Payload
                         newPayload.Timestamp = timeStamp
                         newPayload.Metrics.Add(returnMetricList)
 

@@ -498,7 +498,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                         ' Removing the entry keeps it to one death per birth.
                         If m_SpBBirthActive.ContainsKey(DeviceDeathTopic) Then ' If present then a device birth was sent
                             m_SpBBirthActive.Remove(DeviceDeathTopic)
-                            Dim payload = New Com.Selrevan.Sparkplug.Protobuf.Payload()
+                            Dim payload = New Com.Cirruslink.Sparkplug.Protobuf.Payload()
                             payload.Timestamp = iUTCTimeStamp     ' set time stamp (optional)
                             iSeq = 0
                             If m_SpBNodeSeq.ContainsKey(NodeBaseTopicKey) Then
@@ -523,7 +523,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                 ' Then the node death
                 If m_SpBBirthActive.ContainsKey(NodeDeath.NodeDeathTopic) Then ' If present then a birth was sent
                     m_SpBBirthActive.Remove(NodeDeath.NodeDeathTopic)
-                    Dim payload = New Com.Selrevan.Sparkplug.Protobuf.Payload()
+                    Dim payload = New Com.Cirruslink.Sparkplug.Protobuf.Payload()
                     ' The node death carries the channel's connect time, not dtNow. Device deaths
                     ' and the STATE message use dtNow.
                     payload.Timestamp = m_MQTTChannel.m_SpBConnectTime       ' set time stamp (optional)

@@ -295,8 +295,8 @@ Partial Public Class ClassMQTTChannel_45
                                             Dim spbtimestamp As ULong = MQttTimeStamp.Subtract(FENREVELTime.dt1970).TotalMilliseconds
                                             For Each SpBTopic As SpBTopic_MetricName In SpbTopics
 
-                                                Dim rebirthMetrics As New Google.Protobuf.Collections.RepeatedField(Of Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric)()
-                                                Dim Metric As New Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric
+                                                Dim rebirthMetrics As New Google.Protobuf.Collections.RepeatedField(Of Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric)()
+                                                Dim Metric As New Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
                                                 ' The datatype code has to agree with the value
                                                 ' field that is filled; here it is the boolean
                                                 ' field, set to True.
@@ -305,7 +305,7 @@ Partial Public Class ClassMQTTChannel_45
                                                 Metric.BooleanValue = True
                                                 rebirthMetrics.Add(Metric)
 
-                                                Dim node1Data As New Com.Selrevan.Sparkplug.Protobuf.Payload()
+                                                Dim node1Data As New Com.Cirruslink.Sparkplug.Protobuf.Payload()
                                                 ' One metric per payload and one message per command
                                                 ' topic.
                                                 node1Data.Metrics.Add(rebirthMetrics)

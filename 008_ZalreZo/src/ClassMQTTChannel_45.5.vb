@@ -375,7 +375,7 @@ Partial Public Class ClassMQTTChannel_45
         Return 0
     End Function
 
-    Private Function getSparkplugValue(ByVal plMetric As Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric, ByRef valSet As Boolean, ByRef BadQuality As Boolean, ByRef DataType As String) As Object
+    Private Function getSparkplugValue(ByVal plMetric As Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric, ByRef valSet As Boolean, ByRef BadQuality As Boolean, ByRef DataType As String) As Object
         Dim metricValue As Object = Nothing
         Try
             If plMetric.IsHistorical Or plMetric.IsTransient Then
@@ -386,10 +386,10 @@ Partial Public Class ClassMQTTChannel_45
                 Return Nothing
             End If
             If plMetric.Properties IsNot Nothing Then
-                Dim propSet As Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertySet = plMetric.Properties
+                Dim propSet As Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertySet = plMetric.Properties
                 For propIndex As Integer = 0 To Math.Min(propSet.Keys.Count, propSet.Values.Count) - 1
                     If String.Equals(propSet.Keys(propIndex), "Quality", StringComparison.OrdinalIgnoreCase) Then
-                        Dim propValue As Com.Selrevan.Sparkplug.Protobuf.Payload.Types.PropertyValue = propSet.Values(propIndex)
+                        Dim propValue As Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.PropertyValue = propSet.Values(propIndex)
                         If Not propValue.IsNull AndAlso BitConverter.ToInt32(BitConverter.GetBytes(propValue.IntValue), 0) <> 192 Then
                             BadQuality = True
                             Return Nothing
@@ -511,43 +511,43 @@ Partial Public Class ClassMQTTChannel_45
                 Return metricValue
             End If
             Select Case plMetric.ValueCase
-                Case Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.BooleanValue
+                Case Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.BooleanValue
                     valSet = True
                     DataType = "Boolean"
                     Return plMetric.BooleanValue
-                Case Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.BytesValue
+                Case Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.BytesValue
                     valSet = True
                     DataType = "ArrayByte"
                     Return plMetric.BytesValue
-                Case Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.DoubleValue
+                Case Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.DoubleValue
                     valSet = True
                     DataType = "Double"
                     Return plMetric.DoubleValue
-                Case Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.FloatValue
+                Case Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.FloatValue
                     valSet = True
                     DataType = "Single"
                     Return plMetric.FloatValue
-                Case Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.IntValue
+                Case Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.IntValue
                     valSet = True
                     DataType = "UInteger"
                     Return plMetric.IntValue
-                Case Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.LongValue
+                Case Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.LongValue
                     valSet = True
                     DataType = "ULong"
                     Return plMetric.LongValue
-                Case Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.StringValue
+                Case Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.StringValue
                     valSet = True
                     DataType = "String"
                     Return plMetric.StringValue
-                Case Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.DatasetValue
+                Case Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.DatasetValue
                     valSet = True
                     DataType = "Object"
                     Return plMetric.DatasetValue
-                Case Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.ExtensionValue
+                Case Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.ExtensionValue
                     valSet = True
                     DataType = "Object"
                     Return plMetric.ExtensionValue
-                Case Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.TemplateValue
+                Case Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric.ValueOneofCase.TemplateValue
                     valSet = True
                     DataType = "Object"
                     Return plMetric.TemplateValue

@@ -236,7 +236,7 @@ Partial Public Class ClassMQTTChannel_45
                     .WithTimeout(connectionTimeSpan) _
                     .WithSessionExpiryInterval(Me.m_SessionExpiryInterval)
 
-                    Dim protoBufPayload As Com.Selrevan.Sparkplug.Protobuf.Payload
+                    Dim protoBufPayload As Com.Cirruslink.Sparkplug.Protobuf.Payload
 
                     If Me.m_Driver = DriverTypes.SparkplugB Then
 
@@ -286,13 +286,13 @@ Partial Public Class ClassMQTTChannel_45
                                     Me.SpBWillSeq = 0
                                 End If
 
-                                protoBufPayload = New Com.Selrevan.Sparkplug.Protobuf.Payload
+                                protoBufPayload = New Com.Cirruslink.Sparkplug.Protobuf.Payload
 
                                 protoBufPayload.Timestamp = Me.m_SpBConnectTime
-                                Dim SpB_Metrics As New Google.Protobuf.Collections.RepeatedField(Of Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric)
-                                Dim SpB_Metric As Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric
+                                Dim SpB_Metrics As New Google.Protobuf.Collections.RepeatedField(Of Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric)
+                                Dim SpB_Metric As Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
 
-                                SpB_Metric = New Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric
+                                SpB_Metric = New Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
                                 SpB_Metric.Datatype = 4
                                 SpB_Metric.Name = "bdSeq"
                                 SpB_Metric.Timestamp = Me.m_SpBConnectTime
@@ -367,7 +367,7 @@ Partial Public Class ClassMQTTChannel_45
                     .WithTimeout(connectionTimeSpan) _
                     .WithSessionExpiryInterval(Me.m_SessionExpiryInterval)
 
-                    Dim protoBufPayload As Com.Selrevan.Sparkplug.Protobuf.Payload
+                    Dim protoBufPayload As Com.Cirruslink.Sparkplug.Protobuf.Payload
 
                     If Me.m_Driver = DriverTypes.SparkplugB Then
 
@@ -404,13 +404,13 @@ Partial Public Class ClassMQTTChannel_45
                                     Me.SpBWillSeq = 0
                                 End If
 
-                                protoBufPayload = New Com.Selrevan.Sparkplug.Protobuf.Payload
+                                protoBufPayload = New Com.Cirruslink.Sparkplug.Protobuf.Payload
 
                                 protoBufPayload.Timestamp = Me.m_SpBConnectTime
-                                Dim SpB_Metrics As New Google.Protobuf.Collections.RepeatedField(Of Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric)
-                                Dim SpB_Metric As Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric
+                                Dim SpB_Metrics As New Google.Protobuf.Collections.RepeatedField(Of Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric)
+                                Dim SpB_Metric As Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
 
-                                SpB_Metric = New Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric
+                                SpB_Metric = New Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
                                 SpB_Metric.Datatype = 4
                                 SpB_Metric.Name = "bdSeq"
                                 SpB_Metric.Timestamp = Me.m_SpBConnectTime

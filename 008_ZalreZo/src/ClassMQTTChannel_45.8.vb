@@ -531,7 +531,7 @@ Partial Public Class ClassMQTTChannel_45
 
         ' spBv1.0/<group>/<message type>/<edge node>[/<device>]
         If Elements.Length < 4 OrElse Elements(0) <> "spBv1.0" Then Exit Sub
-        Dim ThePayload As Com.Selrevan.Sparkplug.Protobuf.Payload = Com.Selrevan.Sparkplug.Protobuf.Payload.Parser.ParseFrom(Message.Payload)
+        Dim ThePayload As Com.Cirruslink.Sparkplug.Protobuf.Payload = Com.Cirruslink.Sparkplug.Protobuf.Payload.Parser.ParseFrom(Message.Payload)
         Dim GroupID As String = Elements(1)
         Dim MessageType As String = Elements(2)
         Dim EdgeNodeID As String = Elements(3)
@@ -542,7 +542,7 @@ Partial Public Class ClassMQTTChannel_45
             If MessageType <> "NCMD" AndAlso MessageType <> "DCMD" Then Exit Sub
             Dim NodeBirthTopic As String = "spBv1.0/" & GroupID & "/NBIRTH/" & EdgeNodeID
             Dim Writes As New List(Of Object)
-            For Each Metric As Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric In ThePayload.Metrics
+            For Each Metric As Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric In ThePayload.Metrics
                 If MessageType = "NCMD" AndAlso Metric.Name = "Node Control/Rebirth" Then
                     If Metric.BooleanValue Then m_ParentDriverInterfaceRuntime.ResendNodeBirth(NodeBirthTopic, NodeBirthTopic, "spBv1.0/" & GroupID & "/NDEATH/" & EdgeNodeID)
                 ElseIf MessageType = "DCMD" AndAlso Metric.Name = "Device Control/Rebirth" Then
@@ -651,7 +651,7 @@ Partial Public Class ClassMQTTChannel_45
     ''' under "spBv1.0/group/NDATA/node/metric" or "spBv1.0/group/DDATA/node/device/metric", the
     ''' address the Sparkplug B tags read.
     ''' </summary>
-    Private Sub ProcessSpBData(ByVal Elements() As String, ByVal ThePayload As Com.Selrevan.Sparkplug.Protobuf.Payload)
+    Private Sub ProcessSpBData(ByVal Elements() As String, ByVal ThePayload As Com.Cirruslink.Sparkplug.Protobuf.Payload)
         Dim GroupID As String = Elements(1)
         Dim MessageType As String = Elements(2)
         Dim EdgeNodeID As String = Elements(3)
@@ -666,7 +666,7 @@ Partial Public Class ClassMQTTChannel_45
         End If
         Dim IsBirth As Boolean = (MessageType = "NBIRTH" OrElse MessageType = "DBIRTH")
 
-        For Each Metric As Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric In ThePayload.Metrics
+        For Each Metric As Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric In ThePayload.Metrics
             Dim MetricName As String = ""
             If Metric.HasName AndAlso Metric.Name <> "" Then
                 MetricName = Metric.Name
@@ -797,11 +797,11 @@ Partial Public Class ClassMQTTChannel_45
             m_SpBRebirthRequested(NodeKey) = Date.UtcNow
         End SyncLock
 
-        Dim Metric As New Com.Selrevan.Sparkplug.Protobuf.Payload.Types.Metric
+        Dim Metric As New Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
         Metric.Name = "Node Control/Rebirth"
         Metric.Datatype = 11
         Metric.BooleanValue = True
-        Dim RebirthPayload As New Com.Selrevan.Sparkplug.Protobuf.Payload
+        Dim RebirthPayload As New Com.Cirruslink.Sparkplug.Protobuf.Payload
         RebirthPayload.Timestamp = CULng(Date.UtcNow.Subtract(OASTime.dt1970).TotalMilliseconds)
         RebirthPayload.Metrics.Add(Metric)
         Dim Message As New MqttApplicationMessage

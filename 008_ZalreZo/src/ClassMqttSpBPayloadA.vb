@@ -1,5 +1,5 @@
 Imports System.IO
-Imports Com.Selrevan.Sparkplug.Protobuf
+Imports Com.Cirruslink.Sparkplug.Protobuf
 
 ''' <summary>
 ''' Holds one tag and the Sparkplug B group, edge node, device and metric name that its topic is

@@ -1,5 +1,5 @@
 ' Stands in for the convert class of SparkplugBLibrary, the Sparkplug B helper library (its protobuf message classes
-' are part 002's Com.Selrevan.Sparkplug.Protobuf). Sparkplug B carries Int8, Int16 and Int32 in the unsigned 32-bit
+' are part 002's Com.Cirruslink.Sparkplug.Protobuf). Sparkplug B carries Int8, Int16 and Int32 in the unsigned 32-bit
 ' int_value field and Int64 in the unsigned 64-bit long_value field as two's complement bit patterns: a signed value
 ' goes in sign-extended to the field's width, and comes out as the low bits of the field, taken as signed.
 Namespace SparkplugBLibrary
