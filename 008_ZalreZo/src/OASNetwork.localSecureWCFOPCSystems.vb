@@ -48,7 +48,8 @@ Partial Class OASNetwork
                 p = TryCast(objectArray(2 + objectArrayOffset), Object())
             End If
             ' A secure request with no user and the value the engine stores for one (as REST's
-            ' remote calls send it) runs as that user, as OASNetwork.3's handlers take it.
+            ' remote calls send it) runs as that user, as the handlers in
+            ' OASNetwork.SecureSetAndGetOPCSystemsObject.vb take it.
             If CommandName.StartsWith("Secure") AndAlso p IsNot Nothing AndAlso p.Length > 2 AndAlso TypeOf p(1) Is String AndAlso CStr(p(1)) = "" AndAlso TypeOf p(2) Is String AndAlso CStr(p(2)) <> "" Then
                 Dim ab As ABHashed = OASSecurity.Securities.GetAB(CStr(p(2)))
                 p(1) = ab.A

@@ -1,5 +1,0 @@
-Namespace CalraRen.Messages
-Partial Public Class Driver
-
-End Class
-End Namespace
