@@ -1,6 +1,6 @@
 // The BaseNodeManager members of IIOManager, IHistoryReadEventManager, IHistoryUpdateEventManager,
 // IHistoryUpdateDataManager and IAdvancedNodeManager that none of the BaseNodeManager files holds,
-// written for this build in the pattern of the ones they hold: a transaction collects what its
+// in the pattern of the ones they hold: a transaction collects what its
 // Begin calls queue, and Finish hands the lists to the Finish*/list overload of its type.
 namespace NormeTra.UaServer
 {
