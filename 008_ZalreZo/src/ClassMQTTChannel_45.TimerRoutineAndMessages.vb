@@ -799,7 +799,7 @@ Partial Public Class ClassMQTTChannel_45
 
         Dim Metric As New Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
         Metric.Name = "Node Control/Rebirth"
-        Metric.Datatype = 11
+        Metric.Datatype = MetricDataType.Boolean
         Metric.BooleanValue = True
         Dim RebirthPayload As New Com.Cirruslink.Sparkplug.Protobuf.Payload
         RebirthPayload.Timestamp = CULng(Date.UtcNow.Subtract(OASTime.dt1970).TotalMilliseconds)

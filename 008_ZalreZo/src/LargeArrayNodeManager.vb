@@ -47,7 +47,7 @@ Friend Class LargeArrayNodeManager
                     .DisplayName = New LocalizedText(TagName),
                     .TypeDefinitionId = VariableTypeIds.BaseDataVariableType,
                     .DataType = DataTypeIds.BaseDataType,
-                    .AccessLevel = 3, ' CurrentRead Or CurrentWrite
+                    .AccessLevel = AccessLevels.CurrentReadOrWrite,
                     .ValueType = TagValueHandle,
                     .ValueData = FullTagPath
                 })

@@ -25,7 +25,7 @@ Partial Class OASNetwork
                     Dim reply As Byte() = SecureWCFOPCSystems(classic.DataBytes, False, OnlyAllowGetVersion, UseAB, A, B, InstanceID)
                     Return If(sealed, BrilaRel.ABFunctions.ConfigPack(ab, InstanceID, reply), reply)
                 End If
-                If CommandName = "300" Then
+                If CommandName = CStr(FENREVELCommands.GetVersion) Then
                     Dim reply As New BrilaRel.Response_GetVersion_6 With {
                         .OASVersion = OASVersion.VersionNumber,
                         .AssemblyVersion = GetType(OASNetwork).Assembly.GetName().Version.ToString(),

@@ -124,13 +124,13 @@ Namespace System.IO.BACnet
 #Region "Application layer: receive"
 
         Private Sub OnApdu(b As Byte(), offset As Integer, length As Integer, adr As BacnetAddress)
-            Dim pduType = CType(b(offset) And &HF0, BacnetPduTypes)
+            Dim pduType = CType(b(offset) And BacnetPduTypes.PDU_TYPE_MASK, BacnetPduTypes)
             Dim flags = CType(b(offset), BacnetPduTypes)
             Select Case pduType
                 Case BacnetPduTypes.PDU_TYPE_UNCONFIRMED_SERVICE_REQUEST
                     OnUnconfirmed(CType(b(offset + 1), BacnetUnconfirmedServices), New ApduDecoder(b, offset + 2, length - 2), adr)
                 Case BacnetPduTypes.PDU_TYPE_CONFIRMED_SERVICE_REQUEST
-                    If (b(offset) And 8) <> 0 Then Return ' segmented requests are not taken
+                    If (b(offset) And BacnetPduTypes.SEGMENTED_MESSAGE) <> 0 Then Return ' segmented requests are not taken
                     Dim maxSegments = CType(b(offset + 1) And &H70, BacnetMaxSegments)
                     Dim invokeId As Byte = b(offset + 2)
                     Dim service = CType(b(offset + 3), BacnetConfirmedServices)
@@ -144,7 +144,7 @@ Namespace System.IO.BACnet
                     Complete(invokeId, service, New ArraySegment(Of Byte)(b, offset + 3, 0))
                 Case BacnetPduTypes.PDU_TYPE_COMPLEX_ACK
                     Dim invokeId As Byte = b(offset + 1)
-                    If (b(offset) And 8) <> 0 Then
+                    If (b(offset) And BacnetPduTypes.SEGMENTED_MESSAGE) <> 0 Then
                         Dim sequence As Byte = b(offset + 2)
                         Dim service = CType(b(offset + 4), BacnetConfirmedServices)
                         RaiseEvent OnSegment(Me, adr, flags, service, invokeId, BacnetMaxSegments.MAX_SEG0, m_Transport.MaxAdpuLength, sequence, b, offset + 5, length - 5)

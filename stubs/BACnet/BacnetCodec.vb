@@ -96,7 +96,7 @@ Namespace System.IO.BACnet
         End Sub
 
         Public Sub AppEnumerated(v As ULong)
-            Primitive(9, False, UnsignedBytes(v))
+            Primitive(BacnetApplicationTags.BACNET_APPLICATION_TAG_ENUMERATED, False, UnsignedBytes(v))
         End Sub
 
         Public Shared Function ObjectIdBytes(id As BacnetObjectId) As Byte()
@@ -115,30 +115,30 @@ Namespace System.IO.BACnet
                 Case BacnetApplicationTags.BACNET_APPLICATION_TAG_UNSIGNED_INT, BacnetApplicationTags.BACNET_APPLICATION_TAG_ENUMERATED
                     Primitive(CInt(v.Tag), False, UnsignedBytes(Convert.ToUInt64(v.Value, inv)))
                 Case BacnetApplicationTags.BACNET_APPLICATION_TAG_SIGNED_INT
-                    Primitive(3, False, SignedBytes(Convert.ToInt64(v.Value, inv)))
+                    Primitive(BacnetApplicationTags.BACNET_APPLICATION_TAG_SIGNED_INT, False, SignedBytes(Convert.ToInt64(v.Value, inv)))
                 Case BacnetApplicationTags.BACNET_APPLICATION_TAG_REAL
                     Dim b = BitConverter.GetBytes(Convert.ToSingle(v.Value, inv))
                     If BitConverter.IsLittleEndian Then Array.Reverse(b)
-                    Primitive(4, False, b)
+                    Primitive(BacnetApplicationTags.BACNET_APPLICATION_TAG_REAL, False, b)
                 Case BacnetApplicationTags.BACNET_APPLICATION_TAG_DOUBLE
                     Dim b = BitConverter.GetBytes(Convert.ToDouble(v.Value, inv))
                     If BitConverter.IsLittleEndian Then Array.Reverse(b)
-                    Primitive(5, False, b)
+                    Primitive(BacnetApplicationTags.BACNET_APPLICATION_TAG_DOUBLE, False, b)
                 Case BacnetApplicationTags.BACNET_APPLICATION_TAG_OCTET_STRING
-                    Primitive(6, False, DirectCast(v.Value, Byte()))
+                    Primitive(BacnetApplicationTags.BACNET_APPLICATION_TAG_OCTET_STRING, False, DirectCast(v.Value, Byte()))
                 Case BacnetApplicationTags.BACNET_APPLICATION_TAG_CHARACTER_STRING
                     Dim text = Encoding.UTF8.GetBytes(Convert.ToString(v.Value, inv))
                     Dim b(text.Length) As Byte
                     b(0) = 0 ' ANSI X3.4 / UTF-8
                     Array.Copy(text, 0, b, 1, text.Length)
-                    Primitive(7, False, b)
+                    Primitive(BacnetApplicationTags.BACNET_APPLICATION_TAG_CHARACTER_STRING, False, b)
                 Case BacnetApplicationTags.BACNET_APPLICATION_TAG_BIT_STRING
                     Dim bs = DirectCast(v.Value, BacnetBitString)
                     Dim used As Integer = (bs.bits_used + 7) \ 8
                     Dim b(used) As Byte
                     b(0) = CByte(used * 8 - bs.bits_used)
                     If used > 0 Then Array.Copy(bs.value, 0, b, 1, used)
-                    Primitive(8, False, b)
+                    Primitive(BacnetApplicationTags.BACNET_APPLICATION_TAG_BIT_STRING, False, b)
                 Case BacnetApplicationTags.BACNET_APPLICATION_TAG_DATE
                     Dim d As BacnetDate
                     If TypeOf v.Value Is BacnetDate Then
@@ -148,7 +148,7 @@ Namespace System.IO.BACnet
                         ' BACnet weekday: Monday = 1 .. Sunday = 7
                         d = New BacnetDate(CByte(dt.Year - 1900), CByte(dt.Month), CByte(dt.Day), CByte(If(dt.DayOfWeek = DayOfWeek.Sunday, 7, CInt(dt.DayOfWeek))))
                     End If
-                    Primitive(10, False, New Byte() {d.year, d.month, d.day, d.wday})
+                    Primitive(BacnetApplicationTags.BACNET_APPLICATION_TAG_DATE, False, New Byte() {d.year, d.month, d.day, d.wday})
                 Case BacnetApplicationTags.BACNET_APPLICATION_TAG_TIME
                     Dim t As BacnetTime
                     If TypeOf v.Value Is BacnetTime Then
@@ -157,9 +157,9 @@ Namespace System.IO.BACnet
                         Dim dt = Convert.ToDateTime(v.Value, inv)
                         t = New BacnetTime(CByte(dt.Hour), CByte(dt.Minute), CByte(dt.Second), CByte(dt.Millisecond \ 10))
                     End If
-                    Primitive(11, False, New Byte() {t.hour, t.minute, t.second, t.hundredths})
+                    Primitive(BacnetApplicationTags.BACNET_APPLICATION_TAG_TIME, False, New Byte() {t.hour, t.minute, t.second, t.hundredths})
                 Case BacnetApplicationTags.BACNET_APPLICATION_TAG_OBJECT_ID
-                    Primitive(12, False, ObjectIdBytes(DirectCast(v.Value, BacnetObjectId)))
+                    Primitive(BacnetApplicationTags.BACNET_APPLICATION_TAG_OBJECT_ID, False, ObjectIdBytes(DirectCast(v.Value, BacnetObjectId)))
                 Case BacnetApplicationTags.BACNET_APPLICATION_TAG_CONTEXT_SPECIFIC_ENCODED
                     m_Buffer.AddRange(DirectCast(v.Value, Byte()))
                 Case Else
@@ -305,30 +305,29 @@ Namespace System.IO.BACnet
         Private Function AppContent(h As TagHeader) As BacnetValue
             Dim tag = CType(h.Number, BacnetApplicationTags)
             Select Case h.Number
-                Case 0
+                Case BacnetApplicationTags.BACNET_APPLICATION_TAG_NULL
                     Return New BacnetValue(tag, Nothing)
-                Case 1
+                Case BacnetApplicationTags.BACNET_APPLICATION_TAG_BOOLEAN
                     Return New BacnetValue(tag, h.Length <> 0)
-                Case 2, 9
+                Case BacnetApplicationTags.BACNET_APPLICATION_TAG_UNSIGNED_INT, BacnetApplicationTags.BACNET_APPLICATION_TAG_ENUMERATED
                     Dim u = UnsignedContent(h.Length)
                     Return New BacnetValue(tag, If(u <= UInteger.MaxValue, CObj(CUInt(u)), CObj(u)))
-                Case 3
+                Case BacnetApplicationTags.BACNET_APPLICATION_TAG_SIGNED_INT
                     Dim s = SignedContent(h.Length)
                     Return New BacnetValue(tag, If(s >= Integer.MinValue AndAlso s <= Integer.MaxValue, CObj(CInt(s)), CObj(s)))
-                Case 4
+                Case BacnetApplicationTags.BACNET_APPLICATION_TAG_REAL
                     Dim b = Bytes(4)
                     If BitConverter.IsLittleEndian Then Array.Reverse(b)
                     Return New BacnetValue(tag, BitConverter.ToSingle(b, 0))
-                Case 5
+                Case BacnetApplicationTags.BACNET_APPLICATION_TAG_DOUBLE
                     Dim b = Bytes(8)
                     If BitConverter.IsLittleEndian Then Array.Reverse(b)
                     Return New BacnetValue(tag, BitConverter.ToDouble(b, 0))
-                Case 6
+                Case BacnetApplicationTags.BACNET_APPLICATION_TAG_OCTET_STRING
                     Return New BacnetValue(tag, Bytes(h.Length))
-                Case 7
-                    Dim b = Bytes(h.Length)
-                    Return New BacnetValue(tag, CharacterString(b))
-                Case 8
+                Case BacnetApplicationTags.BACNET_APPLICATION_TAG_CHARACTER_STRING
+                    Return New BacnetValue(tag, CharacterString(Bytes(h.Length)))
+                Case BacnetApplicationTags.BACNET_APPLICATION_TAG_BIT_STRING
                     Dim b = Bytes(h.Length)
                     Dim bs As New BacnetBitString() With {.value = New Byte() {}}
                     If b.Length > 0 Then
@@ -337,13 +336,13 @@ Namespace System.IO.BACnet
                         bs.bits_used = CByte((b.Length - 1) * 8 - b(0))
                     End If
                     Return New BacnetValue(tag, bs)
-                Case 10
+                Case BacnetApplicationTags.BACNET_APPLICATION_TAG_DATE
                     Dim b = Bytes(4)
                     Return New BacnetValue(tag, New BacnetDate(b(0), b(1), b(2), b(3)))
-                Case 11
+                Case BacnetApplicationTags.BACNET_APPLICATION_TAG_TIME
                     Dim b = Bytes(4)
                     Return New BacnetValue(tag, New BacnetTime(b(0), b(1), b(2), b(3)))
-                Case 12
+                Case BacnetApplicationTags.BACNET_APPLICATION_TAG_OBJECT_ID
                     Return New BacnetValue(tag, ObjectIdFrom(CUInt(UnsignedContent(4))))
                 Case Else
                     Return New BacnetValue(tag, Bytes(h.Length))
@@ -398,7 +397,7 @@ Namespace System.IO.BACnet
                         depth += 1
                     ElseIf inner.Closing Then
                         depth -= 1
-                    ElseIf inner.Context OrElse inner.Number <> 1 Then
+                    ElseIf inner.Context OrElse inner.Number <> BacnetApplicationTags.BACNET_APPLICATION_TAG_BOOLEAN Then
                         Position += inner.Length
                     End If
                 End While

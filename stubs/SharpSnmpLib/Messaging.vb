@@ -141,7 +141,7 @@ Namespace Lextm.SharpSnmpLib.Messaging
             Dim level = Header.SecurityLevel
             Dim data = Scope.ToBytes()
             If (level And Levels.Privacy) <> Levels.None Then data = Tlv(SnmpType.OctetString, Privacy.Encrypt(data, Parameters))
-            Dim build = Function(p As SecurityParameters) Constructed(SnmpType.Sequence, IntegerTlv(3), Header.ToBytes(), Tlv(SnmpType.OctetString, p.ToBytes()), data)
+            Dim build = Function(p As SecurityParameters) Constructed(SnmpType.Sequence, IntegerTlv(VersionCode.V3), Header.ToBytes(), Tlv(SnmpType.OctetString, p.ToBytes()), data)
             If Not m_NeedAuthentication OrElse (level And Levels.Authentication) = Levels.None Then Return build(Parameters)
             Dim auth = Privacy.AuthenticationProvider
             Dim clean = build(Parameters.WithAuthentication(auth.CleanDigest.GetRaw()))

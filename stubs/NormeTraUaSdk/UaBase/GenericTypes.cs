@@ -116,7 +116,7 @@ namespace NormeTra.UaBase
                 case BuiltInType.Double: return 0d;
                 case BuiltInType.DateTime: return DateTime.MinValue;
                 case BuiltInType.Guid: return Guid.Empty;
-                case BuiltInType.StatusCode: return new StatusCode(0);
+                case BuiltInType.StatusCode: return new StatusCode(StatusCodes.Good);
                 case BuiltInType.NodeId: return NodeId.Null;
                 default: return null;
             }

@@ -235,6 +235,6 @@ namespace NormeTra.UaBase
 
     // Data type definitions
     public class DataTypeDefinition { }
-    public class StructureField { public string Name { get; set; } public LocalizedText Description { get; set; } public NodeId DataType { get; set; } public int ValueRank { get; set; } = -1; public UInt32Collection ArrayDimensions { get; set; } public uint MaxStringLength { get; set; } public bool IsOptional { get; set; } }
+    public class StructureField { public string Name { get; set; } public LocalizedText Description { get; set; } public NodeId DataType { get; set; } public int ValueRank { get; set; } = ValueRanks.Scalar; public UInt32Collection ArrayDimensions { get; set; } public uint MaxStringLength { get; set; } public bool IsOptional { get; set; } }
     public class StructureDefinition : DataTypeDefinition { public NodeId DefaultEncodingId { get; set; } public NodeId BaseDataType { get; set; } public StructureType StructureType { get; set; } public StructureFieldCollection Fields { get; set; } = new StructureFieldCollection(); }
 }

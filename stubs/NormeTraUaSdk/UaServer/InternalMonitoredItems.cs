@@ -138,7 +138,7 @@ namespace NormeTra.UaServer
         {
             if (last == null) return true;
             if (last.StatusCode.Code != value.StatusCode.Code) return true;
-            if (filter != null && filter.DeadbandType == 1 && IsNumber(last.WrappedValue.Value) && IsNumber(value.WrappedValue.Value))
+            if (filter != null && filter.DeadbandType == (uint)DeadbandType.Absolute && IsNumber(last.WrappedValue.Value) && IsNumber(value.WrappedValue.Value))
                 return Math.Abs(Convert.ToDouble(last.WrappedValue.Value) - Convert.ToDouble(value.WrappedValue.Value)) > filter.DeadbandValue;
             return !Equals(last.WrappedValue.Value, value.WrappedValue.Value) && !(last.WrappedValue.Value is Array a && value.WrappedValue.Value is Array b && a.Length == b.Length && a.Cast<object>().SequenceEqual(b.Cast<object>()));
         }

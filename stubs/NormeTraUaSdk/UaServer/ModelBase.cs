@@ -70,7 +70,7 @@ namespace NormeTra.UaServer
     }
 
     /// <summary>An instance of BaseObjectType or a subtype, as a .NET object.</summary>
-    [UaTypeDefinition(NodeId = 58, NamespaceUri = Namespaces.OpcUa)]
+    [UaTypeDefinition(NodeId = ObjectTypes.BaseObjectType, NamespaceUri = Namespaces.OpcUa)]
     public class BaseObjectModel : ModelControllerBase
     {
         public BaseObjectModel() : this(null) { }
@@ -96,7 +96,7 @@ namespace NormeTra.UaServer
     }
 
     /// <summary>An instance of BaseVariableType or a subtype: its value and the variable attributes.</summary>
-    [UaTypeDefinition(NodeId = 62, NamespaceUri = Namespaces.OpcUa)]
+    [UaTypeDefinition(NodeId = VariableTypes.BaseVariableType, NamespaceUri = Namespaces.OpcUa)]
     public class BaseVariableModel : ModelControllerBase
     {
         private object m_value;
@@ -125,14 +125,14 @@ namespace NormeTra.UaServer
         public StatusCode StatusCode { get; set; }
     }
 
-    [UaTypeDefinition(NodeId = 63, NamespaceUri = Namespaces.OpcUa)]
+    [UaTypeDefinition(NodeId = VariableTypes.BaseDataVariableType, NamespaceUri = Namespaces.OpcUa)]
     public class BaseDataVariableModel : BaseVariableModel
     {
         public BaseDataVariableModel() : this(null) { }
         public BaseDataVariableModel(BaseDataVariableModel template, DummyArgument dummy = null) : base(template) { }
     }
 
-    [UaTypeDefinition(NodeId = 63, NamespaceUri = Namespaces.OpcUa)]
+    [UaTypeDefinition(NodeId = VariableTypes.BaseDataVariableType, NamespaceUri = Namespaces.OpcUa)]
     public class BaseDataVariableModel<T> : BaseDataVariableModel
     {
         public BaseDataVariableModel() : this(null) { }
@@ -146,7 +146,7 @@ namespace NormeTra.UaServer
         }
     }
 
-    [UaTypeDefinition(NodeId = 68, NamespaceUri = Namespaces.OpcUa)]
+    [UaTypeDefinition(NodeId = VariableTypes.PropertyType, NamespaceUri = Namespaces.OpcUa)]
     public class PropertyModel<T> : BaseVariableModel
     {
         public PropertyModel() : this(null) { }
