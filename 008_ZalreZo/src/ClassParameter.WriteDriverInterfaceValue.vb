@@ -248,7 +248,7 @@ Partial Class ClassParameter
         If ModbusWordSwap Then SwapWordPairs(Words)
         If ModbusByteSwap Then
             For I As Integer = 0 To Words.Length - 1
-                Words(I) = CUShort((Words(I) >> 8) Or ((Words(I) And &HFFUS) << 8))
+                Words(I) = (Words(I) >> 8) Or ((Words(I) And &HFFUS) << 8)
             Next
         End If
         Payload(4) = Words.Length

@@ -35,9 +35,9 @@ Friend Class SNMPDiscovery
     ''' </summary>
     Friend Shared Function SecureSNMPDiscover(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal Values() As Object, ByVal CallDirectly As Boolean, ByVal UseProtobuf As Boolean) As Object
         Try
-            Dim tempstring As String = ""
-            If OASUsers.ValidUserID(SecUserName, SecPasswordEncrypted, "BrowseOPCServers", tempstring, False) = False Then
-                Return New Object() {"Error", "Invalid Security Access for browsing SNMP agents" & vbCrLf & vbCrLf & tempstring}
+            Dim ErrorString As String = ""
+            If OASUsers.ValidUserID(SecUserName, SecPasswordEncrypted, "BrowseOPCServers", ErrorString, False) = False Then
+                Return New Object() {"Error", "Invalid Security Access for browsing SNMP agents" & vbCrLf & vbCrLf & ErrorString}
             End If
             Return localSNMPDiscover(Values)
         Catch ex As Exception
@@ -53,9 +53,9 @@ Friend Class SNMPDiscovery
     ''' </summary>
     Friend Shared Function SecureSNMPTagPlan(ByVal SecUserName As String, ByVal SecPasswordEncrypted As String, ByVal Values() As Object, ByVal CallDirectly As Boolean, ByVal UseProtobuf As Boolean) As Object
         Try
-            Dim tempstring As String = ""
-            If OASUsers.ValidUserID(SecUserName, SecPasswordEncrypted, "BrowseOPCServers", tempstring, False) = False Then
-                Return New Object() {"Error", "Invalid Security Access for browsing SNMP agents" & vbCrLf & vbCrLf & tempstring}
+            Dim ErrorString As String = ""
+            If OASUsers.ValidUserID(SecUserName, SecPasswordEncrypted, "BrowseOPCServers", ErrorString, False) = False Then
+                Return New Object() {"Error", "Invalid Security Access for browsing SNMP agents" & vbCrLf & vbCrLf & ErrorString}
             End If
             Return localSNMPTagPlan(Text(Values, 1))
         Catch ex As Exception
@@ -144,9 +144,8 @@ Friend Class SNMPDiscovery
     End Function
 
     Private Shared Function Number(ByVal Values() As Object, ByVal index As Integer, ByVal fallback As Integer) As Integer
-        Dim t As String = Text(Values, index)
         Dim n As Integer
-        If Integer.TryParse(t, NumberStyles.Integer, CultureInfo.InvariantCulture, n) Then Return n
+        If Integer.TryParse(Text(Values, index), NumberStyles.Integer, CultureInfo.InvariantCulture, n) Then Return n
         Return fallback
     End Function
 

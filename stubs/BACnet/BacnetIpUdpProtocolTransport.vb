@@ -165,8 +165,7 @@ Namespace System.IO.BACnet
         End Sub
 
         Friend Sub SendRegisterForeignDevice(bbmd As IPEndPoint, ttlSeconds As Short)
-            Dim b As Byte() = {BvlcType, BvlcRegisterForeignDevice, 0, 6, CByte((ttlSeconds >> 8) And &HFF), CByte(ttlSeconds And &HFF)}
-            SendRaw(b, bbmd)
+            SendRaw(New Byte() {BvlcType, BvlcRegisterForeignDevice, 0, 6, CByte((ttlSeconds >> 8) And &HFF), CByte(ttlSeconds And &HFF)}, bbmd)
         End Sub
 
         Private Sub SendRaw(datagram As Byte(), ep As IPEndPoint)

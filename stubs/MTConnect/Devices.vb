@@ -144,8 +144,8 @@ Namespace MTConnect.Devices
                             c.DataItemList.Add(ReadDataItem(di))
                         Next
                     Case "Components"
-                        For Each sub1 In child.Elements()
-                            c.ComponentList.Add(ReadComponent(sub1))
+                        For Each subComponent In child.Elements()
+                            c.ComponentList.Add(ReadComponent(subComponent))
                         Next
                 End Select
             Next

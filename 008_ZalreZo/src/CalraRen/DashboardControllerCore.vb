@@ -54,8 +54,7 @@ Friend NotInheritable Class DashboardControllerCore
         End If
 
         Await UIEngine.ConfigStore.UpdateDashConfig(session, config)
-        Dim result As New Messages.Response With {.status = "OK", .messages = New List(Of String) From {"Config Imported"}, .data = config}
-        Return New ObjectResult(result)
+        Return New ObjectResult(New Messages.Response With {.status = "OK", .messages = New List(Of String) From {"Config Imported"}, .data = config})
     End Function
 
     ''' <summary>
