@@ -274,9 +274,9 @@ Partial Friend Class ClassParameter
                                                 ' result, including negatives, fractions and NaN,
                                                 ' becomes True. Only an exact 0 becomes False.
                                                 If m_Parser.ValueAsDouble = 0 Then
-                                                    Value = CBool(False)
+                                                    Value = False
                                                 Else
-                                                    Value = CBool(True)
+                                                    Value = True
                                                 End If
                                                 TagQuality = True
                                             Catch ex As Exception

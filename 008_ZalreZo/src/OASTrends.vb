@@ -186,13 +186,13 @@ Friend Class OASTrends
                                     If UseProtobuf Then
                                         chartData.Version = 1
                                     Else
-                                        values_Return.Add(CInt(1))
+                                        values_Return.Add(1)
                                     End If
                                 Else
                                     If UseProtobuf Then
                                         chartData.Version = 2
                                     Else
-                                        values_Return.Add(CInt(2))
+                                        values_Return.Add(2)
                                     End If
                                 End If
                                 ' Slot 1 holds the row count, still 0 here. It is overwritten at
@@ -248,13 +248,13 @@ Friend Class OASTrends
                                 If UseProtobuf Then
                                     chartData.Version = 1
                                 Else
-                                    values_Return.Add(CInt(1))
+                                    values_Return.Add(1)
                                 End If
                             Else
                                 If UseProtobuf Then
                                     chartData.Version = 2
                                 Else
-                                    values_Return.Add(CInt(2))
+                                    values_Return.Add(2)
                                 End If
                             End If
                             If Not UseProtobuf Then values_Return.Add(numberOfValueArrays)
@@ -2081,7 +2081,7 @@ Friend Class OASTrends
         If EnableRetainTrendsFile Then
             Try
                 Dim trendDataForCharts2 = New List(Of Object)
-                trendDataForCharts2.Add(CInt(4))
+                trendDataForCharts2.Add(4)
                 trendDataForCharts2.Add(ModuleCommon.LongestActualTrendTimeFrame)
                 ' Lock order is colTrendData then colTrendTime, the same as LogTrendCache and
                 ' LoadRealTimeTrends. Both dictionaries must hold the same keys with lists of

@@ -51,7 +51,7 @@ Friend Class OASTCPClient
     Friend Shared UseSecureBinary As Boolean = False
     Friend Shared SecureBinaryPort As Integer = 58732
     Friend Shared SecureBinaryBackupPort As Integer = 58733
-    Friend Shared PlaintextPrimaryPort As Integer = 58727
+    Friend Shared PlaintextPrimaryPort As Integer = defaultport
     Friend Shared PlaintextBackupPort As Integer = 58737
 
     ''' <summary>

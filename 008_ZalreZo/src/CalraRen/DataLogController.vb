@@ -96,7 +96,7 @@ Partial Public Class DataLogController
         If String.IsNullOrWhiteSpace(networknode) And String.IsNullOrWhiteSpace(ldc) Then
             results = OASTrends.SecureGetDataLoggingData(session.Username, session.CryptPassword, name, sd, ed)
         Else
-            results = GetLDCData("SecureGetDataLoggingData", {CInt(1), "", session.CryptPassword, name, sd, ed}, networknode, ldc)
+            results = GetLDCData("SecureGetDataLoggingData", {1, "", session.CryptPassword, name, sd, ed}, networknode, ldc)
         End If
 
         ' A null result, or one not marked "Success", gives a null body rather than an error
