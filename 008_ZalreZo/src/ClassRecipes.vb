@@ -375,8 +375,9 @@ Class ClassRecipes
                                 blnReturn = False
                             Else
                                 Try
-                                    CType(colRecipes(strName), ClassRecipe).Shutdown()
-                                    strGUID = CType(colRecipes(strName), ClassRecipe).RecipeConnInstanceGUID
+                                    Dim removedRecipe As ClassRecipe = CType(colRecipes(strName), ClassRecipe)
+                                    removedRecipe.Shutdown()
+                                    strGUID = removedRecipe.RecipeConnInstanceGUID
                                     colRecipes.Remove(strName)
                                     If RecipeConnsTurnOff_45.ContainsKey(strGUID) = False Then
                                         RecipeConnsTurnOff_45.Add(strGUID, strGUID)

@@ -259,14 +259,14 @@ Module FENREVELAlarmPhilosophyConfigStore
 
         ' Because ranks were checked contiguous, these are exactly 0 to count-1.
         Dim classRanks As New HashSet(Of Integer)(prios.Select(Function(p) p.Rank))
-        Dim seenCell As New HashSet(Of String)
         For Each s In sevs
             For Each r In bands
                 ' Every (consequence, band) pair must be present. Cells whose ranks fall
                 ' outside these ranges are never looked at.
-                Dim cell = cfg.Matrix.FirstOrDefault(Function(c) c.SeverityRank = s.Rank AndAlso c.ResponseBandRank = r.Rank)
-                If cell Is Nothing Then Return "The matrix is missing the cell for '" & s.Name & "' × '" & r.Name & "'."
-                If Not seenCell.Add(s.Rank & ":" & r.Rank) OrElse cfg.Matrix.Where(Function(c) c.SeverityRank = s.Rank AndAlso c.ResponseBandRank = r.Rank).Count() > 1 Then Return "The matrix has a duplicate cell for '" & s.Name & "' × '" & r.Name & "'."
+                Dim cells = cfg.Matrix.Where(Function(c) c.SeverityRank = s.Rank AndAlso c.ResponseBandRank = r.Rank).Take(2).ToList()
+                If cells.Count = 0 Then Return "The matrix is missing the cell for '" & s.Name & "' × '" & r.Name & "'."
+                Dim cell = cells(0)
+                If cells.Count > 1 Then Return "The matrix has a duplicate cell for '" & s.Name & "' × '" & r.Name & "'."
                 ' Any level that is not alarm-worthy, not only rank 0, must map to -1.
                 If s.IsAlarmWorthy Then
                     If Not classRanks.Contains(cell.PriorityClassRank) Then Return "The matrix cell for '" & s.Name & "' × '" & r.Name & "' must map to a priority class."

@@ -21,7 +21,6 @@ Partial Friend Class OASSecurity
                 Dim Serializer As New BinaryFormatter
                 Serializer.Binder = TypeOnlyBinder.Default
                 Serializer.Serialize(Writer, Securities)
-                Writer.Close()
             End Using
 
             Exit Sub

@@ -389,10 +389,7 @@ Partial Class FENREVELWriteTagValues
             If FENREVELLogs.m_LogErrors Then FENREVELLogs.LogError("ModuleCommon: WriteTagsWithResults: Main Exception: " + ex.Message)
             If WriteResultsGuidS IsNot Nothing Then
                 SyncLock ModuleCommon.ColWriteTagsWithResults
-                    Try
-                        ModuleCommon.ColWriteTagsWithResults.Remove(WriteResultsGuidS)
-                    Catch
-                    End Try
+                    ModuleCommon.ColWriteTagsWithResults.Remove(WriteResultsGuidS)
                 End SyncLock
             End If
             ' When Tags is set, every slot gets code 10. When Tags is Nothing, the function
@@ -483,8 +480,7 @@ Partial Class FENREVELWriteTagValues
             Return returnResults
 
         Catch ex As Exception
-            ' As above, code 10 fills every slot when Tags is set, and only a Nothing tag list is
-            ' logged.
+            ' Code 10 fills every slot when Tags is set, and only a Nothing tag list is logged.
             If Tags IsNot Nothing Then
                 Dim returnValues(Tags.Length - 1) As Integer
                 For ii = 0 To Tags.Length - 1

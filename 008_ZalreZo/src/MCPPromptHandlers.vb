@@ -45,14 +45,14 @@ Friend Class MCPPromptHandlers
         ' Collect matching tags directly from m_Tags
         Dim matchingTags As New List(Of String)
 
+        Dim wildcard As Regex = If(tagPattern.Contains("*"), New Regex("^" & Regex.Escape(tagPattern).Replace("\*", ".*") & "$", RegexOptions.IgnoreCase), Nothing)
         ' The lock is held for the whole scan, including the per-tag browse checks.
         SyncLock OASTags.m_Tags
             For Each entry As KeyValuePair(Of String, Object) In OASTags.m_Tags
                 Dim tagName As String = entry.Key.ToString()
 
                 ' Simple wildcard matching
-                If tagPattern = "*" OrElse If(tagPattern.Contains("*"),
-                        Regex.IsMatch(tagName, "^" & Regex.Escape(tagPattern).Replace("\*", ".*") & "$", RegexOptions.IgnoreCase),
+                If tagPattern = "*" OrElse If(wildcard IsNot Nothing, wildcard.IsMatch(tagName),
                         tagName.Contains(tagPattern, StringComparison.OrdinalIgnoreCase)) Then
                     ' Only names the user may browse are listed. session must not be Nothing once
                     ' any tag name matches.

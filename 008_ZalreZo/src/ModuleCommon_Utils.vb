@@ -587,17 +587,12 @@ Module ModuleCommon_Utils
 			Dim tempSplit() As String = localString.Split("|", StringSplitOptions.None)
 			' A bad element stops conversion, is logged, and an empty array is returned.
 			' "1|x|3" gives an empty array, and "1||3" gives the same.
-			Try
-				If tempSplit IsNot Nothing Then
-					ReDim returnArray(tempSplit.GetLength(0) - 1)
-					For index As Integer = 0 To tempSplit.GetLength(0) - 1
-						returnArray(index) = Convert.ToInt32(tempSplit(index))
-					Next index
-				End If
-			Catch ex As System.Exception
-				If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleOPCSystems: GetIntArrayFromString: Conversion Exception: " & ex.Message)
-				Return Array.Empty(Of Integer)
-			End Try
+			If tempSplit IsNot Nothing Then
+				ReDim returnArray(tempSplit.GetLength(0) - 1)
+				For index As Integer = 0 To tempSplit.GetLength(0) - 1
+					returnArray(index) = Convert.ToInt32(tempSplit(index))
+				Next index
+			End If
 			Return returnArray
 		Catch ex As System.Exception
 			If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleOPCSystems: GetIntArrayFromString: Main Exception: " & ex.Message)

@@ -71,7 +71,7 @@ Partial Friend Class OASConfig
         ' for them.
         If String.IsNullOrEmpty(targetName) Then Return
         SyncLock s_recentlyAddedLock
-            s_recentlyAddedTags(targetType & "|" & targetName) = DateTime.UtcNow
+            s_recentlyAddedTags(RecentlyAddedKey(targetType, targetName)) = DateTime.UtcNow
             ' Expired entries are swept only once the map exceeds 200 keys. The 60-second cutoff
             ' is wider than the 30-second window, so entries aged 30 to 60 seconds stay until read
             ' but already report False.
@@ -89,10 +89,10 @@ Partial Friend Class OASConfig
         If String.IsNullOrEmpty(targetName) Then Return False
         SyncLock s_recentlyAddedLock
             Dim addedAt As DateTime
-            If s_recentlyAddedTags.TryGetValue(targetType & "|" & targetName, addedAt) Then
+            If s_recentlyAddedTags.TryGetValue(RecentlyAddedKey(targetType, targetName), addedAt) Then
                 If (DateTime.UtcNow - addedAt).TotalSeconds <= RECENT_ADD_WINDOW_SECONDS Then Return True
                 ' A stale entry is removed when read, keeping the map small between sweeps.
-                s_recentlyAddedTags.Remove(targetType & "|" & targetName)
+                s_recentlyAddedTags.Remove(RecentlyAddedKey(targetType, targetName))
             End If
         End SyncLock
         Return False
@@ -124,14 +124,18 @@ Partial Friend Class OASConfig
     row.Description, "", "", AuditCategory.ConfigCrud)
             ' Marking after the Add row means a Set* on the same record within 30 seconds records
             ' one "Initial property values" row instead of per-property changes.
-            MarkRecentlyAdded(If(row.ConfigType = "Tags", "Tag", row.ConfigType), row.Name)
+            MarkRecentlyAdded(row.ConfigType, row.Name)
         End If
         ' Cancelled: silent drop. No audit trace; the attempt rows stand on their own.
     End Sub
+    ''' <summary>The map key of a record: the config type "Tags" and the type "Tag" share one key.</summary>
+    Private Shared Function RecentlyAddedKey(ByVal targetType As String, ByVal targetName As String) As String
+        Return If(targetType = "Tags", "Tag", targetType) & "|" & targetName
+    End Function
     Private Shared Sub ClearRecentlyAdded(ByVal targetType As String, ByVal targetName As String)
         If String.IsNullOrEmpty(targetName) Then Return
         SyncLock s_recentlyAddedLock
-            s_recentlyAddedTags.Remove(targetType & "|" & targetName)
+            s_recentlyAddedTags.Remove(RecentlyAddedKey(targetType, targetName))
         End SyncLock
     End Sub
 
@@ -411,10 +415,8 @@ Partial Friend Class OASConfig
         End If
 
         If Not skipRecentCheck Then
-            ' This check runs only when no changed-property filter was given. Tags are looked up
-            ' as "Tag|name", so a mark for a tag only matches here when it was made with
-            ' targetType "Tag".
-            If WasRecentlyAdded(If(configType = "Tags", "Tag", configType), target) Then
+            ' This check runs only when no changed-property filter was given.
+            If WasRecentlyAdded(configType, target) Then
                 Dim nonDefault As String = BuildNonDefaultSummary(names, values, 24)
                 ' The field count is names.Length, which can exceed the number of name/value pairs
                 ' actually used.
@@ -437,7 +439,7 @@ Partial Friend Class OASConfig
                 Next
                 ' Cleared so only the first Set* after an add gets the initial-values row; later
                 ' calls log per-property changes.
-                ClearRecentlyAdded(If(configType = "Tags", "Tag", configType), target)
+                ClearRecentlyAdded(configType, target)
                 Return
             End If
         End If

@@ -159,102 +159,100 @@ Partial Class OASDataRoute
                                     If rowLen = 0 Then Continue For
                                     locError = ""
 
-                                    If rowLen > 0 Then
-                                        Dim DoubleDoubleQuotes As Boolean = False
+                                    Dim DoubleDoubleQuotes As Boolean = False
 
-                                        Try
-                                            For z = 0 To rowLen - 1
+                                    Try
+                                        For z = 0 To rowLen - 1
 
-                                                ' A field boundary is either a delimiter or an
-                                                ' opening quote in the first position.
-                                                If rowValue(z) = CSVFieldDelimiter Or (z = 0 And rowValue(z) = Chr(34)) Then
-                                                    If (z > 0 Or rowValue(z) = CSVFieldDelimiter) And DoubleDoubleQuotes = False Then myFields.Add(locError.Trim)
-                                                    DoubleDoubleQuotes = False
-                                                    locError = ""
+                                            ' A field boundary is either a delimiter or an
+                                            ' opening quote in the first position.
+                                            If rowValue(z) = CSVFieldDelimiter Or (z = 0 And rowValue(z) = Chr(34)) Then
+                                                If (z > 0 Or rowValue(z) = CSVFieldDelimiter) And DoubleDoubleQuotes = False Then myFields.Add(locError.Trim)
+                                                DoubleDoubleQuotes = False
+                                                locError = ""
 
-                                                    If z + 2 < rowLen Then
-                                                        ' VB's And binds tighter than Or, so this reads as
-                                                        ' (delimiter And next is a quote) Or a quote at z. z
-                                                        ' then moves past the opening quote, and past the
-                                                        ' delimiter too when there is one.
-                                                        If rowValue(z) = CSVFieldDelimiter And rowValue(z + 1) = Chr(34) Or rowValue(z) = Chr(34) Then
-                                                            If rowValue(z) = Chr(34) Then
-                                                                z += 1
-                                                            Else
-                                                                z += 2
-                                                            End If
-
-                                                            ' The count starts at 1 for the opening quote. A
-                                                            ' quoted field ends only at a quote that is followed
-                                                            ' by the delimiter and makes the count even, so a
-                                                            ' delimiter inside quotes stays part of the value.
-                                                            Dim numDoubleQuotes As Integer = 1
-                                                            Dim skipFlag As Boolean = False
-
-                                                            For y = z To rowLen - 1
-                                                                If rowValue(y) = Chr(34) Then
-                                                                    numDoubleQuotes += 1
-
-                                                                    If y = rowLen - 1 Then
-                                                                        myFields.Add(locError.Trim)
-                                                                        locError = ""
-                                                                        z = y
-                                                                        Exit For
-                                                                    ElseIf rowValue(y + 1) = CSVFieldDelimiter And numDoubleQuotes Mod 2 = 0 Then
-                                                                        z = y
-                                                                        Exit For
-                                                                    End If
-                                                                End If
-
-                                                                If skipFlag Then
-                                                                    skipFlag = False
-                                                                Else
-                                                                    ' A doubled quote "" inside a quoted field is kept
-                                                                    ' as one quote: the first is appended and the second
-                                                                    ' is skipped. Both are counted above, so the
-                                                                    ' even/odd test is unchanged.
-                                                                    locError &= rowValue(y)
-                                                                    Try
-                                                                        If rowValue(y) = Chr(34) And rowValue(y + 1) = Chr(34) Then skipFlag = True
-                                                                    Catch ex As Exception
-                                                                        ' At the last character the y + 1 lookup throws, and
-                                                                        ' that is treated the same as a skip.
-                                                                        skipFlag = True
-                                                                    End Try
-                                                                End If
-                                                            Next
-
-                                                            If y = rowLen - 1 Then z = y
+                                                If z + 2 < rowLen Then
+                                                    ' VB's And binds tighter than Or, so this reads as
+                                                    ' (delimiter And next is a quote) Or a quote at z. z
+                                                    ' then moves past the opening quote, and past the
+                                                    ' delimiter too when there is one.
+                                                    If rowValue(z) = CSVFieldDelimiter And rowValue(z + 1) = Chr(34) Or rowValue(z) = Chr(34) Then
+                                                        If rowValue(z) = Chr(34) Then
+                                                            z += 1
+                                                        Else
+                                                            z += 2
                                                         End If
 
-                                                    ElseIf z = rowLen - 1 AndAlso locError.Length = 0 AndAlso myFields.Count = NumberOfChecks - 1 AndAlso rowValue(z) = CSVFieldDelimiter Then
-                                                        myFields.Add(locError.Trim)
-                                                        locError = ""
+                                                        ' The count starts at 1 for the opening quote. A
+                                                        ' quoted field ends only at a quote that is followed
+                                                        ' by the delimiter and makes the count even, so a
+                                                        ' delimiter inside quotes stays part of the value.
+                                                        Dim numDoubleQuotes As Integer = 1
+                                                        Dim skipFlag As Boolean = False
+
+                                                        For y = z To rowLen - 1
+                                                            If rowValue(y) = Chr(34) Then
+                                                                numDoubleQuotes += 1
+
+                                                                If y = rowLen - 1 Then
+                                                                    myFields.Add(locError.Trim)
+                                                                    locError = ""
+                                                                    z = y
+                                                                    Exit For
+                                                                ElseIf rowValue(y + 1) = CSVFieldDelimiter And numDoubleQuotes Mod 2 = 0 Then
+                                                                    z = y
+                                                                    Exit For
+                                                                End If
+                                                            End If
+
+                                                            If skipFlag Then
+                                                                skipFlag = False
+                                                            Else
+                                                                ' A doubled quote "" inside a quoted field is kept
+                                                                ' as one quote: the first is appended and the second
+                                                                ' is skipped. Both are counted above, so the
+                                                                ' even/odd test is unchanged.
+                                                                locError &= rowValue(y)
+                                                                Try
+                                                                    If rowValue(y) = Chr(34) And rowValue(y + 1) = Chr(34) Then skipFlag = True
+                                                                Catch ex As Exception
+                                                                    ' At the last character the y + 1 lookup throws, and
+                                                                    ' that is treated the same as a skip.
+                                                                    skipFlag = True
+                                                                End Try
+                                                            End If
+                                                        Next
+
+                                                        If y = rowLen - 1 Then z = y
                                                     End If
 
-                                                ElseIf z > 0 And z < rowLen - 1 Then
-                                                    ' In unquoted text, a quote next to a delimiter is
-                                                    ' dropped and every other character is kept.
-                                                    If Not ((rowValue(z - 1) = CSVFieldDelimiter Or rowValue(z + 1) = CSVFieldDelimiter) And rowValue(z) = Chr(34)) Then
-                                                        locError &= rowValue(z)
-                                                    End If
-                                                Else
-                                                    If Not rowValue(z) = Chr(34) Then
-                                                        locError &= rowValue(z)
-                                                    End If
+                                                ElseIf z = rowLen - 1 AndAlso locError.Length = 0 AndAlso myFields.Count = NumberOfChecks - 1 AndAlso rowValue(z) = CSVFieldDelimiter Then
+                                                    myFields.Add(locError.Trim)
+                                                    locError = ""
                                                 End If
-                                            Next
-                                            ' The last field has no delimiter after it and is
-                                            ' added here. This also covers a row with a single
-                                            ' field.
-                                            If locError.Length > 0 Then 'For one element and last element
-                                                myFields.Add(locError.Trim)
-                                                locError = ""
-                                            End If
-                                        Catch ex As Exception
 
-                                        End Try
-                                    End If
+                                            ElseIf z > 0 And z < rowLen - 1 Then
+                                                ' In unquoted text, a quote next to a delimiter is
+                                                ' dropped and every other character is kept.
+                                                If Not ((rowValue(z - 1) = CSVFieldDelimiter Or rowValue(z + 1) = CSVFieldDelimiter) And rowValue(z) = Chr(34)) Then
+                                                    locError &= rowValue(z)
+                                                End If
+                                            Else
+                                                If Not rowValue(z) = Chr(34) Then
+                                                    locError &= rowValue(z)
+                                                End If
+                                            End If
+                                        Next
+                                        ' The last field has no delimiter after it and is
+                                        ' added here. This also covers a row with a single
+                                        ' field.
+                                        If locError.Length > 0 Then 'For one element and last element
+                                            myFields.Add(locError.Trim)
+                                            locError = ""
+                                        End If
+                                    Catch ex As Exception
+
+                                    End Try
 
                                     ' CSVFieldNames()As String from header row
 

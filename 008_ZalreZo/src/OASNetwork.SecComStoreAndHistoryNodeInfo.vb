@@ -42,7 +42,6 @@ Partial Class OASNetwork
                     Dim Item, ItemName As String
                     Dim i, ii As Integer
 
-                    ii = 0
                     For i = 0 To NewCount - 1
                         Try
                             ii = i * 2
@@ -91,9 +90,6 @@ Partial Class OASNetwork
                                 ' names stay aligned.
                                 Case "OASFramework45ServiceStopping"
                             End Select
-
-                            ' Steps past the value so the next name is read from an even slot.
-                            ii = ii + 1
                         Catch
                         End Try
                     Next

@@ -197,7 +197,6 @@ Partial Friend Class OASTags
                         .Binder = TypeOnlyBinder.Default
                         .Serialize(fstream, OASTags.BaseGroup)
                     End With
-                    fstream.Close()
                     End Using
                     m_LastUsedTagConfigurationFilePath = ConfigurationFilePath
                     File.Copy(ConfigurationFilePath, ConfigurationFilePath & "_Backup", True)

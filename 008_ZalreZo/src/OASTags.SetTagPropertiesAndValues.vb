@@ -138,6 +138,7 @@ Partial Friend Class OASTags
         For CountPropertyName As Integer = 0 To PropertyNames.GetLength(0) - 1
             If PropertyNames(CountPropertyName).Contains("_") Then
                 Dim StringArray As String() = PropertyNames(CountPropertyName).Split("_", StringSplitOptions.None)
+                Property_s(CountPropertyName) = PropertyNames(CountPropertyName).Remove(0, StringArray(0).Length + 1)
                 Select Case StringArray(0)
                     Case "Value"
                         Parameters(CountPropertyName) = "Value"
@@ -155,12 +156,8 @@ Partial Friend Class OASTags
                         Parameters(CountPropertyName) = "ROCAlarmLimit"
                     Case Else
                         Parameters(CountPropertyName) = "Value"
+                        Property_s(CountPropertyName) = PropertyNames(CountPropertyName)
                 End Select
-                If Parameters(CountPropertyName) = "Value" AndAlso StringArray(0) <> "Value" Then
-                    Property_s(CountPropertyName) = PropertyNames(CountPropertyName)
-                Else
-                    Property_s(CountPropertyName) = PropertyNames(CountPropertyName).Remove(0, StringArray(0).Length + 1)
-                End If
             Else
                 Parameters(CountPropertyName) = "Value"
                 Property_s(CountPropertyName) = PropertyNames(CountPropertyName)

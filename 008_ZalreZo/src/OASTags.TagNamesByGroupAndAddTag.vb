@@ -437,17 +437,15 @@ Partial Friend Class OASTags 'instance value for OAS tags that will behave somew
             ' uniqueGUID appears in m_TagConfigResponses. The entry is removed after reading, so
             ' each response is taken once.
             Dim returnArray As ClassNameAndObject = Nothing
-            Dim responseFound As Boolean = False
             Do 'wait for response
                 Threading.Thread.Sleep(50)
                 SyncLock m_TagConfigResponses
                     If m_TagConfigResponses.ContainsKey(uniqueGUID) Then
                         returnArray = m_TagConfigResponses(uniqueGUID)
                         m_TagConfigResponses.Remove(uniqueGUID)
-                        responseFound = True
                     End If
                 End SyncLock
-            Loop While responseFound = False
+            Loop While returnArray Is Nothing
 
             Return returnArray.Value
 

@@ -198,8 +198,6 @@ Friend Class OASUDPReceive
 					Dim mBinaryFormatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter With {.Binder = TypeOnlyBinder.Default}
 
 					mBinaryFormatter.Serialize(mFileStream, m_UDPReceive)
-
-					mFileStream.Close()
 				End Using
 
 				m_LastUsedUDPReceiveConfigurationFilePath = ConfigurationFilePath

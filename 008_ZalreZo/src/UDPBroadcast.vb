@@ -334,23 +334,16 @@ Friend Class OASUDPBroadcast
             End If
 
 
-            Dim m_UDPBroadcastFile As FileStream = Nothing
             Try
-                m_UDPBroadcastFile = New FileStream(ConfigurationFilePath, FileMode.Create)
-                Dim formatter As BinaryFormatter = New BinaryFormatter()
-                formatter.Binder = TypeOnlyBinder.Default
-                formatter.Serialize(m_UDPBroadcastFile, m_UDPBroadcast)
-                m_UDPBroadcastFile.Close()
+                Using m_UDPBroadcastFile As New FileStream(ConfigurationFilePath, FileMode.Create)
+                    Dim formatter As BinaryFormatter = New BinaryFormatter()
+                    formatter.Binder = TypeOnlyBinder.Default
+                    formatter.Serialize(m_UDPBroadcastFile, m_UDPBroadcast)
+                End Using
                 ' The last-used path is updated only after a successful write.
                 m_LastUsedUDPBroadcastConfigurationFilePath = ConfigurationFilePath
             Catch UDPBroadcastFileException As Exception
                 If FENREVELLogs.m_LogErrors = True Then FENREVELLogs.LogError("SaveUDPBroadcastConfiguration: Exception")
-                Try
-                    If m_UDPBroadcastFile IsNot Nothing Then
-                        m_UDPBroadcastFile.Close()
-                    End If
-                Catch
-                End Try
                 ReturnVal(0) = "Error"
                 ReturnVal(1) = "Error Saving UDP Broadcast File " & ConfigurationFilePath
                 Return ReturnVal

@@ -82,11 +82,7 @@ Friend Module UDPCrypto
 
 	Friend Sub WriteConfig(enabled As Boolean, passphrase As String)
 
-		Try
-			IO.File.WriteAllText(ConfigPath(), "enabled=" & If(enabled, "1", "0") & Environment.NewLine & "passphrase=" & passphrase & Environment.NewLine)
-		Catch
-			Throw
-		End Try
+		IO.File.WriteAllText(ConfigPath(), "enabled=" & If(enabled, "1", "0") & Environment.NewLine & "passphrase=" & passphrase & Environment.NewLine)
 		Reload()
 
 	End Sub

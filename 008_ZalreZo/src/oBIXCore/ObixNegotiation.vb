@@ -95,8 +95,8 @@ Public Module ObixNegotiation
         quality = 0.0
         For Each mediaType As String In types
             Dim typeSpecificity As Integer = -1, typeQuality As Double = 0.0
+            Dim slash As Integer = mediaType.IndexOf("/"c)
             For Each range As MediaRange In ranges
-                Dim slash As Integer = mediaType.IndexOf("/"c)
                 Dim typeMatch As Boolean = False, subtypeMatch As Boolean = False
                 If range.Type = "*" Then
                     typeMatch = True

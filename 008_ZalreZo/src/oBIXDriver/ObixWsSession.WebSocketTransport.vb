@@ -604,7 +604,6 @@ Implements IDisposable, IObixTransport
 		KeepClose(code, reason, False)
 		Try
 			Await link.Socket.CloseAsync(code, reason, CancellationToken.None).WaitAsync(TimeSpan.FromMilliseconds(Math.Max(1, m_Settings.TimeoutMs))).ConfigureAwait(False)
-		Catch ex As TimeoutException
 		Catch ex As Exception
 		End Try
 	End Function
@@ -902,7 +901,6 @@ Implements IDisposable, IObixTransport
 						link.SendLock.Release()
 					End Try
 				End If
-			Catch ex As TimeoutException
 			Catch ex As Exception
 			End Try
 		End If
