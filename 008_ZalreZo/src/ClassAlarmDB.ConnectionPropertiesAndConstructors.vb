@@ -400,7 +400,7 @@ Partial Public Class ClassAlarmDB
                 ' From version 5 on, the password is stored encrypted and decrypted here. Older
                 ' streams hold it as it was entered.
                 If TempInt >= 5 Then
-                    Dim tempenc As New ClassSecEncrypt("<ENCRYPTION_KEY>")
+                    Dim tempenc As New ClassSecEncrypt("YOUR_ENCRYPTION_KEY")
                     Dim TempString1 = info.GetString("DBPassword")
                     m_DBPassword = tempenc.DecryptData(TempString1)
                 Else

@@ -88,7 +88,7 @@ Partial Class ClassDB
                 ' From version 13 the password is stored encrypted under the same key name.
                 ' Older files hold it as a plain string and are read without decryption.
                 If iDBVersionNumber >= 13 Then
-                    Dim encryption As New ClassSecEncrypt("<encryption-key>")
+                    Dim encryption As New ClassSecEncrypt("ENCRYPTION_PASSPHRASE_PLACEHOLDER")
                     Dim StoredPassword As String = info.GetString("DBPassword")
                     m_DBPassword = encryption.DecryptData(StoredPassword)
                 Else

@@ -55,10 +55,12 @@ Public Class AlarmLogGroupTests
                            End Function
             Assert.Equal(db, readBack())
 
+            OASAlarmLog.AlarmDBs.GetDB(names(0)).DBPassword = "alg pw"
             Assert.Equal("Success", OASAlarmLog.SecureSaveAlarmDBConfiguration("algadmin", pw, file, False)(0))
             OASAlarmLog.AlarmDBs.RemoveDBs(names)
             Assert.Equal("Success", OASAlarmLog.SecureLoadAlarmDBConfiguration("algadmin", pw, file, False, False)(0))
             Assert.Equal(db, readBack())
+            Assert.Equal("alg pw", OASAlarmLog.AlarmDBs.GetDB(names(0)).DBPassword)
         Finally
             OASSecurity.Securities = oldSecurities
             OASAlarms.PostAlarm("ALG_Alarm_" & id, "System", "System", 1, "alarm to log", False, 0)

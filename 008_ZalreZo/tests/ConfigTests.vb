@@ -139,13 +139,14 @@ Public Class ConfigTests
         Dim before = OASDataLog.DBs, lastUsed = OASDataLog.m_LastUsedDBConfigurationFilePath
         Try
             OASDataLog.DBs = New ClassDBs
-            Assert.True(OASDataLog.DBs.AddDB(New ClassDB("CfgLog")))
+            Assert.True(OASDataLog.DBs.AddDB(New ClassDB("CfgLog") With {.DBPassword = "cfg pw"}))
             WithSecurity(True, Sub()
                                    Assert.Equal("Success", OASDataLog.SecureSaveDBConfiguration("cfgadmin", AdminPassword, ConfigFile("cfglog" & Id & ".DataLog"), True)(0))
                                    OASDataLog.DBs = New ClassDBs
                                    Assert.Equal("Success", OASDataLog.SecureLoadDBConfiguration("cfgadmin", AdminPassword, "cfglog" & Id, True, False)(0))
                                End Sub)
             Assert.Equal({"CfgLog"}, OASDataLog.DBs.GetDBNames())
+            Assert.Equal("cfg pw", OASDataLog.DBs.GetDB("CfgLog").DBPassword)
         Finally
             OASDataLog.DBs = before
             OASDataLog.m_LastUsedDBConfigurationFilePath = lastUsed
