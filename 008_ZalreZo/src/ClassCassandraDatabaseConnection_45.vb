@@ -520,8 +520,7 @@ Public Class ClassCassandraDatabaseConnection_45
                 RowValues = RowValues.Substring(1, RowValues.Length - 2)
                 RowValues = RowValues.Replace("'", """")
                 RowValues = RowValues.Replace(",", ", ")
-                cassandraSession.Execute(ps.Bind("1234567890", 1679932203803L))
-                cassandraRowSet = cassandraSession.Execute(ps.ToString)
+                cassandraRowSet = cassandraSession.Execute(ps.Bind(Row.ToArray))
             Next
 
             SyncLock m_NoSQLSystemErrors
