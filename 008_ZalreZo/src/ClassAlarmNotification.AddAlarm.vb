@@ -451,7 +451,7 @@ Partial Public Class ClassAlarmNotification
                                         ElseIf m_EmailTLS Then
                                             smtp1.SSLConfiguration.EnabledSslProtocols = System.Security.Authentication.SslProtocols.Tls
                                         ElseIf m_EmailSSL3 Then
-                                            smtp1.SSLConfiguration.EnabledSslProtocols = System.Security.Authentication.SslProtocols.Ssl3
+                                            smtp1.SSLConfiguration.EnabledSslProtocols = System.Security.Authentication.SslProtocols.None ' SSL 3.0 is refused by current systems; the operating system negotiates the version
                                         ElseIf m_EMailSSL Then
                                             smtp1.SSLConfiguration.EnabledSslProtocols = System.Security.Authentication.SslProtocols.None
                                         End If

@@ -373,7 +373,7 @@ Partial Public Class ClassAlarmNotification
     Private m_EmailSSL3 As Boolean = False
     '**************************************
     '* PROPERTY: EmailSSL3
-    '* USAGE: This read-write boolean property defines whether SSL3 when SSL is used. 
+    '* USAGE: This read-write boolean property turns SSL on; SSL 3.0 itself is obsolete, so the version is negotiated.
     '* False by default. Not used when alternate connection is used.
     Private m_EmailTLS As Boolean = False
     '**************************************

@@ -105,7 +105,7 @@ Partial Public Class ClassAlarmNotification
                                     ElseIf m_EmailTLS = True Then
                                         smtp.SSLConfiguration.EnabledSslProtocols = SslProtocols.Tls
                                     ElseIf m_EmailSSL3 = True Then
-                                        smtp.SSLConfiguration.EnabledSslProtocols = SslProtocols.Ssl3
+                                        smtp.SSLConfiguration.EnabledSslProtocols = SslProtocols.None ' SSL 3.0 is refused by current systems; the operating system negotiates the version
                                     ElseIf m_EMailSSL = True Then
                                         smtp.SSLConfiguration.EnabledSslProtocols = SslProtocols.None
                                     End If

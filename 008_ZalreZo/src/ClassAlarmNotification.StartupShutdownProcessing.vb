@@ -154,7 +154,7 @@ Partial Public Class ClassAlarmNotification
                         ElseIf m_EmailTLS Then
                             pop.SSLConfiguration.EnabledSslProtocols = SslProtocols.Tls
                         ElseIf m_EmailSSL3 Then
-                            pop.SSLConfiguration.EnabledSslProtocols = SslProtocols.Ssl3
+                            pop.SSLConfiguration.EnabledSslProtocols = SslProtocols.None ' SSL 3.0 is refused by current systems; the operating system negotiates the version
                         ElseIf m_EMailSSL Then
                             pop.SSLConfiguration.EnabledSslProtocols = SslProtocols.None
                         End If
@@ -214,10 +214,13 @@ Partial Public Class ClassAlarmNotification
 
                 Dim uidList As New List(Of Object)
 
+                ' Only a reply from an address the alarm e-mails go to (To, CC or resend) acknowledges.
+                Dim Recipients() As String = (EMailToAddressToUse & "," & m_EMailCCAddress & "," & EMailResendToAddressToUse).Replace("::", ",").Replace(";", ",").Split(","c).Select(Function(a) a.Trim()).Where(Function(a) a <> "").ToArray()
                 Dim uid As String
                 For Each uid In pop.GetAll
                     uidList.Add(uid)
                     Dim eml As IMail = builder.CreateFromEml(pop.GetMessageByUID(uid))
+                    If Not eml.From.Any(Function(m) Recipients.Contains(m.Address, StringComparer.OrdinalIgnoreCase)) Then Continue For
 
                     If m_EMailRequiredResponseToAcknowledge = "" Then
                         EmailAcknowledge = True

@@ -1190,7 +1190,7 @@ Public Class ClassReport
                     ElseIf (m_EmailTLS) Then
                         smtp.SSLConfiguration.EnabledSslProtocols = Security.Authentication.SslProtocols.Tls
                     ElseIf (m_EmailSSL3) Then
-                        smtp.SSLConfiguration.EnabledSslProtocols = Security.Authentication.SslProtocols.Ssl3
+                        smtp.SSLConfiguration.EnabledSslProtocols = Security.Authentication.SslProtocols.None ' SSL 3.0 is refused by current systems; the operating system negotiates the version
                     ElseIf (m_EMailSSL) Then
                         smtp.SSLConfiguration.EnabledSslProtocols = Security.Authentication.SslProtocols.None
                     End If

@@ -69,6 +69,62 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 43: a resend over the alternate mail connection with the SSL3 option opens a TLS connection
+    ' (its first byte a TLS handshake record) that a current mail server can answer.
+    <Fact>
+    Public Sub AlarmNotificationResendWithSsl3OptionStartsTls()
+        Dim server As New TcpListener(IPAddress.Loopback, 0)
+        server.Start()
+        Dim port = CType(server.LocalEndpoint, IPEndPoint).Port
+        Dim hello = Task.Run(Function()
+                                 Using client = server.AcceptTcpClient()
+                                     Dim head(5) As Byte
+                                     Return If(client.GetStream().ReadAtLeast(head, 6, False) = 6, head, Nothing)
+                                 End Using
+                             End Function)
+        Dim name = AddNotificationGroup("DAT_Resend_", {"EMailFromAddress", "EMailOutgoingMailServer", "EMailOutgoingPortNumber", "AlternateMailConnection", "EmailSSL3", "EMailResend", "EMailResendToAddress"},
+                                        {"engine@example.test", "127.0.0.1", port, True, True, True, "ops@example.test"})
+        Try
+            Dim resend = CType(Field(name, "m_HashTableEmailResend"), Dictionary(Of String, Object))
+            SyncLock resend
+                resend.Add("DAT_Resend", New ClassEMail("level high", "Plant", Date.UtcNow.AddHours(-1), True, False))
+            End SyncLock
+            Assert.True(hello.Wait(15000))
+            Assert.Equal(CByte(&H16), hello.Result(0))
+        Finally
+            server.Stop()
+            OASAlarmNotification.localRemoveAlarmNotificationProcess(name)
+        End Try
+    End Sub
+
+    ' Job 43: a reply in the acknowledgement mailbox acknowledges the group's pending alarms when it
+    ' comes from an address the alarm e-mails go to, not from anyone else.
+    <Fact>
+    Public Sub EMailAcknowledgementTakesTheRecipientsReplyOnly()
+        Dim server As New TcpListener(IPAddress.Loopback, 0)
+        server.Start()
+        Dim name = AddNotificationGroup("DAT_Ack_", {"EMailToAddress", "EMailEnableAcknowledge", "EMailIncomingMailServer", "EMailIncomingPortNumber", "EMailIncomingUsername", "EMailIncomingPassword"},
+                                        {"ops@example.test", True, "127.0.0.1", CType(server.LocalEndpoint, IPEndPoint).Port, "ack", "ack"})
+        Try
+            Dim pending = CType(Field(name, "m_PreviousAlarmIDsSentForAck"), Dictionary(Of String, Object))
+            SyncLock pending
+                pending("DAT_Ack") = "DAT_Ack"
+            End SyncLock
+            For Each sender In {"visitor@example.test", "ops@example.test"}
+                Dim accepted = server.AcceptTcpClientAsync()
+                Assert.True(accepted.Wait(30000))
+                Assert.Equal(1, pending.Count)
+                Using client = accepted.Result
+                    Pop3Session(client, sender)
+                End Using
+            Next
+            Assert.True(EngineFixture.WaitFor(Function() pending.Count = 0, 10))
+        Finally
+            server.Stop()
+            OASAlarmNotification.localRemoveAlarmNotificationProcess(name)
+        End Try
+    End Sub
+
     ' Job 36: the index of data log files buffered to disk outlives a restart: what was queued is
     ' loaded again at start-up (OASProcess.Init) and handed out oldest first.
     <Fact>
@@ -620,6 +676,21 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 26: a Snowflake private key asked for at a relative path is written inside the engine's ConfigFiles folder.
+    <Fact>
+    Public Sub SnowflakeKeyAtARelativePathIsWrittenInConfigFiles()
+        Dim folder = "DAT_Keys_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim res = CalraRen.SnowflakeControllerCore.GenerateKey(New CalraRen.Messages.SnowflakeKeyRequest With {.writeToPath = Path.Combine(folder, "sf.p8")})
+        Try
+            Assert.True(res.ok, res.errorText)
+            Assert.Equal(Path.GetFullPath(Path.Combine(OASSystem.configFilesDir, folder, "sf.p8")), res.writtenToPath)
+            Assert.StartsWith("-----BEGIN", File.ReadAllText(res.writtenToPath))
+        Finally
+            If Directory.Exists(folder) Then Directory.Delete(folder, True)
+            If Directory.Exists(Path.Combine(OASSystem.configFilesDir, folder)) Then Directory.Delete(Path.Combine(OASSystem.configFilesDir, folder), True)
+        End Try
+    End Sub
+
     ' Job 41: a version 1 alarm packet (13 entries an alarm) reaches a client in either format with
     ' every alarm whole, and no acknowledging user read from the next alarm.
     <Fact>
@@ -717,6 +788,31 @@ Public Class DataAlarmTests
     Private Shared Function Prop(o As Object, name As String) As Object
         Return o.GetType().GetProperty(name).GetValue(o)
     End Function
+
+    ''' <summary>A private field of the notification group of that name.</summary>
+    Private Shared Function Field(group As String, member As String) As Object
+        Return GetType(ClassAlarmNotification).GetField(member, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(OASAlarmNotification.AlarmNotifications.colNotifications(group))
+    End Function
+
+    ''' <summary>A POP3 mailbox for one session, holding one reply from the sender that says "ACK FROM USER".</summary>
+    Private Shared Sub Pop3Session(client As TcpClient, sender As String)
+        Dim mail = "From: " & sender & vbCrLf & "To: engine@example.test" & vbCrLf & "Subject: Re: alarm" & vbCrLf & vbCrLf & "ACK FROM USER"
+        Using stream = client.GetStream(), reader As New StreamReader(stream, Encoding.ASCII), writer As New StreamWriter(stream, Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
+            writer.WriteLine("+OK ready")
+            Do
+                Dim line = reader.ReadLine()
+                If line Is Nothing Then Exit Do
+                Select Case line.Split(" "c)(0).ToUpperInvariant()
+                    Case "CAPA" : writer.WriteLine("+OK" & vbCrLf & "USER" & vbCrLf & "UIDL" & vbCrLf & ".")
+                    Case "STAT" : writer.WriteLine("+OK 1 " & mail.Length)
+                    Case "UIDL" : writer.WriteLine("+OK" & vbCrLf & "1 m1" & vbCrLf & ".")
+                    Case "RETR" : writer.WriteLine("+OK" & vbCrLf & mail & vbCrLf & ".")
+                    Case "QUIT" : writer.WriteLine("+OK") : Exit Do
+                    Case Else : writer.WriteLine("+OK")
+                End Select
+            Loop
+        End Using
+    End Sub
 
     ''' <summary>A loopback SMTP server for one session; returns what the client sent.</summary>
     Private Shared Function SmtpSession(server As TcpListener) As String

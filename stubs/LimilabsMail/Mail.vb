@@ -19,6 +19,8 @@ Namespace Limilabs.Mail
     Public Interface IMail
         ''' <summary>The plain-text body; a message with only an HTML body gives that body, markup and all.</summary>
         ReadOnly Property Text As String
+        ''' <summary>The senders named in the From header.</summary>
+        ReadOnly Property From As IList(Of Headers.MailBox)
     End Interface
 
     ''' <summary>An IMail over the MimeKit message that is sent or was received.</summary>
@@ -36,6 +38,12 @@ Namespace Limilabs.Mail
                 If Message.TextBody IsNot Nothing Then Return Message.TextBody
                 If Message.HtmlBody IsNot Nothing Then Return Message.HtmlBody
                 Return ""
+            End Get
+        End Property
+
+        Public ReadOnly Property From As IList(Of Headers.MailBox) Implements IMail.From
+            Get
+                Return Message.From.Mailboxes.Select(Function(m) New Headers.MailBox(m.Address)).ToList()
             End Get
         End Property
     End Class

@@ -79,6 +79,10 @@ Friend Class SnowflakeControllerCore
 
             Dim [to] As String = (If(Request.writeToPath, "")).Trim()
             If [to].Length > 0 Then
+                'The key is kept inside the engine's ConfigFiles folder; a relative path is taken from there.
+                Dim Root As String = Path.GetFullPath(OASSystem.configFilesDir).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+                [to] = Path.GetFullPath(Path.Combine(Root, [to]))
+                If Not [to].StartsWith(Root, StringComparison.OrdinalIgnoreCase) Then Throw New UnauthorizedAccessException("The key must be written inside " & Root)
                 Dim Folder As String = Path.GetDirectoryName([to])
                 If Not String.IsNullOrEmpty(Folder) AndAlso Not Directory.Exists(Folder) Then
                     Directory.CreateDirectory(Folder)
