@@ -171,16 +171,17 @@ Public Class CipErrorAnalyzer
     ''' </summary>
     Private Function DetermineGroupTypeFromTagCount(tagCount As Integer) As String
 
-        ' Cases are tried in order, so the largest threshold must come first. 600 gives DINTS, 200
-        ' gives BOOLS, 75 gives REALS, and 50 or fewer, including zero and negatives, gives
-        ' INDIVIDUAL.
+        ' Cases are tried in order, so the largest threshold must come first. The thresholds sit
+        ' below the starting group sizes (DINTS and REALS 150, BOOLS 32, INDIVIDUAL 25): 150 gives
+        ' DINTS, 75 gives REALS, 32 gives BOOLS, and 25 or fewer, including zero and negatives,
+        ' gives INDIVIDUAL.
         Select Case tagCount
-            Case > 500
-                Return "DINTS"
             Case > 100
-                Return "BOOLS"
+                Return "DINTS"
             Case > 50
                 Return "REALS"
+            Case > 25
+                Return "BOOLS"
             Case Else
                 Return "INDIVIDUAL"
         End Select

@@ -172,6 +172,18 @@ Public Class LogixTagTests
         End Using
     End Function
 
+    ' A 0x52 on a DINT group of its full 150 tags shrinks the DINT size, and on a BOOL group of
+    ' 32 tags the BOOL size.
+    <Fact>
+    Public Sub ServiceErrorShrinksTheFailingGroupsSize()
+        Dim analyzer As New CipErrorAnalyzer()
+        analyzer.RecordCriticalServiceError(150, 0)
+        analyzer.RecordCriticalServiceError(32, 0)
+        Dim sizes = analyzer.GetRecommendedMaxSizes()
+        Assert.Equal(105, sizes("DINTS"))
+        Assert.Equal(22, sizes("BOOLS"))
+    End Sub
+
     Private Shared Function LgxConfig() As PlcConnectionConfig
         Return New PlcConnectionConfig With {.IpAddress = "127.0.0.1", .ProcessorType = ProcessorType.LGX,
                                              .Backplane = 1, .CpuSlot = 0, .TransactionTimeout = 500, .ConnectionTimeout = 500}
