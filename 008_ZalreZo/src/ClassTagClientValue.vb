@@ -246,13 +246,12 @@ Friend Class ClassTagClientValue
 
     ''' <summary>
     ''' Removes the target and its ".AlarmText", ".ResetTimeOnAndCount" and ".ExecuteDeviceRead"
-    ''' variants. For example, "A.B" also removes "A.B.AlarmText". Returns True when no plain, event
-    ''' or plain calc listeners remain; alarm-text calc listeners are not counted.
+    ''' variants. For example, "A.B" also removes "A.B.AlarmText". Returns True when no listeners of
+    ''' any of the four kinds remain.
     ''' </summary>
     Friend Function RemoveTagParameter(ByVal TargetFullParameterPath As String) As Boolean
-        ' Returns True at once when all three counted sets are already empty, without looking for
-        ' the key.
-        If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 Then Return True
+        ' Returns True at once when all four sets are already empty, without looking for the key.
+        If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 And colTargetSetAlarmTextCalcTagParameters.Count < 1 Then Return True
 
         Try
 
@@ -276,7 +275,7 @@ Friend Class ClassTagClientValue
             End SyncLock
 
             ' A True result lets the caller drop this whole entry.
-            If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 Then Return True
+            If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 And colTargetSetAlarmTextCalcTagParameters.Count < 1 Then Return True
 
             Return False
 
@@ -293,7 +292,7 @@ Friend Class ClassTagClientValue
     ''' rule matches RemoveTagParameter.
     ''' </summary>
     Friend Function RemoveCalcTagParameter(ByVal TargetFullParameterPath As String) As Boolean
-        If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 Then Return True
+        If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 And colTargetSetAlarmTextCalcTagParameters.Count < 1 Then Return True
 
         Try
             SyncLock colTargetCalcTagParameters
@@ -304,7 +303,7 @@ Friend Class ClassTagClientValue
 
         Catch
         End Try
-        If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 Then Return True
+        If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 And colTargetSetAlarmTextCalcTagParameters.Count < 1 Then Return True
 
         Return False
 
@@ -313,7 +312,7 @@ Friend Class ClassTagClientValue
     ''' Same return rule as RemoveTagParameter, applied after removing one event listener.
     ''' </summary>
     Friend Function RemoveDBEvent(ByVal TargetName As String) As Boolean
-        If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 Then Return True
+        If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 And colTargetSetAlarmTextCalcTagParameters.Count < 1 Then Return True
 
         Try
             SyncLock colTargetEvents
@@ -325,7 +324,7 @@ Friend Class ClassTagClientValue
 
         End Try
 
-        If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 Then Return True
+        If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 And colTargetSetAlarmTextCalcTagParameters.Count < 1 Then Return True
 
         Return False
     End Function

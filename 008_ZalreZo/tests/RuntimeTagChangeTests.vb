@@ -60,6 +60,20 @@ Public Class RuntimeTagChangeTests
         End Try
     End Sub
 
+    ' A source whose last listener is an alarm-text calculation keeps its entry when another
+    ' listener of it is removed.
+    <Fact>
+    Public Sub TagClientValueWithAnAlarmTextCalcIsKeptOnRemove()
+        Dim calc As ModuleCommon.DelegateCalcClientTagUpdateValues = Sub(s, v, t, q, a, p)
+                                                                      End Sub
+        Dim plain As ModuleCommon.DelegateClientTagUpdateValues = Sub(v, t, q)
+                                                                  End Sub
+        Dim entry As New ClassTagClientValue("RtcSrc.Value", "RtcDst.HighAlarmLimit", calc, True)
+        entry.AddTagParameter("RtcOther.Value", plain)
+        Assert.False(entry.RemoveTagParameter("RtcOther.Value"))
+        Assert.False(entry.RemoveDBEvent("RtcLog"))
+    End Sub
+
     ' The UDP broadcast's tag list, once set with a name given twice, takes a new name set with it.
     <Fact>
     Public Sub UdpBroadcastTagListTakesANewTagAfterARepeatedOne()
