@@ -588,8 +588,8 @@ Partial Public Class ClassAlarmDB
     End Property
 
     ''' <summary>
-    ''' Returns one {tag, kind} pair for each tag option that is switched on and names a tag. If an
-    ''' exception occurs, the entries gathered so far are returned.
+    ''' Returns one {"in", kind, tag} entry for each tag option that is switched on and names a
+    ''' tag. If an exception occurs, the entries gathered so far are returned.
     ''' </summary>
     Friend Function GetConfigTagReferences() As List(Of String())
 
@@ -598,7 +598,7 @@ Partial Public Class ClassAlarmDB
             ' add the entry if it contains a valid value and if it is configured
             Dim addEntry As Action(Of Boolean, String, String) = Sub(useTag As Boolean, tag As String, kind As String)
                                                                      If useTag = False OrElse String.IsNullOrEmpty(tag) Then Return
-                                                                     list.Add({tag, kind})
+                                                                     list.Add({"in", kind, tag})
                                                                  End Sub
             addEntry(m_UseTagValueToActivateLogging, m_TagForActivateLogging, "activate")
             addEntry(m_UseTagValueToChangePathForCSVFileName, m_TagForPathForCSVFileName, "CSV path")

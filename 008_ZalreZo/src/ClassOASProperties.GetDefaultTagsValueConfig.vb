@@ -25,7 +25,7 @@ Private Sub GetDefaultTagsValueConfig(ByVal versionNumber As Integer)
         If versionNumber >= 5 Then
             AddStr("Value_Timestamp", "Timestamp", "The current timestamp of the Tag.", BrateRa.ClassProperty.ePropInputType.ValueOnly)
         End If
-        AddStr("Value_TagID", "TagID", "Unique identifier assigned to this tag, used by client interfaces and the REST API to reference the value.", "", "Visible,Value_ParameterSource.Value & Value_ParameterSource.Modbus")
+        AddStr("Value_TagID", "TagID", "Unique identifier assigned to this tag, used by client interfaces and the REST API to reference the value.", "", "Visible,Value_ParameterSource.Value | Value_ParameterSource.Modbus")
         AddStr("Value_Value", "Enter Value", "Enter the desired value when the Data Source is set to Value.", "0", BrateRa.ClassProperty.ePropInputType.Multiline, "Visible,Value_ParameterSource.Value")
         ' The default is Double_x_Float. Many rules below test Value_DataType members (the array
         ' types, String, JSON, Boolean, the numeric list, Object). Adding a DataType member means

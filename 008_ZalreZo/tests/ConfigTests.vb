@@ -153,6 +153,21 @@ Public Class ConfigTests
         End Try
     End Sub
 
+    ' An alarm log's tag options are listed as the data flow reads them: {"in", kind, tag}.
+    <Fact>
+    Public Sub AlarmLogConfigTagReferencesNameDirectionKindAndTag()
+        Dim log As New ClassAlarmDB("CfgAlarmLog") With {.UseTagValueToActivateLogging = True, .TagForActivateLogging = "CfgOn.Value"}
+        Assert.Equal({"in", "activate", "CfgOn.Value"}, log.GetConfigTagReferences().Single())
+    End Sub
+
+    ' The TagID setting is shown for a tag whose data source is Value: one alternative of its
+    ' visibility rule holds.
+    <Fact>
+    Public Sub TagIdSettingIsShownForAValueTag()
+        Dim rule = New ClassOASProperties().GetDefaultTagConfig(OASVersion.VersionNumber).First(Function(p) p.PropName = "Value_TagID").PropBinding
+        Assert.Contains(rule.Substring(8).Split("|"c), Function(alt) alt.Split("&"c).All(Function(t) t.Trim() = "Value_ParameterSource.Value"))
+    End Sub
+
     ' The file name forms a tag configuration load takes: "\name" under baseDir, "ConfigFiles\name"
     ' and a plain name under configFilesDir; a blank name or the bare folder name is refused.
     <Fact>
