@@ -326,17 +326,14 @@ Partial Public Class ClassDriverInterfaceRuntime
                                         End If
                                         jsonMetricArray.Add(lPayloadMetric)
                                     Next
-                                    ' From here topicObj.Metrics and jsonMetricArray are one list
-                                    ' object, so what is appended to jsonMetricArray below also
-                                    ' becomes part of the cached metrics.
                                     topicObj.Metrics = jsonMetricArray
                                     topicObj.NeedsMetricUpdate = False
                                 Else
-                                    ' This is the cached list itself, not a copy. The bdSeq and
-                                    ' Rebirth metrics added to jsonMetricArray below also land in
-                                    ' topicObj.Metrics and in any later payload built from it.
                                     jsonMetricArray = topicObj.Metrics
                                 End If
+                                ' bdSeq and Rebirth go on a copy, so the cached list keeps only the
+                                ' tag metrics that later births and DATA reuse.
+                                jsonMetricArray = jsonMetricArray.Clone()
                                 'Add bdSeq and Node Control/Rebirth to the list.
                                 Dim b As New Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric
                                 ' Datatype 4 is the Int64 code from the type switch above. bdSeq
@@ -691,8 +688,7 @@ Partial Public Class ClassDriverInterfaceRuntime
                                 KVP2.Metrics = jsonMetricArray
                                 KVP2.NeedsMetricUpdate = False
                             Else
-                                ' Reuses the cached list, including anything appended to it when
-                                ' it was last used for a birth.
+                                ' Reuses the cached list of the tag metrics.
                                 jsonMetricArray = KVP2.Metrics
                             End If
 

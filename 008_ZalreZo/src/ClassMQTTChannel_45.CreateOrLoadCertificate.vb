@@ -427,9 +427,10 @@ Partial Public Class ClassMQTTChannel_45
                     item1.Add(tag.SpBClientEdgeNodeID)
                     item1.Add(tag.SpBClientDeviceID)
                     item1.Add(tag.SpBClientMetricName)
-                    item1.Add(tag.SpBClientEdgeNodeID)
-                    item1.Add(tag.SpBClientDeviceID)
-                    item1.Add(tag.SpBClientMetricName)
+                    ' A tag learnt from a remote birth has no host values of its own.
+                    item1.Add("")
+                    item1.Add("")
+                    item1.Add("")
                     results.Add(item1.ToArray)
                 Next
 

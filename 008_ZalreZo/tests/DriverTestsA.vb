@@ -195,6 +195,69 @@ Public Class DriverTestsA
             broker.Dispose()
         End Try
     End Function
+    ''' <summary>A private member of a driver's runtime, as its scans leave it.</summary>
+    Private Shared Function RuntimeField(name As String, field As String) As Object
+        Dim rt = OASDrivers.m_DriverInterfacesRuntimeAll.GetDriverRuntime(name)
+        Return If(rt Is Nothing, Nothing, GetType(ClassDriverInterfaceRuntime).GetField(field, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(rt))
+    End Function
+    <Fact>
+    Public Async Function SparkplugBEdgeNodeCachesOnlyItsTagMetricsForData() As Task
+        Dim port = EngineFixture.FreePort()
+        Dim broker = New MQTTnet.Server.MqttServerFactory().CreateMqttServer(New MQTTnet.Server.MqttServerOptionsBuilder().WithDefaultEndpoint().WithDefaultEndpointPort(port).Build())
+        Await broker.StartAsync()
+        ' The host application is online (retained 3.0 STATE), so the edge node births its host tag.
+        Await broker.InjectApplicationMessage(New MQTTnet.Server.InjectedMqttApplicationMessage(
+            New MQTTnet.MqttApplicationMessageBuilder().WithTopic("spBv1.0/STATE/DrvA_Host").WithPayload("{""online"":true,""timestamp"":1}").WithRetainFlag().Build()))
+        Try
+            Assert.Equal("Success", OASTags.localProcessCSVImport("", "", {"Tag,Value - Source,Value - Value,Value - SpB Host Group ID,Value - SpB Host Edge Node ID,Value - SpB Host Metric Name", "DrvA_SpBLevel,Value,5,DrvAEG,DrvAEN,Level"}, Nothing, False, False, True, "")(0))
+            Assert.Equal("Success", AddDriver("DrvA_SpBEdge", {"Driver", "Connection", "IPAddress", "MQTTPort", "ClientID", "SpBMode", "SpBSCADAHostID", "Publish_SpB_Group_ID_Filter", "Publish_SpB_Edge_Node_ID_Filter", "Enable"},
+                              {"SparkplugB", "Ethernet", "127.0.0.1", port, "DrvA_SpBEdge_Client", "Edge Node", "DrvA_Host", "DrvAEG", "DrvAEN", True})(0))
+            ' The node birth caches the metric list that DATA and later births reuse: bdSeq and Rebirth belong to the birth only.
+            Dim cached As SpBTopicToPublish = Nothing
+            Assert.True(EngineFixture.WaitFor(Function()
+                                                  Try
+                                                      cached = CType(RuntimeField("DrvA_SpBEdge", "m_SpBTopics_To_Publish"), Dictionary(Of String, Object)).Values.OfType(Of SpBTopicToPublish).FirstOrDefault(Function(t) t.Metrics IsNot Nothing)
+                                                  Catch ex As Exception
+                                                  End Try
+                                                  Return cached IsNot Nothing
+                                              End Function, 30))
+            Assert.Equal({"Level"}, cached.Metrics.Select(Function(m) m.Name))
+        Finally
+            RemoveDriver("DrvA_SpBEdge")
+            broker.Dispose()
+        End Try
+    End Function
+    <Fact>
+    Public Async Function SparkplugBHostOffersABirthsMetricAsATagWithoutHostValues() As Task
+        Dim port = EngineFixture.FreePort()
+        Dim broker = New MQTTnet.Server.MqttServerFactory().CreateMqttServer(New MQTTnet.Server.MqttServerOptionsBuilder().WithDefaultEndpoint().WithDefaultEndpointPort(port).Build())
+        Dim subscribed As New TaskCompletionSource(Of Boolean)
+        AddHandler broker.ClientSubscribedTopicAsync, Function(e)
+                                                          If e.TopicFilter.Topic = "spBv1.0/#" Then subscribed.TrySetResult(True)
+                                                          Return Task.CompletedTask
+                                                      End Function
+        Await broker.StartAsync()
+        Try
+            Assert.Equal("Success", AddDriver("DrvA_SpBHost", {"Driver", "Connection", "IPAddress", "MQTTPort", "ClientID", "SpBSCADAHostID", "Enable"},
+                              {"SparkplugB", "Ethernet", "127.0.0.1", port, "DrvA_SpBHost_Client", "DrvA_HostApp", True})(0))
+            Assert.Same(subscribed.Task, Await Task.WhenAny(subscribed.Task, Task.Delay(20000)))
+            ' A remote node's birth with one metric: the driver queues it as a tag to add.
+            Dim birth As New Com.Cirruslink.Sparkplug.Protobuf.Payload With {.Seq = 0}
+            birth.Metrics.Add(New Com.Cirruslink.Sparkplug.Protobuf.Payload.Types.Metric With {.Name = "Temp", .Datatype = 10, .DoubleValue = 21.5})
+            Await broker.InjectApplicationMessage(New MQTTnet.Server.InjectedMqttApplicationMessage(
+                New MQTTnet.MqttApplicationMessageBuilder().WithTopic("spBv1.0/DrvAG/NBIRTH/DrvAN").WithPayload(Google.Protobuf.MessageExtensions.ToByteArray(birth)).Build()))
+            Dim rows As Object() = Nothing, guid As String = ""
+            Assert.True(EngineFixture.WaitFor(Function()
+                                                  rows = CType(RuntimeField("DrvA_SpBHost", "m_MQTTChannel"), ClassMQTTChannel_45)?.GetTagsToAdd(Date.UtcNow, guid)
+                                                  Return rows IsNot Nothing AndAlso rows.Length > 1
+                                              End Function, 20))
+            ' Client group, edge node, device and metric, then the three host columns, which the learnt tag has none of.
+            Assert.Equal(New Object() {"DrvAG", "DrvAN", "", "Temp", "", "", ""}, CType(rows(1), Object()).Skip(4))
+        Finally
+            RemoveDriver("DrvA_SpBHost")
+            broker.Dispose()
+        End Try
+    End Function
     <Fact>
     Public Sub KafkaAndAwsIoTReportAnErrorStatusWithoutAReachableBroker()
         ' Cloud ends are not to be had here: Kafka's bootstrap server is a closed loopback port, and the AWS IoT
