@@ -22,7 +22,9 @@ Partial Public Class ClassMQTTChannel_45
     ' Pre-pinned broker authority certificate (PEM). When present, the
     ' OnCertificateValidation callback accepts the connection if the
     ' server's presented certificate thumbprint equals the pinned
-    ' cert's thumbprint. Cached and parsed lazily on first connect.
+    ' cert's thumbprint, or if the pinned cert is in a chain that names
+    ' the broker and fails only for want of a trusted root. Cached and
+    ' parsed lazily on first connect.
 
 #End Region 'Declares
 
@@ -105,7 +107,9 @@ Partial Public Class ClassMQTTChannel_45
     ''' SHA-1 thumbprint equals the pinned broker authority certificate's
     ''' thumbprint. The pinned PEM is parsed once and cached; when the PEM
     ''' changes it is parsed again. Outer fail-safe returns False on any
-    ''' internal error.
+    ''' internal error. A chain element counts only when the certificate
+    ''' names the broker and the chain's statuses are at most an untrusted
+    ''' or incomplete root (and the revocation statuses, not enforced).
     ''' </summary>
     Private Function PresentedMatchesPinnedBroker(ByVal args As MqttClientCertificateValidationEventArgs) As Boolean
         Try
@@ -140,6 +144,15 @@ Partial Public Class ClassMQTTChannel_45
                     End If
                 End Using
             End If
+
+            If args.Chain Is Nothing OrElse args.SslPolicyErrors <> System.Net.Security.SslPolicyErrors.RemoteCertificateChainErrors Then
+                Return False
+            End If
+            For Each st As X509ChainStatus In args.Chain.ChainStatus
+                If (st.Status And Not (X509ChainStatusFlags.UntrustedRoot Or X509ChainStatusFlags.PartialChain Or X509ChainStatusFlags.RevocationStatusUnknown Or X509ChainStatusFlags.OfflineRevocation)) <> X509ChainStatusFlags.NoError Then
+                    Return False
+                End If
+            Next
 
             If args.Chain IsNot Nothing AndAlso args.Chain.ChainElements IsNot Nothing Then
                 For Each element As X509ChainElement In args.Chain.ChainElements

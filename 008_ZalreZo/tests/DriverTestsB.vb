@@ -309,4 +309,56 @@ Public Class DriverTestsB
         End Try
     End Sub
 
+    ''' <summary>A certificate for CN=name signed by issuer (self-signed when Nothing): a CA when host is "", else issued for host.</summary>
+    Private Shared Function Cert(name As String, issuer As Global.System.Security.Cryptography.X509Certificates.X509Certificate2, host As String) As Global.System.Security.Cryptography.X509Certificates.X509Certificate2
+        Dim key = Global.System.Security.Cryptography.RSA.Create(2048)
+        Dim req As New Global.System.Security.Cryptography.X509Certificates.CertificateRequest("CN=" & name, key, Global.System.Security.Cryptography.HashAlgorithmName.SHA256, Global.System.Security.Cryptography.RSASignaturePadding.Pkcs1)
+        Dim san As New Global.System.Security.Cryptography.X509Certificates.SubjectAlternativeNameBuilder()
+        If host = "" Then
+            req.CertificateExtensions.Add(New Global.System.Security.Cryptography.X509Certificates.X509BasicConstraintsExtension(True, False, 0, True))
+        Else
+            If host = "127.0.0.1" Then san.AddIpAddress(IPAddress.Loopback) Else san.AddDnsName(host)
+            req.CertificateExtensions.Add(san.Build())
+        End If
+        If issuer Is Nothing Then Return req.CreateSelfSigned(Date.UtcNow.AddDays(-1), Date.UtcNow.AddDays(1))
+        Return Global.System.Security.Cryptography.X509Certificates.RSACertificateExtensions.CopyWithPrivateKey(req.Create(issuer, Date.UtcNow.AddHours(-1), issuer.NotAfter, Guid.NewGuid().ToByteArray()), key)
+    End Function
+
+    ''' <summary>
+    ''' An MQTT client over TLS whose Server Certificate File holds the broker's issuing authority
+    ''' (not in the machine's trusted store) takes a broker certificate that authority issued for
+    ''' the address it dials, and refuses one issued for another host name.
+    ''' </summary>
+    <Fact>
+    Public Async Function MqttTlsClientTrustsItsPinnedAuthorityOnlyForTheBrokersName() As Task
+        Dim ca = Cert("DrvB CA", Cert("DrvB Root", Nothing, ""), "")
+        Dim caFile = Path.Combine(Path.GetTempPath(), "drvB_" & Guid.NewGuid().ToString("N") & ".pem")
+        File.WriteAllText(caFile, ca.ExportCertificatePem())
+        For Each named In {"127.0.0.1", "broker.example"}
+            Dim listener As New TcpListener(IPAddress.Loopback, 0)
+            listener.Start()
+            Dim accept = listener.AcceptTcpClientAsync()
+            Dim rt As New ClassDriverInterfaceRuntime({"Name", "Driver", "Enable", "Connection", "IPAddress", "MQTTPort", "ClientID", "SSL", "CreateCertificate", "ServerCertificateFilePath"},
+                                                      New Object() {"DrvB_MQTTS", "MQTT", True, "Ethernet", "127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port, "DrvB_MQTTS", True, True, caFile})
+            Try
+                Assert.True(RunUntil(rt, Function() accept.IsCompleted))
+                ' The broker sends its certificate and the authority; the client sends its MQTT
+                ' CONNECT (0x10) only if it takes them, else it closes.
+                Dim connectSent As Boolean = False
+                accept.Result.ReceiveTimeout = 10000
+                Using tls As New Net.Security.SslStream(accept.Result.GetStream())
+                    Try
+                        Await tls.AuthenticateAsServerAsync(New Net.Security.SslServerAuthenticationOptions With {.ServerCertificateContext = Net.Security.SslStreamCertificateContext.Create(Cert(named, ca, named), New Global.System.Security.Cryptography.X509Certificates.X509Certificate2Collection(ca), True)})
+                        connectSent = (tls.ReadByte() = &H10)
+                    Catch ex As Exception
+                    End Try
+                End Using
+                Assert.Equal(named = "127.0.0.1", connectSent)
+            Finally
+                rt.Shutdown("test")
+                listener.Stop()
+            End Try
+        Next
+    End Function
+
 End Class
