@@ -268,8 +268,9 @@ Public Class ClassOPCUAServerManager
     Private Sub SessionManager_ImpersonateUser(session As Session, args As ImpersonateEventArgs)
 
         Try
-            ' anonymous login
+            ' anonymous login: the service's user, not the last user who logged in
             If TypeOf args.NewIdentity Is AnonymousIdentityToken Then
+                m_NodeManager.UpdateUser()
                 Exit Sub
             End If
 
