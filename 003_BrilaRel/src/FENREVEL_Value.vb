@@ -228,7 +228,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
             Case 25 : Return Value_Date
             Case 101
                 Try
-                    Dim bf As New BinaryFormatter
+                    Dim bf As New BinaryFormatter With {.Binder = New NoTypeBinder}
                     Dim mstream As New MemoryStream(Value_Bytes)
                     mstream.Position = 0
                     Return bf.Deserialize(mstream)
@@ -295,5 +295,14 @@ Imports System.Runtime.Serialization.Formatters.Binary
         End Select
         Return Nothing
     End Function
+
+    ' The sender writes type 101 only for arrays nested in Object() arrays, whose primitives, strings,
+    ' dates, decimals and arrays the formatter reads without asking its binder; any other type refused.
+    Private NotInheritable Class NoTypeBinder
+        Inherits Runtime.Serialization.SerializationBinder
+        Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+            Throw New Runtime.Serialization.SerializationException("Type not allowed in a value: " & typeName)
+        End Function
+    End Class
 
 End Class

@@ -110,4 +110,15 @@ Public Class OASTCPClientTests
 
         Assert.Equal({CByte(42)}, reply)
     End Function
+
+    ' An array in an Object() array travels as type 101 and reads back; other types in such bytes do not.
+    <Fact>
+    Public Sub NestedArrayValueReadsBackAndOtherTypesDoNot()
+        Dim nested As New OAS_Value(New Object() {New Double() {1.5, 2}, "a"})
+        Assert.Equal(101S, nested.DataTypeAsInt)
+        Assert.Equal(New Object() {New Double() {1.5, 2}, "a"}, nested.GetValue())
+        Dim other As New MemoryStream()
+        Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(other, New List(Of Integer) From {1})
+        Assert.Null(New OAS_Value With {.DataTypeAsInt = 101, .Value_Bytes = other.ToArray()}.GetValue())
+    End Sub
 End Class
