@@ -278,7 +278,7 @@ Partial Friend Class OASTags
             End If
 
             Dim ReturnValue() As String
-            ReturnValue = localLoadConfiguration(ConfigurationFilePath, CallDirectly)
+            ReturnValue = localLoadConfiguration(ConfigurationFilePath, CallDirectly, localMasterOverride)
             If m_LogTransactionsConfig Then
                 If ReturnValue IsNot Nothing Then
                     If ReturnValue(0) = "Success" Then
@@ -303,7 +303,7 @@ Partial Friend Class OASTags
 
     End Function
 
-    Private Shared Function localLoadConfiguration(ByVal ConfigurationFilePath As String, CallDirectly As Boolean) As String()
+    Private Shared Function localLoadConfiguration(ByVal ConfigurationFilePath As String, CallDirectly As Boolean, ByVal localMasterOverride As Boolean) As String()
 
         Dim returnData(1) As String
 
@@ -331,6 +331,13 @@ Partial Friend Class OASTags
 
             If Not ConfigurationFilePath.ToLower.EndsWith(".tags") Then
                 ConfigurationFilePath &= ".Tags"
+            End If
+
+            ' As a save, a load asked by a user reads only a file of the ConfigFiles directory.
+            If Not localMasterOverride AndAlso ConfigurationFilePath.ToLower <> OASConvert.SetConfigFilePath(ConfigurationFilePath, ".Tags").ToLower Then
+                returnData(0) = "Error"
+                returnData(1) = "File must be loaded from " & configFilesDir & " directory with file extension .Tags"
+                Return returnData
             End If
 
             If CallDirectly Or m_Stopped Then

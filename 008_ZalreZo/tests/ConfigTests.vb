@@ -188,7 +188,12 @@ Public Class ConfigTests
                          Assert.Equal(ClassParameter.ParameterSourceType.Simulation, CType(OASTags.m_Tags("Ramp"), ClassTag).Value.ParameterSource)
                          Assert.Equal("Cannot Load Tag Configuration, File Name is Blank", OASTags.SecureLoadConfiguration("", "", "", True, True)(1))
                          Assert.Equal("Cannot Save Tag Configuration, File Name is not specified", OASTags.SecureSaveConfiguration("", "", "ConfigFiles", False, True)(1))
-                         WithSecurity(True, Sub() Assert.Equal("Success", OASTags.SecureSaveConfiguration("cfgadmin", AdminPassword, "ConfigFiles\cfgsaved" & Id & ".Tags", False, True)(0)))
+                         WithSecurity(True, Sub()
+                                                Assert.Equal("Success", OASTags.SecureSaveConfiguration("cfgadmin", AdminPassword, "ConfigFiles\cfgsaved" & Id & ".Tags", False, True)(0))
+                                                ' Asked by a user (as REST names it), a load reads a file of ConfigFiles only.
+                                                Assert.Equal("Success", OASTags.SecureLoadConfiguration("cfgadmin", AdminPassword, Path.Combine(OASSystem.configFilesDir, cfg & ".Tags"), True, False)(0))
+                                                Assert.Equal("Error", OASTags.SecureLoadConfiguration("cfgadmin", AdminPassword, inBase, True, False)(0))
+                                            End Sub)
                          ' The engine's own tags back.
                          Assert.Equal("Success", OASTags.SecureLoadConfiguration("", "", cfg, True, True)(0))
                      End Sub)
