@@ -56,7 +56,7 @@ Partial Friend Class OASReports
                 Return response
             End If
 
-            Return localLoadReportConfiguration(ConfigurationFilePath)
+            Return localLoadReportConfiguration(ConfigurationFilePath, localMasterOverride)
         Catch ex As Exception
             If FENREVELLogs.m_LogErrors Then FENREVELLogs.LogError("ModuleCommon: SecureLoadReportConfiguration: Main Exception: " & ex.Message)
             response(0) = "Error"
@@ -65,7 +65,7 @@ Partial Friend Class OASReports
         End Try
     End Function
 
-    Private Shared Function localLoadReportConfiguration(ConfigurationFilePath As String) As String()
+    Private Shared Function localLoadReportConfiguration(ConfigurationFilePath As String, localMasterOverride As Boolean) As String()
         Dim response(1) As String
         Dim m_ReportsFileStream As System.IO.FileStream
         Try
@@ -93,6 +93,13 @@ Partial Friend Class OASReports
 
             If ConfigurationFilePath.ToLower.EndsWith(".reports") = False Then
                 ConfigurationFilePath &= ".Reports"
+            End If
+
+            ' As a save, a load asked by a user reads only a file of the ConfigFiles directory.
+            If Not localMasterOverride AndAlso ConfigurationFilePath.ToLower <> OASConvert.SetConfigFilePath(ConfigurationFilePath, ".Reports").ToLower Then
+                response(0) = "Error"
+                response(1) = "File must be loaded from " & FENREVELSystem.configFilesDir & " directory with file extension .Reports"
+                Return response
             End If
 
             If Reports IsNot Nothing Then Reports.KillAll()

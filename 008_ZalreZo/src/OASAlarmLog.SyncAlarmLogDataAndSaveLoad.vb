@@ -444,7 +444,7 @@ Partial Friend Class OASAlarmLog
                     Return localStringArray
                 End If
             End If
-            Return localLoadAlarmDBConfiguration(ConfigurationFilePath, CallDirectly)
+            Return localLoadAlarmDBConfiguration(ConfigurationFilePath, CallDirectly, localMasterOverride)
         Catch ex As Exception
             If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleCommon: SecureLoadAlarmDBConfiguration: Main Exception: " & ex.Message)
             localStringArray(0) = "Error"
@@ -452,7 +452,7 @@ Partial Friend Class OASAlarmLog
             Return localStringArray
         End Try
     End Function
-    Private Shared Function localLoadAlarmDBConfiguration(ConfigurationFilePath As String, CallDirectly As Boolean) As String()
+    Private Shared Function localLoadAlarmDBConfiguration(ConfigurationFilePath As String, CallDirectly As Boolean, localMasterOverride As Boolean) As String()
         Dim localStringArray(1) As String
         Try
             If ConfigurationFilePath = "" Then
@@ -480,6 +480,12 @@ Partial Friend Class OASAlarmLog
             If ConfigurationFilePath.LastIndexOf(Path.DirectorySeparatorChar) < 0 Then ConfigurationFilePath = OASSystem.configFilesDir & Path.DirectorySeparatorChar & ConfigurationFilePath
 
             If ConfigurationFilePath.ToLower.EndsWith(".alarmlog") = False Then ConfigurationFilePath &= ".AlarmLog"
+            ' As a save, a load asked by a user reads only a file of the ConfigFiles directory.
+            If Not localMasterOverride AndAlso ConfigurationFilePath.ToLower <> OASConvert.SetConfigFilePath(ConfigurationFilePath, ".AlarmLog").ToLower Then
+                localStringArray(0) = "Error"
+                localStringArray(1) = "File must be loaded from " & OASSystem.configFilesDir & " directory with file extension .AlarmLog"
+                Return localStringArray
+            End If
 
             If CallDirectly = True Or OASRuntime.m_Stopped Then
                 Return localLoadAlarmDBConfigurationProcess(ConfigurationFilePath)

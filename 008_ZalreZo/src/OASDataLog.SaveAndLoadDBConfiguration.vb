@@ -79,7 +79,7 @@ Partial Friend Class OASDataLog
                 Return Responses
             End If
 
-            Return localLoadDBConfiguration(ConfigurationFilePath, CallDirectly)
+            Return localLoadDBConfiguration(ConfigurationFilePath, CallDirectly, localMasterOverride)
 
         Catch ex As Exception
             If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleCommon: SecureLoadDBConfiguration: Main Exception: " & ex.Message) 'Skip logging
@@ -90,7 +90,7 @@ Partial Friend Class OASDataLog
 
     End Function
 
-    Private Shared Function localLoadDBConfiguration(ByVal ConfigurationFilePath As String, ByVal CallDirectly As Boolean) As String()
+    Private Shared Function localLoadDBConfiguration(ByVal ConfigurationFilePath As String, ByVal CallDirectly As Boolean, ByVal localMasterOverride As Boolean) As String()
 
         Try
 
@@ -122,6 +122,14 @@ Partial Friend Class OASDataLog
             End If
 
             If Not ConfigurationFilePath.ToLower.EndsWith(".datalog") Then ConfigurationFilePath &= ".DataLog"
+
+            ' As a save, a load asked by a user reads only a file of the ConfigFiles directory.
+            If Not localMasterOverride AndAlso ConfigurationFilePath.ToLower <> OASConvert.SetConfigFilePath(ConfigurationFilePath, ".DataLog").ToLower Then
+                Dim Responses(1) As String
+                Responses(0) = "Error"
+                Responses(1) = "File must be loaded from " & OASSystem.configFilesDir & " directory with file extension .DataLog"
+                Return Responses
+            End If
 
             If CallDirectly = True Or OASRuntime.m_Stopped = True Then
                 Return localLoadDBConfigurationProcess(ConfigurationFilePath)

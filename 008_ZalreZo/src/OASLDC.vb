@@ -707,7 +707,7 @@ Friend Class OASLDC
     ''' Unlike the save, a bare file name is placed under configFilesDir and the extension is added
     ''' when missing, instead of the path being rejected.
     ''' </summary>
-    Public Shared Function localLoadRemoteSCADAHostServersConfiguration(ByVal ConfigurationFilePath As String) As String()
+    Public Shared Function localLoadRemoteSCADAHostServersConfiguration(ByVal ConfigurationFilePath As String, Optional ByVal localMasterOverride As Boolean = True) As String()
         Dim ReturnObjects(1) As String
         Dim FileNumber As IO.FileStream = Nothing
         Dim GroupsInFile As New Generic.Dictionary(Of String, Object)
@@ -734,6 +734,12 @@ Friend Class OASLDC
             End If
             If ConfigurationFilePath.ToLower.EndsWith(".remotescadahosting") = False Then
                 ConfigurationFilePath = ConfigurationFilePath & ".RemoteSCADAHosting"
+            End If
+            ' As a save, a load asked by a user reads only a file of the ConfigFiles directory.
+            If Not localMasterOverride AndAlso ConfigurationFilePath.ToLower <> OASConvert.SetConfigFilePath(ConfigurationFilePath, ".RemoteSCADAHosting").ToLower Then
+                ReturnObjects(0) = "Error"
+                ReturnObjects(1) = "File must be loaded from " & OASSystem.configFilesDir & " directory with file extension .RemoteSCADAHosting"
+                Return ReturnObjects
             End If
             FileNumber = New IO.FileStream(ConfigurationFilePath, IO.FileMode.Open, IO.FileAccess.Read)
             Dim myBinaryFormatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()

@@ -341,7 +341,7 @@ Partial Class OASNetwork
                             RetStr(1) = "Invalid Security Access for Loading UDP Receive Configuration File" & vbCrLf & vbCrLf & RetMsg
                             Return RetStr
                         End If
-                        Return OASUDPReceive.localLoadUDPReceiveConfiguration(Value)
+                        Return OASUDPReceive.localLoadUDPReceiveConfiguration(Value, False)
 
                     Case "SaveUDPReceiveConfiguration" 'Save UDP Receive Configuration
                         Dim RetMsg As String = ""
@@ -1164,7 +1164,7 @@ Partial Class OASNetwork
                             RetStr(1) = "Invalid Security Access for Loading Remote SCADA Host Servers Configuration File" & vbCrLf & vbCrLf & RetMsg
                             Return RetStr
                         End If
-                        Return OASLDC.localLoadRemoteSCADAHostServersConfiguration(Value)
+                        Return OASLDC.localLoadRemoteSCADAHostServersConfiguration(Value, False)
 
                     Case "LoadAEOPCServersConfiguration" 'Load AE OPC Servers Configuration
                         Dim RetMsg As String = ""

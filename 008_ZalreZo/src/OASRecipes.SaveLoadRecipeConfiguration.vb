@@ -57,7 +57,7 @@ Partial Class OASRecipes
                 Return RetStr
             End If
 
-            Return localLoadRecipeConfiguration(ConfigurationFilePath, CallDirectly)
+            Return localLoadRecipeConfiguration(ConfigurationFilePath, CallDirectly, localMasterOverride)
 
         Catch ex As Exception
             If OASLogs.m_LogErrors Then OASLogs.LogError("ModuleCommon: SecureLoadRecipeConfiguration: Main Exception: " & ex.Message)
@@ -67,7 +67,7 @@ Partial Class OASRecipes
         End Try
 
     End Function
-    Private Shared Function localLoadRecipeConfiguration(ConfigurationFilePath As String, CallDirectly As Boolean) As String()
+    Private Shared Function localLoadRecipeConfiguration(ConfigurationFilePath As String, CallDirectly As Boolean, localMasterOverride As Boolean) As String()
         Dim RetStr() As String = New String(1) {}
 
         Try
@@ -103,6 +103,13 @@ Partial Class OASRecipes
             'Add the file extension if it isn't specified
             If Not ConfigurationFilePath.ToLower.EndsWith(".recipes") Then
                 ConfigurationFilePath = ConfigurationFilePath & ".Recipes"
+            End If
+
+            ' As a save, a load asked by a user reads only a file of the ConfigFiles directory.
+            If Not localMasterOverride AndAlso ConfigurationFilePath.ToLower <> FENREVELConvert.SetConfigFilePath(ConfigurationFilePath, ".Recipes").ToLower Then
+                RetStr(0) = "Error"
+                RetStr(1) = "File must be loaded from " & OASSystem.configFilesDir & " directory with file extension .Recipes"
+                Return RetStr
             End If
 
             If CallDirectly Or OASRuntime.m_Stopped Then

@@ -221,7 +221,7 @@ Friend Class OASUDPReceive
 
 	End Function
 
-	Friend Shared Function localLoadUDPReceiveConfiguration(ConfigurationFilePath As String) As String()
+	Friend Shared Function localLoadUDPReceiveConfiguration(ConfigurationFilePath As String, Optional localMasterOverride As Boolean = True) As String()
 
 
 		Dim ReturnValue(1) As String
@@ -251,6 +251,12 @@ Friend Class OASUDPReceive
 			End If
 			If ConfigurationFilePath.ToLower.EndsWith(".udpreceive") = False Then
 				ConfigurationFilePath &= ".UDPReceive"
+			End If
+			' As a save, a load asked by a user reads only a file of the ConfigFiles directory.
+			If Not localMasterOverride AndAlso ConfigurationFilePath.ToLower <> OASConvert.SetConfigFilePath(ConfigurationFilePath, ".UDPReceive").ToLower Then
+				ReturnValue(0) = "Error"
+				ReturnValue(1) = "File must be loaded from " & OASSystem.configFilesDir & " directory with file extension .UDPReceive"
+				Return ReturnValue
 			End If
 
 

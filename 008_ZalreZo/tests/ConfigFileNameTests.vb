@@ -14,6 +14,7 @@ Public Class ConfigFileNameTests
     Public Sub DataLogAndAlarmLogSavedAndLoadedByConfigFilesName()
         Dim name = "ConfigFiles\cfn" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim file = OASSystem.configFilesDir & Path.DirectorySeparatorChar & name.Substring(12) ' where both are kept
+        Dim outside = OASSystem.baseDir & name.Substring(12) & ".DataLog"
         Dim dbs = OASDataLog.DBs, alarmDBs = OASAlarmLog.AlarmDBs, securities = OASSecurity.Securities
         Dim lastLog = OASDataLog.m_LastUsedDBConfigurationFilePath, lastAlarm = OASAlarmLog.m_LastUsedAlarmDBConfigurationFilePath
         Try
@@ -30,6 +31,9 @@ Public Class ConfigFileNameTests
             Assert.Equal({"Success"}, OASDataLog.SecureLoadDBConfiguration("cfnadmin", pw, name & ".DataLog", True, False))
             Assert.Equal({"Success"}, OASAlarmLog.SecureLoadAlarmDBConfiguration("cfnadmin", pw, name & ".AlarmLog", True, False))
             Assert.Equal({"CfnLog"}, OASDataLog.DBs.GetDBNames())
+            ' Asked by a user, a load reads a file of ConfigFiles only.
+            IO.File.Copy(file & ".DataLog", outside)
+            Assert.Equal("Error", OASDataLog.SecureLoadDBConfiguration("cfnadmin", pw, outside, True, False)(0))
             ' No alarm logging group can be made yet: the empty configuration is read back from its file.
             Assert.NotSame(saved, OASAlarmLog.AlarmDBs)
             Assert.Equal(file & ".AlarmLog", OASAlarmLog.m_LastUsedAlarmDBConfigurationFilePath)
@@ -42,6 +46,7 @@ Public Class ConfigFileNameTests
             For Each ext In {".DataLog", ".AlarmLog"}
                 IO.File.Delete(file & ext)
             Next
+            IO.File.Delete(outside)
         End Try
     End Sub
 End Class
