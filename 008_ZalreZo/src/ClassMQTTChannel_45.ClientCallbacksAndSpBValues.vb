@@ -154,7 +154,7 @@ Partial Public Class ClassMQTTChannel_45
                 End If
             Next
 
-            If args.Chain IsNot Nothing AndAlso args.Chain.ChainElements IsNot Nothing Then
+            If args.Chain.ChainElements IsNot Nothing Then
                 For Each element As X509ChainElement In args.Chain.ChainElements
                     If element.Certificate IsNot Nothing Then
                         If String.Equals(element.Certificate.Thumbprint, pinnedThumb, StringComparison.OrdinalIgnoreCase) Then

@@ -244,6 +244,11 @@ Friend Class ClassTagClientValue
 
     End Sub
 
+    ''' <summary>True when no listeners of any of the four kinds remain.</summary>
+    Private Function NoListeners() As Boolean
+        Return colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 And colTargetSetAlarmTextCalcTagParameters.Count < 1
+    End Function
+
     ''' <summary>
     ''' Removes the target and its ".AlarmText", ".ResetTimeOnAndCount" and ".ExecuteDeviceRead"
     ''' variants. For example, "A.B" also removes "A.B.AlarmText". Returns True when no listeners of
@@ -251,7 +256,7 @@ Friend Class ClassTagClientValue
     ''' </summary>
     Friend Function RemoveTagParameter(ByVal TargetFullParameterPath As String) As Boolean
         ' Returns True at once when all four sets are already empty, without looking for the key.
-        If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 And colTargetSetAlarmTextCalcTagParameters.Count < 1 Then Return True
+        If NoListeners() Then Return True
 
         Try
 
@@ -275,7 +280,7 @@ Friend Class ClassTagClientValue
             End SyncLock
 
             ' A True result lets the caller drop this whole entry.
-            If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 And colTargetSetAlarmTextCalcTagParameters.Count < 1 Then Return True
+            If NoListeners() Then Return True
 
             Return False
 
@@ -292,7 +297,7 @@ Friend Class ClassTagClientValue
     ''' rule matches RemoveTagParameter.
     ''' </summary>
     Friend Function RemoveCalcTagParameter(ByVal TargetFullParameterPath As String) As Boolean
-        If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 And colTargetSetAlarmTextCalcTagParameters.Count < 1 Then Return True
+        If NoListeners() Then Return True
 
         Try
             SyncLock colTargetCalcTagParameters
@@ -303,7 +308,7 @@ Friend Class ClassTagClientValue
 
         Catch
         End Try
-        If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 And colTargetSetAlarmTextCalcTagParameters.Count < 1 Then Return True
+        If NoListeners() Then Return True
 
         Return False
 
@@ -312,7 +317,7 @@ Friend Class ClassTagClientValue
     ''' Same return rule as RemoveTagParameter, applied after removing one event listener.
     ''' </summary>
     Friend Function RemoveDBEvent(ByVal TargetName As String) As Boolean
-        If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 And colTargetSetAlarmTextCalcTagParameters.Count < 1 Then Return True
+        If NoListeners() Then Return True
 
         Try
             SyncLock colTargetEvents
@@ -324,7 +329,7 @@ Friend Class ClassTagClientValue
 
         End Try
 
-        If colTargetTagParameters.Count < 1 And colTargetEvents.Count < 1 And colTargetCalcTagParameters.Count < 1 And colTargetSetAlarmTextCalcTagParameters.Count < 1 Then Return True
+        If NoListeners() Then Return True
 
         Return False
     End Function
