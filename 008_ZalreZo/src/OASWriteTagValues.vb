@@ -340,10 +340,10 @@ Partial Friend Class FENREVELWriteTagValues
                             If TagIsLocal = True Then
                                 ValueToWrite = Values(CurrentIndex)
                                 TimeToWrite = TimeStamps(CurrentIndex)
-                                ' The tag is written with the batch time. TimeToWrite only sets
-                                ' the event time: the caller's timestamp when IncludeTimeStamps is
-                                ' set, otherwise the batch time.
-                                WriteTag_Parameter_ValueWithGuid(TagParameterPaths.ParameterName, ValueToWrite, Tag, CurrentDateTime, New WriteTagOptions With {.LockDriverInterfaceWriteQueue = LockDriverInterfaceWriteQueue, .UseValueTime = IncludeTimeStamps(CurrentIndex)})
+                                ' The tag is written with the caller's timestamp when
+                                ' IncludeTimeStamps is set. TimeToWrite also sets the event time:
+                                ' that timestamp, otherwise the batch time.
+                                WriteTag_Parameter_ValueWithGuid(TagParameterPaths.ParameterName, ValueToWrite, Tag, TimeToWrite, New WriteTagOptions With {.LockDriverInterfaceWriteQueue = LockDriverInterfaceWriteQueue, .UseValueTime = IncludeTimeStamps(CurrentIndex)})
                                 If IncludeTimeStamps(CurrentIndex) = False Then
                                     TimeToWrite = CurrentDateTime
 

@@ -190,4 +190,13 @@ Public Class DriverWriteTests
         End Try
     End Sub
 
+    ' A write with event data and its own timestamp gives the tag's value that timestamp.
+    <Fact>
+    Public Sub EventDataWriteKeepsItsOwnTimestamp()
+        Assert.Equal("Success", OASTags.localProcessCSVImport("", "", {"Tag,Value - Source", "DrvWTs,Value"}, Nothing, False, False, True, "")(0))
+        FENREVELWriteTagValues.SecureWriteTagValuesWithEventData("drvwrite", Credential(), "op", {"DrvWTs.Value"}, {5}, {True}, {"01/02/2020 03:04:05"}, {True}, {"set"}, {0}, {"Ops"})
+        Assert.True(EngineFixture.WaitFor(Function() Equals(CStr(OASTags.Tags_GetTag("DrvWTs").Value.Value), "5"), 20))
+        Assert.Equal(New Date(2020, 1, 2, 3, 4, 5), OASTags.Tags_GetTag("DrvWTs").Value.TimeStamp)
+    End Sub
+
 End Class
