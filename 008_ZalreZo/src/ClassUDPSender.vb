@@ -104,6 +104,7 @@ Public Class ClassUDPSender
 
                             'Get the udpSender object, first time in or change on binding to a network adapater
                             If needNewSender = True Then
+                                udpSender?.Close()
                                 If Me.NetworkAdapterIPAddress <> "" Then
                                     'Its a bind to a network adapater
                                     Dim tempEndPoint As New IPEndPoint(IPAddress.Parse(Me.NetworkAdapterIPAddress), m_PortNumber)
@@ -133,6 +134,7 @@ Public Class ClassUDPSender
                                     ' Errors while recreating the client are ignored. The next
                                     ' send attempt fails again and repeats this path until it
                                     ' succeeds.
+                                    udpSender?.Close()
                                     If Me.NetworkAdapterIPAddress <> "" Then
                                         'Its a bind to a network adapater
                                         Dim tempEndPoint As New IPEndPoint(IPAddress.Parse(Me.NetworkAdapterIPAddress), m_PortNumber)
@@ -169,6 +171,7 @@ Public Class ClassUDPSender
                             'Reopen the udpSender object
                             Try
 
+                                udpSender?.Close()
                                 If Me.NetworkAdapterIPAddress <> "" Then
                                     'Its a bind to a network adapater
                                     Dim tempEndPoint As New IPEndPoint(IPAddress.Parse(Me.NetworkAdapterIPAddress), m_PortNumber)
@@ -230,6 +233,7 @@ Public Class ClassUDPSender
             'Reopen the udpSender object
             Try
 
+                udpSender?.Close()
                 If Me.NetworkAdapterIPAddress <> "" Then
                     'Its a bind to a network adapater
                     Dim tempEndPoint As New IPEndPoint(IPAddress.Parse(Me.NetworkAdapterIPAddress), m_PortNumber)

@@ -271,6 +271,25 @@ Public Class ApiTests
         End Using
     End Sub
 
+    ''' <summary>A broadcast sender bound to an adapter closes that socket when the adapter changes, so its address and port are free again.</summary>
+    <Fact>
+    Public Sub UdpSenderFreesItsAdapterPortWhenTheAdapterChanges()
+        Dim port = EngineFixture.FreePort()
+        Using client As New UdpClient(New IPEndPoint(IPAddress.Parse("127.0.0.3"), port))
+            client.Client.ReceiveTimeout = 10000
+            Dim sender As New ClassUDPSender("127.0.0.3", port)
+            Dim from As IPEndPoint = Nothing
+            sender.SendNewMessage({1}, 0, "127.0.0.1")
+            client.Receive(from)
+            sender.SendNewMessage({2}, 0, "127.0.0.2")
+            client.Receive(from)
+            Assert.Equal("127.0.0.2", from.Address.ToString())
+            ' Binds only once the first adapter's socket is closed.
+            Using New UdpClient(New IPEndPoint(IPAddress.Loopback, port))
+            End Using
+        End Using
+    End Sub
+
     ''' <summary>A history request with custom fields, sent through the TCP API, is queued and answered Success.</summary>
     <Fact>
     Public Sub HistoryRequestsWithCustomFieldsAreAnsweredSuccess()
