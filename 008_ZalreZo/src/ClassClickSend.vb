@@ -28,11 +28,10 @@ Public Class ClassClickSend
         MyTextMessages.TextMessages.Add(MyTextMessage)
 
 
-        ' Runs unawaited, so "Success" only means the send was started; the task's result string
-        ' is discarded.
+        ' Waits for the send, as the voice path does, so the caller gets "Success" or the error text.
         Dim SendAsyncTask = Task.Run(Function() SendSMSMessageAsync(MyTextMessages))
 
-        Return "Success"
+        Return SendAsyncTask.Result
 
     End Function
 
@@ -80,9 +79,7 @@ Public Class ClassClickSend
             End Using
             End Using
 
-            ' On success the raw response body is returned, unlike the voice path, which returns
-            ' "Success".
-            Return Result
+            Return "Success"
         Catch ex As Exception
             Return $"Unexpected Error: {ex.Message}"
         End Try
