@@ -157,7 +157,7 @@ Partial Public Class BulkReadEngine
 
             ' Execute bulk groups one at a time through the semaphore
             Using netSemaphore As New SemaphoreSlim(1, 1)
-                Dim groupTasks = bulkGroups.Select(Function(group) ExecuteBulkGroupWithSemaphore(group, results, qualities, netSemaphore)).ToArray()
+                Dim groupTasks = bulkGroups.Select(Function(group) ExecuteBulkGroupWithSemaphoreTimed(group, results, qualities, netSemaphore, timing)).ToArray()
                 Await Task.WhenAll(groupTasks)
             End Using
 

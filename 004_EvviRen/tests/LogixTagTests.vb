@@ -2,6 +2,7 @@ Imports System.Collections.Concurrent
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
+Imports System.Threading
 Imports EvviRen
 Imports Xunit
 
@@ -88,6 +89,34 @@ Public Class LogixTagTests
             Assert.Equal(TagQuality.Good, batch.TagQualities("Line2_Arr[20]"))
         Finally
             manager.Dispose()
+            writer.Dispose()
+            channel.Dispose()
+        End Try
+    End Function
+
+    ' The native read time of a bulk read is reported: here the read waits 100 ms for the channel.
+    <Fact>
+    Public Async Function BulkReadReportsItsNativeReadTime() As Task
+        Dim cfg = LgxConfig()
+        Dim channel As New PlcChannel(cfg)
+        Dim writer As New PlcWriteEngine(cfg, channel)
+        Dim group As New PollingGroup(100, channel)
+        Dim channelBusy As New SemaphoreSlim(0, 1)
+        Try
+            Assert.True((Await writer.WriteTag("Line3_Arr[0]", 9, PlcDataType.DINT)).Success)
+            group.SetPollSemaphore(channelBusy)
+            group.BulkReadEngine.ApplyDetectedLimits(BulkSizeLimits.GetOptimizedLimits(ControlLogixFamily.Unknown))
+            Dim read = group.BulkReadEngine.ExecuteBulkReadsWithQuality(New List(Of TagRequest) From {
+                New TagRequest("Line3_Arr[0]", PlcDataType.DINT, 100),
+                New TagRequest("Line3_Arr[1]", PlcDataType.DINT, 100),
+                New TagRequest("Line3_Arr[2]", PlcDataType.DINT, 100)})
+            Await Task.Delay(100)
+            channelBusy.Release()
+
+            Dim batch = Await read
+            Assert.Equal(Of Object)(9, batch.TagValues("Line3_Arr[0]"))
+            Assert.True(batch.NetworkResponseTimeMs >= 90, $"NetworkResponseTimeMs {batch.NetworkResponseTimeMs}")
+        Finally
             writer.Dispose()
             channel.Dispose()
         End Try
