@@ -450,11 +450,12 @@ namespace NormeTra.UaServer
 				handle.MethodDeclarationId = (!NodeId.IsNull(typeDefinitionId))?typeDefinitionId:methodId;
 				handle.UserData = node;
 				handle.NodeData = node.UserData;
-				handle.MethodData = methodNode.UserData;
-				handle.BrowseHandle = new BrowseHandle(this, this, methodNode.NodeId);
+				// A component method held by another node manager leaves methodNode null; the handle then carries only its id.
+				handle.MethodData = (methodNode != null)?methodNode.UserData:null;
+				handle.BrowseHandle = new BrowseHandle(this, this, methodId);
 				handle.BrowseHandle.Type = (uint)BrowseHandleType.ManagerNode;
 				handle.BrowseHandle.UserData = methodNode;
-				handle.BrowseHandle.NodeData = methodNode.UserData;
+				handle.BrowseHandle.NodeData = (methodNode != null)?methodNode.UserData:null;
 
 				// assign a dispatcher.
 				bool foundDispatcher = false;

@@ -22,10 +22,8 @@ namespace NormeTra.UaServer.Tests
             }
         }
 
-        [Fact]
-        public void AVariableAddedByTheNodeManagerReadsBackThroughASession()
+        private static PlantServer StartPlantServer(string url)
         {
-            const string url = "opc.tcp://localhost:48411";
             var server = new PlantServer();
             var application = new ApplicationInstanceBase();
             var configuration = new ConfigurationInMemory { ApplicationName = "Plant Server", ApplicationUri = "urn:test:plantserver", ProductName = "Plant", ApplicationType = ApplicationType.Server };
@@ -34,6 +32,14 @@ namespace NormeTra.UaServer.Tests
             configuration.ServerSettings = new NormeTra.UaSchema.ServerSettings { ProductName = "Plant", UserIdentity = new UserIdentitySettings { EnableAnonymous = true } };
             application.SetApplicationSettings(configuration);
             application.Start(server, null, server, false);
+            return server;
+        }
+
+        [Fact]
+        public void AVariableAddedByTheNodeManagerReadsBackThroughASession()
+        {
+            const string url = "opc.tcp://localhost:48411";
+            var server = StartPlantServer(url);
             try
             {
                 var level = new NodeId("Tank.Level", server.Namespace);
@@ -67,6 +73,30 @@ namespace NormeTra.UaServer.Tests
                     Assert.Equal(StatusCodes.BadNotWritable, written[0].Code);
                     session.Disconnect();
                 }
+            }
+            finally
+            {
+                server.Stop();
+            }
+        }
+
+        /// <summary>A component method of an object that another node manager holds still gives the object a method handle.</summary>
+        [Fact]
+        public void AComponentMethodHeldByAnotherNodeManagerGivesAMethodHandle()
+        {
+            var server = StartPlantServer("opc.tcp://localhost:48412");
+            try
+            {
+                var context = server.DefaultRequestContext;
+                var shared = new BaseNodeManager(server);
+                var resetId = new NodeId("Reset", shared.AddNamespaceUri("urn:test:shared"));
+                shared.CreateMethod(context, new CreateMethodSettings { ParentNodeId = ObjectIds.ObjectsFolder, ReferenceTypeId = ReferenceTypeIds.Organizes, RequestedNodeId = resetId, BrowseName = new QualifiedName("Reset") });
+                var pump = server.Plant.CreateObject(context, new CreateObjectSettings { ParentNodeId = ObjectIds.ObjectsFolder, ReferenceTypeId = ReferenceTypeIds.Organizes,
+                    RequestedNodeId = new NodeId("Pump", server.Namespace), BrowseName = new QualifiedName("Pump", server.Namespace), TypeDefinitionId = ObjectTypeIds.BaseObjectType });
+                server.Plant.AddReference(context, pump.NodeId, ReferenceTypeIds.HasComponent, false, resetId, false);
+
+                Assert.Equal(StatusCodes.Good, server.Plant.GetMethodHandle(context, pump.NodeId, resetId, out var handle).Code);
+                Assert.Equal(resetId, handle.MethodId);
             }
             finally
             {
