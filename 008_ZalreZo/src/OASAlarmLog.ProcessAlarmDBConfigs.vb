@@ -50,11 +50,10 @@ Partial Class OASAlarmLog
                 ' every queued item must be a ClassNameAndObject. Any other type makes the copy
                 ' throw, and the catch below drops the whole batch.
                 m_AlarmDBConfigQueue.CopyTo(AlarmDBConfigItems, 0)
-                ' Swapping in a fresh queue while still holding the lock means this pass works
-                ' only on the snapshot copied above. Anything queued afterwards lands in the new
-                ' queue and waits for the next call. Producers must lock the same field to be sure
-                ' an item is not added to the old queue after the copy.
-                m_AlarmDBConfigQueue = New ConcurrentQueue(Of Object)
+                ' Emptying the queue while still holding the lock means this pass works only on
+                ' the snapshot copied above. Anything queued afterwards waits for the next call.
+                ' The queue is not replaced, so it stays the one object producers lock on.
+                m_AlarmDBConfigQueue.Clear()
             End SyncLock
             m_LastProcessAlarmCountStep1005Step = 2
             ' Requests run one after another in queue order, so a slow save, import or

@@ -21,7 +21,7 @@ Partial Friend Class OASDataLog
 
         Dim TempNameValuePair As ClassNameAndObject
         ' Captured under the lock. Only these items are processed in this call; anything queued
-        ' after the swap waits for the next call.
+        ' after the copy waits for the next call.
         Dim QueueCount As Integer
         ' Starts empty and is sized under the lock once the count is known.
         Dim ProcessQueue() As ClassNameAndObject = {}
@@ -31,7 +31,7 @@ Partial Friend Class OASDataLog
 
             'Check if any queue has any events on it, if not then return
             QueueCount = m_DBConfigQueue.Count
-            ' An empty queue returns before the swap, so the existing queue object is kept.
+            ' An empty queue returns before it is emptied below.
             If QueueCount < 1 Then Exit Sub
 
             'Make enough space in the array to store the elements
@@ -40,9 +40,9 @@ Partial Friend Class OASDataLog
             'write all events to the array
             m_DBConfigQueue.CopyTo(ProcessQueue, 0)
 
-            'Here we are going to create a new Concurrent queue. This is sudo thread safe so items can be added to the queue 
-            'while this Subroutine is running. Any future calls to this subroutine will process the new queue
-            m_DBConfigQueue = New ConcurrentQueue(Of Object)
+            'The queue is emptied, not replaced, so it stays the one object the callers lock on to add to it.
+            'Items added while this Subroutine is running are processed by the next call
+            m_DBConfigQueue.Clear()
 
         End SyncLock
 

@@ -29,8 +29,8 @@ Partial Friend Class OASDataRoute
         Dim Count As Integer
         Dim Items(-1) As ClassNameAndObject
 
-        ' Takes a snapshot of the pending requests and swaps in an empty queue, so the handlers
-        ' below run outside the lock.
+        ' Takes a snapshot of the pending requests and empties the queue (the one object the
+        ' callers lock on), so the handlers below run outside the lock.
         SyncLock m_DataRouteConfigQueue
             Count = m_DataRouteConfigQueue.Count
 
@@ -41,7 +41,7 @@ Partial Friend Class OASDataRoute
             ' type.
             m_DataRouteConfigQueue.CopyTo(Items, 0)
 
-            m_DataRouteConfigQueue = New ConcurrentQueue(Of Object)
+            m_DataRouteConfigQueue.Clear()
         End SyncLock
 
         ' Each request has its own Try, so one failing request is logged and the rest of the batch

@@ -26,9 +26,9 @@ Partial Friend Class OASRecipes
                     If intcount > 0 Then
                         ReDim localArrayOfResults(intcount - 1)
                         m_RecipeDataReturnedQueue.CopyTo(localArrayOfResults, 0)
-                        ' Swapping in a fresh queue under the lock empties it in one step, so each
-                        ' copied result is handed to SetReturnedData once.
-                        m_RecipeDataReturnedQueue = New ConcurrentQueue(Of Object)
+                        ' Emptying the queue under the lock, with the copy, hands each copied result
+                        ' to SetReturnedData once; the queue stays the one object locked on.
+                        m_RecipeDataReturnedQueue.Clear()
                     End If
                 End SyncLock
                 If intcount > 0 Then

@@ -104,7 +104,7 @@ Partial Friend Class OASTags
             End If
             QueueItems = New ClassNameAndObject(QueueCount - 1) {}
             m_TagGetTagPropertiesQueue.CopyTo(QueueItems, 0)
-            m_TagGetTagPropertiesQueue = New ConcurrentQueue(Of Object)
+            m_TagGetTagPropertiesQueue.Clear()
         End SyncLock
         If m_LogTransactionsOPCUA Then
             LogTransaction("ProcessTagGetTagProperties: master cycle draining " & QueueCount.ToString & " queued browse request(s)")
