@@ -489,8 +489,8 @@ Partial Public Class ClassRecipe
                             'first copy the fields array so that we can alter the names as needed
                             ReDim m_WorkingDBFieldsArray(m_DBFieldsArray.GetLength(0) - 1)
                             ' Later steps change Tags on the entries of m_WorkingDBFieldsArray, so
-                            ' this copy is refilled from m_DBFieldsArray on every run.
-                            m_DBFieldsArray.CopyTo(m_WorkingDBFieldsArray, 0)
+                            ' this copy is refilled with copies of the fields of m_DBFieldsArray on every run.
+                            m_WorkingDBFieldsArray = GetCopyOfExistingFields()
 
                             Dim tempTagFields As New List(Of ClassDBField)
                             Dim tempRowFields As New List(Of ClassDBField)
