@@ -102,10 +102,12 @@ Partial Friend Class OASReports
                 Return response
             End If
 
-            If Reports IsNot Nothing Then Reports.KillAll()
             Try
 
                 m_ReportsFileStream = New FileStream(ConfigurationFilePath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+                ' The current reports are shut down only once the file is open, so a missing or
+                ' unreadable file leaves them as they were.
+                If Reports IsNot Nothing Then Reports.KillAll()
                 Dim formatter As BinaryFormatter = New BinaryFormatter()
                 formatter.Binder = TypeOnlyBinder.Default
                 Reports = CType(formatter.Deserialize(m_ReportsFileStream), ClassReports)

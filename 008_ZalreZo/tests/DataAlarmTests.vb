@@ -584,6 +584,20 @@ Public Class DataAlarmTests
         End Try
     End Sub
 
+    ' Job 40: loading a report configuration file that is not there is an error and keeps the
+    ' reports already loaded.
+    <Fact>
+    Public Sub LoadingAMissingReportFileKeepsTheReports()
+        Dim name = "DAT_Rep_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Assert.Equal("Success", OASReports.SecureAddReport("", "", name, ModuleCommon.NewStartInstanceGUID, True)(0))
+        Try
+            Assert.Equal("Error", OASReports.SecureLoadReportConfiguration("", "", name & "_missing", True, ModuleCommon.NewStartInstanceGUID)(0))
+            Assert.Equal(name, OASReports.Reports.GetReport(name).Name)
+        Finally
+            OASReports.Reports.RemoveReport(name)
+        End Try
+    End Sub
+
     ' Job 43: the CSV export of notification groups writes the incoming mail password in its column.
     <Fact>
     Public Sub NotificationCsvExportHoldsIncomingPassword()
