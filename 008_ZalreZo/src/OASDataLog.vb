@@ -559,7 +559,7 @@ Partial Class OASDataLog
         Dim wrapText As Boolean = False
         Dim checkValidCharacters As Boolean = False
 
-        If returnType = ModuleCommon.CleanDBFieldTypes.Complete AndAlso (dbProvider = DBProviderTypes.SQLServer Or dbProvider = DBProviderTypes.SQLServerDesktop_MDSE) Then checkValidCharacters = True
+        If LogToDB AndAlso returnType = ModuleCommon.CleanDBFieldTypes.Complete AndAlso (dbProvider = DBProviderTypes.SQLServer Or dbProvider = DBProviderTypes.SQLServerDesktop_MDSE) Then checkValidCharacters = True
         Dim checkFirstCharacter As Boolean = False
         Dim addPublicSchema As Boolean = False
 

@@ -48,4 +48,11 @@ Public Class ReadDBTests
             Directory.Delete(folder, True)
         End Try
     End Sub
+
+    ' A field name cleaned for SQL Server when the group does not log to a database (CSV) is
+    ' returned bare, as no wrap characters apply.
+    <Fact>
+    Public Sub FieldNameForSqlServerNotLoggedToDBStaysBare()
+        Assert.Equal("Tank 1", OASDataLog.CleanDBFieldName("Tank 1", False, DBProviderTypes.SQLServer, False, False, ModuleCommon.CleanDBFieldTypes.Complete))
+    End Sub
 End Class
