@@ -30,7 +30,7 @@ Partial Friend Class OASDataRoute
     ''' Answers are stored under the GUID key of their job and removed by the caller that reads
     ''' them.
     ''' </summary>
-    Private Shared m_DataRouteConfigResponses As New Dictionary(Of String, Object)
+    Private Shared m_DataRouteConfigResponses As IDictionary(Of String, Object) = New ConcurrentDictionary(Of String, Object)
 
     Friend Shared DataRouteParameterTypesArray As String()
 
