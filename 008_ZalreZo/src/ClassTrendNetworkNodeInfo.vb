@@ -83,6 +83,7 @@ Friend Class ClassTrendNetworkNodeInfo
             Dim intFirstPointOfTagNames As Integer
             If CType(trendData(2), Integer) = 3 Then 'it is protobuf type of data
                 'protobuf doesn't use time stamp nor number of pegs!!
+                intFirstPointOfTagNames = 12
             Else
                 ' In this layout the tag names begin at index 11 of trendData, one per pen.
                 intFirstPointOfTagNames = 11
