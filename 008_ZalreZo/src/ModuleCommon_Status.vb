@@ -1141,6 +1141,11 @@ Module ModuleCommon_Status
             alClients.Add("Number of Alarm History Clients: " & m_colHistoryAlarmInstanceGUIDs.Count.ToString)
 
             dicTrendClients.Clear()
+            SyncLock OASTrends.TrendDataForCharts.m_colChartInstanceGUIDs
+                For Each strKey As String In OASTrends.TrendDataForCharts.m_colChartInstanceGUIDs.Keys
+                    dicTrendClients.Add(strKey, Nothing)
+                Next
+            End SyncLock
 
             alStatus.Add("Longest Allowed Trend Time Frame: " & LongestAllowedTrendTimeFrame.ToString)
             alClients.Add("Longest Allowed Trend Time Frame: " & LongestAllowedTrendTimeFrame.ToString)
