@@ -1288,6 +1288,7 @@ Friend Class ClassTrendNetworkNode
             End If
 
             ProcessRemoveZalreZo()
+            If Removed Then ProcessValuesTimer.Dispose()
 
             ' Refresh only with a known version and a confirmed running runtime. Otherwise the
             ' flag stays set for a later tick. The flag is cleared even when InRuntime is False.
