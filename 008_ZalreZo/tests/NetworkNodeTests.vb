@@ -62,4 +62,27 @@ Public Class NetworkNodeTests
             OASLDC.localDeleteRemoteSCADAHostServer("nodeadmin", pw, "Server: 127.0.0.1 Hosting Name: NodeRelay")
         End Try
     End Sub
+
+    ''' <summary>A history reply (kind 3) has 12 header slots before its tag names.</summary>
+    <Fact>
+    Public Sub TrendNodeInfoFindsThePenOfAHistoryReply()
+        Dim info As New ClassTrendNetworkNodeInfo("localhost", "")
+        Dim reply As Object() = {1, 0, 3, 0, 1, 0, Nothing, Nothing, 0, 0, "Chart", 4, "Ramp.Value"}
+        info.AllDataUpdate(reply, {New Pen("Other.Value"), New Pen("Ramp.Value")})
+        Assert.Equal({2}, info.PenIndexes)
+    End Sub
+
+    ''' <summary>A trend node marked removed polls no more: a later history block request is never taken up.</summary>
+    <Fact>
+    Public Sub RemovedTrendNodeStopsItsTimer()
+        Dim node As New ClassTrendNetworkNode("localhost", "", "NodeTrendStop", "", "")
+        node.StopRuntime()
+        Assert.True(EngineFixture.WaitFor(Function() node.Removed, 10))
+        node.RequestGetAllHistoryBlock()
+        Try
+            Assert.False(EngineFixture.WaitFor(Function() node.GetAllHistoryBlocked, 1))
+        Finally
+            node.ReleaseGetAllHistoryBlock()
+        End Try
+    End Sub
 End Class

@@ -192,4 +192,15 @@ Public Class RuntimeTests
         Assert.True(EngineFixture.WaitFor(Function() Not ModuleCommon.RemoveEventTagsOfUnusedClassDBs, 15))
         Assert.False(CType(ModuleCommon.colEventTags("RtJobEvt"), ClassEventTag).RemoveNeeded)
     End Sub
+
+    ''' <summary>The status report counts a trend client that has connected its chart.</summary>
+    <Fact>
+    Public Sub StatusCountsAConnectedTrendClient()
+        OASTrends.SecureSyncRefreshChartData("", "", "RtJobChart", 1000, 60000, {"RtJobA.Value"}, 1)
+        Try
+            Assert.DoesNotContain("Number of Trend Clients: 0", CType(ModuleCommon_Status.GetSystemStatus(1, 0, False), String()))
+        Finally
+            OASTrends.RemoveTrendBroadcasts("RtJobChart", "RtJobChart", False)
+        End Try
+    End Sub
 End Class
