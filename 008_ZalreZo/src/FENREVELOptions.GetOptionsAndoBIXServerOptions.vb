@@ -101,13 +101,14 @@ Partial Friend Class OASOptions
 
             Dim paths As New List(Of X509Store)
             ' This constructor opens the personal ("My") store of the local machine. If either
-            ' store fails to open, the outer Catch makes GetOptions return Nothing.
+            ' store fails to open, the outer Catch makes GetOptions return Nothing. These stores
+            ' are Windows ones, so elsewhere the list stays empty.
             paths.Add(New X509Store(StoreLocation.LocalMachine))
             paths.Add(New X509Store("WebHosting", StoreLocation.LocalMachine))
+            Dim ThumbprintList As New List(Of String)()
             For Each Path As X509Store In paths
-                If Path IsNot Nothing Then
+                If Path IsNot Nothing AndAlso OASSystem.WinOS Then
                     Path.Open(OpenFlags.ReadOnly)
-                    Dim ThumbprintList As New List(Of String)()
                     For Each Cert In Path.Certificates
                         Try
                             ' "CN=" is removed wherever it occurs in the subject and issuer. For
@@ -121,6 +122,8 @@ Partial Friend Class OASOptions
                     Path.Close()
                 End If
             Next
+            ' Each entry is "subject||issuer||thumbprint", the thumbprint being what RESTWebCertWin holds.
+            OptionsNameList.Add("RESTWebCertWinList") : OptionsValueList.Add(ThumbprintList.ToArray)
 
             OptionsNameList.Add("RESTWebCertWin") : OptionsValueList.Add(RESTWebCertWin)
             OptionsNameList.Add("RESTWebCertFile") : OptionsValueList.Add(RESTWebCertFile)

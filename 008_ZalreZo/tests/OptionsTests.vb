@@ -82,4 +82,13 @@ Public Class OptionsTests
             ModuleCommon.oBIXServerCertPassword = kept
         End Try
     End Function
+
+    ' GetOptions answers, also on Linux, with the certificate list a client picks RESTWebCertWin from.
+    <Fact>
+    Public Sub GetOptionsCarriesTheCertificateList()
+        Dim result = OASOptions.GetOptions(New Object() {1})
+        Assert.NotNull(result)
+        Dim names = CType(result(1), String()), values = CType(result(2), Object())
+        Assert.IsType(Of String())(values(Array.IndexOf(names, "RESTWebCertWinList")))
+    End Sub
 End Class
