@@ -53,7 +53,10 @@ Friend Class OASTotals
                         ' writes.
                         Dim aTag As ClassParameter = CType(OASTags.m_Tags(fullTagPath), ClassTag).Value
                         aTag.SetTotalValues(byteObjects, atIndex)
-
+                    ElseIf HasTotalValues = True Then
+                        ' A tag no longer configured: its values are passed over by the length
+                        ' stored after their version, counted from the version as SetTotalValues does.
+                        atIndex += CInt(byteObjects(atIndex + 1))
                     End If
 
                 Loop

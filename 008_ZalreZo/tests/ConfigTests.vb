@@ -231,4 +231,26 @@ Public Class ConfigTests
                                End Try
                            End Sub)
     End Sub
+
+    ' A totals file keeps a tag removed since; its values are passed over and the next tag gets its own.
+    <Fact>
+    Public Sub TotalsLoadPassesOverARemovedTag()
+        Dim name = NewTag("Totals"), keptPath = OASTotals.TotalsFilePath
+        Dim gone As New ClassParameterTotal(False, True, False, "", 1, 1, False, "", 0, False, False, 0, 0, False, "") With {.Total = 3}
+        Dim kept As New ClassParameterTotal(False, True, False, "", 1, 1, False, "", 0, False, False, 0, 0, False, "") With {.Total = 5}
+        Dim items As New List(Of Object) From {2, "TotalsGone" & Id}
+        items.AddRange(gone.GetTotalValues())
+        items.Add(name)
+        items.AddRange(kept.GetTotalValues())
+        OASTotals.TotalsFilePath = ConfigFile("totals" & Id)
+        Try
+            File.WriteAllBytes(OASTotals.TotalsFilePath, ClassByteConvertOldVersion.ToByte(items.ToArray()))
+            OASTotals.LoadTotals()
+            Dim tag = CType(OASTags.m_Tags(name), ClassTag).Value
+            Assert.True(tag.HasTotal())
+            Assert.Equal(5.0, CDbl(tag.GetTotalValues()(3)))
+        Finally
+            OASTotals.TotalsFilePath = keptPath
+        End Try
+    End Sub
 End Class
