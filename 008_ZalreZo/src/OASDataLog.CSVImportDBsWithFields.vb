@@ -12,7 +12,7 @@ Partial Friend Class OASDataLog
     ''' m_DBConfigResponses, keyed by each request's GUID.
     ''' </summary>
     Friend Shared m_DBConfigQueue As New ConcurrentQueue(Of Object)
-    Friend Shared m_DBConfigResponses As New Dictionary(Of String, Object)
+    Friend Shared m_DBConfigResponses As IDictionary(Of String, Object) = New ConcurrentDictionary(Of String, Object)
 #Region "Database Scripting"
 
     ''' <summary>
