@@ -487,7 +487,6 @@ Partial Public Class ClassRecipe
                             If m_LogRecipes = True Then Call FENREVELLogs.LogCustom("Recipe-" & m_Name, "ExecuteRecipe: Begin Queued or Wide Table Recipe.")
 
                             'first copy the fields array so that we can alter the names as needed
-                            ReDim m_WorkingDBFieldsArray(m_DBFieldsArray.GetLength(0) - 1)
                             ' Later steps change Tags on the entries of m_WorkingDBFieldsArray, so
                             ' this copy is refilled with copies of the fields of m_DBFieldsArray on every run.
                             m_WorkingDBFieldsArray = GetCopyOfExistingFields()
