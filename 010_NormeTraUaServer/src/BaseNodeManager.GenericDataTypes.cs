@@ -226,10 +226,14 @@ namespace NormeTra.UaServer
                             StructureType = structureDefinition.StructureType
                         };
 
+                        // Cached before its fields and base are resolved, so a field of its own
+                        // type, or of a type that refers back to it, finds it in the cache.
+                        m_genericDataTypeDefinitions.Add(dataTypeId, type);
+
                         foreach (StructureFieldDataType field in structureDefinition.Fields)
                         {
-                            // Field types are resolved recursively, and each one is cached before
-                            // this structure is cached.
+                            // Field types are resolved recursively, and each new one is cached
+                            // before its own fields are resolved.
                             type.AddField(field, GetGenericDataTypeDefinition(context, field.DataType));
                         }
 
@@ -246,8 +250,6 @@ namespace NormeTra.UaServer
                                 type.SuperType = GetGenericDataTypeDefinition(context, structureDefinition.BaseDataType) as GenericStructuredDataTypeDefinition;
                             }
                         }
-
-                        m_genericDataTypeDefinitions.Add(dataTypeId, type);
 
                         #region TraceDetails
 

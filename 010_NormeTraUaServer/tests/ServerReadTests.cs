@@ -104,6 +104,45 @@ namespace NormeTra.UaServer.Tests
             }
         }
 
+        /// <summary>A node manager whose data types serve their StructureDefinition, as a type model read from elsewhere does.</summary>
+        private sealed class TypeNodeManager : BaseNodeManager
+        {
+            public readonly Dictionary<NodeId, StructureDefinitionDataType> Definitions = new Dictionary<NodeId, StructureDefinitionDataType>();
+
+            public TypeNodeManager(ServerManager server) : base(server) { }
+
+            public override DataValue ReadAttribute(RequestContext context, NodeAttributeHandle nodeHandle)
+                => nodeHandle.AttributeId == Attributes.DataTypeDefinition && Definitions.TryGetValue(nodeHandle.NodeId, out var definition)
+                    ? new DataValue(new Variant(new ExtensionObject(definition))) : base.ReadAttribute(context, nodeHandle);
+        }
+
+        /// <summary>A structure with a field of its own type is read from the address space as one definition.</summary>
+        [Fact]
+        public void AStructureWithAFieldOfItsOwnTypeIsReadFromTheAddressSpace()
+        {
+            var server = StartPlantServer("opc.tcp://localhost:48413");
+            try
+            {
+                var context = server.DefaultRequestContext;
+                var types = new TypeNodeManager(server);
+                var linkId = new NodeId("Link", types.AddNamespaceUri("urn:test:types"));
+                types.CreateDataTypeNode(context, new CreateDataTypeSettings { RequestedNodeId = linkId, BrowseName = new QualifiedName("Link", linkId.NamespaceIndex),
+                    ParentNodeId = DataTypeIds.BaseDataType, SuperTypeId = DataTypeIds.BaseDataType, ReferenceTypeId = ReferenceTypeIds.HasSubtype });
+                types.Definitions[linkId] = new StructureDefinitionDataType { BaseDataType = DataTypeIds.Structure, Fields = {
+                    new StructureFieldDataType { Name = "Value", DataType = DataTypeIds.Double },
+                    new StructureFieldDataType { Name = "Next", DataType = linkId } } };
+
+                var link = types.GetGenericDataTypeDefinition(context, linkId) as GenericStructuredDataTypeDefinition;
+                Assert.NotNull(link);
+                Assert.Equal(new[] { "Value", "Next" }, link.Fields.ConvertAll(f => f.Name));
+                Assert.Same(link, link.Fields[1].TypeDefinition);
+            }
+            finally
+            {
+                server.Stop();
+            }
+        }
+
         [Fact]
         public void AnAcknowledgeWithTheEventIdOfAnOlderOccurrenceIsRefused()
         {
