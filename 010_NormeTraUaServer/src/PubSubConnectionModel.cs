@@ -324,11 +324,11 @@ namespace NormeTra.UaServer
             }
 
             // Fallback for when no settings or an unrecognised settings type is given. Only the
-            // exact URI "opc.udp" gets default datagram settings. Any other URI leaves
+            // UDP UADP transport profile gets default datagram settings. Any other URI leaves
             // TransportSettings null, and after that Update rejects any non-null settings.
             switch (transportProfileUri)
             {
-                case "opc.udp":
+                case "http://opcfoundation.org/UA-Profile/Transport/pubsub-udp-uadp":
                     {
                         return new DatagramConnectionTransportModel();
                     }
