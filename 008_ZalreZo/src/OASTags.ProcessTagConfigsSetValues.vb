@@ -46,6 +46,7 @@ Partial Friend Class OASTags
 
                 Dim TagConfigRequestCNO As ClassNameAndObject = TagConfigRequestArray(I%)
 
+                Try
                 Select Case TagConfigRequestCNO.Name
 
                     Case "localAddTag"
@@ -120,14 +121,16 @@ Partial Friend Class OASTags
                         Dim NewClassCNO As New ClassNameAndObject(TagConfigRequestCNO.Name, localLoadConfigurationProcess(TagConfigRequestCNO.Value), TagConfigRequestCNO.Id)
                         m_TagConfigResponses.Add(TagConfigRequestCNO.Id, NewClassCNO)
                 End Select
+                Catch ex As Exception
+                    ' A failing request, such as a duplicate Id on Add or a too-short Value
+                    ' array, gets no response, and the rest of the snapshot still runs.
+                    If m_LogErrors Then LogError("ProcessTagConfigsSetValues Main Exception: " & ex.Message)
+                End Try
 
             Next
             End SyncLock
 
         Catch ex As Exception
-            ' Any exception, including a duplicate Id on Add, ends the loop. Later requests in the
-            ' snapshot get no response and are not requeued, because the queue was already
-            ' replaced.
             If m_LogErrors Then
                 LogError("ProcessTagConfigsSetValues Main Exception: " & ex.Message)
             End If

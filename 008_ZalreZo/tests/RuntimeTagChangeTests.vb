@@ -122,4 +122,17 @@ Public Class RuntimeTagChangeTests
             OASUDPReceive.SecureSetUDPReceiveProperties("rtcadmin", pw, {"EnableUDPReceive", "PortNumbers"}, {False, New Integer() {}})
         End Try
     End Sub
+
+    ' A tag config request that fails, here one whose Value array is too short, leaves the
+    ' request queued after it in the same batch to run and answer.
+    <Fact>
+    Public Sub TagConfigRequestAfterAFailingOneIsAnswered()
+        Dim good = Guid.NewGuid().ToString()
+        SyncLock OASTags.m_TagConfigQueue
+            OASTags.m_TagConfigQueue.Enqueue(New ClassNameAndObject("localResetTrendXSamples", Array.Empty(Of Object)(), Guid.NewGuid().ToString()))
+            OASTags.m_TagConfigQueue.Enqueue(New ClassNameAndObject("localResetTrendXSamples", New Object() {Array.Empty(Of String)()}, good))
+        End SyncLock
+        Assert.True(EngineFixture.WaitFor(Function() OASTags.m_TagConfigResponses.ContainsKey(good), 30))
+        OASTags.m_TagConfigResponses.Remove(good)
+    End Sub
 End Class
