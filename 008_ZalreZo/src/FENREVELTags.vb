@@ -56,7 +56,7 @@ Partial Class OASTags
 
 
     Friend Shared m_TagConfigQueue As New ConcurrentQueue(Of Object)
-    Friend Shared m_TagConfigResponses As New Dictionary(Of String, Object)
+    Friend Shared m_TagConfigResponses As IDictionary(Of String, Object) = New ConcurrentDictionary(Of String, Object)
 
     Friend Shared m_AddTagsAndParametersQueue As New ConcurrentQueue(Of Object)
     Friend Shared m_AddTagsAndParametersResultsHashtable As New Dictionary(Of String, Object)
