@@ -650,11 +650,6 @@ Partial Class OASOptions
                             "EnableTimeOnAndCountFile",
                             "EnableRetainTrendsFile",
                             "EnableRetainTotals",
-                            "RetainValuesFrequency",
-                            "RetainTimeOnAndCountFrequency",
-                            "RetainTotalsFrequency",
-                            "RetainTrendsFrequency",
-                            "RetainAlarmsFrequency",
                             "EnableRetainAlarmsFile",
                             "SaveTagConfigurationOnWriteToValues",
                             "EnableHistoryDateFormat",
@@ -775,6 +770,11 @@ Partial Class OASOptions
                             "OASMQTTBrokerMaxPendingMessages",
                             "OASMQTTBrokerGroupMaxTagsPerMessage",
                             "TrendNumberOfSteps",
+                            "RetainValuesFrequency",
+                            "RetainTimeOnAndCountFrequency",
+                            "RetainTotalsFrequency",
+                            "RetainTrendsFrequency",
+                            "RetainAlarmsFrequency",
                             "SecureMcpPort"
                             ' Convert.ToInt32 throws on empty text, decimals such as "1.5" or
                             ' values outside the Int32 range. The outer Catch then returns that

@@ -91,4 +91,21 @@ Public Class OptionsTests
         Dim names = CType(result(1), String()), values = CType(result(2), Object())
         Assert.IsType(Of String())(values(Array.IndexOf(names, "RESTWebCertWinList")))
     End Sub
+
+    ' An options CSV that sets a retain frequency gives the option that number of hours.
+    <Fact>
+    Public Sub OptionsCsvImportSetsARetainFrequencyToItsNumber()
+        Dim kept = OASRetainValues.RetainValuesFrequency
+        Dim file = Path.Combine(OASSystem.configFilesDir, OEMSettings.OEM_OptionsFile)
+        Dim keptFile = If(IO.File.Exists(file), IO.File.ReadAllBytes(file), Nothing)
+        OASSecurity.Securities.SetAdminUser("optadmin", "OptAdmin1")
+        Try
+            Dim r = OASOptions.SecureCSVImportOptions("optadmin", OASSecurity.Securities.GetEncryptedPasswordForUser("optadmin"), {"Retain Values Frequency", "60"})
+            Assert.Equal("Success", r(0))
+            Assert.Equal(60, OASRetainValues.RetainValuesFrequency)
+        Finally
+            OASRetainValues.RetainValuesFrequency = kept
+            If keptFile Is Nothing Then IO.File.Delete(file) Else IO.File.WriteAllBytes(file, keptFile)
+        End Try
+    End Sub
 End Class
