@@ -282,11 +282,11 @@ Partial Friend Class OASDrivers
 
                 'Check for name change 
                 If adding = False Then
-                    ' A rename takes the old entry out under its key. Because the key is gone,
-                    ' the write below does not update it; it builds a new interface from only
-                    ' the supplied properties and adds it under the display name.
+                    ' A rename moves the old entry from its key to the display name, so the
+                    ' write below updates it with the supplied properties and keeps the rest.
                     If ProposedDriverInterfaceDisplayName <> "" AndAlso ProposedDriverInterfaceDisplayName <> ProposedDriverInterfaceName Then
                         If DriverInterfaceManager.Instance.m_DriverInterfaces.ContainsKey(ProposedDriverInterfaceName) Then
+                            DriverInterfaceManager.Instance.m_DriverInterfaces.Add(ProposedDriverInterfaceDisplayName, DriverInterfaceManager.Instance.m_DriverInterfaces(ProposedDriverInterfaceName))
                             DriverInterfaceManager.Instance.m_DriverInterfaces.Remove(ProposedDriverInterfaceName)
                             ADriverPropertyChanged = True
                         End If

@@ -342,4 +342,17 @@ Public Class DriverTestsA
             RemoveDriver("DrvA_Later")
         End Try
     End Sub
+
+    ' Job 17: a driver renamed by an update that sends only its new Name keeps its other settings.
+    <Fact>
+    Public Sub DriverRenamedByAnUpdateKeepsItsSettings()
+        Try
+            Assert.Equal("Success", AddDriver("DrvA_Old", {"Driver", "Connection", "ModbusType", "IPAddress", "Enable"}, {"Modbus", "Ethernet", "Master", "127.0.0.9", False})(0))
+            Assert.Equal("Success", OASDrivers.localSetDriverInterfaceProperties(New Object() {False, New String() {"Name"}, New Object() {"DrvA_New"}}, 2, "DrvA_Old")(0))
+            Assert.Equal("127.0.0.9", CType(DriverInterfaceManager.Instance.m_DriverInterfaces("DrvA_New"), ClassDriverInterface).IPAddress)
+        Finally
+            RemoveDriver("DrvA_Old")
+            RemoveDriver("DrvA_New")
+        End Try
+    End Sub
 End Class
