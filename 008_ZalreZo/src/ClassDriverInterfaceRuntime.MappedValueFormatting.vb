@@ -233,9 +233,9 @@ Partial Public Class ClassDriverInterfaceRuntime
 			Case "parse-numeric"
 				' Parse the value into a double, used for data that will come with CSV as strings but represent numbers
 				Dim parsedValue As Double
-				' TryParse uses the current culture, so the decimal separator depends on the
-				' machine. Unparsable text falls back to the raw value.
-				If Double.TryParse(value.ToString(), parsedValue) Then
+				' CSV text writes a decimal point whatever the machine's culture, so the value is read
+				' in the invariant culture. Unparsable text falls back to the raw value.
+				If Double.TryParse(Convert.ToString(value, Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.InvariantCulture, parsedValue) Then
 					Return New JValue(parsedValue)
 				Else
 					Return JToken.FromObject(value)
@@ -244,7 +244,7 @@ Partial Public Class ClassDriverInterfaceRuntime
 			Case "round-int"
 				' Round the value to the nearest integer
 				Dim doubleValue As Double
-				If Double.TryParse(value.ToString(), doubleValue) Then
+				If Double.TryParse(Convert.ToString(value, Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.InvariantCulture, doubleValue) Then
 					' Math.Round uses banker's rounding by default, so 2.5 becomes 2 and 3.5
 					' becomes 4; a double beyond the Long range makes CLng throw.
 					Return New JValue(CLng(Math.Round(doubleValue)))

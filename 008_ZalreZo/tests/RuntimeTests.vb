@@ -203,4 +203,20 @@ Public Class RuntimeTests
             OASTrends.RemoveTrendBroadcasts("RtJobChart", "RtJobChart", False)
         End Try
     End Sub
+
+    ''' <summary>A parse-numeric mapping reads a tag's dot-decimal CSV text as the same number on a machine whose culture writes a decimal comma.</summary>
+    <Fact>
+    Public Sub ParseNumericReadsDotDecimalTextUnderACommaCulture()
+        Dim saved = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim err As String = ""
+            Dim record = ClassDriverInterfaceRuntime.PreviewSchemaRecord("{""type"":""record"",""name"":""RtJobRec"",""fields"":[{""name"":""v"",""type"":""double""}]}",
+                "[{""fieldName"":""v"",""source"":""tag-property"",""tagProperty"":""Value"",""format"":""parse-numeric"",""fieldType"":""double""}]",
+                New ClassClientTagData("RtJobCsv.Value", "1.5", True, Date.UtcNow, 192), Nothing, err)
+            Assert.Equal("{""v"":1.5}", record)
+        Finally
+            Globalization.CultureInfo.CurrentCulture = saved
+        End Try
+    End Sub
 End Class
