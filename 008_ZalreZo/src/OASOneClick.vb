@@ -134,8 +134,9 @@ Friend Class OASOneClick
 
                 TagTmp.DriverInterface = Driverinterface
                 TagTmp.PollRate = PollRate
-                ' The fields must stay in the same order as the header columns in row 0.
-                s1(TC) = TagGroup + "." + TagTmp.TagName + "," + TagTmp.OPCDataType + "," + AbSrc + "," + TagTmp.DriverInterface + "," + CStr(TagTmp.PollRate) + "," + TagTmp.Address + "," + TagTmp.Description + "," + TagTmp.AbLogixDataType + ",Last Column"
+                ' The fields must stay in the same order as the header columns in row 0. The
+                ' description is quoted, inner quotes doubled, so a comma in it stays in its cell.
+                s1(TC) = TagGroup + "." + TagTmp.TagName + "," + TagTmp.OPCDataType + "," + AbSrc + "," + TagTmp.DriverInterface + "," + CStr(TagTmp.PollRate) + "," + TagTmp.Address + ",""" + Replace(TagTmp.Description, """", """""") + """," + TagTmp.AbLogixDataType + ",Last Column"
             Next
             ' The CSV import checks the same credentials again before adding anything.
             Dim r1() As String = OASTags.SecureCSVImport(SecUserName, SecPasswordEncrypted, s1)
