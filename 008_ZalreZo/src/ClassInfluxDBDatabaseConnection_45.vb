@@ -692,8 +692,8 @@ Public Class ClassInfluxDBDatabaseConnection_45
     Public Overrides Function InsertManyRecords(ByVal Columns As List(Of TableColumn), ByVal Values As List(Of List(Of Object))) As Boolean
         ' StepNumber goes into the error message to show how far the failing row got. 4 means
         ' Columns(cnt) failed, for example on a row longer than Columns. 6 means CDate could not
-        ' parse a date. 10 to 15 mean a numeric conversion failed. 17 or 18 mean a repeated column
-        ' name. 20 means the write itself failed.
+        ' parse a date. 9 means CBool could not read a boolean. 10 to 15 mean a numeric conversion
+        ' failed. 17 or 18 mean a repeated column name. 20 means the write itself failed.
         Dim StepNumber As Integer = 0
         Try
             Dim Points As New List(Of DynamicInfluxRow)
@@ -723,9 +723,12 @@ Public Class ClassInfluxDBDatabaseConnection_45
                                 point.Timestamp = PointTime(CDate(element))
                             Else
                                 StepNumber = 7
-                                ' BooleanData is not listed here, so boolean columns keep the text
-                                ' value, as strings do.
+                                ' Booleans are converted as InsertRecord does, so the field keeps
+                                ' one type in the measurement.
                                 Select Case Col.Type
+                                    Case ClassFENREVELProperties.DataTypeDBTypes.BooleanData
+                                        StepNumber = 9
+                                        Value = CBool(element)
                                     Case ClassFENREVELProperties.DataTypeDBTypes.IntegerData
                                         StepNumber = 10
                                         Value = Convert.ToInt32(element)
