@@ -306,13 +306,13 @@ Public MustInherit Class ClassNoSQLDatabaseConnection_45
                 Else
                     Dim strValue As String = Value.ToString()
 
-                    ' Remove unwanted AM/PM content
+                    ' An a.m./p.m. marker becomes AM/PM, which the invariant parse below reads
                     If strValue.Contains(".") Then
                         If strValue.Contains("a.m.") Then
-                            strValue = strValue.Substring(0, strValue.IndexOf("a.m."))
+                            strValue = strValue.Substring(0, strValue.IndexOf("a.m.")) & "AM"
                         End If
                         If strValue.Contains("p.m.") Then
-                            strValue = strValue.Substring(0, strValue.IndexOf("p.m."))
+                            strValue = strValue.Substring(0, strValue.IndexOf("p.m.")) & "PM"
                         End If
 
                         ' Check if the string has fractions of a second

@@ -55,4 +55,11 @@ Public Class ReadDBTests
     Public Sub FieldNameForSqlServerNotLoggedToDBStaysBare()
         Assert.Equal("Tank 1", OASDataLog.CleanDBFieldName("Tank 1", False, DBProviderTypes.SQLServer, False, False, ModuleCommon.CleanDBFieldTypes.Complete))
     End Sub
+
+    ' A date text with an afternoon time and the p.m. marker (as the en-CA culture writes it)
+    ' is read as that afternoon time.
+    <Fact>
+    Public Sub DateTextWithPmMarkerReadsAsAfternoon()
+        Assert.Equal(New Date(2026, 12, 17, 15, 15, 0), New ClassPostgresDatabaseConnection_45().ConvertStringToObject(ClassOASProperties.DataTypeDBTypes.DateTimeData, "2026-12-17 3:15:00 p.m."))
+    End Sub
 End Class
