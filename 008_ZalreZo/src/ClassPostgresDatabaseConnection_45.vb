@@ -619,15 +619,15 @@ Public Class ClassPostgresDatabaseConnection_45
 
     ''' <summary>
     ''' Field must include its comparison, for example "DateAndTime &lt; ", which gives "WHERE
-    ''' DateAndTime &lt; '&lt;date&gt;'". DateTime.ToString uses the current culture, and the server
-    ''' must be able to parse that text.
+    ''' DateAndTime &lt; '&lt;date&gt;'". The date is written as yyyy-MM-dd HH:mm:ss.fff whatever
+    ''' the culture, which the server reads the same under any DateStyle.
     ''' </summary>
     Public Overrides Function DeleteManyRecords(Field As String, DateTime As Date) As Integer
 
         Try
             DBTableRecordCount = RowCount(DBTableComplete)
 
-            Dim SQLCmd = "Delete From " & DBTableComplete & " WHERE " & Field & "'" & DateTime.ToString & "'"
+            Dim SQLCmd = "Delete From " & DBTableComplete & " WHERE " & Field & "'" & DateTime.ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture) & "'"
 
             ExecuteStmt(SQLCmd)
 

@@ -508,10 +508,9 @@ Public Class ClassSQLiteDatabaseConnection_45
     Public Overrides Function DeleteManyRecords(ByVal Field As String, ByVal [DateTime] As DateTime) As Integer
         Try
             DBTableRecordCount = RowCount(DBTableComplete)
-            ' DateTime.ToString follows the current culture, and dates are stored as text. The
-            ' comparison is therefore a text comparison and only matches rows written in the
-            ' same format.
-            Dim Cmd As String = "Delete From " & DBTableComplete & " WHERE " & Field & "'" & [DateTime].ToString & "'"
+            ' Dates are stored as yyyy-MM-dd text, so the comparison is a text comparison and the
+            ' date is written in the same form whatever the culture.
+            Dim Cmd As String = "Delete From " & DBTableComplete & " WHERE " & Field & "'" & [DateTime].ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture) & "'"
             ExecuteStmt(Cmd)
             SyncLock (m_NoSQLSystemErrors)
                 If m_NoSQLSystemErrors.ContainsKey(GroupType & "_+_" & Name & "_+_DeleteManyRecords") Then

@@ -56,6 +56,26 @@ Public Class ReadDBTests
         Assert.Equal("Tank 1", OASDataLog.CleanDBFieldName("Tank 1", False, DBProviderTypes.SQLServer, False, False, ModuleCommon.CleanDBFieldTypes.Complete))
     End Sub
 
+    ' A SQLite logging connection's delete of the rows before a date (Field ends with its
+    ' comparison) removes the older row and keeps the newer one: both are stored as
+    ' yyyy-MM-dd text, so the date in the statement must be too, whatever the culture.
+    <Fact>
+    Public Sub SqliteDeleteManyRecordsRemovesRowsBeforeTheDate()
+        Dim file = Path.Combine(Path.GetTempPath(), "DelMany" & Guid.NewGuid().ToString("N") & ".db")
+        Dim conn As New ClassSQLiteDatabaseConnection_45()
+        Try
+            conn.Connect(New ClassDBConnectionProperties() With {.Database = file, .CreateDB = True})
+            conn.DBTableComplete = "Readings"
+            Assert.True(conn.ExecuteStmt("CREATE TABLE Readings (DateAndTime TEXT, Speed REAL)"))
+            Assert.True(conn.ExecuteStmt("INSERT INTO Readings VALUES ('2026-01-15 10:00:00.000000', 1), ('2026-03-15 10:00:00.000000', 2)"))
+            Assert.Equal(1, conn.DeleteManyRecords("DateAndTime < ", New Date(2026, 2, 1)))
+        Finally
+            conn.CloseConnection()
+            System.Data.SQLite.SQLiteConnection.ClearAllPools()
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
     ' A date text with an afternoon time and the p.m. marker (as the en-CA culture writes it)
     ' is read as that afternoon time.
     <Fact>
