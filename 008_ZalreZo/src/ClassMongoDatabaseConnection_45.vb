@@ -1538,9 +1538,9 @@ Public Class ClassMongoDatabaseConnection_45
     End Function
 
     ''' <summary>
-    ''' Builds one document from the columns and inserts it. DateTimeData is stored as a string in
-    ''' OASDataLog.SQLDateFormat plus milliseconds, and a Nothing value there becomes
-    ''' DateTime.MinValue. Booleans are stored as the strings "True" or "False". Text types with a
+    ''' Builds one document from the columns and inserts it. DateTimeData is stored as a BSON date,
+    ''' which the date filters of DeleteManyRecords and UpdateDocsUsingSQLCmd compare, and a Nothing
+    ''' value there becomes DateTime.MinValue. Booleans are stored as the strings "True" or "False". Text types with a
     ''' Nothing value throw, and nothing is inserted. After an exception the result is False.
     ''' </summary>
     Public Overrides Function InsertRecord(ByVal Record As List(Of TableColumn)) As Boolean
@@ -1551,7 +1551,7 @@ Public Class ClassMongoDatabaseConnection_45
             For Each rec In Record
                 Select Case rec.Type
                     Case ClassOASProperties.DataTypeDBTypes.DateTimeData
-                        RecCol.Add(rec.Name, New BsonString(Convert.ToDateTime(rec.Value).ToString(OASDataLog.SQLDateFormat & ".fff")))
+                        RecCol.Add(rec.Name, New BsonDateTime(Convert.ToDateTime(rec.Value)))
                     Case ClassOASProperties.DataTypeDBTypes.StringData
                         RecCol.Add(rec.Name, New BsonString(rec.Value.ToString))
                     Case ClassOASProperties.DataTypeDBTypes.NVarchar
@@ -1625,7 +1625,7 @@ Public Class ClassMongoDatabaseConnection_45
                         ValueStr.Append(ConvertValueToString(Columns(pos).Type, ItemValue))
                         ' Remove the trailing comma and whitespace
                         ValueStr.Remove(ValueStr.Length - 2, 2)
-                        RecCol.Add(Columns(pos).Name, ParseSingleJsonValue(ValueStr.ToString))
+                        RecCol.Add(Columns(pos).Name, If(Columns(pos).Type = ClassOASProperties.DataTypeDBTypes.DateTimeData, New BsonDateTime(Convert.ToDateTime(ItemValue)), ParseSingleJsonValue(ValueStr.ToString)))
                         pos = pos + 1
                     End If
                 Next
