@@ -63,17 +63,19 @@ Public Class ReadDBTests
     Public Sub SqliteDeleteManyRecordsRemovesRowsBeforeTheDate()
         Dim file = Path.Combine(Path.GetTempPath(), "DelMany" & Guid.NewGuid().ToString("N") & ".db")
         Dim conn As New ClassSQLiteDatabaseConnection_45()
+        Dim deleted As Integer
         Try
             conn.Connect(New ClassDBConnectionProperties() With {.Database = file, .CreateDB = True})
             conn.DBTableComplete = "Readings"
             Assert.True(conn.ExecuteStmt("CREATE TABLE Readings (DateAndTime TEXT, Speed REAL)"))
             Assert.True(conn.ExecuteStmt("INSERT INTO Readings VALUES ('2026-01-15 10:00:00.000000', 1), ('2026-03-15 10:00:00.000000', 2)"))
-            Assert.Equal(1, conn.DeleteManyRecords("DateAndTime < ", New Date(2026, 2, 1)))
+            deleted = conn.DeleteManyRecords("DateAndTime < ", New Date(2026, 2, 1))
         Finally
             conn.CloseConnection()
             System.Data.SQLite.SQLiteConnection.ClearAllPools()
             IO.File.Delete(file)
         End Try
+        Assert.Equal(1, deleted)
     End Sub
 
     ' A date text with an afternoon time and the p.m. marker (as the en-CA culture writes it)
