@@ -59,6 +59,9 @@ Public Class ClassLogixTagDataTypes
                     If Not file Is Nothing Then file.Close()
                 Catch
                 End Try
+                ' The caller must learn that the data types were not saved, so a failed write ends
+                ' Serialize here, before any backup copy.
+                Throw
             End Try
             If ok = False Then Exit Do
             Index = Index + 1

@@ -112,6 +112,21 @@ Public Class DriverTestsB
     End Sub
 
     ''' <summary>
+    ''' Saving the Logix data types where abdt1.xml cannot be written (a folder holds its name)
+    ''' fails to the caller instead of returning as if they were saved.
+    ''' </summary>
+    <Fact>
+    Public Sub LogixDataTypesThatCannotBeSavedFailToTheCaller()
+        Dim target = Path.Combine(OASSystem.configFilesDir, "abdt1.xml")
+        Directory.CreateDirectory(target)
+        Try
+            Assert.Throws(Of UnauthorizedAccessException)(Sub() Call New ClassLogixTagDataTypes().Serialize())
+        Finally
+            Directory.Delete(target)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' SNMP stays behind its licence: with no SNMP licence the channel sends nothing to the
     ''' (loopback) agent, no good value reaches its tag and a queued write fails.
     ''' </summary>
