@@ -682,6 +682,8 @@ Public Class ClassDatabaseDriver
                         Dim localDBProvider As DBProviderTypes
 
                         Dim localCmdString As String = ""
+                        ' The queued rows in localCmdString, which its outcome completes.
+                        Dim rowsOfCmd As New List(Of Object())
 
                         ' Provider values without a case here leave localDBProvider at its
                         ' default.
@@ -754,11 +756,12 @@ Public Class ClassDatabaseDriver
                             End If
 
                             ' An UPDATE without WHERE would change every row of the table, so such
-                            ' a row is not added to the statement. The error is raised once and
-                            ' cleared by the next row that has a WHERE.
+                            ' a row is not added to the statement and its write is completed as failed.
+                            ' The error is raised once and cleared by the next row that has a WHERE.
                             If WhereString = "" Then
 
                                 If LogTransactions Then LogTransactionsString.AppendLine("Write to Database Failed: WHERE String is empty. Table: " & DBTableName & " Field: " & CleanDBFieldName)
+                                CompleteWrites({row}, False)
 
                                 If m_SystemErrorWrite01 = False Then
                                     m_SystemErrorWrite01 = True
@@ -780,10 +783,12 @@ Public Class ClassDatabaseDriver
                                 ' ID=1" and then "UPDATE T SET A = 7 WHERE ID=2", with names as
                                 ' returned by CleanDBFieldName.
                                 If localCmdString = "" Then
+                                    rowsOfCmd.Clear()
                                     localCmdString = "UPDATE " & FENREVELDataLog.CleanDBFieldName(DBTableName, True, localDBProvider, True, False, CleanDBFieldTypes.Complete) & " SET "
                                 Else
                                     localCmdString = localCmdString & ", "
                                 End If
+                                rowsOfCmd.Add(row)
 
                                 Select Case DBFieldType
 
@@ -862,8 +867,10 @@ Public Class ClassDatabaseDriver
 
                                     If Not localNoSQLDatabaseConnection.ExecuteStmt(localCmdString) Then
                                         If LogTransactions Then LogTransactionsString.AppendLine("Write to Database Failed: " & localCmdString)
+                                        CompleteWrites(rowsOfCmd, False)
                                     Else
                                         If LogTransactions Then LogTransactionsString.AppendLine("Write to Database Successful: " & localCmdString)
+                                        CompleteWrites(rowsOfCmd, True)
                                     End If
                                     localCmdString = ""
                                 End If
@@ -1318,6 +1325,31 @@ Public Class ClassDatabaseDriver
             m_InTimerRoutine = False
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' Completes queued writes with the outcome of their statement: the OPC UA callback gets Good
+    ''' or Bad, the write-tag status 0 or 20 and the quality delegate written, so no caller is left
+    ''' waiting.
+    ''' </summary>
+    Private Sub CompleteWrites(ByVal rows As IEnumerable(Of Object()), ByVal written As Boolean)
+        For Each row() As Object In rows
+            If CBool(row(11)) Then
+                Try
+                    Dim returnClass As ClassOPCUAWriteData = row(12)
+                    If returnClass.okToUse Then
+                        ' --- IMPORTANT You must call the callback method to continue processing the request
+                        DirectCast(DirectCast(returnClass.transaction, TransactionHandle).Callback, WriteCompleteEventHandler).Invoke(returnClass.operationHandle, DirectCast(returnClass.transaction, TransactionHandle).CallbackData, CType(If(written, StatusCodes.Good, &H80000000UI), StatusCode), False)
+                    End If
+                Catch
+                End Try
+            End If
+            If CBool(row(14)) Then SetWriteTagsResult(True, CStr(row(16)), CInt(row(15)), If(written, 0, 20))
+            Try
+                DirectCast(row(13), DelegateQualityUpdate).Invoke(written)
+            Catch
+            End Try
+        Next
     End Sub
 
     ''' <summary>
