@@ -131,9 +131,11 @@ Public Class ClassUDPSender
                                 'Reopen the udpSender object
                                 Try
 
-                                    ' Errors while recreating the client are ignored. The next
-                                    ' send attempt fails again and repeats this path until it
-                                    ' succeeds.
+                                    ' Errors while recreating the client are ignored, but one
+                                    ' not bound to the chosen adapter records no adapter, so the
+                                    ' next send makes and binds it again instead of sending from
+                                    ' the default interface. Otherwise the next send fails again
+                                    ' and repeats this path until it succeeds.
                                     udpSender?.Close()
                                     If Me.NetworkAdapterIPAddress <> "" Then
                                         'Its a bind to a network adapater
@@ -147,6 +149,7 @@ Public Class ClassUDPSender
                                     m_LastNetworkAdapterIPAddress = Me.NetworkAdapterIPAddress
 
                                 Catch ex2 As Exception
+                                    m_LastNetworkAdapterIPAddress = ""
                                 End Try
 
                                 If Not m_SystemError_Transmit_03 Then
@@ -184,6 +187,7 @@ Public Class ClassUDPSender
                                 m_LastNetworkAdapterIPAddress = Me.NetworkAdapterIPAddress
 
                             Catch ex2 As Exception
+                                m_LastNetworkAdapterIPAddress = ""
                             End Try
 
                             If Not m_SystemError_Transmit_01 Then
@@ -245,6 +249,7 @@ Public Class ClassUDPSender
                 m_LastNetworkAdapterIPAddress = Me.NetworkAdapterIPAddress
 
             Catch ex2 As Exception
+                m_LastNetworkAdapterIPAddress = ""
             End Try
 
             If Not m_SystemError_Transmit_04 Then
