@@ -2312,6 +2312,8 @@ Public Class ClassABSmartChannel
                 OASLogs.LogSystemErrorWithStack(0, True, "DriverInterface", m_Name, "Communications - 002", 2, "Channel: Connect: Exception: " & ex.Message, False, False, "", New System.Diagnostics.StackFrame(0, True))
             End If
             If LocalLogFlag Then LocalLogString.AppendLine(" Connect: Exception: " & ex.Message)
+            ' The components may be missing or half built, so the next tick connects again.
+            m_DriverInterfaceParameterHasChanged = True
         End Try
         If LocalLogFlag Then LocalLogString.AppendLine(" Connect Completed " & DateTime.Now.ToString("HH:mm:ss.fff"))
         If LocalLogFlag Then OASLogs.LogCustomString("Driver-" & m_Name, LocalLogString.ToString)
