@@ -1339,7 +1339,7 @@ Public Class ClassDatabaseDriver
                     Dim returnClass As ClassOPCUAWriteData = row(12)
                     If returnClass.okToUse Then
                         ' --- IMPORTANT You must call the callback method to continue processing the request
-                        DirectCast(DirectCast(returnClass.transaction, TransactionHandle).Callback, WriteCompleteEventHandler).Invoke(returnClass.operationHandle, DirectCast(returnClass.transaction, TransactionHandle).CallbackData, CType(If(written, StatusCodes.Good, &H80000000UI), StatusCode), False)
+                        DirectCast(DirectCast(returnClass.transaction, TransactionHandle).Callback, WriteCompleteEventHandler).Invoke(returnClass.operationHandle, DirectCast(returnClass.transaction, TransactionHandle).CallbackData, CType(If(written, StatusCodes.Good, StatusCodes.Bad), StatusCode), False)
                     End If
                 Catch
                 End Try
