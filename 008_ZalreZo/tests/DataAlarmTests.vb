@@ -246,28 +246,15 @@ Public Class DataAlarmTests
     Public Sub InfluxDeleteOfOldRowsKeepsNewerPoints()
         Dim port = EngineFixture.FreePort()
         Dim queries As New Concurrent.ConcurrentQueue(Of String)
-        Using listener As New HttpListener()
-            listener.Prefixes.Add($"http://127.0.0.1:{port}/")
-            listener.Start()
-            Task.Run(Sub()
-                         Do While listener.IsListening
-                             Dim ctx As HttpListenerContext
-                             Try
-                                 ctx = listener.GetContext()
-                             Catch
-                                 Exit Do
-                             End Try
-                             Using rd As New StreamReader(ctx.Request.InputStream)
-                                 queries.Enqueue(WebUtility.UrlDecode(rd.ReadToEnd()))
-                             End Using
-                             Dim reply = Encoding.UTF8.GetBytes("{""results"":[{""statement_id"":0}]}")
-                             ctx.Response.ContentType = "application/json"
-                             ctx.Response.OutputStream.Write(reply, 0, reply.Length)
-                             ctx.Response.Close()
-                         Loop
-                     End Sub)
+        Using stopServer As New Threading.CancellationTokenSource()
+            Dim http = DriverTestsB.Serve(port, Function(m, p, b)
+                                                    queries.Enqueue(WebUtility.UrlDecode(b))
+                                                    Return "{""results"":[{""statement_id"":0}]}"
+                                                End Function, stopServer.Token)
             Dim purge As New ClassDBConnDelete_45("DAT_Influx", "plant", "Host=127.0.0.1;Port=" & port, ClassEnumerations_45.DBProviderTypes_45.InfluxDB,
                                                   "DELETE FROM [Readings] WHERE [DateAndTime] < '2026-01-01 00:00:00'", False, False, "", "")
+            stopServer.Cancel()
+            http.Close()
         End Using
         Dim delete = queries.First(Function(q) q.StartsWith("q=DELETE", StringComparison.OrdinalIgnoreCase))
         Assert.Contains("WHERE time <", delete, StringComparison.OrdinalIgnoreCase)

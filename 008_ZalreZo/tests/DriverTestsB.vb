@@ -196,7 +196,7 @@ Public Class DriverTestsB
     End Sub
 
     ''' <summary>An HTTP server on loopback answering each request with answer(method, path, body).</summary>
-    Private Shared Function Serve(port As Integer, answer As Func(Of String, String, String, String), token As Threading.CancellationToken) As HttpListener
+    Friend Shared Function Serve(port As Integer, answer As Func(Of String, String, String, String), token As Threading.CancellationToken) As HttpListener
         Dim http As New HttpListener()
         http.Prefixes.Add("http://127.0.0.1:" & port & "/")
         http.Start()

@@ -55,31 +55,21 @@ Public Class StandInJobTests
     Public Sub InfluxBulkInsertWritesBooleanFieldAsBoolean()
         Dim port = EngineFixture.FreePort()
         Dim writes As New ConcurrentQueue(Of String)
-        Using listener As New Net.HttpListener()
-            listener.Prefixes.Add($"http://127.0.0.1:{port}/")
-            listener.Start()
-            Task.Run(Sub()
-                         Do While listener.IsListening
-                             Dim ctx As Net.HttpListenerContext
-                             Try
-                                 ctx = listener.GetContext()
-                             Catch
-                                 Exit Do
-                             End Try
-                             Using rd As New IO.StreamReader(ctx.Request.InputStream)
-                                 If ctx.Request.Url.AbsolutePath = "/write" Then writes.Enqueue(rd.ReadToEnd())
-                             End Using
-                             Dim reply = Text.Encoding.UTF8.GetBytes("{""results"":[{""statement_id"":0}]}")
-                             ctx.Response.ContentType = "application/json"
-                             ctx.Response.OutputStream.Write(reply, 0, reply.Length)
-                             ctx.Response.Close()
-                         Loop
-                     End Sub)
-            Dim conn As New ClassInfluxDBDatabaseConnection_45()
-            conn.Connect(New ClassDBConnectionProperties() With {.Host = "127.0.0.1", .Port = port, .Database = "plant", .RetentionTime = "INF"})
-            conn.DBTable = New Data.DataTable("Readings")
-            Assert.True(conn.InsertManyRecords(New List(Of TableColumn) From {New TableColumn("Running", "Running", ClassOASProperties.DataTypeDBTypes.BooleanData)},
-                                               New List(Of List(Of Object)) From {New List(Of Object) From {True}}))
+        Using stopServer As New Threading.CancellationTokenSource()
+            Dim http = DriverTestsB.Serve(port, Function(m, p, b)
+                                                    If p.StartsWith("/write") Then writes.Enqueue(b)
+                                                    Return "{""results"":[{""statement_id"":0}]}"
+                                                End Function, stopServer.Token)
+            Try
+                Dim conn As New ClassInfluxDBDatabaseConnection_45()
+                conn.Connect(New ClassDBConnectionProperties() With {.Host = "127.0.0.1", .Port = port, .Database = "plant", .RetentionTime = "INF"})
+                conn.DBTable = New Data.DataTable("Readings")
+                Assert.True(conn.InsertManyRecords(New List(Of TableColumn) From {New TableColumn("Running", "Running", ClassOASProperties.DataTypeDBTypes.BooleanData)},
+                                                   New List(Of List(Of Object)) From {New List(Of Object) From {True}}))
+            Finally
+                stopServer.Cancel()
+                http.Close()
+            End Try
         End Using
         Assert.Equal("Readings Running=true", Assert.Single(writes).Trim())
     End Sub
